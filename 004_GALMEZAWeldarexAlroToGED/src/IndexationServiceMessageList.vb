@@ -1,0 +1,7 @@
+''' <summary>
+''' Sortable binding list of indexation service messages.
+''' </summary>
+Public Class IndexationServiceMessageList
+    Inherits Commun.SortableBindingList(Of IndexationServiceMessage)
+
+End Class

@@ -1,0 +1,425 @@
+Option Strict On
+Option Explicit On
+
+Imports System
+
+Namespace My.Resources
+    
+    '''<summary>
+    '''  A strongly-typed resource class, for looking up localized strings, etc.
+    '''</summary>
+    <Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Resources.Tools.StronglyTypedResourceBuilder", "15.0.0.0"),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()>  _
+    Friend Class PropertyDescription
+        
+        Private Shared resourceMan As Global.System.Resources.ResourceManager
+        
+        Private Shared resourceCulture As Global.System.Globalization.CultureInfo
+        
+        <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1811:AvoidUncalledPrivateCode")>  _
+        Friend Sub New()
+            MyBase.New
+        End Sub
+        
+        '''<summary>
+        '''  Returns the cached ResourceManager instance used by this class.
+        '''</summary>
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Friend Shared ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
+            Get
+                If Object.ReferenceEquals(resourceMan, Nothing) Then
+                    Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("PropertyDescription", GetType(PropertyDescription).Assembly)
+                    resourceMan = temp
+                End If
+                Return resourceMan
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Overrides the current thread's CurrentUICulture property for all
+        '''  resource lookups using this strongly typed resource class.
+        '''</summary>
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Friend Shared Property Culture() As Global.System.Globalization.CultureInfo
+            Get
+                Return resourceCulture
+            End Get
+            Set
+                resourceCulture = value
+            End Set
+        End Property
+        
+        Friend Shared ReadOnly Property BitsPerSample() As String
+            Get
+                Return ResourceManager.GetString("BitsPerSample", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property Compression() As String
+            Get
+                Return ResourceManager.GetString("Compression", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property DateTime() As String
+            Get
+                Return ResourceManager.GetString("DateTime", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property EquipMake() As String
+            Get
+                Return ResourceManager.GetString("EquipMake", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property EquipModel() As String
+            Get
+                Return ResourceManager.GetString("EquipModel", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifAperture() As String
+            Get
+                Return ResourceManager.GetString("ExifAperture", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifBrightness() As String
+            Get
+                Return ResourceManager.GetString("ExifBrightness", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifCfaPattern() As String
+            Get
+                Return ResourceManager.GetString("ExifCfaPattern", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifColorSpace() As String
+            Get
+                Return ResourceManager.GetString("ExifColorSpace", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifCompBPP() As String
+            Get
+                Return ResourceManager.GetString("ExifCompBPP", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifCompConfig() As String
+            Get
+                Return ResourceManager.GetString("ExifCompConfig", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifDTDigitized() As String
+            Get
+                Return ResourceManager.GetString("ExifDTDigitized", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifDTDigSS() As String
+            Get
+                Return ResourceManager.GetString("ExifDTDigSS", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifDTOrig() As String
+            Get
+                Return ResourceManager.GetString("ExifDTOrig", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifDTOrigSS() As String
+            Get
+                Return ResourceManager.GetString("ExifDTOrigSS", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifDTSubsec() As String
+            Get
+                Return ResourceManager.GetString("ExifDTSubsec", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifExposureBias() As String
+            Get
+                Return ResourceManager.GetString("ExifExposureBias", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifExposureIndex() As String
+            Get
+                Return ResourceManager.GetString("ExifExposureIndex", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifExposureProg() As String
+            Get
+                Return ResourceManager.GetString("ExifExposureProg", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifExposureTime() As String
+            Get
+                Return ResourceManager.GetString("ExifExposureTime", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifFileSource() As String
+            Get
+                Return ResourceManager.GetString("ExifFileSource", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifFNumber() As String
+            Get
+                Return ResourceManager.GetString("ExifFNumber", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifFocalLength() As String
+            Get
+                Return ResourceManager.GetString("ExifFocalLength", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifFocalResUnit() As String
+            Get
+                Return ResourceManager.GetString("ExifFocalResUnit", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifFocalXRes() As String
+            Get
+                Return ResourceManager.GetString("ExifFocalXRes", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifFocalYRes() As String
+            Get
+                Return ResourceManager.GetString("ExifFocalYRes", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifFPXVer() As String
+            Get
+                Return ResourceManager.GetString("ExifFPXVer", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifISOSpeed() As String
+            Get
+                Return ResourceManager.GetString("ExifISOSpeed", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifLightSource() As String
+            Get
+                Return ResourceManager.GetString("ExifLightSource", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifMaxAperture() As String
+            Get
+                Return ResourceManager.GetString("ExifMaxAperture", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifMeteringMode() As String
+            Get
+                Return ResourceManager.GetString("ExifMeteringMode", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifPixXDim() As String
+            Get
+                Return ResourceManager.GetString("ExifPixXDim", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifPixYDim() As String
+            Get
+                Return ResourceManager.GetString("ExifPixYDim", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifRelatedWav() As String
+            Get
+                Return ResourceManager.GetString("ExifRelatedWav", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifSceneType() As String
+            Get
+                Return ResourceManager.GetString("ExifSceneType", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifSensingMethod() As String
+            Get
+                Return ResourceManager.GetString("ExifSensingMethod", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifShutterSpeed() As String
+            Get
+                Return ResourceManager.GetString("ExifShutterSpeed", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifSubjectDist() As String
+            Get
+                Return ResourceManager.GetString("ExifSubjectDist", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifUserComment() As String
+            Get
+                Return ResourceManager.GetString("ExifUserComment", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ExifVer() As String
+            Get
+                Return ResourceManager.GetString("ExifVer", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ImageDescription() As String
+            Get
+                Return ResourceManager.GetString("ImageDescription", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ImageHeight() As String
+            Get
+                Return ResourceManager.GetString("ImageHeight", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ImageWidth() As String
+            Get
+                Return ResourceManager.GetString("ImageWidth", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property JPEGInterFormat() As String
+            Get
+                Return ResourceManager.GetString("JPEGInterFormat", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property JPEGInterLength() As String
+            Get
+                Return ResourceManager.GetString("JPEGInterLength", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property Orientation() As String
+            Get
+                Return ResourceManager.GetString("Orientation", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property PhotometricInterp() As String
+            Get
+                Return ResourceManager.GetString("PhotometricInterp", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property PlanarConfig() As String
+            Get
+                Return ResourceManager.GetString("PlanarConfig", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property PrimaryChromaticities() As String
+            Get
+                Return ResourceManager.GetString("PrimaryChromaticities", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property REFBlackWhite() As String
+            Get
+                Return ResourceManager.GetString("REFBlackWhite", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property ResolutionUnit() As String
+            Get
+                Return ResourceManager.GetString("ResolutionUnit", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property RowsPerStrip() As String
+            Get
+                Return ResourceManager.GetString("RowsPerStrip", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property SamplesPerPixel() As String
+            Get
+                Return ResourceManager.GetString("SamplesPerPixel", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property SoftwareUsed() As String
+            Get
+                Return ResourceManager.GetString("SoftwareUsed", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property StripBytesCount() As String
+            Get
+                Return ResourceManager.GetString("StripBytesCount", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property StripOffsets() As String
+            Get
+                Return ResourceManager.GetString("StripOffsets", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property WhitePoint() As String
+            Get
+                Return ResourceManager.GetString("WhitePoint", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property XResolution() As String
+            Get
+                Return ResourceManager.GetString("XResolution", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property YCbCrCoefficients() As String
+            Get
+                Return ResourceManager.GetString("YCbCrCoefficients", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property YCbCrPositioning() As String
+            Get
+                Return ResourceManager.GetString("YCbCrPositioning", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property YCbCrSubsampling() As String
+            Get
+                Return ResourceManager.GetString("YCbCrSubsampling", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property YResolution() As String
+            Get
+                Return ResourceManager.GetString("YResolution", resourceCulture)
+            End Get
+        End Property
+    End Class
+End Namespace

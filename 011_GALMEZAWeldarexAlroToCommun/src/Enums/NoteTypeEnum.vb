@@ -1,0 +1,15 @@
+Namespace Enums
+    ''' <summary>
+    ''' L'énumération des types des notes
+    ''' </summary>
+    ''' <remarks></remarks>
+    Public Enum NoteTypeEnum As Integer
+        ''' <summary>
+        ''' Values start at 1, so a default 0 matches no note type.
+        ''' </summary>
+        PersonalNote = 1 'Note personelle
+        ByItemBefore = 2 'Note par item avant
+        ByItemAfter = 3 'Note par item après
+        MemberNote = 4 'Note propre à un membre
+    End Enum
+End Namespace
