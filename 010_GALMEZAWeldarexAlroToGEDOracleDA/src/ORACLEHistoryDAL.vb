@@ -200,7 +200,7 @@ Public Class ORACLEHistoryDAL
 
         ' A transaction is started here only if the session has none, so a caller's open
         ' transaction is neither committed nor rolled back by this method.
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             internalTransaction = True
             Session.BeginTransaction()
         End If
@@ -296,7 +296,7 @@ Public Class ORACLEHistoryDAL
 
         ' As in InsertHistory, the method opens and later commits its own transaction only
         ' when the session has none open.
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             internalTransaction = True
             Session.BeginTransaction()
         End If

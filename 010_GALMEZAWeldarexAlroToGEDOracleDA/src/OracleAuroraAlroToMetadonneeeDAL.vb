@@ -258,7 +258,7 @@ Public Class OracleAuroraAlroToMetadonneeeDAL
         Dim objCommand As Global.Oracle.DataAccess.Client.OracleCommand = Nothing
         Dim useTransaction As Boolean
 
-        If MyBase.Session.TransactionState = DALSession.TransactionStates.None Then
+        If MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             useTransaction = True
             MyBase.Session.BeginTransaction()
         End If

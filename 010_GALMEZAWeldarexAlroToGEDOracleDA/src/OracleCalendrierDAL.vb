@@ -112,7 +112,7 @@ Public Class OracleCalendrierDAL
         End If
 
         'Start a new local transaction if the the Session is idle
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.Idle Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             ' The session is idle only when no caller has a transaction open. In that case this
             ' method owns the transaction and alone commits or rolls it back. Otherwise the
             ' caller's transaction decides.
@@ -195,7 +195,7 @@ Public Class OracleCalendrierDAL
         End If
 
         'Start a new local transaction if the the Session is idle
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.Idle Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             bOuterTransaction = True
             Session.BeginTransaction()
         End If
@@ -258,7 +258,7 @@ Public Class OracleCalendrierDAL
         Dim objCommand As OracleCommand = Nothing
 
         'Start a new local transaction if the the Session is idle
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.Idle Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             bOuterTransaction = True
             Session.BeginTransaction()
         End If
@@ -398,7 +398,7 @@ Public Class OracleCalendrierDAL
         Dim bOuterTransaction As Boolean
 
         'Start a new local transaction if the the Session is idle
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.Idle Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             bOuterTransaction = True
             Session.BeginTransaction()
         End If
@@ -526,7 +526,7 @@ Public Class OracleCalendrierDAL
         Dim bOuterTransaction As Boolean
 
         'Start a new local transaction if the the Session is idle
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.Idle Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             bOuterTransaction = True
             Session.BeginTransaction()
         End If
@@ -601,7 +601,7 @@ Public Class OracleCalendrierDAL
         Dim bOuterTransaction As Boolean
 
         'Start a new local transaction if the the Session is idle
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.Idle Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             bOuterTransaction = True
             Session.BeginTransaction()
         End If

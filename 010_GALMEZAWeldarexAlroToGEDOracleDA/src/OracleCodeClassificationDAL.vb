@@ -361,7 +361,7 @@ Public Class OracleCodeClassificationDAL
 
         ' A transaction is begun, committed and rolled back here only when the session has
         ' none. Inside a caller's transaction, the outcome is left to the caller.
-        If Me.Session.TransactionState = DALSession.TransactionStates.Disconnected Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             startTran = True
             Me.Session.BeginTransaction()
         End If
@@ -389,7 +389,7 @@ Public Class OracleCodeClassificationDAL
         Dim sqlCmdText As String
         Dim startTran As Boolean
 
-        If Me.Session.TransactionState = DALSession.TransactionStates.Disconnected Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             startTran = True
             Me.Session.BeginTransaction()
         End If
@@ -531,7 +531,7 @@ Public Class OracleCodeClassificationDAL
         Dim cmd As OracleCommand = Nothing
         Dim startTran As Boolean
 
-        If Me.Session.TransactionState = DALSession.TransactionStates.Disconnected Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             startTran = True
             Me.Session.BeginTransaction()
         End If

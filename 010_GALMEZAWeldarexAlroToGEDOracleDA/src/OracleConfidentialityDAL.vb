@@ -48,7 +48,7 @@ Public Class OracleConfidentialityDAL
         Dim blnUseTransaction As Boolean
 
         ' Si pas de transaction en cours, on en démarre une
-        If (Session.TransactionState = DALSession.TransactionStates.TransactionClosed) Then
+        If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             blnUseTransaction = True
             Session.BeginTransaction()
         End If
@@ -190,7 +190,7 @@ Public Class OracleConfidentialityDAL
         Dim blnUseTransaction As Boolean
 
         ' Si pas de transaction en cours, on en démarre une
-        If (Session.TransactionState = DALSession.TransactionStates.TransactionClosed) Then
+        If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             blnUseTransaction = True
             Session.BeginTransaction()
         End If
@@ -259,7 +259,7 @@ Public Class OracleConfidentialityDAL
         Dim objOldObjConf As Confidentiality = FetchConfidentiality(ObjConfidentiality.IDConfidentiality)
 
         ' Si pas de transaction en cours, on en démarre une
-        If (Session.TransactionState = DALSession.TransactionStates.TransactionClosed) Then
+        If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             blnUseTransaction = True
             Session.BeginTransaction()
         End If
@@ -291,7 +291,7 @@ Public Class OracleConfidentialityDAL
             If (ObjConfidentiality.Level <> objOldObjConf.Level) Then
 
                 ' Démarrage  d'une transaction
-                If (Session.TransactionState = DALSession.TransactionStates.TransactionClosed) Then
+                If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
                     ' When the caller already had a transaction, both updates share it and
                     ' neither is committed here. Otherwise a second transaction is started,
                     ' because the first was committed just above.

@@ -56,7 +56,7 @@ Public Class OracleContenuSommaireDAL
         ' caller decides whether to roll back.
         Dim shouldCommit As Boolean
         Dim aCommand As System.Data.IDbCommand = Nothing
-        If (Session.TransactionState = DALSession.TransactionStates.None) Then
+        If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             shouldCommit = True
             Session.BeginTransaction()
         End If
@@ -157,7 +157,7 @@ Public Class OracleContenuSommaireDAL
     Public Sub MettreAJourUnContenuSommaire(ByVal unite As ContenuSommaire) Implements GED.DAL.IContenuSommaireDAL.MettreAJourUnContenuSommaire
         Dim shouldCommit As Boolean
         Dim aCommand As System.Data.IDbCommand = Nothing
-        If (Session.TransactionState = DALSession.TransactionStates.None) Then
+        If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             shouldCommit = True
             Session.BeginTransaction()
         End If
@@ -315,7 +315,7 @@ Public Class OracleContenuSommaireDAL
     ''' <param name="obj">the object to delete</param>
     Public Sub SupprimerUnContenuSommairePermanently(ByVal obj As GEDObjet) Implements GED.DAL.IContenuSommaireDAL.SupprimerUnContenuSommairePermanently
         Dim shouldCommit As Boolean
-        If (Session.TransactionState = DALSession.TransactionStates.None) Then
+        If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             shouldCommit = True
             Session.BeginTransaction()
         End If

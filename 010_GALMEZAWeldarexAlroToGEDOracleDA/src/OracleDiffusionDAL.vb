@@ -43,7 +43,7 @@ Public Class OracleDiffusionDAL
 		' The method opens, and later commits or rolls back, its own transaction only when the
 		' session has none. Inside a caller's transaction it neither commits nor rolls back, and
 		' the caller decides the outcome.
-		If (Me.Session.TransactionState = DALSession.TransactionStates.NOTHING) Then
+		If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
 			IsLocalManagedTransaction = True
 			Me.Session.BeginTransaction()
 		End If
@@ -124,7 +124,7 @@ Public Class OracleDiffusionDAL
 		Dim myCommand As OracleCommand = Nothing
 		Dim paramReturnId As OracleParameter
 
-		If (Me.Session.TransactionState = DALSession.TransactionStates.NOTHING) Then
+		If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
 			IsLocalManagedTransaction = True
 			Me.Session.BeginTransaction()
 		End If
@@ -256,7 +256,7 @@ Public Class OracleDiffusionDAL
 		Dim myCommand As OracleCommand = Nothing
 		Dim IsLocalManagedTransaction As Boolean
 
-		If (Me.Session.TransactionState = DALSession.TransactionStates.NOTHING) Then
+		If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
 			IsLocalManagedTransaction = True
 			Me.Session.BeginTransaction()
 		End If
@@ -495,7 +495,7 @@ Public Class OracleDiffusionDAL
 		Dim myCommand As OracleCommand = Nothing
 		Dim paramReturnId As OracleParameter
 
-		If (Me.Session.TransactionState = DALSession.TransactionStates.NOTHING) Then
+		If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
 			IsLocalManagedTransaction = True
 			Me.Session.BeginTransaction()
 		End If
@@ -572,7 +572,7 @@ Public Class OracleDiffusionDAL
 		Dim myCommand As OracleCommand = Nothing
 		Dim IsLocalManagedTransaction As Boolean
 
-		If (Me.Session.TransactionState = DALSession.TransactionStates.NOTHING) Then
+		If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
 			IsLocalManagedTransaction = True
 			Me.Session.BeginTransaction()
 		End If
@@ -630,7 +630,7 @@ Public Class OracleDiffusionDAL
 		Dim myCommand As OracleCommand = Nothing
 		Dim IsLocalManagedTransaction As Boolean
 
-		If (Me.Session.TransactionState = DALSession.TransactionStates.NOTHING) Then
+		If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
 			IsLocalManagedTransaction = True
 			Me.Session.BeginTransaction()
 		End If

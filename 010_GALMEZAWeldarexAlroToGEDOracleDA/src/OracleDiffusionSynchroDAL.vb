@@ -63,7 +63,7 @@ Public Class OracleDiffusionSynchroDAL
         Dim command As OracleCommand = Nothing
         ' A private transaction is opened only when the session has none; inside a caller's
         ' transaction, committing or rolling back is left to that caller.
-        If Me.Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransactionStarted Then
+        If Me.Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             blnIsTransacPrivee = True
             Me.Session.BeginTransaction()
         End If
@@ -108,7 +108,7 @@ Public Class OracleDiffusionSynchroDAL
         Dim blnIsTransacPrivee As Boolean
         Dim command As OracleCommand = Nothing
 
-        If Me.Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransactionStarted Then
+        If Me.Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             blnIsTransacPrivee = True
             Me.Session.BeginTransaction()
         End If
@@ -159,7 +159,7 @@ Public Class OracleDiffusionSynchroDAL
     Private Sub UpdateDiffusionSynchro(ByVal obj As DiffusionSynchro) Implements IDiffusionSynchroDAL.UpdateDiffusionSynchro
         Dim command As OracleCommand = Nothing
         Dim blnIsTransacPrivee As Boolean
-        If Me.Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransactionStarted Then
+        If Me.Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             blnIsTransacPrivee = True
             Me.Session.BeginTransaction()
         End If

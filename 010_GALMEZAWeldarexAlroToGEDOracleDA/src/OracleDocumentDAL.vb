@@ -104,7 +104,7 @@ Public Class OracleDocumentDAL
         Dim shouldCommitTx As Boolean
         ' The transaction is begun, committed or rolled back here only if none was open.
         ' Otherwise the work joins the caller's transaction and the caller ends it.
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommitTx = True
             Session.BeginTransaction()
         End If
@@ -218,7 +218,7 @@ Public Class OracleDocumentDAL
         Dim cmd As OracleCommand = Nothing
         Dim shouldCommitTx As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommitTx = True
             Session.BeginTransaction()
         End If
@@ -317,7 +317,7 @@ Public Class OracleDocumentDAL
 
         Dim reader As OracleDataReader = Nothing
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommitTx = True
             Session.BeginTransaction()
         End If
@@ -373,7 +373,7 @@ Public Class OracleDocumentDAL
         Dim objetRefList As ObjetRefList
         Dim objetRef As ObjetRef
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommitTx = True
             Session.BeginTransaction()
         End If
@@ -447,7 +447,7 @@ Public Class OracleDocumentDAL
         Dim countVersion As Long
         Dim currentRestoredVersions As Integer
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommitTx = True
             Session.BeginTransaction()
         End If
@@ -862,7 +862,7 @@ Public Class OracleDocumentDAL
         Dim cmd As OracleCommand = Nothing
         Dim shouldCommitTx As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommitTx = True
             Session.BeginTransaction()
         End If
@@ -1007,7 +1007,7 @@ Public Class OracleDocumentDAL
         Dim cmd As OracleCommand = Nothing
         Dim shouldCommitTx As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommitTx = True
             Session.BeginTransaction()
         End If
@@ -1116,7 +1116,7 @@ Public Class OracleDocumentDAL
         Dim cmd As OracleCommand = Nothing
         Dim shouldCommitTx As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommitTx = True
             Session.BeginTransaction()
         End If
@@ -1254,7 +1254,7 @@ Public Class OracleDocumentDAL
         Dim cmd As OracleCommand = Nothing
         Dim shouldCommitTx As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommitTx = True
             Session.BeginTransaction()
         End If
@@ -1294,7 +1294,7 @@ Public Class OracleDocumentDAL
         Dim cmd As OracleCommand = Nothing
         Dim shouldCommitTx As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommitTx = True
             Session.BeginTransaction()
         End If

@@ -66,7 +66,7 @@ Public Class OracleDocumentPhysiqueDAL
         ' isInTransaction is True only when this method opened the transaction itself. Commit
         ' and rollback happen only in that case, so a caller that already holds a transaction
         ' keeps control of it.
-        If Me.Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.Not_In_Transaction Then
+        If Me.Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             isInTransaction = True
             Me.Session.BeginTransaction()
         End If
@@ -187,7 +187,7 @@ Public Class OracleDocumentPhysiqueDAL
         Dim objCommand As OracleCommand = Nothing
         Dim isInTransaction As Boolean
 
-        If Me.Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.Not_In_Transaction Then
+        If Me.Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             isInTransaction = True
             Me.Session.BeginTransaction()
         End If
@@ -259,7 +259,7 @@ Public Class OracleDocumentPhysiqueDAL
 
         Dim isInTransaction As Boolean
 
-        If Me.Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.Not_In_Transaction Then
+        If Me.Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             isInTransaction = True
             Me.Session.BeginTransaction()
         End If

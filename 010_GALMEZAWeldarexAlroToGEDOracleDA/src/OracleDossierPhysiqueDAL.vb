@@ -73,7 +73,7 @@ Public Class OracleDossierPhysiqueDAL
 
         Dim cmd As OracleCommand = Nothing
 
-        If Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             implicitTransaction = True
             Session.BeginTransaction()
         End If
@@ -142,7 +142,7 @@ Public Class OracleDossierPhysiqueDAL
 
         Dim useImplicitTransaction As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             useImplicitTransaction = True
             Session.BeginTransaction()
         End If
@@ -221,7 +221,7 @@ Public Class OracleDossierPhysiqueDAL
 
         ' Faire en sorte que toutes les circulation associés soient effacer aussi avant
         ' vérifier si l'objet a un original, supprimer le lien objetRef avant d'effacer self
-        If Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             useImplicitTrans = True
             Session.BeginTransaction()
         End If

@@ -85,7 +85,7 @@ Public Class OracleEmailDAL
         ' A transaction is opened only when the session has none. raiseTransaction then
         ' records that this method owns it and must commit it or roll it back. Inside a
         ' caller's transaction, this method commits nothing.
-        If MyBase.Session.TransactionState = DALSession.TransactionStates.NotInAContext Then
+        If MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             raiseTransaction = True
             MyBase.Session.BeginTransaction()
         End If
@@ -280,7 +280,7 @@ Public Class OracleEmailDAL
 
         Dim raiseTransaction As Boolean
         Dim oraCmd As OracleClient.OracleCommand = Nothing
-        If MyBase.Session.TransactionState = DALSession.TransactionStates.NotInAContext Then
+        If MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             raiseTransaction = True
             MyBase.Session.BeginTransaction()
         End If
@@ -501,7 +501,7 @@ Public Class OracleEmailDAL
     Public Sub UpdateEmail(ByVal objEmail As Email) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IEmailDAL.UpdateEmail
         Dim oraCmd As OracleClient.OracleCommand = Nothing
         Dim raiseTransaction As Boolean
-        If MyBase.Session.TransactionState = DALSession.TransactionStates.NotInAContext Then
+        If MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             raiseTransaction = True
             MyBase.Session.BeginTransaction()
         End If
@@ -801,7 +801,7 @@ Public Class OracleEmailDAL
         Dim raiseTransaction As Boolean
         Dim result As Boolean
         Dim oraCmd As OracleClient.OracleCommand = Nothing
-        If MyBase.Session.TransactionState = DALSession.TransactionStates.NotInAContext Then
+        If MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             raiseTransaction = True
             MyBase.Session.BeginTransaction()
         End If
@@ -894,7 +894,7 @@ Public Class OracleEmailDAL
         Dim raiseTransaction As Boolean
         Dim result As Boolean
         Dim oraCmd As OracleClient.OracleCommand = Nothing
-        If MyBase.Session.TransactionState = DALSession.TransactionStates.NotInAContext Then
+        If MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             raiseTransaction = True
             MyBase.Session.BeginTransaction()
         End If
@@ -1276,7 +1276,7 @@ Public Class OracleEmailDAL
     Private Function InsertFormText(ByVal newFormText As MCE_Form) As MCE_Form
         Dim raiseTransaction As Boolean
         Dim oraCmd As OracleClient.OracleCommand = Nothing
-        If MyBase.Session.TransactionState = DALSession.TransactionStates.NotInAContext Then
+        If MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             raiseTransaction = True
             MyBase.Session.BeginTransaction()
         End If
@@ -1324,7 +1324,7 @@ Public Class OracleEmailDAL
     Private Sub UpdateFormText(ByVal objFormText As MCE_Form)
         Dim oraCmd As OracleClient.OracleCommand = Nothing
         Dim raiseTransaction As Boolean
-        If MyBase.Session.TransactionState = DALSession.TransactionStates.NotInAContext Then
+        If MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             raiseTransaction = True
             MyBase.Session.BeginTransaction()
         End If

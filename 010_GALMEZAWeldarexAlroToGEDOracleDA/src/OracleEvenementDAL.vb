@@ -73,7 +73,7 @@ Public Class OracleEvenementDAL
 
         ' Same ownership rule as the insert. A transaction already started by the caller is
         ' neither committed nor rolled back here.
-        If Session.TransactionState = DALSession.TransactionStates.UnInitialized Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             bHasTransaction = True
             Session.BeginTransaction()
         End If
@@ -314,7 +314,7 @@ Public Class OracleEvenementDAL
 
         ' The method owns the transaction only when none was open. It then commits or rolls
         ' back itself; otherwise the caller's transaction decides the outcome.
-        If (Session.TransactionState = DALSession.TransactionStates.UnInitialized) Then
+        If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             bHasTransaction = True
             Session.BeginTransaction()
         End If

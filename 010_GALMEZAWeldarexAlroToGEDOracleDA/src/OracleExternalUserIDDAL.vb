@@ -85,7 +85,7 @@ Public Class OracleExternalUserIDDAL
 		' A transaction is opened here only when the session has none. In that case this
 		' method commits or rolls back; otherwise the caller keeps ownership of the open
 		' transaction.
-		If Me.Session.TransactionState = DALSession.TransactionStates.None Then
+		If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 			blnLocalTransaction = True
 			Me.Session.BeginTransaction()
 		End If
@@ -164,7 +164,7 @@ Public Class OracleExternalUserIDDAL
 		Dim strSQL As String
 
 
-		If Me.Session.TransactionState = DALSession.TransactionStates.None Then
+		If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 			blnLocalTransaction = True
 			Me.Session.BeginTransaction()
 		End If
@@ -225,7 +225,7 @@ Public Class OracleExternalUserIDDAL
 		Dim objAddCommand As OracleCommand = Nothing
 		Dim blnLocalTransaction As Boolean
 
-		If Me.Session.TransactionState = DALSession.TransactionStates.None Then
+		If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 			blnLocalTransaction = True
 			Me.Session.BeginTransaction()
 		End If

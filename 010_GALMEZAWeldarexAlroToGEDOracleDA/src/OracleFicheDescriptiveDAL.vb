@@ -194,7 +194,7 @@ Public Class OracleFicheDescriptiveDAL
         ' A transaction is started only when none is in progress. In that case this method
         ' commits or rolls back itself. Otherwise the caller's transaction is reused, and the
         ' caller alone decides whether to commit.
-        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransactionInProgress Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             ' A transaction is not in progress so we must start one
             isNewTransaction = True
 
@@ -472,7 +472,7 @@ Public Class OracleFicheDescriptiveDAL
     Public Sub DeleteFicheDescriptivePermanently(ByVal obj As GEDObjet) Implements IFicheDescriptiveDAL.DeleteFicheDescriptivePermanently
         Dim isNewTransaction As Boolean
 
-        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransactionInProgress Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             ' A transaction is not in progress so we must start one
             isNewTransaction = True
 

@@ -237,7 +237,7 @@ Public Class OracleFichierExtraitDAL
         ' A transaction is started here only when none is open, and only that one is committed
         ' or rolled back here. If the caller already holds a transaction, the caller keeps
         ' control of commit and rollback.
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             canCommitNewTransaction = True
             Session.BeginTransaction()
         End If

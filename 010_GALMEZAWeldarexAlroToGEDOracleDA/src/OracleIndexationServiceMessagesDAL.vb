@@ -241,7 +241,7 @@ Public Class OracleIndexationServiceMessagesDAL
         Dim st As String = String.Empty
 
         'Start a Transaction to ensure atomic statement execution
-        If Session.TransactionState = DALSession.TransactionStates.OUT_OF_TRANSACTION Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             ' Only a transaction opened here is committed or rolled back here. Inside a
             ' caller's transaction, the insert waits for the caller to commit.
             IsTransaction = True
@@ -300,7 +300,7 @@ Public Class OracleIndexationServiceMessagesDAL
 
         Try
             'Start a Transaction to ensure atomic statement execution
-            If Session.TransactionState = DALSession.TransactionStates.OUT_OF_TRANSACTION Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 IsTransaction = True
                 Session.BeginTransaction()
             End If
@@ -364,7 +364,7 @@ Public Class OracleIndexationServiceMessagesDAL
 
         Try
             'Start a Transaction to ensure atomic statement execution
-            If Session.TransactionState = DALSession.TransactionStates.OUT_OF_TRANSACTION Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 IsTransaction = True
                 Session.BeginTransaction()
             End If

@@ -37,7 +37,7 @@ Public Class OracleMajIndexationDAL
 
         ' A transaction is opened only when none is active. commitOnExit marks that this
         ' method owns it, so a caller's transaction is neither committed nor rolled back here.
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.Inactive Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             commitOnExit = True
             Session.BeginTransaction()
         End If

@@ -331,7 +331,7 @@ Public Class OracleMetadataInstanceDAL
         Try
             ' Only the call that opens the transaction commits or rolls it back. Nested calls join
             ' the outer transaction and leave that decision to it.
-            If Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.TransactionNotInProgress Then
+            If Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.NoTransaction Then
                 ' Aucune transaction. Alors ajouter un marqueur de transaction dans 'Session', 
                 ' Pour ne pas écraser la transaction des autres fonctions qui appèleront l'actuelle
                 MarquerTransactionCourante = True
@@ -475,7 +475,7 @@ Public Class OracleMetadataInstanceDAL
         End If
 
         Try
-            If Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.TransactionNotInProgress Then
+            If Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.NoTransaction Then
                 ' Aucune transaction. Alors ajouter un marqueur de transaction dans 'Session', 
                 ' Pour ne pas écraser la transaction des autres fonctions qui appèleront l'actuelle
                 MarquerTransactionCourante = True
@@ -634,7 +634,7 @@ Public Class OracleMetadataInstanceDAL
         Dim sqlUpdate As String
         Dim objCommand As OracleCommand = Nothing
         Dim MarquerTransactionCourante As Boolean
-        If Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.TransactionNotInProgress Then
+        If Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             ' Aucune transaction. Alors ajouter un marqueur de transaction dans 'Session', 
             ' Pour ne pas écraser la transaction des autres fonctions qui appèleront l'actuelle
             MarquerTransactionCourante = True
@@ -814,7 +814,7 @@ Public Class OracleMetadataInstanceDAL
             Dim objTempObjEvent As Evenement
 
             Dim MarquerTransactionCourante As Boolean = False
-            If Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.TransactionNotInProgress Then
+            If Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.NoTransaction Then
                 ' Aucune transaction. Alors ajouter un marqueur de transaction dans 'Session', 
                 ' Pour ne pas écraser la transaction des autres fonctions qui appèleront l'actuelle
                 MarquerTransactionCourante = True

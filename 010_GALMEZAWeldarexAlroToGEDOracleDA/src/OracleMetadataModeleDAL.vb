@@ -527,7 +527,7 @@ Public Class OracleMetadataModeleDAL
         ' The delete commits or rolls back on its own only when no transaction is open. Inside
         ' a caller's transaction it only executes, and commit and rollback are left to that
         ' caller.
-        If MyBase.Session.TransactionState = DALSession.TransactionStates.OutsideTransaction Then
+        If MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             manageTransaction = True
             MyBase.Session.BeginTransaction()
         End If

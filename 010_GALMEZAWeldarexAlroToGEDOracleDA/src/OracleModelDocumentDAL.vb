@@ -83,7 +83,7 @@ Public Class OracleModelDocumentDAL : Inherits BaseDAL : Implements IModelDocume
         ' A transaction is opened only when none is active, and inTransaction then marks that
         ' this call owns it. Commit and rollback below therefore never end a caller's
         ' transaction.
-        If Session.TransactionState = DALSession.TransactionStates.NotInTransaction Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             inTransaction = True
             Session.BeginTransaction()
         End If
@@ -118,7 +118,7 @@ Public Class OracleModelDocumentDAL : Inherits BaseDAL : Implements IModelDocume
         Dim inTransaction As Boolean
         Dim dataSourceCmd As OracleCommand = Nothing
 
-        If Session.TransactionState = DALSession.TransactionStates.NotInTransaction Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             inTransaction = True
             Session.BeginTransaction()
         End If

@@ -81,7 +81,7 @@ Public Class OracleObjetDAL
         ' Only the call that opened the transaction commits or rolls it back. When a caller
         ' already has one open, this work joins it and the caller decides the outcome; nested
         ' calls such as UpdateContentDatesOfParent rely on this to run in the same transaction.
-        If Session.TransactionState = DALSession.TransactionStates.TRANSACTION_NOT_STARTED Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             transactionStarted = True
             Session.BeginTransaction()
         End If
@@ -208,7 +208,7 @@ Public Class OracleObjetDAL
         ' ADO.NET commands used to interact with the data source
         Dim objDataCommand As OracleCommand = Nothing
 
-        If Session.TransactionState = DALSession.TransactionStates.TRANSACTION_NOT_STARTED Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             transactionStarted = True
             Session.BeginTransaction()
         End If
@@ -411,7 +411,7 @@ Public Class OracleObjetDAL
         ' ADO.NET commands used to interact with the data source
         Dim objDataCommand As OracleCommand = Nothing
 
-        If Session.TransactionState = DALSession.TransactionStates.TRANSACTION_NOT_STARTED Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             transactionStarted = True
             Session.BeginTransaction()
         End If
@@ -450,7 +450,7 @@ Public Class OracleObjetDAL
         ' ADO.NET commands used to interact with the data source
         Dim objDataCommand As OracleCommand = Nothing
 
-        If Session.TransactionState = DALSession.TransactionStates.TRANSACTION_NOT_STARTED Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             transactionStarted = True
             Session.BeginTransaction()
         End If
@@ -561,7 +561,7 @@ Public Class OracleObjetDAL
         ' ADO.NET commands used to interact with the data source
         Dim objDataCommand As OracleCommand = Nothing
 
-        If Session.TransactionState = DALSession.TransactionStates.TRANSACTION_NOT_STARTED Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             transactionStarted = True
             Session.BeginTransaction()
         End If
@@ -613,7 +613,7 @@ Public Class OracleObjetDAL
             "MODIFIEPAR=:Modifiepar " &
             " WHERE ID = :DataId "
 
-        If Session.TransactionState = DALSession.TransactionStates.TRANSACTION_NOT_STARTED Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             transactionStarted = True
             Session.BeginTransaction()
         End If

@@ -41,7 +41,7 @@ Public Class OracleObjetRefDAL
 		Dim isInTransaction As Boolean
 		' The session transaction is opened here only if none is running. Otherwise the delete
 		' joins the caller's transaction, and the caller owns the commit.
-		If Session.TransactionState = DALSession.TransactionStates.NotStarted Then
+		If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 			isInTransaction = True
 			Session.BeginTransaction()
 		End If
@@ -67,7 +67,7 @@ Public Class OracleObjetRefDAL
 	Public Sub DeleteObjetRef(ByVal IdObjet1 As Long, ByVal IdObjet2 As Long) Implements IObjetRefDAL.DeleteObjetRef
 		Dim cmd As OracleCommand = Nothing
 		Dim isInTransaction As Boolean
-		If Session.TransactionState = DALSession.TransactionStates.NotStarted Then
+		If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 			isInTransaction = True
 			Session.BeginTransaction()
 		End If
@@ -206,7 +206,7 @@ Public Class OracleObjetRefDAL
 	Public Sub InsertObjetRef(ByVal newObjetRef As ObjetRef) Implements IObjetRefDAL.InsertObjetRef
 		Dim cmd As OracleCommand = Nothing
 		Dim isInTransaction As Boolean
-		If Session.TransactionState = DALSession.TransactionStates.NotStarted Then
+		If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 			isInTransaction = True
 			Session.BeginTransaction()
 		End If
@@ -285,7 +285,7 @@ Public Class OracleObjetRefDAL
 		' isInTransaction is True only when this method opened the transaction. In that case
 		' it commits or rolls back both updates together. Inside a caller's transaction, the
 		' caller decides, and the error is only rethrown.
-		If Session.TransactionState = DALSession.TransactionStates.NotStarted Then
+		If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 			isInTransaction = True
 			Session.BeginTransaction()
 		End If

@@ -38,7 +38,7 @@ Public Class OracleObjetVerrouDAL : Inherits OracleObjetDAL
 
         ' The method owns the transaction only when none is open. A caller's transaction is
         ' then never committed or rolled back here, so the caller decides its outcome.
-        If (Me.Session.TransactionState = DALSession.TransactionStates.None) Then
+        If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             isOwnerOftransaction = True
             Me.Session.BeginTransaction()
         End If
@@ -78,7 +78,7 @@ Public Class OracleObjetVerrouDAL : Inherits OracleObjetDAL
         Dim cmd As OracleCommand = Nothing
         Dim isOwnerOftransaction As Boolean
 
-        If (Me.Session.TransactionState = DALSession.TransactionStates.None) Then
+        If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             isOwnerOftransaction = True
             Me.Session.BeginTransaction()
         End If
@@ -326,7 +326,7 @@ Public Class OracleObjetVerrouDAL : Inherits OracleObjetDAL
         Dim cmd As OracleCommand = Nothing
         Dim isOwnerOftransaction As Boolean
 
-        If (Me.Session.TransactionState = DALSession.TransactionStates.None) Then
+        If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             isOwnerOftransaction = True
             Me.Session.BeginTransaction()
         End If

@@ -108,7 +108,7 @@ Public Class OracleOffice365KeysDAL
     Sub DeleteOffice365Keys(Id As Long) Implements IOffice365KeysDAL.DeleteOffice365Keys
         Dim cmd As OracleCommand = Nothing
         Dim blnLocalTransaction As Boolean
-        If (Session.TransactionState = DALSession.TransactionStates.None) Then
+        If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             blnLocalTransaction = True
             Session.BeginTransaction()
         End If

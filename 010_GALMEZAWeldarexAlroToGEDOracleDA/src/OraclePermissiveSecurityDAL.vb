@@ -121,7 +121,7 @@ Public Class OraclePermissiveSecurityDAL
 
         Dim objdbmd As OracleCommand = Nothing
 
-        If Session.TransactionState = DALSession.TransactionStates.SessionReady Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             Dim deleteLocalTransaction As Boolean = True
             Session.BeginTransaction()
 

@@ -200,7 +200,7 @@ Public Class OracleProfileRechercheSimplifieeDAL
         ' Joins a transaction that is already open. Only when none exists does this method
         ' start its own, and it then commits or rolls back on its own. Otherwise the owner of
         ' the outer transaction decides.
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommit = True
             Session.BeginTransaction()
         End If
@@ -250,7 +250,7 @@ Public Class OracleProfileRechercheSimplifieeDAL
 
         ' Same transaction rule as RemoveOptionsFromProfileRecherche: begin, commit and roll
         ' back only when no transaction was already open.
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommit = True
             Session.BeginTransaction()
         End If
@@ -359,7 +359,7 @@ Public Class OracleProfileRechercheSimplifieeDAL
         Dim objCmd As OracleCommand = Nothing
         Dim shouldCommit As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommit = True
             Session.BeginTransaction()
         End If
@@ -412,7 +412,7 @@ Public Class OracleProfileRechercheSimplifieeDAL
 
         ' Same rule as the other write methods: commit or roll back only when this call opened
         ' the transaction.
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommit = True
             Session.BeginTransaction()
         End If
@@ -663,7 +663,7 @@ Public Class OracleProfileRechercheSimplifieeDAL
         Dim objCmd As OracleCommand = Nothing
         Dim shouldCommit As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommit = True
             Session.BeginTransaction()
         End If
@@ -699,7 +699,7 @@ Public Class OracleProfileRechercheSimplifieeDAL
         Dim objCmd As OracleCommand = Nothing
         Dim shouldCommit As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommit = True
             Session.BeginTransaction()
         End If
@@ -753,7 +753,7 @@ Public Class OracleProfileRechercheSimplifieeDAL
         Dim objCmd As OracleCommand = Nothing
         Dim shouldCommit As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommit = True
             Session.BeginTransaction()
         End If

@@ -92,7 +92,7 @@ Public Class OracleRaccourciDAL
 
         ' Commit and rollback only happen when this method opened the transaction. If the
         ' caller already has one active, the caller owns its outcome.
-        If Session.TransactionState = DALSession.TransactionStates.UnInitialized Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             ' Ouverture d'une transaction de manière implicite
             closeTrans = True
             Session.BeginTransaction()
@@ -207,7 +207,7 @@ Public Class OracleRaccourciDAL
         Dim closeTrans As Boolean
         Dim objCommand As OracleCommand = Nothing
 
-        If Session.TransactionState = DALSession.TransactionStates.UnInitialized Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 
             ' Ouverture d'une transaction de manière implicite
             closeTrans = True
@@ -269,7 +269,7 @@ Public Class OracleRaccourciDAL
         Dim objCommand As OracleCommand = Nothing
         Dim closeTrans As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.UnInitialized Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 
             ' Ouverture d'une transaction de manière implicite
             closeTrans = True

@@ -162,7 +162,7 @@ Public Class OracleRecueilConservationDAL
     Public Sub DeleteRecueilConservation(recId As Long) Implements IRecueilConservationDAL.DeleteRecueilConservation
         Dim pCmd As OracleCommand = Nothing
         Dim blnLocalTransaction As Boolean
-        If (Session.TransactionState = DALSession.TransactionStates.None) Then
+        If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             blnLocalTransaction = True
             Session.BeginTransaction()
         End If

@@ -22,7 +22,7 @@ Partial Public Class OracleRegleConservationDAL
     Dim bMustCommitOrRollBack As Boolean
     ' The transaction is committed or rolled back here only if this method opened it. When the
     ' caller already has one open, the caller keeps ownership and decides its outcome.
-    If Session.TransactionState = DALSession.TransactionStates.NotInTransaction Then
+    If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
       bMustCommitOrRollBack = True
       Session.BeginTransaction()
     End If

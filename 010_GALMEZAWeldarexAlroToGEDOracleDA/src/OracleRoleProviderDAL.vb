@@ -136,7 +136,7 @@ Public Class OracleRoleProviderDAL
         ' and rolls back only in that case. Inside a caller's transaction it neither commits
         ' nor rolls back. The caller decides, and on failure it receives only the
         ' DALException.
-        If Session.TransactionState = DALSession.TransactionStates.NonTransactional Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             mustCommitTrans = True
             Session.BeginTransaction()
         End If
@@ -187,7 +187,7 @@ Public Class OracleRoleProviderDAL
         Dim cmd As OracleCommand = Nothing
 
         Dim mustCommitTrans As Boolean
-        If Session.TransactionState = DALSession.TransactionStates.NonTransactional Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             mustCommitTrans = True
             Session.BeginTransaction()
         End If
@@ -360,7 +360,7 @@ Public Class OracleRoleProviderDAL
         Dim cmd As OracleCommand = Nothing
 
         Dim mustCommitTrans As Boolean
-        If Session.TransactionState = DALSession.TransactionStates.NonTransactional Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             mustCommitTrans = True
             Session.BeginTransaction()
         End If
@@ -394,7 +394,7 @@ Public Class OracleRoleProviderDAL
         Dim cmd As OracleCommand = Nothing
 
         Dim mustCommitTrans As Boolean
-        If Session.TransactionState = DALSession.TransactionStates.NonTransactional Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             mustCommitTrans = True
             Session.BeginTransaction()
         End If
@@ -428,7 +428,7 @@ Public Class OracleRoleProviderDAL
         Dim cmd As OracleCommand = Nothing
 
         Dim mustCommitTrans As Boolean
-        If Session.TransactionState = DALSession.TransactionStates.NonTransactional Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             mustCommitTrans = True
             Session.BeginTransaction()
         End If
@@ -470,7 +470,7 @@ Public Class OracleRoleProviderDAL
         Dim cmd As OracleCommand = Nothing
 
         Dim mustCommitTrans As Boolean
-        If Session.TransactionState = DALSession.TransactionStates.NonTransactional Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             mustCommitTrans = True
             Session.BeginTransaction()
         End If
@@ -570,7 +570,7 @@ Public Class OracleRoleProviderDAL
         Dim cmd As OracleCommand = Nothing
 
         Dim mustCommitTrans As Boolean
-        If Session.TransactionState = DALSession.TransactionStates.NonTransactional Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             mustCommitTrans = True
             Session.BeginTransaction()
         End If
@@ -619,7 +619,7 @@ Public Class OracleRoleProviderDAL
         Dim cmd As OracleCommand = Nothing
 
         Dim mustCommitTrans As Boolean
-        If Session.TransactionState = DALSession.TransactionStates.NonTransactional Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             mustCommitTrans = True
             Session.BeginTransaction()
         End If
@@ -782,7 +782,7 @@ Public Class OracleRoleProviderDAL
                 "INSERT INTO PGDOC_Role (RoleName) VALUES (:pRoleName)"
         Dim mustCommitTrans As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.NonTransactional Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             mustCommitTrans = True
             Session.BeginTransaction()
         End If
@@ -815,7 +815,7 @@ Public Class OracleRoleProviderDAL
         Dim sqlText As String
         Dim mustCommitTrans As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.NonTransactional Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             mustCommitTrans = True
             Session.BeginTransaction()
         End If

@@ -320,7 +320,7 @@ Public Class OracleSerieDeContenantsDAL
         ' A transaction is begun only when none exists, and only that one is committed or
         ' rolled back here; an existing transaction stays with its owner.
         Dim transactionCreated As Boolean
-        If Session.TransactionState = DALSession.TransactionStates.tsNotCreated Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             transactionCreated = True
             Session.BeginTransaction()
         End If

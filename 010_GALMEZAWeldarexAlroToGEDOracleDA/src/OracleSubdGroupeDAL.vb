@@ -288,7 +288,7 @@ Public Class OracleSubdGroupeDAL
         Dim mustCloseTransaction As Boolean
         ' A transaction is opened, committed or rolled back here only when none is active.
         ' Inside a caller's transaction, the caller decides the outcome.
-        If Session.TransactionState = DALSession.TransactionStates.tsNotInTransaction Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             mustCloseTransaction = True
             Session.BeginTransaction()
         End If
@@ -336,7 +336,7 @@ Public Class OracleSubdGroupeDAL
     Public Sub SupprimerUnSubdGroupe(ByVal idSubdGroupe As Long) Implements ISubdGroupeDAL.SupprimerUnSubdGroupe
         Dim commande As OracleCommand = Nothing
         Dim mustCloseTransaction As Boolean
-        If Session.TransactionState = DALSession.TransactionStates.tsNotInTransaction Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             mustCloseTransaction = True
             Session.BeginTransaction()
         End If
@@ -452,7 +452,7 @@ Public Class OracleSubdGroupeDAL
     ''' <remarks></remarks>
     Public Sub MettreAJourListCodeClassification(idSubdGroupe As Long, listOfIdCode As List(Of Long)) Implements ISubdGroupeDAL.MettreAJourListCodeClassification
         Dim mustCloseTransaction As Boolean
-        If Session.TransactionState = DALSession.TransactionStates.tsNotInTransaction Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             mustCloseTransaction = True
             Session.BeginTransaction()
         End If

@@ -85,7 +85,7 @@ Public Class OracleSubdivisionDAL
 		' This method commits or rolls back only a transaction it started itself. If the
 		' caller already has a transaction open, the work joins it, and on failure the
 		' exception is passed on without a rollback, leaving that decision to the caller.
-		If Me.Session.TransactionState = DALSession.TransactionStates.None Then
+		If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 			mustCommitTransaction = True
 
 			Me.Session.BeginTransaction()
@@ -166,7 +166,7 @@ Public Class OracleSubdivisionDAL
 	Public Sub MettreAJourUneSubdivision(ByVal oSubdivision As Subdivision) Implements Ged.DAL.ISubdivisionDAL.MettreAJourUneSubdivision
 		Dim command As OracleCommand = Nothing
 		Dim mustCommitTransaction As Boolean
-		If Me.Session.TransactionState = DALSession.TransactionStates.None Then
+		If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 			mustCommitTransaction = True
 			Me.Session.BeginTransaction()
 		End If
@@ -465,7 +465,7 @@ Public Class OracleSubdivisionDAL
 		Dim command As OracleCommand = Nothing
 		Dim mustCommitTransaction As Boolean
 
-		If Me.Session.TransactionState = DALSession.TransactionStates.None Then
+		If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 
 			mustCommitTransaction = True ' //La methode doit gerer la transaction
 			Me.Session.BeginTransaction()
@@ -764,7 +764,7 @@ Public Class OracleSubdivisionDAL
 		Dim sqlInsertDroit As String = "INSERT INTO SYGID_SUBDREGLE (IDSUBD, IDREGLE) values (:idSubd, :idRegle)"
 
 		'// Si aucune transaction n'est en cours, en commencer une
-		If Me.Session.TransactionState = DALSession.TransactionStates.None Then
+		If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 			mustCommitTransaction = True
 			Me.Session.BeginTransaction()
 		End If

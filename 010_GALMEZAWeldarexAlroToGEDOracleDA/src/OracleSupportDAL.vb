@@ -54,7 +54,7 @@ Public Class OracleSupportDAL
         ' transaction this method neither commits nor rolls back; both are left to the caller.
         Dim IsLocalTransaction As Boolean = False
         'Si la session n'a pas démarré de transaction
-        If (Me.Session.TransactionState = DALSession.TransactionStates.Idle) Then
+        If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             IsLocalTransaction = True
             ' BeginTransaction runs before the Try. If it fails, the error escapes unlogged,
             ' unwrapped and with no rollback.
@@ -452,7 +452,7 @@ Public Class OracleSupportDAL
         Dim CmdAddSupport As OracleCommand = Nothing
 
         'Si la session n'a pas démarré de transaction
-        If (Me.Session.TransactionState = DALSession.TransactionStates.Idle) Then
+        If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             IsLocalTransaction = True
             Me.Session.BeginTransaction()
         End If
@@ -533,7 +533,7 @@ Public Class OracleSupportDAL
         Dim CmdUpdateSupport As OracleCommand = Nothing
         Dim IsLocalTransaction As Boolean
         'Si la session n'a pas démarré de transaction
-        If (Me.Session.TransactionState = DALSession.TransactionStates.Idle) Then
+        If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             IsLocalTransaction = True
             Me.Session.BeginTransaction()
         End If

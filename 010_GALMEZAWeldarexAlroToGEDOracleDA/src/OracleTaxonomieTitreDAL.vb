@@ -214,7 +214,7 @@ Public Class OracleTaxonomieTitreDAL
         ' If no transaction is open, this method opens its own and commits or rolls it back.
         ' If the caller already holds one, the delete joins it and the caller decides the
         ' outcome.
-        If Session.TransactionState = DALSession.TransactionStates.Open_None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             deleteRelatedData = True
             Session.BeginTransaction()
         End If

@@ -120,7 +120,7 @@ Public Class OracleTaxonomyInstanceDAL
     Public Sub DeleteInstanceTaxonomy(Id As Long) Implements ITaxonomyInstanceDAL.DeleteInstanceTaxonomy
         Dim cmd As OracleCommand = Nothing
         Dim blnLocalTransaction As Boolean
-        If (Session.TransactionState = DALSession.TransactionStates.None) Then
+        If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             blnLocalTransaction = True
             Session.BeginTransaction()
         End If

@@ -71,7 +71,7 @@ Public Class OracleURLDAL
         ' only when this method opened it, so work inside a caller's transaction is left for
         ' the caller to finish.
         Dim restartTransaction As Boolean
-        If Session.TransactionState = DALSession.TransactionStates.NotInTransaction Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             restartTransaction = True
             Session.BeginTransaction()
         End If
@@ -163,7 +163,7 @@ Public Class OracleURLDAL
         Dim restartTransaction As Boolean
         Dim cmd As OracleCommand = Nothing
 
-        If Session.TransactionState = DALSession.TransactionStates.NotInTransaction Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             restartTransaction = True
             Session.BeginTransaction()
         End If
@@ -206,7 +206,7 @@ Public Class OracleURLDAL
         Dim cmd As OracleCommand = Nothing
         Dim restartTransaction As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.NotInTransaction Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             restartTransaction = True
             Session.BeginTransaction()
         End If

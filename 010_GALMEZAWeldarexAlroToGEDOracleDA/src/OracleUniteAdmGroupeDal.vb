@@ -50,7 +50,7 @@ Public Class OracleUniteAdmGroupeDAL
 
         ' A transaction is opened here only when none is open. Only that case is committed or
         ' rolled back here; otherwise the caller's transaction stays in charge.
-        If Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             ShouldControlTransaction = True
             Session.BeginTransaction()
         End If
@@ -133,7 +133,7 @@ Public Class OracleUniteAdmGroupeDAL
         Dim oraCmd As OracleCommand = Nothing
         Dim ShouldControlTransaction As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             ShouldControlTransaction = True
             Session.BeginTransaction()
         End If
@@ -411,7 +411,7 @@ Public Class OracleUniteAdmGroupeDAL
         Dim oraCmd As OracleCommand = Nothing
         Dim ShouldControlTransaction As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             ShouldControlTransaction = True
             Session.BeginTransaction()
         End If

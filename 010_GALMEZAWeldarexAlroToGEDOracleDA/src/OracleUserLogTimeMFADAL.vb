@@ -50,7 +50,7 @@ Public Class OracleUserLogTimeMFADAL
         Dim restartTransaction As Boolean
         ' A transaction is opened only if the caller has none. It is committed or rolled back
         ' only when this method opened it.
-        If Session.TransactionState = DALSession.TransactionStates.NotInTransaction Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             restartTransaction = True
             Session.BeginTransaction()
         End If
@@ -86,7 +86,7 @@ Public Class OracleUserLogTimeMFADAL
     Public Sub DeleteUserLogTimeMFA(ByVal userId As Long, userGUID As String) Implements IUserLogTimeMFADAL.DeleteUserLogTimeMFA
         Dim cmd As New OracleCommand
         Dim restartTransaction As Boolean
-        If Session.TransactionState = DALSession.TransactionStates.NotInTransaction Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             restartTransaction = True
             Session.BeginTransaction()
         End If

@@ -99,7 +99,7 @@ Public Class OracleUserPreferenceDAL
            ' READY means no transaction is open: this method then owns one, committing on success
            ' and rolling back on failure. Otherwise it joins the caller's transaction and leaves
            ' commit or rollback to the caller.
-           If (Session.TransactionState = DALSession.TransactionStates.READY) Then
+           If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
                boolInternalTransaction = True
                Session.BeginTransaction()
            End If
@@ -171,7 +171,7 @@ Public Class OracleUserPreferenceDAL
 		Dim objSqlCommand As OracleCommand = Nothing
 		Dim boolInternalTransaction As Boolean
 
-		If (Session.TransactionState = DALSession.TransactionStates.READY) Then
+		If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
 			boolInternalTransaction = True
 			Session.BeginTransaction()
 		End If
@@ -215,7 +215,7 @@ Public Class OracleUserPreferenceDAL
 		Dim objSqlCommand As OracleCommand = Nothing
 		Dim boolInternalTransaction As Boolean
 
-		If (Session.TransactionState = DALSession.TransactionStates.READY) Then
+		If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
 			boolInternalTransaction = True
 			Session.BeginTransaction()
 		End If

@@ -66,7 +66,7 @@ Namespace Council
             oCommand = Nothing
 
             ' --- Does a transaction already exists
-            If Session.TransactionState = DALSession.TransactionStates.TransactionNotStarted Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 transactionStarted = True
                 Session.BeginTransaction()
             End If
@@ -240,7 +240,7 @@ Namespace Council
             Dim transactionStarted As Boolean
             Dim Command As OracleCommand = Nothing
 
-            If Session.TransactionState = DALSession.TransactionStates.TransactionNotStarted Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 transactionStarted = True
                 Session.BeginTransaction()
             End If

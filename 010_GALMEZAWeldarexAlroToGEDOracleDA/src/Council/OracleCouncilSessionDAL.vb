@@ -224,7 +224,7 @@ Public Class OracleCouncilSessionDAL
 
         ' Joins the caller's transaction if one is open. Otherwise it opens its own, which it
         ' commits or rolls back.
-        If Me.Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             ownTransaction = True
             Me.Session.BeginTransaction()
         End If
@@ -513,7 +513,7 @@ Public Class OracleCouncilSessionDAL
 
         ' Joins the caller's transaction if one is open. Otherwise it opens its own, which it
         ' commits on success and rolls back on failure.
-        If Me.Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             ownTransaction = True
             Me.Session.BeginTransaction()
         End If

@@ -83,7 +83,7 @@ Namespace Council
             ' bMustCommit is True only when this method calls BeginTransaction itself. Only then
             ' does it commit or roll back. Otherwise the outcome is left to whoever owns the
             ' session's transaction.
-            If (MyBase.Session.TransactionState = DALSession.TransactionStates.OpenTransaction) Then
+            If (MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
                 bMustCommit = True
                 MyBase.Session.BeginTransaction()
             End If
@@ -308,7 +308,7 @@ Namespace Council
             Dim oracleCmd As OracleCommand = Nothing
             Dim bmustCommit As Boolean
 
-            If (MyBase.Session.TransactionState = DALSession.TransactionStates.OpenTransaction) Then
+            If (MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
                 bmustCommit = True
                 MyBase.Session.BeginTransaction()
             End If
@@ -500,7 +500,7 @@ Namespace Council
                 "(SELECT NOTES.COUNCILITEMID FROM CSP_COUNCILITEMNOTES NOTES))"
 
             Dim bMustCommit As Boolean
-            If (MyBase.Session.TransactionState = DALSession.TransactionStates.OpenTransaction) Then
+            If (MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
                 bMustCommit = True
                 MyBase.Session.BeginTransaction()
             End If

@@ -85,7 +85,7 @@ Namespace Council
             ' If the caller already has a transaction, this method only joins it and leaves commit
             ' and rollback to the caller. Otherwise it opens its own and must close it on every
             ' path.
-            If (Session.TransactionState = DALSession.TransactionStates.NotInTransaction) Then
+            If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
                 transactionIsForced = True
                 Session.BeginTransaction()
             End If
@@ -262,7 +262,7 @@ Namespace Council
         Public Function Save(ByVal entity As CouncilSession_KeyPhrase) As CouncilSession_KeyPhrase Implements GED.DAL.Council.ICouncilSessionKeyPhraseDAL.Save
             Dim transactionIsForced As Boolean
             Dim oCmd As OracleCommand = Nothing
-            If (Session.TransactionState = DALSession.TransactionStates.NotInTransaction) Then
+            If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
                 transactionIsForced = True
                 Session.BeginTransaction()
             End If

@@ -153,7 +153,7 @@ Namespace Council
 
             ' A transaction is begun only when none is active, and only that one is committed or
             ' rolled back here; an outer transaction stays with its caller.
-            If Session.TransactionState = DALSession.TransactionStates.NotActive Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 _transactionActive = True
                 Session.BeginTransaction()
             End If
@@ -188,7 +188,7 @@ Namespace Council
             Dim _transactionActive As Boolean = False
             Dim cmd As OracleCommand = Nothing
 
-            If Session.TransactionState = DALSession.TransactionStates.NotActive Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 _transactionActive = True
                 Session.BeginTransaction()
             End If

@@ -78,7 +78,7 @@ Namespace Council
             ' A transaction is opened only when the session is in AutoCommit. Inside a caller's
             ' transaction, this method neither commits nor rolls back, and the caller decides the
             ' outcome.
-            If Me.Session.TransactionState = DALSession.TransactionStates.AutoCommit Then
+            If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 isAutoCommit = True
                 'Init de la transaction si pas de transaction en cours
                 Me.Session.BeginTransaction()
@@ -300,7 +300,7 @@ Namespace Council
             Dim isAutoCommit As Boolean
             ' BeginTransaction runs before Try. If it fails, that exception is not wrapped and no
             ' rollback is attempted.
-            If Me.Session.TransactionState = DALSession.TransactionStates.AutoCommit Then
+            If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 isAutoCommit = True
                 'Init de la transaction si pas de transaction en cours
                 Me.Session.BeginTransaction()

@@ -70,7 +70,7 @@ Public Class OracleCouncillorDAL : Inherits BaseDAL : Implements GALMEZA.Weldare
 
         ' This method commits or rolls back only when it opened the transaction itself. Inside a
         ' caller's transaction, the caller decides the outcome.
-        If Session.TransactionState = DALSession.TransactionStates.NotStarted Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 
             bCommitNeed = True
 
@@ -318,7 +318,7 @@ Public Class OracleCouncillorDAL : Inherits BaseDAL : Implements GALMEZA.Weldare
         Dim objCommand As OracleCommand = Nothing
 
         ' The transaction is owned here only if none was already started, as in Delete.
-        If Session.TransactionState = DALSession.TransactionStates.NotStarted Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 
             bCommitNeed = True
 

@@ -261,7 +261,7 @@ Namespace Form
             Dim objCommand As OracleCommand = Nothing
             ' The state is checked before any command runs, so LinkExist and the write share the
             ' same transaction.
-            If Session.TransactionState = DALSession.TransactionStates.Free Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 bMustCommitTransaction = True
                 Session.BeginTransaction()
             End If

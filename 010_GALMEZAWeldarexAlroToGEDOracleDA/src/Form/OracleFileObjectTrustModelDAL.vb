@@ -62,7 +62,7 @@ Namespace Form
 
             ' The transaction is committed or rolled back here only when this method opened it.
             ' Inside a caller's transaction, a failure is rethrown and the caller decides.
-            If Session.TransactionState = DALSession.TransactionStates.Inactive Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 performTransactionCommit = True
                 Session.BeginTransaction()
             End If
@@ -88,7 +88,7 @@ Namespace Form
             Dim cmdToExecute As OracleCommand = Nothing
             Dim performTransactionCommit As Boolean
 
-            If Session.TransactionState = DALSession.TransactionStates.Inactive Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 performTransactionCommit = True
                 Session.BeginTransaction()
             End If
@@ -213,7 +213,7 @@ Namespace Form
             Dim cmdToExecute As OracleCommand = Nothing
             Dim performTransactionCommit As Boolean
 
-            If Session.TransactionState = DALSession.TransactionStates.Inactive Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 performTransactionCommit = True
                 Session.BeginTransaction()
             End If
@@ -250,7 +250,7 @@ Namespace Form
             Dim cmdToExecute As OracleCommand = Nothing
             Dim cmdReset As OracleCommand = Nothing
             Dim performTransactionCommit As Boolean
-            If Session.TransactionState = DALSession.TransactionStates.Inactive Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 performTransactionCommit = True
                 Session.BeginTransaction()
             End If
@@ -381,7 +381,7 @@ Namespace Form
                 If idTrustModel > 0 Then
                     Dim objTrustModel As TrustModel = TrustModelDAL.[Get](idTrustModel)
                     If objTrustModel.Users IsNot Nothing AndAlso objTrustModel.Users.Count > 0 Then
-                        If Session.TransactionState = DALSession.TransactionStates.Inactive Then
+                        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                             performTransactionCommit = True
                             Session.BeginTransaction()
                         End If

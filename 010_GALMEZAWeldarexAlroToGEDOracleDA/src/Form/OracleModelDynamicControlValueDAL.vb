@@ -60,7 +60,7 @@ Namespace Form
             Dim isLocalTransaction As Boolean
             ' Only a transaction opened here is committed or rolled back here; a transaction the
             ' caller started is left to the caller, even on error.
-            If Session.TransactionState = DALSession.TransactionStates.NotStarted Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 isLocalTransaction = True
                 Session.BeginTransaction()
             End If
@@ -186,7 +186,7 @@ Namespace Form
         Public Function Save(ByVal modelValue As ModelDynamicControlValue) As ModelDynamicControlValue Implements IModelDynamicControlValueDAL.Save
             Dim command As OracleCommand = Nothing
             Dim isLocalTransaction As Boolean
-            If Session.TransactionState = DALSession.TransactionStates.NotStarted Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 isLocalTransaction = True
                 Session.BeginTransaction()
             End If

@@ -66,7 +66,7 @@ Public Class OracleModelTemplateDAL
 
         ' The transaction is opened, committed or rolled back here only when no outer transaction
         ' is active. Otherwise the caller owns it.
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.None Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             isTransactionStartedHere = True
             Session.BeginTransaction()
         End If
@@ -225,7 +225,7 @@ Public Class OracleModelTemplateDAL
         Dim isTransactionStartedHere As Boolean
         Dim cmd As Global.Oracle.DataAccess.Client.OracleCommand = Nothing
 
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.None Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             isTransactionStartedHere = True
             Session.BeginTransaction()
         End If

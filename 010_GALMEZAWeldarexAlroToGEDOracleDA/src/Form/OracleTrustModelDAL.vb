@@ -63,7 +63,7 @@ Namespace Form
             Dim commitTransaction As Boolean
             Dim objCmd As OracleCommand = Nothing
 
-            If Session.TransactionState = DALSession.TransactionStates.None Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 commitTransaction = True
                 Session.BeginTransaction()
             End If
@@ -213,7 +213,7 @@ Namespace Form
             Dim commitTransaction As Boolean
             Dim objCmd As OracleCommand = Nothing
 
-            If Session.TransactionState = DALSession.TransactionStates.None Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 commitTransaction = True
                 Session.BeginTransaction()
             End If

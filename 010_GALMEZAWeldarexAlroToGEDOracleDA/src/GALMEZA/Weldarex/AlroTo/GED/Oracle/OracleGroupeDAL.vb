@@ -104,7 +104,7 @@ Public Class OracleGroupeDAL : Inherits BaseDAL : Implements IGroupeDAL
 
         ' The transaction is opened here only when the caller has none. transacLocale then decides
         ' who commits or rolls back below.
-        If Me.Session.TransactionState = DALSession.TransactionStates.NONE Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             transacLocale = True
             Me.Session.BeginTransaction()
         End If
@@ -150,7 +150,7 @@ Public Class OracleGroupeDAL : Inherits BaseDAL : Implements IGroupeDAL
     Public Sub Detruire(ByVal id As Long) Implements IGroupeDAL.Detruire
         Dim transacLocale As Boolean
 
-        If Me.Session.TransactionState = DALSession.TransactionStates.NONE Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             transacLocale = True
             Me.Session.BeginTransaction()
         End If
@@ -471,7 +471,7 @@ Public Class OracleGroupeDAL : Inherits BaseDAL : Implements IGroupeDAL
 
         ' This must run before the history call below, so that the history rows join the same
         ' transaction as the insert.
-        If Me.Session.TransactionState = DALSession.TransactionStates.NONE Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             transacLocale = True
             Me.Session.BeginTransaction()
         End If
@@ -577,7 +577,7 @@ Public Class OracleGroupeDAL : Inherits BaseDAL : Implements IGroupeDAL
     Public Sub RemoveUserFromGroup(ByVal username As String, ByVal groupname As String) Implements IGroupeDAL.RemoveUserFromGroup
         Dim transacLocale As Boolean
 
-        If Me.Session.TransactionState = DALSession.TransactionStates.NONE Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             transacLocale = True
             Me.Session.BeginTransaction()
         End If
@@ -622,7 +622,7 @@ Public Class OracleGroupeDAL : Inherits BaseDAL : Implements IGroupeDAL
 
         ' As in Inserer, this check must come before the history call so that the history rows
         ' join the same transaction.
-        If Me.Session.TransactionState = DALSession.TransactionStates.NONE Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             transacLocale = True
             Me.Session.BeginTransaction()
         End If

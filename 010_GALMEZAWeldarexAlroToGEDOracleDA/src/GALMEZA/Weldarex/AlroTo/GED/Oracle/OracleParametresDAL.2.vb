@@ -35,7 +35,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
             Dim insertCommand As OracleCommand = Nothing
             Dim autoBeginCommit As Boolean
             'Se permettre d'avoir un point de Départ
-            If Session.TransactionState = DALSession.TransactionStates.Stopped Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 autoBeginCommit = True
                 ' The transaction is started before the Try, so if BeginTransaction itself fails
                 ' there is no rollback attempt and no command to dispose. autoBeginCommit records

@@ -33,7 +33,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
             ' this update joins it, and the caller alone decides on commit or rollback.
             ' isNewTransaction records which case applies so the later commit and rollback only
             ' run when this method opened the transaction.
-            If Session.TransactionState = DALSession.TransactionStates.Closed Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 isNewTransaction = True
                 Session.BeginTransaction()
             End If
