@@ -593,5 +593,752 @@ Namespace My.Resources
                 Return ResourceManager.GetString("VerrouEdition", resourceCulture)
             End Get
         End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Activer la visionneuse de fichiers.
+        '''</summary>
+        Friend Shared ReadOnly Property ActivateFileViewer() As String
+            Get
+                Return ResourceManager.GetString("ActivateFileViewer", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Activer la visionneuse de fichiers dans la gestion des contenants.
+        '''</summary>
+        Friend Shared ReadOnly Property ActivateFileViewerGC() As String
+            Get
+                Return ResourceManager.GetString("ActivateFileViewerGC", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Activer l&apos;authentification multifacteur.
+        '''</summary>
+        Friend Shared ReadOnly Property ActivateMFA() As String
+            Get
+                Return ResourceManager.GetString("ActivateMFA", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Activer les métadonnées des modèles de tâches.
+        '''</summary>
+        Friend Shared ReadOnly Property ActivateTaskModelMetadata() As String
+            Get
+                Return ResourceManager.GetString("ActivateTaskModelMetadata", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Ajouter les pièces jointes dans l&apos;aperçu de fusion.
+        '''</summary>
+        Friend Shared ReadOnly Property AddAttachmentsInMergePreview() As String
+            Get
+                Return ResourceManager.GetString("AddAttachmentsInMergePreview", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Permettre l&apos;ajout de sous-tâches après la date d&apos;échéance.
+        '''</summary>
+        Friend Shared ReadOnly Property AddChildTaskAfterDueDate() As String
+            Get
+                Return ResourceManager.GetString("AddChildTaskAfterDueDate", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Affichage de la signature 1.
+        '''</summary>
+        Friend Shared ReadOnly Property Affichagesignature1() As String
+            Get
+                Return ResourceManager.GetString("Affichagesignature1", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Affichage de la signature 2.
+        '''</summary>
+        Friend Shared ReadOnly Property Affichagesignature2() As String
+            Get
+                Return ResourceManager.GetString("Affichagesignature2", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Afficher la date.
+        '''</summary>
+        Friend Shared ReadOnly Property Afficherdate() As String
+            Get
+                Return ResourceManager.GetString("Afficherdate", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Afficher le nom en texte.
+        '''</summary>
+        Friend Shared ReadOnly Property Affichernomtexte() As String
+            Get
+                Return ResourceManager.GetString("Affichernomtexte", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Verrouiller automatiquement le fichier modifié.
+        '''</summary>
+        Friend Shared ReadOnly Property AutoLockModifyFile() As String
+            Get
+                Return ResourceManager.GetString("AutoLockModifyFile", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Connexion Azure AD avec un compte AlroTo.
+        '''</summary>
+        Friend Shared ReadOnly Property AzureADAlrotoAccountLogin() As String
+            Get
+                Return ResourceManager.GetString("AzureADAlrotoAccountLogin", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Bloquer la modification d&apos;un formulaire en approbation.
+        '''</summary>
+        Friend Shared ReadOnly Property BlockEditFormInApproval() As String
+            Get
+                Return ResourceManager.GetString("BlockEditFormInApproval", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Calcul des dates des objets Office 365, passage de l&apos;actif au semi-actif.
+        '''</summary>
+        Friend Shared ReadOnly Property CalCalDatObj365ASA() As String
+            Get
+                Return ResourceManager.GetString("CalCalDatObj365ASA", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Calcul des dates des objets Office 365, passage du semi-actif à l&apos;inactif.
+        '''</summary>
+        Friend Shared ReadOnly Property CalCalDatObj365SAI() As String
+            Get
+                Return ResourceManager.GetString("CalCalDatObj365SAI", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Fermer les sous-tâches lorsque la tâche est complétée.
+        '''</summary>
+        Friend Shared ReadOnly Property CloseSubTasksOnComplete() As String
+            Get
+                Return ResourceManager.GetString("CloseSubTasksOnComplete", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Permettre de fermer une tâche en tout temps.
+        '''</summary>
+        Friend Shared ReadOnly Property CloseTaskAnytime() As String
+            Get
+                Return ResourceManager.GetString("CloseTaskAnytime", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Créer la fiche descriptive.
+        '''</summary>
+        Friend Shared ReadOnly Property CreateFactSheet() As String
+            Get
+                Return ResourceManager.GetString("CreateFactSheet", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Code du certificat de crédit.
+        '''</summary>
+        Friend Shared ReadOnly Property CreditCertificatCode() As String
+            Get
+                Return ResourceManager.GetString("CreditCertificatCode", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Prochain numéro de certificat de crédit.
+        '''</summary>
+        Friend Shared ReadOnly Property CreditCertifNextNumber() As String
+            Get
+                Return ResourceManager.GetString("CreditCertifNextNumber", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Libellé du certificat de crédit dans les gabarits.
+        '''</summary>
+        Friend Shared ReadOnly Property CreditCertifWordingInTemplates() As String
+            Get
+                Return ResourceManager.GetString("CreditCertifWordingInTemplates", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Forcer la consultation avant l&apos;approbation.
+        '''</summary>
+        Friend Shared ReadOnly Property CspForceViewingBeforeApproval() As String
+            Get
+                Return ResourceManager.GetString("CspForceViewingBeforeApproval", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Retourner à la boîte de réception après l&apos;enregistrement d&apos;un nouveau formulaire.
+        '''</summary>
+        Friend Shared ReadOnly Property CspInboxAfterNewFomSave() As String
+            Get
+                Return ResourceManager.GetString("CspInboxAfterNewFomSave", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Déclassement des objets électroniques confidentiels, de l&apos;actif à l&apos;inactif (sans semi-actif).
+        '''</summary>
+        Friend Shared ReadOnly Property DeclasConfidentAINA_ELEC() As String
+            Get
+                Return ResourceManager.GetString("DeclasConfidentAINA_ELEC", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Déclassement des objets électroniques confidentiels, de l&apos;actif au semi-actif.
+        '''</summary>
+        Friend Shared ReadOnly Property DeclasConfidentASA_ELEC() As String
+            Get
+                Return ResourceManager.GetString("DeclasConfidentASA_ELEC", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Déclassement des objets électroniques confidentiels, du semi-actif à l&apos;inactif.
+        '''</summary>
+        Friend Shared ReadOnly Property DeclasConfidentSAINA_ELEC() As String
+            Get
+                Return ResourceManager.GetString("DeclasConfidentSAINA_ELEC", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Règle de délégation 1.
+        '''</summary>
+        Friend Shared ReadOnly Property DelegateRule1() As String
+            Get
+                Return ResourceManager.GetString("DelegateRule1", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Règle de délégation 2.
+        '''</summary>
+        Friend Shared ReadOnly Property DelegateRule2() As String
+            Get
+                Return ResourceManager.GetString("DelegateRule2", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Règle de délégation 3.
+        '''</summary>
+        Friend Shared ReadOnly Property DelegateRule3() As String
+            Get
+                Return ResourceManager.GetString("DelegateRule3", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Règle de délégation 4.
+        '''</summary>
+        Friend Shared ReadOnly Property DelegateRule4() As String
+            Get
+                Return ResourceManager.GetString("DelegateRule4", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à La délégation accorde les permissions.
+        '''</summary>
+        Friend Shared ReadOnly Property DelegationGrantPermissions() As String
+            Get
+                Return ResourceManager.GetString("DelegationGrantPermissions", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Valeur de métadonnée des agendas.
+        '''</summary>
+        Friend Shared ReadOnly Property DiaryMetaValue() As String
+            Get
+                Return ResourceManager.GetString("DiaryMetaValue", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Désactiver l&apos;ajout de fichiers sur les tâches.
+        '''</summary>
+        Friend Shared ReadOnly Property DisableFileAddOnTask() As String
+            Get
+                Return ResourceManager.GetString("DisableFileAddOnTask", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Courriel prédéfini à l&apos;envoi.
+        '''</summary>
+        Friend Shared ReadOnly Property EnvoieCourrielPredefini() As String
+            Get
+                Return ResourceManager.GetString("EnvoieCourrielPredefini", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Expiration de l&apos;authentification multifacteur.
+        '''</summary>
+        Friend Shared ReadOnly Property ExpirationMFA() As String
+            Get
+                Return ResourceManager.GetString("ExpirationMFA", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Signet de dossier.
+        '''</summary>
+        Friend Shared ReadOnly Property FolderBookmark() As String
+            Get
+                Return ResourceManager.GetString("FolderBookmark", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Générer les points principaux.
+        '''</summary>
+        Friend Shared ReadOnly Property GeneratePrincipalPoints() As String
+            Get
+                Return ResourceManager.GetString("GeneratePrincipalPoints", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Générer les signets des sous-sections.
+        '''</summary>
+        Friend Shared ReadOnly Property GenerateSubSectionBookmark() As String
+            Get
+                Return ResourceManager.GetString("GenerateSubSectionBookmark", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Masquer les dossiers IMD dans AlroTo Interface Simplifiée.
+        '''</summary>
+        Friend Shared ReadOnly Property HideIMDFolderAlrotoIS() As String
+            Get
+                Return ResourceManager.GetString("HideIMDFolderAlrotoIS", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Masquer les dossiers IMD dans la gestion des métadonnées.
+        '''</summary>
+        Friend Shared ReadOnly Property HideIMDFolderGM() As String
+            Get
+                Return ResourceManager.GetString("HideIMDFolderGM", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Masquer les dossiers IMD sur la page d&apos;accueil.
+        '''</summary>
+        Friend Shared ReadOnly Property HideIMDFolderHomePage() As String
+            Get
+                Return ResourceManager.GetString("HideIMDFolderHomePage", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Libellé des tâches de premier niveau.
+        '''</summary>
+        Friend Shared ReadOnly Property LabelForFirstLevelTask() As String
+            Get
+                Return ResourceManager.GetString("LabelForFirstLevelTask", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Retour à la ligne dans les commentaires de résolution.
+        '''</summary>
+        Friend Shared ReadOnly Property LineReturnCommentReso() As String
+            Get
+                Return ResourceManager.GetString("LineReturnCommentReso", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Format de la liste des membres des résolutions.
+        '''</summary>
+        Friend Shared ReadOnly Property ListMembersFormatResolution() As String
+            Get
+                Return ResourceManager.GetString("ListMembersFormatResolution", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Gérer les exemplaires numériques.
+        '''</summary>
+        Friend Shared ReadOnly Property ManageNumericCopy() As String
+            Get
+                Return ResourceManager.GetString("ManageNumericCopy", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Longueur maximale du titre des documents physiques.
+        '''</summary>
+        Friend Shared ReadOnly Property MaxLengthTitleDocPhysique() As String
+            Get
+                Return ResourceManager.GetString("MaxLengthTitleDocPhysique", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Sans période.
+        '''</summary>
+        Friend Shared ReadOnly Property MFA_delais1() As String
+            Get
+                Return ResourceManager.GetString("MFA_delais1", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Deux semaines.
+        '''</summary>
+        Friend Shared ReadOnly Property MFA_delais14() As String
+            Get
+                Return ResourceManager.GetString("MFA_delais14", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Un mois.
+        '''</summary>
+        Friend Shared ReadOnly Property MFA_delais30() As String
+            Get
+                Return ResourceManager.GetString("MFA_delais30", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Un an.
+        '''</summary>
+        Friend Shared ReadOnly Property MFA_delais365() As String
+            Get
+                Return ResourceManager.GetString("MFA_delais365", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Deux mois.
+        '''</summary>
+        Friend Shared ReadOnly Property MFA_delais60() As String
+            Get
+                Return ResourceManager.GetString("MFA_delais60", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Une semaine.
+        '''</summary>
+        Friend Shared ReadOnly Property MFA_delais7() As String
+            Get
+                Return ResourceManager.GetString("MFA_delais7", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Trois mois.
+        '''</summary>
+        Friend Shared ReadOnly Property MFA_delais90() As String
+            Get
+                Return ResourceManager.GetString("MFA_delais90", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Nouvelle ligne avant une section principale.
+        '''</summary>
+        Friend Shared ReadOnly Property NewLineBeforeMasterSection() As String
+            Get
+                Return ResourceManager.GetString("NewLineBeforeMasterSection", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Numérotation globale.
+        '''</summary>
+        Friend Shared ReadOnly Property OptionNbGlobal() As String
+            Get
+                Return ResourceManager.GetString("OptionNbGlobal", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Numérotation par séquence.
+        '''</summary>
+        Friend Shared ReadOnly Property OptionNbSequence() As String
+            Get
+                Return ResourceManager.GetString("OptionNbSequence", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Valeur de métadonnée des procès-verbaux.
+        '''</summary>
+        Friend Shared ReadOnly Property PVMetaValue() As String
+            Get
+                Return ResourceManager.GetString("PVMetaValue", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Mémoriser l&apos;authentification multifacteur.
+        '''</summary>
+        Friend Shared ReadOnly Property RememberMFA() As String
+            Get
+                Return ResourceManager.GetString("RememberMFA", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Courriel prédéfini à la réponse.
+        '''</summary>
+        Friend Shared ReadOnly Property ReponseCourrielPredefini() As String
+            Get
+                Return ResourceManager.GetString("ReponseCourrielPredefini", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Libellé des résolutions dans les procès-verbaux.
+        '''</summary>
+        Friend Shared ReadOnly Property ResolutionWordingForMinutes() As String
+            Get
+                Return ResourceManager.GetString("ResolutionWordingForMinutes", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Valeur de métadonnée des résolutions.
+        '''</summary>
+        Friend Shared ReadOnly Property ResoMetaValue() As String
+            Get
+                Return ResourceManager.GetString("ResoMetaValue", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Valeur de métadonnée des ordres du jour.
+        '''</summary>
+        Friend Shared ReadOnly Property ScheduleMetaValue() As String
+            Get
+                Return ResourceManager.GetString("ScheduleMetaValue", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Deuxième langue utilisée.
+        '''</summary>
+        Friend Shared ReadOnly Property SecondLanguageUsed() As String
+            Get
+                Return ResourceManager.GetString("SecondLanguageUsed", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Sécurité sur les dates des tâches.
+        '''</summary>
+        Friend Shared ReadOnly Property SecurityOnTaskDates() As String
+            Get
+                Return ResourceManager.GetString("SecurityOnTaskDates", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Afficher l&apos;aperçu du formulaire.
+        '''</summary>
+        Friend Shared ReadOnly Property ShowFormPreview() As String
+            Get
+                Return ResourceManager.GetString("ShowFormPreview", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Signature automatique.
+        '''</summary>
+        Friend Shared ReadOnly Property Signatureautomatique() As String
+            Get
+                Return ResourceManager.GetString("Signatureautomatique", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Autres éléments en gras.
+        '''</summary>
+        Friend Shared ReadOnly Property StyleOtherItemBold() As String
+            Get
+                Return ResourceManager.GetString("StyleOtherItemBold", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Autres éléments en italique.
+        '''</summary>
+        Friend Shared ReadOnly Property StyleOtherItemItalic() As String
+            Get
+                Return ResourceManager.GetString("StyleOtherItemItalic", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Autres éléments soulignés.
+        '''</summary>
+        Friend Shared ReadOnly Property StyleOtherItemUnderline() As String
+            Get
+                Return ResourceManager.GetString("StyleOtherItemUnderline", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Sections en gras.
+        '''</summary>
+        Friend Shared ReadOnly Property StyleSectionBold() As String
+            Get
+                Return ResourceManager.GetString("StyleSectionBold", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Sections en italique.
+        '''</summary>
+        Friend Shared ReadOnly Property StyleSectionItalic() As String
+            Get
+                Return ResourceManager.GetString("StyleSectionItalic", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Sections soulignées.
+        '''</summary>
+        Friend Shared ReadOnly Property StyleSectionUnderline() As String
+            Get
+                Return ResourceManager.GetString("StyleSectionUnderline", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Sections avec formulaire en gras.
+        '''</summary>
+        Friend Shared ReadOnly Property StyleSectionWithFormBold() As String
+            Get
+                Return ResourceManager.GetString("StyleSectionWithFormBold", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Sections avec formulaire en italique.
+        '''</summary>
+        Friend Shared ReadOnly Property StyleSectionWithFormItalic() As String
+            Get
+                Return ResourceManager.GetString("StyleSectionWithFormItalic", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Sections avec formulaire soulignées.
+        '''</summary>
+        Friend Shared ReadOnly Property StyleSectionWithFormUnderline() As String
+            Get
+                Return ResourceManager.GetString("StyleSectionWithFormUnderline", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Activer la numérotation des tâches.
+        '''</summary>
+        Friend Shared ReadOnly Property TaskNumberActivate() As String
+            Get
+                Return ResourceManager.GetString("TaskNumberActivate", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Gabarit des agendas.
+        '''</summary>
+        Friend Shared ReadOnly Property TemplateDiaryID() As String
+            Get
+                Return ResourceManager.GetString("TemplateDiaryID", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Gabarit des résolutions.
+        '''</summary>
+        Friend Shared ReadOnly Property TemplateResolutionID() As String
+            Get
+                Return ResourceManager.GetString("TemplateResolutionID", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Gabarit des ordres du jour.
+        '''</summary>
+        Friend Shared ReadOnly Property TemplateScheduleID() As String
+            Get
+                Return ResourceManager.GetString("TemplateScheduleID", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Modèle de métadonnée du titre.
+        '''</summary>
+        Friend Shared ReadOnly Property TitleModelMetaCSP() As String
+            Get
+                Return ResourceManager.GetString("TitleModelMetaCSP", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Convention de transfert.
+        '''</summary>
+        Friend Shared ReadOnly Property TransferConventionCSP() As String
+            Get
+                Return ResourceManager.GetString("TransferConventionCSP", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Transférer les documents vers une autre convention.
+        '''</summary>
+        Friend Shared ReadOnly Property TransferDocumentConvention() As String
+            Get
+                Return ResourceManager.GetString("TransferDocumentConvention", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Valider la date de fermeture selon la période ouverte.
+        '''</summary>
+        Friend Shared ReadOnly Property ValidateClosingDateOpenPeriod() As String
+            Get
+                Return ResourceManager.GetString("ValidateClosingDateOpenPeriod", resourceCulture)
+            End Get
+        End Property
     End Class
 End Namespace

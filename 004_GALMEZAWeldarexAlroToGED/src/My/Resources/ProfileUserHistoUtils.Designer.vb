@@ -365,5 +365,158 @@ Namespace My.Resources
                 Return ResourceManager.GetString("UserTypeViewingOnly", resourceCulture)
             End Get
         End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Administrateur de tous les dépôts.
+        '''</summary>
+        Friend Shared ReadOnly Property AdminAllRepository() As String
+            Get
+                Return ResourceManager.GetString("AdminAllRepository", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Connexion à AlroTo Interface Simplifiée.
+        '''</summary>
+        Friend Shared ReadOnly Property ConnectAlroToSimplified() As String
+            Get
+                Return ResourceManager.GetString("ConnectAlroToSimplified", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Autorisé.
+        '''</summary>
+        Friend Shared ReadOnly Property ConvAutoriser() As String
+            Get
+                Return ResourceManager.GetString("ConvAutoriser", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Administrateur.
+        '''</summary>
+        Friend Shared ReadOnly Property ConvAutoriserAdmin() As String
+            Get
+                Return ResourceManager.GetString("ConvAutoriserAdmin", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Mot de passe du compte Google.
+        '''</summary>
+        Friend Shared ReadOnly Property GoogleAccountPassword() As String
+            Get
+                Return ResourceManager.GetString("GoogleAccountPassword", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Nom d&apos;usager du compte Google.
+        '''</summary>
+        Friend Shared ReadOnly Property GoogleAccountUserName() As String
+            Get
+                Return ResourceManager.GetString("GoogleAccountUserName", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Mode d&apos;authentification IMAP.
+        '''</summary>
+        Friend Shared ReadOnly Property IMAPAuthenticateMode() As String
+            Get
+                Return ResourceManager.GetString("IMAPAuthenticateMode", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Mot de passe IMAP.
+        '''</summary>
+        Friend Shared ReadOnly Property IMAPPassword() As String
+            Get
+                Return ResourceManager.GetString("IMAPPassword", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Port IMAP.
+        '''</summary>
+        Friend Shared ReadOnly Property IMAPPort() As String
+            Get
+                Return ResourceManager.GetString("IMAPPort", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Serveur IMAP.
+        '''</summary>
+        Friend Shared ReadOnly Property IMAPServer() As String
+            Get
+                Return ResourceManager.GetString("IMAPServer", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à SSL activé pour IMAP.
+        '''</summary>
+        Friend Shared ReadOnly Property IMAPSSLEnabled() As String
+            Get
+                Return ResourceManager.GetString("IMAPSSLEnabled", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Nom d&apos;usager IMAP.
+        '''</summary>
+        Friend Shared ReadOnly Property IMAPUserName() As String
+            Get
+                Return ResourceManager.GetString("IMAPUserName", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Lien Gmail activé.
+        '''</summary>
+        Friend Shared ReadOnly Property IsGMailLinkEnabled() As String
+            Get
+                Return ResourceManager.GetString("IsGMailLinkEnabled", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Lien Google Drive activé.
+        '''</summary>
+        Friend Shared ReadOnly Property IsGoogleDriveLinkEnabled() As String
+            Get
+                Return ResourceManager.GetString("IsGoogleDriveLinkEnabled", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Ajout d&apos;un délégué.
+        '''</summary>
+        Friend Shared ReadOnly Property TitreUserDelegateAjout() As String
+            Get
+                Return ResourceManager.GetString("TitreUserDelegateAjout", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Suppression d&apos;un délégué.
+        '''</summary>
+        Friend Shared ReadOnly Property TitreUserDelegateSupp() As String
+            Get
+                Return ResourceManager.GetString("TitreUserDelegateSupp", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Recherche une chaîne localisée semblable à Membre.
+        '''</summary>
+        Friend Shared ReadOnly Property UserTypeMember() As String
+            Get
+                Return ResourceManager.GetString("UserTypeMember", resourceCulture)
+            End Get
+        End Property
     End Class
 End Namespace
