@@ -64,7 +64,7 @@ Public Class OracleCodeClassificationDAL
     ''' <summary>
     ''' Throws RecordInexistantException when no row matches, instead of returning Nothing.
     ''' </summary>
-    Public Function FetchCodeClassification(ByVal CodeClassificationID As Long) As GALMEZA.Weldarex.AlroTo.Commun.CodeClassification Implements GALMEZA.Weldarex.AlroTo.GED.DAL.ICodeClassificationDAL.FetchCodeClassification
+    Public Function FetchCodeClassification(ByVal CodeClassificationID As Long) As GALMEZA.Weldarex.AlroTo.GED.CodeClassification Implements GALMEZA.Weldarex.AlroTo.GED.DAL.ICodeClassificationDAL.FetchCodeClassification
         Dim reader As OracleDataReader = Nothing
         Dim cmd As OracleCommand
 
@@ -98,7 +98,7 @@ Public Class OracleCodeClassificationDAL
     ''' Returns the non-specific codes of one convention, inactive ones included, ordered by
     ''' CODE.
     ''' </summary>
-    Public Function FetchCodeClassificationList(ByVal IDConvention As Long) As GALMEZA.Weldarex.AlroTo.Commun.CodeClassificationList Implements GALMEZA.Weldarex.AlroTo.GED.DAL.ICodeClassificationDAL.FetchCodeClassificationList
+    Public Function FetchCodeClassificationList(ByVal IDConvention As Long) As GALMEZA.Weldarex.AlroTo.GED.CodeClassificationList Implements GALMEZA.Weldarex.AlroTo.GED.DAL.ICodeClassificationDAL.FetchCodeClassificationList
         Dim ccl As New CodeClassificationList
         Dim cmd As OracleCommand = Nothing
         Dim reader As OracleDataReader = Nothing
@@ -161,7 +161,7 @@ Public Class OracleCodeClassificationDAL
     ''' Excludes codes with this exact title. Rows whose TITRE is NULL are excluded too, because
     ''' a comparison with NULL is never true. ExclureSpecifique adds the non-specific filter.
     ''' </summary>
-    Public Function FetchCodeClassListCopyPlan(ByVal IDConvention As Long, ByVal ExclureSpecifique As Boolean) As GALMEZA.Weldarex.AlroTo.Commun.CodeClassificationList Implements GALMEZA.Weldarex.AlroTo.GED.DAL.ICodeClassificationDAL.FetchCodeClassListCopyPlan
+    Public Function FetchCodeClassListCopyPlan(ByVal IDConvention As Long, ByVal ExclureSpecifique As Boolean) As GALMEZA.Weldarex.AlroTo.GED.CodeClassificationList Implements GALMEZA.Weldarex.AlroTo.GED.DAL.ICodeClassificationDAL.FetchCodeClassListCopyPlan
         Dim ccl As New CodeClassificationList
         Dim cmd As OracleCommand = Nothing
         Dim reader As OracleDataReader = Nothing
@@ -237,7 +237,7 @@ Public Class OracleCodeClassificationDAL
     ''' Returns direct children only, one level deep, and only non-specific ones.
     ''' loadOnlyActiveCode keeps only codes with no inactive date or one not yet past.
     ''' </summary>
-    Public Function FetchEnfantCodeClassificationList(ByVal IDConvention As Long, ByVal IdParent As Long, Optional ByVal loadOnlyActiveCode As Boolean = False) As GALMEZA.Weldarex.AlroTo.Commun.CodeClassificationList Implements GALMEZA.Weldarex.AlroTo.GED.DAL.ICodeClassificationDAL.FetchEnfantCodeClassificationList
+    Public Function FetchEnfantCodeClassificationList(ByVal IDConvention As Long, ByVal IdParent As Long, Optional ByVal loadOnlyActiveCode As Boolean = False) As GALMEZA.Weldarex.AlroTo.GED.CodeClassificationList Implements GALMEZA.Weldarex.AlroTo.GED.DAL.ICodeClassificationDAL.FetchEnfantCodeClassificationList
 
         Dim ccl As New CodeClassificationList
 
@@ -1017,7 +1017,7 @@ Public Class OracleCodeClassificationDAL
     ''' <param name="idConvention">La convention</param>
     ''' <returns>Une liste triable de classification correspondant à la recherche</returns>
     ''' <remarks></remarks>
-    Public Function GetCodeClassBy(ByVal typeSearch As String, ByVal textSearch As String, ByVal idConvention As Long) As SortableBindingList(Of Commun.CodeClassification) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.ICodeClassificationDAL.GetCodeClassBy
+    Public Function GetCodeClassBy(ByVal typeSearch As String, ByVal textSearch As String, ByVal idConvention As Long) As SortableBindingList(Of GED.CodeClassification) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.ICodeClassificationDAL.GetCodeClassBy
 
         'Crée une commande vide pour accéder à la DB
         Dim cmd As OracleCommand = Nothing
@@ -1093,7 +1093,7 @@ Public Class OracleCodeClassificationDAL
     ''' </summary>
     ''' <returns>La liste de tous les codes de classification</returns>
     ''' <remarks></remarks>
-    Public Function GetCodeClassList(ByVal IDConvention As Long) As GALMEZA.Weldarex.AlroTo.Commun.CodeClassificationList Implements GALMEZA.Weldarex.AlroTo.GED.DAL.ICodeClassificationDAL.GetCodeClassList
+    Public Function GetCodeClassList(ByVal IDConvention As Long) As GALMEZA.Weldarex.AlroTo.GED.CodeClassificationList Implements GALMEZA.Weldarex.AlroTo.GED.DAL.ICodeClassificationDAL.GetCodeClassList
         ' An IDConvention of 0 lists every convention. Only non-specific active codes are
         ' returned, ordered by CODE.
         Dim ccl As New CodeClassificationList
@@ -1146,7 +1146,7 @@ Public Class OracleCodeClassificationDAL
     ''' <param name="idconvention">idConvention l'id de la convention courante</param>
     ''' <returns>Une liste de classification correspondant au texte à rechercher</returns>
     ''' <remarks></remarks>
-    Public Function GetCodeClassListBy(ByVal typeSearch As String, ByVal textSearch As String, ByVal idconvention As Long) As GALMEZA.Weldarex.AlroTo.Commun.CodeClassificationList Implements GALMEZA.Weldarex.AlroTo.GED.DAL.ICodeClassificationDAL.GetCodeClassListBy
+    Public Function GetCodeClassListBy(ByVal typeSearch As String, ByVal textSearch As String, ByVal idconvention As Long) As GALMEZA.Weldarex.AlroTo.GED.CodeClassificationList Implements GALMEZA.Weldarex.AlroTo.GED.DAL.ICodeClassificationDAL.GetCodeClassListBy
 
         'Crée une commande vide pour accéder à la DB
         Dim cmd As OracleCommand = Nothing

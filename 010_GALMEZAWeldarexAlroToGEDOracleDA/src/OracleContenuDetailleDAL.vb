@@ -253,7 +253,7 @@ Public Class OracleContenuDetailleDAL
     End Function
 
     ' Objet enfant obligatoire (dossier physique) sans association au contenu détaillé
-    Public Function ObtenirListeDossierPhysiqueSansAssocie(ByVal idConvention As Long) As GALMEZA.Weldarex.AlroTo.GED.Definitions.DossierPhysiqueList Implements IContenuDetailleDAL.ObtenirListeDossierPhysiqueSansAssocie
+    Public Function ObtenirListeDossierPhysiqueSansAssocie(ByVal idConvention As Long) As GALMEZA.Weldarex.AlroTo.GED.DossierPhysiqueList Implements IContenuDetailleDAL.ObtenirListeDossierPhysiqueSansAssocie
         ' idConvention is concatenated into the condition. Being a Long, it only adds digits.
         Dim wc As String = "objet.idconvention = " & idConvention & " AND IDDOSSIERPHYSIQUE NOT IN (SELECT IDDOSSIERPHYSIQUE FROM SYGID_CONTENUDETAILLE) AND OBJET.SUPPRIME <> 'O' "
         Dim dal As New OracleDossierPhysiqueDAL

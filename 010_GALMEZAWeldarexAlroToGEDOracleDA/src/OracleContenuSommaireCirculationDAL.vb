@@ -59,7 +59,7 @@ Public Class OracleContenuSommaireCirculationDAL
 
 #Region "Implementation Methods"
 
-    Protected Overrides Function CreateObject(ByVal item As System.Data.IDataReader) As GED.DAL.Circulation
+    Protected Overrides Function CreateObject(ByVal item As System.Data.IDataReader) As GED.Circulation
         Dim circ As New ContenuSommaireCirculation
         CreatePartialObject(item, circ)
 
@@ -100,7 +100,7 @@ Public Class OracleContenuSommaireCirculationDAL
         "CreerUneCirculation")
     End Sub
 
-    Public Overrides Function ChercherListeCirculationPar(ByVal idType As Long) As System.Collections.Generic.List(Of GED.DAL.Circulation)
+    Public Overrides Function ChercherListeCirculationPar(ByVal idType As Long) As System.Collections.Generic.List(Of GED.Circulation)
         Return GetListCirculationSelect(idType, Me.m_selectClause & _
             " where CIRCCS.IDCONTENUSOMMAIRE = :idType ")
     End Function
@@ -108,7 +108,7 @@ Public Class OracleContenuSommaireCirculationDAL
     ''' <summary>
     ''' The link row is deleted first, mirroring the creation order in reverse.
     ''' </summary>
-    Public Overrides Sub SupprimerUneCirculation(ByVal unite As GED.DAL.Circulation)
+    Public Overrides Sub SupprimerUneCirculation(ByVal unite As GED.Circulation)
         Dim cmd As IDbCommand = MyTableConfiguration.Handler(Of IDbCommand)(New Throwable(Of IDbCommand)(AddressOf Me.Session.Connection.CreateCommand), "CreerDossierPhysiqueCirculation")
         MyBase.Session.BindToTransaction(cmd)
         cmd.CommandText = Me.deleteClause
@@ -126,7 +126,7 @@ Public Class OracleContenuSommaireCirculationDAL
         End If
     End Sub
 
-    Public Overrides Function ChercherListeActiveCirculationPar(ByVal idType As Long) As System.Collections.Generic.List(Of GED.DAL.Circulation)
+    Public Overrides Function ChercherListeActiveCirculationPar(ByVal idType As Long) As System.Collections.Generic.List(Of GED.Circulation)
         Return GetListCirculationSelect(idType, Me.m_selectClause & " WHERE CIRCCS.IDCONTENUSOMMAIRE = :idType AND C.ENHISTORIQUE <> '1' " & _
         " ")
     End Function
@@ -162,7 +162,7 @@ Public Class OracleContenuSommaireCirculationDAL
             " WHERE CIRCCS.IDCONTENUSOMMAIRE = :idtype and C.RESERVATIONEMPRUNT = 'E' ").Count = 0
     End Function
 
-    Public Overrides Function ChercherListeHistoriqueCirculation(ByVal idType As Long) As System.Collections.Generic.List(Of GED.DAL.Circulation)
+    Public Overrides Function ChercherListeHistoriqueCirculation(ByVal idType As Long) As System.Collections.Generic.List(Of GED.Circulation)
         Return GetListCirculationSelect(idType, Me.m_selectClause & _
             " WHERE CIRCCS.IDCONTENUSOMMAIRE = :idType AND C.ENHISTORIQUE = '1' " & _
         " ")

@@ -62,7 +62,7 @@ Public Class OracleDocumentPhysiqueCirculationDAL
 
 #Region "Implementation Methods"
 
-    Protected Overrides Function CreateObject(ByVal item As System.Data.IDataReader) As GED.DAL.Circulation
+    Protected Overrides Function CreateObject(ByVal item As System.Data.IDataReader) As GED.Circulation
         Dim circ As New DocumentPhysiqueCirculation
         CreatePartialObject(item, circ)
 
@@ -107,14 +107,14 @@ Public Class OracleDocumentPhysiqueCirculationDAL
         "CreerDocumentPhysiqueCirculation")
     End Sub
 
-    Public Overrides Function ChercherListeCirculationPar(ByVal idType As Long) As System.Collections.Generic.List(Of GED.DAL.Circulation)
+    Public Overrides Function ChercherListeCirculationPar(ByVal idType As Long) As System.Collections.Generic.List(Of GED.Circulation)
         Return GetListCirculationBy(idType, " WHERE CIRCULATIONADOCUMENTPHYSIQUE.IDDOCUMENTPHYSIQUE = :idType ")
     End Function
 
     ''' <summary>
     ''' The link row is removed before the base row, the reverse of the creation order.
     ''' </summary>
-    Public Overrides Sub SupprimerUneCirculation(ByVal unite As GED.DAL.Circulation)
+    Public Overrides Sub SupprimerUneCirculation(ByVal unite As GED.Circulation)
         Dim cmd As IDbCommand = MyTableConfiguration.Handler(Of IDbCommand)(New Throwable(Of IDbCommand)(AddressOf Me.Session.Connection.CreateCommand), "CreerDossierPhysiqueCirculation")
         MyBase.Session.BindToTransaction(cmd)
         cmd.CommandText = Me.deleteClause
@@ -132,7 +132,7 @@ Public Class OracleDocumentPhysiqueCirculationDAL
         End If
     End Sub
 
-    Public Overrides Function ChercherListeActiveCirculationPar(ByVal idType As Long) As System.Collections.Generic.List(Of GED.DAL.Circulation)
+    Public Overrides Function ChercherListeActiveCirculationPar(ByVal idType As Long) As System.Collections.Generic.List(Of GED.Circulation)
         Return GetListCirculationBy(idType, " WHERE CIRCULATIONADOCUMENTPHYSIQUE.IDDOCUMENTPHYSIQUE = :idType AND C.ENHISTORIQUE <> '1' " & _
         " ")
     End Function
@@ -167,7 +167,7 @@ Public Class OracleDocumentPhysiqueCirculationDAL
         Return GetListCirculationSelect(typeId, selectClause & " WHERE CIRCULATIONADOCUMENTPHYSIQUE.IDDOCUMENTPHYSIQUE = :idtype and C.RESERVATIONEMPRUNT = 'E' ").Count = 0
     End Function
 
-    Public Overrides Function ChercherListeHistoriqueCirculation(ByVal idType As Long) As System.Collections.Generic.List(Of GED.DAL.Circulation)
+    Public Overrides Function ChercherListeHistoriqueCirculation(ByVal idType As Long) As System.Collections.Generic.List(Of GED.Circulation)
         Return GetListCirculationBy(idType, " WHERE CIRCULATIONADOCUMENTPHYSIQUE.IDDOCUMENTPHYSIQUE = :idType AND C.ENHISTORIQUE = '1' " & _
         " ")
     End Function

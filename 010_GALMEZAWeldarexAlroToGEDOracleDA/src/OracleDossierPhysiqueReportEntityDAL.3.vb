@@ -251,7 +251,7 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
     ''' <param name="idconvention"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function GetDossiersIconographiques(ByVal osession As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession, ByVal idconvention As Long, ByVal deCote As String, ByVal aCote As String, ByVal UnitAdmList As List(Of Long)) As System.Collections.Generic.List(Of GALMEZA.Weldarex.AlroTo.GED.DAL.DossierPhysiqueReportEntity) Implements IDossierPhysiqueReportEntityDAL.GetDossiersIconographiques
+    Public Function GetDossiersIconographiques(ByVal osession As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession, ByVal idconvention As Long, ByVal deCote As String, ByVal aCote As String, ByVal UnitAdmList As List(Of Long)) As System.Collections.Generic.List(Of GALMEZA.Weldarex.AlroTo.GED.DossierPhysiqueReportEntity) Implements IDossierPhysiqueReportEntityDAL.GetDossiersIconographiques
         ' Returns one entity per row, filtered by cote range and administrative units.
         Dim listeReturn As New List(Of DossierPhysiqueReportEntity)
         Dim tmpcomm As OracleCommand = New OracleCommand()
@@ -393,7 +393,7 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
     ''' <param name="idconvention"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function GetReferencesBibliographiques(ByVal osession As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession, ByVal idconvention As Long, ByVal typeTri As Long, ByVal deAuteur As String, ByVal aAuteur As String, ByVal DeTitre As String, ByVal ATitre As String, ByVal DeAdrBiblio As String, ByVal AAdrBiblio As String) As System.Collections.Generic.List(Of GALMEZA.Weldarex.AlroTo.GED.DAL.DossierPhysiqueReportEntity) Implements IDossierPhysiqueReportEntityDAL.GetReferencesBibliographiques
+    Public Function GetReferencesBibliographiques(ByVal osession As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession, ByVal idconvention As Long, ByVal typeTri As Long, ByVal deAuteur As String, ByVal aAuteur As String, ByVal DeTitre As String, ByVal ATitre As String, ByVal DeAdrBiblio As String, ByVal AAdrBiblio As String) As System.Collections.Generic.List(Of GALMEZA.Weldarex.AlroTo.GED.DossierPhysiqueReportEntity) Implements IDossierPhysiqueReportEntityDAL.GetReferencesBibliographiques
         ' Each range filter is applied only when both of its bounds differ from "TOUS". All
         ' comparisons are case-insensitive text.
         Dim listeReturn As New List(Of DossierPhysiqueReportEntity)

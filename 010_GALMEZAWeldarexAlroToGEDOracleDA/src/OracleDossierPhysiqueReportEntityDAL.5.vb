@@ -327,21 +327,21 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
                 'Depot Volume
                 If Not .IsDBNull(.GetOrdinal("LOCALISATIONDEBASE_IDDEPOT")) AndAlso
                .GetInt64(.GetOrdinal("LOCALISATIONDEBASE_IDDEPOT")) > 0 Then
-                    Dim Depot As GALMEZA.Weldarex.AlroTo.GED.Entities.Depot = GED.Entities.DepotContexte.ObtenirUnDepot(oSession, .GetInt64(.GetOrdinal("LOCALISATIONDEBASE_IDDEPOT")))
+                    Dim Depot As GED.Depot = GED.DepotContexte.ObtenirUnDepot(oSession, .GetInt64(.GetOrdinal("LOCALISATIONDEBASE_IDDEPOT")))
                     If Not Depot Is Nothing Then
                         retour.Depot = Depot.Code
                     End If
                     'Depot Chemise
                 ElseIf Not .IsDBNull(.GetOrdinal("CONTENANT_IDDEPOT")) AndAlso
                    .GetInt64(.GetOrdinal("CONTENANT_IDDEPOT")) > 0 Then
-                    Dim Depot As GALMEZA.Weldarex.AlroTo.GED.Entities.Depot = GED.Entities.DepotContexte.ObtenirUnDepot(oSession, .GetInt64(.GetOrdinal("CONTENANT_IDDEPOT")))
+                    Dim Depot As GED.Depot = GED.DepotContexte.ObtenirUnDepot(oSession, .GetInt64(.GetOrdinal("CONTENANT_IDDEPOT")))
                     If Not Depot Is Nothing Then
                         retour.Depot = Depot.Code
                     End If
 
                 ElseIf Not .IsDBNull(.GetOrdinal("LOCALISATIONETENDUE_IDDEPOT")) AndAlso
                    .GetInt64(.GetOrdinal("LOCALISATIONETENDUE_IDDEPOT")) > 0 Then
-                    Dim Depot As GALMEZA.Weldarex.AlroTo.GED.Entities.Depot = GED.Entities.DepotContexte.ObtenirUnDepot(oSession, .GetInt64(.GetOrdinal("LOCALISATIONETENDUE_IDDEPOT")))
+                    Dim Depot As GED.Depot = GED.DepotContexte.ObtenirUnDepot(oSession, .GetInt64(.GetOrdinal("LOCALISATIONETENDUE_IDDEPOT")))
                     If Not Depot Is Nothing Then
                         retour.Depot = Depot.Code
                     End If

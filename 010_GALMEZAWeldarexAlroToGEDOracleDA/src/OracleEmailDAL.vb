@@ -56,7 +56,7 @@ Public Class OracleEmailDAL
     ''' Supprimer un objet Email
     ''' </summary>
     ''' <param name="obj">Object Email à supprimer </param>
-    Public Sub DeleteEmail(ByVal obj As Objet.GEDObjet) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IEmailDAL.DeleteEmail
+    Public Sub DeleteEmail(ByVal obj As GED.GEDObjet) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IEmailDAL.DeleteEmail
         Try
 
             DeleteObjet(obj)
@@ -78,7 +78,7 @@ Public Class OracleEmailDAL
     ''' disk files are removed last. When the caller already holds a transaction, every database
     ''' delete joins it, and the disk files are deleted before the caller commits.
     ''' </summary>
-    Public Sub DeleteEmailPermanently(ByVal obj As Objet.GEDObjet) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IEmailDAL.DeleteEmailPermanently
+    Public Sub DeleteEmailPermanently(ByVal obj As GED.GEDObjet) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IEmailDAL.DeleteEmailPermanently
 
         Dim oraCmd As OracleClient.OracleCommand = Nothing
         Dim raiseTransaction As Boolean
@@ -203,7 +203,7 @@ Public Class OracleEmailDAL
     ''' Retore un élement précedemment supprimé à la corbeille
     ''' </summary>
     ''' <param name="obj">Object à restaurer</param>
-    Public Sub RestoreEmail(ByVal obj As Objet.GEDObjet) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IEmailDAL.RestoreEmail
+    Public Sub RestoreEmail(ByVal obj As GED.GEDObjet) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IEmailDAL.RestoreEmail
         Try
             Me.RestoreObjet(obj)
 
@@ -221,7 +221,7 @@ Public Class OracleEmailDAL
     ''' <exception cref="GALMEZA.Weldarex.AlroTo.Commun.DAL.RecordInexistantException">
     ''' Aucun record ne correspond au EmailID demandé.
     ''' </exception>
-    Public Function FetchEmail(ByVal EmailID As Long, ByVal loadAllInfos As Boolean) As GALMEZA.Weldarex.AlroTo.GED.Objet.Email Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IEmailDAL.FetchEmail
+    Public Function FetchEmail(ByVal EmailID As Long, ByVal loadAllInfos As Boolean) As GALMEZA.Weldarex.AlroTo.GED.Email Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IEmailDAL.FetchEmail
         Dim objEmail As Email = Nothing
         Dim oraCmd As New OracleClient.OracleCommand
         Dim oraReader As OracleClient.OracleDataReader = Nothing
@@ -1053,7 +1053,7 @@ Public Class OracleEmailDAL
     ''' Retourne la liste des emails d'un dossier
     ''' </summary>
     ''' <returns>Liste des emails retrouvés</returns>
-    Public Function GetEMailsListFromFolder(ByVal idConvention As Long, ByVal idFolder As Long, ByVal recursiveInSubFolders As Boolean) As GALMEZA.Weldarex.AlroTo.Commun.SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Objet.Email) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IEmailDAL.GetEMailsListFromFolder
+    Public Function GetEMailsListFromFolder(ByVal idConvention As Long, ByVal idFolder As Long, ByVal recursiveInSubFolders As Boolean) As GALMEZA.Weldarex.AlroTo.Commun.SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Email) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IEmailDAL.GetEMailsListFromFolder
         Dim oraCmd As OracleClient.OracleCommand = Nothing
         Dim oraReader As OracleClient.OracleDataReader = Nothing
 
@@ -1122,7 +1122,7 @@ Public Class OracleEmailDAL
     ''' Lists the type 11 emails directly under a folder, with optional filters on the
     ''' administrative unit and on the calendar state.
     ''' </summary>
-    Public Function GetEMailsListFromFolderExportMassif(ByVal idConvention As Long, ByVal idFolder As Long, ByVal recursiveInSubFolders As Boolean, ByVal unitAdm As Long, ByVal etat As String) As GALMEZA.Weldarex.AlroTo.Commun.SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Objet.Email) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IEmailDAL.GetEMailsListFromFolderExportMassif
+    Public Function GetEMailsListFromFolderExportMassif(ByVal idConvention As Long, ByVal idFolder As Long, ByVal recursiveInSubFolders As Boolean, ByVal unitAdm As Long, ByVal etat As String) As GALMEZA.Weldarex.AlroTo.Commun.SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Email) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IEmailDAL.GetEMailsListFromFolderExportMassif
         Dim oraCmd As OracleClient.OracleCommand = Nothing
         Dim oraReader As OracleClient.OracleDataReader = Nothing
 
@@ -1189,7 +1189,7 @@ Public Class OracleEmailDAL
     ''' </summary>
     ''' <param name="dateCreation">Date de création</param>
     ''' <returns>Liste de docs retrouvés</returns>
-    Public Function GetEmailsListByDates(ByVal dateCreation As Date) As GALMEZA.Weldarex.AlroTo.Commun.SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Objet.Email) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IEmailDAL.GetEmailsListByDates
+    Public Function GetEmailsListByDates(ByVal dateCreation As Date) As GALMEZA.Weldarex.AlroTo.Commun.SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Email) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IEmailDAL.GetEmailsListByDates
         Dim oraCmd As OracleClient.OracleCommand = Nothing
         Dim oraReader As OracleClient.OracleDataReader = Nothing
 
@@ -1432,7 +1432,7 @@ Public Class OracleEmailDAL
     ''' <exception cref="GALMEZA.Weldarex.AlroTo.Commun.DAL.RecordInexistantException">
     ''' Aucun record ne correspond au EmailID demandé.
     ''' </exception>
-    Public Function FetchEmail365(ByVal Id365 As String) As GALMEZA.Weldarex.AlroTo.GED.Objet.Email Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IEmailDAL.FetchEmail365
+    Public Function FetchEmail365(ByVal Id365 As String) As GALMEZA.Weldarex.AlroTo.GED.Email Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IEmailDAL.FetchEmail365
         Dim objEmail As Email = Nothing
         Dim oraCmd As New OracleClient.OracleCommand
         Dim oraReader As OracleClient.OracleDataReader = Nothing

@@ -140,7 +140,7 @@ Public Class OracleEmplacementDAL
     End Sub
 
 
-    Public Sub MettreAJourUnEmplacement(ByVal unite As Commun.Emplacement) Implements IEmplacementDAL.MettreAJourUnEmplacement
+    Public Sub MettreAJourUnEmplacement(ByVal unite As GED.Emplacement) Implements IEmplacementDAL.MettreAJourUnEmplacement
 
         ' Creating and running the command through Handler turns any provider failure into a
         ' DALException.
@@ -311,7 +311,7 @@ Public Class OracleEmplacementDAL
         Return unite
     End Function
 
-    Public Sub CreerUnEmplacement(ByVal unite As Commun.Emplacement) Implements IEmplacementDAL.CreerUnEmplacement
+    Public Sub CreerUnEmplacement(ByVal unite As GED.Emplacement) Implements IEmplacementDAL.CreerUnEmplacement
         Dim aCommand As IDbCommand = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "OracleUniteEmplacement")
         Session.BindToTransaction(aCommand)
         aCommand.CommandType = CommandType.Text
@@ -372,7 +372,7 @@ Public Class OracleEmplacementDAL
 
     End Sub
 
-    Public Sub SupprimerUnEmplacement(ByVal unite As Commun.Emplacement) Implements IEmplacementDAL.SupprimerUnEmplacement
+    Public Sub SupprimerUnEmplacement(ByVal unite As GED.Emplacement) Implements IEmplacementDAL.SupprimerUnEmplacement
         Dim aCommand As IDbCommand = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "OracleUniteEmplacement")
         Session.BindToTransaction(aCommand)
         aCommand.CommandType = CommandType.Text
@@ -385,7 +385,7 @@ Public Class OracleEmplacementDAL
         End If
     End Sub
 
-    Public Function GetListeEmplacements() As SortableBindingList(Of Commun.Emplacement) Implements IEmplacementDAL.GetListeEmplacements
+    Public Function GetListeEmplacements() As SortableBindingList(Of GED.Emplacement) Implements IEmplacementDAL.GetListeEmplacements
         Dim aCommand As IDbCommand = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "ChercherListeEmplacement")
         Session.BindToTransaction(aCommand)
         ' No WHERE clause, so every row in the table is returned.

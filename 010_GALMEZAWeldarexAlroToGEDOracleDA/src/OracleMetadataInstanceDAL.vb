@@ -412,7 +412,7 @@ Public Class OracleMetadataInstanceDAL
                 If propageRequise Then
                     ' The requested mode is kept in a local variable, and the object is returned
                     ' to the caller with AucunePropagation.
-                    Dim OriginalPropagationValue As GALMEZA.Weldarex.AlroTo.GED.Facades.InstanceMetadonnee.TypesPropagation = .Propagation
+                    Dim OriginalPropagationValue As GALMEZA.Weldarex.AlroTo.GED.InstanceMetadonnee.TypesPropagation = .Propagation
                     .Propagation = InstanceMetadonnee.TypesPropagation.AucunePropagation
                     ' Any mode other than the two tested here means no propagation. For included
                     ' objects, a mandatory instance with no value (Nothing or "") goes only to
@@ -538,7 +538,7 @@ Public Class OracleMetadataInstanceDAL
 
                 ' Propager la metadonnee a ses parents
                 If propageRequise Then
-                    Dim OriginalPropagationValue As GALMEZA.Weldarex.AlroTo.GED.Facades.InstanceMetadonnee.TypesPropagation = .Propagation
+                    Dim OriginalPropagationValue As GALMEZA.Weldarex.AlroTo.GED.InstanceMetadonnee.TypesPropagation = .Propagation
                     .Propagation = InstanceMetadonnee.TypesPropagation.AucunePropagation
                     If OriginalPropagationValue = InstanceMetadonnee.TypesPropagation.PropageVersObjetsDesParents Then
                         PropagateInstanceMetadonneeToFolders(newInstanceMetadonnee, .IdObjetProprietaire, False) ' ne pas propager vers les objets

@@ -58,8 +58,8 @@ Public Class OraclePdfParametersDAL
     ''' <summary>
     ''' Returns an empty list, not Nothing, when no setting is enabled.
     ''' </summary>
-    Public Function FetchAllActiveMetadataPdfParameters() As List(Of Commun.PdfPropertiesParameter) Implements IParametresPdfDal.FetchAllActiveMetadataPdfParameters
-        Dim list As New List(Of Commun.PdfPropertiesParameter)
+    Public Function FetchAllActiveMetadataPdfParameters() As List(Of GED.PdfPropertiesParameter) Implements IParametresPdfDal.FetchAllActiveMetadataPdfParameters
+        Dim list As New List(Of GED.PdfPropertiesParameter)
         Dim sqlQuery As String = "SELECT id,  enabled, creele, creepar, modifiele, modifiepar, name, id_modal FROM pgdoc_parametres_Pdf WHERE enabled=1"
 
         Dim objDataReader As OracleDataReader = Nothing
@@ -109,8 +109,8 @@ Public Class OraclePdfParametersDAL
         Return result
     End Function
 
-    Public Function FetchAllMetadataPdfParameters() As List(Of Commun.PdfPropertiesParameter) Implements IParametresPdfDal.FetchAllMetadataPdfParameters
-        Dim list As New List(Of Commun.PdfPropertiesParameter)
+    Public Function FetchAllMetadataPdfParameters() As List(Of GED.PdfPropertiesParameter) Implements IParametresPdfDal.FetchAllMetadataPdfParameters
+        Dim list As New List(Of GED.PdfPropertiesParameter)
         Dim sqlQuery As String = "SELECT id, enabled, creele, creepar, modifiele, modifiepar, name, id_modal FROM pgdoc_parametres_Pdf"
 
         Dim objDataReader As OracleDataReader = Nothing
@@ -142,7 +142,7 @@ Public Class OraclePdfParametersDAL
     ''' Inserts a new row and writes the database-generated id back into the same instance,
     ''' which is then returned.
     ''' </summary>
-    Public Function SaveMetadataPdf(newPdfMetadataParameter As Commun.PdfPropertiesParameter) As Commun.PdfPropertiesParameter Implements IParametresPdfDal.SaveMetadataPdf
+    Public Function SaveMetadataPdf(newPdfMetadataParameter As GED.PdfPropertiesParameter) As GED.PdfPropertiesParameter Implements IParametresPdfDal.SaveMetadataPdf
         Dim cmd As OracleCommand = Nothing
         Try
             With newPdfMetadataParameter
@@ -200,7 +200,7 @@ Public Class OraclePdfParametersDAL
     ''' Only enabled, the modification audit columns and id_modal are changed. The name and the
     ''' creation columns keep their stored values.
     ''' </summary>
-    Public Sub UpdateMetadataPdf(objPdfMetadataParameter As Commun.PdfPropertiesParameter) Implements IParametresPdfDal.UpdateMetadataPdf
+    Public Sub UpdateMetadataPdf(objPdfMetadataParameter As GED.PdfPropertiesParameter) Implements IParametresPdfDal.UpdateMetadataPdf
         Dim cmd As OracleCommand = Nothing
         Try
             With objPdfMetadataParameter
@@ -264,7 +264,7 @@ Public Class OraclePdfParametersDAL
     ''' Returns the first matching row. The query has no ORDER BY, so the row chosen among
     ''' duplicate names is not fixed.
     ''' </summary>
-    Public Function [Get](name As String) As Commun.PdfPropertiesParameter Implements IParametresPdfDal.Get
+    Public Function [Get](name As String) As GED.PdfPropertiesParameter Implements IParametresPdfDal.Get
         Dim result As PdfPropertiesParameter = New PdfPropertiesParameter
         Dim sqlQuery As String = "SELECT id, enabled, creele, creepar, modifiele, modifiepar, name, id_modal FROM pgdoc_Parametres_Pdf WHERE name = :name"
         Dim objDataReader As OracleDataReader = Nothing
@@ -309,7 +309,7 @@ Public Class OraclePdfParametersDAL
     ''' Same contract as the name overload: one row by primary key, or RecordInexistantException
     ''' when the id does not exist.
     ''' </summary>
-    Public Function [Get](id As Long) As Commun.PdfPropertiesParameter Implements IParametresPdfDal.Get
+    Public Function [Get](id As Long) As GED.PdfPropertiesParameter Implements IParametresPdfDal.Get
         Dim result As PdfPropertiesParameter = New PdfPropertiesParameter
         Dim sqlQuery As String = "SELECT id, enabled, creele, creepar, modifiele, modifiepar, name, id_modal FROM pgdoc_Parametres_Pdf WHERE Id = :id"
         Dim objDataReader As OracleDataReader = Nothing
@@ -351,14 +351,14 @@ Public Class OraclePdfParametersDAL
     ''' <summary>
     ''' loadAllChild has no effect. This setting has no child data to load.
     ''' </summary>
-    Public Function [Get](id As Long, loadAllChild As Boolean) As Commun.PdfPropertiesParameter Implements IParametresPdfDal.[Get]
+    Public Function [Get](id As Long, loadAllChild As Boolean) As GED.PdfPropertiesParameter Implements IParametresPdfDal.[Get]
         Return [Get](id)
     End Function
 
     ''' <summary>
     ''' Returns every row, enabled or not, as a sortable list for binding.
     ''' </summary>
-    Public Function GetAll() As Commun.SortableBindingList(Of Commun.PdfPropertiesParameter) Implements IParametresPdfDal.GetAll
+    Public Function GetAll() As Commun.SortableBindingList(Of GED.PdfPropertiesParameter) Implements IParametresPdfDal.GetAll
         Dim result As New Commun.SortableBindingList(Of PdfPropertiesParameter)
         Dim sqlQuery As String = "SELECT id, enabled, creele, creepar, modifiele, modifiepar, name, id_modal FROM pgdoc_parametres_Pdf"
 
@@ -390,28 +390,28 @@ Public Class OraclePdfParametersDAL
     ''' <summary>
     ''' idConvention is ignored. The full list is returned.
     ''' </summary>
-    Public Function GetAll(idConvention As Long) As Commun.SortableBindingList(Of Commun.PdfPropertiesParameter) Implements IParametresPdfDal.GetAll
+    Public Function GetAll(idConvention As Long) As Commun.SortableBindingList(Of GED.PdfPropertiesParameter) Implements IParametresPdfDal.GetAll
         Return GetAll()
     End Function
 
     ''' <summary>
     ''' idConvention and loadAllChild are ignored. The full list is returned.
     ''' </summary>
-    Public Function GetAll(idConvention As Long, loadAllChild As Boolean) As Commun.SortableBindingList(Of Commun.PdfPropertiesParameter) Implements IParametresPdfDal.GetAll
+    Public Function GetAll(idConvention As Long, loadAllChild As Boolean) As Commun.SortableBindingList(Of GED.PdfPropertiesParameter) Implements IParametresPdfDal.GetAll
         Return GetAll()
     End Function
 
     ''' <summary>
     ''' The search arguments are not applied. The full, unfiltered list is returned.
     ''' </summary>
-    Public Function GetAll(typeSearch As String, textSearch As String, loadAllChild As Boolean, idConvention As Long) As Commun.SortableBindingList(Of Commun.PdfPropertiesParameter) Implements IParametresPdfDal.GetAll
+    Public Function GetAll(typeSearch As String, textSearch As String, loadAllChild As Boolean, idConvention As Long) As Commun.SortableBindingList(Of GED.PdfPropertiesParameter) Implements IParametresPdfDal.GetAll
         Return GetAll()
     End Function
 
     ''' <summary>
     ''' The search arguments are not applied. The full, unfiltered list is returned.
     ''' </summary>
-    Public Function GetAll(typeSearch As String, textSearch As String, idConvention As Long) As Commun.SortableBindingList(Of Commun.PdfPropertiesParameter) Implements IParametresPdfDal.GetAll
+    Public Function GetAll(typeSearch As String, textSearch As String, idConvention As Long) As Commun.SortableBindingList(Of GED.PdfPropertiesParameter) Implements IParametresPdfDal.GetAll
         Return GetAll()
     End Function
 
@@ -419,8 +419,8 @@ Public Class OraclePdfParametersDAL
     ''' An Id of 0 marks an entity that has never been saved, so it is inserted. Any other Id is
     ''' treated as an existing row and updated.
     ''' </summary>
-    Public Function Save(entity As Commun.PdfPropertiesParameter) As Commun.PdfPropertiesParameter Implements IParametresPdfDal.Save
-        Dim returnValue As Commun.PdfPropertiesParameter
+    Public Function Save(entity As GED.PdfPropertiesParameter) As GED.PdfPropertiesParameter Implements IParametresPdfDal.Save
+        Dim returnValue As GED.PdfPropertiesParameter
         If entity.Id = 0 Then
             returnValue = SaveMetadataPdf(entity)
         Else ' update

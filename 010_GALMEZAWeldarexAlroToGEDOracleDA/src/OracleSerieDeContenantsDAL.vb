@@ -306,7 +306,7 @@ Public Class OracleSerieDeContenantsDAL
         Dim msg As String = String.Empty
         Try
             If Not CanDeleteSerieDeContenants(IDSerieDeContenants, msg) Then
-                Throw New Command.CommandException(msg)
+                Throw New Commun.Command.CommandException(msg)
             End If
         Catch ex As Exception
             ' A refused delete is logged at Info and rethrown unchanged as CommandException,

@@ -55,7 +55,7 @@ Public Class OracleTaskDAL
     ''' </summary>
     ''' <param name="obj">tâche à supprimer</param>
     ''' <remarks></remarks>
-    Private Sub DeleteTask(ByVal obj As GEDEntite.GEDObjet) Implements ITaskDAL.DeleteTask
+    Private Sub DeleteTask(ByVal obj As GED.GEDObjet) Implements ITaskDAL.DeleteTask
 
         ' Only DeleteObjet is called; no WOFL_TASK or recipient row is touched here.
         Try
@@ -76,7 +76,7 @@ Public Class OracleTaskDAL
     End Sub
 
 
-    Private Sub DeleteTaskPermanently(ByVal obj As GEDEntite.GEDObjet) Implements ITaskDAL.DeleteTaskPermanently
+    Private Sub DeleteTaskPermanently(ByVal obj As GED.GEDObjet) Implements ITaskDAL.DeleteTaskPermanently
 
         Dim TransactionOnObject = False
 
@@ -128,7 +128,7 @@ Public Class OracleTaskDAL
     ''' transaction is opened here; the calls run in whatever transaction the session already
     ''' has.
     ''' </summary>
-    Private Sub RestoreTask(ByVal obj As GEDEntite.GEDObjet) Implements ITaskDAL.RestoreTask
+    Private Sub RestoreTask(ByVal obj As GED.GEDObjet) Implements ITaskDAL.RestoreTask
         Try
             Me.RestoreObjet(obj)
 
@@ -144,7 +144,7 @@ Public Class OracleTaskDAL
                     If childTask.ID = obj.ID Then
                         IdMainDoc = childTask.IdRefPrincipal
                     Else
-                        Dim tskchild = GEDEntite.ObjetSysteme.GetObjetSimple(childTask.ID, Me.Session)
+                        Dim tskchild = GED.ObjetSysteme.GetObjetSimple(childTask.ID, Me.Session)
                         tskchild.Restore(Me.Session)
                     End If
                 Next
@@ -154,7 +154,7 @@ Public Class OracleTaskDAL
                     ' IdMainDoc stays 0 when the task itself is not in the group list or has
                     ' no principal reference, and no document is restored then.
                     If IdMainDoc > 0 Then
-                        Dim doc = GEDEntite.ObjetSysteme.GetObjetSimple(IdMainDoc, Me.Session)
+                        Dim doc = GED.ObjetSysteme.GetObjetSimple(IdMainDoc, Me.Session)
                         doc.Restore(Me.Session)
                     End If
                 End If
@@ -915,7 +915,7 @@ Public Class OracleTaskDAL
                     If objTask IsNot Nothing Then
                         ' The title comes from the principal reference of the group task, not
                         ' of this task, at the cost of one extra lookup per row.
-                        Dim tskprincFull = GEDEntite.ObjetSysteme.GetObjetSimple(Task.GetTask(objTask.GroupTask, Session).IdRefPrincipal, Session)
+                        Dim tskprincFull = GED.ObjetSysteme.GetObjetSimple(Task.GetTask(objTask.GroupTask, Session).IdRefPrincipal, Session)
                         If tskprincFull IsNot Nothing Then
                             objTask.TitleRefPrincipal = tskprincFull.Titre
                         End If
@@ -2160,7 +2160,7 @@ Public Class OracleTaskDAL
             End If
 
             ' Any EnvoiMail event on the task sets IsEmailSend; only the count is used.
-            Dim listeEvts As SortableBindingList(Of Evenement) = Commun.GEDEntite.GEDObjet.GetListeEvenement(objTask.ID, Evenement.ActionType.EnvoiMail, -1)
+            Dim listeEvts As SortableBindingList(Of Evenement) = GED.GEDObjet.GetListeEvenement(objTask.ID, Evenement.ActionType.EnvoiMail, -1)
             If listeEvts.Count > 0 Then
                 objTask.IsEmailSend = True
             Else
@@ -2928,13 +2928,13 @@ Public Class OracleTaskDAL
             End If
         End Try
 
-        Dim tskprincFull = GEDEntite.ObjetSysteme.GetObjet(objTask.IdRefPrincipal, objTask.OSession)
+        Dim tskprincFull = GED.ObjetSysteme.GetObjet(objTask.IdRefPrincipal, objTask.OSession)
         If Not IsNothing(tskprincFull) Then
             objTask.TitleRefPrincipal = tskprincFull.Titre
         Else
             ' When the task's own principal reference is not found, the group task's principal
             ' reference is used instead.
-            tskprincFull = GEDEntite.ObjetSysteme.GetObjet(Task.GetTask(objTask.GroupTask, objTask.OSession).IdRefPrincipal, objTask.OSession)
+            tskprincFull = GED.ObjetSysteme.GetObjet(Task.GetTask(objTask.GroupTask, objTask.OSession).IdRefPrincipal, objTask.OSession)
             If Not IsNothing(tskprincFull) Then
                 objTask.TitleRefPrincipal = tskprincFull.Titre
             End If

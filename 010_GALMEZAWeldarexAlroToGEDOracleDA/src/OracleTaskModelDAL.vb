@@ -571,7 +571,7 @@ Public Class OracleTaskModelDAL
             ' throws a CommandException carrying TypeMsg ("SousTaches" or "Parent") and leaves
             ' nothing to roll back.
             If Not CanDeleteTaskModel(IdTaskModel, TypeMsg) Then
-                Throw New Command.CommandException(TypeMsg)
+                Throw New Commun.Command.CommandException(TypeMsg)
             End If
 
         Catch ex As Exception

@@ -817,7 +817,7 @@ Namespace Council
                     Dim idCodeClassification As Long = CouncilSessionItem.IDParent
                     If idCodeClassification > 0 Then
                         Try
-                            Dim codeClass As CodeClassification = Metier.CodeClassification.GetCodeClassification(Session, idCodeClassification)
+                            Dim codeClass As CodeClassification = GED.CodeClassification.GetCodeClassification(Session, idCodeClassification)
                             If (codeClass IsNot Nothing) Then
                                 If Not String.IsNullOrEmpty(codeClass.Remarque) Then
                                     CouncilSessionItem.Remarque = codeClass.Remarque
@@ -835,7 +835,7 @@ Namespace Council
                 ' CType fails if GetObjetSimple returns a GEDObjet that is not an ObjetSysteme. A
                 ' result of Nothing passes through as Nothing.
                 If (CouncilSessionItem.ObjectId > 0) Then
-                    Dim objetSimple As GEDObjet = Metier.ObjetSysteme.GetObjetSimple(CouncilSessionItem.ObjectId, Session)
+                    Dim objetSimple As GEDObjet = GED.ObjetSysteme.GetObjetSimple(CouncilSessionItem.ObjectId, Session)
                     CouncilSessionItem.ObjectForm = CType(objetSimple, ObjetSysteme)
                 End If
 

@@ -71,7 +71,7 @@ Namespace ReportsGenerator
 		'Param Input: reportModel : représente un objet ReportModel
 		'Param Output : ReportModel
 		'---------------------------------
-		Public Function Save(ByVal reportModel As ReportsGenerator.ReportModel) As ReportModel Implements IReportModelDAL.Save
+		Public Function Save(ByVal reportModel As GED.ReportsGenerator.ReportModel) As ReportModel Implements IReportModelDAL.Save
 			Dim cmd As OracleCommand = Nothing
 			Try
 				With reportModel
@@ -207,8 +207,8 @@ Namespace ReportsGenerator
 
 #Region "Get, GetAll (Public)"
 
-		Private Function CreateReportModelFromDataReader(ByRef objReader As OracleDataReader) As ReportsGenerator.ReportModel
-			Dim reportModel As New ReportsGenerator.ReportModel
+		Private Function CreateReportModelFromDataReader(ByRef objReader As OracleDataReader) As GED.ReportsGenerator.ReportModel
+			Dim reportModel As New GED.ReportsGenerator.ReportModel
 			With objReader
 				' Id is read without a null check, so the column must never be null. The other
 				' columns may be null and then keep the model's defaults.
@@ -224,8 +224,8 @@ Namespace ReportsGenerator
 
 #Region "Get"
 
-		Public Function [Get](ByVal id As Long) As ReportsGenerator.ReportModel Implements IReportModelDAL.Get
-			Dim reportModel As New ReportsGenerator.ReportModel
+		Public Function [Get](ByVal id As Long) As GED.ReportsGenerator.ReportModel Implements IReportModelDAL.Get
+			Dim reportModel As New GED.ReportsGenerator.ReportModel
 			Dim sqlText As String = SQL_SELECT_BY_ID
 			Dim reader As OracleDataReader = Nothing
 			Dim cmd As OracleCommand = Nothing
@@ -262,7 +262,7 @@ Namespace ReportsGenerator
 		''' <summary>
 		''' loadAllChild has no effect. This gives the same result as [Get](id).
 		''' </summary>
-		Public Function [Get](ByVal id As Long, ByVal loadAllChild As Boolean) As ReportsGenerator.ReportModel Implements IReportModelDAL.Get
+		Public Function [Get](ByVal id As Long, ByVal loadAllChild As Boolean) As GED.ReportsGenerator.ReportModel Implements IReportModelDAL.Get
 			Return [Get](id)
 		End Function
 
@@ -274,8 +274,8 @@ Namespace ReportsGenerator
 		''' idConvention does not filter the query, so every template is returned, ordered by
 		''' Description. When no row exists the result is Nothing, not an empty list.
 		''' </summary>
-		Public Function GetAll(ByVal idConvention As Long) As SortableBindingList(Of ReportsGenerator.ReportModel) Implements IReportModelDAL.GetAll
-			Dim reportModelCollection As SortableBindingList(Of ReportsGenerator.ReportModel) = Nothing
+		Public Function GetAll(ByVal idConvention As Long) As SortableBindingList(Of GED.ReportsGenerator.ReportModel) Implements IReportModelDAL.GetAll
+			Dim reportModelCollection As SortableBindingList(Of GED.ReportsGenerator.ReportModel) = Nothing
 			Dim reader As OracleDataReader = Nothing
 			Dim cmd As OracleCommand = Nothing
 			Try
@@ -284,7 +284,7 @@ Namespace ReportsGenerator
 
 				reader = cmd.ExecuteReader()
 				If reader.HasRows Then
-					reportModelCollection = New SortableBindingList(Of ReportsGenerator.ReportModel)
+					reportModelCollection = New SortableBindingList(Of GED.ReportsGenerator.ReportModel)
 					While reader.Read
 						reportModelCollection.Add(CreateReportModelFromDataReader(reader))
 					End While
@@ -303,7 +303,7 @@ Namespace ReportsGenerator
 		End Function
 
 
-		Public Function GetAll(ByVal idConvention As Long, ByVal loadAllChild As Boolean) As SortableBindingList(Of ReportsGenerator.ReportModel)
+		Public Function GetAll(ByVal idConvention As Long, ByVal loadAllChild As Boolean) As SortableBindingList(Of GED.ReportsGenerator.ReportModel)
 			Return GetAll(idConvention)
 		End Function
 
@@ -311,11 +311,11 @@ Namespace ReportsGenerator
 		''' typeSearch, textSearch and loadAllChild are not applied. The result equals
 		''' GetAll(idConvention).
 		''' </summary>
-		Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, ByVal loadAllChild As Boolean, ByVal idConvention As Long) As SortableBindingList(Of ReportsGenerator.ReportModel) Implements IReportModelDAL.GetAll
+		Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, ByVal loadAllChild As Boolean, ByVal idConvention As Long) As SortableBindingList(Of GED.ReportsGenerator.ReportModel) Implements IReportModelDAL.GetAll
 			Return GetAll(idConvention)
 		End Function
 
-		Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, ByVal idConvention As Long) As SortableBindingList(Of ReportsGenerator.ReportModel) Implements IReportModelDAL.GetAll
+		Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, ByVal idConvention As Long) As SortableBindingList(Of GED.ReportsGenerator.ReportModel) Implements IReportModelDAL.GetAll
 			Return GetAll(idConvention)
 		End Function
 
@@ -323,8 +323,8 @@ Namespace ReportsGenerator
 		''' Filters on the ModelType column using the enum's integer value. Returns Nothing when no
 		''' template matches.
 		''' </summary>
-		Public Function GetAll(ByVal modelType As Commun.Enums.ReportGeneratorType) As SortableBindingList(Of ReportsGenerator.ReportModel) Implements IReportModelDAL.GetAll
-			Dim reportModelCollection As SortableBindingList(Of ReportsGenerator.ReportModel) = Nothing
+		Public Function GetAll(ByVal modelType As Commun.Enums.ReportGeneratorType) As SortableBindingList(Of GED.ReportsGenerator.ReportModel) Implements IReportModelDAL.GetAll
+			Dim reportModelCollection As SortableBindingList(Of GED.ReportsGenerator.ReportModel) = Nothing
 			Dim reader As OracleDataReader = Nothing
 			Dim cmd As OracleCommand = Nothing
 			Try
@@ -334,7 +334,7 @@ Namespace ReportsGenerator
 				OracleCommon.AddParamToCommand(cmd, "ModelType", OracleDbType.Int32, CInt(modelType))
 				reader = cmd.ExecuteReader()
 				If reader.HasRows Then
-					reportModelCollection = New SortableBindingList(Of ReportsGenerator.ReportModel)
+					reportModelCollection = New SortableBindingList(Of GED.ReportsGenerator.ReportModel)
 					While reader.Read
 						reportModelCollection.Add(CreateReportModelFromDataReader(reader))
 					End While
@@ -356,8 +356,8 @@ Namespace ReportsGenerator
 		''' Filters on the Type column and sorts by ModelType, then Description. Returns Nothing
 		''' when no template matches.
 		''' </summary>
-		Public Function GetAll(ByVal reportType As ReportType) As SortableBindingList(Of ReportsGenerator.ReportModel) Implements IReportModelDAL.GetAll
-			Dim reportModelCollection As SortableBindingList(Of ReportsGenerator.ReportModel) = Nothing
+		Public Function GetAll(ByVal reportType As ReportType) As SortableBindingList(Of GED.ReportsGenerator.ReportModel) Implements IReportModelDAL.GetAll
+			Dim reportModelCollection As SortableBindingList(Of GED.ReportsGenerator.ReportModel) = Nothing
 			Dim reader As OracleDataReader = Nothing
 			Dim cmd As OracleCommand = Nothing
 			Try
@@ -367,7 +367,7 @@ Namespace ReportsGenerator
 				OracleCommon.AddParamToCommand(cmd, "Type", OracleDbType.Int32, CInt(reportType))
 				reader = cmd.ExecuteReader()
 				If reader.HasRows Then
-					reportModelCollection = New SortableBindingList(Of ReportsGenerator.ReportModel)
+					reportModelCollection = New SortableBindingList(Of GED.ReportsGenerator.ReportModel)
 					While reader.Read
 						reportModelCollection.Add(CreateReportModelFromDataReader(reader))
 					End While

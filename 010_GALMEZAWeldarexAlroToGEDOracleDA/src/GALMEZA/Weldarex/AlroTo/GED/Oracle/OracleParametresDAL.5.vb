@@ -12,7 +12,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
 
   Partial Public Class OracleParametresDAL
     Inherits GALMEZA.Weldarex.AlroTo.Commun.DAL.BaseDAL
-    Implements DAL.IParametresDAL
+    Implements GED.DAL.IParametresDAL
 
     '
     ' *** Méthodes **********************************************************************************************
@@ -20,7 +20,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
 
 #Region "Update Parameters"
 
-    Private Sub SupprimerUnParametre(ByVal oParametres As DAL.Parametres) Implements DAL.IParametresDAL.SupprimerUnParametre
+    Private Sub SupprimerUnParametre(ByVal oParametres As GED.DAL.Parametres) Implements GED.DAL.IParametresDAL.SupprimerUnParametre
       Dim Cmd As OracleCommand = Nothing
       Dim wasInTransaction As Boolean
 
@@ -60,7 +60,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
     ''' <summary>
     ''' Counts agreements across the whole table rather than checking a single agreement.
     ''' </summary>
-    Private Function CountIsSecurityOnConvention() As Long Implements DAL.IParametresDAL.CountIsSecurityOnConvention
+    Private Function CountIsSecurityOnConvention() As Long Implements GED.DAL.IParametresDAL.CountIsSecurityOnConvention
       Dim Cmd As New OracleCommand
       Dim ReturnValue As Object
 
@@ -89,7 +89,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
 
     Private Sub UpdateNextResolutionNumber(ByVal idConvention As Long, _
                                            ByVal NextResolutionNumber As Long) _
-                                           Implements DAL.IParametresDAL.UpdateNextResolutionNumber
+                                           Implements GED.DAL.IParametresDAL.UpdateNextResolutionNumber
       Dim wasInTransaction As Boolean
       'declare command and create it
       Dim Cmd As OracleCommand = New OracleCommand
@@ -129,7 +129,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
     ''' </summary>
     Private Sub UpdateNbrObjSuppr(ByVal idConvention As Long, _
                                   ByVal Incr As Integer) _
-                                  Implements DAL.IParametresDAL.UpdateNbrObjSuppr
+                                  Implements GED.DAL.IParametresDAL.UpdateNbrObjSuppr
       Dim wasInTransaction As Boolean
       'declare command and create it
       Dim Cmd As OracleCommand = Nothing
@@ -220,7 +220,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
 ''' </remarks>
     Private Sub UpdateResolutionNumberStaticPart(ByVal idConvention As Long, _
                                            ByVal resolutionNumberStaticPart As String) _
-                                           Implements DAL.IParametresDAL.UpdateResolutionNumberStaticPart
+                                           Implements GED.DAL.IParametresDAL.UpdateResolutionNumberStaticPart
       Dim wasInTransaction As Boolean
       'declare command and create it
       Dim Cmd As OracleCommand = New OracleCommand
@@ -259,7 +259,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
     ''' </remarks>
     Private Sub UpdateCouncilSessionNumber(ByVal idConvention As Long, _
                                            ByVal councilSessionNumber As String) _
-                                           Implements DAL.IParametresDAL.UpdateCouncilSessionNumber
+                                           Implements GED.DAL.IParametresDAL.UpdateCouncilSessionNumber
       Dim wasInTransaction As Boolean
       'declare command and create it
       Dim Cmd As OracleCommand = New OracleCommand
@@ -299,7 +299,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
     ''' Use in PGDOC_PARAMETRES table.
     ''' </remarks>
     ''' <returns>sequence separator char.</returns>
-    Private Function GetParamSequenceSeparator(ByVal idConvention As Long) As String Implements DAL.IParametresDAL.GetParamSequenceSeparator
+    Private Function GetParamSequenceSeparator(ByVal idConvention As Long) As String Implements GED.DAL.IParametresDAL.GetParamSequenceSeparator
       Dim sequenceSeparator As String = String.Empty
       Dim oReader As OracleDataReader = Nothing
 
@@ -346,7 +346,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
     ''' <remarks>
     ''' Use in PGDOC_PARAMETRES table.
     ''' </remarks>
-    Private Function GetParamAutoLockModifyFile(ByVal idConvention As Long) As Boolean Implements DAL.IParametresDAL.GetParamAutoLockModifyFile
+    Private Function GetParamAutoLockModifyFile(ByVal idConvention As Long) As Boolean Implements GED.DAL.IParametresDAL.GetParamAutoLockModifyFile
       Dim autoLockModifyFile As Boolean = False
       Dim oReader As OracleDataReader = Nothing
 
@@ -382,7 +382,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
 
     End Function
 
-    Private Function GetParamIsCspConv(ByVal idConvention As Long) As Boolean Implements DAL.IParametresDAL.GetParamIsCspConv
+    Private Function GetParamIsCspConv(ByVal idConvention As Long) As Boolean Implements GED.DAL.IParametresDAL.GetParamIsCspConv
       Dim isCspConv As Boolean
       Dim oReader As OracleDataReader = Nothing
 
@@ -426,7 +426,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
     ''' that no row or NULL reads as False. The function result is True whenever the read completes,
     ''' since failures throw instead.
     ''' </summary>
-    Private Function GetParamsPermissiveSecurity(ByVal idConvention As Long, ByRef isManagePermissiveSecurity As Boolean) As Boolean Implements DAL.IParametresDAL.GetParamsPermissiveSecurity
+    Private Function GetParamsPermissiveSecurity(ByVal idConvention As Long, ByRef isManagePermissiveSecurity As Boolean) As Boolean Implements GED.DAL.IParametresDAL.GetParamsPermissiveSecurity
       isManagePermissiveSecurity = False
       Dim oReader As OracleDataReader = Nothing
       Dim response = True
@@ -461,7 +461,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
 
     End Function
 
-    Private Function GetParamExtractContentForm(ByVal idConvention As Long) As Boolean Implements DAL.IParametresDAL.GetParamExtractContentForm
+    Private Function GetParamExtractContentForm(ByVal idConvention As Long) As Boolean Implements GED.DAL.IParametresDAL.GetParamExtractContentForm
       Dim isExtractContentForm As Boolean
       Dim oReader As OracleDataReader = Nothing
 
@@ -497,7 +497,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
 
     End Function
 
-    Private Function HasCspConvInBD() As Boolean Implements DAL.IParametresDAL.HasCspConvInBD
+    Private Function HasCspConvInBD() As Boolean Implements GED.DAL.IParametresDAL.HasCspConvInBD
       Dim hasCspConv As Boolean
       Dim oReader As OracleDataReader = Nothing
       Dim Cmd As OracleCommand = Nothing
@@ -527,7 +527,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
 
     End Function
 
-    Private Function GetLineReturnCommentReso(ByVal idConvention As Long) As Boolean Implements DAL.IParametresDAL.GetLineReturnCommentReso
+    Private Function GetLineReturnCommentReso(ByVal idConvention As Long) As Boolean Implements GED.DAL.IParametresDAL.GetLineReturnCommentReso
       Dim ResoWithoutAutoNumber As Boolean = False
       Dim oReader As OracleDataReader = Nothing
 
@@ -567,7 +567,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
     ''' stores that value plus one, so a stored 41 returns 41 and leaves 42 for the next call. With
     ''' no matching row it returns 0 and the update changes nothing.
     ''' </summary>
-    Private Function GetNextNumberCreditCertificate(ByVal idConvention As Long) As Long Implements DAL.IParametresDAL.GetNextNumberCreditCertificate
+    Private Function GetNextNumberCreditCertificate(ByVal idConvention As Long) As Long Implements GED.DAL.IParametresDAL.GetNextNumberCreditCertificate
       Dim wasInTransaction As Boolean
       Dim nextNumberCreditCertificate As Long
       Dim oReader As OracleDataReader = Nothing
@@ -630,7 +630,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
 
     End Function
 
-    Private Function GetCreateFactSheet(ByVal idConvention As Long) As Boolean Implements DAL.IParametresDAL.GetCreateFactSheet
+    Private Function GetCreateFactSheet(ByVal idConvention As Long) As Boolean Implements GED.DAL.IParametresDAL.GetCreateFactSheet
       Dim createFactSheet As Boolean = False
       Dim oReader As OracleDataReader = Nothing
 
