@@ -155,7 +155,7 @@ Public Class OracleDataFichierDAL
 
                 If 0 = .Id Then
 
-                    If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
+                    If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
                         mustcommit = True
                         Session.BeginTransaction()
                     End If
@@ -196,7 +196,7 @@ Public Class OracleDataFichierDAL
         Catch oome As System.OutOfMemoryException
 
             ' Rolls back only a transaction this call began and that is still open.
-            If (mustcommit And (Session.TransactionState = DALSession.TransactionStates.InTransaction)) Then
+            If (mustcommit And (Session.TransactionState = Commun.DAL.DALSession.TransactionStates.InTransaction)) Then
                 Session.RollbackTransaction()
             End If
 
@@ -205,7 +205,7 @@ Public Class OracleDataFichierDAL
 
         Catch ex As Exception
 
-            If (mustcommit And (Session.TransactionState = DALSession.TransactionStates.InTransaction)) Then
+            If (mustcommit And (Session.TransactionState = Commun.DAL.DALSession.TransactionStates.InTransaction)) Then
                 Session.RollbackTransaction()
             End If
 

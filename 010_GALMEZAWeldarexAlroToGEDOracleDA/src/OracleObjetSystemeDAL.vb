@@ -745,7 +745,7 @@ Public Class OracleObjetSystemeDAL : Inherits OracleObjetDAL : Implements IObjet
                                             , ByVal modifiedDateFrom As Date, ByVal modifiedDateTo As Date _
                                             , ByVal createdBy As String, ByVal modifiedBy As String _
                                             , ByVal classificationCodeFrom As String, ByVal classificationCodeTo As String _
-                                            , ByVal unitAdm As Long, ByVal etat As String) As List(Of Long)
+                                            , ByVal unitAdm As Long, ByVal etat As String) As List(Of Long) Implements IObjetSystemeDAL.FetchIndexableObjectsFromConventionExportMassif
 
         Dim GetIndexableObjectsFromConventionQuery As String = "SELECT OBJET.id, OBJET.type FROM OBJET LEFT OUTER JOIN " & _
          "CALENDRIER ON OBJET.ID = CALENDRIER.IDOBJET LEFT OUTER JOIN CODECLASSIFICATION " & _

@@ -58,7 +58,7 @@ Public Class OracleCouncilSessionDAL
     Private ReadOnly Property CouncilSession_CouncillorDAL() As ICouncilSession_CouncillorDAL
         Get
             If m_OracleCouncilSession_CouncillorDAL Is Nothing Then
-                m_OracleCouncilSession_CouncillorDAL = CType(Me.Factory.GetDAL(Me.Session, "councilsessioncouncillor"), ICouncilSession_CouncillorDAL)
+                m_OracleCouncilSession_CouncillorDAL = CType(Me.Factory.GetDAL(Me.Session, "CouncilSession_Councillor"), ICouncilSession_CouncillorDAL)
             End If
 
             Return m_OracleCouncilSession_CouncillorDAL

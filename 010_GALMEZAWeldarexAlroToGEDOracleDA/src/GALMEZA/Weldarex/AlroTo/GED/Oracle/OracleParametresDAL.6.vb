@@ -317,27 +317,27 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
                 If Not .IsDBNull(157) Then objParametres.BlockEditFormInApproval = OracleCommon.SetBooleanFromChar(BaseDAL.EncodeString(.GetString(157))) ''' PTS 53549
 
                 ' These ten settings come from the grouped key/value store through
-                ' BaseDAL.Session, not from the reader, and the lookups run on every call of this
+                ' MyBase.Session, not from the reader, and the lookups run on every call of this
                 ' method. The group and key literals are the lookup keys, spelling and spacing
                 ' included, such as "Activate loging with AlroTo account"; altering one reads a
                 ' different entry. Each result is assigned with no condition, so these properties
                 ' are always overwritten, unlike the row columns above.
-                objParametres.IsSynchroWithAD = SetBooleanFromChar(ObtenirValeurParGroupeCle("Active Directory", "Synchro", BaseDAL.Session))
-                objParametres.IsValidateGIDUnitAdm = SetBooleanFromChar(ObtenirValeurParGroupeCle("Dossier GID", "Validate unit adm", BaseDAL.Session))
-                objParametres.IsVerrouEdition = SetBooleanFromChar(ObtenirValeurParGroupeCle("Verrou", "Edition", BaseDAL.Session))
+                objParametres.IsSynchroWithAD = SetBooleanFromChar(ObtenirValeurParGroupeCle("Active Directory", "Synchro", MyBase.Session))
+                objParametres.IsValidateGIDUnitAdm = SetBooleanFromChar(ObtenirValeurParGroupeCle("Dossier GID", "Validate unit adm", MyBase.Session))
+                objParametres.IsVerrouEdition = SetBooleanFromChar(ObtenirValeurParGroupeCle("Verrou", "Edition", MyBase.Session))
 
-                objParametres.IsGenSecurOnWorkflow = SetBooleanFromChar(ObtenirValeurParGroupeCle("Workflow", "Security", BaseDAL.Session))
-                objParametres.AffichageMiniatures = SetBooleanFromChar(ObtenirValeurParGroupeCle("Gestion", "Miniatures photos", BaseDAL.Session))
-                objParametres.IsUpdateDateDocument = SetBooleanFromChar(ObtenirValeurParGroupeCle("Document", "DateReelle", BaseDAL.Session))
+                objParametres.IsGenSecurOnWorkflow = SetBooleanFromChar(ObtenirValeurParGroupeCle("Workflow", "Security", MyBase.Session))
+                objParametres.AffichageMiniatures = SetBooleanFromChar(ObtenirValeurParGroupeCle("Gestion", "Miniatures photos", MyBase.Session))
+                objParametres.IsUpdateDateDocument = SetBooleanFromChar(ObtenirValeurParGroupeCle("Document", "DateReelle", MyBase.Session))
 
-                objParametres.ActivateMFA = SetBooleanFromChar(ObtenirValeurParGroupeCle("MFA", "Activate", BaseDAL.Session))
-                objParametres.RememberMFA = SetBooleanFromChar(ObtenirValeurParGroupeCle("MFA", "Remember", BaseDAL.Session))
+                objParametres.ActivateMFA = SetBooleanFromChar(ObtenirValeurParGroupeCle("MFA", "Activate", MyBase.Session))
+                objParametres.RememberMFA = SetBooleanFromChar(ObtenirValeurParGroupeCle("MFA", "Remember", MyBase.Session))
                 ' The "Expiration" entry goes through the same numeric conversion to
                 ' parametresDelaisMFA as ordinal 152. It must be digit text, and non-numeric text
                 ' throws while the object is still being built.
-                objParametres.ExpirationMFA = CType((ObtenirValeurParGroupeCle("MFA", "Expiration", BaseDAL.Session)), parametresDelaisMFA)
+                objParametres.ExpirationMFA = CType((ObtenirValeurParGroupeCle("MFA", "Expiration", MyBase.Session)), parametresDelaisMFA)
 
-                objParametres.AzureADAlrotoAccountLogin = SetBooleanFromChar(ObtenirValeurParGroupeCle("AZUREAD", "Activate loging with AlroTo account", BaseDAL.Session))
+                objParametres.AzureADAlrotoAccountLogin = SetBooleanFromChar(ObtenirValeurParGroupeCle("AZUREAD", "Activate loging with AlroTo account", MyBase.Session))
 
             End With
             'Retour objet Parametres
