@@ -9,7 +9,7 @@ Imports Oracle.DataAccess.Client
 ''' Queues, lists and deletes rows of TACHESYNCHROAURORA. No method here opens, commits or rolls
 ''' back a transaction; each command only joins whatever transaction the Session already has.
 ''' </summary>
-Public Class OracleTacheSynchroAuroraDALvb
+Public Class OracleTacheSynchroAuroraDAL
     Inherits BaseDAL
     Implements ITacheSynchroAurora
 
