@@ -5,10 +5,6 @@ Partial Public Class OracleContenantReportEntityDAL
   Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IContenantReportEntityDAL
 
 
-  Private Const SQLFETCHNBRDOCPHYS As String = "SELECT	COUNT(*) FROM   OBJET " & "WHERE	IDPARENT = :IdParent AND TYPE = 7" 'DocumentPhysique
-  Private Const SQLFETCHDATEMINDOCPHYS As String = "SELECT	MIN(DATEDUDOCUMENT) FROM   OBJET, SYGID_DOCUMENTPHYSIQUE " & "WHERE	OBJET.IDPARENT = :IdParent AND 		OBJET.ID = SYGID_DOCUMENTPHYSIQUE.IDDOCUMENTPHYSIQUE "
-  Private Const SQLFETCHDATEMAXDOCPHYS As String = "SELECT	MAX(DATEDUDOCUMENT) FROM   OBJET, SYGID_DOCUMENTPHYSIQUE " & "WHERE	OBJET.IDPARENT = :IdParent AND 		OBJET.ID = SYGID_DOCUMENTPHYSIQUE.IDDOCUMENTPHYSIQUE "
-
   ''' <returns>contenants dont dateexpedition est non vide</returns>
   ''' <remarks>Archives imprimées</remarks>
   Public Function GetArchivesImprimees(ByVal osession As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession, ByVal idconvention As Long, ByVal typeRapport As String, ByVal typeTri As Long,

@@ -27,32 +27,6 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
 
 #Region "Variables"
 
-    ''' <summary>
-    ''' The inner joins drop any file that has no calendar row or no administrative unit. The
-    ''' left joins keep files that lack a classification, location, deposit or container. One
-    ''' row comes back per matching location and container, so the same file can appear more
-    ''' than once.
-    ''' </summary>
-    Const SQLFETCHDOSSIERPHYSIQUEEXCEL As String = " " & _
-                                        "SELECT CONVENTION.CODE, OBJET.TITRE, SYGID_DOSSIERPHYSIQUE.VOLUME, " & _
-                                        "       SYGID_DOSSIERPHYSIQUE.DATEOUVERTURE, CALENDRIER.ETAT, CALENDRIER.EXEMPLAIRE, SYGID_UNITEADMINISTRATIVE.CODE, " & _
-                                        "       CODECLASSIFICATION.CODE, CALENDRIER.IDREGLE, CALENDRIER.NUMEROSEQUENCE, SYGID_UNITEADMINISTRATIVE.DESCRIPTION, " & _
-                                        "       OBJET.CREELE, SYGID_DOSSIERPHYSIQUE.NBREETIQUETTE, CALENDRIER.DATETRANSFERT, CALENDRIER.DATEDISPOSITION, OBJET.ID, " & _
-                                        "       SYGID_LOCALISATIONDEBASE.CLASSEUR, SYGID_LOCALISATIONDEBASE.BOITE, SYGID_DEPOT.CODE, CALENDRIER.IDSUBDUNIFORME, CALENDRIER.IDSUBDNOMINATIVE, CALENDRIER.IDSUBDSPECIFIQUE, " & _
-                                        "       OBJET.IDCONVENTION, OBJET.IDPARENT, OBJET.MODIFIELE, SYGID_DOSSIERPHYSIQUE.ANNEEFINANCIERE, OBJET.DESCRIPTION, SYGID_DOSSIERPHYSIQUE.NBRECHEMISE, " & _
-                                        "       CODECLASSIFICATION.TITRE, SYGID_DOSSIERPHYSIQUE.REPETITIF, CODECLASSIFICATION.IDPARENT, SYGID_CONTENANT.NOCONTENANT, OBJETCONTENANT.DESCRIPTION, SYGID_DOSSIERPHYSIQUE.DATEFERMETURE, SYGID_LOCALISATIONDEBASE.DESCRIPTION " & _
-                                        "FROM   OBJET INNER JOIN CONVENTION ON OBJET.IDCONVENTION = CONVENTION.OBJETID " & _
-                                        "       INNER JOIN SYGID_DOSSIERPHYSIQUE ON OBJET.ID = SYGID_DOSSIERPHYSIQUE.IDDOSSIERPHYSIQUE " & _
-                                        "       INNER JOIN CALENDRIER ON SYGID_DOSSIERPHYSIQUE.IDDOSSIERPHYSIQUE = CALENDRIER.IDOBJET " & _
-                                        "       INNER JOIN SYGID_UNITEADMINISTRATIVE ON OBJET.IDUNITEADMINISTRATIVE = SYGID_UNITEADMINISTRATIVE.idUNITEADMINISTRATIVE " & _
-                                        "       LEFT OUTER JOIN CODECLASSIFICATION ON CALENDRIER.IDCODE = CODECLASSIFICATION.ID " & _
-                                        "       LEFT OUTER JOIN SYGID_LOCALISATIONDEBASE ON OBJET.ID = SYGID_LOCALISATIONDEBASE.IDDOSSIERPHYSIQUE " & _
-                                        "       LEFT OUTER JOIN SYGID_DEPOT ON SYGID_LOCALISATIONDEBASE.IDDEPOT = SYGID_DEPOT.IDDEPOT " & _
-                                        "       LEFT OUTER JOIN SYGID_CONTENUDETAILLE ON SYGID_CONTENUDETAILLE.IDDOSSIERPHYSIQUE = SYGID_DOSSIERPHYSIQUE.IDDOSSIERPHYSIQUE " & _
-                                        "       LEFT OUTER JOIN SYGID_CONTENANT ON SYGID_CONTENANT.IDCONTENANT = SYGID_CONTENUDETAILLE.IDCONTENANT " & _
-                                        "       LEFT OUTER JOIN OBJET OBJETContenant ON OBJETContenant.ID = SYGID_CONTENANT.IDCONTENANT " & _
-                                        "WHERE  OBJET.IDCONVENTION = :IdConvention AND OBJET.TYPE = 8 AND OBJET.SUPPRIME <> 'O'"
-
 #End Region
 
 #Region "Méthodes Publiques"

@@ -13,25 +13,6 @@ Partial Public Class OracleObjetsReportEntityDAL
 
 #Region "Declarations"
 
-    ''' <summary>
-    ''' This text ends inside its WHERE clause, so every fragment appended to it starts with "
-    ''' AND". The condition joining OBJET to OBJET_REF is supplied only by those fragments.
-    ''' </summary>
-    Private Const SQLFETCHREFERENCES As String = " SELECT" & vbTab & "OBJET_REF.ID_OBJET1, OBJET_REF.ID_OBJET2, OBJET.TYPE, OBJET.TITRE, OBJET.DESCRIPTION, OBJET.IDPARENT " & _
-                                "FROM" & vbTab & "OBJET_REF, OBJET " & _
-                                "WHERE" & vbTab & "OBJET.IDCONVENTION = :IdConvention AND        " & _
-                                "OBJET.SUPPRIME <> 'O' "
-
-
-    ''' <summary>
-    ''' This text deliberately stops inside the open subquery; GetIds appends the WHERE on
-    ''' IDTASK and closes both the subquery and the outer IN with "))".
-    ''' </summary>
-    Private Const SQLFETCHIds As String = "SELECT DISTINCT OBJET_REF.ID_OBJET2 " & _
-                    "FROM   OBJET_REF, WOFL_TASK  " & _
-                    "WHERE  WOFL_TASK.IDREFPRINCIPAL = OBJET_REF.ID_OBJET2 AND " & _
-                    "       OBJET_REF.ID_OBJET1 IN (SELECT DISTINCT WOFL_TASK.GROUPTASK " & _
-                    vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "FROM   WOFL_TASK "
 
 
 #End Region
