@@ -811,7 +811,7 @@ Public Class OracleCalendrierDAL
     ''' object's administrative unit. It covers one classification code, or all codes when
     ''' selectMaxGlobal is True.
     ''' </summary>
-    Public Function GetNumeroSequence(ByVal IDCode As Long, ByVal IDSubdUniforme As Long, ByVal IDSubdNominative As Long, ByVal IDSubdSpecifique As Long, Optional ByVal selectMaxGlobal As Boolean = False) As DataTable
+    Public Function GetNumeroSequence(ByVal IDCode As Long, ByVal IDSubdUniforme As Long, ByVal IDSubdNominative As Long, ByVal IDSubdSpecifique As Long, Optional ByVal selectMaxGlobal As Boolean = False) As DataTable Implements ICalendrierDAL.GetNumeroSequence
         Dim dt As DataTable = New DataTable
 
         Dim sqlSum As String = "SELECT CALENDRIER.NUMEROSEQUENCE, SYGID_UNITEADMINISTRATIVE.CODE, SYGID_UNITEADMINISTRATIVE.DESCRIPTION " & _
@@ -885,7 +885,7 @@ Public Class OracleCalendrierDAL
     ''' ignored. A subdivision argument of -1 or lower leaves that subdivision unfiltered, while 0
     ''' or more requires equality.
     ''' </summary>
-    Public Function GetNextNumeroSequence(ByVal IDCode As Long, ByVal IDSubdUniforme As Long, ByVal IDSubdNominative As Long, ByVal IDSubdSpecifique As Long, ByVal MasqueSequence As String, Optional ByVal selectMaxGlobal As Boolean = False) As String
+    Public Function GetNextNumeroSequence(ByVal IDCode As Long, ByVal IDSubdUniforme As Long, ByVal IDSubdNominative As Long, ByVal IDSubdSpecifique As Long, ByVal MasqueSequence As String, Optional ByVal selectMaxGlobal As Boolean = False) As String Implements ICalendrierDAL.GetNextNumeroSequence
         ' An empty mask means no numbering, and the database is not queried.
         If MasqueSequence = "" Then Return String.Empty
 

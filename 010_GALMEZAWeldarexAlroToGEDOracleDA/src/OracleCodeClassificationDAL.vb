@@ -134,7 +134,7 @@ Public Class OracleCodeClassificationDAL
     ''' Returns the same rows as FetchCodeClassificationList, unordered, as a DataSet. Fill puts
     ''' them in a table named "Table".
     ''' </summary>
-    Public Function FetchDatasetOfCodeClassificationList(ByVal IDConvention As Long) As DataSet
+    Public Function FetchDatasetOfCodeClassificationList(ByVal IDConvention As Long) As DataSet Implements ICodeClassificationDAL.FetchDatasetOfCodeClassificationList
         Dim result As DataSet = New DataSet
         Dim cmd As OracleCommand = Nothing
 

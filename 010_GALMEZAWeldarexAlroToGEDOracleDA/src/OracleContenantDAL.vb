@@ -449,7 +449,7 @@ Public Class OracleContenantDAL
     End Function
 
     Public Function FindContainersByDeposit(ByVal textSearch As String, ByVal idConvention As Long, ByVal contentType As String, ByVal securUnitAdmGrantReadList As List(Of Long),
-                                            ByVal confidentialityLevelList As List(Of Integer), ByVal securUnitAdmList As List(Of Long)) As SortableBindingList(Of Contenant)
+                                            ByVal confidentialityLevelList As List(Of Integer), ByVal securUnitAdmList As List(Of Long)) As SortableBindingList(Of Contenant) Implements IContenantDAL.FindContainersByDeposit
 
         Dim command As OracleCommand = Nothing
         Dim reader As OracleDataReader = Nothing
@@ -846,7 +846,7 @@ Public Class OracleContenantDAL
         End Try
     End Sub
 
-    Public Function ObtenirSequenceurMax() As Long Implements IContenantDAL.ObtenirSequenceurMax
+    Public Function ObtenirSequenceurMax() As Long Implements IContenantDAL.ObtenirSequenceurMax, IContenantDAL.ObtenirSequenceur
         Dim command As OracleCommand = Nothing
         Try
             ' Each call advances the sequence with NEXTVAL, so a value is never handed out twice

@@ -22,7 +22,7 @@ Partial Public Class OracleContenantReportEntityDAL
         RegleConservation As String, AutreRegle As String, TypeDocument As String, deDateOuverture As Date, aDateOuverture As Date,
         deDateDisposition As Date, aDateDisposition As Date, etat() As String, serieContenant() As String, disposition() As String,
         version As String, unitAdmList As List(Of Long), tri As Long) _
-        As Commun.SortableBindingList(Of ContenantReportEntity)
+        As Commun.SortableBindingList(Of ContenantReportEntity) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IContenantReportEntityDAL.GetSerieContenantReport
         Dim objRes = New Commun.SortableBindingList(Of ContenantReportEntity)
         Dim cmd As New OracleCommand
         Dim rd As OracleDataReader = Nothing

@@ -14,7 +14,7 @@ Partial Public Class OracleContenantReportEntityDAL
                                        ByVal deSigleCours As String, ByVal aSigleCours As String, ByVal deOrganisme As String, ByVal aOrganisme As String,
                                        ByVal deAnneePublication As String, ByVal aAnneePublication As String, ByVal deDimension As String, ByVal aDimension As String,
                                        ByVal UnitAdmList As List(Of Long),
-                                       statut() As String) As GALMEZA.Weldarex.AlroTo.Commun.SortableBindingList(Of ContenantReportEntity)
+                                       statut() As String) As GALMEZA.Weldarex.AlroTo.Commun.SortableBindingList(Of ContenantReportEntity) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IContenantReportEntityDAL.GetArchivesImprimees
 
     ' Returns an empty list when no row matches. Each row is one summary content of a container,
     ' not one container.

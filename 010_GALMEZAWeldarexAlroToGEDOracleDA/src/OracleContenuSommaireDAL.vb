@@ -535,7 +535,7 @@ Public Class OracleContenuSommaireDAL
     ''' <summary>
     ''' Both ByRef outputs are cleared first, so they stay empty whenever True is returned.
     ''' </summary>
-    Public Function CanDeleteClassificationCode(ByVal idCode As Long, ByRef objTitle As String, ByRef codeTitle As String) As Boolean
+    Public Function CanDeleteClassificationCode(ByVal idCode As Long, ByRef objTitle As String, ByRef codeTitle As String) As Boolean Implements GED.DAL.IContenuSommaireDAL.CanDeleteClassificationCode
         Dim canDelete As Boolean = True
         Dim aCommand As OracleCommand = Nothing
         Dim result As Long = 0

@@ -645,7 +645,7 @@ Public Class OracleDelaisConservationDAL
     ''' because the reader still depends on it. Database errors come out as raw Oracle
     ''' exceptions, not DALException, and nothing is logged.
     ''' </summary>
-    Public Function FetchDelaisConservationReader(ByVal idConvention As Long) As IDataReader
+    Public Function FetchDelaisConservationReader(ByVal idConvention As Long) As IDataReader Implements IDelaisConservationDAL.FetchDelaisConservationReader
         Const sql As String = "SELECT ID, IDCONVENTION, CODE, DESCRIPTION, ISACTIF, ISINACTIF, ISSEMIACTIF, TYPEDELAIS, DELAISJOURS, CREELE, CREEPAR, MODIFIELE, MODIFIEPAR FROM DELAISCONSERVATION WHERE IDCONVENTION = :idconvention "
         Dim cmd As OracleCommand = New OracleCommand(sql, Me.DataSourceConnection)
         Session.BindToTransaction(cmd)
@@ -655,7 +655,7 @@ Public Class OracleDelaisConservationDAL
         Return cmd.ExecuteReader
     End Function
 
-    Public Function FetchDelaisConservationReader() As IDataReader
+    Public Function FetchDelaisConservationReader() As IDataReader Implements IDelaisConservationDAL.FetchDelaisConservationReader
         ' SELECT * returns columns in table-definition order, which need not match
         ' SQLFETCHDELAIS. Callers of this overload read whatever order the table has.
         Const sql As String = "SELECT * FROM DELAISCONSERVATION"

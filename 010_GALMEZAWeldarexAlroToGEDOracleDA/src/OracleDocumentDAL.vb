@@ -1500,7 +1500,7 @@ Public Class OracleDocumentDAL
     ''' <param name="idConvention">Identifiant de la convention</param>
     ''' <returns>Liste ordonnée par document et numéro de version </returns>
     ''' <remarks></remarks>
-    Public Function FetchAllListeVersionsFichier(idConvention As Long) As VersionFichierList
+    Public Function FetchAllListeVersionsFichier(idConvention As Long) As VersionFichierList Implements IDocumentDAL.FetchAllListeVersionsFichier
 
         Dim strSQL As String = SQLFETCHVERSIONFICHIER + " where versionfichier.objetid = objet.id and objet.IDCONVENTION = :idConvention ORDER BY FICHIERID, NUMEROVERSION"
         Dim cmd As OracleCommand = Nothing
@@ -1552,7 +1552,7 @@ Public Class OracleDocumentDAL
     ''' <param name="idConvention"> Identifiant de la convention</param>
     ''' <returns> Une liste de VersionFichier </returns>
     ''' <remarks></remarks>
-    Public Function FetchListeVersionFichierImage(ByVal idConvention As Long) As VersionFichierList
+    Public Function FetchListeVersionFichierImage(ByVal idConvention As Long) As VersionFichierList Implements IDocumentDAL.FetchListeVersionFichierImage
 
 
         Dim strSQL As String = "SELECT id, idparent, modifiele, creele, objet.titre, description, creepar, modifiepar, type, fichierID, rawDataID, numeroVersion, typeContenu, tailleFichier, nomFichier, verrouille, nomfichierunique, checksum, miniatureID, nomminiatureunique, resolutiongenerated, urlmicrosoft365 FROM objet INNER JOIN versionFichier ON objet.id = versionFichier.objetid WHERE idconvention = :idConvention AND Supprime <> 'O'AND MINIATUREID IS NULL AND NOMMINIATUREUNIQUE IS NULL"

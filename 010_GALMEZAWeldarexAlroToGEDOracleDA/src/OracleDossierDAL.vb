@@ -887,7 +887,7 @@ Public Class OracleDossierDAL
         Return listFolders
     End Function
 
-    Public Overloads Function GetListOfFoldersByTitle(idConvention As Long, valueToSearch As String, fromFolderId As Long) As SortableBindingList(Of Dossier)
+    Public Overloads Function GetListOfFoldersByTitle(idConvention As Long, valueToSearch As String, fromFolderId As Long) As SortableBindingList(Of Dossier) Implements IDossierDAL.GetListOfFoldersByTitle
         Dim listFolders As New SortableBindingList(Of Dossier)
         Dim cmd As OracleCommand = Nothing
         Dim dataReader As OracleDataReader = Nothing

@@ -383,7 +383,7 @@ Public Class OracleDossierPhysiqueDAL
         End Get
     End Property
 
-    Public Function GetListeDossiers(sqlWhere As String) As DossierPhysiqueList Implements IDossierPhysiqueDAL.GetListeDossiers
+    Public Function GetListeDossiers(sqlWhere As String) As DossierPhysiqueList
         Dim objDossier As DossierPhysique
         Dim objDossierListe As New DossierPhysiqueList()
         Dim objDataReader As OracleDataReader = Nothing

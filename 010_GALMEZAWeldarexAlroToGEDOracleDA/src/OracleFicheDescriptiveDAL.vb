@@ -74,7 +74,7 @@ Public Class OracleFicheDescriptiveDAL
     ''' This single-argument overload is not part of IFicheDescriptiveDAL; the interface Get
     ''' always throws NotSupportedException.
     ''' </summary>
-    Public Function [Get](ByVal id As Long) As FicheDescriptive
+    Public Function [Get](ByVal id As Long) As FicheDescriptive Implements IBaseDal(Of FicheDescriptive).Get
         Dim dataReader As OracleDataReader = Nothing
 
         ' Create the select command
@@ -134,7 +134,7 @@ Public Class OracleFicheDescriptiveDAL
     ''' <summary>
     ''' Looks up a record by its owner's ObjetID rather than by its own ID.
     ''' </summary>
-    Public Function GetByObjetProprietaire(ByVal id As Long) As FicheDescriptive
+    Public Function GetByObjetProprietaire(ByVal id As Long) As FicheDescriptive Implements IFicheDescriptiveDAL.GetByObjetProprietaire
         Dim dataReader As OracleDataReader = Nothing
         Dim objFicheDescriptive As FicheDescriptive = Nothing
 

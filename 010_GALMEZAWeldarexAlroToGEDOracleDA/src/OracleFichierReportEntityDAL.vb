@@ -55,7 +55,7 @@ Public Class OracleFichierReportEntityDAL
     ''' </summary>
     Public Function GetFichierListeRapport(ByVal oSession As DALSession, ByVal idConvention As Long, ByVal typeRapport As String, _
                                           ByVal de As String, ByVal a As String, ByVal seqDe As String, ByVal seqA As String, ByVal etat As String(), _
-                                          ByVal exemplaire As String, ByVal UnitAdmList As List(Of Long)) As List(Of FichierReportEntity)
+                                          ByVal exemplaire As String, ByVal UnitAdmList As List(Of Long)) As List(Of FichierReportEntity) Implements IFichierReportEntityDAL.GetFichierListeRapport
 
         Dim objFichierListeReportCollection As List(Of FichierReportEntity) = New List(Of FichierReportEntity)
 
@@ -675,7 +675,7 @@ Public Class OracleFichierReportEntityDAL
     ''' Returns the current versions of the convention's files whose checksum is shared by
     ''' another kept entry.
     ''' </summary>
-    Public Function GetDoublonFichier(ByVal oSession As DALSession, ByVal idConvention As Long) As List(Of FichierReportEntity)
+    Public Function GetDoublonFichier(ByVal oSession As DALSession, ByVal idConvention As Long) As List(Of FichierReportEntity) Implements IFichierReportEntityDAL.GetDoublonFichier
         Dim objFichierListeReportCollection As List(Of FichierReportEntity) = New List(Of FichierReportEntity)
 
         Dim objFichierDoublonListeReportCollection As List(Of FichierReportEntity) = New List(Of FichierReportEntity)

@@ -1215,7 +1215,7 @@ Public Class OracleMetadataInstanceDAL
     ''' off. Every other type passes, including the contsummary, task and dos365 types that the list
     ''' queries filter on. ModelMetadata must not be Nothing.
     ''' </summary>
-    Public Overloads Function typeValidation(ByVal newInstanceMetadonnée As InstanceMetadonnee, ByVal typeObj As GEDObjetTypes) As Boolean Implements IMetadataInstanceDAL.typeValidation
+    Public Overloads Function typeValidation(ByVal newInstanceMetadonnée As InstanceMetadonnee, ByVal typeObj As GEDObjetTypes) As Boolean
 
         Dim m_objModele As ModeleMetadonnee
         m_objModele = newInstanceMetadonnée.ModelMetadata

@@ -559,7 +559,7 @@ Public Class OracleMetadataModeleDAL
         End Try
     End Sub
 
-    Public Function FetchModeleMetadonneeListForAGroup(ByVal groupeMetadonneeID As Long, ByVal typeObj As GEDObjetTypes, ByVal manageInactiveDate As Boolean) As ModeleMetadonneeList
+    Public Function FetchModeleMetadonneeListForAGroup(ByVal groupeMetadonneeID As Long, ByVal typeObj As GEDObjetTypes, ByVal manageInactiveDate As Boolean) As ModeleMetadonneeList Implements IMetadataModeleDAL.FetchModeleMetadonneeListForAGroup
         Dim metadonneeModeleList As New ModeleMetadonneeList()
         Dim modeleMetadonneeReader As OracleDataReader = Nothing
         Dim modeleMetadonneeCmd As OracleCommand = Nothing

@@ -936,7 +936,7 @@ Public Class OracleObjetDAL
 
     End Function
 
-    Public Function IsParentExist(idParent As Long) As Boolean
+    Public Function IsParentExist(idParent As Long) As Boolean Implements IObjetDAL.IsParentExist
 
         Dim result = False
         Dim mycommand As OracleCommand = Nothing

@@ -1302,7 +1302,7 @@ Public Class OracleObjetSystemeDAL : Inherits OracleObjetDAL : Implements IObjet
     ''' hidden-form filtering, in id order. The child count in column 0 includes hidden forms.
     ''' Rows use the same shifted layout, with the id at ordinal 4.
     ''' </summary>
-    Function GetChildrens(ByVal idParent As Long, ByVal securUnitAdmList As Generic.List(Of Long), ByVal confidentialityLevelList As Generic.List(Of Integer), ByVal securUnitAdmGrantReadList As Generic.List(Of Long), ByRef params As Parametres, ByVal filterByObjectType As String, ByVal filterByObjectState As String, ByVal TitleFilter As String, ByVal formsOnlyFilter As Boolean) As DetailParentListe
+    Function GetChildrens(ByVal idParent As Long, ByVal securUnitAdmList As Generic.List(Of Long), ByVal confidentialityLevelList As Generic.List(Of Integer), ByVal securUnitAdmGrantReadList As Generic.List(Of Long), ByRef params As Parametres, ByVal filterByObjectType As String, ByVal filterByObjectState As String, ByVal TitleFilter As String, ByVal formsOnlyFilter As Boolean) As DetailParentListe Implements IObjetSystemeDAL.GetChildrens
         Const ERRMSGGETDETAILPARENTLISTE As String = "Erreur à l'exécution de la fonction 'GetDetailParentListe'"
         Dim objDetailParentList As New DetailParentListe
         Dim objCommand As OracleCommand

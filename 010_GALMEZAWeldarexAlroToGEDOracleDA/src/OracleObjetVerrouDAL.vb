@@ -32,7 +32,7 @@ Public Class OracleObjetVerrouDAL : Inherits OracleObjetDAL
         End Get
     End Property
 
-    Public Sub DeleteObjetVerrou(ByVal idObjet As Long)
+    Public Sub DeleteObjetVerrou(ByVal idObjet As Long) Implements IObjetVerrouDAL.DeleteObjetVerrou
         Dim isOwnerOftransaction As Boolean
         Dim objCmd As New OracleCommand
 
@@ -74,7 +74,7 @@ Public Class OracleObjetVerrouDAL : Inherits OracleObjetDAL
         End Try
     End Sub
 
-    Public Sub InsertObjetVerrou(ByVal NewObjetVerrou As ObjetVerrou)
+    Public Sub InsertObjetVerrou(ByVal NewObjetVerrou As ObjetVerrou) Implements IObjetVerrouDAL.InsertObjetVerrou
         Dim cmd As OracleCommand = Nothing
         Dim isOwnerOftransaction As Boolean
 

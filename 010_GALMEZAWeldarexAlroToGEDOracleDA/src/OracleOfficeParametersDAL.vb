@@ -230,7 +230,7 @@ Public Class OracleOfficeParametersDAL
     ''' <summary>
     ''' Deleting an id that does not exist affects no row and raises no error.
     ''' </summary>
-    Public Function Delete(ByVal id As Int64) As Boolean Implements IDaoBase(Of OfficePropertiesParameter).Delete
+    Public Function Delete(ByVal id As Int64) As Boolean Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of OfficePropertiesParameter).Delete
         Dim objCommand As OracleCommand = Nothing
         Try
             objCommand = OracleCommon.CreateOracleTextCommand(
@@ -249,7 +249,7 @@ Public Class OracleOfficeParametersDAL
             End If
         End Try
     End Function
-    Public Function [Get](ByVal name As String) As OfficePropertiesParameter Implements IParametresOfficeDal.[Get]
+    Public Function [Get](ByVal name As String) As OfficePropertiesParameter
         Dim objEntity As New OfficePropertiesParameter
         Dim strSQL As String
         Dim objDataReader As OracleDataReader = Nothing
@@ -291,7 +291,7 @@ Public Class OracleOfficeParametersDAL
 
         Return objEntity
     End Function
-    Public Function [Get](ByVal id As Int64) As OfficePropertiesParameter Implements IDaoBase(Of OfficePropertiesParameter).[Get]
+    Public Function [Get](ByVal id As Int64) As OfficePropertiesParameter Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of OfficePropertiesParameter).[Get]
         Dim objEntity As New OfficePropertiesParameter
         Dim strSQL As String
         Dim objDataReader As OracleDataReader = Nothing
@@ -335,10 +335,10 @@ Public Class OracleOfficeParametersDAL
     ''' The loadAllChild flag is ignored because the row has no children to load here, so this
     ''' behaves like the lookup by id.
     ''' </summary>
-    Public Function [Get](ByVal id As Int64, ByVal loadAllChild As Boolean) As OfficePropertiesParameter Implements IDaoBase(Of OfficePropertiesParameter).[Get]
+    Public Function [Get](ByVal id As Int64, ByVal loadAllChild As Boolean) As OfficePropertiesParameter Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of OfficePropertiesParameter).[Get]
         Return Me.Get(id)
     End Function
-    Public Function GetAll() As Commun.SortableBindingList(Of OfficePropertiesParameter) Implements IDaoBase(Of OfficePropertiesParameter).GetAll
+    Public Function GetAll() As Commun.SortableBindingList(Of OfficePropertiesParameter)
         Dim objBindingList As New Commun.SortableBindingList(Of OfficePropertiesParameter)
         Dim strSQL As String
         Dim objDataReader As OracleDataReader = Nothing
@@ -370,19 +370,19 @@ Public Class OracleOfficeParametersDAL
     ''' <summary>
     ''' The filter arguments are ignored, and every row is returned, whether enabled or not.
     ''' </summary>
-    Public Function GetAll(ByVal idConvention As Long) As Commun.SortableBindingList(Of OfficePropertiesParameter) Implements IDaoBase(Of OfficePropertiesParameter).GetAll
+    Public Function GetAll(ByVal idConvention As Long) As Commun.SortableBindingList(Of OfficePropertiesParameter) Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of OfficePropertiesParameter).GetAll
         Return GetAll()
     End Function
 
-    Public Function GetAll(ByVal idConvention As Long, ByVal loadAllChild As Boolean) As Commun.SortableBindingList(Of OfficePropertiesParameter) Implements IDaoBase(Of OfficePropertiesParameter).GetAll
+    Public Function GetAll(ByVal idConvention As Long, ByVal loadAllChild As Boolean) As Commun.SortableBindingList(Of OfficePropertiesParameter) Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of OfficePropertiesParameter).GetAll
         Return GetAll()
     End Function
 
-    Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, ByVal loadAllChild As Boolean, ByVal idConvention As Long) As Commun.SortableBindingList(Of OfficePropertiesParameter) Implements IDaoBase(Of OfficePropertiesParameter).GetAll
+    Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, ByVal loadAllChild As Boolean, ByVal idConvention As Long) As Commun.SortableBindingList(Of OfficePropertiesParameter) Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of OfficePropertiesParameter).GetAll
         Return GetAll()
     End Function
 
-    Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, ByVal idConvention As Long) As Commun.SortableBindingList(Of OfficePropertiesParameter) Implements IDaoBase(Of OfficePropertiesParameter).GetAll
+    Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, ByVal idConvention As Long) As Commun.SortableBindingList(Of OfficePropertiesParameter) Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of OfficePropertiesParameter).GetAll
         Return GetAll()
     End Function
 
@@ -390,7 +390,7 @@ Public Class OracleOfficeParametersDAL
     ''' An Id of 0 marks an unsaved entity and is inserted, and any other Id is updated in
     ''' place. Both paths return the same instance that was passed in.
     ''' </summary>
-    Public Function Save(ByVal entity As OfficePropertiesParameter) As OfficePropertiesParameter Implements IDaoBase(Of OfficePropertiesParameter).Save
+    Public Function Save(ByVal entity As OfficePropertiesParameter) As OfficePropertiesParameter Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of OfficePropertiesParameter).Save
         If entity.Id = 0 Then
             Return SaveMetadataOffice(entity)
         End If

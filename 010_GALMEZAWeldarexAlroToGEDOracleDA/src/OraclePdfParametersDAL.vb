@@ -264,7 +264,7 @@ Public Class OraclePdfParametersDAL
     ''' Returns the first matching row. The query has no ORDER BY, so the row chosen among
     ''' duplicate names is not fixed.
     ''' </summary>
-    Public Function [Get](name As String) As GED.PdfPropertiesParameter Implements IParametresPdfDal.Get
+    Public Function [Get](name As String) As GED.PdfPropertiesParameter
         Dim result As PdfPropertiesParameter = New PdfPropertiesParameter
         Dim sqlQuery As String = "SELECT id, enabled, creele, creepar, modifiele, modifiepar, name, id_modal FROM pgdoc_Parametres_Pdf WHERE name = :name"
         Dim objDataReader As OracleDataReader = Nothing
@@ -358,7 +358,7 @@ Public Class OraclePdfParametersDAL
     ''' <summary>
     ''' Returns every row, enabled or not, as a sortable list for binding.
     ''' </summary>
-    Public Function GetAll() As Commun.SortableBindingList(Of GED.PdfPropertiesParameter) Implements IParametresPdfDal.GetAll
+    Public Function GetAll() As Commun.SortableBindingList(Of GED.PdfPropertiesParameter)
         Dim result As New Commun.SortableBindingList(Of PdfPropertiesParameter)
         Dim sqlQuery As String = "SELECT id, enabled, creele, creepar, modifiele, modifiepar, name, id_modal FROM pgdoc_parametres_Pdf"
 

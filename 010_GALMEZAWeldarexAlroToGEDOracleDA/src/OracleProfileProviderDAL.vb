@@ -29,7 +29,7 @@ Public Class OracleProfileProviderDAL : Inherits BaseDAL : Implements IProfilePr
 
     Private Shared m_logger As Logger = LoggingManager.GetLogger()
 
-    Public Sub UpdateProfileData(objProfile As ProfileData, objProfileUserHistoUtils As ProfileUserHistoUtils, verificationSecuriteEtat As Boolean, verificationSecuriteTache As Boolean)
+    Public Sub UpdateProfileData(objProfile As ProfileData, objProfileUserHistoUtils As ProfileUserHistoUtils, verificationSecuriteEtat As Boolean, verificationSecuriteTache As Boolean) Implements IProfileProviderDAL.UpdateProfileData
         Dim bLocalTransactionStarted As Boolean
         If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             bLocalTransactionStarted = True
@@ -188,7 +188,7 @@ Public Class OracleProfileProviderDAL : Inherits BaseDAL : Implements IProfilePr
 
     End Sub
 
-    Public Function InsertProfileData(newProfile As ProfileData, objProfileUserHistoUtils As ProfileUserHistoUtils, verificationSecuriteEtat As Boolean, verificationSecuriteTache As Boolean) As ProfileData
+    Public Function InsertProfileData(newProfile As ProfileData, objProfileUserHistoUtils As ProfileUserHistoUtils, verificationSecuriteEtat As Boolean, verificationSecuriteTache As Boolean) As ProfileData Implements IProfileProviderDAL.InsertProfileData
         Dim sqlCommand As String = " DECLARE usagerid NUMBER(16); BEGIN " &
                                 " INSERT INTO PGDOC_Profile (USERNAME, PRENOM, NOM, LANGAGE, TELEPHONE, " &
                                 "POSTE, DATEDERNIEREACTIVITE, CREELE, CREEPAR, DATEMODIFICATION, MODIFIEPAR, HiddenUser, IsSystemUser, " &
@@ -364,7 +364,7 @@ Public Class OracleProfileProviderDAL : Inherits BaseDAL : Implements IProfilePr
     ''' <param name="usernameToMatch">Le nom d'utilisateur (recherche exacte ou Like)</param>
     ''' <param name="userInactiveSinceDate">La date d'inactivité</param>
     ''' <returns>Liste de ProfileData</returns>
-    Public Function GetProfileInfo(usernameToMatch As String, userInactiveSinceDate As Object, pageIndex As Integer, pageSize As Integer, ByRef totalRecords As Integer) As ProfileDataList
+    Public Function GetProfileInfo(usernameToMatch As String, userInactiveSinceDate As Object, pageIndex As Integer, pageSize As Integer, ByRef totalRecords As Integer) As ProfileDataList Implements IProfileProviderDAL.GetProfileInfo
         Dim obj As New ProfileDataList()
         Dim command As OracleCommand = Nothing
         Dim reader As OracleDataReader = Nothing
@@ -447,7 +447,7 @@ Public Class OracleProfileProviderDAL : Inherits BaseDAL : Implements IProfilePr
     ''' </summary>
     ''' <param name="userInactiveSinceDate">La date d'inactivité</param>
     ''' <returns>Nombre de profils inactifs</returns>
-    Public Function GetNumberOfInactiveProfiles(userInactiveSinceDate As Object) As Integer
+    Public Function GetNumberOfInactiveProfiles(userInactiveSinceDate As Object) As Integer Implements IProfileProviderDAL.GetNumberOfInactiveProfiles
         Dim command As New OracleCommand()
         Dim countResult As Integer = 0 'Le résultat du compte
 
@@ -475,7 +475,7 @@ Public Class OracleProfileProviderDAL : Inherits BaseDAL : Implements IProfilePr
         Return countResult
     End Function
 
-    Public Function DeleteProfile(username As String) As Integer
+    Public Function DeleteProfile(username As String) As Integer Implements IProfileProviderDAL.DeleteProfile
         If username Is Nothing Then
             Throw New ArgumentNullException("username")
         End If
@@ -525,7 +525,7 @@ Public Class OracleProfileProviderDAL : Inherits BaseDAL : Implements IProfilePr
         Return nbRows
     End Function
 
-    Public Function GetProfile(userName As String, checkHiddenUser As Boolean) As ProfileData
+    Public Function GetProfile(userName As String, checkHiddenUser As Boolean) As ProfileData Implements IProfileProviderDAL.GetProfile
         Dim returnProfile As ProfileData = Nothing
         Dim sqlSelectComm As OracleCommand = Nothing
         Dim reader As OracleDataReader = Nothing
@@ -583,7 +583,7 @@ Public Class OracleProfileProviderDAL : Inherits BaseDAL : Implements IProfilePr
         Return returnProfile
     End Function
 
-    Public Function GetListProfileBySharedFolderName(sharedFolderName As String) As ProfileDataList
+    Public Function GetListProfileBySharedFolderName(sharedFolderName As String) As ProfileDataList Implements IProfileProviderDAL.GetListProfileBySharedFolderName
         Dim obj As New ProfileDataList()
         Dim sqlSelectComm As OracleCommand = Nothing
         Dim reader As OracleDataReader = Nothing
@@ -641,7 +641,7 @@ Public Class OracleProfileProviderDAL : Inherits BaseDAL : Implements IProfilePr
     ''' Fonction utilisée dans le service windows
     ''' Le count sert à verifier qu'il existe au moins un super administrateur qui va se connecter à l'application
     ''' </summary>
-    Public Function CountUserAdmin() As Integer
+    Public Function CountUserAdmin() As Integer Implements IProfileProviderDAL.CountUserAdmin
         Dim iCount As Integer = 0
         Dim command As New OracleCommand()
 

@@ -68,7 +68,7 @@ Public Class OracleProfileRechercheSimplifieeDAL
     ''' Looks up a single option by its exact name. An unknown name raises
     ''' RecordInexistantException, and every other failure raises DALException.
     ''' </summary>
-    Public Function GetOptionRecherche(OptionRechercheName As String) As OptionRechercheData
+    Public Function GetOptionRecherche(OptionRechercheName As String) As OptionRechercheData Implements IProfileRechercheSimplifieeDAL.GetOptionRecherche
         Dim objCmd As OracleCommand = Nothing
         Dim objReader As OracleDataReader = Nothing
         ' The command is created and its parameter bound before the Try. A failure at this

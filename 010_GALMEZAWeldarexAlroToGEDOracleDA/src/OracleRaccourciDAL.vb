@@ -87,7 +87,7 @@ Public Class OracleRaccourciDAL
         End Try
     End Sub
 
-    Public Sub DeleteRaccourciPermanently(ByVal obj As GEDObjet)
+    Public Sub DeleteRaccourciPermanently(ByVal obj As GEDObjet) Implements IRaccourciDAL.DeleteRaccourciPermanently
         Dim closeTrans As Boolean
 
         ' Commit and rollback only happen when this method opened the transaction. If the
@@ -450,7 +450,7 @@ Public Class OracleRaccourciDAL
     ''' Counts shortcuts to IDCible whose Supprime differs from 'O'. Rows where it is NULL are
     ''' not counted.
     ''' </summary>
-    Public Function HasRaccourci(ByVal IDCible As Long) As Boolean
+    Public Function HasRaccourci(ByVal IDCible As Long) As Boolean Implements IRaccourciDAL.HasRaccourci
 
         Dim bRetournerRaccourci As Boolean
         Dim strFetchRaccourcis As String = "SELECT COUNT(*) FROM raccourci, objet WHERE raccourci.objetid = objet.id AND Supprime <> 'O' AND raccourci.cibleid = :idcible"
@@ -490,7 +490,7 @@ Public Class OracleRaccourciDAL
     ''' <summary>
     ''' Counterpart of HasRaccourci that counts only shortcuts whose Supprime is 'O'.
     ''' </summary>
-    Public Function HasRaccourciSupprime(ByVal IDCible As Long) As Boolean
+    Public Function HasRaccourciSupprime(ByVal IDCible As Long) As Boolean Implements IRaccourciDAL.HasRaccourciSupprime
 
         Dim bRetournerRaccourci As Boolean
         Dim strFetchRaccourcis As String = "SELECT COUNT(*) FROM raccourci, objet WHERE raccourci.objetid = objet.id AND Supprime = 'O' AND raccourci.cibleid = :idcible"
@@ -562,7 +562,7 @@ Public Class OracleRaccourciDAL
 
     End Sub
 
-    Public Sub DeleteAllRaccourciPermanently(ByVal IDCible As Long)
+    Public Sub DeleteAllRaccourciPermanently(ByVal IDCible As Long) Implements IRaccourciDAL.DeleteAllRaccourciPermanently
         'Récupèrer tous les raccourcis SUPPRIMES
         Dim NewSession As DALSession = GEDEntite.DALFactory.OpenSession
 

@@ -93,7 +93,7 @@ Partial Public Class OracleRegleConservationDAL
     ''' so under Oracle's default binary comparison, case and accents both count. Same exception
     ''' contract as GetRegleConservation.
     ''' </summary>
-    Public Function GetIdRegleConservation(ByVal codeRegle As String, ByVal idConvention As Long) As RegleConservation
+    Public Function GetIdRegleConservation(ByVal codeRegle As String, ByVal idConvention As Long) As RegleConservation Implements IRegleConservationDAL.GetIdRegleConservation
         Dim oraCommand As OracleCommand = Nothing
         Dim oraReader As OracleDataReader = Nothing
 
@@ -145,7 +145,7 @@ Partial Public Class OracleRegleConservationDAL
     ''' Same lookup as GetIdRegleConservation, except the code match ignores case and accents.
     ''' Same exception contract.
     ''' </summary>
-    Public Function GetIdRegleConservationMinuscule(ByVal codeRegle As String, ByVal idConvention As Long) As RegleConservation
+    Public Function GetIdRegleConservationMinuscule(ByVal codeRegle As String, ByVal idConvention As Long) As RegleConservation Implements IRegleConservationDAL.GetIdRegleConservationMinuscule
         Dim oraCommand As OracleCommand = Nothing
         Dim oraReader As OracleDataReader = Nothing
 

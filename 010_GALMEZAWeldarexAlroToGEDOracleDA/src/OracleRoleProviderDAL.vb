@@ -68,7 +68,7 @@ Public Class OracleRoleProviderDAL
     ''' reference does not reach this method. Throws RecordInexistantException when no role has
     ''' this exact name.
     ''' </summary>
-    Public Shadows Function GetRole(ByVal roleName As String) As RoleData
+    Public Shadows Function GetRole(ByVal roleName As String) As RoleData Implements IRoleProviderDAL.GetRole
         Dim lret As RoleData
         Dim cmd As OracleCommand = Nothing
         Dim reader As OracleDataReader = Nothing
@@ -183,7 +183,7 @@ Public Class OracleRoleProviderDAL
         End Try
     End Sub
 
-    Public Sub AddRolesToProfileSecurite(roleID As Long, profileSecuriteID As Long)
+    Public Sub AddRolesToProfileSecurite(roleID As Long, profileSecuriteID As Long) Implements IRoleProviderDAL.AddRolesToProfileSecurite
         Dim cmd As OracleCommand = Nothing
 
         Dim mustCommitTrans As Boolean
@@ -424,7 +424,7 @@ Public Class OracleRoleProviderDAL
         End Try
     End Sub
 
-    Public Sub RemoveRoleFromProfileSecurite(roleID As Long, profileSecuriteID As Long)
+    Public Sub RemoveRoleFromProfileSecurite(roleID As Long, profileSecuriteID As Long) Implements IRoleProviderDAL.RemoveRoleFromProfileSecurite
         Dim cmd As OracleCommand = Nothing
 
         Dim mustCommitTrans As Boolean
@@ -466,7 +466,7 @@ Public Class OracleRoleProviderDAL
         End Try
     End Sub
 
-    Public Sub RemoveRolesFromAllProfileSecurite(roleID As Long)
+    Public Sub RemoveRolesFromAllProfileSecurite(roleID As Long) Implements IRoleProviderDAL.RemoveRolesFromAllProfileSecurite
         Dim cmd As OracleCommand = Nothing
 
         Dim mustCommitTrans As Boolean
@@ -776,7 +776,7 @@ Public Class OracleRoleProviderDAL
     ''' Only RoleName is written, and ID and CSPOPT are left to the database. No check is made
     ''' for an existing role with the same name.
     ''' </summary>
-    Public Shadows Sub CreateRole(ByVal roleName As String)
+    Public Shadows Sub CreateRole(ByVal roleName As String) Implements IRoleProviderDAL.CreateRole
         Dim cmd As OracleCommand = Nothing
         Dim sqlText As String =
                 "INSERT INTO PGDOC_Role (RoleName) VALUES (:pRoleName)"
@@ -810,7 +810,7 @@ Public Class OracleRoleProviderDAL
         End Try
     End Sub
 
-    Public Shadows Function DeleteRole(ByVal roleName As String) As Boolean
+    Public Shadows Function DeleteRole(ByVal roleName As String) As Boolean Implements IRoleProviderDAL.DeleteRole
         Dim cmd As OracleCommand = Nothing
         Dim sqlText As String
         Dim mustCommitTrans As Boolean
@@ -850,7 +850,7 @@ Public Class OracleRoleProviderDAL
         Return True
     End Function
 
-    Public Shadows Function FindUsersInRole(ByVal roleName As String, ByVal usernameToMatch As String) As String()
+    Public Shadows Function FindUsersInRole(ByVal roleName As String, ByVal usernameToMatch As String) As String() Implements IRoleProviderDAL.FindUsersInRole
         Dim cmd As OracleCommand = Nothing
         Dim rdr As OracleDataReader = Nothing
         Dim lret As New List(Of String)
@@ -903,7 +903,7 @@ Public Class OracleRoleProviderDAL
         Return New String() {}
     End Function
 
-    Public Shadows Function GetAllRoles(onlyOptCSP As Boolean) As String()
+    Public Shadows Function GetAllRoles(onlyOptCSP As Boolean) As String() Implements IRoleProviderDAL.GetAllRoles
         Dim cmd As OracleCommand = Nothing
         Dim rdr As OracleDataReader = Nothing
         Dim lret As New List(Of String)
@@ -942,7 +942,7 @@ Public Class OracleRoleProviderDAL
         Return New String() {}
     End Function
 
-    Public Shadows Function GetRolesForUser(ByVal username As String, onlyOptCSP As Boolean) As String()
+    Public Shadows Function GetRolesForUser(ByVal username As String, onlyOptCSP As Boolean) As String() Implements IRoleProviderDAL.GetRolesForUser
         Dim cmd As OracleCommand = Nothing
         Dim rdr As OracleDataReader = Nothing
         Dim lret As New List(Of String)
@@ -1004,7 +1004,7 @@ Public Class OracleRoleProviderDAL
     ''' Lists only users linked to the role through rows with their own IDUSAGER. DISTINCT keeps
     ''' a user who reaches the role through several profiles to appear only once.
     ''' </summary>
-    Public Shadows Function GetUsersInRole(ByVal roleName As String) As String()
+    Public Shadows Function GetUsersInRole(ByVal roleName As String) As String() Implements IRoleProviderDAL.GetUsersInRole
         Dim cmd As OracleCommand = Nothing
         Dim rdr As OracleDataReader = Nothing
         Dim lret As New List(Of String)
@@ -1050,7 +1050,7 @@ Public Class OracleRoleProviderDAL
         Return New String() {}
     End Function
 
-    Public Shadows Function IsUserInRole(ByVal username As String, ByVal roleName As String) As Boolean
+    Public Shadows Function IsUserInRole(ByVal username As String, ByVal roleName As String) As Boolean Implements IRoleProviderDAL.IsUserInRole
         Dim cmd As OracleCommand = Nothing
         Dim ret As Boolean = False
 
@@ -1091,7 +1091,7 @@ Public Class OracleRoleProviderDAL
         Return ret
     End Function
 
-    Public Shadows Function RoleExists(ByVal roleName As String) As Boolean
+    Public Shadows Function RoleExists(ByVal roleName As String) As Boolean Implements IRoleProviderDAL.RoleExists
         Dim cmd As OracleCommand = Nothing
         Dim ret As Boolean = False
 

@@ -408,7 +408,7 @@ Public Class OracleSubdGroupeDAL
     ''' <param name="IdCodeClassification"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function IsCodeClassificationAssociateWithCalendrier(idGroupeSubd As Long, IdCodeClassification As Long) As Boolean
+    Public Function IsCodeClassificationAssociateWithCalendrier(idGroupeSubd As Long, IdCodeClassification As Long) As Boolean Implements ISubdGroupeDAL.IsCodeClassificationAssociateWithCalendrier
         Dim count As Boolean
         ' This counts subdivisions of the group that a retention schedule for the code
         ' references through any of its three subdivision columns. The group and code count as

@@ -521,7 +521,7 @@ Public Class OracleUniteAdmGroupeDAL
     ''' Returns the groups linked to the rule through the link table. The list is empty when the
     ''' rule has no groups.
     ''' </summary>
-    Public Function ObtenirListeAdmGroupeSelon(ByVal idRegle As Long) As UniteAdmGroupeList
+    Public Function ObtenirListeAdmGroupeSelon(ByVal idRegle As Long) As UniteAdmGroupeList Implements IUniteAdmGroupeDAL.ObtenirListeAdmGroupeSelon
         Dim where As String =
             " IDGROUPEUNITEADM IN (SELECT IDGROUPEUNITEADM FROM " _
             & m_groupeRegleTable _
@@ -537,7 +537,7 @@ Public Class OracleUniteAdmGroupeDAL
     ''' row is inserted per group in the list. An empty list leaves the rule with no groups. A
     ''' group listed twice is inserted twice.
     ''' </summary>
-    Public Sub MettreAdmGroupeListePour(ByVal idRegle As Long, ByVal listeGroupeAssocie As UniteAdmGroupeList)
+    Public Sub MettreAdmGroupeListePour(ByVal idRegle As Long, ByVal listeGroupeAssocie As UniteAdmGroupeList) Implements IUniteAdmGroupeDAL.MettreAdmGroupeListePour
         Dim command As IDbCommand
         command = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "MettreAdmGroupeListePour")
         Session.BindToTransaction(command)
@@ -594,7 +594,7 @@ Public Class OracleUniteAdmGroupeDAL
     ''' A repeated id is inserted twice.
     ''' </summary>
     Public Sub MettreAdmGroupeAAdmUnit(ByVal idGroupe As Long,
-                                       ByVal idadmunits As List(Of Long))
+                                       ByVal idadmunits As List(Of Long)) Implements IUniteAdmGroupeDAL.MettreAdmGroupeAAdmUnit
         Dim command As IDbCommand = Nothing
         Dim param As IDataParameter = Nothing
         command = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "SelectAndRun")
@@ -637,7 +637,7 @@ Public Class OracleUniteAdmGroupeDAL
     ''' Returns the ids of the administrative units linked to the group. The list is empty when
     ''' there are none.
     ''' </summary>
-    Public Function GetAdmUnitListByIdGroupe(ByVal idGroupe As Long) As List(Of Long)
+    Public Function GetAdmUnitListByIdGroupe(ByVal idGroupe As Long) As List(Of Long) Implements IUniteAdmGroupeDAL.GetAdmUnitListByIdGroupe
         Dim command As IDbCommand
         Dim param As IDataParameter = Nothing
         command = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "GetAdmUnitListByIdGroupe")
@@ -673,7 +673,7 @@ Public Class OracleUniteAdmGroupeDAL
     ''' Returns the units of the convention that are not yet linked to the group, which are the
     ''' candidates for MettreAdmGroupeAAdmUnit.
     ''' </summary>
-    Public Function GetAdmUnitAvailableByIdGroupe(ByVal idGroupe As Long, ByVal idConvention As Long) As List(Of Long)
+    Public Function GetAdmUnitAvailableByIdGroupe(ByVal idGroupe As Long, ByVal idConvention As Long) As List(Of Long) Implements IUniteAdmGroupeDAL.GetAdmUnitAvailableByIdGroupe
         Dim command As IDbCommand
         Dim param As IDataParameter = Nothing
         command = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "GetAdmUnitAvailableByIdGroupe")

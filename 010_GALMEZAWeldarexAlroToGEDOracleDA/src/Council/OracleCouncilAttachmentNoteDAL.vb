@@ -92,11 +92,11 @@ Namespace Council
         ''' Only the attachment-based Get and GetNotesForMember are implemented for reading; this
         ''' overload and the GetAll overloads throw NotSupportedException.
         ''' </summary>
-        Public Function [Get](id As Long) As GED.Council.CouncilAttachmentNote Implements GED.DAL.Council.ICouncilAttachmentNotesDAL.Get
+        Public Function [Get](id As Long) As GED.Council.CouncilAttachmentNote Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of GED.Council.CouncilAttachmentNote).Get
             Throw New NotSupportedException
         End Function
 
-        Public Function [Get](id As Long, loadAllChild As Boolean) As GED.Council.CouncilAttachmentNote Implements GED.DAL.Council.ICouncilAttachmentNotesDAL.Get
+        Public Function [Get](id As Long, loadAllChild As Boolean) As GED.Council.CouncilAttachmentNote Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of GED.Council.CouncilAttachmentNote).Get
             Throw New NotSupportedException
         End Function
 

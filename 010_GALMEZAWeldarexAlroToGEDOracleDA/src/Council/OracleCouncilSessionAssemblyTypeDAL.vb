@@ -99,7 +99,7 @@ Namespace Council
             End Try
         End Function
 
-        Public Function [Get](ByVal id As Long) As CouncilSession_AssemblyType
+        Public Function [Get](ByVal id As Long) As CouncilSession_AssemblyType Implements ICouncilSessionAssemblyTypeDAL.Get
             Dim item As New CouncilSession_AssemblyType
 
             Dim SQL_SINGLESELECT As String = SQL_SELECT & " WHERE CSP_ASSEMBLY_TYPE.Id = :id"
@@ -160,11 +160,11 @@ Namespace Council
             Return GetAll(Nothing, Nothing, idConvention)
         End Function
 
-        Public Function GetAll(ByVal idConvention As Long) As SortableBindingList(Of CouncilSession_AssemblyType)
+        Public Function GetAll(ByVal idConvention As Long) As SortableBindingList(Of CouncilSession_AssemblyType) Implements ICouncilSessionAssemblyTypeDAL.GetAll
             Return GetAll(Nothing, Nothing, idConvention)
         End Function
 
-        Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, ByVal idConvention As Long) As SortableBindingList(Of CouncilSession_AssemblyType)
+        Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, ByVal idConvention As Long) As SortableBindingList(Of CouncilSession_AssemblyType) Implements ICouncilSessionAssemblyTypeDAL.GetAll
             Dim collItems As New SortableBindingList(Of CouncilSession_AssemblyType)
 
             Dim oReader As OracleDataReader = Nothing

@@ -125,11 +125,11 @@ Namespace Council
         ''' <summary>
         ''' Only the overload that takes a CouncilSession is implemented.
         ''' </summary>
-        Public Function [Get](id As Long) As CouncilSession_Item Implements ICouncilSessionItemDAL.Get
+        Public Function [Get](id As Long) As CouncilSession_Item Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of CouncilSession_Item).Get
             Throw New System.NotSupportedException
         End Function
 
-        Public Function [Get](id As Long, loadAllChild As Boolean) As CouncilSession_Item Implements ICouncilSessionItemDAL.Get
+        Public Function [Get](id As Long, loadAllChild As Boolean) As CouncilSession_Item Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of CouncilSession_Item).Get
             Throw New System.NotSupportedException
         End Function
 
@@ -242,19 +242,19 @@ Namespace Council
         ''' <summary>
         ''' Only the overload that takes a CouncilSession is implemented.
         ''' </summary>
-        Public Function GetAll(idConvention As Long) As SortableBindingList(Of CouncilSession_Item) Implements ICouncilSessionItemDAL.GetAll
+        Public Function GetAll(idConvention As Long) As SortableBindingList(Of CouncilSession_Item) Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of CouncilSession_Item).GetAll
             Throw New System.NotSupportedException
         End Function
 
-        Public Function GetAll(idConvention As Long, loadAllChild As Boolean) As SortableBindingList(Of CouncilSession_Item) Implements ICouncilSessionItemDAL.GetAll
+        Public Function GetAll(idConvention As Long, loadAllChild As Boolean) As SortableBindingList(Of CouncilSession_Item) Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of CouncilSession_Item).GetAll
             Throw New System.NotSupportedException
         End Function
 
-        Public Function GetAll(typeSearch As String, textSearch As String, loadAllChild As Boolean, idConvention As Long) As SortableBindingList(Of CouncilSession_Item) Implements ICouncilSessionItemDAL.GetAll
+        Public Function GetAll(typeSearch As String, textSearch As String, loadAllChild As Boolean, idConvention As Long) As SortableBindingList(Of CouncilSession_Item) Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of CouncilSession_Item).GetAll
             Throw New System.NotSupportedException
         End Function
 
-        Public Function GetAll(typeSearch As String, textSearch As String, idConvention As Long) As SortableBindingList(Of CouncilSession_Item) Implements ICouncilSessionItemDAL.GetAll
+        Public Function GetAll(typeSearch As String, textSearch As String, idConvention As Long) As SortableBindingList(Of CouncilSession_Item) Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of CouncilSession_Item).GetAll
             Throw New System.NotSupportedException
         End Function
 

@@ -128,7 +128,7 @@ Namespace Council
         ''' <param name="id">Identifiant unique de l'élément à retourner.</param>
         ''' <returns>La note chargée.</returns>
         ''' <remarks></remarks>
-        Public Function [Get](ByVal id As Long) As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_ItemNote Implements GALMEZA.Weldarex.AlroTo.GED.DAL.Council.ICouncilSessionItemNoteDAL.Get
+        Public Function [Get](ByVal id As Long) As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_ItemNote Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of CouncilSession_ItemNote).Get
             Throw New NotSupportedException
         End Function
 
@@ -139,7 +139,7 @@ Namespace Council
         ''' <param name="loadAllChild">N'a aucun effet.</param>
         ''' <returns>Une instance du type.</returns>
         ''' <remarks></remarks>
-        Public Function [Get](ByVal id As Long, ByVal loadAllChild As Boolean) As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_ItemNote Implements GALMEZA.Weldarex.AlroTo.GED.DAL.Council.ICouncilSessionItemNoteDAL.Get
+        Public Function [Get](ByVal id As Long, ByVal loadAllChild As Boolean) As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_ItemNote Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of CouncilSession_ItemNote).Get
             Throw New NotSupportedException
         End Function
 

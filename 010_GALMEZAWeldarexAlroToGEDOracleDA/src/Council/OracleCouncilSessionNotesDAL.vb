@@ -74,11 +74,11 @@ Namespace Council
         ''' Only GetNotesForMember reads data here; the Get and GetAll overloads always throw
         ''' NotSupportedException.
         ''' </summary>
-        Public Function [Get](id As Long) As CouncilSessionNotes
+        Public Function [Get](id As Long) As CouncilSessionNotes Implements IBaseDal(Of CouncilSessionNotes).Get
             Throw New NotSupportedException()
         End Function
 
-        Public Function [Get](id As Long, loadAllChild As Boolean) As CouncilSessionNotes
+        Public Function [Get](id As Long, loadAllChild As Boolean) As CouncilSessionNotes Implements IBaseDal(Of CouncilSessionNotes).Get
             Throw New NotSupportedException()
         End Function
 
@@ -123,19 +123,19 @@ Namespace Council
             Return lst
         End Function
 
-        Public Function GetAll(idConvention As Long) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSessionNotes)
+        Public Function GetAll(idConvention As Long) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSessionNotes) Implements IBaseDal(Of CouncilSessionNotes).GetAll
             Throw New NotSupportedException()
         End Function
 
-        Public Function GetAll(idConvention As Long, loadAllChild As Boolean) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSessionNotes)
+        Public Function GetAll(idConvention As Long, loadAllChild As Boolean) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSessionNotes) Implements IBaseDal(Of CouncilSessionNotes).GetAll
             Throw New NotSupportedException()
         End Function
 
-        Public Function GetAll(typeSearch As String, textSearch As String, loadAllChild As Boolean, idConvention As Long) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSessionNotes)
+        Public Function GetAll(typeSearch As String, textSearch As String, loadAllChild As Boolean, idConvention As Long) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSessionNotes) Implements IBaseDal(Of CouncilSessionNotes).GetAll
             Throw New NotSupportedException()
         End Function
 
-        Public Function GetAll(typeSearch As String, textSearch As String, idConvention As Long) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSessionNotes)
+        Public Function GetAll(typeSearch As String, textSearch As String, idConvention As Long) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSessionNotes) Implements IBaseDal(Of CouncilSessionNotes).GetAll
             Throw New NotSupportedException()
         End Function
 
@@ -184,7 +184,7 @@ Namespace Council
         End Function
 #End Region
 
-        Public Function Save(councilSessionItemNote As CouncilSessionNotes) As CouncilSessionNotes
+        Public Function Save(councilSessionItemNote As CouncilSessionNotes) As CouncilSessionNotes Implements IBaseDal(Of CouncilSessionNotes).Save
             Dim _transactionActive As Boolean = False
             Dim cmd As OracleCommand = Nothing
 

@@ -49,7 +49,7 @@ Namespace Council
 #End Region
 
 
-        Private Function DeleteAll(ByVal councilId As Int64, Optional ByVal keepInactive As Boolean = True) As Boolean Implements ICouncilSession_CouncillorDAL.DeleteAll
+        Private Function DeleteAll(ByVal councilId As Int64, Optional ByVal keepInactive As Boolean = True) As Boolean
             Dim strSQL As String
             Dim objCommand As OracleCommand = Nothing
             Dim mustCommitChange As Boolean
@@ -129,7 +129,7 @@ Namespace Council
             Return objUserCollect
         End Function
 
-        Private Function Save(entity As GED.Council.Councillor, councilSessionId As Long) As GED.Council.Councillor Implements ICouncilSession_CouncillorDAL.Save
+        Private Function Save(entity As GED.Council.Councillor, councilSessionId As Long) As GED.Council.Councillor
             Dim objCommand As OracleCommand = Nothing
             Dim mustCommitChange As Boolean
 

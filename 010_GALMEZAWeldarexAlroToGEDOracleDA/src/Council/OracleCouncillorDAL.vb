@@ -182,7 +182,7 @@ Public Class OracleCouncillorDAL : Inherits BaseDAL : Implements GALMEZA.Weldare
     ''' Retourne tous les enregistrements de Councillor d'une convention
     ''' </summary>
     ''' <param name="idConvention">PK de la convention</param>
-    Public Function GetAll(ByVal idConvention As Long, ByVal loadAllChild As Boolean) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.Councillor) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.Council.ICouncillorDAL.GetAll
+    Public Function GetAll(ByVal idConvention As Long, ByVal loadAllChild As Boolean) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.Councillor) Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of Councillor).GetAll
 
         ' loadAllChild is not used. This lists the members of the convention who are active at
         ' Sysdate.
@@ -194,7 +194,7 @@ Public Class OracleCouncillorDAL : Inherits BaseDAL : Implements GALMEZA.Weldare
     ''' Retourne tous les enregistrements de Councillor d'une convention
     ''' </summary>
     ''' <param name="idConvention">PK de la convention</param>
-    Public Function GetAll(ByVal idConvention As Long) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.Councillor) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.Council.ICouncillorDAL.GetAll
+    Public Function GetAll(ByVal idConvention As Long) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.Councillor) Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of Councillor).GetAll
 
         Return GetAll(Nothing, Nothing, idConvention)
 
@@ -203,7 +203,7 @@ Public Class OracleCouncillorDAL : Inherits BaseDAL : Implements GALMEZA.Weldare
     ''' <summary>
     ''' Retourne les enregistrements de Councillor correspondant aux critères de recherche
     ''' </summary>
-    Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, ByVal idConvention As Long) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.Councillor) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.Council.ICouncillorDAL.GetAll
+    Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, ByVal idConvention As Long) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.Councillor) Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of Councillor).GetAll
 
         ' The inactive filter is on with no date, so only members active at Sysdate are returned,
         ' and no council session is joined.
@@ -301,7 +301,7 @@ Public Class OracleCouncillorDAL : Inherits BaseDAL : Implements GALMEZA.Weldare
     ''' <summary>
     ''' Retourne les enregistrements de Councillor correspondant aux critères de recherche
     ''' </summary>
-    Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, loadAllChild As Boolean, ByVal idConvention As Long) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.Councillor) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.Council.ICouncillorDAL.GetAll
+    Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, loadAllChild As Boolean, ByVal idConvention As Long) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.Councillor) Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of Councillor).GetAll
 
         Return GetAll(Nothing, Nothing, idConvention)
 

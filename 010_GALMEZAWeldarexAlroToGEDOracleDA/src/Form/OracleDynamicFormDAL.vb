@@ -206,7 +206,7 @@ Public Class OracleDynamicFormDAL
     ''' Throws RecordInexistantException when no row matches. loadAllInfos also loads the form's
     ''' controls.
     ''' </summary>
-    Public Function [Get](ByVal id As Long, ByVal loadAllInfos As Boolean) As DynamicForm
+    Public Function [Get](ByVal id As Long, ByVal loadAllInfos As Boolean) As DynamicForm Implements IBaseDal(Of DynamicForm).Get
         Dim objForm As New DynamicForm
 
         ' Same columns and joins as SQL_SELECT, filtered on one id. Because of the inner joins, a
@@ -277,7 +277,7 @@ Public Class OracleDynamicFormDAL
         Return objForm
 
     End Function
-    Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, ByVal loadAllInfos As Boolean, ByVal idConvention As Long) As SortableBindingList(Of DynamicForm)
+    Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, ByVal loadAllInfos As Boolean, ByVal idConvention As Long) As SortableBindingList(Of DynamicForm) Implements IBaseDal(Of DynamicForm).GetAll
 
         Dim objColl As New SortableBindingList(Of DynamicForm)
         Dim objReader As OracleDataReader = Nothing

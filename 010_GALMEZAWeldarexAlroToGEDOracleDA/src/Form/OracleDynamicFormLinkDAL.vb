@@ -173,7 +173,7 @@ Namespace Form
         ''' matching OBJET row are dropped by the inner join. No match gives an empty list, not an
         ''' exception.
         ''' </summary>
-        Public Function GetAll(typeSearch As String, textSearch As String, loadAllInfos As Boolean, idConvention As Long) As SortableBindingList(Of DynamicFormLink)
+        Public Function GetAll(typeSearch As String, textSearch As String, loadAllInfos As Boolean, idConvention As Long) As SortableBindingList(Of DynamicFormLink) Implements IBaseDal(Of DynamicFormLink).GetAll
             Dim objCollection As New SortableBindingList(Of DynamicFormLink)
             Const sql As String = "SELECT CSP_DYNAMICFORMLINK.OBJECTID, CSP_DYNAMICFORMLINK.OBJECTID_TEMPLATE, CSP_DYNAMICFORMLINK.HTML, CSP_DYNAMICFORMLINK.TITLEITEM, CSP_DYNAMICFORMLINK.VALUEFIELDS, CSP_DYNAMICFORMLINK.GENERATERESOLUTION, CSP_DYNAMICFORMLINK.RESOFOLDERIDGD, CSP_DYNAMICFORMLINK.TITLEITEM_2, CSP_DYNAMICFORMLINK.HASPROPOSEDBY, CSP_DYNAMICFORMLINK.HASSUPPORTEDBY, CSP_DYNAMICFORMLINK.INCLUDEDETAILFORMINDIARY, CSP_DYNAMICFORMLINK.CODECLASSIDCSP, CSP_DYNAMICFORMLINK.TITRERTF, CSP_DYNAMICFORMLINK.TITRERTF2 " &
                                    "FROM CSP_DYNAMICFORMLINK INNER JOIN OBJET ON CSP_DYNAMICFORMLINK.OBJECTID = OBJET.ID " &

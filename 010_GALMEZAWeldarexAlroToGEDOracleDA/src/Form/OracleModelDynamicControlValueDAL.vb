@@ -51,7 +51,7 @@ Namespace Form
             Session = objSession
         End Sub
 
-        Public Function Delete(ByVal id As Long) As Boolean
+        Public Function Delete(ByVal id As Long) As Boolean Implements IBaseDal(Of ModelDynamicControlValue).Delete
 
         End Function
 

@@ -308,7 +308,7 @@ Public Class OracleModelTemplateDAL
     ''' An empty list adds no type filter. A null list fails in the loop and comes out as a
     ''' DALException.
     ''' </summary>
-    Public Function GetAllByTypeTemplate(ByVal listTypeTemplate As List(Of Commun.Enums.TemplateTypeEnum), idConvention As Long) As Commun.SortableBindingList(Of ModelTemplate)
+    Public Function GetAllByTypeTemplate(ByVal listTypeTemplate As List(Of Commun.Enums.TemplateTypeEnum), idConvention As Long) As Commun.SortableBindingList(Of ModelTemplate) Implements IModelTemplateDAL.GetAllByTypeTemplate
 
         Dim oModels As New Commun.SortableBindingList(Of ModelTemplate)
         Dim oReader As Global.Oracle.DataAccess.Client.OracleDataReader = Nothing
@@ -379,7 +379,7 @@ Public Class OracleModelTemplateDAL
     ''' Counts rows in CSP_MODEL_TEMPLATE alone, without the OBJET join. It can therefore return
     ''' True for an id that Get rejects as nonexistent.
     ''' </summary>
-    Public Function ModelExists(ByVal id As Long) As Boolean
+    Public Function ModelExists(ByVal id As Long) As Boolean Implements IModelTemplateDAL.ModelExists
         Dim returnValue As Boolean
         Dim cmd As Global.Oracle.DataAccess.Client.OracleCommand = Nothing
 

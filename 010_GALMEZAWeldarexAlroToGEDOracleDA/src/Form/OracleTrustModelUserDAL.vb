@@ -53,7 +53,7 @@ Namespace Form
         ''' Removes every user of the model, and commits by itself only when the session had no
         ''' transaction.
         ''' </summary>
-        Public Function DeleteAll(ByVal idModel As Long) As Boolean
+        Public Function DeleteAll(ByVal idModel As Long) As Boolean Implements ITrustModelUserDAL.DeleteAll
 
             Dim commitTransaction As Boolean
             Dim objCmd As OracleCommand = Nothing
