@@ -729,7 +729,7 @@ Public Class OracleDossierDAL
             If Not .IsDBNull(.GetOrdinal("anneefinanciere")) Then newDossier.AnneeFinanciere = BaseDAL.EncodeString(.GetString(.GetOrdinal("anneefinanciere")))
             ' The stored decimal is cast straight to DossierVirtuelTypes, so it must be one of
             ' that enumeration's values.
-            If Not .IsDBNull(.GetOrdinal("typedossier")) Then newDossier.TypeDossier = CType(.GetDecimal(.GetOrdinal("typedossier")), DossierVirtuelTypes.DossierVirtuelTypes)
+            If Not .IsDBNull(.GetOrdinal("typedossier")) Then newDossier.TypeDossier = CType(.GetDecimal(.GetOrdinal("typedossier")), DossierVirtuelTypes.bl)
             If Not .IsDBNull(.GetOrdinal("iddossier")) Then newDossier.IdDossier = BaseDAL.EncodeString(.GetString(.GetOrdinal("iddossier")))
             If Not .IsDBNull(.GetOrdinal("iddrive")) Then newDossier.IdDrive = BaseDAL.EncodeString(.GetString(.GetOrdinal("iddrive")))
             If Not .IsDBNull(.GetOrdinal("isdriveitem")) Then newDossier.IsDriveItem = OracleCommon.SetBooleanFromChar(BaseDAL.EncodeString(.GetString(.GetOrdinal("isdriveitem"))))
@@ -754,7 +754,7 @@ Public Class OracleDossierDAL
             If Not .IsDBNull(.GetOrdinal("datefermeture")) Then newDossier.Datefermeture = .GetDateTime(.GetOrdinal("datefermeture"))
             If Not .IsDBNull(.GetOrdinal("anneefinanciere")) Then newDossier.AnneeFinanciere = BaseDAL.EncodeString(.GetString(.GetOrdinal("anneefinanciere")))
             If Not .IsDBNull(.GetOrdinal("typedossier")) Then
-                newDossier.TypeDossier = CType(.GetDecimal(.GetOrdinal("typedossier")), DossierVirtuelTypes.DossierVirtuelTypes)
+                newDossier.TypeDossier = CType(.GetDecimal(.GetOrdinal("typedossier")), DossierVirtuelTypes.bl)
                 ' A folder whose TypeDossier is PROJET also gets its object Type set to
                 ' Projet. The base reader does not do this.
                 If newDossier.TypeDossier = DossierVirtuelTypes.DossierVirtuelTypes.PROJET Then

@@ -56,7 +56,7 @@ Public Class OracleLocalisationEtendueDAL : Inherits BaseDAL : Implements ILocal
     ''' <param name="objet">localisationetendue</param>
     ''' <remarks></remarks>
     Public Sub CreerLocalisationEtendue(ByVal objet As LocalisationEtendue) Implements ILocalisationEtendueDAL.CreerLocalisationEtendue
-        Dim command As IDbCommand = Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "CreerLocalisationEtendue")
+        Dim command As IDbCommand = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "CreerLocalisationEtendue")
         Session.BindToTransaction(command)
         command.CommandText = insertClause
 
@@ -126,7 +126,7 @@ Public Class OracleLocalisationEtendueDAL : Inherits BaseDAL : Implements ILocal
         parameter.Direction = ParameterDirection.Output
         command.Parameters.Add(parameter)
 
-        Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "CreerLocalisationEtendue ")
+        MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "CreerLocalisationEtendue ")
         ' The output value is converted through its text form before being parsed into the
         ' Long key.
         objet.IdLocalisationEtendue = Long.Parse(parameter.Value.ToString())
@@ -139,7 +139,7 @@ Public Class OracleLocalisationEtendueDAL : Inherits BaseDAL : Implements ILocal
     ''' <param name="objet">localisationetendue</param>
     ''' <remarks></remarks>
     Public Sub MettreAJourLocalisationEtendue(ByVal objet As LocalisationEtendue) Implements ILocalisationEtendueDAL.MettreAJourLocalisationEtendue
-        Dim command As IDbCommand = Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "MettreAJourLocalisation")
+        Dim command As IDbCommand = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "MettreAJourLocalisation")
         Session.BindToTransaction(command)
         command.CommandText = updateClause
 
@@ -192,7 +192,7 @@ Public Class OracleLocalisationEtendueDAL : Inherits BaseDAL : Implements ILocal
         param.ParameterName = "idlocalisationetendue"
         param.Value = objet.IdLocalisationEtendue
         command.Parameters.Add(param)
-        Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "MettreAJourLocalisatinEtendue")
+        MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "MettreAJourLocalisatinEtendue")
         If (Not command Is Nothing) Then command.Dispose()
     End Sub
 
@@ -203,7 +203,7 @@ Public Class OracleLocalisationEtendueDAL : Inherits BaseDAL : Implements ILocal
     ''' <returns>Liste des localisations étendues</returns>
     ''' <remarks></remarks>
     Public Function ObtenirListeLocalisationEtenduePar(ByVal idconvention As Long) As System.Collections.Generic.List(Of LocalisationEtendue) Implements ILocalisationEtendueDAL.ObtenirListeLocalisationEtenduePar
-        Dim command As IDbCommand = Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "ObtenirListeLocalisationEtenduePar")
+        Dim command As IDbCommand = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "ObtenirListeLocalisationEtenduePar")
         Session.BindToTransaction(command)
         ' There is no ORDER BY, so the list comes back in whatever order Oracle returns.
         command.CommandText = selectClause & " WHERE L.IDCONVENTION = :idconvention "
@@ -221,14 +221,14 @@ Public Class OracleLocalisationEtendueDAL : Inherits BaseDAL : Implements ILocal
     ''' <param name="objet">localisationetendue</param>
     ''' <remarks></remarks>
     Public Sub SupprimerLocalisationEtendue(ByVal objet As LocalisationEtendue) Implements ILocalisationEtendueDAL.SupprimerLocalisationEtendue
-        Dim command As IDbCommand = Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "SupprimerLocalisationEtendue")
+        Dim command As IDbCommand = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "SupprimerLocalisationEtendue")
         Session.BindToTransaction(command)
         command.CommandText = deleteClause
         Dim param As IDataParameter = command.CreateParameter()
         param.ParameterName = "idlocalisationetendue"
         param.Value = objet.IdLocalisationEtendue
         command.Parameters.Add(param)
-        Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "SupprimerLocalisationEtendue")
+        MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "SupprimerLocalisationEtendue")
         If (Not command Is Nothing) Then command.Dispose()
     End Sub
 
@@ -240,7 +240,7 @@ Public Class OracleLocalisationEtendueDAL : Inherits BaseDAL : Implements ILocal
     ''' <returns>une objet de type Localissation etendue correspondant à ce identifiant</returns>
     ''' <remarks></remarks>
     Public Function ObtenirLocalisationEtendue(ByVal idLocal As Long) As LocalisationEtendue Implements ILocalisationEtendueDAL.ObtenirLocalisationEtendue
-        Dim command As IDbCommand = Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "ObtenirListeLocalisationEtenduePar")
+        Dim command As IDbCommand = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "ObtenirListeLocalisationEtenduePar")
         Session.BindToTransaction(command)
         command.CommandText = selectClause & " WHERE IDLOCALISATIONETENDUE = :idlocalisation "
         Dim param2 As IDataParameter = command.CreateParameter()
@@ -364,7 +364,7 @@ Public Class OracleLocalisationEtendueDAL : Inherits BaseDAL : Implements ILocal
         ' rows and one result.
         Dim requette As String = "SELECT DISTINCT L.IDLOCALISATIONETENDUE, L.IDCONVENTION, L.CODE, L.DESCRIPTION, (SELECT COUNT(*) FROM SYGID_CONTENANT C WHERE C.IDLOCALISATIONETENDUE = L.IDLOCALISATIONETENDUE) ETAT, L.IDDEPOT, L.CREELE, L.CREEPAR, L.MODIFIELE, L.MODIFIEPAR, L.TJRSDISPONIBLE, D.CODE FROM SYGID_LOCALISATIONETENDUE L LEFT OUTER JOIN SYGID_CONTENANT C ON L.IDLOCALISATIONETENDUE = C.IDLOCALISATIONETENDUE LEFT OUTER JOIN SYGID_DEPOT D ON L.IDDEPOT = D.IDDEPOT WHERE  (L.IDCONVENTION = :idconvention) AND (C.IDLOCALISATIONETENDUE IS NULL OR L.TJRSDISPONIBLE = '1') "
 
-        Dim command As IDbCommand = Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "ObtenirListeLocalisationEtenduePar")
+        Dim command As IDbCommand = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "ObtenirListeLocalisationEtenduePar")
         Session.BindToTransaction(command)
         command.CommandText = requette
         Dim param2 As IDataParameter = command.CreateParameter()
@@ -387,7 +387,7 @@ Public Class OracleLocalisationEtendueDAL : Inherits BaseDAL : Implements ILocal
         ' in placeholder order, idconvention then depot, because they bind by position.
         Dim requette As String = "SELECT DISTINCT L.IDLOCALISATIONETENDUE, L.IDCONVENTION, L.CODE, L.DESCRIPTION, (SELECT COUNT(*) FROM SYGID_CONTENANT C WHERE C.IDLOCALISATIONETENDUE = L.IDLOCALISATIONETENDUE) ETAT, L.IDDEPOT, L.CREELE, L.CREEPAR, L.MODIFIELE, L.MODIFIEPAR, L.TJRSDISPONIBLE, D.CODE FROM SYGID_LOCALISATIONETENDUE L LEFT OUTER JOIN SYGID_CONTENANT C ON L.IDLOCALISATIONETENDUE = C.IDLOCALISATIONETENDUE LEFT OUTER JOIN SYGID_DEPOT D ON L.IDDEPOT = D.IDDEPOT WHERE (L.IDCONVENTION = :idconvention) AND (C.IDLOCALISATIONETENDUE IS NULL OR L.TJRSDISPONIBLE = '1') AND  D.IDDEPOT = :depot"
 
-        Dim command As IDbCommand = Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "ObtenirListeLocalisationEtenduePar")
+        Dim command As IDbCommand = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "ObtenirListeLocalisationEtenduePar")
         Dim param2 As IDataParameter = command.CreateParameter()
         Dim param As IDataParameter = command.CreateParameter()
         command.CommandText = requette

@@ -53,7 +53,7 @@ Public Class OracleUniteAdministrativeDAL : Inherits BaseDAL : Implements IUnite
 #Region "Méthodes publiques"
 
     Public Sub CreerUniteAdmininistrative(ByVal unite As UniteAdministrative) Implements IUniteAdministrativeDAL.CreerUniteAdmininistrative
-        Dim command As IDbCommand = Handler(Function() Session.Connection.CreateCommand(), "CreerUniteAdmininistrative")
+        Dim command As IDbCommand = MyTableConfiguration.Handler(Function() Session.Connection.CreateCommand(), "CreerUniteAdmininistrative")
         Session.BindToTransaction(command)
 
         command.CommandText = sqlInsertion
@@ -167,7 +167,7 @@ Public Class OracleUniteAdministrativeDAL : Inherits BaseDAL : Implements IUnite
         param.Direction = ParameterDirection.Output
         command.Parameters.Add(param)
 
-        Handler(Function() command.ExecuteNonQuery(), "CreerUniteAdmininistrative")
+        MyTableConfiguration.Handler(Function() command.ExecuteNonQuery(), "CreerUniteAdmininistrative")
 
         'Recuperer la cle autoincrement
         unite.Id = Long.Parse(CType(param.Value, Object).ToString())
@@ -179,7 +179,7 @@ Public Class OracleUniteAdministrativeDAL : Inherits BaseDAL : Implements IUnite
     End Sub
 
     Public Sub MettreAJourUniteAdmininistrative(ByVal unite As UniteAdministrative) Implements IUniteAdministrativeDAL.MettreAJourUniteAdmininistrative
-        Dim command As IDbCommand = Handler(Function() Session.Connection.CreateCommand(), "MettreAJourUniteAdmininistrative")
+        Dim command As IDbCommand = MyTableConfiguration.Handler(Function() Session.Connection.CreateCommand(), "MettreAJourUniteAdmininistrative")
         Session.BindToTransaction(command)
 
         Dim sqlQuery As String = "UPDATE SYGID_UniteAdministrative " & _
@@ -282,7 +282,7 @@ Public Class OracleUniteAdministrativeDAL : Inherits BaseDAL : Implements IUnite
         dtlParameter.Value = unite.Id
         command.Parameters.Add(dtlParameter)
 
-        Handler(Function() command.ExecuteNonQuery(), "MettreAJourUniteAdmininistrative")
+        MyTableConfiguration.Handler(Function() command.ExecuteNonQuery(), "MettreAJourUniteAdmininistrative")
         If command IsNot Nothing Then
             command.Dispose()
         End If
@@ -314,7 +314,7 @@ Public Class OracleUniteAdministrativeDAL : Inherits BaseDAL : Implements IUnite
 
         Catch exception As Exception
             m_logger.[Error]("Erreur à l'exécution de la fonction 'GetListe'", exception)
-            Throw GetDALException("GetListe", exception)
+            Throw MyTableConfiguration.GetDALException("GetListe", exception)
         Finally
             If dataReader IsNot Nothing AndAlso Not dataReader.IsClosed Then
                 dataReader.Close()
@@ -372,7 +372,7 @@ Public Class OracleUniteAdministrativeDAL : Inherits BaseDAL : Implements IUnite
             End If
         Catch exception As Exception
             m_logger.[Error]("Erreur à l'exécution de la fonction 'ObtenirUniteAdministrative'", exception)
-            Throw GetDALException("ObternirUniteAdministrative", exception)
+            Throw MyTableConfiguration.GetDALException("ObternirUniteAdministrative", exception)
         Finally
             If dataReader IsNot Nothing AndAlso Not dataReader.IsClosed Then
                 dataReader.Close()
@@ -392,7 +392,7 @@ Public Class OracleUniteAdministrativeDAL : Inherits BaseDAL : Implements IUnite
     ''' Deletes by Id only; the other fields of the unit are not used.
     ''' </summary>
     Public Sub SupprimerUniteAdmininistrative(ByVal unite As UniteAdministrative) Implements IUniteAdministrativeDAL.SupprimerUniteAdmininistrative
-        Dim command As IDbCommand = Handler(Function() Session.Connection.CreateCommand(), "SupprimerUniteAdmininistrative")
+        Dim command As IDbCommand = MyTableConfiguration.Handler(Function() Session.Connection.CreateCommand(), "SupprimerUniteAdmininistrative")
         Session.BindToTransaction(command)
 
         command.CommandText = sqlDelete
@@ -403,7 +403,7 @@ Public Class OracleUniteAdministrativeDAL : Inherits BaseDAL : Implements IUnite
         dtlParameter.Value = unite.Id
         command.Parameters.Add(dtlParameter)
 
-        Handler(Function() command.ExecuteNonQuery(), "SupprimerUniteAdmininistrative")
+        MyTableConfiguration.Handler(Function() command.ExecuteNonQuery(), "SupprimerUniteAdmininistrative")
 
         If command IsNot Nothing Then
             command.Dispose()
@@ -763,7 +763,7 @@ Public Class OracleUniteAdministrativeDAL : Inherits BaseDAL : Implements IUnite
 
         Catch ex As Exception
             m_logger.[Error]("Erreur à l'exécution de la fonction 'GetunitAdminByCode'", ex)
-            Throw GetDALException("GetUnitAdminByCode", ex)
+            Throw MyTableConfiguration.GetDALException("GetUnitAdminByCode", ex)
         Finally
             If reader IsNot Nothing AndAlso Not reader.IsClosed Then
                 reader.Close()
@@ -800,7 +800,7 @@ Public Class OracleUniteAdministrativeDAL : Inherits BaseDAL : Implements IUnite
             End If
         Catch ex As Exception
             m_logger.[Error]("Erreur à l'exécution de la fonction 'IsUnitAdmCodeExist'", ex)
-            Throw GetDALException("IsUnitAdmCodeExist", ex)
+            Throw MyTableConfiguration.GetDALException("IsUnitAdmCodeExist", ex)
         Finally
             If Not command Is Nothing Then command.Dispose()
         End Try
@@ -847,7 +847,7 @@ Public Class OracleUniteAdministrativeDAL : Inherits BaseDAL : Implements IUnite
             End While
         Catch ex As Exception
             m_logger.[Error]("Erreur à l'exécution de la fonction 'GetUnitAdmCodesList'", ex)
-            Throw GetDALException("GetUnitAdmCodesList", ex)
+            Throw MyTableConfiguration.GetDALException("GetUnitAdmCodesList", ex)
         Finally
             If Not reader Is Nothing AndAlso Not reader.IsClosed Then
                 reader.Close()
@@ -883,7 +883,7 @@ Public Class OracleUniteAdministrativeDAL : Inherits BaseDAL : Implements IUnite
             End While
         Catch ex As Exception
             m_logger.[Error]("Erreur à l'exécution de la fonction 'GetListeIDUsingUnitAdm'", ex)
-            Throw GetDALException("GetListeIDUsingUnitAdm", ex)
+            Throw MyTableConfiguration.GetDALException("GetListeIDUsingUnitAdm", ex)
         Finally
             If Not reader Is Nothing AndAlso Not reader.IsClosed Then
                 reader.Close()

@@ -329,7 +329,7 @@ Namespace Council
                         OracleCommon.AddParamToCommand(oracleCmd, "Modifiele", OracleDbType.Date, .ModifieLe)
                         OracleCommon.AddParamToCommand(oracleCmd, "ModifiePar", OracleDbType.NVarchar2, .ModifiePar)
 
-                        OracleCommon.AddParamToCommand(oraCmd:=oracleCmd, pParamName:="COUNCILITEMID", pDbType:=OracleDbType.Int64, value:=.CouncilSession_Item.Id)
+                        OracleCommon.AddParamToCommand(objCommand:=oracleCmd, name:="COUNCILITEMID", Type:=OracleDbType.Int64, value:=.CouncilSession_Item.Id)
                         ' A null or empty note is stored as a single space, and the note object
                         ' itself is changed. On load the reader trims it back, so "" becomes " "
                         ' and then "" again.
@@ -348,9 +348,9 @@ Namespace Council
                         ' An empty Note2 is written as NULL, so empty and missing are stored the
                         ' same way.
                         If String.IsNullOrEmpty(.Note2) Then
-                            OracleCommon.AddParamToCommand(oraCmd:=oracleCmd, pParamName:="notes_2", pDbType:=OracleDbType.NVarchar2, value:=DBNull.Value)
+                            OracleCommon.AddParamToCommand(objCommand:=oracleCmd, name:="notes_2", Type:=OracleDbType.NVarchar2, value:=DBNull.Value)
                         Else
-                            OracleCommon.AddParamToCommand(oraCmd:=oracleCmd, pParamName:="notes_2", pDbType:=OracleDbType.NVarchar2, value:=.Note2)
+                            OracleCommon.AddParamToCommand(objCommand:=oracleCmd, name:="notes_2", Type:=OracleDbType.NVarchar2, value:=.Note2)
                         End If
 
                         ' This output parameter carries the Id from the RETURNING ... INTO :Id
@@ -365,7 +365,7 @@ Namespace Council
                     Else
                         oracleCmd = OracleCommon.CreateOracleTextCommand(SQL_UPDATE, DataSourceConnection)
                         MyBase.Session.BindToTransaction(oracleCmd)
-                        OracleCommon.AddParamToCommand(oraCmd:=oracleCmd, pParamName:="COUNCILITEMID", pDbType:=OracleDbType.Int64, value:=.CouncilSession_Item.Id)
+                        OracleCommon.AddParamToCommand(objCommand:=oracleCmd, name:="COUNCILITEMID", Type:=OracleDbType.Int64, value:=.CouncilSession_Item.Id)
                         If (String.IsNullOrEmpty(.Note)) Then
                             .Note = " "
                         End If
@@ -385,9 +385,9 @@ Namespace Council
                         End If
 
                         If String.IsNullOrEmpty(.Note2) Then
-                            OracleCommon.AddParamToCommand(oraCmd:=oracleCmd, pParamName:="notes_2", pDbType:=OracleDbType.NVarchar2, value:=DBNull.Value)
+                            OracleCommon.AddParamToCommand(objCommand:=oracleCmd, name:="notes_2", Type:=OracleDbType.NVarchar2, value:=DBNull.Value)
                         Else
-                            OracleCommon.AddParamToCommand(oraCmd:=oracleCmd, pParamName:="notes_2", pDbType:=OracleDbType.NVarchar2, value:=.Note2)
+                            OracleCommon.AddParamToCommand(objCommand:=oracleCmd, name:="notes_2", Type:=OracleDbType.NVarchar2, value:=.Note2)
                         End If
 
                         oracleCmd.ExecuteNonQuery()
