@@ -36,6 +36,8 @@ Public Class Contenant
         EN_ENTREPOT = 0
         EN_ENTREPOT_EXTERN = 1
         EN_TRANSIT = 2
+        ''' <summary>Containers holding physical records (the Oracle DAL's down-grading search filters on it).</summary>
+        AVecPhysique = 3
     End Enum
 
     Public Enum TYPECONTENU

@@ -12,4 +12,8 @@ Public Enum DelaisType
   DESTRUCTION = 8
   TRI = 9
   ECHANTILLONNAGE = 10
+  ''' <summary>Kinds of retention delay whose empty code the physical-file report shows as 777, 999 and 888.</summary>
+  definitif = 11
+  local = 12
+  reglementaire = 13
 End Enum

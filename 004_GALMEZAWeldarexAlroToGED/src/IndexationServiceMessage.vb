@@ -17,6 +17,9 @@ Public Class IndexationServiceMessage
         BuildIndexWithCriteria
         OCRDataSourceDocuments
         OCRDataSourceDocumentsWithImages
+        ''' <summary>Markers of the indexing service's start and end in the queue (the DAL keeps only the latest).</summary>
+        ServiceStart
+        ServiceEnd
     End Enum
 
     Private mID As Long

@@ -555,11 +555,11 @@ Public MustInherit Class OracleCirculationDAL
     Private Function convertEtatReservationTo(etat As Circulation.ETATRESERVATION) As Char
         Dim valeurDefaut As Char = "L"
         Select Case etat
-            Case Circulation.ETATRESERVATION.Emprunt
+            Case Circulation.ETATRESERVATION.EMPRUNTE
                 Return "E"
-            Case Circulation.ETATRESERVATION.Reservation
+            Case Circulation.ETATRESERVATION.RESERVE
                 Return "R"
-            Case Circulation.ETATRESERVATION.Annulation
+            Case Circulation.ETATRESERVATION.ANNULE
                 Return "A"
             Case Else
                 Return valeurDefaut
@@ -571,13 +571,13 @@ Public MustInherit Class OracleCirculationDAL
     ''' </summary>
     Private Function convertCharToEtatReservation(value As Char) As Circulation.ETATRESERVATION
         If value = "E"c Then
-            Return Circulation.ETATRESERVATION.Emprunt
+            Return Circulation.ETATRESERVATION.EMPRUNTE
         ElseIf value = "R"c Then
-            Return Circulation.ETATRESERVATION.Reservation
+            Return Circulation.ETATRESERVATION.RESERVE
         ElseIf value = "A"c Then
-            Return Circulation.ETATRESERVATION.Annulation
+            Return Circulation.ETATRESERVATION.ANNULE
         End If
-        Return Circulation.ETATRESERVATION.Libre
+        Return Circulation.ETATRESERVATION.RETOUR
     End Function
 
     ''' <summary>

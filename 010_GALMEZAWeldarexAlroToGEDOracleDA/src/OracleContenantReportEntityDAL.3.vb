@@ -73,7 +73,7 @@ Partial Public Class OracleContenantReportEntityDAL
             "                   FROM	GED_INSTANCEMETADONNEE " &
             "               	WHERE	GED_INSTANCEMETADONNEE.IDOBJETPROPRIETAIRE = OBJET2.ID AND " &
             "   						GED_INSTANCEMETADONNEE.TITRE = 'T' AND GED_INSTANCEMETADONNEE.VALEURE = 'CON') "
-        cmd.AddParamToCommand("IdConvention", OracleDbType.Int64, idConvention)
+        AddParamToCommand(cmd, "IdConvention", OracleDbType.Int64, idConvention)
 
         ' If either bound is "TOUS", there is no range filter on this field. Both sides go
         ' through UPPER, so the range is case-insensitive, and ordering follows the database's
@@ -81,29 +81,29 @@ Partial Public Class OracleContenantReportEntityDAL
         If deNoContenant <> "TOUS" And aNoContenant <> "TOUS" Then
             cmd.CommandText &=
                 " and UPPER(SYGID_CONTENANT.NOCONTENANT) between UPPER(:deNoContenant) and UPPER(:aNoContenant) "
-            cmd.AddParamToCommand("deNoContenant", OracleDbType.Varchar2, deNoContenant)
-            cmd.AddParamToCommand("aNoContenant", OracleDbType.Varchar2, aNoContenant)
+            AddParamToCommand(cmd, "deNoContenant", OracleDbType.Varchar2, deNoContenant)
+            AddParamToCommand(cmd, "aNoContenant", OracleDbType.Varchar2, aNoContenant)
         End If
 
         If deDescription <> "TOUS" And aDescription <> "TOUS" Then
             cmd.CommandText &=
                 " and UPPER(OBJET.DESCRIPTION) between UPPER(:deDescription) and UPPER(:aDescription) "
-            cmd.AddParamToCommand("deDescription", OracleDbType.Varchar2, deDescription)
-            cmd.AddParamToCommand("aDescription", OracleDbType.Varchar2, aDescription)
+            AddParamToCommand(cmd, "deDescription", OracleDbType.Varchar2, deDescription)
+            AddParamToCommand(cmd, "aDescription", OracleDbType.Varchar2, aDescription)
         End If
 
         If deAdrConservation <> "TOUS" And aAdrConservation <> "TOUS" Then
             cmd.CommandText &=
                 " and UPPER(SYGID_LOCALISATIONETENDUE.CODE) between UPPER(:deAdrConservation) and UPPER(:aAdrConservation) "
-            cmd.AddParamToCommand("deAdrConservation", OracleDbType.Varchar2, deAdrConservation)
-            cmd.AddParamToCommand("aAdrConservation", OracleDbType.Varchar2, aAdrConservation)
+            AddParamToCommand(cmd, "deAdrConservation", OracleDbType.Varchar2, deAdrConservation)
+            AddParamToCommand(cmd, "aAdrConservation", OracleDbType.Varchar2, aAdrConservation)
         End If
 
         ' When AutreRegle is also set, the rule is not filtered here. Both rules are matched
         ' in memory after reading, so a row matching only the other rule is kept.
         If RegleConservation <> "TOUS" And AutreRegle = "TOUS" Then
             cmd.CommandText &= " and UPPER(REGLECONSERVATION.CODE) = UPPER(:RegleConservation) "
-            cmd.AddParamToCommand("RegleConservation", OracleDbType.Varchar2, RegleConservation)
+            AddParamToCommand(cmd, "RegleConservation", OracleDbType.Varchar2, RegleConservation)
         End If
 
         ' Comparing a Date with Nothing compares it with Date.MinValue. The filter is applied
@@ -111,18 +111,18 @@ Partial Public Class OracleContenantReportEntityDAL
         If deDateOuverture <> Nothing And aDateOuverture <> Nothing Then
             cmd.CommandText &=
                 " and SYGID_CONTENUSOMMAIRE.DATEOUVERTURE between :deDateOuverture and :aDateOuverture"
-            cmd.AddParamToCommand("deDateOuverture", OracleDbType.Date, deDateOuverture)
+            AddParamToCommand(cmd, "deDateOuverture", OracleDbType.Date, deDateOuverture)
             ' Between is inclusive, so moving the upper bound one day later lets rows timed
             ' during the last selected day match. For example, a row at 15:30 on that day
             ' passes. A row at exactly the following midnight also falls inside the range.
-            cmd.AddParamToCommand("aDateOuverture", OracleDbType.Date, aDateOuverture.AddDays(1))
+            AddParamToCommand(cmd, "aDateOuverture", OracleDbType.Date, aDateOuverture.AddDays(1))
         End If
 
         If deDateDisposition <> Nothing And aDateDisposition <> Nothing Then
             cmd.CommandText &=
                 " and SYGID_CONTENANT.DISPOSITIONPREVUE between :deDateDisposition and :aDateDisposition"
-            cmd.AddParamToCommand("deDateDisposition", OracleDbType.Date, deDateDisposition)
-            cmd.AddParamToCommand("aDateDisposition", OracleDbType.Date, aDateDisposition.AddDays(1))
+            AddParamToCommand(cmd, "deDateDisposition", OracleDbType.Date, deDateDisposition)
+            AddParamToCommand(cmd, "aDateDisposition", OracleDbType.Date, aDateDisposition.AddDays(1))
         End If
         sCritere = False
         sql = New StringBuilder
@@ -163,7 +163,7 @@ Partial Public Class OracleContenantReportEntityDAL
                 Else
                     cmd.CommandText &= " AND SYGID_CONTENANT.IDSERIEDECONTENANTS = :seriecontenant" & CStr(nombre)
                 End If
-                cmd.AddParamToCommand("seriecontenant" & CStr(nombre), OracleDbType.Varchar2, strSerieContenant)
+                AddParamToCommand(cmd, "seriecontenant" & CStr(nombre), OracleDbType.Varchar2, strSerieContenant)
             End If
         Next
         If nombre > 1 And UBound(serieContenant) > 0 Then
@@ -186,7 +186,7 @@ Partial Public Class OracleContenantReportEntityDAL
                     cmd.CommandText &=
                         " AND UPPER(DELAISCONSERVATION.DESCRIPTION) = UPPER(:disposition" & CStr(nombre) & ")"
                 End If
-                cmd.AddParamToCommand("disposition" & CStr(nombre), OracleDbType.Varchar2, delaisdispo)
+                AddParamToCommand(cmd, "disposition" & CStr(nombre), OracleDbType.Varchar2, delaisdispo)
             End If
         Next
         If nombre > 1 And UBound(disposition) > 0 Then
@@ -349,7 +349,7 @@ Partial Public Class OracleContenantReportEntityDAL
         ' The remaining rows are sorted ascending by AutreRegle in the list itself rather than
         ' in the query.
         If tri = 5 Then
-            objRes.SortList("AutreRegle", ListSortComparer.SortOrder.Ascending)
+            objRes.SortList("AutreRegle", System.ComponentModel.ListSortDirection.Ascending)
         End If
 
         Return objRes
@@ -370,8 +370,8 @@ Partial Public Class OracleContenantReportEntityDAL
         cmd.CommandTimeout = Parametres.CommandTimeOutSelect
         cmd.CommandText =
             "SELECT VALEURE FROM GED_INSTANCEMETADONNEE WHERE IDOBJETPROPRIETAIRE = :id AND UPPER(TRIM(TITRE)) = UPPER(:MetaTitre)"
-        cmd.AddParamToCommand("id", OracleDbType.Int64, id)
-        cmd.AddParamToCommand("MetaTitre", OracleDbType.Varchar2, MetaTitre)
+        AddParamToCommand(cmd, "id", OracleDbType.Int64, id)
+        AddParamToCommand(cmd, "MetaTitre", OracleDbType.Varchar2, MetaTitre)
 
         Try
             ' ExecuteScalar returns the first column of the first row. With no rows it gives
@@ -408,8 +408,8 @@ Partial Public Class OracleContenantReportEntityDAL
         cmd.CommandTimeout = Parametres.CommandTimeOutSelect
         cmd.CommandText =
             "SELECT VALEURE FROM GED_INSTANCEMETADONNEE WHERE IDOBJETPROPRIETAIRE = :id AND  UPPER(TRIM(TITRE)) = UPPER(:MetaTitre)"
-        cmd.AddParamToCommand("id", OracleDbType.Int64, id)
-        cmd.AddParamToCommand("MetaTitre", OracleDbType.Varchar2, MetaTitre)
+        AddParamToCommand(cmd, "id", OracleDbType.Int64, id)
+        AddParamToCommand(cmd, "MetaTitre", OracleDbType.Varchar2, MetaTitre)
 
         Try
             rd = cmd.ExecuteReader()

@@ -24,7 +24,7 @@ Partial Public Class OracleContenantReportEntityDAL
     Private Sub GetResponsable(ByVal id As Long, ByVal session As DALSession)
         If cntLstResponsable = 0 Then lstResponsable = lstVide
         Dim nomPrenom As String = String.Empty
-        Dim Evs As EvenementList = GEDObjet.GetListeEvenement(id, Integer.Parse(CStr(ObjectType.Chapitre)), -1)
+        Dim Evs As EvenementList = GEDObjet.GetListeEvenement(id, Integer.Parse(CStr(TypeEvenement.Ajouter)), -1)
         If Evs.Count > 1 Then
             Evs.SortList("SurvenuLe", 1)
         End If

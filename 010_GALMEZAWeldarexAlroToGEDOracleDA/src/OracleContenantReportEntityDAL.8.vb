@@ -220,7 +220,7 @@ Partial Public Class OracleContenantReportEntityDAL
                         Dim CodeClassSousSerie As Long
                         Dim CodeClassDossier As Long
 
-                        oContenant.TypeContainer = Contenant.TYPECONTENU.Longer
+                        oContenant.TypeContainer = Contenant.TYPECONTENU.DETAILLE
                         If Not .IsDBNull(11) Then oContenant.CodeClassification = BaseDAL.EncodeString(.GetString(11))
                         If Not .IsDBNull(12) Then oContenant.NumeroSequence = BaseDAL.EncodeString(.GetString(12))
                         If Not .IsDBNull(13) Then
@@ -232,7 +232,7 @@ Partial Public Class OracleContenantReportEntityDAL
                             ' The creation events are sorted newest first, so item 0 is the
                             ' most recent creation. The sort is skipped when there is at most
                             ' one event, since order cannot change.
-                            Dim historyList As EvenementList = GEDObjet.GetListeEvenement(oContenant.IdContenuSommaire, Integer.Parse(CStr(TypeEvenement.Creation)), -1L)
+                            Dim historyList As EvenementList = GEDObjet.GetListeEvenement(oContenant.IdContenuSommaire, Integer.Parse(CStr(TypeEvenement.Ajouter)), -1L)
                             If historyList.Count > 1 Then
                                 historyList.SortList("SurvenuLe", System.ComponentModel.ListSortDirection.Descending)
                             End If
@@ -327,7 +327,7 @@ Partial Public Class OracleContenantReportEntityDAL
                     ' CalCalDatPhySAI. Only without it does the range fall back to the opening
                     ' and closing dates.
                     Case "S"
-                        oContenant.TypeContainer = Contenant.TYPECONTENU.Small
+                        oContenant.TypeContainer = Contenant.TYPECONTENU.SOMMAIRE
                         If Not .IsDBNull(11) Then oContenant.NbrDocumentsPhysiques = Long.Parse(.GetDecimal(11).ToString)
                         If Not .IsDBNull(12) Then oContenant.DateOuverture = .GetDateTime(12)
                         If Not .IsDBNull(13) Then oContenant.DateFermeture = .GetDateTime(13)

@@ -69,7 +69,7 @@ Public Class OracleDeclassementContenantDAL
         ' before trimming.
         If lstDelaisInactif.Count > 0 Then
             For Each delais As DelaisConservation In lstDelaisInactif
-                If (delais.TypeDelais = DelaisType.Final_Destruction) Then
+                If (delais.TypeDelais = DelaisType.DESTRUCTION) Then
                     strInDispositionInactif = strInDispositionInactif & delais.Id.ToString & ","
                 End If
             Next
@@ -141,7 +141,7 @@ Public Class OracleDeclassementContenantDAL
         Dim strInDispositionInactif As String = ""
         If lstDelaisInactif.Count > 0 Then
             For Each delais As DelaisConservation In lstDelaisInactif
-                If (delais.TypeDelais = DelaisType.Final_Destruction) Then
+                If (delais.TypeDelais = DelaisType.DESTRUCTION) Then
                     strInDispositionInactif = strInDispositionInactif & delais.Id.ToString & ","
                 End If
             Next
@@ -195,7 +195,7 @@ Public Class OracleDeclassementContenantDAL
     ''' given, to every unit of the convention; a disposition filter is optional.
     ''' </summary>
     Public Function ObtenirContenantListselonRequete(ByVal mesValeurs As DeclassementContenantRecherche) As Commun.SortableBindingList(Of Contenant) Implements GED.DAL.IDeclassementContenantDAL.ObtenirContenantListselonRequete
-        Dim dao As Contenant.DAL = GALMEZA.Weldarex.AlroTo.Ged.Contenant.GetDAL(Commun.DAL.DALFactory.GetInstance().OpenSession())
+        Dim dao As GED.DAL.IContenantDAL = GALMEZA.Weldarex.AlroTo.Ged.Contenant.GetDAL(Commun.DAL.DALFactory.GetInstance().OpenSession())
         Dim sql As String = String.Empty
 
         Dim alContenant As New Commun.SortableBindingList(Of Contenant)

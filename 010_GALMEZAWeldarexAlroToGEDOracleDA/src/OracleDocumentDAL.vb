@@ -403,13 +403,13 @@ Public Class OracleDocumentDAL
             End If
 
             'PATCH D28.2.1
-            Dim councilSessionFacade As New CouncilSessionFacade
+            Dim councilSessionDAL As ICouncilSessionDAL = CType(Factory.GetDAL(Session, "CouncilSession"), ICouncilSessionDAL)
             ' Before the document is removed, any council session whose minutes point at it is
             ' reset to 0, so it no longer refers to the deleted object.
-            Dim council As CouncilSession = councilSessionFacade.GetCouncilByIdObjectMinutes(obj.ID, Session)
+            Dim council As CouncilSession = councilSessionDAL.GetCouncilByIdObjectMinutes(obj.ID)
             If council IsNot Nothing Then
                 council.IdObjectMinutes = 0
-                councilSessionFacade.Save(council, Session)
+                councilSessionDAL.Save(council)
             End If
 
             DeleteObjetPermanently(obj)

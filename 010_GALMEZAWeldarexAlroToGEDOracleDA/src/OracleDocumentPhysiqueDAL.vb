@@ -271,10 +271,10 @@ Public Class OracleDocumentPhysiqueDAL
             ' Circulations are handled through a session opened here, not through Me.Session.
             ' The Using block disposes that session before the reference and object deletes
             ' run.
-            documentPhysiqueCirculationSession = DALFactory.OpenSession
+            documentPhysiqueCirculationSession = GEDEntite.DALFactory.OpenSession
             Using documentPhysiqueCirculationSession
                 contexteCirculation.Init( _
-                    CType(DALFactory.GetDAL(documentPhysiqueCirculationSession, "DocumentPhysiqueCirculation"), ICirculationDAL))
+                    CType(GEDEntite.DALFactory.GetDAL(documentPhysiqueCirculationSession, "DocumentPhysiqueCirculation"), ICirculationDAL))
 
                 ' If there are no circulations the list is empty, the loop does nothing, and
                 ' the delete continues.

@@ -755,11 +755,6 @@ Public Class OracleDossierDAL
             If Not .IsDBNull(.GetOrdinal("anneefinanciere")) Then newDossier.AnneeFinanciere = BaseDAL.EncodeString(.GetString(.GetOrdinal("anneefinanciere")))
             If Not .IsDBNull(.GetOrdinal("typedossier")) Then
                 newDossier.TypeDossier = CType(.GetDecimal(.GetOrdinal("typedossier")), DossierVirtuelTypes.bl)
-                ' A folder whose TypeDossier is PROJET also gets its object Type set to
-                ' Projet. The base reader does not do this.
-                If newDossier.TypeDossier = DossierVirtuelTypes.DossierVirtuelTypes.PROJET Then
-                    newDossier.Type = GEDObjetTypes.Projet
-                End If
             End If
             If Not .IsDBNull(.GetOrdinal("iddossier")) Then newDossier.IdDossier = BaseDAL.EncodeString(.GetString(.GetOrdinal("iddossier")))
             If Not .IsDBNull(.GetOrdinal("iddrive")) Then newDossier.IdDrive = BaseDAL.EncodeString(.GetString(.GetOrdinal("iddrive")))

@@ -125,7 +125,7 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
 
         ' This array sets the order of the result: physical folders first, then files, then
         ' emails. Each block is sorted on its own, and the list as a whole is not.
-        Dim TypeObjet() As Integer = {Enums.TypeObjet.DossierPhysique, Enums.TypeObjet.Fichier, Enums.TypeObjet.Courriel}
+        Dim TypeObjet() As Integer = {GEDObjetTypes.DossierPhysique, GEDObjetTypes.Fichier, GEDObjetTypes.Email}
 
         Try
             For Each MyTypeObjet In TypeObjet
@@ -145,14 +145,14 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
                 m_logger.Debug("OracleDossierPhysiqueReportEntityDAL.vb : Function GetCorrespondances : CommandTimeout = " & Parametres.CommandTimeOutSelect.ToString)
 
                 Select Case MyTypeObjet
-                    Case Enums.TypeObjet.DossierPhysique
-                        m_logger.Debug("OracleDossierPhysiqueReportEntityDAL.vb : Function GetCorrespondances : MyTypeObjet = " & Enums.TypeObjet.DossierPhysique)
+                    Case GEDObjetTypes.DossierPhysique
+                        m_logger.Debug("OracleDossierPhysiqueReportEntityDAL.vb : Function GetCorrespondances : MyTypeObjet = " & GEDObjetTypes.DossierPhysique)
                         cmd.CommandText = SQLFETCHCORRESPONDANCES
-                    Case Enums.TypeObjet.Fichier
-                        m_logger.Debug("OracleDossierPhysiqueReportEntityDAL.vb : Function GetCorrespondances : MyTypeObjet = " & Enums.TypeObjet.Fichier)
+                    Case GEDObjetTypes.Fichier
+                        m_logger.Debug("OracleDossierPhysiqueReportEntityDAL.vb : Function GetCorrespondances : MyTypeObjet = " & GEDObjetTypes.Fichier)
                         cmd.CommandText = SQLFETCHCORRESPONDANCES_Fichier
-                    Case Enums.TypeObjet.Courriel
-                        m_logger.Debug("OracleDossierPhysiqueReportEntityDAL.vb : Function GetCorrespondances : MyTypeObjet = " & Enums.TypeObjet.Courriel)
+                    Case GEDObjetTypes.Email
+                        m_logger.Debug("OracleDossierPhysiqueReportEntityDAL.vb : Function GetCorrespondances : MyTypeObjet = " & GEDObjetTypes.Email)
                         cmd.CommandText = SQLFETCHCORRESPONDANCES_Courriel
                 End Select
 
@@ -160,7 +160,7 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
                 ' criteria are ignored.
                 If TraitementParGestionTaches = True Then
                     m_logger.Debug("OracleDossierPhysiqueReportEntityDAL.vb : Function GetCorrespondances avant GetIds")
-                    Dim str As String = GetIds(IdsTaches, Enums.TypeObjet.CourrierArrive)
+                    Dim str As String = GetIds(IdsTaches, GEDObjetTypes.Email)
                     m_logger.Debug("OracleDossierPhysiqueReportEntityDAL.vb : Function GetCorrespondances après GetIds")
                     ' With no ids, this type's query is skipped entirely rather than run
                     ' without an id filter.
@@ -183,11 +183,11 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
                     ' emails it is taken from OBJET1.
                     If deTitre <> "TOUS" And aTitre <> "TOUS" Then
                         Select Case MyTypeObjet
-                            Case Enums.TypeObjet.DossierPhysique
+                            Case GEDObjetTypes.DossierPhysique
                                 cmd.CommandText += " AND UPPER(OBJET2.TITRE) BETWEEN UPPER(:de) AND UPPER(:a) "
-                            Case Enums.TypeObjet.Fichier
+                            Case GEDObjetTypes.Fichier
                                 cmd.CommandText += " AND UPPER(OBJET1.TITRE) BETWEEN UPPER(:de) AND UPPER(:a) "
-                            Case Enums.TypeObjet.Courriel
+                            Case GEDObjetTypes.Email
                                 cmd.CommandText += " AND UPPER(OBJET1.TITRE) BETWEEN UPPER(:de) AND UPPER(:a) "
                         End Select
                         ' The names "de" and "a" are added again below for the class code
@@ -254,7 +254,7 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
                     ' against OBJET2's unit, and the other types against OBJET1's.
                     If UnitAdmList.Count > 0 Then
                         Dim AliasTable As String = "OBJET1.IDUNITEADMINISTRATIVE"
-                        If MyTypeObjet = Enums.TypeObjet.DossierPhysique Then
+                        If MyTypeObjet = GEDObjetTypes.DossierPhysique Then
                             AliasTable = "OBJET2.IDUNITEADMINISTRATIVE"
                         End If
                         cmd.CommandText += GetStringUnitAdmGrantRead(UnitAdmList, AliasTable)
@@ -265,11 +265,11 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
                 ' of ids.
                 If lbIdsFound = True Then
                     Select Case MyTypeObjet
-                        Case Enums.TypeObjet.DossierPhysique
+                        Case GEDObjetTypes.DossierPhysique
                             cmd.CommandText += " ORDER BY OBJET2.TITRE, OBJET1.TITRE, WOFL_TASK.IDTASK, WOFL_TASK.idtasktype, WOFL_TASK.rank, WOFL_TASKASSIGNEDTO.CC, WOFL_TASKASSIGNEDTO.IDTASKASSIGNEDTO "
-                        Case Enums.TypeObjet.Fichier
+                        Case GEDObjetTypes.Fichier
                             cmd.CommandText += " ORDER BY OBJET1.TITRE, WOFL_TASK.IDTASK, WOFL_TASK.idtasktype, WOFL_TASK.rank, WOFL_TASKASSIGNEDTO.CC, WOFL_TASKASSIGNEDTO.IDTASKASSIGNEDTO "
-                        Case Enums.TypeObjet.Courriel
+                        Case GEDObjetTypes.Email
                             cmd.CommandText += " ORDER BY OBJET1.TITRE, WOFL_TASK.IDTASK, WOFL_TASK.idtasktype, WOFL_TASK.rank, WOFL_TASKASSIGNEDTO.CC, WOFL_TASKASSIGNEDTO.IDTASKASSIGNEDTO "
                     End Select
 
@@ -338,7 +338,7 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
         Dim MyTypeObjet As Integer
         ' These types differ from GetCorrespondances: physical documents replace physical
         ' folders.
-        Dim TypeObjet() As Integer = {Enums.TypeObjet.Fichier, Enums.TypeObjet.DocumentPhysique, Enums.TypeObjet.Courriel}
+        Dim TypeObjet() As Integer = {GEDObjetTypes.Fichier, GEDObjetTypes.DocumentPhysique, GEDObjetTypes.Email}
 
         ' In criteria mode the IdsTaches argument is replaced by the looked-up ids.
         If Not TraitementParGestionTaches Then
@@ -348,7 +348,7 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
         If IdsTaches.Count > 0 Then
             ' GetIds is called once, with files and incoming mail passed together as one
             ' comma-separated type list. The same id string then filters all three queries.
-            str = GetIds(IdsTaches, Enums.TypeObjet.Fichier & "," & Enums.TypeObjet.CourrierArrive)
+            str = GetIds(IdsTaches, GEDObjetTypes.Fichier & "," & GEDObjetTypes.Email)
 
             If Not String.IsNullOrEmpty(str) Then
                 lbIdsFound = True
@@ -367,11 +367,11 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
                     cmd.CommandTimeout = Parametres.CommandTimeOutSelect
 
                     Select Case MyTypeObjet
-                        Case Enums.TypeObjet.Fichier
+                        Case GEDObjetTypes.Fichier
                             cmd.CommandText = SQLFETCHAVIS_Fichier
-                        Case Enums.TypeObjet.DocumentPhysique
+                        Case GEDObjetTypes.DocumentPhysique
                             cmd.CommandText = SQLFETCHAVIS_DocumentPhysique
-                        Case Enums.TypeObjet.Courriel
+                        Case GEDObjetTypes.Email
                             cmd.CommandText = SQLFETCHAVIS_Courriel
                     End Select
 
@@ -395,11 +395,11 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
                     ' Rows are grouped by object and then by task, so notices for the same
                     ' item stay together within each type's block.
                     Select Case MyTypeObjet
-                        Case Enums.TypeObjet.Fichier
+                        Case GEDObjetTypes.Fichier
                             cmd.CommandText += " ORDER BY OBJET1.ID, WOFL_TASK.IDTASK, WOFL_TASK.IDTASKTYPE, WOFL_TASK.RANK "
-                        Case Enums.TypeObjet.DocumentPhysique
+                        Case GEDObjetTypes.DocumentPhysique
                             cmd.CommandText += " ORDER BY SYGID_DOCUMENTPHYSIQUE.IDDOCUMENTPHYSIQUE, WOFL_TASK.IDTASK, WOFL_TASK.IDTASKTYPE, WOFL_TASK.RANK "
-                        Case Enums.TypeObjet.Courriel
+                        Case GEDObjetTypes.Email
                             cmd.CommandText += " ORDER BY OBJET1.ID, WOFL_TASK.IDTASK, WOFL_TASK.IDTASKTYPE, WOFL_TASK.RANK "
                     End Select
 

@@ -429,11 +429,6 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
 
         ' Fields these reports do not use are set to String.Empty rather than left unset, so
         ' every record carries empty text in them.
-        entity.IndexSpecialiseMEQ = String.Empty
-        entity.DestinataireMEQ = String.Empty
-        entity.RepondantMEQ = String.Empty
-        entity.SignataireMEQ = String.Empty
-        entity.CodeSuiviMEQ = String.Empty
         entity.Organisme = String.Empty
         entity.NomAuteur = String.Empty
 
@@ -444,7 +439,6 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
         entity.TransmisA = String.Empty
         entity.Remarque = String.Empty
         entity.MemoDocument = String.Empty
-        entity.ModeReceptionMEQ = String.Empty
         entity.Appelation = String.Empty
         entity.DossierBSM = String.Empty
         entity.SyGID_SC = String.Empty
@@ -458,7 +452,6 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
         entity.Courriel = String.Empty
         entity.Langue = String.Empty
         entity.LangueCorr = String.Empty
-        entity.EvenementMEQ = String.Empty
         entity.CodeGeographique = String.Empty
 
         ' The cancel flag is checked only after every column is read. A cancelled row gives

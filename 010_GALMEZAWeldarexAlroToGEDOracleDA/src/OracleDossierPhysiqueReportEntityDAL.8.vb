@@ -149,14 +149,14 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
             oDossierPhysiqueReportEntity.params = params
             ' In both last-date modes the range runs from opening to closing. When there is no
             ' usable closing date (Nothing or Date.MinValue), both ends are the opening date.
-            If oDossierPhysiqueReportEntity.params.CalCalDatPhySAI = parametresdateValidationDossierPhysique.derniereDate Or oDossierPhysiqueReportEntity.params.CalCalDatPhySAI = parametresdateValidationDossierPhysique.premiereDateDernièreDate Then
+            If oDossierPhysiqueReportEntity.params.CalCalDatPhySAI = parametresdateValidationDossierPhysique.DateFermeture Or oDossierPhysiqueReportEntity.params.CalCalDatPhySAI = parametresdateValidationDossierPhysique.DateOuverture Then
                 oDossierPhysiqueReportEntity.DateDe = oDossierPhysiqueReportEntity.DateOuverture
                 If oDossierPhysiqueReportEntity.DateFermeture IsNot Nothing AndAlso oDossierPhysiqueReportEntity.DateFermeture > Date.MinValue Then
                     oDossierPhysiqueReportEntity.DateA = oDossierPhysiqueReportEntity.DateFermeture
                 Else
                     oDossierPhysiqueReportEntity.DateA = oDossierPhysiqueReportEntity.DateOuverture
                 End If
-            ElseIf oDossierPhysiqueReportEntity.params.CalCalDatPhySAI = parametresdateValidationDossierPhysique.anneeFinanciere Then
+            ElseIf oDossierPhysiqueReportEntity.params.CalCalDatPhySAI = parametresdateValidationDossierPhysique.AnneFinanciere Then
                 If oDossierPhysiqueReportEntity.AnneeFinanciere <> "" Then
 
                     ' Example: "2019-2020" (9 characters) gives DateDe 2019-01-01 and DateA
@@ -301,7 +301,7 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
         Dim oCalendrier As Calendrier = Calendrier.GetCalendrier(id, OSession)
 
         If oCalendrier IsNot Nothing Then
-            If oCalendrier.TypeExemplaire = ExemplaireTypes.exemplairePrimaire Then
+            If oCalendrier.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
 
                 If oCalendrier.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisActif <> 0 Then
                     dv = DelaisConservation.GetDelaisConservation(OSession, oCalendrier.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisActif)
@@ -382,7 +382,7 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
         Dim oCalendrier As Calendrier = Calendrier.GetCalendrier(id, OSession)
 
         If oCalendrier IsNot Nothing Then
-            If oCalendrier.TypeExemplaire = ExemplaireTypes.exemplairePrimaire Then
+            If oCalendrier.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
 
                 If oCalendrier.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisInactif <> 0 Then
                     dv = DelaisConservation.GetDelaisConservation(OSession, oCalendrier.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisInactif)

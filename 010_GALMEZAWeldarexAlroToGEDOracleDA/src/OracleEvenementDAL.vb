@@ -634,21 +634,21 @@ Public Class OracleEvenementDAL
 
             'Selon le type d'objet on vas chercher la date
             Select Case oEvenement.TypeObjet
-                Case ObjectTypes.Fichier
+                Case GEDObjetTypes.Fichier
                     oEvenement.DateAff = oEvenement.DateDocumentFichier
-                Case ObjectTypes.Dossier, ObjectTypes.VRAC
+                Case GEDObjetTypes.Dossier
                     oEvenement.DateAff = oEvenement.dateOuvertureDossier
-                Case ObjectTypes.DocPhysique
+                Case GEDObjetTypes.DocumentPhysique
                     oEvenement.DateAff = oEvenement.dateDocumentDocPhysique
-                Case ObjectTypes.DossPhysique
+                Case GEDObjetTypes.DossierPhysique
                     oEvenement.DateAff = oEvenement.dateOuvertureDossPhysique
-                Case ObjectTypes.Email
+                Case GEDObjetTypes.Email
                     oEvenement.DateAff = oEvenement.DateEmail
-                Case ObjectTypes.Task
+                Case GEDObjetTypes.Task
                     oEvenement.DateAff = oEvenement.DateTransmissionTache
             End Select
 
-            If oEvenement.TypeObjet = ObjectTypes.Convention Then
+            If oEvenement.TypeObjet = GEDObjetTypes.Convention Then
                 ' Column 22 is SYGID_CONTENANT.NOCONTENANT. It is read only for convention
                 ' objects, where it replaces the code from column 4.
                 If Not .IsDBNull(22) Then

@@ -116,7 +116,7 @@ Public Class OracleExternalUserIDDAL
 				AddParamToCommand(objAddCommand, "username", OracleDbType.Varchar2, .UserName)
 				' Parameters are added in the same order as the placeholders appear in the
 				' SQL, so binding matches whether it is done by name or by position.
-				AddParamToCommand(objAddCommand, "externaluserid", OracleDbType.Varchar2, .ExternalUserID)
+				AddParamToCommand(objAddCommand, "externaluserid", OracleDbType.Varchar2, .vl)
 
 				'-- Add output parameter (for returning new ID value)
 				Dim objIDOutputParam As New OracleParameter("IDRETURN", OracleDbType.Int64)
@@ -188,7 +188,7 @@ Public Class OracleExternalUserIDDAL
 				'-- Set parameters
 
 				AddParamToCommand(objAddCommand, "username", OracleDbType.Varchar2, .UserName)
-				AddParamToCommand(objAddCommand, "externaluserid", OracleDbType.Varchar2, .ExternalUserID)
+				AddParamToCommand(objAddCommand, "externaluserid", OracleDbType.Varchar2, .vl)
 				' The id parameter comes last, matching the position of :id after the SET list
 				' in the UPDATE.
 				AddParamToCommand(objAddCommand, "id", OracleDbType.Int64, .Id)
@@ -270,7 +270,7 @@ Public Class OracleExternalUserIDDAL
 			' throws if the column holds a database null.
 			ExternalUserID.Id = objReader.GetInt64(0)
 			ExternalUserID.UserName = BaseDAL.EncodeString(objReader.GetString(1))
-			ExternalUserID.ExternalUserID = BaseDAL.EncodeString(objReader.GetString(2))
+			ExternalUserID.vl = BaseDAL.EncodeString(objReader.GetString(2))
 		End With
 		Return ExternalUserID
 	End Function

@@ -293,7 +293,7 @@ Public Class OracleFicheDescriptiveDAL
 
                     ' TypeEmail is stored only for Email records. For any other type the
                     ' column is written as NULL, whatever value the entity holds.
-                    If entity.FicheDescriptiveType <> FicheDescriptive.FicheDescriptiveTypes.Email Then
+                    If entity.FicheDescriptiveType <> FicheDescriptive.FicheDescriptiveTypes.Courriel Then
                         OracleCommon.AddParamToCommand(command, "TypeEmail", OracleDbType.Int16, DBNull.Value)
                     Else
                         OracleCommon.AddParamToCommand(command, "TypeEmail", OracleDbType.Int16, entity.TypeEmail)
@@ -390,7 +390,7 @@ Public Class OracleFicheDescriptiveDAL
                         OracleCommon.AddParamToCommand(command, "DeliveredDate", OracleDbType.Date, entity.DeliveredDate)
                     End If
 
-                    If entity.FicheDescriptiveType <> FicheDescriptive.FicheDescriptiveTypes.Email Then
+                    If entity.FicheDescriptiveType <> FicheDescriptive.FicheDescriptiveTypes.Courriel Then
                         OracleCommon.AddParamToCommand(command, "TypeEmail", OracleDbType.Int16, DBNull.Value)
                     Else
                         OracleCommon.AddParamToCommand(command, "TypeEmail", OracleDbType.Int16, entity.TypeEmail)

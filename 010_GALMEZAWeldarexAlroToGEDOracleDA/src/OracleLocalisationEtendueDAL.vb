@@ -288,9 +288,9 @@ Public Class OracleLocalisationEtendueDAL : Inherits BaseDAL : Implements ILocal
                     ' ETAT is a count of containers: above zero means Associee, zero means
                     ' NonAssociee.
                     If Long.Parse(dataReader.GetValue(4).ToString()) > 0 Then
-                        item.EtatCourant = LocalisationEtendue.ETAT.Associee
+                        item.EtatCourant = LocalisationEtendue.ETAT.OCCCUPE
                     Else
-                        item.EtatCourant = LocalisationEtendue.ETAT.NonAssociee
+                        item.EtatCourant = LocalisationEtendue.ETAT.LIBRE
                     End If
                 End If
                 If Not dataReader.IsDBNull(5) Then
@@ -413,9 +413,9 @@ Public Class OracleLocalisationEtendueDAL : Inherits BaseDAL : Implements ILocal
         If Not reader.IsDBNull(3) Then currentItem.Description = EncodeString(reader.GetString(3))
         If Not reader.IsDBNull(4) Then
             If Long.Parse(reader.GetValue(4).ToString()) > 0 Then
-                currentItem.EtatCourant = LocalisationEtendue.ETAT.Associee
+                currentItem.EtatCourant = LocalisationEtendue.ETAT.OCCCUPE
             Else
-                currentItem.EtatCourant = LocalisationEtendue.ETAT.NonAssociee
+                currentItem.EtatCourant = LocalisationEtendue.ETAT.LIBRE
             End If
         End If
         If Not reader.IsDBNull(5) Then currentItem.IdDepot = reader.GetInt64(5)

@@ -354,7 +354,7 @@ Public Class OracleMetadataInstanceDAL
 
                 'Validations avant insertion des métadonnées dans le dossier
                 'Si le type de la métadonnée est "Integer", on valide que la valeur de la métadonnée est un nombre entier
-                If .Type = MetadataTypes.Integer Then
+                If .Type = MetadataTypes.Entier Then
                     If Not String.IsNullOrEmpty(.Valeur) Then
                         Dim resultConvertTovalueInteger As Int64
                         ' TryParse accepts surrounding whitespace and a leading sign but no group
@@ -418,10 +418,10 @@ Public Class OracleMetadataInstanceDAL
                     ' objects, a mandatory instance with no value (Nothing or "") goes only to
                     ' folder types. For example, Obligatoire True with Valeur "" gives
                     ' includeObjects False.
-                    If OriginalPropagationValue = InstanceMetadonnee.TypesPropagation.PropageVersObjetsDesParents Then
+                    If OriginalPropagationValue = InstanceMetadonnee.TypesPropagation.DossiersSeulement Then
                         ' includeObjects False limits targets to descendants of types 3, 8 and 13.
                         PropagateInstanceMetadonneeToFolders(newInstanceMetadonnee, .IdObjetProprietaire, False) ' ne pas propager vers les objets
-                    ElseIf OriginalPropagationValue = InstanceMetadonnee.TypesPropagation.PropageVersObjetsInclus Then
+                    ElseIf OriginalPropagationValue = InstanceMetadonnee.TypesPropagation.Tous Then
                         'Verify if the instance-metadata is mandatory with no value, if mandatory with no value the system should not spread it down
                         PropagateInstanceMetadonneeToFolders(newInstanceMetadonnee, .IdObjetProprietaire, CBool(Not ((.Obligatoire) And (.Valeur = Nothing)))) ' propager vers les objets
                     End If
@@ -496,7 +496,7 @@ Public Class OracleMetadataInstanceDAL
 
                 'Validations avant insertion des métadonnées dans le dossier
                 'Si le type de la métadonnée est "Integer", on valide que la valeur de la métadonnée est un nombre entier
-                If .Type = MetadataTypes.Integer Then
+                If .Type = MetadataTypes.Entier Then
                     If Not String.IsNullOrEmpty(.Valeur) Then
                         Dim resultConvertTovalueInteger As Int64
                         If Not Int64.TryParse(.Valeur, resultConvertTovalueInteger) Then
@@ -540,9 +540,9 @@ Public Class OracleMetadataInstanceDAL
                 If propageRequise Then
                     Dim OriginalPropagationValue As GALMEZA.Weldarex.AlroTo.GED.InstanceMetadonnee.TypesPropagation = .Propagation
                     .Propagation = InstanceMetadonnee.TypesPropagation.AucunePropagation
-                    If OriginalPropagationValue = InstanceMetadonnee.TypesPropagation.PropageVersObjetsDesParents Then
+                    If OriginalPropagationValue = InstanceMetadonnee.TypesPropagation.DossiersSeulement Then
                         PropagateInstanceMetadonneeToFolders(newInstanceMetadonnee, .IdObjetProprietaire, False) ' ne pas propager vers les objets
-                    ElseIf OriginalPropagationValue = InstanceMetadonnee.TypesPropagation.PropageVersObjetsInclus Then
+                    ElseIf OriginalPropagationValue = InstanceMetadonnee.TypesPropagation.Tous Then
                         'Verify if the instance-metadata is mandatory with no value, if mandatory with no value the system should not spread it down
                         PropagateInstanceMetadonneeToFolders(newInstanceMetadonnee, .IdObjetProprietaire, CBool(Not ((.Obligatoire) And (.Valeur = Nothing)))) ' propager vers les objets
                     End If
@@ -876,7 +876,7 @@ Public Class OracleMetadataInstanceDAL
                                     ' The event is logged first so its id can be stored on the
                                     ' copy. If the Save then fails, the event is rolled back only
                                     ' when this method owns the transaction.
-                                    objTempObjEvent = GestionnaireEvenements.LoguerEvenement(TypeEvenement.Propager_Metadonnees, objInstanceYY.IdObjetProprietaire, GEDEntiteTypes.gdobjet, objInstanceYY.Nom, Session)
+                                    objTempObjEvent = GestionnaireEvenements.LoguerEvenement(TypeEvenement.PropagationMetadata, objInstanceYY.IdObjetProprietaire, GEDEntiteTypes.GEDObjet, objInstanceYY.Nom, Session)
 
                                     objInstanceYY.IdCreatedEvent = objTempObjEvent.IdEvenement
 
@@ -890,7 +890,7 @@ Public Class OracleMetadataInstanceDAL
                                     ' Every instance on the target with the same title gets the
                                     ' source value and model, not just the first one.
                                     For Each InsMeta1 As InstanceMetadonnee In Me.FindDoublonMetaList(objInstanceYY.IdObjetProprietaire, objInstanceYY.Nom)
-                                        objTempObjEvent = GestionnaireEvenements.LoguerEvenement(TypeEvenement.Propager_Metadonnees, InsMeta1.IdObjetProprietaire, GEDEntiteTypes.gdobjet, InsMeta1.Nom, Session)
+                                        objTempObjEvent = GestionnaireEvenements.LoguerEvenement(TypeEvenement.PropagationMetadata, InsMeta1.IdObjetProprietaire, GEDEntiteTypes.GEDObjet, InsMeta1.Nom, Session)
                                         InsMeta1.IdCreatedEvent = objTempObjEvent.IdEvenement
                                         InsMeta1.Valeur = objInstanceMetadonnée.Valeur
                                         InsMeta1.IDModeleMetadonnee = objInstanceMetadonnée.IDModeleMetadonnee
@@ -1000,25 +1000,25 @@ Public Class OracleMetadataInstanceDAL
 
             'Filtrer sur les modeles applicables à l'objet qui appel cette fonction
             Select Case objType
-                Case GEDObjetTypes.gddossier
+                Case GEDObjetTypes.Dossier
                     sqlFiltreTypeObj = "M.applyto_folder"
-                Case GEDObjetTypes.gdimdfolder
+                Case GEDObjetTypes.DossierGID
                     sqlFiltreTypeObj = "M.applyto_imdfolder"
-                Case GEDObjetTypes.gdHommeDossier
+                Case GEDObjetTypes.Fichier
                     sqlFiltreTypeObj = "M.applyto_file"
-                Case GEDObjetTypes.gdphysdoss
+                Case GEDObjetTypes.DossierPhysique
                     sqlFiltreTypeObj = "M.applyto_physdoss"
-                Case GEDObjetTypes.gdphysdoc
+                Case GEDObjetTypes.DocumentPhysique
                     sqlFiltreTypeObj = "M.applyto_physdoc"
-                Case GEDObjetTypes.gdExternalURL
+                Case GEDObjetTypes.URL
                     sqlFiltreTypeObj = "M.applyto_url"
-                Case GEDObjetTypes.gdEMAIL
+                Case GEDObjetTypes.Email
                     sqlFiltreTypeObj = "M.applyto_email"
-                Case GEDObjetTypes.gdConteneurUnique
+                Case GEDObjetTypes.ContenuSommaire
                     sqlFiltreTypeObj = "M.applyto_contsummary"
-                Case GEDObjetTypes.gdTACHE
+                Case GEDObjetTypes.Task
                     sqlFiltreTypeObj = "M.applyto_task"
-                Case GEDObjetTypes.gdCodeTMA
+                Case GEDObjetTypes.Dossier365
                     sqlFiltreTypeObj = "M.applyto_dos365"
             End Select
 
@@ -1074,25 +1074,25 @@ Public Class OracleMetadataInstanceDAL
 
             'Filtrer sur les modeles applicables à l'objet qui appel cette fonction
             Select Case objType
-                Case GEDObjetTypes.gddossier
+                Case GEDObjetTypes.Dossier
                     sqlFiltreTypeObj = "M.applyto_folder"
-                Case GEDObjetTypes.gdimdfolder
+                Case GEDObjetTypes.DossierGID
                     sqlFiltreTypeObj = "M.applyto_imdfolder"
-                Case GEDObjetTypes.gdHommeDossier
+                Case GEDObjetTypes.Fichier
                     sqlFiltreTypeObj = "M.applyto_file"
-                Case GEDObjetTypes.gdphysdoss
+                Case GEDObjetTypes.DossierPhysique
                     sqlFiltreTypeObj = "M.applyto_physdoss"
-                Case GEDObjetTypes.gdphysdoc
+                Case GEDObjetTypes.DocumentPhysique
                     sqlFiltreTypeObj = "M.applyto_physdoc"
-                Case GEDObjetTypes.gdExternalURL
+                Case GEDObjetTypes.URL
                     sqlFiltreTypeObj = "M.applyto_url"
-                Case GEDObjetTypes.gdEMAIL
+                Case GEDObjetTypes.Email
                     sqlFiltreTypeObj = "M.applyto_email"
-                Case GEDObjetTypes.gdConteneurUnique
+                Case GEDObjetTypes.ContenuSommaire
                     sqlFiltreTypeObj = "M.applyto_contsummary"
-                Case GEDObjetTypes.gdTACHE
+                Case GEDObjetTypes.Task
                     sqlFiltreTypeObj = "M.applyto_task"
-                Case GEDObjetTypes.gdCodeTMA
+                Case GEDObjetTypes.Dossier365
                     sqlFiltreTypeObj = "M.applyto_dos365"
             End Select
 
@@ -1219,7 +1219,7 @@ Public Class OracleMetadataInstanceDAL
 
         Dim m_objModele As ModeleMetadonnee
         m_objModele = newInstanceMetadonnée.ModelMetadata
-        If (typeObj = GEDObjetTypes.gddossier AndAlso Not m_objModele.ApplyToFolder) OrElse (typeObj = GEDObjetTypes.gdimdfolder AndAlso Not m_objModele.ApplyToImdFolder) OrElse (typeObj = GEDObjetTypes.gdHommeDossier AndAlso Not m_objModele.ApplyToFile) OrElse (typeObj = GEDObjetTypes.gdphysdoss AndAlso Not m_objModele.ApplyToPhysDoss) OrElse (typeObj = GEDObjetTypes.gdphysdoc AndAlso Not m_objModele.ApplyToPhysDoc) OrElse (typeObj = GEDObjetTypes.gdExternalURL AndAlso Not m_objModele.ApplyToUrl) OrElse (typeObj = GEDObjetTypes.gdEMAIL AndAlso Not m_objModele.ApplyToEmail) Then
+        If (typeObj = GEDObjetTypes.Dossier AndAlso Not m_objModele.ApplyToFolder) OrElse (typeObj = GEDObjetTypes.DossierGID AndAlso Not m_objModele.ApplyToImdFolder) OrElse (typeObj = GEDObjetTypes.Fichier AndAlso Not m_objModele.ApplyToFile) OrElse (typeObj = GEDObjetTypes.DossierPhysique AndAlso Not m_objModele.ApplyToPhysDoss) OrElse (typeObj = GEDObjetTypes.DocumentPhysique AndAlso Not m_objModele.ApplyToPhysDoc) OrElse (typeObj = GEDObjetTypes.URL AndAlso Not m_objModele.ApplyToUrl) OrElse (typeObj = GEDObjetTypes.Email AndAlso Not m_objModele.ApplyToEmail) Then
             Return False
         Else
             m_objModele = Nothing

@@ -58,29 +58,29 @@ Public Class OracleMetadataModeleDAL
         Try
             ' Undefined, or a type with no applyto column below, adds no type filter, so
             ' models for every kind of item are returned.
-            If typeObj <> GEDObjetTypes.Undefined Then
+            If typeObj <> GEDObjetTypes.All Then
                 Dim field As String = String.Empty
 
                 Select Case typeObj
-                    Case GEDObjetTypes.Folder
+                    Case GEDObjetTypes.Dossier
                         field = "applyto_folder"
-                    Case GEDObjetTypes.ImdFolder
+                    Case GEDObjetTypes.DossierGID
                         field = "applyto_imdfolder"
-                    Case GEDObjetTypes.File
+                    Case GEDObjetTypes.Fichier
                         field = "applyto_file"
-                    Case GEDObjetTypes.PhysDoss
+                    Case GEDObjetTypes.DossierPhysique
                         field = "applyto_physdoss"
-                    Case GEDObjetTypes.PhysDoc
+                    Case GEDObjetTypes.DocumentPhysique
                         field = "applyto_physdoc"
                     Case GEDObjetTypes.Url
                         field = "applyto_url"
                     Case GEDObjetTypes.Email
                         field = "applyto_email"
-                    Case GEDObjetTypes.ContentSummary
+                    Case GEDObjetTypes.ContenuSommaire
                         field = "applyto_contsummary"
                     Case GEDObjetTypes.Task
                         field = "applyto_task"
-                    Case GEDObjetTypes.Dos365
+                    Case GEDObjetTypes.Dossier365
                         field = "applyto_dos365"
                 End Select
 
@@ -566,29 +566,29 @@ Public Class OracleMetadataModeleDAL
         Dim strSQL = "SELECT ged_modeleMetadonnee.id, titre, type, taille, creele, creepar, modifiele, modifiepar, editMask, obligatoire, uppercase, applyto_folder, applyto_imdfolder, applyto_physdoss, applyto_physdoc, applyto_file, applyto_task, applyto_email, applyto_contsummary, applyto_url, creationauto, inactivedate, unique_, multiline, applyto_dos365, idconfidentiality FROM ged_modeleMetadonnee INNER JOIN ged_groupeModeleMetadonnee groupeModele " &
                      "ON ged_modeleMetadonnee.id = groupeModele.idModele WHERE groupeModele.idGroupe = :metadataGroupeID "
 
-        If (typeObj <> GEDObjetTypes.Undefined) Then
+        If (typeObj <> GEDObjetTypes.All) Then
             Dim field As String = String.Empty
 
             Select Case (typeObj)
-                Case GEDObjetTypes.Folder
+                Case GEDObjetTypes.Dossier
                     field = "applyto_folder"
-                Case GEDObjetTypes.ImdFolder
+                Case GEDObjetTypes.DossierGID
                     field = "applyto_imdfolder"
-                Case GEDObjetTypes.File
+                Case GEDObjetTypes.Fichier
                     field = "applyto_file"
-                Case GEDObjetTypes.PhysDoss
+                Case GEDObjetTypes.DossierPhysique
                     field = "applyto_physdoss"
-                Case GEDObjetTypes.PhysDoc
+                Case GEDObjetTypes.DocumentPhysique
                     field = "applyto_physdoc"
                 Case GEDObjetTypes.Url
                     field = "applyto_url"
                 Case GEDObjetTypes.Email
                     field = "applyto_email"
-                Case GEDObjetTypes.ContentSummary
+                Case GEDObjetTypes.ContenuSommaire
                     field = "applyto_contsummary"
                 Case GEDObjetTypes.Task
                     field = "applyto_task"
-                Case GEDObjetTypes.Dos365
+                Case GEDObjetTypes.Dossier365
                     field = "applyto_dos365"
             End Select
 

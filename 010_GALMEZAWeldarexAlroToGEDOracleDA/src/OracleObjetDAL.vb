@@ -364,7 +364,7 @@ Public Class OracleObjetDAL
         Dim parent As GEDObjet = ObjetSysteme.GetObjetSimple(idParent, Session)
 
         Select Case parent.Type
-            Case GEDObjetTypes.TYP_GED_CLASSEUR, GEDObjetTypes.TYP_GED_DOSSIER, GEDObjetTypes.TYP_GED_SECTION
+            Case GEDObjetTypes.Dossier, GEDObjetTypes.Dossier, GEDObjetTypes.Dossier
                 If contenuConsulteLe <> Nothing Then
                     parent.ContenuConsulteLe = contenuConsulteLe
                 End If
@@ -459,12 +459,12 @@ Public Class OracleObjetDAL
             ' The permission check runs only when a principal is attached to the object; without
             ' one, the deletion proceeds without it.
             If obj.AlrotoPrincipal IsNot Nothing Then
-                If Not obj.AlrotoPrincipal.HasPermissions(Fichier.Droits.Effacer, obj) Then
+                If Not obj.AlrotoPrincipal.HasPermissions(Commun.ACL.PermissionType.DESTRUCTION, obj) Then
                     Throw New NoPermissionToDestroyException(DALException.GetErrorMessage("NoPermissionToDestroyException"))
                 End If
             End If
             Dim param = Parametres.GetParameters(Session, obj.IdConvention)
-            If obj.Type <> GEDObjetTypes.TYP_ALROTO_TACHE Then
+            If obj.Type <> GEDObjetTypes.Task Then
                 ' A MaxObjSuppr of 0 or less disables the limit. Otherwise the bin is full once
                 ' the counter reaches the limit: with MaxObjSuppr = 50 and NbrObjSuppr = 50 the
                 ' deletion is refused, and at 49 it is allowed. Tasks are exempt from the limit.
@@ -502,7 +502,7 @@ Public Class OracleObjetDAL
             UpdateNbrObjSupprParam(obj, 1)
 
             'suppression physique des Tâches référentes pour tous types d'objets sauf les Tâches eux mêmes
-            If obj.Type <> GEDObjetTypes.TYP_GED_DOCUMENT AndAlso obj.Type <> GEDObjetTypes.TYP_ALROTO_TACHE Then
+            If obj.Type <> GEDObjetTypes.Fichier AndAlso obj.Type <> GEDObjetTypes.Task Then
                 Dim listeTaches As SortableBindingList(Of Task) = Task.GetTasksReferencesForDelete(Session, obj.ID)
                 If listeTaches.Count > 0 Then
                     ' IsValidMainDocTask is the same for every task. Either all referencing tasks
@@ -893,7 +893,7 @@ Public Class OracleObjetDAL
     ''' </summary>
     Private Sub UpdateNbrObjSupprParam(obj As GEDObjet, Incr As Integer)
         Try
-            If obj.Type <> GEDObjetTypes.TYP_ALROTO_TACHE Then
+            If obj.Type <> GEDObjetTypes.Task Then
                 Parametres.UpdateNbrObjSuppr(Session, obj.IdConvention, Incr)
             End If
         Catch ex As Exception

@@ -1117,7 +1117,7 @@ Public Class OracleObjetSystemeDAL : Inherits OracleObjetDAL : Implements IObjet
                     Dim objRefList As ObjetRefList = ObjetRef.GetObjetRefBiDirection(Session, objGEDObjet.ID)
                     If objRefList.Count > 0 Then
                         For Each objRef As ObjetRef In objRefList
-                            If objRef.TypeRef = Convert.ToInt16(GED.ObjetRefTypes.ObjectTask) Then
+                            If objRef.TypeRef = Convert.ToInt16(GED.ObjetRefTypes.TaskObjectReference) Then
                                 AddResult = False
                                 Exit For
                             End If

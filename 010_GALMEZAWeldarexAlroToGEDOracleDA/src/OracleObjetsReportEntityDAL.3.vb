@@ -34,7 +34,7 @@ Partial Public Class OracleObjetsReportEntityDAL
         ' always match the rows filtered. Any type outside the four cases gets only the shared
         ' columns.
         Select Case objectType
-            Case CheminementType.Document
+            Case GEDObjetTypes.Fichier
                 ' The first eighteen columns are the same, in the same order, in every branch;
                 ' only the trailing columns differ, and objectType goes to
                 ' CreateObjetFromDataReader with each row. The outer joins give one row per
@@ -63,7 +63,7 @@ Partial Public Class OracleObjetsReportEntityDAL
                     " OBJET.IDCONVENTION = :IdConvention AND " &
                     "       OBJET.TYPE = :ObjetType  AND " &
                     "       OBJET.SUPPRIME <> 'O' "
-            Case CheminementType.Article
+            Case GEDObjetTypes.DossierPhysique
                 ' The physical-file and location rows are matched on the object's own id. The
                 ' depot, container and container-object joins form a chain, and each must stay
                 ' after the table its ON clause names, since an ON clause can only refer to tables
@@ -100,7 +100,7 @@ Partial Public Class OracleObjetsReportEntityDAL
                     " OBJET.IDCONVENTION = :IdConvention AND " &
                     "       OBJET.TYPE = :ObjetType  AND " &
                     "       OBJET.SUPPRIME <> 'O' "
-            Case CheminementType.CourrierElectronique
+            Case GEDObjetTypes.Email
                 cmd.CommandText &=
                     " SELECT	" &
                     "CONVENTION.CODE, OBJET.ID, OBJET.TITRE, OBJET.DESCRIPTION, OBJET.TYPE, " &
@@ -123,7 +123,7 @@ Partial Public Class OracleObjetsReportEntityDAL
                     " OBJET.IDCONVENTION = :IdConvention AND " &
                     "       OBJET.TYPE = :ObjetType  AND " &
                     "       OBJET.SUPPRIME <> 'O' "
-            Case CheminementType.Dossier
+            Case GEDObjetTypes.Dossier
                 ' SYGID_UNITEADMINISTRATIVE2 is reached through OBJETPARENT, so its join must stay
                 ' after the OBJETPARENT join.
                 cmd.CommandText &=

@@ -412,7 +412,7 @@ Partial Public Class OracleObjetsReportEntityDAL
         ' AUTHENTICMAIL copies columns 10 and 11 as text. Column 8 is not read here.
         Select Case oObjetReportCorresp.ObjType
 
-            Case TypeObjet.FOLDER
+            Case GEDObjetTypes.Dossier
                 If (Not reader.IsDBNull(1)) Then
                     oObjetReportCorresp.ObjCodeClass = Calendrier.GetCalendrierCodeClassComplet(oObjetReportCorresp.ObjId)
                 End If
@@ -421,7 +421,7 @@ Partial Public Class OracleObjetsReportEntityDAL
                     oObjetReportCorresp.ObjCodeClassTitre = BaseDAL.EncodeString(reader.GetString(9))
                 End If
 
-            Case TypeObjet.DOSSIER_PHYSIQUE
+            Case GEDObjetTypes.DossierPhysique
                 If (Not reader.IsDBNull(10)) Then
                     oObjetReportCorresp.ObjCodeClass = Calendrier.GetCalendrierCodeClassComplet(oObjetReportCorresp.ObjId)
                 End If
@@ -430,7 +430,7 @@ Partial Public Class OracleObjetsReportEntityDAL
                     oObjetReportCorresp.ObjCodeClassTitre = BaseDAL.EncodeString(reader.GetString(11))
                 End If
 
-            Case TypeObjet.BOX
+            Case GEDObjetTypes.Contenant
                 If (Not reader.IsDBNull(1)) Then
                     oObjetReportCorresp.ObjCodeClass = Calendrier.GetCalendrierCodeClassComplet(oObjetReportCorresp.ObjId)
                 End If
@@ -439,7 +439,7 @@ Partial Public Class OracleObjetsReportEntityDAL
                     oObjetReportCorresp.ObjCodeClassTitre = BaseDAL.EncodeString(reader.GetString(9))
                 End If
 
-            Case TypeObjet.AUTHENTICMAIL
+            Case GEDObjetTypes.Email
 
                 If (Not reader.IsDBNull(10)) Then
                     oObjetReportCorresp.ObjCodeClass = BaseDAL.EncodeString(reader.GetString(10))
@@ -494,9 +494,9 @@ Partial Public Class OracleObjetsReportEntityDAL
         ' A box reads its own volume, while a physical folder reads the volume of its parent,
         ' so IDParent from column 19 must already be set. Every other type gets Long.MinValue.
         ' This costs one extra lookup per box or folder row.
-        If (oObjetReportCorresp.ObjType = TypeObjet.BOX) Then
+        If (oObjetReportCorresp.ObjType = GEDObjetTypes.Contenant) Then
             oObjetReportCorresp.Volume = DossierPhysique.ObtenirDossierPhysiqueSimple(oObjetReportCorresp.ObjId, oSession).Volume
-        ElseIf (oObjetReportCorresp.ObjType = TypeObjet.DOSSIER_PHYSIQUE) Then
+        ElseIf (oObjetReportCorresp.ObjType = GEDObjetTypes.DossierPhysique) Then
             oObjetReportCorresp.Volume = DossierPhysique.ObtenirDossierPhysiqueSimple(oObjetReportCorresp.IDParent, oSession).Volume
         Else
             oObjetReportCorresp.Volume = Long.MinValue

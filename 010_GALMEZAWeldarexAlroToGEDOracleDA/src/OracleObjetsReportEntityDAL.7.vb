@@ -64,7 +64,7 @@ Partial Public Class OracleObjetsReportEntityDAL
             ' parent.
             If objNew.IdTacheSuivi > 0 Then
                 oTache_suivi = Task.GetTaskSimple(objNew.IdTacheSuivi, Me.Session)
-                If oTache_suivi.Status = Task.StatusType.Vide OrElse oTache_suivi.Status = Task.StatusType.Cloture Then
+                If oTache_suivi.Status = Task.StatusType.Nothing_ OrElse oTache_suivi.Status = Task.StatusType.Completed Then
                     Return Nothing
                 End If
             End If
@@ -74,7 +74,7 @@ Partial Public Class OracleObjetsReportEntityDAL
             Dim oTache_parent As Task
             If objNew.IdTacheParent > 0 Then
                 oTache_parent = Task.GetTaskSimple(objNew.IdTacheParent, Me.Session)
-                If oTache_parent.Status = Task.StatusType.Vide OrElse oTache_parent.Status = Task.StatusType.Cloture Then
+                If oTache_parent.Status = Task.StatusType.Nothing_ OrElse oTache_parent.Status = Task.StatusType.Completed Then
                     Return Nothing
                 End If
             End If

@@ -1000,7 +1000,7 @@ Public Class OraclePlanRulersReportEntityDAL
 		Dim strListeCar As String = Nothing
 
 		Try
-			objSession = DALFactory.OpenSession
+			objSession = GEDEntite.DALFactory.OpenSession
 
 			result = RegleConservation.GetCodeClassListByRegle(objSession, TypeOfSearch, RegleCode, IdConvention)
 

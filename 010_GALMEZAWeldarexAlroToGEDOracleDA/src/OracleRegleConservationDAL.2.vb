@@ -31,13 +31,13 @@ Partial Public Class OracleRegleConservationDAL
         ' Each criterion binds idCriteria as Int64 under a named placeholder. The parameter name
         ' must match the placeholder written in the command text.
         Select Case criteria
-            Case RegleConservationList.Critere.IdRegleRecueil
+            Case RegleConservationList.Critere.RegleRecueil
                 command.CommandText = SQLFETCHREGLE + " WHERE IDREGLERECUEIL = :IdRegleRecueil"
                 OracleCommon.AddParamToCommand(command, "IdRegleRecueil", OracleDbType.Int64, idCriteria)
-            Case RegleConservationList.Critere.IdRecueil
+            Case RegleConservationList.Critere.RecueilConservation
                 command.CommandText = SQLFETCHREGLE + " WHERE IDRECUEIL = :IdRecueil"
                 OracleCommon.AddParamToCommand(command, "IdRecueil", OracleDbType.Int64, idCriteria)
-            Case RegleConservationList.Critere.idConvention
+            Case RegleConservationList.Critere.Convention
                 ' Only the convention's non-specific rules are returned. SPECIFIQUE is compared
                 ' with the string literal '0', not with a number.
                 command.CommandText = SQLFETCHREGLE + " WHERE IDCONVENTION = :IdConvention AND SPECIFIQUE = '0'"

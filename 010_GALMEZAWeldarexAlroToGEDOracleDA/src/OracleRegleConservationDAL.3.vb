@@ -199,23 +199,23 @@ Partial Public Class OracleRegleConservationDAL
         Else
           AddParamToCommand(cmd, "CALCDATPHYSSAI", OracleDbType.Varchar2, CInt(.CalCalDatPhySAI))
         End If
-        If (.CalCalDatElectASA = parametresdateValidationDossierElectronique.NONE) Then
+        If (.CalCalDatElectASA = ParametresDateValidationTypes.Blanc) Then
           AddParamToCommand(cmd, "CALCDATELECTASA", OracleDbType.Varchar2, DBNull.Value)
         Else
           AddParamToCommand(cmd, "CALCDATELECTASA", OracleDbType.Varchar2, CInt(.CalCalDatElectASA))
         End If
-        If (.CalCalDatElectSAI = parametresdateValidationDossierElectronique.NONE) Then
+        If (.CalCalDatElectSAI = ParametresDateValidationTypes.Blanc) Then
           AddParamToCommand(cmd, "CALCDATELECTSAI", OracleDbType.Varchar2, DBNull.Value)
         Else
           AddParamToCommand(cmd, "CALCDATELECTSAI", OracleDbType.Varchar2, CInt(.CalCalDatElectSAI))
         End If
         'Obj365
-        If (.CalCalDatObj365ASA = parametresdateObjets365.NONE) Then
+        If (.CalCalDatObj365ASA = ParametresDateValidationTypes.Blanc) Then
           AddParamToCommand(cmd, "CALCALDATOBJ365ASA", OracleDbType.Varchar2, DBNull.Value)
         Else
           AddParamToCommand(cmd, "CALCALDATOBJ365ASA", OracleDbType.Varchar2, CInt(.CalCalDatObj365ASA))
         End If
-        If (.CalCalDatObj365SAI = parametresdateObjets365.NONE) Then
+        If (.CalCalDatObj365SAI = ParametresDateValidationTypes.Blanc) Then
           AddParamToCommand(cmd, "CALCALDATOBJ365SAI", OracleDbType.Varchar2, DBNull.Value)
         Else
           AddParamToCommand(cmd, "CALCALDATOBJ365SAI", OracleDbType.Varchar2, CInt(.CalCalDatObj365SAI))

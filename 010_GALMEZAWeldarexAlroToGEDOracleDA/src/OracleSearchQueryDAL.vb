@@ -270,14 +270,14 @@ Public Class OracleSearchQueryDAL
         Me.Session.BindToTransaction(cmd)
 
         Select Case filter
-            Case SearchQuery.QueryType.Personal
-                sqlFilter += "SEARCHQUERY.CREEPAR=:username AND TYPE = " & CInt(SearchQuery.QueryType.Personal)
+            Case SearchQuery.QueryType.Private_
+                sqlFilter += "SEARCHQUERY.CREEPAR=:username AND TYPE = " & CInt(SearchQuery.QueryType.Private_)
                 ' :username is bound only in the branches whose SQL text contains it.
                 OracleCommon.AddParamToCommand(cmd, "username", OracleDbType.Varchar2, username)
-            Case SearchQuery.QueryType.Publique
-                sqlFilter += "TYPE = " & CInt(SearchQuery.QueryType.Publique)
-            Case SearchQuery.QueryType.Admin
-                sqlFilter += "TYPE = " & CInt(SearchQuery.QueryType.Admin)
+            Case SearchQuery.QueryType.Public_
+                sqlFilter += "TYPE = " & CInt(SearchQuery.QueryType.Public_)
+            Case SearchQuery.QueryType.UnitAdmin
+                sqlFilter += "TYPE = " & CInt(SearchQuery.QueryType.UnitAdmin)
                 ' An administrator who belongs to administrative units is handled like a regular
                 ' user for this filter, so only admin-type queries valid for those units are kept.
                 ' userUnitAdmList must not be Nothing here when isAdmin is True.
@@ -286,7 +286,7 @@ Public Class OracleSearchQueryDAL
                 End If
             Case Else
                 If Not isAdmin Then
-                    sqlFilter += "(SEARCHQUERY.CREEPAR=:username OR TYPE in ('" & CInt(SearchQuery.QueryType.Publique) & "','" & SearchQuery.QueryType.Admin & "'))"
+                    sqlFilter += "(SEARCHQUERY.CREEPAR=:username OR TYPE in ('" & CInt(SearchQuery.QueryType.Public_) & "','" & SearchQuery.QueryType.UnitAdmin & "'))"
                     OracleCommon.AddParamToCommand(cmd, "username", OracleDbType.Varchar2, username)
                 End If
         End Select
@@ -302,7 +302,7 @@ Public Class OracleSearchQueryDAL
                 searchQuerySingleton = Me.CreateSearchQueryObjectFromDataReader(dr)
                 ' A row is kept when the user still counts as admin, when the query is not
                 ' admin-type, or when ValidUserUnitAdm accepts the user's units.
-                If isAdmin OrElse searchQuerySingleton.Type <> SearchQuery.QueryType.Admin OrElse searchQuerySingleton.ValidUserUnitAdm(userUnitAdmList) Then
+                If isAdmin OrElse searchQuerySingleton.Type <> SearchQuery.QueryType.UnitAdmin OrElse searchQuerySingleton.ValidUserUnitAdm(userUnitAdmList) Then
                     searchQueryList.Add(searchQuerySingleton)
                 End If
             End While

@@ -2079,14 +2079,14 @@ Public Class OracleTaskDAL
                     If taskNumberActivate Then objTask.GroupTaskNumber = tskgroup.GetTaskNumber
 
                     If objTask.TaskLLevel <> 1 Then
-                        If tskgroup.Status = Task.StatusType.Annuler OrElse tskgroup.Status = Task.StatusType.Accomplie OrElse tskgroup.Status = Task.StatusType.Finalisee Then
+                        If tskgroup.Status = Task.StatusType.Cancelled OrElse tskgroup.Status = Task.StatusType.Completed OrElse tskgroup.Status = Task.StatusType.Destroyed Then
                             objTask = Nothing
                             Return Nothing
                         Else
                             If objTask.TaskLLevel = 3 AndAlso objTask.IDParent > 0 Then
                                 Dim tskParent As Task = Me.FetchTask(objTask.IDParent, isAdmin, currentUser, True, taskNumberActivate, False)
                                 If tskParent IsNot Nothing Then
-                                    If tskParent.Status = Task.StatusType.Annuler OrElse tskParent.Status = Task.StatusType.Accomplie OrElse tskParent.Status = Task.StatusType.Finalisee Then
+                                    If tskParent.Status = Task.StatusType.Cancelled OrElse tskParent.Status = Task.StatusType.Completed OrElse tskParent.Status = Task.StatusType.Destroyed Then
                                         objTask = Nothing
                                         Return Nothing
                                     End If
@@ -2160,7 +2160,7 @@ Public Class OracleTaskDAL
             End If
 
             ' Any EnvoiMail event on the task sets IsEmailSend; only the count is used.
-            Dim listeEvts As SortableBindingList(Of Evenement) = GED.GEDObjet.GetListeEvenement(objTask.ID, Evenement.ActionType.EnvoiMail, -1)
+            Dim listeEvts As SortableBindingList(Of Evenement) = GED.GEDObjet.GetListeEvenement(objTask.ID, TypeEvenement.CourrielEnvoye, -1)
             If listeEvts.Count > 0 Then
                 objTask.IsEmailSend = True
             Else
@@ -2213,7 +2213,7 @@ Public Class OracleTaskDAL
         Dim hasModel As Boolean = False
         ' A completed task is judged on its completion date, any other task on referenceDate.
         ' An Accomplie task without a CompletedDate gets Date.MinValue and can never be late.
-        If objTask.Status = Task.StatusType.Accomplie Then
+        If objTask.Status = Task.StatusType.Completed Then
             firstReferenceDate = objTask.CompletedDate
             isCompleted = True
         Else
@@ -2326,7 +2326,7 @@ Public Class OracleTaskDAL
                 ' Tasks below level 1 whose group is Accomplie are hidden unless completed
                 ' statuses were requested.
                 If objTask.TaskLLevel <> 1 Then
-                    If tskgroup.Status = Task.StatusType.Accomplie AndAlso Not hasCompletedStatus Then
+                    If tskgroup.Status = Task.StatusType.Completed AndAlso Not hasCompletedStatus Then
                         objTask = Nothing
                         Return Nothing
                     End If
@@ -2385,7 +2385,7 @@ Public Class OracleTaskDAL
         Dim secondReferenceDate As Date = Nothing
         Dim isCompleted As Boolean = False
         Dim hasModel As Boolean = False
-        If objTask.Status = Task.StatusType.Accomplie Then
+        If objTask.Status = Task.StatusType.Completed Then
             firstReferenceDate = objTask.CompletedDate
             isCompleted = True
         Else
@@ -2481,7 +2481,7 @@ Public Class OracleTaskDAL
             Dim tskgroup As Task = Me.FetchTask(objTask.GroupTask, isAdmin, currentUser, True, taskNumberActivate, False)
             If tskgroup IsNot Nothing Then
                 If objTask.TaskLLevel <> 1 Then
-                    If tskgroup.Status = Task.StatusType.Accomplie AndAlso Not hasCompletedStatus Then
+                    If tskgroup.Status = Task.StatusType.Completed AndAlso Not hasCompletedStatus Then
                         objTask = Nothing
                         Return Nothing
                     End If

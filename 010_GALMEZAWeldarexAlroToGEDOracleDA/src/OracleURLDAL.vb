@@ -178,7 +178,7 @@ Public Class OracleURLDAL
             Session.BindToTransaction(cmd)
             cmd.CommandText = "INSERT INTO url (objetid, url) VALUES (:DataId, :url)"
             AddParamToCommand(cmd, "dataId", OracleDbType.Int64, newURL.ID)
-            AddParamToCommand(cmd, "url", OracleDbType.Varchar2, newURL.URL)
+            AddParamToCommand(cmd, "url", OracleDbType.Varchar2, newURL.vm)
 
             ' If this insert fails, the Objet row saved above is rolled back only when this
             ' method opened the transaction.
@@ -222,7 +222,7 @@ Public Class OracleURLDAL
             ' Parameters are added in placeholder order. Keep that order when editing the SQL,
             ' since ODP.NET binds by position unless BindByName is set.
             cmd.CommandText = "UPDATE Url SET url = :url WHERE objetid = :dataId"
-            AddParamToCommand(cmd, "url", OracleDbType.Varchar2, objURL.URL)
+            AddParamToCommand(cmd, "url", OracleDbType.Varchar2, objURL.vm)
             AddParamToCommand(cmd, "dataId", OracleDbType.Int64, objURL.ID)
 
             cmd.ExecuteNonQuery()
@@ -247,7 +247,7 @@ Public Class OracleURLDAL
     Private Function CreateURLObjectFromDataReader(ByRef objReader As OracleDataReader, ByVal loadAllInfos As Boolean) As URL
         Dim objURL As URL = New URL()
         objURL.ID = objReader.GetInt64(0)
-        objURL.URL = BaseDAL.EncodeString(objReader.GetString(1))
+        objURL.vm = BaseDAL.EncodeString(objReader.GetString(1))
 
         If loadAllInfos Then
             FetchObjet(objURL)

@@ -516,7 +516,7 @@ Namespace Council
                     ' that stored note is saved. If none matches, the note itself is linked and
                     ' saved. A blank note is deleted if it has an Id and ignored if its Id is 0.
                     If CouncilSessionItem.LstNotes IsNot Nothing Then
-                        Dim lstNotesDb As SortableBindingList(Of CouncilSession_ItemNote) = CouncilSessionItemNoteDAL.Get(CouncilSessionItem, Enums.NoteTypeEnum.Note)
+                        Dim lstNotesDb As SortableBindingList(Of CouncilSession_ItemNote) = CouncilSessionItemNoteDAL.Get(CouncilSessionItem, Enums.NoteTypeEnum.PersonalNote)
                         For Each itemNote As CouncilSession_ItemNote In CouncilSessionItem.LstNotes
                             If itemNote.Duplicate Then
                                 CouncilSessionItemNoteDAL.Delete(itemNote.Id)
@@ -845,8 +845,8 @@ Namespace Council
                 If (loadListCouncilItemVote) Then
                     CouncilSessionItem.LstItemVote = CouncilSessionItemVoteDAL.GetAllByCouncilItem(CouncilSessionItem.Id)
                 End If
-                CouncilSessionItem.LstNotes = CouncilSessionItemNoteDAL.Get(CouncilSessionItem, Enums.NoteTypeEnum.Note)
-                CouncilSessionItem.LstComments = CouncilSessionItemNoteDAL.Get(CouncilSessionItem, Enums.NoteTypeEnum.Comment)
+                CouncilSessionItem.LstNotes = CouncilSessionItemNoteDAL.Get(CouncilSessionItem, Enums.NoteTypeEnum.PersonalNote)
+                CouncilSessionItem.LstComments = CouncilSessionItemNoteDAL.Get(CouncilSessionItem, Enums.NoteTypeEnum.ByItemBefore)
 
             End With
 

@@ -158,7 +158,7 @@ Namespace Council
 
             ' Pointee selects NOTETYPE 1, and every other value selects types 2 and 3. Type 4
             ' notes are never returned here.
-            If noteType = NoteTypeEnum.Pointee Then
+            If noteType = NoteTypeEnum.PersonalNote Then
                 sSQL += " WHERE COUNCILITEMID = :councilitemid AND NOTETYPE = 1"
             Else
                 sSQL += " WHERE COUNCILITEMID = :councilitemid AND NOTETYPE in (2,3)"
