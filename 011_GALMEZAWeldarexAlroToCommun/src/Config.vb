@@ -99,7 +99,7 @@ Public Class Config
             Case Enums.UserType.Administrator
                 SCle = "ADMIN"
 
-            Case Enums.UserType.ReadOnlyUser, Enums.UserType.ReadOnlySubUser
+            Case Enums.UserType.ViewingOnly, Enums.UserType.RestrictedViewing
                 SCle = "CONSULTATION SEULEMENT"
 
         End Select

@@ -30,4 +30,12 @@ Public Class TenantContext
         Me.ConnectionString = connectionString
     End Sub
 
+    Public Function GetTenantID() As String
+        Return Me.TenantID
+    End Function
+
+    Public Function GetConnectionString() As String
+        Return Me.ConnectionString
+    End Function
+
 End Class

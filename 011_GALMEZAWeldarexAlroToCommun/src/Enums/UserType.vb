@@ -12,5 +12,9 @@ Namespace Enums
         Standard = 2
         ViewingOnly = 3
         Member = 4
+        ''' <summary>
+        ''' Consultation restricted further than ViewingOnly; the lowest type a group can give.
+        ''' </summary>
+        RestrictedViewing = 5
     End Enum
 End Namespace

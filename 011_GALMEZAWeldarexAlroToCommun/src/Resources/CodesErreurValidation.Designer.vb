@@ -1,0 +1,41 @@
+Namespace My.Resources
+
+    ''' <summary>
+    ''' Strongly typed access to the resource CodesErreurValidation.resx (the module Visual Studio generates for it).
+    ''' </summary>
+    <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute(), _
+     Global.Microsoft.VisualBasic.HideModuleNameAttribute()> _
+    Friend Module CodesErreurValidation
+
+        Private resourceMan As Global.System.Resources.ResourceManager
+
+        Private resourceCulture As Global.System.Globalization.CultureInfo
+
+        Friend ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
+            Get
+                If Object.ReferenceEquals(resourceMan, Nothing) Then
+                    resourceMan = New Global.System.Resources.ResourceManager("GALMEZA.Weldarex.AlroTo.Commun.CodesErreurValidation", GetType(CodesErreurValidation).Assembly)
+                End If
+                Return resourceMan
+            End Get
+        End Property
+
+        Friend Property Culture() As Global.System.Globalization.CultureInfo
+            Get
+                Return resourceCulture
+            End Get
+            Set(ByVal value As Global.System.Globalization.CultureInfo)
+                resourceCulture = value
+            End Set
+        End Property
+
+        ''' <summary>Erreur de validation.</summary>
+        Friend ReadOnly Property [Default]() As String
+            Get
+                Return ResourceManager.GetString("Default", resourceCulture)
+            End Get
+        End Property
+
+    End Module
+End Namespace
