@@ -39,11 +39,17 @@ End Class
 
 ''' <summary>
 ''' One template and its attributes. An attribute set twice holds both values, rendered one after
-''' the other; an attribute never set renders as nothing.
+''' the other; an attribute never set renders as nothing, as in StringTemplate 3. Other template
+''' errors throw instead of being written to the console.
 ''' </summary>
 Public Class StringTemplate
 
+    Private Shared ReadOnly m_listener As New ErrorListener()
     Private ReadOnly m_template As Antlr4.StringTemplate.Template
+
+    Shared Sub New()
+        Antlr4.StringTemplate.Misc.ErrorManager.DefaultErrorListener = m_listener
+    End Sub
 
     Public Sub New(ByVal template As String)
         m_template = New Antlr4.StringTemplate.Template(template, "$"c, "$"c)
@@ -54,7 +60,32 @@ Public Class StringTemplate
     End Sub
 
     Public Overrides Function ToString() As String
-        Return m_template.Render()
+        Using writer As New StringWriter()
+            m_template.Write(writer, m_listener)
+            Return writer.ToString()
+        End Using
     End Function
+
+    Private Class ErrorListener
+        Implements Antlr4.StringTemplate.ITemplateErrorListener
+
+        Public Sub CompiletimeError(ByVal msg As Antlr4.StringTemplate.Misc.TemplateMessage) Implements Antlr4.StringTemplate.ITemplateErrorListener.CompiletimeError
+            Throw New ArgumentException(msg.ToString())
+        End Sub
+
+        Public Sub RuntimeError(ByVal msg As Antlr4.StringTemplate.Misc.TemplateMessage) Implements Antlr4.StringTemplate.ITemplateErrorListener.RuntimeError
+            If msg.Error IsNot Antlr4.StringTemplate.Misc.ErrorType.NO_SUCH_ATTRIBUTE Then
+                Throw New InvalidOperationException(msg.ToString())
+            End If
+        End Sub
+
+        Public Sub IOError(ByVal msg As Antlr4.StringTemplate.Misc.TemplateMessage) Implements Antlr4.StringTemplate.ITemplateErrorListener.IOError
+            Throw New IOException(msg.ToString())
+        End Sub
+
+        Public Sub InternalError(ByVal msg As Antlr4.StringTemplate.Misc.TemplateMessage) Implements Antlr4.StringTemplate.ITemplateErrorListener.InternalError
+            Throw New InvalidOperationException(msg.ToString())
+        End Sub
+    End Class
 
 End Class
