@@ -11,6 +11,10 @@ Public Enum InitialEtatsCalendrier
 End Enum
 
 Public Enum EtatsCalendrier
+    ''' <summary>
+    ''' No state: the object has no retention state yet (callers keep its dates only when it has one).
+    ''' </summary>
+    AUCUN = -1
     ACTIF = 0
     SEMI_ACTIF = 1
     INACTIF = 2

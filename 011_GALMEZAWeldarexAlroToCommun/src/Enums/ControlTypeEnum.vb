@@ -16,5 +16,13 @@ Namespace Enums
         RTF = 7
         Tableau = 8
         Image = 9
+        ''' <summary>
+        ''' The four kinds below are named by the facades (bilingual forms): a custom search field,
+        ''' a button, a signature and a calculated field.
+        ''' </summary>
+        RecherchePersonnalisee = 10
+        Bouton = 11
+        Signature = 12
+        Calculated = 13
     End Enum
 End Namespace
