@@ -12,9 +12,9 @@ End Enum
 
 Public Enum EtatsCalendrier
     ''' <summary>
-    ''' No state: the object has no retention state yet (callers keep its dates only when it has one).
+    ''' No state (part 004 tests a copied or moved calendar against it); no stored entry has it.
     ''' </summary>
-    AUCUN = -1
+    Aucun = -1
     ACTIF = 0
     SEMI_ACTIF = 1
     INACTIF = 2
@@ -40,6 +40,10 @@ Public Enum GEDEntiteTypes
 End Enum
 
 Public Enum ExemplaireTypes
+    ''' <summary>
+    ''' The zero of a calendar whose copy type is not chosen yet (Calendrier's validation refuses it).
+    ''' </summary>
+    NonDefini = 0
     SECONDAIRE = 1
     PRIMAIRE = 2
     PRIMAIRE_NUMERIQUE = 3
