@@ -521,3 +521,35 @@ Friend Class RecordingCommand
 End Class
 
 #End Region
+
+''' <summary>
+''' The resources part 011 reads, and CryptoUtils without a key.
+''' </summary>
+Public Class CommunResourcesTests
+
+    <Fact>
+    Public Sub DALExceptionGetErrorMessage_ReadsTheMessageResource_OrGivesTheKey()
+        Assert.Equal("Ce fichier est verrouillé par un autre utilisateur.", DALException.GetErrorMessage("LockedFileException"))
+        Assert.Equal("CleInconnue", DALException.GetErrorMessage("CleInconnue"))
+    End Sub
+
+    <Fact>
+    Public Sub ErreurValidation_WithoutMessage_TakesTheDefaultResourceMessage()
+        Assert.Equal("Erreur de validation.", New ErreurValidation(Nothing).Message)
+        Assert.Equal("Titre obligatoire", New ErreurValidation("Titre obligatoire").Message)
+    End Sub
+
+    <Fact>
+    Public Sub LangueGetListe_NamesFrenchThenEnglish()
+        Assert.Equal({"Français|Fr-CA", "English|En-US"}, Langue.GetListe().Select(Function(l) l.Langage & "|" & l.Culture).ToArray())
+        Assert.Throws(Of ArgumentException)(Function() Langue.GetLangage("de-DE"))
+    End Sub
+
+    <Fact>
+    Public Sub CryptoUtils_WithoutAConfiguredKey_RefusesToDecrypt()
+        ' No key is configured for the tests, so no encrypted value (licence or other) can be read.
+        Assert.Equal("", CryptoUtils.DecryptTripleDES(Nothing))
+        Assert.Throws(Of Configuration.ConfigurationErrorsException)(Function() CryptoUtils.DecryptTripleDES("QUJDREVGR0hJSktMTU5PUA=="))
+    End Sub
+
+End Class
