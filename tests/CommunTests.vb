@@ -374,6 +374,31 @@ Public Class AlroToUtilsTests
     End Sub
 
     <Fact>
+    Public Sub FileStore_WritesUnderThreeFolderLevels_ReadsHashesAndDeletesTheSameFile()
+        Dim content = Text.Encoding.ASCII.GetBytes("contenu du fichier")
+        Dim name = AlroToUtils.WriteFileToDisk(New MemoryStream(content))
+
+        Dim expected = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "filestore", name.Substring(0, 1), name.Substring(1, 1), name.Substring(2, 1), name)
+        Assert.True(File.Exists(expected))
+        Using stored = AlroToUtils.ReadFileFromDisk(name)
+            Assert.Equal(content, AlroToUtils.BuildByteArray(stored))
+        End Using
+        Dim hash = "EURI9cMYgAHgGLMVZr1DpMY0KgpkZalUYXAmGE8MimNKQsGIx8HlrfCOu0jCLlfZzxUuhv3TplIdzz+ycZaruw=="
+        Assert.Equal(hash, AlroToUtils.CalculateFileCheckSum(name))
+        Assert.Equal(hash, AlroToUtils.CalculateFileCheckSumSHA_512(name))
+
+        ' An explicit name replaces the file stored under it.
+        AlroToUtils.WriteFileToDisk(New MemoryStream(New Byte() {7}), name)
+        Using stored = AlroToUtils.ReadFileFromDisk(name)
+            Assert.Equal(New Byte() {7}, AlroToUtils.BuildByteArray(stored))
+        End Using
+
+        AlroToUtils.DeleteFileFromDisk(name)
+        Assert.False(File.Exists(expected))
+        AlroToUtils.DeleteFileFromDisk(name)    ' a missing file is ignored
+    End Sub
+
+    <Fact>
     Public Sub ValidateKey_RefusesAKeyThatCannotBeDecrypted()
         Assert.False(AlroToUtils.ValidateKey("pas une clé"))
     End Sub

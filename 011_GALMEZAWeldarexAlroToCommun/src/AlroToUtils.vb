@@ -327,15 +327,16 @@ Public Class AlroToUtils
     ''' <remarks></remarks>
     Private Shared Function GetFilePath(ByVal uniqueFilename As String) As String
         ' Stored files are spread over three folder levels taken from the first three characters
-        ' of the unique name, so root R and name "abc123" give R\a\b\c\. GetChar is 1-based and
+        ' of the unique name, so root R and name "abc123" give R\a\b\c\ (R/a/b/c/ under Mono on
+        ' Linux, where Directory.CreateDirectory takes a backslash literally). GetChar is 1-based and
         ' throws when the name is Nothing or shorter than three characters. Writing, reading,
         ' hashing and deleting all build their path here, which is what keeps them pointing at the
         ' same file.
         Dim filePath As String = ConfigurationManager.AppSettings("FileSystemPath")
         For i As Integer = 1 To 3
-            filePath = filePath & "\" & GetChar(uniqueFilename, i)
+            filePath = filePath & Path.DirectorySeparatorChar & GetChar(uniqueFilename, i)
             If i = 3 Then
-                filePath &= "\"
+                filePath &= Path.DirectorySeparatorChar
             End If
         Next
         Return filePath
