@@ -34,6 +34,26 @@ Public Class LoggingManagerTests
     End Sub
 
     <Fact>
+    Public Sub Configure_GivesTheSyslogAppenderTheSeverityMappingOfTheConfigFile()
+        Using listener As New Net.Sockets.UdpClient(New Net.IPEndPoint(Net.IPAddress.Loopback, 51514))
+            listener.Client.ReceiveTimeout = 5000
+            LoggingManager.Configure(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "logger.config"))
+            Dim message = "Erreur vers syslog " & Guid.NewGuid().ToString("N")
+
+            LoggingManager.GetLogger().Error(message)
+
+            Dim received As String
+            Do
+                Dim remote As Net.IPEndPoint = Nothing
+                received = Text.Encoding.UTF8.GetString(listener.Receive(remote))
+            Loop Until received.Contains(message)
+            ' Priority = facility User (1) * 8 + severity: Alert (1) from the mapping; log4net's own
+            ' default for an error would be Error (3), i.e. <11>.
+            Assert.StartsWith("<9>", received)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub GetLogger_ServesWhereALog4netILogIsExpected()
         ' 004's InternalProfileProvider keeps the logger in a log4net.ILog field.
         Dim log As log4net.ILog = LoggingManager.GetLogger()
