@@ -4,7 +4,7 @@ Imports System.Configuration
 Public Module OracleCommon
 
     ' Attributes  ---------------------------------------------------------
-    Private m_logger As Logging.Logger = LoggingManager.GetLogger()
+    Private m_logger As Logger = LoggingManager.GetLogger()
 
 #Region "Propriétés"
     ''' <summary>

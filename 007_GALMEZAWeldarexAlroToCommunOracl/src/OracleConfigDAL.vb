@@ -23,7 +23,7 @@ Public Class OracleConfigDAL
 
 #Region "Attributes"
 
-    Private Shared m_logger As Logging.Logger = LoggingManager.GetLogger()
+    Private Shared m_logger As Logger = LoggingManager.GetLogger()
 #End Region
 
     ' Properties ----------------------------------------------------------
@@ -198,7 +198,7 @@ Public Class OracleConfigDAL
         ' back.
         Dim TransactionPending As Boolean
 
-        If MyBase.Session.TransactionState = DALSession.TransactionStates.Inactive Then
+        If MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             TransactionPending = True
             MyBase.Session.BeginTransaction()
         End If
@@ -257,7 +257,7 @@ Public Class OracleConfigDAL
         Dim objCommand As OracleCommand = Nothing
         Dim TransactionPending As Boolean
 
-        If MyBase.Session.TransactionState = DALSession.TransactionStates.Inactive Then
+        If MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             TransactionPending = True
             MyBase.Session.BeginTransaction()
         End If

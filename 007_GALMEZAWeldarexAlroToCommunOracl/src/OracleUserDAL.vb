@@ -299,6 +299,47 @@ Partial Public Class OraclePermissionDAL
     End Sub
 
     ''' <summary>
+    ''' Creation d'une ACE. Runs in the session's transaction, if any, like the twin of the SQL Server
+    ''' back-end: the caller (CreerACL, UpdateACL) decides whether the entries are kept together. The Id is
+    ''' bound NULL, so the database gives the key, which RETURNING ... INTO hands back.
+    ''' </summary>
+    ''' <param name="theACE">L'ACE a creer</param>
+    ''' <returns>l'identifiant de l'ACE creee</returns>
+    Private Function InsertACE(ByVal theACE As ACL.ACE) As Long Implements GALMEZA.Weldarex.AlroTo.Commun.ACL.IPermissionDAL.InsertACE
+        Dim cmd As OracleCommand = Nothing
+
+        Try
+            cmd = OracleCommon.CreateOracleTextCommand(CREER_ACE_SQL, Session.Connection)
+            Session.BindToTransaction(cmd)
+
+            OracleCommon.AddParamToCommand(cmd, "Id", OracleDbType.Int64, DBNull.Value)
+            OracleCommon.AddParamToCommand(cmd, "IdAcl", OracleDbType.Varchar2, theACE.IdACL)
+            OracleCommon.AddParamToCommand(cmd, "Identite", OracleDbType.Varchar2, theACE.Identite)
+            OracleCommon.AddParamToCommand(cmd, "TypeIdentite", OracleDbType.Int32, CInt(theACE.IdentiteType))
+            OracleCommon.AddParamToCommand(cmd, "GrantedPermissionMask", OracleDbType.Int64, theACE.GrantedPermissionMask)
+            OracleCommon.AddParamToCommand(cmd, "DeniedPermissionMask", OracleDbType.Int64, theACE.DeniedPermissionMask)
+            OracleCommon.AddParamToCommand(cmd, "TransmissionMask", OracleDbType.Int32, theACE.TransmissionMask)
+
+            Dim idParam As New OracleParameter("aceid", OracleDbType.Int64)
+            idParam.Direction = ParameterDirection.Output
+            cmd.Parameters.Add(idParam)
+
+            cmd.ExecuteNonQuery()
+
+            Return Long.Parse(idParam.Value.ToString())
+
+        Catch ex As Exception
+            m_logger.Error("erreur lors de la creation d'un ACE: ", ex)
+            Throw New DALException(ex.Message, ex)
+        Finally
+            If cmd IsNot Nothing Then
+                cmd.Dispose()
+            End If
+        End Try
+
+    End Function
+
+    ''' <summary>
     ''' Retourne toutes les ACEs associées à un ACL et à ses ACL parents s'il le faut
     ''' </summary>
     ''' <param name="sid">Identifiant de l'ACL (->idAcl dans la table PGDOC_ACL)</param>

@@ -11,7 +11,7 @@ Imports Oracle.DataAccess.Client
 ''' the original exception.
 ''' </summary>
 Public Class OracleUserDataDAL
-    Inherits DAL.BaseDAL
+    Inherits BaseDAL
     Implements IUserDataDAL
 
 #Region "Constantes"
@@ -193,7 +193,7 @@ Public Class OracleUserDataDAL
             End While
         Catch exp As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'FindUsersBy'", exp)
-            Throw New DAL.DALException(String.Format(ERRORMESSAGE, "FindUsersBy") & exp.Message, exp)
+            Throw New DALException(String.Format(ERRORMESSAGE, "FindUsersBy") & exp.Message, exp)
         Finally
             If Not m_reader Is Nothing Then
                 If Not m_reader.IsClosed Then
@@ -268,7 +268,7 @@ Public Class OracleUserDataDAL
             End While
         Catch exp As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'FindUsersSecurityBy'", exp)
-            Throw New DAL.DALException(String.Format(ERRORMESSAGE, "FindUsersSecurityBy") & exp.Message, exp)
+            Throw New DALException(String.Format(ERRORMESSAGE, "FindUsersSecurityBy") & exp.Message, exp)
         Finally
             If Not m_reader Is Nothing Then
                 If Not m_reader.IsClosed Then
@@ -421,10 +421,10 @@ Public Class OracleUserDataDAL
                     ' CreateUserDataFromDataReader fills UserName and Nom. It therefore equals
                     ' the previous kept row's UserName & Nom exactly when the row repeats it.
                     If Not m_reader.IsDBNull(1) Then
-                        idUsager = DAL.BaseDAL.EncodeString(m_reader.GetString(1))
+                        idUsager = BaseDAL.EncodeString(m_reader.GetString(1))
                     End If
                     If Not m_reader.IsDBNull(2) Then
-                        idUsager &= DAL.BaseDAL.EncodeString(m_reader.GetString(2))
+                        idUsager &= BaseDAL.EncodeString(m_reader.GetString(2))
                     End If
 
                     ' Either way, a row is dropped only when its key repeats the previous kept
@@ -450,7 +450,7 @@ Public Class OracleUserDataDAL
             End While
         Catch exp As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'FindUsersAndFunctionsBy'", exp)
-            Throw New DAL.DALException(String.Format(ERRORMESSAGE, "FindUsersAndFunctionsBy") & exp.Message, exp)
+            Throw New DALException(String.Format(ERRORMESSAGE, "FindUsersAndFunctionsBy") & exp.Message, exp)
         Finally
             If Not m_reader Is Nothing Then
                 If Not m_reader.IsClosed Then
@@ -561,7 +561,7 @@ Public Class OracleUserDataDAL
             End If
         Catch exp As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'GetUser'", exp)
-            Throw New DAL.DALException(String.Format(ERRORMESSAGE, "GetUser") & exp.Message, exp)
+            Throw New DALException(String.Format(ERRORMESSAGE, "GetUser") & exp.Message, exp)
         Finally
             If Not m_reader Is Nothing Then
                 If Not m_reader.IsClosed Then
@@ -617,7 +617,7 @@ Public Class OracleUserDataDAL
             End While
         Catch exp As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'GetListUserMeta'", exp)
-            Throw New DAL.DALException(String.Format(ERRORMESSAGE, "GetListUserMeta") & exp.Message, exp)
+            Throw New DALException(String.Format(ERRORMESSAGE, "GetListUserMeta") & exp.Message, exp)
         Finally
             If Not m_reader Is Nothing Then
                 If Not m_reader.IsClosed Then
@@ -652,20 +652,20 @@ Public Class OracleUserDataDAL
             ' IDPROFIL.
             m_objUserData.IdProfil = .GetInt64(0)
 
-            If Not .IsDBNull(1) Then m_objUserData.UserName = DAL.BaseDAL.EncodeString(.GetString(1))
-            If Not .IsDBNull(2) Then m_objUserData.Nom = DAL.BaseDAL.EncodeString(.GetString(2))
-            If Not .IsDBNull(3) Then m_objUserData.IsAdministrator = DAL.BaseDAL.EncodeString(.GetString(3))
-            If Not .IsDBNull(4) Then m_objUserData.IsSystemUser = DAL.BaseDAL.EncodeString(.GetString(4))
-            If Not .IsDBNull(5) Then m_objUserData.IsExpDest = DAL.BaseDAL.EncodeString(.GetString(5))
+            If Not .IsDBNull(1) Then m_objUserData.UserName = BaseDAL.EncodeString(.GetString(1))
+            If Not .IsDBNull(2) Then m_objUserData.Nom = BaseDAL.EncodeString(.GetString(2))
+            If Not .IsDBNull(3) Then m_objUserData.IsAdministrator = BaseDAL.EncodeString(.GetString(3))
+            If Not .IsDBNull(4) Then m_objUserData.IsSystemUser = BaseDAL.EncodeString(.GetString(4))
+            If Not .IsDBNull(5) Then m_objUserData.IsExpDest = BaseDAL.EncodeString(.GetString(5))
             If Not .IsDBNull(6) Then m_objUserData.IdUser = .GetInt64(6)
-            If Not .IsDBNull(7) Then m_objUserData.Email = DAL.BaseDAL.EncodeString(.GetString(7))
-            If Not .IsDBNull(8) Then m_objUserData.Comment = DAL.BaseDAL.EncodeString(.GetString(8))
-            If Not .IsDBNull(9) Then m_objUserData.IsApproved = DAL.BaseDAL.EncodeString(.GetString(9))
+            If Not .IsDBNull(7) Then m_objUserData.Email = BaseDAL.EncodeString(.GetString(7))
+            If Not .IsDBNull(8) Then m_objUserData.Comment = BaseDAL.EncodeString(.GetString(8))
+            If Not .IsDBNull(9) Then m_objUserData.IsApproved = BaseDAL.EncodeString(.GetString(9))
             If Not .IsDBNull(10) Then m_objUserData.DateDernierLogin = .GetDateTime(10)
             If Not .IsDBNull(11) Then m_objUserData.CreerLe = .GetDateTime(11)
             If Not .IsDBNull(12) Then m_objUserData.DateBarre = .GetDateTime(12)
-            If Not .IsDBNull(13) Then m_objUserData.Language = DAL.BaseDAL.EncodeString(.GetString(13))
-            If Not .IsDBNull(14) Then m_objUserData.IsSynchroSecurGrp = DAL.BaseDAL.EncodeString(.GetString(14))
+            If Not .IsDBNull(13) Then m_objUserData.Language = BaseDAL.EncodeString(.GetString(13))
+            If Not .IsDBNull(14) Then m_objUserData.IsSynchroSecurGrp = BaseDAL.EncodeString(.GetString(14))
 
             ' In user mode, column 15 is UNITADM_DEFAULT added by GetUser. In function mode,
             ' 15 to 18 are the function columns. Columns 19 and 20 are read only when
@@ -674,17 +674,17 @@ Public Class OracleUserDataDAL
             If readFunction = False Then
                 'Lecture d'un usager seulement
                 If isGetUnitAdm = True Then
-                    If Not .IsDBNull(15) Then m_objUserData.UnitAdminCode = DAL.BaseDAL.EncodeString(.GetString(15))
+                    If Not .IsDBNull(15) Then m_objUserData.UnitAdminCode = BaseDAL.EncodeString(.GetString(15))
                 End If
             Else
                 'Lecture d'un usager et une fonction
                 If Not .IsDBNull(15) Then m_objUserData.FunctionId = .GetInt64(15)
-                If Not .IsDBNull(16) Then m_objUserData.FunctionTitle = DAL.BaseDAL.EncodeString(.GetString(16))
+                If Not .IsDBNull(16) Then m_objUserData.FunctionTitle = BaseDAL.EncodeString(.GetString(16))
                 ' The function e-mail replaces the user e-mail only when it is not empty after
                 ' encoding.
                 If Not .IsDBNull(17) Then
-                    If Not String.IsNullOrEmpty(DAL.BaseDAL.EncodeString(.GetString(17))) Then
-                        m_objUserData.Email = DAL.BaseDAL.EncodeString(.GetString(17))
+                    If Not String.IsNullOrEmpty(BaseDAL.EncodeString(.GetString(17))) Then
+                        m_objUserData.Email = BaseDAL.EncodeString(.GetString(17))
                     End If
 
                 End If
@@ -693,13 +693,13 @@ Public Class OracleUserDataDAL
 
                 If isGetUnitAdm = True Then
                     If Not .IsDBNull(19) Then
-                        m_objUserData.UnitAdminCode = DAL.BaseDAL.EncodeString(.GetString(19))
+                        m_objUserData.UnitAdminCode = BaseDAL.EncodeString(.GetString(19))
                     End If
                     ' The function unit at column 20 overrides the default unit at 19 when not
                     ' empty.
                     If Not .IsDBNull(20) Then
-                        If Not String.IsNullOrEmpty(DAL.BaseDAL.EncodeString(.GetString(20))) Then
-                            m_objUserData.UnitAdminCode = DAL.BaseDAL.EncodeString(.GetString(20))
+                        If Not String.IsNullOrEmpty(BaseDAL.EncodeString(.GetString(20))) Then
+                            m_objUserData.UnitAdminCode = BaseDAL.EncodeString(.GetString(20))
                         End If
                     End If
                 End If
@@ -722,32 +722,32 @@ Public Class OracleUserDataDAL
             ' Every column can be null because of the outer joins. Positions follow
             ' SQLFETCHUserSecurity.
             If Not .IsDBNull(0) Then m_objUserData.IdUser = .GetInt64(0)
-            If Not .IsDBNull(1) Then m_objUserData.Email = DAL.BaseDAL.EncodeString(.GetString(1))
+            If Not .IsDBNull(1) Then m_objUserData.Email = BaseDAL.EncodeString(.GetString(1))
             If Not .IsDBNull(2) Then m_objUserData.IdProfil = .GetInt64(2)
-            If Not .IsDBNull(3) Then m_objUserData.UserName = DAL.BaseDAL.EncodeString(.GetString(3))
-            If Not .IsDBNull(4) Then m_objUserData.Prenom = DAL.BaseDAL.EncodeString(.GetString(4))
-            If Not .IsDBNull(5) Then m_objUserData.Nom = DAL.BaseDAL.EncodeString(.GetString(5))
-            If Not .IsDBNull(6) Then m_objUserData.TasksGrantRead = DAL.BaseDAL.EncodeString(.GetString(6))
-            If Not .IsDBNull(7) Then m_objUserData.TasksGrantAdd = DAL.BaseDAL.EncodeString(.GetString(7))
-            If Not .IsDBNull(8) Then m_objUserData.TasksGrantModify = DAL.BaseDAL.EncodeString(.GetString(8))
-            If Not .IsDBNull(9) Then m_objUserData.TasksGrantDelete = DAL.BaseDAL.EncodeString(.GetString(9))
-            If Not .IsDBNull(10) Then m_objUserData.GroupeNom = DAL.BaseDAL.EncodeString(.GetString(10))
-            If Not .IsDBNull(11) Then m_objUserData.NoSynchroSecurGrp = DAL.BaseDAL.EncodeString(.GetString(11))
-            If Not .IsDBNull(12) Then m_objUserData.ProfileSecuriteTitre = DAL.BaseDAL.EncodeString(.GetString(12))
-            If Not .IsDBNull(13) Then m_objUserData.StateActiveGrant = DAL.BaseDAL.EncodeString(.GetString(13))
-            If Not .IsDBNull(14) Then m_objUserData.StateSemiActiveGrant = DAL.BaseDAL.EncodeString(.GetString(14))
-            If Not .IsDBNull(15) Then m_objUserData.StateInactiveGrant = DAL.BaseDAL.EncodeString(.GetString(15))
-            If Not .IsDBNull(16) Then m_objUserData.UnitAdminCode = DAL.BaseDAL.EncodeString(.GetString(16))
-            If Not .IsDBNull(17) Then m_objUserData.UnitAdmDescription = DAL.BaseDAL.EncodeString(.GetString(17))
-            If Not .IsDBNull(18) Then m_objUserData.UAGrantRead = DAL.BaseDAL.EncodeString(.GetString(18))
-            If Not .IsDBNull(19) Then m_objUserData.UAGrantAdd = DAL.BaseDAL.EncodeString(.GetString(19))
-            If Not .IsDBNull(20) Then m_objUserData.UAGrantModify = DAL.BaseDAL.EncodeString(.GetString(20))
-            If Not .IsDBNull(21) Then m_objUserData.UAGrantDelete = DAL.BaseDAL.EncodeString(.GetString(21))
-            If Not .IsDBNull(22) Then m_objUserData.UADefault = DAL.BaseDAL.EncodeString(.GetString(22))
-            If Not .IsDBNull(23) Then m_objUserData.ConfidentialityDescription = DAL.BaseDAL.EncodeString(.GetString(23))
-            If Not .IsDBNull(24) Then m_objUserData.ConventionCode = DAL.BaseDAL.EncodeString(.GetString(24))
-            If Not .IsDBNull(25) Then m_objUserData.ConventionGrant = DAL.BaseDAL.EncodeString(.GetString(25))
-            If Not .IsDBNull(26) Then m_objUserData.ConventionGrantAdmin = DAL.BaseDAL.EncodeString(.GetString(26))
+            If Not .IsDBNull(3) Then m_objUserData.UserName = BaseDAL.EncodeString(.GetString(3))
+            If Not .IsDBNull(4) Then m_objUserData.Prenom = BaseDAL.EncodeString(.GetString(4))
+            If Not .IsDBNull(5) Then m_objUserData.Nom = BaseDAL.EncodeString(.GetString(5))
+            If Not .IsDBNull(6) Then m_objUserData.TasksGrantRead = BaseDAL.EncodeString(.GetString(6))
+            If Not .IsDBNull(7) Then m_objUserData.TasksGrantAdd = BaseDAL.EncodeString(.GetString(7))
+            If Not .IsDBNull(8) Then m_objUserData.TasksGrantModify = BaseDAL.EncodeString(.GetString(8))
+            If Not .IsDBNull(9) Then m_objUserData.TasksGrantDelete = BaseDAL.EncodeString(.GetString(9))
+            If Not .IsDBNull(10) Then m_objUserData.GroupeNom = BaseDAL.EncodeString(.GetString(10))
+            If Not .IsDBNull(11) Then m_objUserData.NoSynchroSecurGrp = BaseDAL.EncodeString(.GetString(11))
+            If Not .IsDBNull(12) Then m_objUserData.ProfileSecuriteTitre = BaseDAL.EncodeString(.GetString(12))
+            If Not .IsDBNull(13) Then m_objUserData.StateActiveGrant = BaseDAL.EncodeString(.GetString(13))
+            If Not .IsDBNull(14) Then m_objUserData.StateSemiActiveGrant = BaseDAL.EncodeString(.GetString(14))
+            If Not .IsDBNull(15) Then m_objUserData.StateInactiveGrant = BaseDAL.EncodeString(.GetString(15))
+            If Not .IsDBNull(16) Then m_objUserData.UnitAdminCode = BaseDAL.EncodeString(.GetString(16))
+            If Not .IsDBNull(17) Then m_objUserData.UnitAdmDescription = BaseDAL.EncodeString(.GetString(17))
+            If Not .IsDBNull(18) Then m_objUserData.UAGrantRead = BaseDAL.EncodeString(.GetString(18))
+            If Not .IsDBNull(19) Then m_objUserData.UAGrantAdd = BaseDAL.EncodeString(.GetString(19))
+            If Not .IsDBNull(20) Then m_objUserData.UAGrantModify = BaseDAL.EncodeString(.GetString(20))
+            If Not .IsDBNull(21) Then m_objUserData.UAGrantDelete = BaseDAL.EncodeString(.GetString(21))
+            If Not .IsDBNull(22) Then m_objUserData.UADefault = BaseDAL.EncodeString(.GetString(22))
+            If Not .IsDBNull(23) Then m_objUserData.ConfidentialityDescription = BaseDAL.EncodeString(.GetString(23))
+            If Not .IsDBNull(24) Then m_objUserData.ConventionCode = BaseDAL.EncodeString(.GetString(24))
+            If Not .IsDBNull(25) Then m_objUserData.ConventionGrant = BaseDAL.EncodeString(.GetString(25))
+            If Not .IsDBNull(26) Then m_objUserData.ConventionGrantAdmin = BaseDAL.EncodeString(.GetString(26))
 
         End With
 
@@ -767,9 +767,9 @@ Public Class OracleUserDataDAL
             ' IDPROFIL is read without a null check.
             m_objUserData.IdProfil = .GetInt64(0)
 
-            If Not .IsDBNull(1) Then m_objUserData.Nom = DAL.BaseDAL.EncodeString(.GetString(1))
-            If Not .IsDBNull(2) Then m_objUserData.FunctionTitle = DAL.BaseDAL.EncodeString(.GetString(2))
-            If Not .IsDBNull(3) Then m_objUserData.UnitAdminCode = DAL.BaseDAL.EncodeString(.GetString(3))
+            If Not .IsDBNull(1) Then m_objUserData.Nom = BaseDAL.EncodeString(.GetString(1))
+            If Not .IsDBNull(2) Then m_objUserData.FunctionTitle = BaseDAL.EncodeString(.GetString(2))
+            If Not .IsDBNull(3) Then m_objUserData.UnitAdminCode = BaseDAL.EncodeString(.GetString(3))
         End With
 
         Return m_objUserData
@@ -809,12 +809,12 @@ Public Class OracleUserDataDAL
             ' When several users share the e-mail, only the first row read is used. With none,
             ' the empty string is returned.
             If m_reader.Read Then
-                username = DAL.BaseDAL.EncodeString(m_reader.GetString(0))
+                username = BaseDAL.EncodeString(m_reader.GetString(0))
             End If
 
         Catch exp As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'GetUniqueUserNameViaMail'", exp)
-            Throw New DAL.DALException(String.Format(ERRORMESSAGE, "GetUniqueUserNameViaMail") & exp.Message, exp)
+            Throw New DALException(String.Format(ERRORMESSAGE, "GetUniqueUserNameViaMail") & exp.Message, exp)
         Finally
             If Not m_cmd Is Nothing Then m_cmd.Dispose()
 

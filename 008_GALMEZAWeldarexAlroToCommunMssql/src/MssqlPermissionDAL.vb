@@ -51,7 +51,7 @@ Public Class MssqlPermissionDAL
     ''' </summary>
     ''' <param name="theACL">L'ACL à persister</param>
     ''' <remarks></remarks>
-    Private Sub CreerACL(ByVal theACL As ACL) Implements IPermissionDAL.CreerACL
+    Private Sub CreerACL(ByVal theACL As ACL.ACL) Implements IPermissionDAL.CreerACL
         Dim cmd As SqlCommand = Nothing
         Dim isInternalTransaction As Boolean
         ' An outer transaction is left for its owner to commit or roll back. This method ends
@@ -182,10 +182,10 @@ Public Class MssqlPermissionDAL
     ''' <param name="sid">L'identifiant de l'ACL à lire</param>
     ''' <returns>Une instance d'un ACL</returns>
     ''' <remarks></remarks>
-    Private Function FetchACL(ByVal sid As String) As ACL Implements IPermissionDAL.FetchACL
+    Private Function FetchACL(ByVal sid As String) As ACL.ACL Implements IPermissionDAL.FetchACL
         Dim cmd As SqlCommand = Nothing
         Dim reader As SqlDataReader = Nothing
-        Dim theACL As ACL = Nothing
+        Dim theACL As ACL.ACL = Nothing
         Try
             cmd = MssqlCommun.CreateMssqlTextCommand(FETCH_ACL_SQL, Me.Session.Connection)
             Me.Session.BindToTransaction(cmd)
@@ -230,7 +230,7 @@ Public Class MssqlPermissionDAL
     ''' </summary>
     ''' <param name="theACL">L'ACL à modifier</param>
     ''' <remarks></remarks>
-    Private Sub UpdateACL(ByVal theACL As ACL) Implements IPermissionDAL.UpdateACL
+    Private Sub UpdateACL(ByVal theACL As ACL.ACL) Implements IPermissionDAL.UpdateACL
         Dim cmd As SqlCommand = Nothing
         Dim cmd2 As SqlCommand = Nothing
 
@@ -318,7 +318,7 @@ Public Class MssqlPermissionDAL
                 ' FetchACL is called here with recursion off, so it loads only the parent's
                 ' own entries into the parent object. Of that result, only SID and SIDParent
                 ' are used to go on walking.
-                Dim ParentACL As ACL = Me.FetchACL(sidParent)
+                Dim ParentACL As ACL.ACL = Me.FetchACL(sidParent)
                 level = level + 1
                 Me.FetchACElist(ParentACL.SID, ParentACL.SIDParent, recursivePermission, ACElist, level)
             End If
@@ -419,8 +419,8 @@ Public Class MssqlPermissionDAL
     ''' <param name="reader">Le datareader contenant les données</param>
     ''' <returns>Une instance de l'ACL</returns>
     ''' <remarks></remarks>
-    Private Function GetACLFromDataReader(ByVal reader As SqlDataReader) As ACL
-        Dim theACL As New ACL()
+    Private Function GetACLFromDataReader(ByVal reader As SqlDataReader) As ACL.ACL
+        Dim theACL As New ACL.ACL()
         ' Positions follow FETCH_ACL_SQL: 0 is id, 1 is IdAclParent, 2 is proprietaire. Only
         ' the parent may be NULL. A NULL in column 0 or 2 makes GetString throw.
         theACL.SID = reader.GetString(0)

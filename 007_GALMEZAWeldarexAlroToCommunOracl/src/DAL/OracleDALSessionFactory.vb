@@ -25,7 +25,7 @@ Namespace DAL
 #Region "Attributes"
         Dim m_connectionString As String
         Dim m_initConnectionSql As String
-        Private Shared m_logger As Logging.Logger = LoggingManager.GetLogger()
+        Private Shared m_logger As Logger = LoggingManager.GetLogger()
 
 #End Region
 
