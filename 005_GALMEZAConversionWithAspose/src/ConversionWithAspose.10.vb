@@ -266,14 +266,14 @@ Partial Public Class ConversionWithAspose
             End If
 
             'generate commentaire
-            Dim commentDictionnaryFor As Dictionary(Of String, CouncilSession_ItemNote) = GenerateComment(objCouncilSession, NoteTypeEnum.ProposedComment)
-            Dim commentDictionnaryAgainst As Dictionary(Of String, CouncilSession_ItemNote) = GenerateComment(objCouncilSession, NoteTypeEnum.SecondedComment)
+            Dim commentDictionnaryFor As Dictionary(Of String, CouncilSession_ItemNote) = GenerateComment(objCouncilSession, NoteTypeEnum.ByItemBefore)
+            Dim commentDictionnaryAgainst As Dictionary(Of String, CouncilSession_ItemNote) = GenerateComment(objCouncilSession, NoteTypeEnum.ByItemAfter)
             'Liste des conseillers
             Dim listMembersPresent As New SortableBindingList(Of Councillor)
             ' Reference list of councillors active for this convention on the session date,
             ' ordered by councillor number. Presence and absence are both computed against it.
             Dim listMembersFromBD As SortableBindingList(Of Councillor) = councillorDal.GetAll(Nothing, Nothing, currentConv.ID, True, objCouncilSession.CouncilSessionDate, objCouncilSession.Id)
-            listMembersFromBD.SortList("CouncillorNumber")
+            listMembersFromBD.SortList("CouncillorNumber", 0)
             Councillor.RemoveInactiveConcillors(listMembersFromBD)
 
             If isFirstTime Then
@@ -577,9 +577,9 @@ Partial Public Class ConversionWithAspose
                                                     End If
                                                 End If
                                             Next
-                                            item.MembersListFor.SortList("CouncillorNumber")
-                                            item.MembersListAgainst.SortList("CouncillorNumber")
-                                            item.MembersListAbstention.SortList("CouncillorNumber")
+                                            item.MembersListFor.SortList("CouncillorNumber", 0)
+                                            item.MembersListAgainst.SortList("CouncillorNumber", 0)
+                                            item.MembersListAbstention.SortList("CouncillorNumber", 0)
                                         Else
                                             objCouncilSession.MembersListPresent = listMembersPresent
                                             objCouncilSession.MembersListAbsent = listMembersAbsent
@@ -602,8 +602,8 @@ Partial Public Class ConversionWithAspose
 ' The vote-based and session-wide paths meet here. Both lists are ordered by councillor number
 ' before the resolution uses them.
 nextStep:
-                                    objCouncilSession.MembersListPresent.SortList("CouncillorNumber")
-                                    objCouncilSession.MembersListAbsent.SortList("CouncillorNumber")
+                                    objCouncilSession.MembersListPresent.SortList("CouncillorNumber", 0)
+                                    objCouncilSession.MembersListAbsent.SortList("CouncillorNumber", 0)
 
                                     'TRES IMPORTANT: ce code implique que la première version de la FICHE est TOUJOURS transformée en resolution selon les propriétés de la fiche, donc pas la bonne version s'il y a eu remplacement manuel lors de la conversion en resolution.
                                     reportTempStream.Position = 0

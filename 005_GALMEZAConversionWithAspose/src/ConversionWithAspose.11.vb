@@ -105,13 +105,13 @@ Partial Public Class ConversionWithAspose
                 For Each itemNote As GED.Council.CouncilSession_ItemNote In objItem.LstComments
                     ' In Before mode only Before notes count; in any other mode only After notes
                     ' do.
-                    If noteType = Enums.NoteTypeEnum.Before Then
-                        If itemNote.NoteType = Enums.NoteTypeEnum.Before AndAlso (Not String.IsNullOrEmpty(itemNote.Note) OrElse Not String.IsNullOrEmpty(itemNote.Note2)) Then
+                    If noteType = Enums.NoteTypeEnum.ByItemBefore Then
+                        If itemNote.NoteType = Enums.NoteTypeEnum.ByItemBefore AndAlso (Not String.IsNullOrEmpty(itemNote.Note) OrElse Not String.IsNullOrEmpty(itemNote.Note2)) Then
                             If itemNote.ApplyTo = 3 OrElse itemNote.ApplyTo = 2 Then
                                 ChargeNoteToItem(objItem, itemNote.ApplyTo, itemNote.Note, itemNote.Note2, objCouncilSession.Items, notesDic, noteType)
                             End If
                         End If
-                    ElseIf itemNote.NoteType = Enums.NoteTypeEnum.After Then
+                    ElseIf itemNote.NoteType = Enums.NoteTypeEnum.ByItemAfter Then
                         If Not String.IsNullOrEmpty(itemNote.Note) OrElse Not String.IsNullOrEmpty(itemNote.Note2) Then
                             If itemNote.ApplyTo = 3 OrElse itemNote.ApplyTo = 2 Then
                                 ChargeNoteToItem(objItem, itemNote.ApplyTo, itemNote.Note, itemNote.Note2, objCouncilSession.Items, notesDic, noteType)
@@ -224,8 +224,8 @@ Partial Public Class ConversionWithAspose
             ' Attachments are sorted by Rank, and ID breaks ties.
             If result.Count > 0 Then
                 Dim listCriteria As New List(Of SortCriteria)
-                listCriteria.Add(New SortCriteria("Rank"))
-                listCriteria.Add(New SortCriteria("ID"))
+                listCriteria.Add(New SortCriteria("Rank", 0))
+                listCriteria.Add(New SortCriteria("ID", 0))
                 result.SortList(listCriteria)
             End If
         End If
@@ -269,7 +269,7 @@ Partial Public Class ConversionWithAspose
                 If language = params.CSP_Language_2 AndAlso (Not String.IsNullOrEmpty(itmNote.Note2)) Then
                     itemNote = itmNote.Note2
                 End If
-                If itmNote.NoteType = Enums.NoteTypeEnum.Before AndAlso Not String.IsNullOrEmpty(itemNote) Then
+                If itmNote.NoteType = Enums.NoteTypeEnum.ByItemBefore AndAlso Not String.IsNullOrEmpty(itemNote) Then
                     ' Each ApplyTo 4 note is appended to the running text, and the item's note is
                     ' set to the whole running text.
                     If Not String.IsNullOrEmpty(noteForAllItemBefore) AndAlso itmNote.ApplyTo = 4 Then
@@ -297,7 +297,7 @@ Partial Public Class ConversionWithAspose
                         End If
                     End If
 
-                ElseIf itmNote.NoteType = Enums.NoteTypeEnum.After AndAlso Not String.IsNullOrEmpty(itemNote) Then
+                ElseIf itmNote.NoteType = Enums.NoteTypeEnum.ByItemAfter AndAlso Not String.IsNullOrEmpty(itemNote) Then
                     If Not String.IsNullOrEmpty(noteForAllItemAfter) AndAlso itmNote.ApplyTo = 4 Then
                         noteForAllItemAfter = noteForAllItemAfter & "<br />" & itemNote
                         noteAfter = noteForAllItemAfter

@@ -382,9 +382,9 @@ Partial Public Class ConversionWithAspose
         Next
 
         If Not controlsList Is Nothing AndAlso controlsList.Count > 0 Then
-            For Each val In valuesList
-                If val Is Nothing Then
-                    val = String.Empty
+            For Each valueItem In valuesList
+                If valueItem Is Nothing Then
+                    valueItem = String.Empty
                 End If
             Next
 

@@ -459,21 +459,21 @@ Partial Public Class ConversionWithAspose
             ' session's own lists.
             Case "listemembres", "memberslist"
                 fieldsToMergeList.Add(tmpField)
-                valuesToMergeList.Add(objCouncil.ListOfCouncillors(MemberListType.All,
+                valuesToMergeList.Add(objCouncil.ListOfCouncillors(MemberListType.AllMembers,
                                                                    listMembersFormat,
                                                                    listMemberstmpFields,
                                                                    Nothing,
                                                                    False, allMembersList, language, params))
             Case "listemembrespresents", "memberslistpresent"
                 fieldsToMergeList.Add(tmpField)
-                valuesToMergeList.Add(objCouncil.ListOfCouncillors(MemberListType.Present,
+                valuesToMergeList.Add(objCouncil.ListOfCouncillors(MemberListType.PresentMembers,
                                                                    listMembersFormat,
                                                                    listMemberstmpFields,
                                                                    objCouncil.MembersListPresent,
                                                                    False, allMembersList, language, params))
             Case "listemembresabsents", "memberslistabsent"
                 fieldsToMergeList.Add(tmpField)
-                valuesToMergeList.Add(objCouncil.ListOfCouncillors(MemberListType.Absent,
+                valuesToMergeList.Add(objCouncil.ListOfCouncillors(MemberListType.AbsentMembers,
                                                                    listMembersFormat,
                                                                    listMemberstmpFields,
                                                                    objCouncil.MembersListAbsent,

@@ -7,6 +7,7 @@ Imports GALMEZA.Weldarex.AlroTo.GED.Council
 Imports GALMEZA.Weldarex.AlroTo.GED.DAL
 Imports GALMEZA.Weldarex.AlroTo.GED.DAL.Council
 Imports GALMEZA.Weldarex.AlroTo.GED.DAL.Form
+Imports GALMEZA.Weldarex.AlroTo.GED.Form
 Imports System.Text.RegularExpressions
 Imports GALMEZA.Weldarex.AlroTo.GED
 
@@ -342,20 +343,20 @@ Partial Public Class ConversionWithAspose
             ' Member lists are always merged, even when no member is listed.
             Case "listemembrespour" + cnt.ToString(), "memberslistfor" + cnt.ToString()
                 fieldsToMergeList.Add(tmpField)
-                valuesToMergeList.Add(objCouncilSession.ListOfCouncillors(MemberListType.CouncillorsResoFor, listMembersFormat, listMembersFields, item.MembersListFor, True, allMembersList, language, params))
+                valuesToMergeList.Add(objCouncilSession.ListOfCouncillors(MemberListType.MembersFor, listMembersFormat, listMembersFields, item.MembersListFor, True, allMembersList, language, params))
             Case "listemembrescontre" + cnt.ToString(), "memberslistagainst" + cnt.ToString()
                 fieldsToMergeList.Add(tmpField)
-                valuesToMergeList.Add(objCouncilSession.ListOfCouncillors(MemberListType.CouncillorsResoAgainst, listMembersFormat, listMembersFields, item.MembersListAgainst, True, allMembersList, language, params))
+                valuesToMergeList.Add(objCouncilSession.ListOfCouncillors(MemberListType.MembersAgainst, listMembersFormat, listMembersFields, item.MembersListAgainst, True, allMembersList, language, params))
             Case "listemembresabstention" + cnt.ToString(), "memberslistabstention" + cnt.ToString()
                 fieldsToMergeList.Add(tmpField)
-                valuesToMergeList.Add(objCouncilSession.ListOfCouncillors(MemberListType.CouncillorsResoAbstention, listMembersFormat, listMembersFields, item.MembersListAbstention, True, allMembersList, language, params))
+                valuesToMergeList.Add(objCouncilSession.ListOfCouncillors(MemberListType.MembersAbstention, listMembersFormat, listMembersFields, item.MembersListAbstention, True, allMembersList, language, params))
             Case "nodossiergd" + cnt.ToString, "numberfoldergd" + cnt.ToString
                 ' -1 means the folder has not been looked up yet. It is set to 0 before the
                 ' lookup, so a failed or throwing lookup leaves 0 and nothing is merged. The
                 ' parameter is ByVal, so the lookup repeats on every call.
                 If resoFolderIdGD = -1 AndAlso item.ObjectId > 0 Then
                     resoFolderIdGD = 0
-                    Dim mFrmLinkDal As IDynamicFormLinkDAL = CType(GEDEntite.DALFactory.GetDAL(objSession, (New DynamicFormLink()).BaseSqlTableName), IDynamicFormLinkDAL)
+                    Dim mFrmLinkDal As IDynamicFormLinkDAL = CType(GEDEntite.DALFactory.GetDAL(objSession, GetType(DynamicFormLink).Name), IDynamicFormLinkDAL)
                     Try
                         resoFolderIdGD = mFrmLinkDal.Get(item.ObjectId, False).ResoFolderIdGD
                     Catch ex1 As Exception
@@ -410,7 +411,7 @@ Partial Public Class ConversionWithAspose
             Case "proposepar" + cnt.ToString(), "proposedby" + cnt.ToString(), "proposepar", "proposedby"
                 If item.ProposedById > 0 Then
                     Dim somme As String = String.Empty
-                    Dim Conseiller As Councillor = CType(GEDEntite.DALFactory.GetDAL(objSession, (New Councillor).BaseSqlTableName), ICouncillorDAL).Get(item.ProposedById)
+                    Dim Conseiller As Councillor = CType(GEDEntite.DALFactory.GetDAL(objSession, GetType(Councillor).Name), ICouncillorDAL).Get(item.ProposedById)
                     somme = somme + Conseiller.CouncillorName
                     fieldsToMergeList.Add(tmpField)
                     valuesToMergeList.Add(somme)
@@ -418,7 +419,7 @@ Partial Public Class ConversionWithAspose
             Case "appuyepar" + cnt.ToString(), "supportedby" + cnt.ToString(), "appuyepar", "supportedby"
                 If item.SupportedById > 0 Then
                     Dim somme As String = String.Empty
-                    Dim Conseiller As Councillor = CType(GEDEntite.DALFactory.GetDAL(objSession, (New Councillor).BaseSqlTableName), ICouncillorDAL).Get(item.SupportedById)
+                    Dim Conseiller As Councillor = CType(GEDEntite.DALFactory.GetDAL(objSession, GetType(Councillor).Name), ICouncillorDAL).Get(item.SupportedById)
                     somme = somme + Conseiller.CouncillorName
                     fieldsToMergeList.Add(tmpField)
                     valuesToMergeList.Add(somme)

@@ -75,7 +75,7 @@ Partial Public Class ConversionWithAspose
         ' (Split throws) and a numeric segment too long for Long.Parse.
         Dim result As String = number
         Try
-            Dim resultSt As New Text.StringBuilder
+            Dim resultSt As New System.Text.StringBuilder
             Dim splitString() As String = number.Split("."c)
             For Each subString As String In splitString
                 ' Empty segments are dropped, so "01..02" becomes "1.2" with no doubled dot.
