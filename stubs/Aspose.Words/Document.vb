@@ -168,6 +168,16 @@ Public Class Document
         End Get
     End Property
 
+    ''' <summary>The styles part of the document (read from the .docx; an empty set otherwise).</summary>
+    Friend StylesXml As Xml.Linq.XElement
+
+    Public ReadOnly Property Styles As StyleCollection
+        Get
+            If StylesXml Is Nothing Then StylesXml = New Xml.Linq.XElement(W.W + "styles")
+            Return New StyleCollection(StylesXml)
+        End Get
+    End Property
+
     Public ReadOnly Property MailMerge As MailMerging.MailMerge
         Get
             Return _mailMerge
@@ -229,6 +239,7 @@ Public Class Document
         d.RemoveAllChildren()
         d.SourceBytes = SourceBytes
         d.SourceFormat = SourceFormat
+        d.StylesXml = Node.CopyXml(StylesXml)
         d._builtIn.Load(_builtIn.Pairs())
         d._custom.Load(_custom.Pairs())
         CloneChildrenInto(d, d)

@@ -23,6 +23,11 @@ Friend NotInheritable Class DocxReader
                 Using s = pkg.MainDocumentPart.GetStream(FileMode.Open, FileAccess.Read)
                     xml = XDocument.Load(s)
                 End Using
+                If pkg.MainDocumentPart.StyleDefinitionsPart IsNot Nothing Then
+                    Using s = pkg.MainDocumentPart.StyleDefinitionsPart.GetStream(FileMode.Open, FileAccess.Read)
+                        doc.StylesXml = XDocument.Load(s).Root
+                    End Using
+                End If
             End Using
         End Using
         Dim body = xml.Root.Element(WN + "body")
@@ -273,6 +278,13 @@ Friend NotInheritable Class DocxWriter
         Using s = main.GetStream(FileMode.Create, FileAccess.Write)
             xml.Save(s)
         End Using
+        If doc.StylesXml IsNot Nothing Then
+            Dim part = If(main.StyleDefinitionsPart, main.AddNewPart(Of StyleDefinitionsPart)())
+            Using s = part.GetStream(FileMode.Create, FileAccess.Write)
+                Dim styles As New XDocument(doc.StylesXml)
+                styles.Save(s)
+            End Using
+        End If
     End Sub
 
     Private Class WriteContext

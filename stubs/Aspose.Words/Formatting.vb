@@ -148,6 +148,8 @@ Public Class BorderCollection
         End Set
     End Property
 
+    Public Property Shadow As Boolean
+
     Public Sub ClearFormatting()
         LineStyle = LineStyle.None
     End Sub
@@ -188,6 +190,8 @@ Public Class Font
     End Sub
 
     Friend Function Props() As XElement
+        Dim style = TryCast(_owner, Style)
+        If style IsNot Nothing Then Return style.RunProperties()
         Dim inline = TryCast(_owner, Inline)
         If inline IsNot Nothing Then
             If inline.RPr Is Nothing Then inline.RPr = New XElement(W.W + "rPr")
@@ -340,6 +344,19 @@ Public Class ParagraphFormat
     End Property
 
     Public Property StyleIdentifier As StyleIdentifier
+
+    ''' <summary>The paragraph's style (Normal when it names none).</summary>
+    Public Property Style As Style
+        Get
+            Dim doc = If(_para Is Nothing, Nothing, TryCast(_para.Document, Document))
+            Dim id = If(GetVal(Props(), "pStyle"), "Normal")
+            If doc Is Nothing Then Return New Style(Nothing, id)
+            Return doc.Styles(id)
+        End Get
+        Set(value As Style)
+            StyleName = value.StyleId
+        End Set
+    End Property
 
     Public Property KeepTogether As Boolean
     Public Property KeepWithNext As Boolean
@@ -604,5 +621,86 @@ Public Class PageSetup
     End Property
 
     Public Property OddAndEvenPagesHeaderFooter As Boolean
+
+End Class
+
+''' <summary>A style of the document (w:style in the styles part); its font is the style's w:rPr.</summary>
+Public Class Style
+
+    Friend ReadOnly Element As XElement
+
+    Friend Sub New(element As XElement, styleId As String)
+        If element Is Nothing Then
+            element = New XElement(W.W + "style", New XAttribute(W.W + "type", "paragraph"), New XAttribute(W.W + "styleId", styleId),
+                                   New XElement(W.W + "name", New XAttribute(W.W + "val", styleId)))
+        End If
+        Me.Element = element
+    End Sub
+
+    Public ReadOnly Property Name As String
+        Get
+            Return If(GetVal(Element, "name"), StyleId)
+        End Get
+    End Property
+
+    Public ReadOnly Property StyleId As String
+        Get
+            Return CStr(Element.Attribute(W.W + "styleId"))
+        End Get
+    End Property
+
+    Friend Function RunProperties() As XElement
+        Dim r = Element.Element(W.W + "rPr")
+        If r Is Nothing Then
+            r = New XElement(W.W + "rPr")
+            Element.Add(r)
+        End If
+        Return r
+    End Function
+
+    Public ReadOnly Property Font As Font
+        Get
+            Return New Font(Me)
+        End Get
+    End Property
+
+End Class
+
+''' <summary>The styles of a document, by name or id; a missing one is added.</summary>
+Public Class StyleCollection
+    Implements IEnumerable(Of Style)
+
+    Friend ReadOnly Root As XElement
+
+    Friend Sub New(root As XElement)
+        Me.Root = root
+    End Sub
+
+    Default Public ReadOnly Property Item(name As String) As Style
+        Get
+            Dim e = Root.Elements(W.W + "style").FirstOrDefault(Function(x) String.Equals(CStr(x.Attribute(W.W + "styleId")), name, StringComparison.OrdinalIgnoreCase) OrElse
+                                                                    String.Equals(GetVal(x, "name"), name, StringComparison.OrdinalIgnoreCase))
+            If e Is Nothing Then
+                Dim s As New Style(Nothing, name.Replace(" ", ""))
+                Root.Add(s.Element)
+                Return s
+            End If
+            Return New Style(e, Nothing)
+        End Get
+    End Property
+
+    Public ReadOnly Property Count As Integer
+        Get
+            Return Root.Elements(W.W + "style").Count()
+        End Get
+    End Property
+
+    Public Function GetEnumerator() As IEnumerator(Of Style) Implements IEnumerable(Of Style).GetEnumerator
+        Return Root.Elements(W.W + "style").Select(Function(e) New Style(e, Nothing)).GetEnumerator()
+    End Function
+
+    Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+        Return GetEnumerator()
+    End Function
 
 End Class

@@ -29,6 +29,8 @@ Public Enum NodeType
     FormField = 25
     Comment = 26
     SpecialChar = 27
+    CommentRangeStart = 28
+    CommentRangeEnd = 29
 End Enum
 
 Public Module ControlChar
@@ -509,9 +511,9 @@ Public Class Section
         End Get
     End Property
 
-    Public ReadOnly Property HeadersFooters As NodeCollection(Of HeaderFooter)
+    Public ReadOnly Property HeadersFooters As HeaderFooterCollection
         Get
-            Return New NodeCollection(Of HeaderFooter)(Me, NodeType.HeaderFooter, False)
+            Return New HeaderFooterCollection(Me)
         End Get
     End Property
 
@@ -562,6 +564,41 @@ Public Class Section
         Return s
     End Function
 
+End Class
+
+Public Class HeaderFooterCollection
+    Inherits NodeCollection(Of HeaderFooter)
+
+    Private ReadOnly _section As Section
+
+    Friend Sub New(section As Section)
+        MyBase.New(section, NodeType.HeaderFooter, False)
+        _section = section
+    End Sub
+
+    Default Public Overloads ReadOnly Property Item(type As HeaderFooterType) As HeaderFooter
+        Get
+            Return Me.FirstOrDefault(Function(h) h.HeaderFooterType = type)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Linked (True): the section shows the previous section's headers and footers, so its own
+    ''' are dropped. Unlinked (False): it keeps its own, copied from the previous section when it
+    ''' has none.
+    ''' </summary>
+    Public Sub LinkToPrevious(isLinkToPrevious As Boolean)
+        If isLinkToPrevious Then
+            _section.ClearHeadersFooters()
+        Else
+            Dim previous = TryCast(_section.PreviousSibling, Section)
+            If previous IsNot Nothing AndAlso Count = 0 Then
+                For Each h In previous.HeadersFooters
+                    _section.AppendChild(h.Clone(True))
+                Next
+            End If
+        End If
+    End Sub
 End Class
 
 Public MustInherit Class Story
