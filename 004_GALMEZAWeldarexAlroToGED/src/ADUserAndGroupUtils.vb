@@ -53,7 +53,7 @@ Public Class ADUserAndGroupUtils
             dsession.CommitTransaction()
 
         Catch ex As Exception
-            If dsession.TransactionState = DALSession.TransactionStates.OPENED Then
+            If dsession.TransactionState = DALSession.TransactionStates.InTransaction Then
                 dsession.RollbackTransaction()
             End If
             Throw

@@ -144,7 +144,7 @@ Public Class AlrotoPrincipal
                 currentProfileData = profileProviderDAL.GetProfile(m_originalPrincipal.Identity.Name, False)
                 ' Administrator status is read from the profile entry for the current
                 ' convention's ID.
-                m_isAdministrator = currentProfileData.Item(currentConvention.ID)
+                m_isAdministrator = currentProfileData(currentConvention.ID)
                 If currentProfileData.TypeOfUser = Enums.UserType.ViewingOnly Then
                     m_userViewingOnly = True
                 End If
@@ -350,7 +350,7 @@ Public Class AlrotoPrincipal
                 grantList = m_securUnitAdmGrantAddList
             Case PermissionType.Modification
                 grantList = m_securUnitAdmGrantModifyList
-            Case PermissionType.Supprimer
+            Case PermissionType.DESTRUCTION
                 grantList = m_securUnitAdmGrantDeleteList
         End Select
         If grantList IsNot Nothing AndAlso grantList.IndexOf(idUniteAdministrative) > -1 Then
@@ -425,7 +425,7 @@ Public Class AlrotoPrincipal
                 result = m_isTasksGrantAdd
             Case PermissionType.Modification
                 result = m_isTasksGrantModify
-            Case PermissionType.Supprimer
+            Case PermissionType.DESTRUCTION
                 result = m_isTasksGrantDelete
         End Select
         Return result
@@ -595,11 +595,11 @@ Public Class AlrotoPrincipal
         ' Destroyed follows the inactive grant; any other state is allowed.
         Dim result As Boolean = True
         Select Case currentState
-            Case EtatsCalendrier.Active
+            Case EtatsCalendrier.ACTIF
                 result = m_isStateActiveGrant
-            Case EtatsCalendrier.SemiActive
+            Case EtatsCalendrier.SEMI_ACTIF
                 result = m_isStateSemiActiveGrant
-            Case EtatsCalendrier.Inactive, EtatsCalendrier.Detruit
+            Case EtatsCalendrier.INACTIF, EtatsCalendrier.Detruit
                 result = m_isStateInactiveGrant
         End Select
         Return result
@@ -685,7 +685,7 @@ Public Class AlrotoPrincipal
 
             'Dans le Cas d'une ressource de type Fichier dans le dossier Formulaires, alors on vrifie qu'il a les droits pour crer des formulaires ou modifier (et aussi approuv?)
             If ressource.Type = GED.GEDObjetTypes.Fichier Then
-                If permissionMask = PermissionType.Modification OrElse permissionMask = PermissionType.Supprimer Then
+                If permissionMask = PermissionType.Modification OrElse permissionMask = PermissionType.DESTRUCTION Then
                     ' In a CSP convention, changing or deleting a file under the forms folder
                     ' requires SY00135 on the underlying principal.
                     If currentConventionParams.IsCspConv AndAlso Me.IsInFormsFolder(ressource.ID, currentConventionParams.CspFormsID) Then

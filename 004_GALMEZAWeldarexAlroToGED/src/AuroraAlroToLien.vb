@@ -14,8 +14,8 @@ Public Class AuroraAlroToLien : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEntit
    Private m_ModeleDeclassement As String = String.Empty
    Private m_idstructure As Long = 0
    Private m_metadonnees As String = String.Empty
-   Private m_listeStrtuctures As SortableBindingList(Of AuroraAlroToStructure) = Nothing
-   Private m_listeMetadonnees As SortableBindingList(Of AuroraAlroToMetadonnee) = Nothing
+   Private m_listeStrtuctures As Commun.SortableBindingList(Of AuroraAlroToStructure) = Nothing
+   Private m_listeMetadonnees As Commun.SortableBindingList(Of AuroraAlroToMetadonnee) = Nothing
 #End Region
 
 #Region "Properties"
@@ -117,14 +117,14 @@ Public Class AuroraAlroToLien : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEntit
    ''' fetch, so it stays cached even when empty. If the fetch throws, later reads return the
    ''' empty list without retrying.
    ''' </summary>
-   Public ReadOnly Property ListeStructures As SortableBindingList(Of AuroraAlroToStructure)
+   Public ReadOnly Property ListeStructures As Commun.SortableBindingList(Of AuroraAlroToStructure)
       Get
          ' 1. On initialise le conteneur
          If m_listeStrtuctures Is Nothing Then
-            m_listeStrtuctures = New SortableBindingList(Of AuroraAlroToStructure)()
+            m_listeStrtuctures = New Commun.SortableBindingList(Of AuroraAlroToStructure)()
 
             ' 2. Déclaration
-            Dim lstStructures As SortableBindingList(Of AuroraAlroToStructure) = Nothing
+            Dim lstStructures As Commun.SortableBindingList(Of AuroraAlroToStructure) = Nothing
 
             ' 3. Remplissage 
             Dim session As DALSession = DALFactory.OpenSession()
@@ -151,14 +151,14 @@ Public Class AuroraAlroToLien : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEntit
    ''' Same loading and caching rules as ListeStructures: loaded once, kept even when empty, and
    ''' not retried after a failed fetch.
    ''' </summary>
-   Public ReadOnly Property ListeMetadonnes As SortableBindingList(Of AuroraAlroToMetadonnee)
+   Public ReadOnly Property ListeMetadonnes As Commun.SortableBindingList(Of AuroraAlroToMetadonnee)
       Get
          ' 1. On initialise le conteneur
          If m_listeMetadonnees Is Nothing Then
-            m_listeMetadonnees = New SortableBindingList(Of AuroraAlroToMetadonnee)()
+            m_listeMetadonnees = New Commun.SortableBindingList(Of AuroraAlroToMetadonnee)()
 
             ' 2. Déclaration
-            Dim lstmetas As SortableBindingList(Of AuroraAlroToMetadonnee) = Nothing
+            Dim lstmetas As Commun.SortableBindingList(Of AuroraAlroToMetadonnee) = Nothing
 
             ' 3. Remplissage
             Dim session As DALSession = DALFactory.OpenSession()
@@ -181,7 +181,7 @@ Public Class AuroraAlroToLien : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEntit
 
 #End Region
 
-   Public Shared Function FetchAuroraAlroToLienList(session As DALSession) As SortableBindingList(Of AuroraAlroToLien)
+   Public Shared Function FetchAuroraAlroToLienList(session As DALSession) As Commun.SortableBindingList(Of AuroraAlroToLien)
       Return GetGroupeDAL(session).FetchAuroraAlroToLienList()
    End Function
 

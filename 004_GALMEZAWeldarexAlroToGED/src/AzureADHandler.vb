@@ -62,7 +62,7 @@ Public Class AzureADHandler
     Public Function GetADGroup(ByVal groupID As String) As Microsoft.Graph.Models.Group
         ' Task.Run moves the await onto the thread pool so blocking on Result cannot deadlock on
         ' the caller's synchronization context. Failures arrive wrapped in an AggregateException.
-        Return Task.Run(Async Function() Await GraphClient.GetGroupByID(groupID).ConfigureAwait(False)).Result
+        Return System.Threading.Tasks.Task.Run(Async Function() Await GraphClient.GetGroupByID(groupID).ConfigureAwait(False)).Result
     End Function
 
     ''' <summary>
@@ -71,7 +71,7 @@ Public Class AzureADHandler
     ''' <param name="startText"></param>
     ''' <returns></returns>
     Public Function GetAdGroupsStartingBy(ByVal startText As String) As Microsoft.Graph.Models.GroupCollectionResponse
-        Return Task.Run(Async Function() Await GraphClient.SearchGroupsStartingByKeyword(startText).ConfigureAwait(False)).Result
+        Return System.Threading.Tasks.Task.Run(Async Function() Await GraphClient.SearchGroupsStartingByKeyword(startText).ConfigureAwait(False)).Result
     End Function
 
     Public Function MicrosoftGraphIsConfigured() As Boolean
@@ -86,7 +86,7 @@ Public Class AzureADHandler
     ''' </summary>
     Public Function GetMemebersInGroup(ByVal groupID As String) As GALMEZA.Weldarex.AlroTo.GED.ADUserAuthentication.ExternalUser.ExternalUserList
         Dim externalUsers As New ADUserAuthentication.ExternalUser.ExternalUserList
-        Dim members = Task.Run(Async Function() Await GraphClient.GetUsersInGroup(groupID).ConfigureAwait(False)).Result
+        Dim members = System.Threading.Tasks.Task.Run(Async Function() Await GraphClient.GetUsersInGroup(groupID).ConfigureAwait(False)).Result
         ' OfType skips members that are not User objects.
         For Each member As Microsoft.Graph.Models.User In members.Value.OfType(Of Microsoft.Graph.Models.User)()
             Dim user As New GALMEZA.Weldarex.AlroTo.GED.ADUserAuthentication.ExternalUser

@@ -56,7 +56,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
             ' dirty even when it holds the same data.
             If Not value Is m_codeClassification Then
                 m_codeClassification = value
-                Me.MarkDirty()
+                Me.MarkDirty(True)
             End If
         End Set
     End Property
@@ -69,7 +69,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
         Set(ByVal value As Long)
             If value <> m_IdObjet Then
                 m_IdObjet = value
-                Me.MarkDirty()
+                Me.MarkDirty(True)
             End If
         End Set
     End Property
@@ -88,7 +88,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
         Set(ByVal value As RegleConservation)
             If Not value Is m_regleConservation Then
                 m_regleConservation = value
-                Me.MarkDirty()
+                Me.MarkDirty(True)
             End If
         End Set
     End Property
@@ -107,7 +107,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
         Set(ByVal value As ExemplaireTypes)
             If value <> m_exemplaire Then
                 m_exemplaire = value
-                Me.MarkDirty()
+                Me.MarkDirty(True)
             End If
         End Set
     End Property
@@ -127,7 +127,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
         Set(ByVal value As EtatsCalendrier)
             If value <> m_etat Then
                 m_etat = value
-                Me.MarkDirty()
+                Me.MarkDirty(True)
             End If
         End Set
     End Property
@@ -141,7 +141,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
         Set(ByVal value As InitialEtatsCalendrier)
             If value <> m_intial_etat Then
                 m_intial_etat = value
-                Me.MarkDirty()
+                Me.MarkDirty(True)
             End If
         End Set
     End Property
@@ -159,7 +159,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
         Set(ByVal value As Date)
             If (value <> m_dateDestruction) Then
                 m_dateDestruction = value
-                Me.MarkDirty()
+                Me.MarkDirty(True)
             End If
         End Set
     End Property
@@ -179,7 +179,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
         Set(ByVal value As Date)
             If (value <> m_dateDisposition) Then
                 m_dateDisposition = value
-                Me.MarkDirty()
+                Me.MarkDirty(True)
             End If
         End Set
     End Property
@@ -195,7 +195,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
         Set(ByVal value As Date)
             If (value <> m_dateTransfert) Then
                 m_dateTransfert = value
-                Me.MarkDirty()
+                Me.MarkDirty(True)
             End If
         End Set
     End Property
@@ -216,7 +216,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
         Set(ByVal value As Long)
             If value <> Me.m_IDSubdivisionUniforme Then
                 m_IDSubdivisionUniforme = value
-                Me.MarkDirty()
+                Me.MarkDirty(True)
             End If
         End Set
     End Property
@@ -237,7 +237,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
         Set(ByVal value As Long)
             If value <> Me.m_IDSubdivisionNominative Then
                 m_IDSubdivisionNominative = value
-                Me.MarkDirty()
+                Me.MarkDirty(True)
             End If
         End Set
     End Property
@@ -258,7 +258,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
         Set(ByVal value As Long)
             If value <> Me.m_IDSubdivisionSpecifique Then
                 m_IDSubdivisionSpecifique = value
-                Me.MarkDirty()
+                Me.MarkDirty(True)
             End If
         End Set
     End Property
@@ -273,7 +273,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
             ' between them does not mark the entry dirty.
             If value <> m_NumeroSequence Then
                 m_NumeroSequence = value
-                Me.MarkDirty()
+                Me.MarkDirty(True)
             End If
         End Set
     End Property
@@ -286,7 +286,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
         Set(ByVal value As String)
             If value <> m_CalendrierCodeClassComplet Then
                 m_CalendrierCodeClassComplet = value
-                MarkDirty()
+                MarkDirty(True)
             End If
         End Set
     End Property
@@ -299,7 +299,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
         Set(ByVal value As Boolean)
             If value <> m_RuleWithNoCodeClass Then
                 m_RuleWithNoCodeClass = value
-                MarkDirty()
+                MarkDirty(True)
             End If
         End Set
     End Property
@@ -318,7 +318,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
         Set(ByVal value As String)
             If value <> m_RaisonProlongement Then
                 m_RaisonProlongement = value
-                Me.MarkDirty()
+                Me.MarkDirty(True)
             End If
         End Set
     End Property
@@ -337,7 +337,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
         Set(ByVal value As Date)
             If value <> m_DateProlongement Then
                 m_DateProlongement = value
-                Me.MarkDirty()
+                Me.MarkDirty(True)
             End If
         End Set
     End Property
@@ -356,7 +356,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
         Set(ByVal value As String)
             If value <> m_UsagerProlongement Then
                 m_UsagerProlongement = value
-                Me.MarkDirty()
+                Me.MarkDirty(True)
             End If
         End Set
     End Property
@@ -804,13 +804,13 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
     ''' Recomputes this instance's dates and sets ObjGed.IdConvention as a side effect. The
     ''' state checks read ObjGed.CalendrierConservation, while the periods come from this
     ''' instance's rule. Nothing is recomputed when ObjGed has no entry, or when its state is
-    ''' Inactif, Destination or Archive. The disposition date is computed only when
+    ''' Inactif, Detruit or Verse. The disposition date is computed only when
     ''' CalculerDateTransfert returns True.
     ''' </summary>
     Public Function CompleterInfoCalendrier(ObjGed As GEDObjet, IdConvention As Long, objSession As Commun.DAL.DALSession) As Calendrier
         ObjGed.IdConvention = IdConvention
         If ObjGed.CalendrierConservation IsNot Nothing AndAlso ObjGed.CalendrierConservation.Etat <> EtatsCalendrier.Inactif AndAlso
-           ObjGed.CalendrierConservation.Etat <> EtatsCalendrier.Destination AndAlso ObjGed.CalendrierConservation.Etat <> EtatsCalendrier.Archive Then
+           ObjGed.CalendrierConservation.Etat <> EtatsCalendrier.DETRUIT AndAlso ObjGed.CalendrierConservation.Etat <> EtatsCalendrier.VERSE Then
 
             If (ObjGed.CalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisActif <> 0 AndAlso ObjGed.CalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisActif <> 0) OrElse
                    (ObjGed.CalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisActif <> 0 AndAlso ObjGed.CalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisActif <> 0) OrElse
@@ -838,9 +838,9 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
             exemplaireCourant = CalendrierRegleConservation.ExemplairePrimaire
         ElseIf m_exemplaire = ExemplaireTypes.Secondaire Then
             exemplaireCourant = CalendrierRegleConservation.ExemplaireSecondaire
-        ElseIf m_exemplaire = ExemplaireTypes.PrimaireNumerique Then
+        ElseIf m_exemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE Then
             exemplaireCourant = CalendrierRegleConservation.ExemplaireNumeriquePrimaire
-        ElseIf m_exemplaire = ExemplaireTypes.SecondaireNumerique Then
+        ElseIf m_exemplaire = ExemplaireTypes.SECONDAIRE_NUMERIQUE Then
             exemplaireCourant = CalendrierRegleConservation.ExemplaireNumeriqueSecondaire
         End If
 
@@ -848,7 +848,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
         Select Case type
             Case EtatsCalendrier.Actif
                 idDelais = exemplaireCourant.IDDelaisActif
-            Case EtatsCalendrier.SemiActif
+            Case EtatsCalendrier.SEMI_ACTIF
                 idDelais = exemplaireCourant.IDDelaisSemiActif
             Case Else
                 Throw New Commun.GEDException("specification du type de delais impossible")
@@ -946,7 +946,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
                     If (.TypeDelais = DelaisType.VERIFICATION OrElse .TypeDelais = DelaisType.MISEAJOUR OrElse .TypeDelais = DelaisType.VIGUEUR) Then
                         ' For these folders in the semi-active state, the transfer date
                         ' already held by ObjGed.CalendrierConservation is kept.
-                        If ((ObjGed.Type = GEDObjetTypes.DossierPhysique Or ObjGed.Type = GEDObjetTypes.DossierGID OrElse ObjGed.Type = GEDObjetTypes.Dossier365) And ObjGed.CalendrierConservation.Etat = EtatsCalendrier.SemiActif) Then
+                        If ((ObjGed.Type = GEDObjetTypes.DossierPhysique Or ObjGed.Type = GEDObjetTypes.DossierGID OrElse ObjGed.Type = GEDObjetTypes.Dossier365) And ObjGed.CalendrierConservation.Etat = EtatsCalendrier.SEMI_ACTIF) Then
                             Me.DateTransfert = ObjGed.CalendrierConservation.DateTransfert
                         ElseIf ((ObjGed.Type = GEDObjetTypes.DossierPhysique Or ObjGed.Type = GEDObjetTypes.DossierGID OrElse ObjGed.Type = GEDObjetTypes.Dossier365) And ObjGed.CalendrierConservation.Etat = EtatsCalendrier.Actif) Then
                             ' For active folders, the transfer date is set to the closing date
@@ -990,7 +990,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
         Dim ret As Boolean = False
 
         Dim delaisAActif As DelaisConservation = Me.ObtenirDelais(EtatsCalendrier.Actif)
-        Dim delaisSemiActif As DelaisConservation = Me.ObtenirDelais(EtatsCalendrier.SemiActif)
+        Dim delaisSemiActif As DelaisConservation = Me.ObtenirDelais(EtatsCalendrier.SEMI_ACTIF)
 
         If (delaisAActif IsNot Nothing AndAlso delaisSemiActif IsNot Nothing) Then
 

@@ -326,13 +326,13 @@ Public Class Contenant
     Private Sub ItererContenuSommaire(calType As Commun.parametresdateValidationDossierPhysique, resultat As List(Of String))
         For Each rs As GED.ContenuSommaire In Me.References.ListeContenuSommaire
             Select Case calType
-                Case parametresdateValidationDossierPhysique.anneeF
+                Case parametresdateValidationDossierPhysique.AnneFinanciere
                     resultat.Add(rs.AnneeFinanciere)
                 Case parametresdateValidationDossierPhysique.dateFermeture
                     resultat.Add(rs.DateFermeture.ToString())
                 Case parametresdateValidationDossierPhysique.dateOuverture
                     resultat.Add(rs.DateOuverture.ToString())
-                Case parametresdateValidationDossierPhysique.Aucunf
+                Case parametresdateValidationDossierPhysique.Blanc
                     resultat.Add(String.Empty)
             End Select
         Next
@@ -346,7 +346,7 @@ Public Class Contenant
     Private Sub ItererContenuDetaille(calType As Commun.parametresdateValidationDossierPhysique, resultat As List(Of String))
         For Each rs As GED.ContenuDetaille In Me.References.ListeContenuDetaille
             Select Case calType
-                Case parametresdateValidationDossierPhysique.anneeF
+                Case parametresdateValidationDossierPhysique.AnneFinanciere
                     resultat.Add(rs.References.DossierPhysique.AnneeFinanciere.Substring(0, 4))
                     resultat.Add(rs.References.DossierPhysique.AnneeFinanciere.Substring(5))
                 Case parametresdateValidationDossierPhysique.dateFermeture
@@ -355,7 +355,7 @@ Public Class Contenant
                     resultat.Add(rs.References.DossierPhysique.DateFermeture.ToString("yyyy"))
                 Case parametresdateValidationDossierPhysique.dateOuverture
                     resultat.Add(rs.References.DossierPhysique.DateOuverture.ToString("yyyy"))
-                Case parametresdateValidationDossierPhysique.Aucunf
+                Case parametresdateValidationDossierPhysique.Blanc
                     resultat.Add(String.Empty)
             End Select
         Next
@@ -708,7 +708,7 @@ Public Class Contenant
             Dim cmd As New Command.SendObjectRemovalCommand(Me.IdContenant, Me.IdConvention, objSession)
             cmd.Executer()
 
-            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, Me.ID, GEDEntiteTypes.Contenant, Me.NoContenant, objSession)
+            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, Me.ID, GEDEntiteTypes.GEDObjet, Me.NoContenant, objSession)
         Catch ex As DALException
 
             Throw
@@ -729,7 +729,7 @@ Public Class Contenant
                 ' Runs after the row update, so the children follow the depot just saved.
                 Me.UpdateChilds(objSession)
                 'logguer un événement de modification
-                e = GestionnaireEvenements.LoguerEvenement(TypeEvenement.Modifier, Me.ID, GEDEntiteTypes.Contenant, Me.NoContenant, objSession)
+                e = GestionnaireEvenements.LoguerEvenement(TypeEvenement.Modifier, Me.ID, GEDEntiteTypes.GEDObjet, Me.NoContenant, objSession)
                 Me.IdCreatedEvent = e.IdEvenement
             Else
 
@@ -745,7 +745,7 @@ Public Class Contenant
 
                 Me.GetDAL(objSession).CreerUnContenant(Me)
                 'logguer un événement de création 
-                e = GestionnaireEvenements.LoguerEvenement(TypeEvenement.Ajouter, Me.ID, GEDEntiteTypes.Contenant, Me.NoContenant, objSession)
+                e = GestionnaireEvenements.LoguerEvenement(TypeEvenement.Ajouter, Me.ID, GEDEntiteTypes.GEDObjet, Me.NoContenant, objSession)
                 Me.IdCreatedEvent = e.IdEvenement
 
                 ' History rows can only be saved once the creation event exists, since each one

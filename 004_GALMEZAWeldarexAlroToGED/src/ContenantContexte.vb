@@ -106,7 +106,7 @@ Public Class ContenantContexte
         ' the local time and an event is logged in the same session before the save.
         If (DateReelleModifMode = "WITHNODETAILED") Then
             objet.DateReelle = Now
-            GestionnaireEvenements.LoguerEvenement(TypeEvenement.DateReelleModif, objet.ID, GEDEntiteTypes.Contenant, objet.NoContenant, m_oSession)
+            GestionnaireEvenements.LoguerEvenement(TypeEvenement.DateReelleModif, objet.ID, GEDEntiteTypes.GEDObjet, objet.NoContenant, m_oSession)
         End If
 
         objet.Save(m_oSession)

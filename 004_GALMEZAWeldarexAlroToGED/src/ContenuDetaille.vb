@@ -181,7 +181,7 @@ Public Class ContenuDetaille
 				Case Contenant.ETAT.INACTIF
 					m_references.DossierPhysique.CalendrierConservation.Etat = EtatsCalendrier.Inactif
 				Case Contenant.ETAT.SEMI_ACTIF
-					m_references.DossierPhysique.CalendrierConservation.Etat = EtatsCalendrier.Semiactif
+					m_references.DossierPhysique.CalendrierConservation.Etat = EtatsCalendrier.SEMI_ACTIF
 			End Select
 
 			m_references.DossierPhysique.Save(oSession)
@@ -204,7 +204,7 @@ Public Class ContenuDetaille
 		objCirculationContexte.Init(CType(GEDEntite.DALFactory.GetDAL(objSession, "DossierPhysiqueCirculation"), ICirculationDAL))
 		' The container id comes from the stored record, not from this instance's IdContenant.
 		Dim contenuDetaille As ContenuDetaille = GetDAL(objSession).ObtenirUnContenuDetaille(Me.IdContenuDetaille)
-		Dim list As CirculationList = objCirculationContexte.ObtenirListActiveCirculationBy(contenuDetaille.IdContenant)
+		Dim list As List(Of Circulation) = objCirculationContexte.ObtenirListActiveCirculationBy(contenuDetaille.IdContenant)
 		' Nothing has been removed yet when this throws.
 		If list.Count > 0 Then
 			Throw New CirculationFoundException(DALException.GetErrorMessage("CirculationFoundException"))
@@ -229,7 +229,7 @@ Public Class ContenuDetaille
 		End If
 		' A transaction is started, and later committed, only when the caller has none open; a
 		' caller's transaction is left for the caller to commit.
-		Dim beginTransaction As Boolean = objSession.TransactionState = DALSession.TransactionStates.NotStarted
+		Dim beginTransaction As Boolean = objSession.TransactionState = DALSession.TransactionStates.NoTransaction
 		If beginTransaction Then
 			objSession.BeginTransaction()
 		End If

@@ -264,7 +264,7 @@ Public Class ContenuSommaire
       ' Indexing and the event both use Me.ID, so they run only after the create or update.
       Dim indexingRequest = New Command.SendIndexingRequestCommand(Me.ID, Me.IdConvention, objSession)
       indexingRequest.Executer()
-      evenement = GestionnaireEvenements.LoguerEvenement(typeEve, Me.ID, GEDEntiteTypes.ContenuSommaire, Me.Titre, objSession)
+      evenement = GestionnaireEvenements.LoguerEvenement(typeEve, Me.ID, GEDEntiteTypes.GEDObjet, Me.Titre, objSession)
       ' The event id is kept so that each history entry below can be linked to this event. This is
       ' why history is saved last.
       Me.IdCreatedEvent = evenement.IdEvenement
@@ -312,7 +312,7 @@ Public Class ContenuSommaire
         GetIDAL(objSession).SupprimerUnContenuSommaire(Me)
         Dim objectRemovalRequest = New Command.SendObjectRemovalCommand(Me.ID, Me.IdConvention, objSession)
         objectRemovalRequest.Executer()
-        GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, Me.ID, GEDEntiteTypes.ContenuSommaire, Me.Titre, objSession)
+        GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, Me.ID, GEDEntiteTypes.GEDObjet, Me.Titre, objSession)
       Catch ex As DALException
         Throw
       End Try

@@ -25,7 +25,7 @@ Public Class Convention
             ' and Code call MarkDirty; the other properties assign without it.
             If (value <> m_nbVersionMax) Then
                 m_nbVersionMax = value
-                MarkDirty()
+                MarkDirty(True)
             End If
         End Set
     End Property
@@ -59,7 +59,7 @@ Public Class Convention
             ' only while the code is empty; otherwise Trim throws.
             If value <> m_code Then
                 m_code = value.Trim
-                MarkDirty()
+                MarkDirty(True)
             End If
         End Set
     End Property
@@ -180,7 +180,7 @@ Public Class Convention
         'Insertion dans la BD
         CreateDalConvention(session).SaveConvention(Me)
         'Logger l'événement
-        GestionnaireEvenements.LoguerEvenement(TypeEvenement.Ajouter, ID, GEDEntiteTypes.Convention, Titre, session)
+        GestionnaireEvenements.LoguerEvenement(TypeEvenement.Ajouter, ID, GEDEntiteTypes.GEDObjet, Titre, session)
     End Sub
 
     Private Sub Update(ByVal session As DALSession)
@@ -188,7 +188,7 @@ Public Class Convention
         CreateDalConvention(session).UpdateConvention(Me)
 
         'Logger l'événement
-        GestionnaireEvenements.LoguerEvenement(TypeEvenement.Modifier, ID, GEDEntiteTypes.Convention, Titre, session)
+        GestionnaireEvenements.LoguerEvenement(TypeEvenement.Modifier, ID, GEDEntiteTypes.GEDObjet, Titre, session)
     End Sub
 
 
@@ -202,7 +202,7 @@ Public Class Convention
         CreateDalConvention(session).DeleteConvention(ID)
 
         'Logger l'événement
-        GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, ID, GEDEntiteTypes.Convention, Titre, session)
+        GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, ID, GEDEntiteTypes.GEDObjet, Titre, session)
 
     End Sub
 

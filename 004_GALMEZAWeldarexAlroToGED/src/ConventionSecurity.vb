@@ -135,6 +135,13 @@ Public Class ConventionSecurity
         GetIDAL(objSession).SaveConventionSecurity(Me)
     End Sub
 
+    ''' <summary>
+    ''' An entry is not deleted alone: DeleteAllConventionSecurity clears a user's or a group's entries.
+    ''' </summary>
+    Public Overrides Sub Delete(objSession As Commun.DAL.DALSession)
+        Throw New NotSupportedException()
+    End Sub
+
     Public Shared Function GetAllConventionSecurity(userName As String, objSession As DALSession) As SortableBindingList(Of ConventionSecurity)
         ' Both lookups share one DAL call: a user lookup passes group 0 and a group lookup
         ' passes an empty user name.

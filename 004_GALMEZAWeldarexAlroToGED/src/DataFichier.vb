@@ -60,7 +60,7 @@ Public Class DataFichier
         Throw New NotSupportedException()
     End Sub
 
-    Public Function Delete(ByVal objSession As DALSession, ByVal id As Long) As Boolean
+    Public Overloads Function Delete(ByVal objSession As DALSession, ByVal id As Long) As Boolean
         Return CreateDALDataFichier(objSession).Delete(id)
     End Function
 

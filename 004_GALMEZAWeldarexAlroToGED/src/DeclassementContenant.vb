@@ -65,12 +65,12 @@ Public Class DeclassementContenant
 
             'Mise à jour de la date de modification sur le contenant
             Dim objObJet As GEDObjet = ObjetSysteme.GetObjetSimple(idContenant, m_ObjSession)
-            Dim iObjet As IObjetDAL = DirectCast(DALFactory.GetDAL(m_ObjSession, "Objet"), IObjetDAL)
+            Dim iObjet As IObjetDAL = DirectCast(Commun.GEDEntite.DALFactory.GetDAL(m_ObjSession, "Objet"), IObjetDAL)
             iObjet.UpdateObjet(objObJet, True)
 
 
             'Le declassement du contenant doit être journalisé
-            GestionnaireEvenements.LoguerEvenement(TypeEvenement.DateReelleModif, ConModif.ID, GEDEntiteTypes.Contenant, ConModif.Titre, m_ObjSession)
+            GestionnaireEvenements.LoguerEvenement(TypeEvenement.DateReelleModif, ConModif.ID, GEDEntiteTypes.GEDObjet, ConModif.Titre, m_ObjSession)
             'Mise a jour de l'index de recherche
             Dim req As SendIndexingRequestCommand = New SendIndexingRequestCommand(ConModif.ID, ConModif.IdConvention, m_ObjSession)
             ' The indexing request goes last, after the state, modification date and log entry are
@@ -86,16 +86,16 @@ Public Class DeclassementContenant
     ''' DateReelleModif.
     ''' </summary>
     Public Sub DeclasserAInactif(ByVal idDossierPhysique As Long, ByVal etat As EtatsCalendrier)
-        Dim iCalendrier As ICalendrierDAL = DirectCast(DALFactory.GetDAL(m_ObjSession, "Calendrier"), ICalendrierDAL)
+        Dim iCalendrier As ICalendrierDAL = DirectCast(Commun.GEDEntite.DALFactory.GetDAL(m_ObjSession, "Calendrier"), ICalendrierDAL)
         iCalendrier.MAJEtatDossierPhysiqueDansTableCalendrier(idDossierPhysique, etat)
 
         'Mise à jour de la date de modification sur le d.p.
         Dim objObJet As GEDObjet = ObjetSysteme.GetObjetSimple(idDossierPhysique, m_ObjSession)
-        Dim iObjet As IObjetDAL = DirectCast(DALFactory.GetDAL(m_ObjSession, "Objet"), IObjetDAL)
+        Dim iObjet As IObjetDAL = DirectCast(Commun.GEDEntite.DALFactory.GetDAL(m_ObjSession, "Objet"), IObjetDAL)
         iObjet.UpdateObjet(objObJet, True)
 
         'Le declassement du dossier physique doit être journalisé
-        GestionnaireEvenements.LoguerEvenement(TypeEvenement.Declasser, objObJet.ID(), GEDEntiteTypes.DossierPhysique, objObJet.Titre, m_ObjSession)
+        GestionnaireEvenements.LoguerEvenement(TypeEvenement.Declasser, objObJet.ID(), GEDEntiteTypes.GEDObjet, objObJet.Titre, m_ObjSession)
         'Mise a jour de l'index de recherche
         Dim req As SendIndexingRequestCommand = New SendIndexingRequestCommand(ObjObJet.ID, ObjObJet.IdConvention, m_ObjSession)
         req.Executer()
@@ -114,12 +114,12 @@ Public Class DeclassementContenant
 
             'Mise à jour de la date de modification sur le contenant
             Dim objObJet As GEDObjet = ObjetSysteme.GetObjetSimple(idContenant, m_ObjSession)
-            Dim iObjet As IObjetDAL = DirectCast(DALFactory.GetDAL(m_ObjSession, "Objet"), IObjetDAL)
+            Dim iObjet As IObjetDAL = DirectCast(Commun.GEDEntite.DALFactory.GetDAL(m_ObjSession, "Objet"), IObjetDAL)
             iObjet.UpdateObjet(objObJet, True)
 
 
             'Le declassement du contenant doit être journalisé
-            GestionnaireEvenements.LoguerEvenement(TypeEvenement.DateReelleModif, ConModif.ID, GEDEntiteTypes.Contenant, ConModif.Titre, m_ObjSession)
+            GestionnaireEvenements.LoguerEvenement(TypeEvenement.DateReelleModif, ConModif.ID, GEDEntiteTypes.GEDObjet, ConModif.Titre, m_ObjSession)
             Dim req As SendIndexingRequestCommand = New SendIndexingRequestCommand(ConModif.ID, ConModif.IdConvention, m_ObjSession)
             req.Executer()
         End If
@@ -135,9 +135,9 @@ Public Class DeclassementContenant
         Dim LConContext As New ContenantContexte()
         LConModif = LConContext.ObtenirUnContenant(idcontenant, True)
         If Not LConModif Is Nothing Then
-            Dim oDalFactory As DAL.DALFactory = DAL.DALFactory.GetInstance
-            Dim oSession As DAL.DALSession = oDalFactory.OpenSession
-            Dim iContenant As DAL.IContenantDAL = DirectCast(DAL.DALFactory.GetDAL(oSession, "Contenant"), DAL.IContenantDAL)
+            Dim oDalFactory As Commun.DAL.DALFactory = Commun.DAL.DALFactory.GetInstance
+            Dim oSession As Commun.DAL.DALSession = oDalFactory.OpenSession
+            Dim iContenant As DAL.IContenantDAL = DirectCast(oDalFactory.GetDAL(oSession, "Contenant"), DAL.IContenantDAL)
             iContenant.DesassocierLocalisationDuContenant(idcontenant)
         End If
 
@@ -170,11 +170,11 @@ Public Class DeclassementContenant
 
         'Mise à jour de la date de modification sur le contenant
         Dim objObJet As GEDObjet = ObjetSysteme.GetObjetSimple(idContenant, m_ObjSession)
-        Dim iObjet As IObjetDAL = DirectCast(DALFactory.GetDAL(m_ObjSession, "Objet"), IObjetDAL)
+        Dim iObjet As IObjetDAL = DirectCast(Commun.GEDEntite.DALFactory.GetDAL(m_ObjSession, "Objet"), IObjetDAL)
         iObjet.UpdateObjet(objObJet, True)
 
         'Le declassement du contenant doit être journalisé
-        GestionnaireEvenements.LoguerEvenement(TypeEvenement.DateReelleModif, idContenant, GEDEntiteTypes.Contenant, ConModif.Titre, m_ObjSession)
+        GestionnaireEvenements.LoguerEvenement(TypeEvenement.DateReelleModif, idContenant, GEDEntiteTypes.GEDObjet, ConModif.Titre, m_ObjSession)
         ' Reloaded after the update to get the convention the indexing request needs.
         ConModif = ConContext.ObtenirUnContenant(idContenant, True)
         Dim req As SendIndexingRequestCommand = New SendIndexingRequestCommand(ConModif.ID, ConModif.IdConvention, m_ObjSession)

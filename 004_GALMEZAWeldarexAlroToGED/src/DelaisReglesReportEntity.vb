@@ -506,4 +506,15 @@ Public Class DelaisReglesReportEntity
 
 #End Region
 
+	''' <summary>
+	''' A report row is read only: it is never stored nor deleted.
+	''' </summary>
+	Public Overrides Sub Save(ByVal objSession As DALSession)
+		Throw New NotSupportedException()
+	End Sub
+
+	Public Overrides Sub Delete(ByVal objSession As DALSession)
+		Throw New NotSupportedException()
+	End Sub
+
 End Class

@@ -857,7 +857,7 @@ Public Class DiffusionUtils
 
                 'put email sent in history
                 Dim strculture As String = System.Globalization.CultureInfo.CurrentCulture.ToString()
-                Dim sbEmailBody As New Text.StringBuilder
+                Dim sbEmailBody As New System.Text.StringBuilder
                 If strculture.Contains("Fr") Then
                     sbEmailBody.Append(EFrom & vbTab & fromAddress & vbCrLf)
                     sbEmailBody.Append(ETo & vbTab & SendTo & vbCrLf)

@@ -343,7 +343,7 @@ Public Class DocumentPhysique
             If objObjetCloneList.Count > 0 Then
                 For Each objObjetClone As GED.GEDObjet In objObjetCloneList
                     ' Each duplicated object gets a Reference link from the new document.
-                    appRef = New GED.ObjetRef(objFileClone.ID, objObjetClone.ID, GED.ObjetRef.ObjectReferenceType.Reference)
+                    appRef = New GED.ObjetRef(objFileClone.ID, objObjetClone.ID, ObjetRefTypes.ManuallyObjectReference)
                     GED.ObjetRef.InsertObjetRef(objSession, appRef)
                 Next
             End If

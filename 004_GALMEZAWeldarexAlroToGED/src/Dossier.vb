@@ -309,7 +309,7 @@ Public Class Dossier
                     ConserverHistoriqueCreationDossier(objSession)
                 End If
                 dossierDal.InsertDossier(Me)
-                ACL.DACLManager.GetInstance().CreerACLStandard(objSession, Me, ObjetSysteme.GetObjetSimple(Me.IDParent, objSession))
+                Commun.ACL.DACLManager.GetInstance().CreerACLStandard(objSession, Me, ObjetSysteme.GetObjetSimple(Me.IDParent, objSession))
             End If
             ' When m_logEvenement is False, no indexing request, no event and no history rows are
             ' produced, even though history was gathered above. Deplacer relies on this to log its
@@ -386,7 +386,7 @@ Public Class Dossier
                     ConserverHistoriqueCreationDossier(objSession)
                 End If
                 dossierDal.InsertDossier(Me)
-                ACL.DACLManager.GetInstance().CreerACLStandard(objSession, Me, ObjetSysteme.GetObjetSimple(Me.IDParent, objSession))
+                Commun.ACL.DACLManager.GetInstance().CreerACLStandard(objSession, Me, ObjetSysteme.GetObjetSimple(Me.IDParent, objSession))
             End If
             If m_logEvenement Then
                 Dim evtNewFolder = New Command.SendIndexingRequestCommand(Me.ID, Me.IdConvention, objSession)
@@ -442,7 +442,7 @@ Public Class Dossier
                 If Me.Type = GEDObjetTypes.Dossier365 Then
                     Dim dataManager As New GraphDataManager
                     Dim userGraphClient As GraphAPIClient = dataManager.GetUserGraphClient(CreerPar)
-                    Task.Run(Async Function()
+                    System.Threading.Tasks.Task.Run(Async Function()
                                  Return Await dataManager.DeleteDriveItem(userGraphClient, IdDrive, IdDossier, IsOneDriveFolder).ConfigureAwait(False)
                              End Function)
                 End If
@@ -731,11 +731,11 @@ Public Class Dossier
             ' This checks the disposition setting (SAI), not the transfer one. When the
             ' disposition base is the closing date and no closing date is set, there is no
             ' transfer base yet.
-            If validAtoINA AndAlso calCalDate365 = parametresdateValidationDossierPhysique.DataFermeture AndAlso Me.Datefermeture = Nothing Then
+            If validAtoINA AndAlso calCalDate365 = parametresdateValidationDossierPhysique.DateFermeture AndAlso Me.Datefermeture = Nothing Then
                 Return DateTime.MinValue
             End If
             Select Case calCalDate
-                Case parametresdateValidationDossierPhysique.AnneeFinanciere
+                Case parametresdateValidationDossierPhysique.AnneFinanciere
                     Dim date1 As DateTime = DateTime.MinValue
                     Try
                         ' The year is the text after the first "-": with "2019-2020" and start
@@ -750,9 +750,9 @@ Public Class Dossier
                     Catch ex As Exception
                     End Try
                     Return date1
-                Case parametresdateValidationDossierPhysique.DataFermeture
+                Case parametresdateValidationDossierPhysique.DateFermeture
                     Return Me.Datefermeture
-                Case parametresdateValidationDossierPhysique.Ouverture
+                Case parametresdateValidationDossierPhysique.DateOuverture
                     Return Me.DateOuverture
                 Case Else
                     Throw New ApplicationException("parametre non supporte, CalCalDatPhyASA = " & CStr(calCalDate))
@@ -764,9 +764,9 @@ Public Class Dossier
                 calCalDate = Me.CalendrierConservation.CalendrierRegleConservation.CalCalDatObj365ASA
             End If
             Select Case calCalDate
-                Case ParametresDateValidationTypes.Creation
+                Case ParametresDateValidationTypes.DateDeCreation
                     Return Me.CreerLe
-                Case ParametresDateValidationTypes.Modifcation
+                Case ParametresDateValidationTypes.DateDeModification
                     Return Me.ModifieLe
                 Case Else
                     Throw New ApplicationException("parametre non supporte, calCalDate365ASA = " & CStr(calCalDate))
@@ -785,7 +785,7 @@ Public Class Dossier
             End If
 
             Select Case calCalDate
-                Case parametresdateValidationDossierPhysique.AnneeFinanciere
+                Case parametresdateValidationDossierPhysique.AnneFinanciere
                     Dim date1 As DateTime = DateTime.MinValue
                     Try
                         ' Same year extraction as in ObtenirBaseDateTransfert: the text after the
@@ -797,9 +797,9 @@ Public Class Dossier
                     Catch ex As Exception
                     End Try
                     Return date1
-                Case parametresdateValidationDossierPhysique.DataFermeture
+                Case parametresdateValidationDossierPhysique.DateFermeture
                     Return Me.Datefermeture
-                Case parametresdateValidationDossierPhysique.Ouverture
+                Case parametresdateValidationDossierPhysique.DateOuverture
                     Return Me.DateOuverture
                 Case Else
                     Throw New ApplicationException("parametre non supporte, CalCalDatPhySAI = " & CStr(calCalDate))
@@ -811,9 +811,9 @@ Public Class Dossier
                 calCalDate = Me.CalendrierConservation.CalendrierRegleConservation.CalCalDatObj365SAI
             End If
             Select Case calCalDate
-                Case ParametresDateValidationTypes.Creation
+                Case ParametresDateValidationTypes.DateDeCreation
                     Return Me.CreerLe
-                Case ParametresDateValidationTypes.Modifcation
+                Case ParametresDateValidationTypes.DateDeModification
                     Return Me.ModifieLe
                 Case Else
                     Throw New ApplicationException("parametre non supporte, calCalDDate365SAI = " & CStr(calCalDate))
@@ -951,7 +951,7 @@ Public Class Dossier
             evt2.Executer()
         End If
 
-        Dim objCommand As Command.AbstractCommand = Nothing
+        Dim objCommand As Commun.Command.AbstractCommand = Nothing
         ' Children are moved after the folder itself, each command targeting this folder, so they
         ' follow its new placement. Child types not listed, such as Dossier365, get no command.
         Dim objContenu As ObjetEnfantDossierlist = Me.GetContenuDossierListe
@@ -1088,7 +1088,7 @@ Public Class Dossier
 
         ' The metadata set is tied to the creation event of the copy.
         instMetaList.SaveListAsMetadataSet(objSession, newDos.ID, newDos.IdCreatedEvent)
-        Dim objCommand As Command.AbstractCommand = Nothing
+        Dim objCommand As Commun.Command.AbstractCommand = Nothing
         ' A fact sheet child throws partway through, after the new folder and any earlier children
         ' have already been created.
         If duplicateContent Then

@@ -293,7 +293,7 @@ Public Class DossierPhysique
                     CreateDalDossierPhysique(objSession).DeleteDossierPhysique(obj)
                     Dim delCmd As New SendObjectRemovalCommand(obj.ID, obj.IdConvention, objSession)
                     delCmd.Executer()
-                    GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, obj.ID, Commun.GEDEntiteTypes.DossierPhysique, obj.Titre, objSession)
+                    GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, obj.ID, Commun.GEDEntiteTypes.GEDObjet, obj.Titre, objSession)
                 Else
                     GEDObjet.DeleteObject(objSession, obj)
                 End If
@@ -370,7 +370,7 @@ Public Class DossierPhysique
             If m_logEvenement Then
                 Dim indexingRequest As New SendIndexingRequestCommand(Me.ID, Me.IdConvention, objSession)
                 indexingRequest.Executer()
-                Dim objEvenement As Evenement = GestionnaireEvenements.LoguerEvenement(evType, Me.ID, Commun.GEDEntiteTypes.DossierPhysique, Me.Titre, objSession)
+                Dim objEvenement As Evenement = GestionnaireEvenements.LoguerEvenement(evType, Me.ID, Commun.GEDEntiteTypes.GEDObjet, Me.Titre, objSession)
                 ' History rows are saved after the event is logged because each row needs
                 ' IdEvenement. When history is off, the lists stay Nothing and nothing is saved.
                 Me.IdCreatedEvent = objEvenement.IdEvenement
@@ -670,11 +670,11 @@ Public Class DossierPhysique
             calCalDatPhySAI = Me.CalendrierConservation.CalendrierRegleConservation.CalCalDatPhySAI
         End If
         'If the validAtoINA=True and the Dossier is closed
-        If validAtoINA = True AndAlso calCalDatPhySAI = parametresdateValidationDossierPhysique.DocumentFinDossier AndAlso Me.DateFermeture = Date.MinValue Then
+        If validAtoINA = True AndAlso calCalDatPhySAI = parametresdateValidationDossierPhysique.DateFermeture AndAlso Me.DateFermeture = Date.MinValue Then
             retValue = Date.MinValue
         Else
             Select Case calCalDatPhyASA
-                Case parametresdateValidationDossierPhysique.DateDebutAnneeFinanciere
+                Case parametresdateValidationDossierPhysique.AnneFinanciere
                     'annee financiere debut(mois deb. parmterse 
                     Dim obtainDate As DateTime = Date.MinValue
                     Try
@@ -689,9 +689,9 @@ Public Class DossierPhysique
                     Catch ex As Exception
                     End Try
                     retValue = obtainDate
-                Case parametresdateValidationDossierPhysique.DocumentFinDossier
+                Case parametresdateValidationDossierPhysique.DateFermeture
                     retValue = Me.DateFermeture
-                Case parametresdateValidationDossierPhysique.DocumentOuvertureDossier
+                Case parametresdateValidationDossierPhysique.DateOuverture
                     retValue = Me.DateOuverture
                 Case Else
                     ' Any other basis value is rejected rather than returning a default date.
@@ -714,7 +714,7 @@ Public Class DossierPhysique
 
 
         Select Case calCalDatPhySAI
-            Case parametresdateValidationDossierPhysique.DateDebutAnneeFinanciere
+            Case parametresdateValidationDossierPhysique.AnneFinanciere
                 'annee financiere debut(janv par defaut)
                 Dim obtainDate As DateTime = Date.MinValue
                 Try
@@ -727,9 +727,9 @@ Public Class DossierPhysique
                     'On ne fait rien
                 End Try
                 retValue = obtainDate
-            Case parametresdateValidationDossierPhysique.DocumentFinDossier
+            Case parametresdateValidationDossierPhysique.DateFermeture
                 retValue = Me.DateFermeture
-            Case parametresdateValidationDossierPhysique.DocumentOuvertureDossier
+            Case parametresdateValidationDossierPhysique.DateOuverture
                 retValue = Me.DateOuverture
             Case Else
                 Throw New ApplicationException("parametre non supporte, CalCalDatPhySAI = " & CStr(CInt(calCalDatPhySAI)))
@@ -849,7 +849,7 @@ Public Class DossierPhysique
         End If
 
         'Loguer l'événement
-        GestionnaireEvenements.LoguerEvenement(TypeEvenement.Deplacer, Me.ID, Commun.GEDEntiteTypes.DossierPhysique, Me.Titre, objSession)
+        GestionnaireEvenements.LoguerEvenement(TypeEvenement.Deplacer, Me.ID, Commun.GEDEntiteTypes.GEDObjet, Me.Titre, objSession)
 
 
         'Mise à jour des métadonnées à la création automatique

@@ -453,7 +453,7 @@ Public Class Email
                 cmde.Executer()
 
                 'Loguer 1'evénement	 
-                myEvent = GestionnaireEvenements.LoguerEvenement(evtType, Me.ID, Commun.GEDEntiteTypes.Email, Me.Titre, objSession)
+                myEvent = GestionnaireEvenements.LoguerEvenement(evtType, Me.ID, Commun.GEDEntiteTypes.GEDObjet, Me.Titre, objSession)
 
                 'Sauvegarde de l'id de l'event pour les histoique
                 Me.IdCreatedEvent = myEvent.IdEvenement
@@ -508,7 +508,7 @@ Public Class Email
             cmde.Executer()
 
             ' Loguer l'événement.
-            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, Me.ID, Commun.GEDEntiteTypes.Email, Me.Titre, objSession)
+            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, Me.ID, Commun.GEDEntiteTypes.GEDObjet, Me.Titre, objSession)
 
             If bCommitTRX Then
                 objSession.CommitTransaction()
@@ -627,7 +627,7 @@ Public Class Email
 
             ' Unlike Deplacer, this tests the state of the new calendar. A Versé calendar
             ' keeps the dates the paste gave it.
-            If newCalendar.Etat <> EtatsCalendrier.Versé Then
+            If newCalendar.Etat <> EtatsCalendrier.VERSE Then
                 newCalendar.DateTransfert = dateTransfert
                 newCalendar.DateDestruction = dateDestruction
                 newCalendar.DateDisposition = dateDisposition
@@ -772,7 +772,7 @@ Public Class Email
 
         ' Decided on the source state: a calendar that was not Versé keeps its own transfer,
         ' destruction and disposition dates.
-        If currentState <> EtatsCalendrier.Versé Then
+        If currentState <> EtatsCalendrier.VERSE Then
             Me.CalendrierConservation.DateTransfert = dateTransfert
             Me.CalendrierConservation.DateDestruction = dateDestruction
             Me.CalendrierConservation.DateDisposition = dateDisposition
@@ -842,7 +842,7 @@ Public Class Email
 
         'Évènement de déplacement
         'Loguer 1'evénement	 
-        GestionnaireEvenements.LoguerEvenement(TypeEvenement.Deplacer, Me.ID, Commun.GEDEntiteTypes.Email, Me.Titre, objSession)
+        GestionnaireEvenements.LoguerEvenement(TypeEvenement.Deplacer, Me.ID, Commun.GEDEntiteTypes.GEDObjet, Me.Titre, objSession)
         'Gestion des métadonnées de l'objet déplacer (Source)
         Dim sourceList As InstanceMetadonneeList = InstanceMetadonneeList.GetInstanceMetadonneeList(objSession, Me.ID)
         'Gestion des métadonnées du futur objet parent (Target)
@@ -911,9 +911,9 @@ Public Class Email
         End If
 
         Select Case dateBase
-            Case ParametresDateValidationTypes.DateCreationObjet
+            Case ParametresDateValidationTypes.DateDeCreation
                 Return CreerLe
-            Case ParametresDateValidationTypes.DateModificationObjet
+            Case ParametresDateValidationTypes.DateDeModification
                 Return ModifieLe
             Case ParametresDateValidationTypes.DateDuDocument
                 Return Me.DateDuDocument

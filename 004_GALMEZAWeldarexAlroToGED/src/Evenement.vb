@@ -454,9 +454,9 @@ Public Class Evenement
 
         Using objSession
             objDal = GEDEntite.DALFactory.GetDAL(objSession, "evenement")
-            ' The entity type is always Categorie here, whatever the id refers to. The session
+            ' The entity type is always GEDObjet here, whatever the id refers to. The session
             ' opened above is disposed at End Using, right after the query.
-            result = objDal.GetListeEvenement(id, GEDEntiteTypes.Categorie, typeEventSelect, groupTask)
+            result = objDal.GetListeEvenement(id, GEDEntiteTypes.GEDObjet, typeEventSelect, groupTask)
         End Using
 
         Return result

@@ -464,7 +464,7 @@ Public Class Fichier
         ' The lock time uses the local clock of this process.
         Me.m_verrouilleLe = Now
 
-        GestionnaireEvenements.LoguerEvenement(TypeEvenement.Verrouiller, Me.id, GEDEntiteTypes.Fichier, Me.Titre, objSession)
+        GestionnaireEvenements.LoguerEvenement(TypeEvenement.Verrouiller, Me.id, GEDEntiteTypes.Document, Me.Titre, objSession)
     End Sub
 
     Public Sub Deverrouiller(ByVal userName As String, ByVal isAdmin As Boolean) Implements IVerrouillable.Deverrouiller
@@ -479,7 +479,7 @@ Public Class Fichier
             Me.m_verrouille = False
             ' The lock date is not reset on unlock; only the flag and the owner are cleared.
             Me.m_verrouillePar = String.Empty
-            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Deverrouiller, Me.id, GEDEntiteTypes.Fichier, Me.Titre, objSession)
+            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Deverrouiller, Me.id, GEDEntiteTypes.Document, Me.Titre, objSession)
         Else
             Throw New GALMEZA.Weldarex.AlroTo.GED.DAL.LockException("L'usager n'a pas les droits requis pour déverrouiller le document #" & ID & ".")
         End If
@@ -721,7 +721,7 @@ Public Class Fichier
                 Dim indexCmd As Command.SendIndexingRequestCommand = New Command.SendIndexingRequestCommand(Me.Id, Me.IdConvention, objSession)
                 indexCmd.Executer()
 
-                Dim objEvent As Evenement = GestionnaireEvenements.LoguerEvenement(objTypeEvenement, Me.Id, GEDEntiteTypes.Fichier, Me.Titre, objSession)
+                Dim objEvent As Evenement = GestionnaireEvenements.LoguerEvenement(objTypeEvenement, Me.Id, GEDEntiteTypes.Document, Me.Titre, objSession)
                 Me.IdCreatedEvent = objEvent.IdEvenement
 
                 'Insérer l'historique des modifications
@@ -790,7 +790,7 @@ Public Class Fichier
                 Dim indexCmd As Command.SendIndexingRequestCommand = New Command.SendIndexingRequestCommand(Me.Id, Me.IdConvention, objSession)
                 indexCmd.Executer()
 
-                Dim objEvent As Evenement = GestionnaireEvenements.LoguerEvenement(objTypeEvenement, Me.Id, GEDEntiteTypes.Fichier, Me.Titre, objSession)
+                Dim objEvent As Evenement = GestionnaireEvenements.LoguerEvenement(objTypeEvenement, Me.Id, GEDEntiteTypes.Document, Me.Titre, objSession)
                 Me.IdCreatedEvent = objEvent.IdEvenement
 
                 'Insérer l'historique des modifications
@@ -857,7 +857,7 @@ Public Class Fichier
                 Dim remCmd As New GED.Command.SendObjectRemovalCommand(Me.Id, Me.IdConvention, objSession)
                 remCmd.Executer()
 
-                GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, Me.id, GEDEntiteTypes.Fichier, Me.Titre, objSession)
+                GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, Me.id, GEDEntiteTypes.Document, Me.Titre, objSession)
                 If isTransactionStarted = True Then
                     objSession.CommitTransaction()
                 End If
@@ -1215,9 +1215,9 @@ Public Class Fichier
 
         ' etatCal was read before reclassification replaced CalendrierConservation. The
         ' transfer, destruction and disposition dates are carried over only when the document
-        ' already had a state before the move. A document with AucunEtat takes whatever dates
+        ' already had a state before the move. A document with state Aucun takes whatever dates
         ' the paste produced.
-        If etatCal <> EtatsCalendrier.AucunEtat Then
+        If etatCal <> EtatsCalendrier.Aucun Then
             Me.CalendrierConservation.DateTransfert = dateTran
             Me.CalendrierConservation.DateDestruction = dateDest
             Me.CalendrierConservation.DateDisposition = dateDisp
@@ -1300,7 +1300,7 @@ Public Class Fichier
             objetDal.UpdateContentDatesOfParent(idParentCopie, Date.MinValue, String.Empty, Date.Now, Threading.Thread.CurrentPrincipal.Identity.Name)
         End If
 
-        GestionnaireEvenements.LoguerEvenement(TypeEvenement.Deplacer, Me.Id, GEDEntiteTypes.Fichier, Me.Titre, objSession)
+        GestionnaireEvenements.LoguerEvenement(TypeEvenement.Deplacer, Me.Id, GEDEntiteTypes.Document, Me.Titre, objSession)
 
         '7881: info dans document
         Dim oInstanceMetadonneeListO As InstanceMetadonneeList
@@ -1449,7 +1449,7 @@ Public Class Fichier
 
         ' Unlike Deplacer, the carried-over dates depend on the state of the copy's new
         ' calendar, not on the source state.
-        If copieFichier.CalendrierConservation.Etat <> EtatsCalendrier.AucunEtat Then
+        If copieFichier.CalendrierConservation.Etat <> EtatsCalendrier.Aucun Then
             copieFichier.CalendrierConservation.DateTransfert = dateTran
             copieFichier.CalendrierConservation.DateDestruction = dateDest
             copieFichier.CalendrierConservation.DateDisposition = dateDisp
@@ -1663,10 +1663,10 @@ Public Class Fichier
 
             Select Case ParaAcal
 
-                Case ParametresDateValidationTypes.CreationDate
+                Case ParametresDateValidationTypes.DateDeCreation
                     DateBase = Me.CreerLe
 
-                Case ParametresDateValidationTypes.DateModified
+                Case ParametresDateValidationTypes.DateDeModification
                     DateBase = Me.ModifieLe
 
                 Case Else
@@ -1683,13 +1683,13 @@ Public Class Fichier
 
             Select Case ParaAcal
 
-                Case ParametresDateValidationTypes.CreationDate
+                Case ParametresDateValidationTypes.DateDeCreation
                     DateBase = Me.CreerLe
 
-                Case ParametresDateValidationTypes.DateModified
+                Case ParametresDateValidationTypes.DateDeModification
                     DateBase = Me.ModifieLe
 
-                Case ParametresDateValidationTypes.DateseeDocumentDate
+                Case ParametresDateValidationTypes.DateDuDocument
                     DateBase = Me.DateDuDocument
 
                 Case Else

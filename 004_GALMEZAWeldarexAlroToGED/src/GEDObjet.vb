@@ -621,7 +621,7 @@ Public MustInherit Class GEDObjet
             Return ACL.ObjetSecureType.Dossier
         Else
             ' Every non-folder type lands here.
-            Return ACL.ObjetSecureType.Document
+            Return ACL.ObjetSecureType.OBJET
         End If
     End Function
 
@@ -696,7 +696,7 @@ Public MustInherit Class GEDObjet
 
         ' Example: with CreerLe selected, an object created on one day and modified later uses
         ' its creation date.
-        If varBaseDate = ParametresDateValidationTypes.CreerLe Then
+        If varBaseDate = ParametresDateValidationTypes.DateDeCreation Then
             retour = Me.CreerLe
         Else
             retour = Me.ModifieLe
@@ -783,7 +783,7 @@ Public MustInherit Class GEDObjet
         Using objSession As Commun.DAL.DALSession = GEDEntite.DALFactory.OpenSession
             ' The session is disposed when Return leaves the Using block, after the list has
             ' been fetched.
-            Return CType(GEDEntite.DALFactory.GetDAL(objSession, "evenement"), DAL.IEvenementDAL).GetListeEvenement(id, GEDEntiteTypes.Objet, typeEventSelect, groupTask)
+            Return CType(GEDEntite.DALFactory.GetDAL(objSession, "evenement"), DAL.IEvenementDAL).GetListeEvenement(id, GEDEntiteTypes.GEDObjet, typeEventSelect, groupTask)
         End Using
 
     End Function
@@ -820,8 +820,8 @@ Public MustInherit Class GEDObjet
             End If
 
             'Tasks liées
-            If _objetRef.TypeRef = ObjetRefTypes.TaskRef Then
-                ' The task reference list is loaded once, on the first TaskRef link, and
+            If _objetRef.TypeRef = ObjetRefTypes.TaskObjectReference Then
+                ' The task reference list is loaded once, on the first task link, and
                 ' reused for the following links.
                 If refTaskList Is Nothing Then
                     refTaskList = Task.GetTasksReferences(objSession, idSource)
@@ -837,7 +837,7 @@ Public MustInherit Class GEDObjet
             refObj = ObjetSysteme.GetObjet(idRef, objSession)
             ' Administrators get every referenced object. Other users get only the objects
             ' they may consult.
-            If alrotoPrincipal.IsAdministrator OrElse alrotoPrincipal.HasPermissions(ACLPermissionTypes.Consulter, refObj, True) Then refListOjet.Add(refObj)
+            If alrotoPrincipal.IsAdministrator OrElse alrotoPrincipal.HasPermissions(Commun.ACL.PermissionType.LECTURE, refObj, True) Then refListOjet.Add(refObj)
         Next
 
         ' Contains only the objects the principal may consult, or all of them for an
@@ -924,7 +924,7 @@ Public MustInherit Class GEDObjet
             If objet.CalendrierConservation.TypeExemplaire <> calendrierBase.TypeExemplaire Then
                 hist = New History
                 hist.IdColumnName = History.HistoryColumnName.ModificationObjet
-                If objet.CalendrierConservation.TypeExemplaire = ExemplaireTypes.Principal Then
+                If objet.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
                     hist.ColumnValue = My.Resources.GEDObjet.ResourceManager.GetString("Principal")
                 Else
                     hist.ColumnValue = My.Resources.GEDObjet.ResourceManager.GetString("Secondaire")
@@ -1022,7 +1022,7 @@ Public MustInherit Class GEDObjet
                     hist.ColumnValue = My.Resources.GEDObjet.ResourceManager.GetString("Detruit")
                 ElseIf objet.CalendrierConservation.Etat = EtatsCalendrier.Inactif Then
                     hist.ColumnValue = My.Resources.GEDObjet.ResourceManager.GetString("Inactif")
-                ElseIf objet.CalendrierConservation.Etat = EtatsCalendrier.SemiActif Then
+                ElseIf objet.CalendrierConservation.Etat = EtatsCalendrier.SEMI_ACTIF Then
                     hist.ColumnValue = My.Resources.GEDObjet.ResourceManager.GetString("SemiActif")
                 End If
                 hist.ColumnTitle = My.Resources.GEDObjet.ResourceManager.GetString("Etat")
@@ -1097,7 +1097,7 @@ Public MustInherit Class GEDObjet
             Dim history6 As New History
             history6.IdColumnName = History.HistoryColumnName.ModificationObjet
             ' Any copy type other than Principal is recorded as Secondaire.
-            If objet.CalendrierConservation.TypeExemplaire = ExemplaireTypes.Principal Then
+            If objet.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
                 history6.ColumnValue = My.Resources.GEDObjet.ResourceManager.GetString("Principal")
             Else
                 history6.ColumnValue = My.Resources.GEDObjet.ResourceManager.GetString("Secondaire")
@@ -1178,7 +1178,7 @@ Public MustInherit Class GEDObjet
                 history12.ColumnValue = My.Resources.GEDObjet.ResourceManager.GetString("Detruit")
             ElseIf objet.CalendrierConservation.Etat = EtatsCalendrier.Inactif Then
                 history12.ColumnValue = My.Resources.GEDObjet.ResourceManager.GetString("Inactif")
-            ElseIf objet.CalendrierConservation.Etat = EtatsCalendrier.SemiActif Then
+            ElseIf objet.CalendrierConservation.Etat = EtatsCalendrier.SEMI_ACTIF Then
                 history12.ColumnValue = My.Resources.GEDObjet.ResourceManager.GetString("SemiActif")
             End If
             history12.ColumnTitle = My.Resources.GEDObjet.ResourceManager.GetString("Etat")
@@ -1366,7 +1366,7 @@ Public MustInherit Class GEDObjet
                 scic.Executer()
 
                 ' The Restaurer event is logged with the object's current title.
-                GestionnaireEvenements.LoguerEvenement(TypeEvenement.Restaurer, Me.ID, Commun.GEDEntiteTypes.Objet, Me.Titre, objSession)
+                GestionnaireEvenements.LoguerEvenement(TypeEvenement.Restaurer, Me.ID, Commun.GEDEntiteTypes.GEDObjet, Me.Titre, objSession)
             Catch ex As Commun.DAL.DALException
                 m_logger.Error("Erreur à la restauration de l'objet ID:" & Me.ID.ToString, ex)
                 Throw

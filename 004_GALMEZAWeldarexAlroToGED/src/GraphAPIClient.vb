@@ -64,7 +64,7 @@ Public Class GraphAPIClient
     Public Sub New(tokenString As String)
         ' Récupération des données de connexion
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-        Dim localSess As DAL.DALSession = Nothing
+        Dim localSess As Commun.DAL.DALSession = Nothing
 
         Try
             localSess = DALFactory.OpenSession()
@@ -326,7 +326,7 @@ Public Class GraphAPIClient
             ' Blocking on .Result of a Task.Run, with ConfigureAwait(False) inside, keeps the
             ' await from resuming on the caller's synchronization context. Failures arrive wrapped
             ' in AggregateException, and only its message is rethrown.
-            Return Task.Run(Async Function() As Task(Of String)
+            Return System.Threading.Tasks.Task.Run(Async Function() As Task(Of String)
                                 Dim MeGraph As User = Await GraphClient.Users(idUser).GetAsync(Sub(requestConfiguration As Microsoft.Kiota.Abstractions.RequestConfiguration(Of Microsoft.Graph.Users.Item.UserItemRequestBuilder.UserItemRequestBuilderGetQueryParameters))
                                                                                                    requestConfiguration.QueryParameters.Select = {"mailNickname"}
                                                                                                End Sub).ConfigureAwait(False)
@@ -498,7 +498,7 @@ Public Class GraphAPIClient
             Throw New Exception(ex.Message)
         End Try
     End Function
-    Public Async Function DeleteOneDriveItem(itemID As String) As Task
+    Public Async Function DeleteOneDriveItem(itemID As String) As System.Threading.Tasks.Task
         Try
             ' The signed-in user's drive ID is resolved first, which costs one extra request per
             ' call.
@@ -511,7 +511,7 @@ Public Class GraphAPIClient
         End Try
 
     End Function
-    Public Async Function DeleteDriveItem(driveId As String, itemID As String) As Task
+    Public Async Function DeleteDriveItem(driveId As String, itemID As String) As System.Threading.Tasks.Task
         Try
             Await GraphClient.Drives(driveId).Items(itemID).DeleteAsync()
 

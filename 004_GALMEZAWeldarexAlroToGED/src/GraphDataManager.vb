@@ -56,8 +56,8 @@ Public Class GraphDataManager
 
         Dim session As DALSession = Nothing
         Try
-            session = DALFactory.OpenSession
-            Dim _UserData = DirectCast(DALFactory.GetDAL(session, "MembershipProvider"), IMembershipProviderDAL).GetUser(userName)
+            session = GEDEntite.DALFactory.OpenSession
+            Dim _UserData = DirectCast(GEDEntite.DALFactory.GetDAL(session, "MembershipProvider"), IMembershipProviderDAL).GetUser(userName)
 
             If _UserData Is Nothing = False Then
                 ' Returns Nothing for an unknown user name; the session is disposed on every path.
@@ -81,8 +81,8 @@ Public Class GraphDataManager
 
         Dim session As DALSession = Nothing
         Try
-            session = DALFactory.OpenSession
-            Dim _UserData = DirectCast(DALFactory.GetDAL(session, "MembershipProvider"), IMembershipProviderDAL).GetUser(userName)
+            session = GEDEntite.DALFactory.OpenSession
+            Dim _UserData = DirectCast(GEDEntite.DALFactory.GetDAL(session, "MembershipProvider"), IMembershipProviderDAL).GetUser(userName)
 
             ' An unknown user name saves nothing and raises no error.
             If _UserData Is Nothing = False Then
@@ -215,7 +215,7 @@ Public Class GraphTokenProvider
 
     Public Function GetAuthorizationTokenAsync(uri As Uri, Optional additionalAuthenticationContext As Dictionary(Of String, Object) = Nothing, Optional cancellationToken As System.Threading.CancellationToken = Nothing) As Task(Of String) Implements IAccessTokenProvider.GetAuthorizationTokenAsync
         ' Return the access token
-        Return Task.FromResult(_accessToken)
+        Return System.Threading.Tasks.Task.FromResult(_accessToken)
     End Function
 
     Public ReadOnly Property AllowedHostsValidator As AllowedHostsValidator Implements IAccessTokenProvider.AllowedHostsValidator

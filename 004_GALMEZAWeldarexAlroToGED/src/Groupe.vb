@@ -33,7 +33,7 @@ Public Class Groupe
     ''' <summary>
     ''' Defaults to NothingType, so IsAdministrator stays False until a type is assigned.
     ''' </summary>
-    Public Property TypeOfUser As Commun.Enums.UserType = Commun.Enums.UserType.NothingType
+    Public Property TypeOfUser As Commun.Enums.UserType = Commun.Enums.UserType.None
     ''' <summary>
     ''' Spécifie le nom du dossier partagé configuré pour un usager simplifié dans MaGED
     ''' </summary>

@@ -64,7 +64,7 @@ Public Class GroupeMetadonnee
     ''' list whatever typeObj and manageInactiveDate are. Setting Nothing makes the next read
     ''' load again.
     ''' </summary>
-    Default Public Property ModelMetaList(Optional ByVal typeObj As GEDObjetTypes = GEDObjetTypes.All, Optional ByVal manageInactiveDate As Boolean = False) As ModeleMetadonneeList
+    Public Property ModelMetaList(Optional ByVal typeObj As GEDObjetTypes = GEDObjetTypes.All, Optional ByVal manageInactiveDate As Boolean = False) As ModeleMetadonneeList
         Get
             If m_modelMetaList Is Nothing Then
                 Using session As DALSession = DALFactory.OpenSession

@@ -91,7 +91,7 @@ Public Class InstanceMetadonneeList
         Dim bIsTransactionOwner As Boolean
 
         Try
-            If objSession.TransactionState = DALSession.TransactionStates.NotStarted Then
+            If objSession.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 bIsTransactionOwner = True
                 objSession.BeginTransaction()
             End If
@@ -114,12 +114,12 @@ Public Class InstanceMetadonneeList
             ' Rollback happens only for a transaction this call began and that is still open
             ' (Deferred). Validation errors are rethrown without logging; any other error is
             ' logged first.
-            If bIsTransactionOwner And objSession.TransactionState = DALSession.TransactionStates.Deferred Then
+            If bIsTransactionOwner And objSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                 objSession.RollbackTransaction()
             End If
             Throw
         Catch ex As Exception
-            If bIsTransactionOwner And objSession.TransactionState = DALSession.TransactionStates.Deferred Then
+            If bIsTransactionOwner And objSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                 objSession.RollbackTransaction()
             End If
 
@@ -139,7 +139,7 @@ Public Class InstanceMetadonneeList
         Dim bIsTransactionOwner As Boolean
         Dim InstanceMetadonneeDAL As IMetadataInstanceDAL
         Try
-            If objSession.TransactionState = DALSession.TransactionStates.NotStarted Then
+            If objSession.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 bIsTransactionOwner = True
                 objSession.BeginTransaction()
             End If
@@ -158,12 +158,12 @@ Public Class InstanceMetadonneeList
             End If
 
         Catch exVal As ErreurValidationMetadonneeException
-            If bIsTransactionOwner And objSession.TransactionState = DALSession.TransactionStates.Deferred Then
+            If bIsTransactionOwner And objSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                 objSession.RollbackTransaction()
             End If
             Throw
         Catch ex As Exception
-            If bIsTransactionOwner And objSession.TransactionState = DALSession.TransactionStates.Deferred Then
+            If bIsTransactionOwner And objSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                 objSession.RollbackTransaction()
             End If
 
@@ -185,7 +185,7 @@ Public Class InstanceMetadonneeList
         Dim bIsTransactionOwner As Boolean
 
         Try
-            If objSession.TransactionState = DALSession.TransactionStates.NotStarted Then
+            If objSession.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 bIsTransactionOwner = True
                 objSession.BeginTransaction()
             End If
@@ -214,12 +214,12 @@ Public Class InstanceMetadonneeList
             End If
 
         Catch exVal As ErreurValidationMetadonneeException
-            If bIsTransactionOwner And objSession.TransactionState = DALSession.TransactionStates.Deferred Then
+            If bIsTransactionOwner And objSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                 objSession.RollbackTransaction()
             End If
             Throw
         Catch ex As Exception
-            If bIsTransactionOwner And objSession.TransactionState = DALSession.TransactionStates.Deferred Then
+            If bIsTransactionOwner And objSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                 objSession.RollbackTransaction()
             End If
 

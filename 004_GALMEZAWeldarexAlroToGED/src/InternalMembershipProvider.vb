@@ -365,7 +365,7 @@ Public Class InternalMembershipProvider
             Dim provider As InternalProfileProvider = New InternalProfileProvider()
             Dim profile As ProfileData = provider.GetProfile(username, ds)
 
-            If profile(ProfileStandardPropertyKey.Administrateur) Then
+            If profile.IsAdministrator(0) Then
                 'Check if there is only one profile admin, if it is than we do not let the deletion
                 If (provider.CountUserAdmin(ds) = 1) Then
                     Throw New UserValidationException("Only one administator")
@@ -376,7 +376,7 @@ Public Class InternalMembershipProvider
             ds.BeginTransaction()
             Dim user As IMembershipProviderDAL = GetDAL(ds)
             user.DeleteUser(username)
-            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, profile.ID, GEDEntiteTypes.IdentiteMembre, username, ds)
+            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, profile.ID, GEDEntiteTypes.Usager, username, ds)
 
             ds.CommitTransaction()
             Return True

@@ -172,7 +172,7 @@ Public Class InternalProfileProvider
                 Case "modifiepar" : pv.PropertyValue = myProfile.ModifiePar
                 ' Any profile property outside this list fails the whole read, so the configured
                 ' profile properties must stay within these names.
-                Case Else : Throw New Configuration.Provider.ProviderException("Propriété non supportée.")
+                Case Else : Throw New System.Configuration.Provider.ProviderException("Propriété non supportée.")
             End Select
             values.Add(pv)
         Next
@@ -209,7 +209,7 @@ Public Class InternalProfileProvider
             If ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = Nothing OrElse ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = "TRUE" Then
                 ' The history row uses the ID returned by the insert, because the incoming profile
                 ' still has ID 0.
-                objHistoriqueUser.SaveHisto(objSession, TypeEvenement.Ajouter, objReturnedProfile.ID, objReturnedProfile.UserName, GEDEntiteTypes.USER, "")
+                objHistoriqueUser.SaveHisto(objSession, TypeEvenement.Ajouter, objReturnedProfile.ID, objReturnedProfile.UserName, GEDEntiteTypes.Usager, "")
             End If
         Catch ex As Exception
             m_logger.Error("Erreur lors de l'ajout d'un profile usager '" & profile.UserName & "'", ex)
@@ -229,7 +229,7 @@ Public Class InternalProfileProvider
             Dim objHistoriqueUser As ProfileUserHistoUtils = New ProfileUserHistoUtils
             objProfilProviderDAL.UpdateProfileData(profile, objHistoriqueUser, True, True)
             If ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = Nothing OrElse ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = "TRUE" Then
-                objHistoriqueUser.SaveHisto(objSession, TypeEvenement.Modifier, profile.ID, profile.UserName, GEDEntiteTypes.USER, "")
+                objHistoriqueUser.SaveHisto(objSession, TypeEvenement.Modifier, profile.ID, profile.UserName, GEDEntiteTypes.Usager, "")
             End If
         Catch ex As Exception
             m_logger.Error("Erreur lors de la mise à jour d'un profile usager '" & profile.UserName & "'", ex)
@@ -265,7 +265,7 @@ Public Class InternalProfileProvider
                 Case "creerle" : myProfile.CreerLe = CDate(pv.PropertyValue)
                 Case "creerpar" : myProfile.CreerPar = CStr(pv.PropertyValue)
                 Case "modifiepar" : myProfile.ModifiePar = CStr(pv.PropertyValue)
-                Case Else : Throw New Configuration.Provider.ProviderException("Propriété non supportée.")
+                Case Else : Throw New System.Configuration.Provider.ProviderException("Propriété non supportée.")
             End Select
         Next
         SaveProfileData(myProfile)

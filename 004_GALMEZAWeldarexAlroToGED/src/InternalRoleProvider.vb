@@ -281,9 +281,9 @@ Public Class InternalRoleProvider
             'Verifie si l'usager est admin 
             Dim reqUserProfile As IProfileProviderDAL = CType(GEDEntite.DALFactory.GetDAL(session, "ProfileProvider"), IProfileProviderDAL)
             Dim pdata As ProfileData = reqUserProfile.GetProfile(username, False)
-            Dim isAdmin As Boolean = pdata.IsSecurityAdmin(currentConvID)
+            Dim isAdmin As Boolean = pdata.IsAdministrator(currentConvID)
 
-            Dim isMemberUser As Boolean = pdata.TypeOfUser = Enums.UserType.Membre
+            Dim isMemberUser As Boolean = pdata.TypeOfUser = Enums.UserType.Member
 
             If isAdmin Then
                 lstRoles = Me.GetAllRoles(isCspConv)

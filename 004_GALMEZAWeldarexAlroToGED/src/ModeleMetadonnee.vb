@@ -489,7 +489,7 @@ Public Class ModeleMetadonneeList
     End Function
 
     Private Shared Function GetDAL(ByVal session As DALSession) As IMetadataModeleDAL
-        Return DirectCast(DALFactory.GetDAL(session, "MetadataModele"), IMetadataModeleDAL)
+        Return DirectCast(Commun.GEDEntite.DALFactory.GetDAL(session, "MetadataModele"), IMetadataModeleDAL)
     End Function
 
 End Class

@@ -15,11 +15,11 @@ Public Class ModeleMetadonneeValeurList
     ''' This is the same as the three-argument overload with no blank item.
     ''' </summary>
     Public Shared Function GetModeleMetadonneeValeurList(ByVal session As DALSession, idModele As Long) As ModeleMetadonneeValeurList
-        Return DirectCast(DALFactory.GetDAL(session, "metadataModeleValeur"), IMetadataModeleValeurDAL).FetchModeleMetadonneeValeurList(idModele, False)
+        Return DirectCast(Commun.GEDEntite.DALFactory.GetDAL(session, "metadataModeleValeur"), IMetadataModeleValeurDAL).FetchModeleMetadonneeValeurList(idModele, False)
     End Function
 
     Public Shared Function GetModeleMetadonneeValeurList(ByVal session As DALSession, idModele As Long, insertBlankItem As Boolean) As ModeleMetadonneeValeurList
-        Return DirectCast(DALFactory.GetDAL(session, "metadataModeleValeur"), IMetadataModeleValeurDAL).FetchModeleMetadonneeValeurList(idModele, insertBlankItem)
+        Return DirectCast(Commun.GEDEntite.DALFactory.GetDAL(session, "metadataModeleValeur"), IMetadataModeleValeurDAL).FetchModeleMetadonneeValeurList(idModele, insertBlankItem)
     End Function
 
     Public Shared Function GetModeleMetadonneeUsagerList(ByVal session As DALSession, isAddMode As Boolean, insertBlankItem As Boolean) As ModeleMetadonneeValeurList
@@ -61,7 +61,7 @@ Public Class ModeleMetadonneeValeurList
 
     Public Shared Function DeleteListModele(ByVal Session As Commun.DAL.DALSession, ByVal idModele As Long) As Boolean
 
-        DirectCast(DALFactory.GetDAL(Session, "metadataModeleValeur"), IMetadataModeleValeurDAL).DeleteAllMetadataModeleValeur(idModele)
+        DirectCast(Commun.GEDEntite.DALFactory.GetDAL(Session, "metadataModeleValeur"), IMetadataModeleValeurDAL).DeleteAllMetadataModeleValeur(idModele)
     End Function
 
     Public Shared Function SaveAllModeleMetadonneeValeur(ByVal Session As Commun.DAL.DALSession, ByVal idModele As Long, ByVal valeursList As ModeleMetadonneeValeurList) As Boolean

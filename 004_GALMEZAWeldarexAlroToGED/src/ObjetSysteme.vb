@@ -460,11 +460,11 @@ Public Class ObjetSysteme
             AndAlso Me.Type <> GEDObjetTypes.ContenuSommaire _
             AndAlso Me.Type <> GEDObjetTypes.Raccourci _
             AndAlso Me.Type <> GEDObjetTypes.Task Then
-                If CalendrierConservation.TypeExemplaire = ExemplaireTypes.Papier_Original _
-                OrElse CalendrierConservation.TypeExemplaire = ExemplaireTypes.Numerique_Original Then
+                If CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE _
+                OrElse CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE Then
                     result = "P"
-                ElseIf CalendrierConservation.TypeExemplaire = ExemplaireTypes.Papier_Implantation _
-                OrElse CalendrierConservation.TypeExemplaire = ExemplaireTypes.Numerique_Implantation Then
+                ElseIf CalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE _
+                OrElse CalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE_NUMERIQUE Then
                     result = "S"
                 End If
             End If
@@ -523,7 +523,7 @@ Public Class ObjetSysteme
                 ' Numerique_Original to ExemplaireNumeriquePrimaire, and
                 ' Numerique_Implantation to ExemplaireNumeriqueSecondaire. Any other
                 ' TypeExemplaire yields an empty string.
-                If CalendrierConservation.TypeExemplaire = ExemplaireTypes.Papier_Original Then
+                If CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
                     'Delai Actif Primaire
                     If CalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisActif <> 0 Then
                         d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisActif)
@@ -558,7 +558,7 @@ Public Class ObjetSysteme
                             strResult += d.Code.ToString
                         End If
                     End If
-                ElseIf CalendrierConservation.TypeExemplaire = ExemplaireTypes.Papier_Implantation Then
+                ElseIf CalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE Then
                     'Delai Actif Secondaire
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisActif <> 0 Then
                         d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisActif)
@@ -589,7 +589,7 @@ Public Class ObjetSysteme
                             strResult += d.Code.ToString
                         End If
                     End If
-                ElseIf CalendrierConservation.TypeExemplaire = ExemplaireTypes.Numerique_Original Then
+                ElseIf CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE Then
                     'Delai Actif Primaire
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisActif <> 0 Then
                         d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisActif)
@@ -620,7 +620,7 @@ Public Class ObjetSysteme
                             strResult += d.Code.ToString
                         End If
                     End If
-                ElseIf CalendrierConservation.TypeExemplaire = ExemplaireTypes.Numerique_Implantation Then
+                ElseIf CalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE_NUMERIQUE Then
                     'Delai Actif Secondaire
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisActif <> 0 Then
                         d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisActif)
@@ -699,22 +699,22 @@ Public Class ObjetSysteme
             AndAlso Me.Type <> GEDObjetTypes.Dossier Then
                 Dim d As DelaisConservation = Nothing
 
-                If CalendrierConservation.TypeExemplaire = ExemplaireTypes.Papier_Implantation Then
+                If CalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE Then
                     'Delai SemiActif Secondaire
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisSemiActif <> 0 Then
                         d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisSemiActif)
                     End If
-                ElseIf CalendrierConservation.TypeExemplaire = ExemplaireTypes.Papier_Original Then
+                ElseIf CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
                     'Delai SemiActif Primaire
                     If CalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisSemiActif <> 0 Then
                         d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisSemiActif)
                     End If
-                ElseIf CalendrierConservation.TypeExemplaire = ExemplaireTypes.Numerique_Implantation Then
+                ElseIf CalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE_NUMERIQUE Then
                     'Delai SemiActif Secondaire
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisSemiActif <> 0 Then
                         d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisSemiActif)
                     End If
-                ElseIf CalendrierConservation.TypeExemplaire = ExemplaireTypes.Numerique_Original Then
+                ElseIf CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE Then
                     'Delai SemiActif Primaire
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisSemiActif <> 0 Then
                         d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisSemiActif)
@@ -991,14 +991,14 @@ Public Class ObjetSysteme
             Dim result As Boolean = False
 
             If Not Me.CalendrierConservation Is Nothing _
-            AndAlso Me.CalendrierConservation.InitialEtat = InitialEtatsCalendrier.Detruire Then
+            AndAlso Me.CalendrierConservation.InitialEtat = InitialEtatsCalendrier.D Then
                 'etat detruit
                 result = True
             ElseIf Not Me.CalendrierConservation Is Nothing _
-            AndAlso Me.CalendrierConservation.InitialEtat = InitialEtatsCalendrier.Inactif Then
+            AndAlso Me.CalendrierConservation.InitialEtat = InitialEtatsCalendrier.INA Then
                 'cas inactif, si delais tri alors etat detruit
                 Dim delais As DelaisConservation
-                If Me.CalendrierConservation.TypeExemplaire = ExemplaireTypes.Papier_Original Then
+                If Me.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
                     'exemplaire papier original / primaire
                     delais = DelaisConservation.GetDelaisConservation(Me.OSession, Me.CalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisInactif)
                     ' Both sorting (TRI) and sampling (ECHANTILLONNAGE) inactive delays are
@@ -1006,19 +1006,19 @@ Public Class ObjetSysteme
                     If Not delais Is Nothing AndAlso (delais.TypeDelais = DelaisType.TRI OrElse delais.TypeDelais = DelaisType.ECHANTILLONNAGE) Then
                         result = True
                     End If
-                ElseIf Me.CalendrierConservation.TypeExemplaire = ExemplaireTypes.Papier_Implantation Then
+                ElseIf Me.CalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE Then
                     'exemplaire papier implantation / secondaire
                     delais = DelaisConservation.GetDelaisConservation(Me.OSession, Me.CalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisInactif)
                     If Not delais Is Nothing AndAlso (delais.TypeDelais = DelaisType.TRI OrElse delais.TypeDelais = DelaisType.ECHANTILLONNAGE) Then
                         result = True
                     End If
-                ElseIf Me.CalendrierConservation.TypeExemplaire = ExemplaireTypes.Numerique_Original Then
+                ElseIf Me.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE Then
                     'exemplaire numerique original / primaire
                     delais = DelaisConservation.GetDelaisConservation(Me.OSession, Me.CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisInactif)
                     If Not delais Is Nothing AndAlso (delais.TypeDelais = DelaisType.TRI OrElse delais.TypeDelais = DelaisType.ECHANTILLONNAGE) Then
                         result = True
                     End If
-                ElseIf Me.CalendrierConservation.TypeExemplaire = ExemplaireTypes.Numerique_Implantation Then
+                ElseIf Me.CalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE_NUMERIQUE Then
                     'exemplaire numerique implantation / secondaire
                     delais = DelaisConservation.GetDelaisConservation(Me.OSession, Me.CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisInactif)
                     If Not delais Is Nothing _
@@ -1383,7 +1383,7 @@ Public Class ObjetSysteme
             ' reads the primary copy's remark. Every other copy type, digital ones included,
             ' reads the secondary paper copy's remark.
             If Not Me.CalendrierConservation Is Nothing AndAlso Me.Type <> GEDObjetTypes.Contenant AndAlso Me.Type <> GEDObjetTypes.Dossier Then
-                If CalendrierConservation.TypeExemplaire = ExemplaireTypes.Papier_Original Then
+                If CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
                     'exemplaire papier original / primaire
                     If Not String.IsNullOrEmpty(Me.CalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.RemarqueInactif) Then
                         result = Me.CalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.RemarqueInactif.Trim

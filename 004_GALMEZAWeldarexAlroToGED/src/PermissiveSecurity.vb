@@ -177,7 +177,7 @@ Public Class PermissiveSecurity
         Dim valueHistory As String = String.Empty
         Dim historique As History
 
-        oEvent = GEDObjet.LoguerEvenement(Commun.TypeEvenement.SecuritePermissive,
+        oEvent = GestionnaireEvenements.LoguerEvenement(TypeEvenement.SecuritePermissive,
             securite.ObjectId, Commun.GEDEntiteTypes.GEDObjet, securite.Identite, objSession)
         idEvent = oEvent.IdEvenement
 

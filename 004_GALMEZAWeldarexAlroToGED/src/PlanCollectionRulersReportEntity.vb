@@ -704,4 +704,15 @@ Public Class PlanCollectionRulersReportEntity
         Return CType(DALFactory.GetDAL(session, "PlanCollectionRulersReportEntity"), IPlanCollectionRulersReportEntity)
     End Function
 
+    ''' <summary>
+    ''' A report row is read only: it is never stored nor deleted.
+    ''' </summary>
+    Public Overrides Sub Save(ByVal objSession As DALSession)
+        Throw New NotSupportedException()
+    End Sub
+
+    Public Overrides Sub Delete(ByVal objSession As DALSession)
+        Throw New NotSupportedException()
+    End Sub
+
 End Class

@@ -1658,9 +1658,9 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
                     Select Case CalCalDatPhyASA
-                        Case parametresdateValidationDossierPhysique.Aucun
+                        Case parametresdateValidationDossierPhysique.Blanc
                             historique.ColumnValue = String.Empty
-                        Case parametresdateValidationDossierPhysique.AnneeFinanciere
+                        Case parametresdateValidationDossierPhysique.AnneFinanciere
                             historique.ColumnValue = My.Resources.Parametres.AnneeFinanciere
                         Case parametresdateValidationDossierPhysique.DateOuverture
                             historique.ColumnValue = My.Resources.Parametres.DateOuverture
@@ -1678,9 +1678,9 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
                     Select Case CalCalDatPhySAI
-                        Case parametresdateValidationDossierPhysique.Aucun
+                        Case parametresdateValidationDossierPhysique.Blanc
                             historique.ColumnValue = String.Empty
-                        Case parametresdateValidationDossierPhysique.AnneeFinanciere
+                        Case parametresdateValidationDossierPhysique.AnneFinanciere
                             historique.ColumnValue = My.Resources.Parametres.AnneeFinanciere
                         Case parametresdateValidationDossierPhysique.DateOuverture
                             historique.ColumnValue = My.Resources.Parametres.DateOuverture
@@ -1699,7 +1699,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
                     Select Case CalCalDatElectASA
-                        Case ParametresDateValidationTypes.Aucun
+                        Case ParametresDateValidationTypes.Blanc
                             historique.ColumnValue = String.Empty
                         Case ParametresDateValidationTypes.DateDeCreation
                             historique.ColumnValue = My.Resources.Parametres.DateDeCreation
@@ -1720,7 +1720,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
                     Select Case CalCalDatElectSAI
-                        Case ParametresDateValidationTypes.Aucun
+                        Case ParametresDateValidationTypes.Blanc
                             historique.ColumnValue = String.Empty
                         Case ParametresDateValidationTypes.DateDeCreation
                             historique.ColumnValue = My.Resources.Parametres.DateDeCreation
@@ -2703,9 +2703,9 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
         ' Aucun is recorded as an empty string. A value outside the four cases leaves ColumnValue
         ' as the new History left it.
         Select Case CalCalDatPhyASA
-            Case parametresdateValidationDossierPhysique.Aucun
+            Case parametresdateValidationDossierPhysique.Blanc
                 historique.ColumnValue = String.Empty
-            Case parametresdateValidationDossierPhysique.AnneeFinanciere
+            Case parametresdateValidationDossierPhysique.AnneFinanciere
                 historique.ColumnValue = My.Resources.Parametres.AnneeFinanciere
             Case parametresdateValidationDossierPhysique.DateOuverture
                 historique.ColumnValue = My.Resources.Parametres.DateOuverture
@@ -2718,9 +2718,9 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         Select Case CalCalDatPhySAI
-            Case parametresdateValidationDossierPhysique.Aucun
+            Case parametresdateValidationDossierPhysique.Blanc
                 historique.ColumnValue = String.Empty
-            Case parametresdateValidationDossierPhysique.AnneeFinanciere
+            Case parametresdateValidationDossierPhysique.AnneFinanciere
                 historique.ColumnValue = My.Resources.Parametres.AnneeFinanciere
             Case parametresdateValidationDossierPhysique.DateOuverture
                 historique.ColumnValue = My.Resources.Parametres.DateOuverture
@@ -2733,7 +2733,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         Select Case CalCalDatElectASA
-            Case ParametresDateValidationTypes.Aucun
+            Case ParametresDateValidationTypes.Blanc
                 historique.ColumnValue = String.Empty
             Case ParametresDateValidationTypes.DateDeCreation
                 historique.ColumnValue = My.Resources.Parametres.DateDeCreation
@@ -2748,7 +2748,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         Select Case CalCalDatElectSAI
-            Case ParametresDateValidationTypes.Aucun
+            Case ParametresDateValidationTypes.Blanc
                 historique.ColumnValue = String.Empty
             Case ParametresDateValidationTypes.DateDeCreation
                 historique.ColumnValue = My.Resources.Parametres.DateDeCreation

@@ -14,9 +14,9 @@ Public Class SecurityGEDUtils
                                              ByVal Optional listUnitAdmError As List(Of String()) = Nothing)
 
         Try
-            Dim profileProviderDAL As IProfileProviderDAL = CType(DALFactory.GetDAL(objSession, "ProfileProvider"), IProfileProviderDAL)
+            Dim profileProviderDAL As IProfileProviderDAL = CType(GEDEntite.DALFactory.GetDAL(objSession, "ProfileProvider"), IProfileProviderDAL)
 
-            Dim newProfileListGroupeCode As List(Of String) = CType(DALFactory.GetDAL(objSession, "Groupe"), IGroupeDAL).FetchGroupListForUser(username)
+            Dim newProfileListGroupeCode As List(Of String) = CType(GEDEntite.DALFactory.GetDAL(objSession, "Groupe"), IGroupeDAL).FetchGroupListForUser(username)
             ' With no groups the call returns before any read of the profile or any write, so
             ' the user's rights stay as they are.
             If newProfileListGroupeCode.Count = 0 Then Return 'Userless groups => no new security
@@ -25,7 +25,7 @@ Public Class SecurityGEDUtils
             ' A profile with NoSynchroSecurGrp set is never changed from its groups.
             If objProfile Is Nothing OrElse objProfile.NoSynchroSecurGrp Then Return
 
-            Dim objMembershipUserData As MembershipUserData = CType(DALFactory.GetDAL(objSession, "MembershipProvider"), IMembershipProviderDAL).GetUser(username)
+            Dim objMembershipUserData As MembershipUserData = CType(GEDEntite.DALFactory.GetDAL(objSession, "MembershipProvider"), IMembershipProviderDAL).GetUser(username)
             If objMembershipUserData Is Nothing Then Return
 
             ' Without this reset, group flags can only switch profile flags on and never off.
@@ -273,7 +273,7 @@ Public Class SecurityGEDUtils
                     Next
                 End If
 
-                profileSecuriteList = CType(DALFactory.GetDAL(objSession, "RoleProvider"), IRoleProviderDAL).GetProfileSecuriteForGroup(objGroupe.Id)
+                profileSecuriteList = CType(GEDEntite.DALFactory.GetDAL(objSession, "RoleProvider"), IRoleProviderDAL).GetProfileSecuriteForGroup(objGroupe.Id)
                 If profileSecuriteList.Count > 0 Then
                     For Each objProfSec As ProfileSecurite In profileSecuriteList
                         ' Menu profiles are the union over all groups, each id kept once.
@@ -284,21 +284,21 @@ Public Class SecurityGEDUtils
                 End If
 
                 'Transfert Groupe des Profils recherche simplifiée
-                objProfileRechercheSISUser = CType(DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL).GetProfileRechercheForGroup(groupeCode)
+                objProfileRechercheSISUser = CType(GEDEntite.DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL).GetProfileRechercheForGroup(groupeCode)
 
             Next
 
-            ' The highest type wins: Administrator, then Modifier, then Reader, else
-            ' Restrictedreader. If no group has a type, TypeOfUser is left unchanged.
+            ' The highest type wins: Administrator, then Standard, then ViewingOnly, else
+            ' RestrictedViewing. If no group has a type, TypeOfUser is left unchanged.
             If newUserListTypeOfUser.Count > 0 Then
                 If newUserListTypeOfUser.IndexOf(UserType.Administrator) > -1 Then
                     objProfile.TypeOfUser = UserType.Administrator
-                ElseIf newUserListTypeOfUser.IndexOf(UserType.Modifier) > -1 Then
-                    objProfile.TypeOfUser = UserType.Modifier
-                ElseIf newUserListTypeOfUser.IndexOf(UserType.Reader) > -1 Then
-                    objProfile.TypeOfUser = UserType.Reader
+                ElseIf newUserListTypeOfUser.IndexOf(UserType.Standard) > -1 Then
+                    objProfile.TypeOfUser = UserType.Standard
+                ElseIf newUserListTypeOfUser.IndexOf(UserType.ViewingOnly) > -1 Then
+                    objProfile.TypeOfUser = UserType.ViewingOnly
                 Else
-                    objProfile.TypeOfUser = UserType.Restrictedreader
+                    objProfile.TypeOfUser = UserType.RestrictedViewing
 
                 End If
 
@@ -489,7 +489,7 @@ Public Class SecurityGEDUtils
 
             'Boucle pour historique sélection Groupes
             If blnConserveHistoriqueDetaille = True Then
-                Dim compGroupeList As GroupeList = TryCast(DALFactory.GetDAL(objSession, "Groupe"), IGroupeDAL).FetchGroupList()
+                Dim compGroupeList As GroupeList = TryCast(GEDEntite.DALFactory.GetDAL(objSession, "Groupe"), IGroupeDAL).FetchGroupList()
                 objProfileUserHistoUtils.VerificationSelectionGroupeUsager(groupeList, compGroupeList)
             End If
             ' The full list of menu profiles is read before the delete, so the history can
@@ -498,7 +498,7 @@ Public Class SecurityGEDUtils
             Dim compProfileSecuriteList = New ProfileSecuriteList()
             If blnConserveHistoriqueDetaille = True Then
                 If validationHisto Then
-                    compProfileSecuriteList = CType(DALFactory.GetDAL(objSession, "RoleProvider"), IRoleProviderDAL).GetAllProfileSecurite()
+                    compProfileSecuriteList = CType(GEDEntite.DALFactory.GetDAL(objSession, "RoleProvider"), IRoleProviderDAL).GetAllProfileSecurite()
                 End If
             End If
 
@@ -531,7 +531,7 @@ Public Class SecurityGEDUtils
             Dim profileRechercheUser As New ProfileRechercheSIS
             Dim compProfileRechercheUser As New ProfileRechercheSIS
             If blnConserveHistoriqueDetaille = True Then
-                compProfileRechercheUser = CType(DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL).GetProfileRechercheForUser(username)
+                compProfileRechercheUser = CType(GEDEntite.DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL).GetProfileRechercheForUser(username)
             End If
 
             ' The search profile is also replaced as a whole. An ID above 0 means a group
@@ -559,7 +559,7 @@ Public Class SecurityGEDUtils
     Public Shared Sub CopySecurityFromOtherUser(ByVal userNameSource As String, ByVal userNameDest As String, ByRef objSession As DALSession)
         Try
 
-            Dim profileProviderDAL As IProfileProviderDAL = CType(DALFactory.GetDAL(objSession, "ProfileProvider"), IProfileProviderDAL)
+            Dim profileProviderDAL As IProfileProviderDAL = CType(GEDEntite.DALFactory.GetDAL(objSession, "ProfileProvider"), IProfileProviderDAL)
 
             Dim objProfileSource As ProfileData = profileProviderDAL.GetProfile(userNameSource, True)
             If objProfileSource Is Nothing Then Return
@@ -567,10 +567,10 @@ Public Class SecurityGEDUtils
             Dim objProfileDest As ProfileData = profileProviderDAL.GetProfile(userNameDest, True)
             If objProfileDest Is Nothing Then Return
 
-            Dim objMembershipUserDataSource As MembershipUserData = CType(DALFactory.GetDAL(objSession, "MembershipProvider"), IMembershipProviderDAL).GetUser(userNameSource)
+            Dim objMembershipUserDataSource As MembershipUserData = CType(GEDEntite.DALFactory.GetDAL(objSession, "MembershipProvider"), IMembershipProviderDAL).GetUser(userNameSource)
             If objMembershipUserDataSource Is Nothing Then Return
 
-            Dim objMembershipUserDataDest As MembershipUserData = CType(DALFactory.GetDAL(objSession, "MembershipProvider"), IMembershipProviderDAL).GetUser(userNameDest)
+            Dim objMembershipUserDataDest As MembershipUserData = CType(GEDEntite.DALFactory.GetDAL(objSession, "MembershipProvider"), IMembershipProviderDAL).GetUser(userNameDest)
             If objMembershipUserDataDest Is Nothing Then Return
 
             objProfileDest.TypeOfUser = objProfileSource.TypeOfUser
@@ -596,11 +596,11 @@ Public Class SecurityGEDUtils
             ' as it was before any write.
             Dim unitAdmSecList As UniteAdministrativeSecurityList = UniteAdministrativeSecurity.GetAllUniteAdmSecurity(userNameSource, objSession, 0, False)
             Dim convSecList As SortableBindingList(Of ConventionSecurity) = ConventionSecurity.GetAllConventionSecurity(userNameSource, objSession)
-            Dim profSecurList As ProfileSecuriteList = CType(DALFactory.GetDAL(objSession, "RoleProvider"), IRoleProviderDAL).GetProfileSecuriteForUser(userNameSource)
+            Dim profSecurList As ProfileSecuriteList = CType(GEDEntite.DALFactory.GetDAL(objSession, "RoleProvider"), IRoleProviderDAL).GetProfileSecuriteForUser(userNameSource)
 
-            Dim objProfileRechercheSISSource As ProfileRechercheSIS = CType(DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL).GetProfileRechercheForUser(userNameSource)
+            Dim objProfileRechercheSISSource As ProfileRechercheSIS = CType(GEDEntite.DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL).GetProfileRechercheForUser(userNameSource)
 
-            Dim profileUserDAL As IGroupeDAL = CType(DALFactory.GetDAL(objSession, "Groupe"), IGroupeDAL)
+            Dim profileUserDAL As IGroupeDAL = CType(GEDEntite.DALFactory.GetDAL(objSession, "Groupe"), IGroupeDAL)
 
             Dim groupeListUserSource As List(Of String) = profileUserDAL.FetchGroupListForUser(userNameSource)
             Dim groupeListUserDest As List(Of String) = profileUserDAL.FetchGroupListForUser(userNameDest)
@@ -631,7 +631,7 @@ Public Class SecurityGEDUtils
             Dim compProfileSecuriteList As ProfileSecuriteList = New ProfileSecuriteList()
 
             If blnHistoEntite = True Then
-                compProfileSecuriteList = CType(DALFactory.GetDAL(objSession, "RoleProvider"), IRoleProviderDAL).GetAllProfileSecurite()
+                compProfileSecuriteList = CType(GEDEntite.DALFactory.GetDAL(objSession, "RoleProvider"), IRoleProviderDAL).GetAllProfileSecurite()
             End If
 
             ' The destination's menu profiles are replaced by the source's set.
@@ -672,7 +672,7 @@ Public Class SecurityGEDUtils
             Next
 
             If blnHistoEntite = True Then
-                Dim compGroupeList As GroupeList = TryCast(DALFactory.GetDAL(objSession, "Groupe"), IGroupeDAL).FetchGroupList()
+                Dim compGroupeList As GroupeList = TryCast(GEDEntite.DALFactory.GetDAL(objSession, "Groupe"), IGroupeDAL).FetchGroupList()
                 objProfilUserHisto.VerificationSelectionGroupeUsager(groupeList, compGroupeList)
             End If
 
@@ -690,7 +690,7 @@ Public Class SecurityGEDUtils
             Dim compProfileRechercheUser As New ProfileRechercheSIS
 
             If blnHistoEntite = True Then
-                compProfileRechercheUser = CType(DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL).GetProfileRechercheForUser(userNameDest)
+                compProfileRechercheUser = CType(GEDEntite.DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL).GetProfileRechercheForUser(userNameDest)
             End If
 
             ProfileRechercheSIS.DeleteProfileRechercheFromUser(objMembershipUserDataDest.Id, objSession)
@@ -750,9 +750,9 @@ Public Class SecurityGEDUtils
             unitAdmSecList = UniteAdministrativeSecurity.GetAllUniteAdmSecurity(objGroupSourceData.Id, objSession, 0, False)
 
             convSecList = ConventionSecurity.GetAllConventionSecurity(objGroupSourceData.Id, objSession)
-            profSecurList = CType(DALFactory.GetDAL(objSession, "RoleProvider"), IRoleProviderDAL).GetProfileSecuriteForGroup(objGroupSourceData.Id)
+            profSecurList = CType(GEDEntite.DALFactory.GetDAL(objSession, "RoleProvider"), IRoleProviderDAL).GetProfileSecuriteForGroup(objGroupSourceData.Id)
 
-            objProfileRechercheSISDATA = CType(DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL).GetProfileRechercheForGroup(groupNameSource)
+            objProfileRechercheSISDATA = CType(GEDEntite.DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL).GetProfileRechercheForGroup(groupNameSource)
 
             objSession.BeginTransaction()
 
@@ -774,7 +774,7 @@ Public Class SecurityGEDUtils
             Dim profileSecuriteList = New ProfileSecuriteList()
             Dim compProfileSecuriteList As ProfileSecuriteList = New ProfileSecuriteList()
             If blnHistoEntite = True Then
-                compProfileSecuriteList = CType(DALFactory.GetDAL(objSession, "RoleProvider"), IRoleProviderDAL).GetAllProfileSecurite()
+                compProfileSecuriteList = CType(GEDEntite.DALFactory.GetDAL(objSession, "RoleProvider"), IRoleProviderDAL).GetAllProfileSecurite()
             End If
 
             ' The destination group's menu profiles are replaced by the source group's set.
@@ -792,7 +792,7 @@ Public Class SecurityGEDUtils
 
             If blnHistoEntite = True Then
                 objProfilUserHisto.VerificationSelectionProfileMenu(objSession, compProfileSecuriteList, profileSecuriteList)
-                objProfilUserHisto.SaveHisto(objSession, TypeEvenement.Modifier, objGroupeDestData.Id, objGroupeDestData.Nom, GEDEntiteTypes.Groupe, "")
+                objProfilUserHisto.SaveHisto(objSession, TypeEvenement.Modifier, objGroupeDestData.Id, objGroupeDestData.Nom, GEDEntiteTypes.GroupeUsager, "")
             End If
 
 
@@ -800,7 +800,7 @@ Public Class SecurityGEDUtils
             Dim compProfileRechercheUser As New ProfileRechercheSIS
 
             If blnHistoEntite = True Then
-                compProfileRechercheUser = CType(DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL).GetProfileRechercheForUser(groupNameDest)
+                compProfileRechercheUser = CType(GEDEntite.DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL).GetProfileRechercheForUser(groupNameDest)
             End If
 
             ' The search profile is replaced as well, and it is added only when the source

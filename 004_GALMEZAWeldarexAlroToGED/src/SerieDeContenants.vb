@@ -76,10 +76,10 @@ Public Class SerieDeContenants
 	''' Both catch blocks rethrow with a bare Throw, so the DAL exception reaches the caller
 	''' unchanged and keeps its stack trace.
 	''' </summary>
-	Public Overrides Sub Delete(objSession As DAL.DALSession)
+	Public Overrides Sub Delete(objSession As Commun.DAL.DALSession)
 		Try
 			GetIDAL(objSession).DeleteSerieDeContenants(Me.Id)
-		Catch ex As Command.CommandException
+		Catch ex As Commun.Command.CommandException
 			Throw
 		Catch ex As Exception
 			Throw
@@ -90,7 +90,7 @@ Public Class SerieDeContenants
 	''' An Id of 0 selects the insert and any other value selects the update, so a new series
 	''' must keep Id at 0 until it is stored.
 	''' </summary>
-	Public Overrides Sub Save(objSession As DAL.DALSession)
+	Public Overrides Sub Save(objSession As Commun.DAL.DALSession)
 		If Me.Id <> 0 Then
 			GetIDAL(objSession).MettreAJourUneSerieDeContenants(Me)
 		Else
@@ -104,7 +104,7 @@ Public Class SerieDeContenants
 	''' The DAL is looked up by the key "SerieDeContenants". CType throws InvalidCastException
 	''' if the factory returns an object that does not implement ISerieDeContenantsDAL.
 	''' </summary>
-	Public Shared Function GetIDAL(objSession As DAL.DALSession) As GED.DAL.ISerieDeContenantsDAL
+	Public Shared Function GetIDAL(objSession As Commun.DAL.DALSession) As GED.DAL.ISerieDeContenantsDAL
 		Return CType(Commun.GEDEntite.DALFactory.GetDAL(objSession, "SerieDeContenants"), GED.DAL.ISerieDeContenantsDAL)
 	End Function
 
@@ -127,7 +127,7 @@ Public Class SerieDeContenantsContexte
 #End Region
 
 #Region "Variable membres"
-	Dim m_objSession As DAL.DALSession = Nothing
+	Dim m_objSession As Commun.DAL.DALSession = Nothing
 	Dim m_serieDeContenantDAL As GED.DAL.ISerieDeContenantsDAL = Nothing
 	Dim m_convention As Convention
 #End Region
@@ -208,7 +208,7 @@ Public Class SerieDeContenantsContexte
 	Public Sub Supprimer(ByVal id As Long)
 		Try
 			Me.m_serieDeContenantDAL.DeleteSerieDeContenants(id)
-		Catch ex As Command.CommandException
+		Catch ex As Commun.Command.CommandException
 			Throw ex
 		Catch ex As Exception
 			Throw

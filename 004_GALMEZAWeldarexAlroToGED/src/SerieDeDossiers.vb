@@ -60,11 +60,11 @@ Public Class SerieDeDossiers
   End Property
 #End Region
 
-  Public Shared Function GetIDAL([objSession] As DAL.DALSession) As GED.DAL.ISerieDeDossiersDAL
+  Public Shared Function GetIDAL([objSession] As Commun.DAL.DALSession) As GED.DAL.ISerieDeDossiersDAL
     Return CType(Commun.GEDEntite.DALFactory.GetDAL([objSession], "SerieDeDossiers"), GED.DAL.ISerieDeDossiersDAL)
   End Function
 
-  Public Overrides Sub Delete(ByVal objSession As DAL.DALSession)
+  Public Overrides Sub Delete(ByVal objSession As Commun.DAL.DALSession)
     SerieDeDossiers.GetIDAL(objSession).SupprimerUneSerieDeDossiers(Me.IdSerieDeDossiers)
   End Sub
 
@@ -72,7 +72,7 @@ Public Class SerieDeDossiers
   ''' A non-zero id updates the series and 0 inserts it, so a new series must keep
   ''' IdSerieDeDossiers at 0.
   ''' </summary>
-  Public Overrides Sub Save(ByVal objSession As DAL.DALSession)
+  Public Overrides Sub Save(ByVal objSession As Commun.DAL.DALSession)
     If Me.IdSerieDeDossiers <> 0 Then
       GetIDAL(objSession).MettreAJourUneSerieDeDossiers(Me)
     Else

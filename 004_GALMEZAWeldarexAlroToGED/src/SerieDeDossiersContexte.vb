@@ -9,7 +9,7 @@ Imports l=GALMEZA.Weldarex.AlroTo.Commun.Log
 ''' that session.
 ''' </summary>
 Public Class SerieDeDossiersContexte
-	Private m_ObjSession As DAL.DALSession = Nothing
+	Private m_ObjSession As Commun.DAL.DALSession = Nothing
 	Private m_iSerieDeDossiers As DAL.ISerieDeDossiersDAL = Nothing
 
 
@@ -18,21 +18,21 @@ Public Class SerieDeDossiersContexte
 	''' the caller.
 	''' </summary>
 	Public Sub New()
-		Dim dalFactory As DAL.DALFactory = DAL.DALFactory.GetInstance
+		Dim dalFactory As Commun.DAL.DALFactory = Commun.DAL.DALFactory.GetInstance
 		Me.Init(dalFactory.OpenSession())
 	End Sub
 
-	Public Sub New(ByVal oSession As DAL.DALSession)
+	Public Sub New(ByVal oSession As Commun.DAL.DALSession)
 		Me.Init(oSession)
 	End Sub
 
-	Public Sub Init(ByVal oDalSession As DAL.DALSession)
+	Public Sub Init(ByVal oDalSession As Commun.DAL.DALSession)
 		' Resolves the DAL through the factory for the given session. The second overload lets
 		' a caller supply its own DAL instead.
 		Me.Init(oDalSession, CType(DALFactory.GetInstance.GetDAL(oDalSession, "serieDeDossiers"), DAL.ISerieDeDossiersDAL))
 	End Sub
 
-	Public Sub Init(ByVal oDalSession As DAL.DALSession, ByVal iSerieDeDossiers As DAL.ISerieDeDossiersDAL)
+	Public Sub Init(ByVal oDalSession As Commun.DAL.DALSession, ByVal iSerieDeDossiers As DAL.ISerieDeDossiersDAL)
 		m_ObjSession = oDalSession
 		m_iSerieDeDossiers = iSerieDeDossiers
 	End Sub

@@ -79,18 +79,18 @@ Public Class SubdGroup
 
 #End Region
 
-  Public Shared Function GetIDAL(ByVal objSession As DAL.DALSession) As Weldarex.AlroTo.GED.DAL.ISubdGroupeDAL
+  Public Shared Function GetIDAL(ByVal objSession As Commun.DAL.DALSession) As Weldarex.AlroTo.GED.DAL.ISubdGroupeDAL
     Return CType(Commun.GEDEntite.DALFactory.GetDAL(objSession, "subdgroupe"), DAL.ISubdGroupeDAL)
   End Function
 
-  Public Overrides Sub Delete(ByVal objSession As DAL.DALSession)
+  Public Overrides Sub Delete(ByVal objSession As Commun.DAL.DALSession)
     Me.GetIDAL(objSession).SupprimerUnSubdGroupe(Me.IdSubdGroup)
   End Sub
 
   ''' <summary>
   ''' An IdSubdGroup of 0 inserts the group and any other value updates it.
   ''' </summary>
-  Public Overrides Sub Save(ByVal objSession As DAL.DALSession)
+  Public Overrides Sub Save(ByVal objSession As Commun.DAL.DALSession)
     If Me.IdSubdGroup <> 0 Then
       Me.GetIDAL(objSession).MettreAJourUnSubdGroupe(Me)
     Else

@@ -9,7 +9,7 @@ Public Class SubdGroupContexte
 
 #Region "Variables Membres"
 
-  Private m_oSession As DAL.DALSession
+  Private m_oSession As Commun.DAL.DALSession
   Private m_iSubdGroup As Weldarex.AlroTo.GED.DAL.ISubdGroupeDAL
 
 #End Region
@@ -20,24 +20,24 @@ Public Class SubdGroupContexte
   ''' This constructor opens its own session, and that session is not released by Dispose.
   ''' </summary>
   Public Sub New()
-    Dim dalFactory As DAL.DALFactory = DAL.DALFactory.GetInstance
-    Dim oDalSession As DAL.DALSession = dalFactory.OpenSession()
+    Dim dalFactory As Commun.DAL.DALFactory = Commun.DAL.DALFactory.GetInstance
+    Dim oDalSession As Commun.DAL.DALSession = dalFactory.OpenSession()
     Dim iSubdGroup As DAL.ISubdGroupeDAL = CType((dalFactory.GetDAL(oDalSession, "subdGroupe")), DAL.ISubdGroupeDAL)
     Me.Init(oDalSession, iSubdGroup)
   End Sub
 
-  Public Sub New(ByVal oDalSession As DAL.DALSession)
-    Dim iSubdGroup As Weldarex.AlroTo.GED.DAL.ISubdGroupeDAL = CType((DAL.DALFactory.GetInstance.GetDAL(oDalSession, "subdGroupe")), DAL.ISubdGroupeDAL)
+  Public Sub New(ByVal oDalSession As Commun.DAL.DALSession)
+    Dim iSubdGroup As Weldarex.AlroTo.GED.DAL.ISubdGroupeDAL = CType((Commun.DAL.DALFactory.GetInstance.GetDAL(oDalSession, "subdGroupe")), DAL.ISubdGroupeDAL)
     Me.Init(oDalSession, iSubdGroup)
   End Sub
 
-  Public Sub New(ByVal oDalSession As DAL.DALSession, ByVal iSubdGroupe As Weldarex.AlroTo.GED.DAL.ISubdGroupeDAL)
+  Public Sub New(ByVal oDalSession As Commun.DAL.DALSession, ByVal iSubdGroupe As Weldarex.AlroTo.GED.DAL.ISubdGroupeDAL)
     Me.Init(oDalSession, iSubdGroupe)
   End Sub
 
 #End Region
 
-  Public Sub Init(ByVal oDalSession As DAL.DALSession, ByVal iSubdGroupe As Weldarex.AlroTo.GED.DAL.ISubdGroupeDAL)
+  Public Sub Init(ByVal oDalSession As Commun.DAL.DALSession, ByVal iSubdGroupe As Weldarex.AlroTo.GED.DAL.ISubdGroupeDAL)
     m_oSession = oDalSession
     Me.m_iSubdGroup = iSubdGroupe
   End Sub
@@ -91,11 +91,11 @@ Public Class SubdGroupContexte
   ''' <summary>
   ''' The shared variants use the session given to them, not a context session.
   ''' </summary>
-  Public Shared Function ObtenirSubdGroupListBy(ByVal typeSearch As String, ByVal textSearch As String, ByVal idConvention As Long, ByVal session As DAL.DALSession) As Commun.SortableBindingList(Of SubdGroup)
+  Public Shared Function ObtenirSubdGroupListBy(ByVal typeSearch As String, ByVal textSearch As String, ByVal idConvention As Long, ByVal session As Commun.DAL.DALSession) As Commun.SortableBindingList(Of SubdGroup)
     Return (SubdGroup.GetIDAL(session)).ObtenirSubdGroupeListBy(typeSearch, textSearch, idConvention)
   End Function
 
-  Public Shared Function ObtenirSubdGroupList(ByVal idConvention As Long, ByVal session As DAL.DALSession) As Commun.SortableBindingList(Of SubdGroup)
+  Public Shared Function ObtenirSubdGroupList(ByVal idConvention As Long, ByVal session As Commun.DAL.DALSession) As Commun.SortableBindingList(Of SubdGroup)
     Return (SubdGroup.GetIDAL(session)).ObtenirSubdGroupeList(idConvention)
   End Function
 

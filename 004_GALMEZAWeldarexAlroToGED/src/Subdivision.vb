@@ -121,11 +121,11 @@ Public Class Subdivision
   End Property
 #End Region
 
-  Public Shared Function GetIDAL(ByVal objSession As DAL.DALSession) As Weldarex.AlroTo.GED.DAL.ISubdivisionDAL
+  Public Shared Function GetIDAL(ByVal objSession As Commun.DAL.DALSession) As Weldarex.AlroTo.GED.DAL.ISubdivisionDAL
     Return CType(Commun.GEDEntite.DALFactory.GetDAL(objSession, "subdivision"), DAL.ISubdivisionDAL)
   End Function
 
-  Public Overrides Sub Delete(ByVal objSession As DAL.DALSession)
+  Public Overrides Sub Delete(ByVal objSession As Commun.DAL.DALSession)
     GetIDAL(objSession).SupprimerUneSubdivision(Me.IdSubdivision)
   End Sub
 
@@ -133,7 +133,7 @@ Public Class Subdivision
   ''' An IdSubdivision of 0 inserts the subdivision and any other value updates it, so new objects
   ''' must keep it at 0.
   ''' </summary>
-  Public Overrides Sub Save(ByVal objSession As DAL.DALSession)
+  Public Overrides Sub Save(ByVal objSession As Commun.DAL.DALSession)
     If Me.IdSubdivision <> 0 Then
       GetIDAL(objSession).MettreAJourUneSubdivision(Me)
     Else
@@ -144,7 +144,7 @@ Public Class Subdivision
   ''' <summary>
   ''' Reads one subdivision by id through the given session.
   ''' </summary>
-  Public Shared Function GetSubdivision(ByVal id As Long, ByVal objSession As DAL.DALSession) As Subdivision
+  Public Shared Function GetSubdivision(ByVal id As Long, ByVal objSession As Commun.DAL.DALSession) As Subdivision
     Dim bo As Subdivision = GetIDAL(objSession).ObtenirUneSubdivision(id)
     Return bo
   End Function
@@ -153,7 +153,7 @@ Public Class Subdivision
   ''' Filters on the subdivision code, the agreement and the type together. The variable named
   ''' bool holds the resulting list.
   ''' </summary>
-  Public Shared Function ObtenirSubdivisionListByCode(ByVal codeSubdivision As String, ByVal idConvention As Long, ByVal type As GED.TypeSubdivisionEtSubdGroupe.TypeDeSubdivision, ByVal session As DAL.DALSession) As SubdivisionList
+  Public Shared Function ObtenirSubdivisionListByCode(ByVal codeSubdivision As String, ByVal idConvention As Long, ByVal type As GED.TypeSubdivisionEtSubdGroupe.TypeDeSubdivision, ByVal session As Commun.DAL.DALSession) As SubdivisionList
     Dim bool As SubdivisionList = GetIDAL(session).ObtenirSubdivisionListByCode(codeSubdivision, idConvention, type)
     Return bool
   End Function

@@ -8,7 +8,7 @@ Public Class SubdivisionContexte
   Implements IDisposable
 
 #Region "Variables Membres"
-  Dim m_oSession As DAL.DALSession
+  Dim m_oSession As Commun.DAL.DALSession
   Dim m_iSubdivision As Weldarex.AlroTo.GED.DAL.ISubdivisionDAL
 #End Region
 
@@ -18,17 +18,17 @@ Public Class SubdivisionContexte
   ''' Opens a new session that this context then owns and disposes.
   ''' </summary>
   Public Sub New()
-    Dim oDalSession As DAL.DALSession = DAL.DALFactory.GetInstance.OpenSession()
+    Dim oDalSession As Commun.DAL.DALSession = Commun.DAL.DALFactory.GetInstance.OpenSession()
     Me.init(oDalSession, Subdivision.GetIDAL(oDalSession))
   End Sub
 
-  Public Sub New(ByVal oDalSession As DAL.DALSession)
+  Public Sub New(ByVal oDalSession As Commun.DAL.DALSession)
     Me.init(oDalSession, Subdivision.GetIDAL(oDalSession))
   End Sub
 
 #End Region
 
-  Public Sub init(ByVal oDalSession As DAL.DALSession, ByVal iSubdivision As Weldarex.AlroTo.GED.DAL.ISubdivisionDAL)
+  Public Sub init(ByVal oDalSession As Commun.DAL.DALSession, ByVal iSubdivision As Weldarex.AlroTo.GED.DAL.ISubdivisionDAL)
     m_oSession = oDalSession
     m_iSubdivision = iSubdivision
   End Sub
@@ -56,7 +56,7 @@ Public Class SubdivisionContexte
 #End Region
 
 #Region "Fonctions partagées"
-  Public Shared Function ObtenirUneSubdivisionList(ByVal idConvention As Long, ByVal session As DAL.DALSession) As SubdivisionList
+  Public Shared Function ObtenirUneSubdivisionList(ByVal idConvention As Long, ByVal session As Commun.DAL.DALSession) As SubdivisionList
     Return (Subdivision.GetIDAL(session)).ObtenirUneSubdivisionList(idConvention)
   End Function
 
@@ -65,11 +65,11 @@ Public Class SubdivisionContexte
   ''' classification code id. The next one, with the agreement id first, filters by agreement.
   ''' Swapping the arguments selects the other overload.
   ''' </summary>
-  Public Shared Function ObtenirSubDivisionListPar(ByVal type As TypeSubdivisionEtSubdGroupe.TypeDeSubdivision, ByVal codeClassifID As Long, ByVal session As DAL.DALSession) As SubdivisionList
+  Public Shared Function ObtenirSubDivisionListPar(ByVal type As TypeSubdivisionEtSubdGroupe.TypeDeSubdivision, ByVal codeClassifID As Long, ByVal session As Commun.DAL.DALSession) As SubdivisionList
     Return (Subdivision.GetIDAL(session)).ObtenirSubdivisionListPar(type, codeClassifID)
   End Function
 
-  Public Shared Function ObtenirSubDivisionListPar(ByVal idconvention As Long, ByVal type As TypeSubdivisionEtSubdGroupe.TypeDeSubdivision, ByVal session As DAL.DALSession) As SubdivisionList
+  Public Shared Function ObtenirSubDivisionListPar(ByVal idconvention As Long, ByVal type As TypeSubdivisionEtSubdGroupe.TypeDeSubdivision, ByVal session As Commun.DAL.DALSession) As SubdivisionList
     Return (Subdivision.GetIDAL(session)).ObtenirSubdivisionListPar(idconvention, type)
   End Function
 
@@ -81,7 +81,7 @@ Public Class SubdivisionContexte
     Me.m_iSubdivision.SupprimerUneSubdivision(oSubdivision.IdSubdivision)
   End Sub
 
-  Public Shared Function ObtenirSubdvisionList(ByVal typeSearch As String, ByVal textSearch As String, ByVal idConvention As Long, ByVal session As DAL.DALSession) As Commun.SortableBindingList(Of Subdivision)
+  Public Shared Function ObtenirSubdvisionList(ByVal typeSearch As String, ByVal textSearch As String, ByVal idConvention As Long, ByVal session As Commun.DAL.DALSession) As Commun.SortableBindingList(Of Subdivision)
     Return (Subdivision.GetIDAL(session)).ObtenirUneSubdivisionListBy(typeSearch, textSearch, idConvention)
   End Function
 
@@ -89,13 +89,13 @@ Public Class SubdivisionContexte
   ''' The range bounds and the type are passed as strings, unchanged, for the list of agreement
   ''' ids given. The DAL is resolved here with the key "Subdivision".
   ''' </summary>
-  Public Shared Function GetIntervalSubdivisions(ByVal objSession As DAL.DALSession, ByVal fromSubd As String, ByVal toSubd As String, ByVal typeSubd As String, ByVal idConvList As List(Of Long)) As Generic.List(Of String)
+  Public Shared Function GetIntervalSubdivisions(ByVal objSession As Commun.DAL.DALSession, ByVal fromSubd As String, ByVal toSubd As String, ByVal typeSubd As String, ByVal idConvList As List(Of Long)) As Generic.List(Of String)
     Dim result As Generic.List(Of String)
     result = (CType(Commun.GEDEntite.DALFactory.GetDAL(objSession, "Subdivision"), Weldarex.AlroTo.GED.DAL.ISubdivisionDAL)).GetIntervalSubdivisions(fromSubd, toSubd, typeSubd, idConvList)
     Return result
   End Function
 
-  Public Shared Function GetRegleConservationList(ByVal IdSubdivision As Long, ByVal session As DAL.DALSession) As RegleConservationList
+  Public Shared Function GetRegleConservationList(ByVal IdSubdivision As Long, ByVal session As Commun.DAL.DALSession) As RegleConservationList
     Return (Subdivision.GetIDAL(session)).ObtenirRegleConservationList(IdSubdivision)
   End Function
 

@@ -44,12 +44,12 @@ Public Class SurveyJsonObject
         Dim _description As String
 
         Select Case dfc.ControlType
-            Case ControlTypeEnum.Text
+            Case ControlTypeEnum.[String]
                 ' Only Text, Tag, HTML and Table defaults are JavaScript-string encoded. File and
                 ' Combo defaults are used as given.
                 _defaultValue = System.Web.HttpUtility.JavaScriptStringEncode(_defaultValue)
                 type = "text"
-            Case ControlTypeEnum.Tag
+            Case ControlTypeEnum.Multiline
                 _defaultValue = System.Web.HttpUtility.JavaScriptStringEncode(_defaultValue)
                 _defaultValue = _defaultValue.Replace(vbLf, "\n")
                 ' After encoding, a backslash typed before "n" shows up as "\\n". This collapses
@@ -57,11 +57,11 @@ Public Class SurveyJsonObject
                 _defaultValue = _defaultValue.Replace("\\n", "\n")
                 type = "comment"
 
-            Case ControlTypeEnum.HTML
+            Case ControlTypeEnum.RTF
                 type = "rtfediteur"
                 _defaultValue = System.Web.HttpUtility.JavaScriptStringEncode(_defaultValue)
 
-            Case ControlTypeEnum.Int
+            Case ControlTypeEnum.[Integer]
                 type = "text"
                 inputType = "number"
                 ' Any language other than FR-CA gets the English message. _language must not be
@@ -73,7 +73,7 @@ Public Class SurveyJsonObject
                     validators.Add(New SurveyJsonObjectValidator("regex", "The value of the field must be a whole number.", "^[0-9]*$"))
                 End If
 
-            Case ControlTypeEnum.Float
+            Case ControlTypeEnum.[Decimal]
                 type = "text"
                 inputType = "number"
                 If _language.ToUpper = "FR-CA" Then
@@ -81,7 +81,7 @@ Public Class SurveyJsonObject
                 Else
                     validators.Add(New SurveyJsonObjectValidator("regex", "The number cannot be greater than 999,999,999 and must have a maximum of 2 decimal.", "^[0-9]{0,9}(\\.[0-9]{1,2})?$"))
                 End If
-            Case ControlTypeEnum.Combo
+            Case ControlTypeEnum.LstValues
                 type = "dropdown"
                 choices = item
             Case ControlTypeEnum.Date
@@ -96,7 +96,7 @@ Public Class SurveyJsonObject
 
                 End If
 
-            Case ControlTypeEnum.File
+            Case ControlTypeEnum.Image
                 type = "file"
                 If _defaultValue.Contains("<img") Then
                     ' Needs "data" somewhere after "<img". Otherwise IndexOf gives -1 and Remove
@@ -108,7 +108,7 @@ Public Class SurveyJsonObject
                     _defaultValue = _defaultValue.Replace("""" & ">", String.Empty)
                 End If
                 acceptedTypes = ".jpg, .jpeg, .jpe .jif, .jfif, .jfi, .png, .gif, .webp, .tiff, .tif, .bmp, .dib, .raw, .arw, .cr2, .nrw, .k25, .svg, .svgz"
-            Case ControlTypeEnum.Table
+            Case ControlTypeEnum.Tableau
                 type = "matrixdynamic"
                 cellType = "text"
                 columns = New List(Of SurveyJsonMatrixColumn)
@@ -138,7 +138,7 @@ Public Class SurveyJsonObject
         ' Dropdowns get the "Controle" suffix on their name. Their default is matched on the
         ' display text (textVal) and stored as the choice value. The last match wins, and no match
         ' leaves defaultValue Nothing. choices must not be Nothing here.
-        If dfc.ControlType = ControlTypeEnum.Combo Then
+        If dfc.ControlType = ControlTypeEnum.LstValues Then
             Me.name += "Controle"
             For Each item2 As DropDownChoices In choices
                 If _defaultValue = item2.textVal Then
@@ -151,7 +151,7 @@ Public Class SurveyJsonObject
                 Me.title += "*"
                 Me.isRequired = False
             End If
-        ElseIf dfc.ControlType = ControlTypeEnum.Table Then
+        ElseIf dfc.ControlType = ControlTypeEnum.Tableau Then
             Dim jsonConverter As New System.Web.Script.Serialization.JavaScriptSerializer()
             ' Encoding and then turning \" back into " leaves the quotes raw, so the JSON
             ' structure still parses while other characters stay escaped. DeserializeObject throws

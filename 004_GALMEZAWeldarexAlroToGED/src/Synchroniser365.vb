@@ -37,7 +37,7 @@ Public Class Synchroniser365
                 Dim childList As GALMEZA.Weldarex.AlroTo.GED.ParentListe = GALMEZA.Weldarex.AlroTo.GED.ObjetSysteme.GetEnfantListe(parentDataFolder.ID, objSession)
 
                 'synchronisation en tâche de fond de tous les fichiers enfants 365
-                Task.Run(Async Function()
+                System.Threading.Tasks.Task.Run(Async Function()
                              ' The task is not awaited. This method returns before the sync ends,
                              ' and the Catch below never sees failures inside the task.
                              Return Await GetAndSyncFolderDataFromGraphSource(childList, parentDataFolder).ConfigureAwait(False)
@@ -54,7 +54,7 @@ Public Class Synchroniser365
 
                             Dim enfantChildList As GALMEZA.Weldarex.AlroTo.GED.ParentListe = GALMEZA.Weldarex.AlroTo.GED.ObjetSysteme.GetEnfantListe(enfant.ID, objSession)
 
-                            Task.Run(Async Function()
+                            System.Threading.Tasks.Task.Run(Async Function()
                                          Return Await GetAndSyncFolderDataFromGraphSource(enfantChildList, enfantDataFolder).ConfigureAwait(False)
                                      End Function)
                         End If
@@ -84,7 +84,7 @@ Public Class Synchroniser365
                     Dim childList As GALMEZA.Weldarex.AlroTo.GED.ParentListe = GALMEZA.Weldarex.AlroTo.GED.ObjetSysteme.GetEnfantListe(folder.ID, objSession)
 
                     'synchronisation en tâche de fond. 
-                    Task.Run(Async Function()
+                    System.Threading.Tasks.Task.Run(Async Function()
                                  ' One unawaited task per folder. Overlapping runs for the same
                                  ' folder are turned away by the TaskSyncDossier365 record in
                                  ' SyncWithDriveItemChilds.
@@ -272,7 +272,7 @@ Public Class Synchroniser365
             Dim dossierParent As Dossier = Dossier.GetDossier(objFichierExistant.IDParent, objSession)
             Dim fileStream As IO.Stream
 
-            Dim streamTask As Task(Of IO.Stream) = Task.Run(Async Function() Await Synchroniser365.GetStream365Async(Me.m_GraphDataManager, graphClient, dossierParent.IdDrive, objFichierExistant.Microsoft365ID, dossierParent.IsOneDriveFolder).ConfigureAwait(False))
+            Dim streamTask As Task(Of IO.Stream) = System.Threading.Tasks.Task.Run(Async Function() Await Synchroniser365.GetStream365Async(Me.m_GraphDataManager, graphClient, dossierParent.IdDrive, objFichierExistant.Microsoft365ID, dossierParent.IsOneDriveFolder).ConfigureAwait(False))
             ' The download runs through Task.Run and is then blocked on with Result. Its await
             ' therefore never needs the ASP.NET request context that the blocking call holds.
             fileStream = streamTask.Result
@@ -1197,7 +1197,7 @@ Public Class Synchroniser365
 
                                     Dim instanceMetadonnCreerauto As New InstanceMetadonneeList
 
-                                    Dim streamTask As Task(Of IO.Stream) = Task.Run(Async Function() Await Synchroniser365.GetStream365Async(Me.m_GraphDataManager, graphClient, driveid, driveItem.Id, folder.IsOneDriveFolder).ConfigureAwait(False))
+                                    Dim streamTask As Task(Of IO.Stream) = System.Threading.Tasks.Task.Run(Async Function() Await Synchroniser365.GetStream365Async(Me.m_GraphDataManager, graphClient, driveid, driveItem.Id, folder.IsOneDriveFolder).ConfigureAwait(False))
 
                                     ' This blocks the calling async method until the whole file is
                                     ' downloaded. The same stream goes to the add command, the
@@ -1361,7 +1361,7 @@ Public Class Synchroniser365
                                         CreerVersionFichier(sydFichier, graphClient, objSession, oldMetadataList)
                                     Else
                                         Dim dossierParent As Dossier = Dossier.GetDossier(sydFichier.IDParent, objSession)
-                                        Dim fileStream As IO.Stream = Task.Run(Async Function() Await Synchroniser365.GetStream365Async(Me.m_GraphDataManager, graphClient, dossierParent.IdDrive, sydFichier.Microsoft365ID, dossierParent.IsOneDriveFolder).ConfigureAwait(False)).Result
+                                        Dim fileStream As IO.Stream = System.Threading.Tasks.Task.Run(Async Function() Await Synchroniser365.GetStream365Async(Me.m_GraphDataManager, graphClient, dossierParent.IdDrive, sydFichier.Microsoft365ID, dossierParent.IsOneDriveFolder).ConfigureAwait(False)).Result
                                         sydFichier.VersionCourrante.Save(objSession, fileStream)
 
                                     End If

@@ -1191,7 +1191,7 @@ Public Class Task
                 End If
             End If
 
-            Dim MyEvent As Evenement = GestionnaireEvenements.LoguerEvenement(eventType, ID, GEDEntiteTypes.Task, Me.Titre, objSession)
+            Dim MyEvent As Evenement = GestionnaireEvenements.LoguerEvenement(eventType, ID, GEDEntiteTypes.Tache, Me.Titre, objSession)
             Me.IdCreatedEvent = MyEvent.IdEvenement
             ' Modification history is saved only when the event stayed Modifier. When a status
             ' transition above picked Supprimer, Annulation, Complete or EnCours, the entries
@@ -1239,7 +1239,7 @@ Public Class Task
             Dim cmd As New Ged.Command.SendObjectRemovalCommand(ID, IdConvention, objSession)
             cmd.Executer()
 
-            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, ID, GEDEntiteTypes.Task, Titre, objSession)
+            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, ID, GEDEntiteTypes.Tache, Titre, objSession)
         Catch ex As DALException
             Throw
         End Try

@@ -78,8 +78,8 @@ Public Class URL
             If Me.ID > 0 Then
                 ' A missing or empty setting, or exactly "TRUE", keeps detailed history. The
                 ' comparison is case-sensitive, so "true" turns it off.
-                If Configuration.ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = Nothing _
-                OrElse Configuration.ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = "TRUE" Then
+                If System.Configuration.ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = Nothing _
+                OrElse System.Configuration.ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = "TRUE" Then
                     ' The changes must be computed before UpdateURL, because
                     ' ValiderModificationsURL compares against the stored row. After the update
                     ' the two would match.
@@ -89,8 +89,8 @@ Public Class URL
                 objDal.UpdateURL(Me)
                 typeEvent = TypeEvenement.Modifier
             Else
-                If Configuration.ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = Nothing _
-                OrElse Configuration.ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = "TRUE" Then
+                If System.Configuration.ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = Nothing _
+                OrElse System.Configuration.ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = "TRUE" Then
                     m_historiqueCreation = GEDObjet.ConserverHistoriqueCreation(Me)        'logging
                     Me.ConserverHistoriqueCreationURL(objSession)
                 End If
@@ -105,7 +105,7 @@ Public Class URL
 
                 sendIndexingRequestCommand.Executer()
 
-                Dim e As Evenement = GestionnaireEvenements.LoguerEvenement(typeEvent, Me.ID, Commun.GEDEntiteTypes.URL, Me.Titre, objSession)
+                Dim e As Evenement = GestionnaireEvenements.LoguerEvenement(typeEvent, Me.ID, Commun.GEDEntiteTypes.GEDObjet, Me.Titre, objSession)
                 ' History rows are saved only after the event exists, so each can carry
                 ' IdCreatedEvent.
                 Me.IdCreatedEvent = e.IdEvenement()
@@ -151,7 +151,7 @@ Public Class URL
             Dim sendObjectRemovalCommand = New Command.SendObjectRemovalCommand(Me.ID, Me.IdConvention, objSession)
             sendObjectRemovalCommand.Executer()
 
-            Dim e As Evenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, Me.ID, Commun.GEDEntiteTypes.URL, Me.Titre, objSession)
+            Dim e As Evenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, Me.ID, Commun.GEDEntiteTypes.GEDObjet, Me.Titre, objSession)
         Catch db As Commun.DAL.DALException
             Throw
         End Try
@@ -277,7 +277,7 @@ Public Class URL
             dalObjet.UpdateContentDatesOfParent(oldparentid, Nothing, String.Empty, DateTime.Now, System.Threading.Thread.CurrentPrincipal.Identity.Name)
         End If
 
-        Dim e As GED.Evenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.Deplacer, Me.ID, Commun.GEDEntiteTypes.URL, Me.Titre, objSession)
+        Dim e As GED.Evenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.Deplacer, Me.ID, Commun.GEDEntiteTypes.GEDObjet, Me.Titre, objSession)
 
         'Met à jour les métadonnées du parent vers l'élément en ordonnant que les valeurs ne pas écrasées
         Dim metadonneesUnique As InstanceMetadonneeList = InstanceMetadonneeList.GetInstanceMetadonneeList(objSession, Me.ID)

@@ -123,7 +123,7 @@ Public Class UniteAdmGroupe
     ''' <returns>IUniteAdmGroupeDAL</returns>
     ''' <remarks></remarks>
     Public Shared Function GetIDAL(ByVal objSession As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession) As GALMEZA.Weldarex.AlroTo.GED.DAL.IUniteAdmGroupeDAL
-        Return DirectCast(GEDEntite.DALFactory.GetDAL(objSession, "UniteAdmGroupe"), GALMEZA.Weldarex.AlroTo.GED.DAL.IUniteAdmGroupeDAL)
+        Return DirectCast(Commun.GEDEntite.DALFactory.GetDAL(objSession, "UniteAdmGroupe"), GALMEZA.Weldarex.AlroTo.GED.DAL.IUniteAdmGroupeDAL)
 
     End Function
 

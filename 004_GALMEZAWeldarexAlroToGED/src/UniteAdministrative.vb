@@ -257,10 +257,10 @@ Public Class UniteAdministrative
     ''' The event is logged only after the DAL delete returns; if the delete throws, nothing is
     ''' logged. The log uses this instance's Id and Code as they stand after the delete call.
     ''' </summary>
-    Public Sub Delete(ByVal objSession As DALSession, ByVal iuniteAdmin As IUniteAdministrativeDAL)
+    Public Overloads Sub Delete(ByVal objSession As DALSession, ByVal iuniteAdmin As IUniteAdministrativeDAL)
         iuniteAdmin.SupprimerUniteAdmininistrative(Me)
 
-        GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, Me.Id, GEDEntiteTypes.UniteAdministrative, Me.Code, objSession)
+        GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, Me.Id, GEDEntiteTypes.UniteAdmin, Me.Code, objSession)
     End Sub
 
 	''' <summary>
@@ -268,7 +268,7 @@ Public Class UniteAdministrative
 	''' is sent to the DAL only when IsDirty is set; an unchanged one causes no call. Unlike Delete,
 	''' no event is logged here.
 	''' </summary>
-	Public Sub Save(ByVal objSession As DALSession, ByVal iuniteADmin As IUniteAdministrativeDAL)
+	Public Overloads Sub Save(ByVal objSession As DALSession, ByVal iuniteADmin As IUniteAdministrativeDAL)
 		If Me.Id = 0 Then
 			iuniteADmin.CreerUniteAdmininistrative(Me)
 			Return

@@ -203,7 +203,7 @@ Public Class UserLogTime
     Select Case typeOfUser
       Case GALMEZA.Weldarex.AlroTo.Commun.Enums.UserType.Administrator
         strTypeOfUser = "Administrateur"
-      Case GALMEZA.Weldarex.AlroTo.Commun.Enums.UserType.ConsultationOnly, GALMEZA.Weldarex.AlroTo.Commun.Enums.UserType.LimitedConsultation
+      Case GALMEZA.Weldarex.AlroTo.Commun.Enums.UserType.ViewingOnly, GALMEZA.Weldarex.AlroTo.Commun.Enums.UserType.RestrictedViewing
         strTypeOfUser = "Consultation seulement"
       Case Else
     End Select

@@ -11,6 +11,10 @@ Public Enum InitialEtatsCalendrier
 End Enum
 
 Public Enum EtatsCalendrier
+    ''' <summary>
+    ''' No state (part 004 tests a copied or moved calendar against it); no stored entry has it.
+    ''' </summary>
+    Aucun = -1
     ACTIF = 0
     SEMI_ACTIF = 1
     INACTIF = 2
@@ -36,6 +40,10 @@ Public Enum GEDEntiteTypes
 End Enum
 
 Public Enum ExemplaireTypes
+    ''' <summary>
+    ''' The zero of a calendar whose copy type is not chosen yet (Calendrier's validation refuses it).
+    ''' </summary>
+    NonDefini = 0
     SECONDAIRE = 1
     PRIMAIRE = 2
     PRIMAIRE_NUMERIQUE = 3

@@ -154,10 +154,10 @@ Public Class AjouterConventionCommand
             objParam.IdConvention = mConventionId
             objParam.IsClasValidCodeAvecPlan = True
             objParam.IsClasValidDureeAvecCalendrier = True
-            objParam.CalCalDatElectASA = ParametresDateValidationTypes.Modification
-            objParam.CalCalDatElectSAI = ParametresDateValidationTypes.Modification
-            objParam.CalCalDatPhyASA = parametresdateValidationDossierPhysique.CreerModifier
-            objParam.CalCalDatPhySAI = parametresdateValidationDossierPhysique.CreerModifier
+            objParam.CalCalDatElectASA = ParametresDateValidationTypes.DateDeModification
+            objParam.CalCalDatElectSAI = ParametresDateValidationTypes.DateDeModification
+            objParam.CalCalDatPhyASA = parametresdateValidationDossierPhysique.DateFermeture
+            objParam.CalCalDatPhySAI = parametresdateValidationDossierPhysique.DateFermeture
             objParam.CalMoisDebutAnnneeFinanciere = 1
 
             ' Each global setting is copied to the new convention only when its value is exactly

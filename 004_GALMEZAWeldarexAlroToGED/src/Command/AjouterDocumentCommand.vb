@@ -42,7 +42,7 @@ Namespace Command
         ''' This stays Nothing with the SharePoint constructor, so metadata is skipped unless
         ''' SetInstanceMetadata is called first.
         ''' </summary>
-        Private mObjInstanceMetadonneeList As GEDEntite.InstanceMetadonneeList
+        Private mObjInstanceMetadonneeList As InstanceMetadonneeList
         ''' <summary>
         ''' Objet de la classe DalSession. Contient l'instance de Transaction courante.
         ''' </summary>
@@ -95,7 +95,7 @@ Namespace Command
                        fileName As String,
                        dossierID As Long,
                        user As String,
-                       objInstanceMetadonneeList As GEDEntite.InstanceMetadonneeList,
+                       objInstanceMetadonneeList As InstanceMetadonneeList,
                        objSession As DALSession,
                        Optional extension As String = "")
             mObjFichier = objFichier
@@ -138,7 +138,7 @@ Namespace Command
                        fileName As String,
                        dossierID As Long,
                        user As String,
-                       objInstanceMetadonneeList As GEDEntite.InstanceMetadonneeList,
+                       objInstanceMetadonneeList As InstanceMetadonneeList,
                        metadataListValue As List(Of String()),
                        objSession As DALSession)
             mObjFichier = objFichier
@@ -468,7 +468,7 @@ Namespace Command
         ''' </summary>
         ''' <param name="objInstanceMetadonneeList">Liste des métadonnees du fichier</param>
         ''' <remarks></remarks>
-        Public Sub SetInstanceMetadata(objInstanceMetadonneeList As GEDEntite.InstanceMetadonneeList)
+        Public Sub SetInstanceMetadata(objInstanceMetadonneeList As InstanceMetadonneeList)
             mObjInstanceMetadonneeList = objInstanceMetadonneeList
         End Sub
 

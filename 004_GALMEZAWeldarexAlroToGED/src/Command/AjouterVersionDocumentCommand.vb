@@ -89,7 +89,7 @@ Namespace Command
 
                 ' A transaction is opened only when none is active; otherwise the caller owns
                 ' commit and rollback and this command only joins it.
-                If mObjSession.TransactionState = DALSession.TransactionStates.éteinte Then
+                If mObjSession.TransactionState = DALSession.TransactionStates.NoTransaction Then
                     lNewTransaction = True
                     mObjSession.BeginTransaction()
                 End If
@@ -196,7 +196,7 @@ Namespace Command
                         Try
                             ' Any failure reading the current version is swallowed, leaving
                             ' ResolutionGenerated as supplied.
-                            If dalDocument.FetchVersionFichierCourrante(mDocumentID, False).ResolutionGenerated Then .ResolutionGenerated = True
+                            If dalDocument.FetchVersionFichierCourrante(mDocumentID, False, False).ResolutionGenerated Then .ResolutionGenerated = True
                         Catch
                         End Try
                     End If
@@ -228,17 +228,17 @@ Namespace Command
 
                 ' MaxVersionsException and OutOfMemoryException are rethrown unchanged so callers
                 ' can catch them by type; any other exception is wrapped in CommandException.
-                If lNewTransaction And mObjSession.TransactionState = DALSession.TransactionStates.en_cours Then mObjSession.RollbackTransaction()
+                If lNewTransaction And mObjSession.TransactionState = DALSession.TransactionStates.InTransaction Then mObjSession.RollbackTransaction()
                 Throw
 
             Catch ex3 As System.OutOfMemoryException
 
-                If lNewTransaction And mObjSession.TransactionState = DALSession.TransactionStates.en_cours Then mObjSession.RollbackTransaction()
+                If lNewTransaction And mObjSession.TransactionState = DALSession.TransactionStates.InTransaction Then mObjSession.RollbackTransaction()
                 Throw
 
             Catch ex As Exception
 
-                If lNewTransaction And mObjSession.TransactionState = DALSession.TransactionStates.en_cours Then mObjSession.RollbackTransaction()
+                If lNewTransaction And mObjSession.TransactionState = DALSession.TransactionStates.InTransaction Then mObjSession.RollbackTransaction()
                 Throw New CommandException("L'erreur suivante s'est produite à l'exécution de la commande 'AjouterVersionDocument': " & ex.Message _
                                            , ex)
             End Try

@@ -32,7 +32,7 @@ Namespace Command
                 Dim documentDAL As IDocumentDAL
                 documentDAL = CType(AbstractCommand.DALFactory.GetDAL(Session, "document"), IDocumentDAL)
 
-                Dim objDocument As GEDEntite.Document = documentDAL.FetchDocument(Me.ObjectID, True, True)
+                Dim objDocument As Fichier = documentDAL.FetchDocument(Me.ObjectID, True, True)
                 objDocument.Deplacer(Me.DossierDestinationID, Me.Usager, Me.ConserverClassification, Me.Session)
 
             Catch ex As DossierGIDUnitAdmException

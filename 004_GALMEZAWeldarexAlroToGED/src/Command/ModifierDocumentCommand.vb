@@ -20,9 +20,9 @@ Namespace Command
 
         Private mObjSession As DALSession
         Private mObjFichier As Fichier
-        Private mObjInstanceMetadonneeList As GEDEntite.InstanceMetadonneeList
+        Private mObjInstanceMetadonneeList As InstanceMetadonneeList
 
-        Private Shared m_logger As Logger = LoggingManager.GetLogger()
+        Private Shared m_logger As Commun.Logger = Commun.LoggingManager.GetLogger()
 
 #End Region
 
@@ -31,7 +31,7 @@ Namespace Command
         ''' <summary>
         ''' The metadata list may be Nothing, in which case only the Fichier is saved.
         ''' </summary>
-        Public Sub New(objFichier As Fichier, objInstanceMetadonneeList As GEDEntite.InstanceMetadonneeList, objSession As DALSession)
+        Public Sub New(objFichier As Fichier, objInstanceMetadonneeList As InstanceMetadonneeList, objSession As DALSession)
             mObjFichier = objFichier
             mObjInstanceMetadonneeList = objInstanceMetadonneeList
             mObjSession = objSession

@@ -45,7 +45,7 @@ Namespace Command
             ' transaction is left to its owner.
             Dim lNewTransaction As Boolean
             Try
-                If mObjSession.TransactionState = DALSession.TransactionStates.éteinte Then
+                If mObjSession.TransactionState = DALSession.TransactionStates.NoTransaction Then
                     lNewTransaction = True
                     mObjSession.BeginTransaction()
                 End If
@@ -64,7 +64,7 @@ Namespace Command
 
                 If lNewTransaction Then mObjSession.CommitTransaction()
             Catch ex As Exception
-                If lNewTransaction And mObjSession.TransactionState = DALSession.TransactionStates.en_cours Then mObjSession.RollbackTransaction()
+                If lNewTransaction And mObjSession.TransactionState = DALSession.TransactionStates.InTransaction Then mObjSession.RollbackTransaction()
                 Throw New CommandException("L'erreur suivante s'est produite à l'exécution de la commande 'ModifierVersionDocument': " & ex.Message _
                                            , ex)
             End Try

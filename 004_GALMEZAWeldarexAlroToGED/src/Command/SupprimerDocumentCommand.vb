@@ -80,7 +80,7 @@ Namespace Command
 
                     ' This task is not awaited. The database delete and commit go ahead without
                     ' it, and a failure in it does not roll the transaction back.
-                    Task.Run(Async Function()
+                    System.Threading.Tasks.Task.Run(Async Function()
                                  Return Await GraphDataManager.DeleteDriveItem(GraphClient, ContainerDossier.IdDrive, objFichier.Microsoft365ID, ContainerDossier.IsOneDriveFolder).ConfigureAwait(False)
                              End Function)
                 End If

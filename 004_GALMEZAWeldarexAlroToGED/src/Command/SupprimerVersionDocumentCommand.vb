@@ -55,7 +55,7 @@ Namespace Command
             Dim lConventionID As Long
             Dim lVersionFichierCourante As Long
             Try
-                If mObjSession.TransactionState = DALSession.TransactionStates.éteinte Then
+                If mObjSession.TransactionState = DALSession.TransactionStates.NoTransaction Then
                     lNewTransaction = True
                     mObjSession.BeginTransaction()
                 End If
@@ -67,7 +67,7 @@ Namespace Command
                 lVersionFichier = lDALDocument.FetchVersionFichier(mVersionFichierID, True)
                 lDocumentID = lVersionFichier.IdFichier
                 lConventionID = lVersionFichier.IdConvention
-                lVersionFichierCourante = lDALDocument.FetchVersionFichierCourrante(lDocumentID, True).ID
+                lVersionFichierCourante = lDALDocument.FetchVersionFichierCourrante(lDocumentID, True, False).ID
 
                 ' Both checks run before DeleteVersionFichier, so a refused deletion changes
                 ' nothing.
@@ -91,7 +91,7 @@ Namespace Command
                 Dim lObjet As GEDObjet = ObjetSysteme.GetObjet(lDocumentID, mObjSession)
                 Dim lDAOObjet As GED.DAL.IObjetDAL = CType(GEDEntite.DALFactory.GetDAL(mObjSession, "Objet"), GED.DAL.IObjetDAL)
                 'On utilise la version courrante
-                lObjet.NumeroIcone = GALMEZA.Weldarex.AlroTo.Commun.AlroToUtils.GetFileIconNumber(GetExtension(lDALDocument.FetchVersionFichierCourrante(lDocumentID, True).NomFichier))
+                lObjet.NumeroIcone = GALMEZA.Weldarex.AlroTo.Commun.AlroToUtils.GetFileIconNumber(GetExtension(lDALDocument.FetchVersionFichierCourrante(lDocumentID, True, False).NomFichier))
                 lDAOObjet.UpdateObjet(lObjet, True)
 
                 GestionnaireEvenements.LoguerEvenement(TypeEvenement.Modifier, lObjet.ID, GEDEntiteTypes.Document, lObjet.Titre, mObjSession)
@@ -100,10 +100,10 @@ Namespace Command
             Catch ex1 As GED.DAL.VersionDeletionException
                 ' VersionDeletionException is rethrown unchanged so callers can show its message;
                 ' everything else is wrapped in CommandException.
-                If lNewTransaction And mObjSession.TransactionState = DALSession.TransactionStates.en_cours Then mObjSession.RollbackTransaction()
+                If lNewTransaction And mObjSession.TransactionState = DALSession.TransactionStates.InTransaction Then mObjSession.RollbackTransaction()
                 Throw
             Catch ex As Exception
-                If lNewTransaction And mObjSession.TransactionState = DALSession.TransactionStates.en_cours Then mObjSession.RollbackTransaction()
+                If lNewTransaction And mObjSession.TransactionState = DALSession.TransactionStates.InTransaction Then mObjSession.RollbackTransaction()
                 Throw New CommandException("L'erreur suivante s'est produite à l'exécution de la commande 'SupprimerVersionDocument': " & ex.Message _
                                            , ex)
             End Try

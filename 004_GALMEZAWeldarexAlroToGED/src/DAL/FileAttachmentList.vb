@@ -121,12 +121,12 @@ Namespace DAL
         ''' <summary>Retourner une liste des subdivisions par type</summary>
         ''' <param name="idconvention">id de la convention a laquelle les subd appartiennent</param>
         ''' <param name="type">type de subdivision (réel ou composé)</param>
-        Function ObtenirSubdivisionListPar(ByVal idconvention As Long, ByVal type As Enums.TypeSubdivisionEtSubdGroupe.TypeDeSubdivision) As SubdivisionList
+        Function ObtenirSubdivisionListPar(ByVal idconvention As Long, ByVal type As TypeSubdivisionEtSubdGroupe.TypeDeSubdivision) As SubdivisionList
 
         ''' <summary>Retourner une liste des subdivisions par type et par code de classification</summary>
         ''' <param name="codeClassifID">id du code de classif</param>
         ''' <param name="type">type de subdivision (réel ou composé)</param>
-        Function ObtenirSubdivisionListPar(ByVal type As Enums.TypeSubdivisionEtSubdGroupe.TypeDeSubdivision, ByVal codeClassifID As Long) As SubdivisionList
+        Function ObtenirSubdivisionListPar(ByVal type As TypeSubdivisionEtSubdGroupe.TypeDeSubdivision, ByVal codeClassifID As Long) As SubdivisionList
 
         ''' <summary>Retourner une liste de regles de conservation association à une subdivision</summary>
         ''' <param name="IdSubdivision">id d'une sudbdivision</param>
@@ -155,7 +155,7 @@ Namespace DAL
         ''' This returns a list even though a single code is given, so callers must handle zero or
         ''' several matches.
         ''' </summary>
-        Function ObtenirSubdivisionListByCode(codeSubdivision As String, ByVal idConvention As Long, ByVal type As Enums.TypeSubdivisionEtSubdGroupe.TypeDeSubdivision) As SubdivisionList
+        Function ObtenirSubdivisionListByCode(codeSubdivision As String, ByVal idConvention As Long, ByVal type As TypeSubdivisionEtSubdGroupe.TypeDeSubdivision) As SubdivisionList
 
 
     End Interface
@@ -780,6 +780,7 @@ Namespace DAL
         CalendrierSeances = 10
         GestionUsagers = 11
         VouteNumerique = 12
+        Application = 13
 
     End Enum
     ''' <summary>
@@ -874,14 +875,6 @@ Namespace DAL
         Sub DeleteUserToken(ByVal IdUsager As Long)
 
 
-    End Interface
-
-    Public Interface IVouteModeleDeclassementDAL
-        Function FetchVouteModeleDeclassement(ByVal Id As Long) As VouteModeleDeclassement
-        Function FetchVouteModeleDeclassementList() As Commun.SortableBindingList(Of VouteModeleDeclassement)
-        Sub UpdateVouteModeleDeclassement(ByVal obj As VouteModeleDeclassement)
-        Sub SaveVouteModeleDeclassement(ByVal obj As VouteModeleDeclassement)
-        Sub DeleteVouteModeleDeclassement(ByVal Id As Long)
     End Interface
 
 

@@ -10,16 +10,16 @@ Public Interface IContenuDetailleDAL
 
 #Region "   Méthodes   "
 
-    Function ObtenirListeContenuDetailleParContenant(ByVal idContenant As Long) As List(Of Commun.ContenuDetaille)
-    Sub Supprimer(ByVal oContenu As Commun.ContenuDetaille)
-    Sub Creer(ByVal oContenu As Commun.ContenuDetaille)
-    Function ObtenirContenuDetaillePar(ByVal aDosPhys As Commun.DossierPhysique) As Commun.ContenuDetaille
+    Function ObtenirListeContenuDetailleParContenant(ByVal idContenant As Long) As List(Of ContenuDetaille)
+    Sub Supprimer(ByVal oContenu As ContenuDetaille)
+    Sub Creer(ByVal oContenu As ContenuDetaille)
+    Function ObtenirContenuDetaillePar(ByVal aDosPhys As DossierPhysique) As ContenuDetaille
     ''' <summary>
     ''' Physical folders under the given root folder, returned as a DossierPhysiqueList rather than
     ''' detailed content entries.
     ''' </summary>
-    Function ObtenirListeDossierPhysiqueSansAssocie(ByVal iddossierRoot As Long) As Commun.DossierPhysiqueList
-    Function ObtenirUnContenuDetaille(ByVal IdContenuDetaille As Long) As Commun.ContenuDetaille
+    Function ObtenirListeDossierPhysiqueSansAssocie(ByVal iddossierRoot As Long) As DossierPhysiqueList
+    Function ObtenirUnContenuDetaille(ByVal IdContenuDetaille As Long) As ContenuDetaille
     Function ObtenirNbrContenuDetailleParContenant(ByVal idContenant As Long) As Long
 #End Region
 

@@ -8,19 +8,19 @@ Public Interface IContenuSommaireDAL
 
 #Region "   Méthodes   "
 
-    Function ObtenirUnContenuSommaire(ByVal id As Long, ByVal loadAllInfos As Boolean) As Commun.ContenuSommaire
-    Function ObtenirUnContenuSommaireSupprime(ByVal id As Long) As Commun.ContenuSommaire
-    Sub SupprimerUnContenuSommaire(ByVal obj As Commun.GEDObjet)
-    Sub SupprimerUnContenuSommairePermanently(ByVal obj As Commun.GEDObjet)
-    Sub RestaurerUnContenuSommaire(ByVal obj As Commun.GEDObjet)
-    Sub CreerUnContenuSommaire(ByVal unite As Commun.ContenuSommaire)
-    Sub MettreAJourUnContenuSommaire(ByVal unite As Commun.ContenuSommaire)
+    Function ObtenirUnContenuSommaire(ByVal id As Long, ByVal loadAllInfos As Boolean) As ContenuSommaire
+    Function ObtenirUnContenuSommaireSupprime(ByVal id As Long) As ContenuSommaire
+    Sub SupprimerUnContenuSommaire(ByVal obj As GEDObjet)
+    Sub SupprimerUnContenuSommairePermanently(ByVal obj As GEDObjet)
+    Sub RestaurerUnContenuSommaire(ByVal obj As GEDObjet)
+    Sub CreerUnContenuSommaire(ByVal unite As ContenuSommaire)
+    Sub MettreAJourUnContenuSommaire(ByVal unite As ContenuSommaire)
     ''' <summary>
     ''' The three lists carry the caller's security context: units with read grants, allowed
     ''' confidentiality levels, and the caller's own units.
     ''' </summary>
-    Function GetListeContenuSommaireParContenant(ByVal idContenant As Long, ByVal securUnitAdmGrantReadList As List(Of Long), ByVal confidentialityLevelList As List(Of Integer), ByVal securUnitAdmList As List(Of Long)) As Commun.SortableBindingList(Of Commun.ContenuSommaire)
-    Function GetListeContenuSommaireParContenantSupprime(ByVal idContenant As Long) As Commun.SortableBindingList(Of Commun.ContenuSommaire)
+    Function GetListeContenuSommaireParContenant(ByVal idContenant As Long, ByVal securUnitAdmGrantReadList As List(Of Long), ByVal confidentialityLevelList As List(Of Integer), ByVal securUnitAdmList As List(Of Long)) As Commun.SortableBindingList(Of ContenuSommaire)
+    Function GetListeContenuSommaireParContenantSupprime(ByVal idContenant As Long) As Commun.SortableBindingList(Of ContenuSommaire)
 
     Function ObtenirNbrContenuSommaireParContenant(ByVal idContenant As Long) As Long
 

@@ -3,9 +3,9 @@ Public Interface IConventionSecurityDAL
 
 #Region "Methodes"
 
-    Function GetAllConventionSecurity(ByVal userName As String, ByVal idGroup As Long) As Commun.SortableBindingList(Of Commun.ConventionSecurity)
+    Function GetAllConventionSecurity(ByVal userName As String, ByVal idGroup As Long) As Commun.SortableBindingList(Of ConventionSecurity)
 
-    Function SaveConventionSecurity(ByVal newObject As Commun.ConventionSecurity) As Commun.ConventionSecurity
+    Function SaveConventionSecurity(ByVal newObject As ConventionSecurity) As ConventionSecurity
 
     ''' <summary>
     ''' Two overloads clear every entry, either for one user name or for one group id.

@@ -2,13 +2,13 @@ Imports GALMEZA.Weldarex.AlroTo.Commun
 
 Namespace DAL
 Public Interface IDepotDAL
-    Function ObtenirUnDepot(ByVal id As Long) As Commun.Depot
-    Sub SupprimerUnDepot(ByVal unite As Commun.Depot)
-    Sub CreerUnDepot(ByVal unite As Commun.Depot)
-    Function GetListeDepot() As List(Of Commun.Depot)
-    Sub MettreAJourUnDepot(ByVal unite As Commun.Depot)
-    Function GetListeDepotPar(ByVal idConvention As Long) As List(Of Commun.Depot)
-    Function GetDepositListByLocation(ByVal idLocation As Long) As List(Of Commun.Depot)
+    Function ObtenirUnDepot(ByVal id As Long) As Depot
+    Sub SupprimerUnDepot(ByVal unite As Depot)
+    Sub CreerUnDepot(ByVal unite As Depot)
+    Function GetListeDepot() As List(Of Depot)
+    Sub MettreAJourUnDepot(ByVal unite As Depot)
+    Function GetListeDepotPar(ByVal idConvention As Long) As List(Of Depot)
+    Function GetDepositListByLocation(ByVal idLocation As Long) As List(Of Depot)
     ''' <summary>
     ''' Returns a list of Double values rather than location objects; the parameter is named
     ''' idConventio.

@@ -12,9 +12,9 @@ Public Interface IDocumentDAL
     ''' getVersionCourante decides whether the current version is loaded with the file; loadAllInfos
     ''' controls how much related data is filled.
     ''' </summary>
-    Function FetchDocument(ByVal documentID As Long, ByVal loadAllInfos As Boolean, ByVal getVersionCourante As Boolean) As Commun.Fichier
-    Sub UpdateDocument(ByVal objDocument As Commun.Fichier)
-    Function SaveDocument(ByVal newDocument As Commun.Fichier) As Commun.Fichier
+    Function FetchDocument(ByVal documentID As Long, ByVal loadAllInfos As Boolean, ByVal getVersionCourante As Boolean) As Fichier
+    Sub UpdateDocument(ByVal objDocument As Fichier)
+    Function SaveDocument(ByVal newDocument As Fichier) As Fichier
     Sub DeleteDocument(ByVal obj As GEDObjet)
     Sub DeleteDocumentPermanently(ByVal obj As GEDObjet)
     Sub RestoreDocument(ByVal obj As GEDObjet)
@@ -27,14 +27,14 @@ Public Interface IDocumentDAL
     ''' <summary>
     ''' loadAllInfos defaults to True here, unlike most fetches where the caller must pass it.
     ''' </summary>
-    Function FetchVersionFichier(ByVal versionFichierID As Long, Optional ByVal loadAllInfos As Boolean = True) As Commun.VersionFichier
+    Function FetchVersionFichier(ByVal versionFichierID As Long, Optional ByVal loadAllInfos As Boolean = True) As VersionFichier
     ''' <summary>
     ''' findNotGeneratedResolution is a separate switch on top of loadAllInfos when picking the
     ''' current version.
     ''' </summary>
-    Function FetchVersionFichierCourrante(ByVal fichierId As Long, ByVal loadAllInfos As Boolean, ByVal findNotGeneratedResolution As Boolean) As Commun.VersionFichier
-    Sub UpdateVersionFichier(ByVal objVersionFichier As Commun.VersionFichier)
-    Function SaveVersionFichier(ByVal newVersionFichier As Commun.VersionFichier) As Commun.VersionFichier
+    Function FetchVersionFichierCourrante(ByVal fichierId As Long, ByVal loadAllInfos As Boolean, ByVal findNotGeneratedResolution As Boolean) As VersionFichier
+    Sub UpdateVersionFichier(ByVal objVersionFichier As VersionFichier)
+    Function SaveVersionFichier(ByVal newVersionFichier As VersionFichier) As VersionFichier
     Sub DeleteVersionFichier(ByVal obj As GEDObjet)
     Sub DeleteVersionFichierPermanently(ByVal obj As GEDObjet)
     Sub RestoreVersionFichier(ByVal obj As GEDObjet)
@@ -72,12 +72,12 @@ Public Interface IDocumentDAL
     ''' </summary>
     Function GetAllDynamicForms(ByVal idFolder As Long, ByVal includeQueryForDynamicForm As Boolean, ByVal hasAssociatedWithDynamicForm As Boolean) As Commun.SortableBindingList(Of Fichier)
     Function FetchDocumentByFileName(ByVal fileName As String, ByVal idParent As Long, ByVal idConvention As Long) As Fichier
-    Function GetFilesListFromFolder(ByVal idConvention As Long, ByVal idFolder As Long, ByVal recursiveInSubFolders As Boolean, ByVal excludeDynamicForms As Boolean) As Commun.SortableBindingList(Of Commun.Fichier)
+    Function GetFilesListFromFolder(ByVal idConvention As Long, ByVal idFolder As Long, ByVal recursiveInSubFolders As Boolean, ByVal excludeDynamicForms As Boolean) As Commun.SortableBindingList(Of Fichier)
     ''' <summary>
     ''' Mass-export variant of GetFilesListFromFolder that also takes a unit and a state.
     ''' </summary>
-    Function GetFilesListFromFolderExportMassif(ByVal idConvention As Long, ByVal idFolder As Long, ByVal recursiveInSubFolders As Boolean, ByVal excludeDynamicForms As Boolean, ByVal unitAdm As Long, ByVal etat As String) As Commun.SortableBindingList(Of Commun.Fichier)
-    Function GetListOfFilesBy(ByVal idConvention As Long, ByVal searchType As String, ByVal valueToSearch As String, ByVal metaName As String, ByVal fromFolderId As Long) As Commun.SortableBindingList(Of Commun.Fichier)
+    Function GetFilesListFromFolderExportMassif(ByVal idConvention As Long, ByVal idFolder As Long, ByVal recursiveInSubFolders As Boolean, ByVal excludeDynamicForms As Boolean, ByVal unitAdm As Long, ByVal etat As String) As Commun.SortableBindingList(Of Fichier)
+    Function GetListOfFilesBy(ByVal idConvention As Long, ByVal searchType As String, ByVal valueToSearch As String, ByVal metaName As String, ByVal fromFolderId As Long) As Commun.SortableBindingList(Of Fichier)
     ''' <summary>
     ''' Cette méthode sert à avoir la séquence d'un fichier dupliqué 
     ''' </summary>

@@ -8,11 +8,11 @@ Public Interface IDocumentPhysiqueDAL
 
 #Region "Methodes publiques"
 
-    Function InsererDocumentPhysique(ByVal newDocumentPhysique As Commun.DocumentPhysique) As Commun.DocumentPhysique
-    Function ObtenirDocumentPhysique(ByVal documentID As Long, ByVal loadAllInfos As Boolean) As Commun.DocumentPhysique
-    Sub MettreAJourDocumentPhysique(ByVal objDocumentPhysique As Commun.DocumentPhysique)
-    Sub SupprimerDocumentPhysique(ByVal obj As Commun.GEDObjet)
-    Sub SupprimerDocumentPhysiquePermanently(ByVal obj As Commun.GEDObjet)
+    Function InsererDocumentPhysique(ByVal newDocumentPhysique As DocumentPhysique) As DocumentPhysique
+    Function ObtenirDocumentPhysique(ByVal documentID As Long, ByVal loadAllInfos As Boolean) As DocumentPhysique
+    Sub MettreAJourDocumentPhysique(ByVal objDocumentPhysique As DocumentPhysique)
+    Sub SupprimerDocumentPhysique(ByVal obj As GEDObjet)
+    Sub SupprimerDocumentPhysiquePermanently(ByVal obj As GEDObjet)
     Sub RestoreDocumentPhysique(ByVal obj As GEDObjet)
 
 #End Region

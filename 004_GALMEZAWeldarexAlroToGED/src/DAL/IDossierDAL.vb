@@ -8,21 +8,21 @@ Public Interface IDossierDAL
 
 #Region "Methodes"
 
-    Function GetDossier(ByVal dossierID As Long) As Commun.Dossier
-    Sub UpdateDossier(ByVal objDossier As Commun.Dossier)
-    Function InsertDossier(ByVal newDossier As Commun.Dossier) As Commun.Dossier
+    Function GetDossier(ByVal dossierID As Long) As Dossier
+    Sub UpdateDossier(ByVal objDossier As Dossier)
+    Function InsertDossier(ByVal newDossier As Dossier) As Dossier
     ''' <summary>
     ''' GetDossierEnfantList returns only child folders, while GetObjetEnfantList returns all child
     ''' objects as an ObjetEnfantDossierlist.
     ''' </summary>
-    Function GetDossierEnfantList(ByVal idParent As Long) As Commun.DossierList
+    Function GetDossierEnfantList(ByVal idParent As Long) As DossierList
     Function GetObjetEnfantList(ByVal idParent As Long) As ObjetEnfantDossierlist
     Sub DeleteDossier(ByVal obj As GEDObjet)
     Sub DeleteDossierPermanently(ByVal obj As GEDObjet)
     Sub RestoreDossier(ByVal obj As GEDObjet)
-    Function GetDossierListByConvention(ByVal idConvention As Long) As Commun.DossierList
-    Function GetDossierListByConventionSimple(ByVal idConvention As Long) As Commun.DossierList
-    Function GetDossierSimple(ByVal dossierID As Long) As Commun.Dossier
+    Function GetDossierListByConvention(ByVal idConvention As Long) As DossierList
+    Function GetDossierListByConventionSimple(ByVal idConvention As Long) As DossierList
+    Function GetDossierSimple(ByVal dossierID As Long) As Dossier
     ''' <summary>
     ''' Returns one folder id (Long), not a list. typesList restricts the object types considered.
     ''' </summary>
@@ -39,7 +39,7 @@ Public Interface IDossierDAL
     ''' <summary>
     ''' Looks a folder up by its Microsoft 365 identifier string.
     ''' </summary>
-    Function GetDossier365(ByVal microsoft365ID As String) As Commun.Dossier
+    Function GetDossier365(ByVal microsoft365ID As String) As Dossier
     Function GetDossier365Supprimes() As List(Of Dossier)
 #End Region
 

@@ -8,13 +8,13 @@ Public Interface IDossierPhysiqueDAL
     ''' <summary>
     ''' loadAllInfos controls how much related data is filled on the returned folder.
     ''' </summary>
-    Function GetDossierPhysique(ByVal IdDossierPhysique As Long, ByVal loadAllInfos As Boolean) As Commun.DossierPhysique
-    Sub DeleteDossierPhysique(ByVal obj As Commun.GEDObjet)
-    Sub DeleteDossierPhysiquePermanently(ByVal obj As Commun.GEDObjet)
+    Function GetDossierPhysique(ByVal IdDossierPhysique As Long, ByVal loadAllInfos As Boolean) As DossierPhysique
+    Sub DeleteDossierPhysique(ByVal obj As GEDObjet)
+    Sub DeleteDossierPhysiquePermanently(ByVal obj As GEDObjet)
     Sub RestoreDossierPhysique(ByVal obj As GEDObjet)
-    Function InsertDossierPhysique(ByVal NewDossierPhysique As Commun.DossierPhysique) As Commun.DossierPhysique
-    Sub UpdateDossierPhysique(ByVal ObjDossierPhysique As Commun.DossierPhysique)
-    Function GetDossierPhysiqueListe(ByVal idParent As Long) As Commun.DossierPhysiqueList
+    Function InsertDossierPhysique(ByVal NewDossierPhysique As DossierPhysique) As DossierPhysique
+    Sub UpdateDossierPhysique(ByVal ObjDossierPhysique As DossierPhysique)
+    Function GetDossierPhysiqueListe(ByVal idParent As Long) As DossierPhysiqueList
     ''' <summary>
     ''' Returns child ids only, as List(Of Long), unlike GetDossierPhysiqueListe which returns full
     ''' folders.

@@ -6,17 +6,17 @@ Namespace DAL
 ''' </summary>
 Public Interface IEvenementDAL
 
-    Function GetEvenement(ByVal evenementID As Long) As Commun.Evenement
-    Function InsertEvenement(ByVal newEvenement As Commun.Evenement) As Commun.Evenement
+    Function GetEvenement(ByVal evenementID As Long) As Evenement
+    Function InsertEvenement(ByVal newEvenement As Evenement) As Evenement
     Sub DeleteEvenement(ByVal evenementID As Long)
 
     ''' <summary>
     ''' ID is read together with typeEntite. typeEventSelect and groupTask further narrow the list.
     ''' </summary>
-    Function GetListeEvenement(ByVal ID As Long, ByVal typeEntite As Commun.GEDEntiteTypes, ByVal typeEventSelect As Integer, ByVal groupTask As Long) As Commun.EvenementList
-    Function GetListeEvenementUsager(ByVal usager As String) As Commun.EvenementList
-    Function GetListeEvenementConvention(ByVal conventionID As Long) As Commun.EvenementList
-    Function GetListEventAfterDate(ByVal date_ As Date, ByVal typeEvent As TypeEvenement, ByVal typeEntite As Commun.GEDEntiteTypes) As Commun.EvenementList
+    Function GetListeEvenement(ByVal ID As Long, ByVal typeEntite As Commun.GEDEntiteTypes, ByVal typeEventSelect As Integer, ByVal groupTask As Long) As EvenementList
+    Function GetListeEvenementUsager(ByVal usager As String) As EvenementList
+    Function GetListeEvenementConvention(ByVal conventionID As Long) As EvenementList
+    Function GetListEventAfterDate(ByVal date_ As Date, ByVal typeEvent As TypeEvenement, ByVal typeEntite As Commun.GEDEntiteTypes) As EvenementList
     ''' <summary>
     ''' TypesObjet and TypesEven take several codes at once. maxResults caps the number of rows, and
     ''' idList limits the search to specific ids.

@@ -4,9 +4,9 @@ Public Interface IExternalUserIDDAL
     ''' <summary>
     ''' External ids are looked up by their string value, while deletes use the numeric id.
     ''' </summary>
-    Function GetExternalUserID(ByVal externalUserID As String) As Commun.ExternalUserID
-    Function SaveExternalUserID(ByVal newObject As Commun.ExternalUserID) As Commun.ExternalUserID
-    Sub UpdateExternalUserID(ByVal obj As Commun.ExternalUserID)
+    Function GetExternalUserID(ByVal externalUserID As String) As ExternalUserID
+    Function SaveExternalUserID(ByVal newObject As ExternalUserID) As ExternalUserID
+    Sub UpdateExternalUserID(ByVal obj As ExternalUserID)
     Sub DeleteExternalUserID(ByVal id As Long)
 
 End Interface

@@ -19,7 +19,7 @@ Public Interface IFichierReportEntityDAL
     ''' <summary>
     ''' lstAdminUnits lists the units to measure. loadNoUnitAdm adds figures for files with no unit.
     ''' </summary>
-    Function GetStatsSpaceUnits(ByVal oSession As DALSession, ByVal idConvention As Long, ByVal params As Commun.Parametres, ByVal lstAdminUnits As SortableBindingList(Of UniteAdministrative), ByVal loadNoUnitAdm As Boolean) As List(Of FichierReportEntity)
+    Function GetStatsSpaceUnits(ByVal oSession As DALSession, ByVal idConvention As Long, ByVal params As Parametres, ByVal lstAdminUnits As SortableBindingList(Of UniteAdministrative), ByVal loadNoUnitAdm As Boolean) As List(Of FichierReportEntity)
 #End Region
 
 End Interface

@@ -6,18 +6,18 @@ Public Interface ILocalisationDeBaseDAL
     ''' <summary>
     ''' Insert returns nothing, so the caller keeps the instance it passed in.
     ''' </summary>
-    Sub InsererUneLocalisationDeBase(ByVal NewLocalisationDeBase As Commun.LocalisationDeBase)
+    Sub InsererUneLocalisationDeBase(ByVal NewLocalisationDeBase As LocalisationDeBase)
 
-    Function ObtenirUneLocalisationDeBase(ByVal idLocalisationDeBase As Long) As Commun.LocalisationDeBase
+    Function ObtenirUneLocalisationDeBase(ByVal idLocalisationDeBase As Long) As LocalisationDeBase
 
-    Function ObtenirUneLocalisationDeBaseList() As Commun.LocalisationDeBaseList
+    Function ObtenirUneLocalisationDeBaseList() As LocalisationDeBaseList
 
     ''' <summary>
     ''' Looked up from the physical folder id rather than its own id.
     ''' </summary>
-    Function ObtenirUneLocalisationDeBaseSelonDosPhys(ByVal idDosPhysique As Long) As Commun.LocalisationDeBase
+    Function ObtenirUneLocalisationDeBaseSelonDosPhys(ByVal idDosPhysique As Long) As LocalisationDeBase
 
-    Sub MettreAJourUneLocalisationDeBase(ByVal oLocalisationDeBase As Commun.LocalisationDeBase)
+    Sub MettreAJourUneLocalisationDeBase(ByVal oLocalisationDeBase As LocalisationDeBase)
 
     Sub SupprimerUneLocalisationDeBase(ByVal idLocalisationDeBase As Long)
 

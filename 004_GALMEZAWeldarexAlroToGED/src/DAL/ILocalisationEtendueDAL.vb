@@ -5,11 +5,11 @@ Public Interface ILocalisationEtendueDAL
     ''' <summary>
     ''' Extended locations per convention, with paged searches by code, description, state or depot.
     ''' </summary>
-    Function ObtenirListeLocalisationEtenduePar(ByVal idconvention As Long) As List(Of Commun.LocalisationEtendue)
-    Sub CreerLocalisationEtendue(ByVal objet As Commun.LocalisationEtendue)
-    Sub MettreAJourLocalisationEtendue(ByVal objet As Commun.LocalisationEtendue)
-    Sub SupprimerLocalisationEtendue(ByVal objet As Commun.LocalisationEtendue)
-    Function ObtenirLocalisationEtendue(ByVal idLocal As Long) As Commun.LocalisationEtendue
+    Function ObtenirListeLocalisationEtenduePar(ByVal idconvention As Long) As List(Of LocalisationEtendue)
+    Sub CreerLocalisationEtendue(ByVal objet As LocalisationEtendue)
+    Sub MettreAJourLocalisationEtendue(ByVal objet As LocalisationEtendue)
+    Sub SupprimerLocalisationEtendue(ByVal objet As LocalisationEtendue)
+    Function ObtenirLocalisationEtendue(ByVal idLocal As Long) As LocalisationEtendue
     ''' <summary>
     ''' The "Libre" lists take a convention, and optionally a depot, to narrow the choice of
     ''' locations.

@@ -211,9 +211,9 @@ Namespace DAL
             _CloseSubTasksOnComplete = False
             _ActivateMFA = False
             _RememberMFA = False
-            ' The MFA expiration starts at parametresDelaisMFA.une until loaded settings replace
+            ' The MFA expiration starts at parametresDelaisMFA.UnJour until loaded settings replace
             ' it.
-            _ExpirationMFA = parametresDelaisMFA.une
+            _ExpirationMFA = parametresDelaisMFA.UnJour
             _CalCalDatObj365ASA = 0
             _CalCalDatObj365SAI = 0
             _DelegationGrantPermissions = False
@@ -543,7 +543,7 @@ Namespace DAL
         Private _CloseSubTasksOnComplete As Boolean = False
         Private _ActivateMFA As Boolean = False
         Private _RememberMFA As Boolean = False
-        Private _ExpirationMFA As parametresDelaisMFA = parametresDelaisMFA.une
+        Private _ExpirationMFA As parametresDelaisMFA = parametresDelaisMFA.UnJour
         Private _CalCalDatObj365ASA As ParametresDateValidationTypes = 0
         Private _CalCalDatObj365SAI As ParametresDateValidationTypes = 0
         Private _DelegationGrantPermissions As Boolean = False

@@ -179,7 +179,20 @@ Namespace DAL
         ''' blocks therefore leaves nothing saved.
         ''' </summary>
         Public Sub AjoutParametresHistorique(ByVal unParametre As Parametres)
+            Dim listHistoryParams As HistoryList = ConstruireHistoriqueParametres(unParametre)
 
+            ' One event covers the whole set of rows. It is logged with TypeEvenement.Ajouter, the
+            ' parameter id and the description built below.
+            If listHistoryParams IsNot Nothing AndAlso listHistoryParams.Count > 0 Then
+                EnregistrerHistoriqueParametres(listHistoryParams, TypeEvenement.Ajouter, unParametre, String.Empty)
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Builds one History row per setting of unParametre (title and readable value), in a fixed
+        ''' order; nothing is saved.
+        ''' </summary>
+        Private Function ConstruireHistoriqueParametres(ByVal unParametre As Parametres) As HistoryList
 
             Dim listHistoryParams As HistoryList = New HistoryList()
 
@@ -323,19 +336,19 @@ Namespace DAL
             ' here matches no Case, so ColumnValue stays as the new History left it, and the row
             ' is still added under this title.
             Select Case unParametre.ExpirationMFA
-                Case GALMEZA.Weldarex.AlroTo.Commun.parametresDelaisMFA.sanspeiode
+                Case GALMEZA.Weldarex.AlroTo.Commun.parametresDelaisMFA.UnJour
                     paramH.ColumnValue = My.Resources.Parametres.MFA_delais1
-                Case GALMEZA.Weldarex.AlroTo.Commun.parametresDelaisMFA.unesemaine
+                Case GALMEZA.Weldarex.AlroTo.Commun.parametresDelaisMFA.SeptJours
                     paramH.ColumnValue = My.Resources.Parametres.MFA_delais7
-                Case GALMEZA.Weldarex.AlroTo.Commun.parametresDelaisMFA.deuxsemaines
+                Case GALMEZA.Weldarex.AlroTo.Commun.parametresDelaisMFA.QuatorzeJours
                     paramH.ColumnValue = My.Resources.Parametres.MFA_delais14
-                Case GALMEZA.Weldarex.AlroTo.Commun.parametresDelaisMFA.unmois
+                Case GALMEZA.Weldarex.AlroTo.Commun.parametresDelaisMFA.TrenteJours
                     paramH.ColumnValue = My.Resources.Parametres.MFA_delais30
-                Case GALMEZA.Weldarex.AlroTo.Commun.parametresDelaisMFA.deuxmois
+                Case GALMEZA.Weldarex.AlroTo.Commun.parametresDelaisMFA.SoixanteJours
                     paramH.ColumnValue = My.Resources.Parametres.MFA_delais60
-                Case GALMEZA.Weldarex.AlroTo.Commun.parametresDelaisMFA.troismois
+                Case GALMEZA.Weldarex.AlroTo.Commun.parametresDelaisMFA.QuatreVingDixJours
                     paramH.ColumnValue = My.Resources.Parametres.MFA_delais90
-                Case GALMEZA.Weldarex.AlroTo.Commun.parametresDelaisMFA.unan
+                Case GALMEZA.Weldarex.AlroTo.Commun.parametresDelaisMFA.TroisCentSoixanteCinq
                     paramH.ColumnValue = My.Resources.Parametres.MFA_delais365
             End Select
             paramH.ColumnTitle = My.Resources.Parametres.ExpirationMFA
@@ -834,9 +847,9 @@ Namespace DAL
             ' reference date was chosen. A value outside the four listed cases leaves ColumnValue
             ' as the new History left it.
             Select Case unParametre.CalCalDatPhyASA
-                Case parametresdateValidationDossierPhysique.no
+                Case parametresdateValidationDossierPhysique.Blanc
                     paramH.ColumnValue = String.Empty
-                Case parametresdateValidationDossierPhysique.AnneeFinanciere
+                Case parametresdateValidationDossierPhysique.AnneFinanciere
                     paramH.ColumnValue = My.Resources.Parametres.AnneeFinanciere
                 Case parametresdateValidationDossierPhysique.DateOuverture
                     paramH.ColumnValue = My.Resources.Parametres.DateOuverture
@@ -851,9 +864,9 @@ Namespace DAL
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             ' Same mapping as CalCalDatPhyASA, applied to CalCalDatPhySAI.
             Select Case unParametre.CalCalDatPhySAI
-                Case parametresdateValidationDossierPhysique.no
+                Case parametresdateValidationDossierPhysique.Blanc
                     paramH.ColumnValue = String.Empty
-                Case parametresdateValidationDossierPhysique.AnneeFinanciere
+                Case parametresdateValidationDossierPhysique.AnneFinanciere
                     paramH.ColumnValue = My.Resources.Parametres.AnneeFinanciere
                 Case parametresdateValidationDossierPhysique.DateOuverture
                     paramH.ColumnValue = My.Resources.Parametres.DateOuverture
@@ -891,13 +904,13 @@ Namespace DAL
             ' Same shape, using ParametresDateValidationTypes. No gives an empty value, and the
             ' three date kinds give their resource texts.
             Select Case unParametre.CalCalDatElectASA
-                Case ParametresDateValidationTypes.No
+                Case ParametresDateValidationTypes.Blanc
                     paramH.ColumnValue = String.Empty
-                Case ParametresDateValidationTypes.DateCreation
+                Case ParametresDateValidationTypes.DateDeCreation
                     paramH.ColumnValue = My.Resources.Parametres.DateDeCreation
-                Case ParametresDateValidationTypes.DateModification
+                Case ParametresDateValidationTypes.DateDeModification
                     paramH.ColumnValue = My.Resources.Parametres.DateDeModification
-                Case ParametresDateValidationTypes.DateDocument
+                Case ParametresDateValidationTypes.DateDuDocument
                     paramH.ColumnValue = My.Resources.Parametres.DateDuDocument
             End Select
             paramH.ColumnTitle = My.Resources.Parametres.CalCalDatElectASA
@@ -906,13 +919,13 @@ Namespace DAL
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             Select Case unParametre.CalCalDatElectSAI
-                Case ParametresDateValidationTypes.No
+                Case ParametresDateValidationTypes.Blanc
                     paramH.ColumnValue = String.Empty
-                Case ParametresDateValidationTypes.DateCreation
+                Case ParametresDateValidationTypes.DateDeCreation
                     paramH.ColumnValue = My.Resources.Parametres.DateDeCreation
-                Case ParametresDateValidationTypes.DateModification
+                Case ParametresDateValidationTypes.DateDeModification
                     paramH.ColumnValue = My.Resources.Parametres.DateDeModification
-                Case ParametresDateValidationTypes.DateDocument
+                Case ParametresDateValidationTypes.DateDuDocument
                     paramH.ColumnValue = My.Resources.Parametres.DateDuDocument
             End Select
 
@@ -1977,9 +1990,9 @@ Namespace DAL
             ' match no Case, unlike CalCalDatElectASA above. For them ColumnValue stays as the new
             ' History left it, and the row is still added.
             Select Case unParametre.CalCalDatObj365ASA
-                Case ParametresDateValidationTypes.DateCreation
+                Case ParametresDateValidationTypes.DateDeCreation
                     paramH.ColumnValue = My.Resources.Parametres.DateDeCreation
-                Case ParametresDateValidationTypes.DateModification
+                Case ParametresDateValidationTypes.DateDeModification
                     paramH.ColumnValue = My.Resources.Parametres.DateDeModification
             End Select
             paramH.ColumnTitle = My.Resources.Parametres.CalCalDatObj365ASA
@@ -1989,33 +2002,57 @@ Namespace DAL
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             Select Case unParametre.CalCalDatObj365SAI
-                Case ParametresDateValidationTypes.DateCreation
+                Case ParametresDateValidationTypes.DateDeCreation
                     paramH.ColumnValue = My.Resources.Parametres.DateDeCreation
-                Case ParametresDateValidationTypes.DateModification
+                Case ParametresDateValidationTypes.DateDeModification
                     paramH.ColumnValue = My.Resources.Parametres.DateDeModification
             End Select
             paramH.ColumnTitle = My.Resources.Parametres.CalCalDatObj365SAI
             listHistoryParams.Add(paramH)
 
-            ' One event covers the whole set of rows. It is logged with TypeEvenement.Ajouter, the
-            ' parameter id and the description built below.
-            If listHistoryParams IsNot Nothing AndAlso listHistoryParams.Count > 0 Then
-                'Ajouter dans l'historique
-                Dim laConvention As Convention = Convention.GetConvention(unParametre.IdConvention, m_oSession)
-                ' For a convention whose CodeFormat is "C01", the description is the
-                ' TitreParametres text followed by " - C01".
-                Dim description As String = My.Resources.Parametres.TitreParametres & " - " & laConvention.CodeFormat
-                ' The event is logged with unParametre.IdParametres as it stands at this point.
-                ' When called from InsererUnNouveauParametre, this is after the insert has run.
-                Dim evt As Evenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.Ajouter, unParametre.IdParametres, GEDEntiteTypes.Parametres, description, m_oSession)
-                ' Each row is saved on its own, with the event id set just before. No transaction
-                ' is opened here. An exception part way through leaves the earlier rows saved
-                ' under the event and the later ones missing.
-                For Each unEvt As History In listHistoryParams
-                    unEvt.IdEvenement = evt.IdEvenement
-                    unEvt.Save(m_oSession)
-                Next
+            Return listHistoryParams
+        End Function
+
+        ''' <summary>
+        ''' Compares the new settings with the stored ones, row by row as ConstruireHistoriqueParametres
+        ''' builds them, and records only the rows whose value changed, under one Modifier event. No
+        ''' change, no event. An empty userName logs the event under the thread principal's name.
+        ''' </summary>
+        Private Sub VerificationModifParamsHistorique(ByVal unParametre As Parametres, ByVal unParametreAnc As Parametres, ByVal userName As String)
+            Dim nouvelles As HistoryList = ConstruireHistoriqueParametres(unParametre)
+            Dim anciennes As HistoryList = ConstruireHistoriqueParametres(unParametreAnc)
+            Dim modifiees As New HistoryList()
+            For i As Integer = 0 To nouvelles.Count - 1
+                If i >= anciennes.Count OrElse Not String.Equals(nouvelles(i).ColumnValue, anciennes(i).ColumnValue) Then
+                    modifiees.Add(nouvelles(i))
+                End If
+            Next
+            If modifiees.Count > 0 Then
+                EnregistrerHistoriqueParametres(modifiees, TypeEvenement.Modifier, unParametre, userName)
             End If
+        End Sub
+
+        Private Sub EnregistrerHistoriqueParametres(ByVal listHistoryParams As HistoryList, ByVal typeEve As TypeEvenement, ByVal unParametre As Parametres, ByVal userName As String)
+            'Ajouter dans l'historique
+            Dim laConvention As Convention = Convention.GetConvention(unParametre.IdConvention, m_oSession)
+            ' For a convention whose CodeFormat is "C01", the description is the
+            ' TitreParametres text followed by " - C01".
+            Dim description As String = My.Resources.Parametres.TitreParametres & " - " & laConvention.CodeFormat
+            ' The event is logged with unParametre.IdParametres as it stands at this point.
+            ' When called from InsererUnNouveauParametre, this is after the insert has run.
+            Dim evt As Evenement
+            If String.IsNullOrEmpty(userName) Then
+                evt = GestionnaireEvenements.LoguerEvenement(typeEve, unParametre.IdParametres, GEDEntiteTypes.Parametres, description, m_oSession)
+            Else
+                evt = GestionnaireEvenements.LoguerEvenement(typeEve, unParametre.IdParametres, GEDEntiteTypes.Parametres, description, m_oSession, userName)
+            End If
+            ' Each row is saved on its own, with the event id set just before. No transaction
+            ' is opened here. An exception part way through leaves the earlier rows saved
+            ' under the event and the later ones missing.
+            For Each unEvt As History In listHistoryParams
+                unEvt.IdEvenement = evt.IdEvenement
+                unEvt.Save(m_oSession)
+            Next
         End Sub
 
         ''' <summary>

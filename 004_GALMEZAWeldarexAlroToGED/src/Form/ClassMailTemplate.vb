@@ -17,7 +17,7 @@ Namespace Form
 
    Public Class ModelDynamicControl
       Inherits Commun.NewClass.BusinessEntity
-      Public Property ControlType As Commun.Enums.ControlTypeEnum = Commun.Enums.ControlTypeEnum.Liste
+      Public Property ControlType As Commun.Enums.ControlTypeEnum = Commun.Enums.ControlTypeEnum.LstValues
       Public Property Label As String = String.Empty
       Public Property Code As String = String.Empty
       Public Property Code2 As String = String.Empty

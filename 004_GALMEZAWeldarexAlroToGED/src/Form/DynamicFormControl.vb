@@ -14,7 +14,7 @@ Namespace Form
         ''' Guid.Empty.
         ''' </summary>
         Public Sub New()
-            Me.ControlType = Commun.Enums.ControlTypeEnum.Textbox
+            Me.ControlType = Commun.Enums.ControlTypeEnum.[String]
             Me.Label = String.Empty
             Me.Code = String.Empty
             Me.Code2 = String.Empty

@@ -13,5 +13,11 @@ Namespace Enums
         MembersAbstention = 3
         MembersFor = 4
         MembersAgainst = 5
+        ''' <summary>
+        ''' Lists by role (CouncilSession.ListOfCouncillors leaves the president out of them).
+        ''' </summary>
+        Councillor = 6
+        GeneralDirector = 7
+        Clerk = 8
     End Enum
 End Namespace

@@ -5,8 +5,9 @@ Namespace Enums
     ''' <remarks></remarks>
     Public Enum NoteTypeEnum As Integer
         ''' <summary>
-        ''' Values start at 1, so a default 0 matches no note type.
+        ''' NotAChoice (0) is no note type; the real types start at 1.
         ''' </summary>
+        NotAChoice = 0
         PersonalNote = 1 'Note personelle
         ByItemBefore = 2 'Note par item avant
         ByItemAfter = 3 'Note par item après
