@@ -213,7 +213,7 @@ Public Class AuroraAlroToLien : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEntit
    End Sub
 
    Private Shared Function GetGroupeDAL(session As DALSession) As IAuroraAlroToLienDAL
-      Return DirectCast(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(session, "aurorasygedlien"), IAuroraAlroToLienDAL)
+      Return DirectCast(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(session, "AuroraAlroToLien"), IAuroraAlroToLienDAL)
    End Function
 
 End Class

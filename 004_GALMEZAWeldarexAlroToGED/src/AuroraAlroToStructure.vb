@@ -157,7 +157,7 @@ Public Class AuroraAlroToStructure
     ''' The key must resolve to an IAuroraAlroToStructureDAL, or the cast throws.
     ''' </summary>
     Private Shared Function GetGroupeDAL(ByVal session As DALSession) As IAuroraAlroToStructureDAL
-        Return CType(DALFactory.GetDAL(session, "aurorasygedstructure"), IAuroraAlroToStructureDAL)
+        Return CType(DALFactory.GetDAL(session, "AuroraAlroToStructure"), IAuroraAlroToStructureDAL)
     End Function
 
 #End Region

@@ -145,7 +145,7 @@ Public Class AuroraAlroToMetadonnee
     ''' InvalidCastException when the returned object does not implement IAuroraAlroToMetadonneeDAL.
     ''' </summary>
     Private Shared Function GetGroupeDAL(ByVal session As DALSession) As DAL.IAuroraAlroToMetadonneeDAL
-        Return DirectCast(DALFactory.GetDAL(session, "aurorasygedmetadonnee"), DAL.IAuroraAlroToMetadonneeDAL)
+        Return DirectCast(DALFactory.GetDAL(session, "AuroraAlroToMetadonneee"), DAL.IAuroraAlroToMetadonneeDAL)
     End Function
 #End Region
 End Class

@@ -191,7 +191,7 @@ Public Class GroupeUniciteMetadonnee
     End Sub
 
     Private Shared Function GetGroupeDAL(ByVal session As DALSession) As IUniciteMetadonneeDAL
-        Return CType(DALFactory.GetDAL(session, "unicitemetagroupe"), IUniciteMetadonneeDAL)
+        Return CType(DALFactory.GetDAL(session, "UniciteMetadonnee"), IUniciteMetadonneeDAL)
     End Function
 #End Region
 

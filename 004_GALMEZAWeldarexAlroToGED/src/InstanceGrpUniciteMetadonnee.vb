@@ -52,7 +52,7 @@ Public Class InstanceGrpUniciteMetadonnee
 
 #End Region
     Private Shared Function GetInstanceDAL(ByVal session As DALSession) As IGrpUniciteInstanceDAL
-        Return CType(DALFactory.GetDAL(session, "grpinstance"), IGrpUniciteInstanceDAL)
+        Return CType(DALFactory.GetDAL(session, "GrpUniciteInstance"), IGrpUniciteInstanceDAL)
     End Function
 
     ''' <summary>

@@ -63,7 +63,7 @@ Public Class InstanceTaxonomy
 #End Region
 
    Private Shared Function GetInstanceDAL(session As DALSession) As ITaxonomyInstanceDAL
-      Return DirectCast(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(session, "instancetaxonomy"), ITaxonomyInstanceDAL)
+      Return DirectCast(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(session, "TaxonomyInstance"), ITaxonomyInstanceDAL)
    End Function
 
    Public Shared Function GetTaxonomyInstance(ownerId As Long, session As DALSession) As InstanceTaxonomy

@@ -144,7 +144,7 @@ Public Class ModeleMetadonneeValeur
     End Sub
 
     Public Function IsActive() As Boolean
-        If Date.Today >= m_DisableDate AndAlso m_DisableDate <> Nothing Then
+        If m_DisableDate.HasValue AndAlso Date.Today >= m_DisableDate.Value Then
             Return False
         End If
         Return True

@@ -108,7 +108,7 @@ Public Class ProfileRechercheSIS
     ''' </remarks>
     Public Overrides Sub Delete(ByVal objSession As DALSession)
         'Supprime le profil
-        Dim objProfileDAL As IProfileRechercheSimplifieeDAL = DirectCast(DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL)
+        Dim objProfileDAL As IProfileRechercheSimplifieeDAL = DirectCast(DALFactory.GetDAL(objSession, "ProfileRechercheSimplifiee"), IProfileRechercheSimplifieeDAL)
         ' The row is deleted by ID alone, and the other fields are ignored. The caller's
         ' session is used, so the delete joins whatever work that session holds. Disposing the
         ' session is left to the caller.
@@ -122,10 +122,10 @@ Public Class ProfileRechercheSIS
     ''' <remarks>     
     ''' </remarks>
     Public Overrides Sub Save(ByVal objSession As DALSession)
-        ' The same key, "profilrecherchesimplifiee", is cast to IProfileRechercheSimplifieeDAL
+        ' The same key, "ProfileRechercheSimplifiee", is cast to IProfileRechercheSimplifieeDAL
         ' in every method of this class. Changing the key or the interface means changing
         ' every call site here.
-        Dim objProfileDAL As IProfileRechercheSimplifieeDAL = DirectCast(DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL)
+        Dim objProfileDAL As IProfileRechercheSimplifieeDAL = DirectCast(DALFactory.GetDAL(objSession, "ProfileRechercheSimplifiee"), IProfileRechercheSimplifieeDAL)
         ' An ID of 0 means the profile has never been stored, so it is created. A new
         ' ProfileRechercheSIS() has ID 0 because a Long defaults to 0. Any other value,
         ' negative ones included, goes to update. The ID must therefore stay 0 until the
@@ -152,7 +152,7 @@ Public Class ProfileRechercheSIS
         ' read succeeds, finds nothing or throws.
         objSession = DALFactory.OpenSession
         Dim objOptionRecherche As OptionRechercheData = Nothing
-        Dim objProfileDAL As IProfileRechercheSimplifieeDAL = CType(DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL)
+        Dim objProfileDAL As IProfileRechercheSimplifieeDAL = CType(DALFactory.GetDAL(objSession, "ProfileRechercheSimplifiee"), IProfileRechercheSimplifieeDAL)
         Try
             objOptionRecherche = objProfileDAL.GetOptionRecherche(optionName)
         Catch ex As RecordInexistantException
@@ -181,7 +181,7 @@ Public Class ProfileRechercheSIS
         Dim objSession As DALSession = Nothing
         objSession = DALFactory.OpenSession
         Dim objProfileRecherche As ProfileRechercheSIS = Nothing
-        Dim objProfileDAL As IProfileRechercheSimplifieeDAL = CType(DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL)
+        Dim objProfileDAL As IProfileRechercheSimplifieeDAL = CType(DALFactory.GetDAL(objSession, "ProfileRechercheSimplifiee"), IProfileRechercheSimplifieeDAL)
         Try
             ' The lookup is by ID only. An ID with no matching row gives Nothing through the
             ' next Catch rather than an exception.
@@ -211,7 +211,7 @@ Public Class ProfileRechercheSIS
     Public Shared Sub DeleteProfileRechercheFromUser(ByVal usagerID As Long, ByVal objSession As DALSession)
         ' No try or logging wraps this call. DAL exceptions go straight to the caller, who
         ' owns the session and its cleanup.
-        Dim objProfileDAL As IProfileRechercheSimplifieeDAL = DirectCast(DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL)
+        Dim objProfileDAL As IProfileRechercheSimplifieeDAL = DirectCast(DALFactory.GetDAL(objSession, "ProfileRechercheSimplifiee"), IProfileRechercheSimplifieeDAL)
         ' The user's search-profile links are deleted through the caller's session. The
         ' profiles themselves are deleted by Delete, not here.
         objProfileDAL.DeleteProfileRechercheFromUser(usagerID)
@@ -225,7 +225,7 @@ Public Class ProfileRechercheSIS
     ''' <remarks>  
     ''' </remarks>
     Public Shared Sub DeleteProfileRechercheFromGroup(ByVal groupID As Long, ByVal objSession As DALSession)
-        Dim objProfileDAL As IProfileRechercheSimplifieeDAL = DirectCast(DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL)
+        Dim objProfileDAL As IProfileRechercheSimplifieeDAL = DirectCast(DALFactory.GetDAL(objSession, "ProfileRechercheSimplifiee"), IProfileRechercheSimplifieeDAL)
         ' Same rule as the user variant: errors pass through unlogged, and the caller's
         ' session is left open.
         objProfileDAL.DeleteProfileRechercheFromGroup(groupID)
@@ -240,7 +240,7 @@ Public Class ProfileRechercheSIS
     ''' <remarks>
     ''' </remarks>
     Public Shared Sub AddProfileRechercheToUser(ByVal usagerID As Long, ByVal IdProfileRecherche As Long, ByVal objSession As DALSession)
-        Dim objProfileDAL As IProfileRechercheSimplifieeDAL = DirectCast(DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL)
+        Dim objProfileDAL As IProfileRechercheSimplifieeDAL = DirectCast(DALFactory.GetDAL(objSession, "ProfileRechercheSimplifiee"), IProfileRechercheSimplifieeDAL)
         ' The IDs are handed over as they are. Nothing here checks that the user or the
         ' profile exists, or that the link is not already there. Whatever the DAL does with
         ' such input is what the caller gets.
@@ -256,7 +256,7 @@ Public Class ProfileRechercheSIS
     ''' <remarks>
     ''' </remarks>
     Public Shared Sub AddProfileRechercheToGroup(ByVal groupID As Long, ByVal IdProfileRecherche As Long, ByVal objSession As DALSession)
-        Dim objProfileDAL As IProfileRechercheSimplifieeDAL = DirectCast(DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL)
+        Dim objProfileDAL As IProfileRechercheSimplifieeDAL = DirectCast(DALFactory.GetDAL(objSession, "ProfileRechercheSimplifiee"), IProfileRechercheSimplifieeDAL)
         ' Same contract as the user variant, applied to a group ID.
         objProfileDAL.AddProfileRechercheToGroup(groupID, IdProfileRecherche)
     End Sub
@@ -289,7 +289,7 @@ Public Class ProfileRechercheSIS
     ''' <remarks>
     ''' </remarks>
     Public Shared Sub AddOptionsToProfileRecherche(ByVal optionID As Long, ByVal profileRechercheID As Long, ByVal objSession As DALSession)
-        Dim objProfileDAL As IProfileRechercheSimplifieeDAL = DirectCast(DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL)
+        Dim objProfileDAL As IProfileRechercheSimplifieeDAL = DirectCast(DALFactory.GetDAL(objSession, "ProfileRechercheSimplifiee"), IProfileRechercheSimplifieeDAL)
         Try
             ' A failure is logged and rethrown unchanged, so the caller can still tell which
             ' exception the DAL raised.
@@ -323,7 +323,7 @@ Public Class ProfileRechercheSIS
     ''' </remarks>
     Public Shared Function GetOptionsForProfileRecherche(ByVal IdProfileRecherche As Long, ByVal objSession As DALSession) As String()
         Dim options As String() = Nothing
-        Dim objProfileDAL As IProfileRechercheSimplifieeDAL = DirectCast(DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL)
+        Dim objProfileDAL As IProfileRechercheSimplifieeDAL = DirectCast(DALFactory.GetDAL(objSession, "ProfileRechercheSimplifiee"), IProfileRechercheSimplifieeDAL)
         Try
             ' The array is returned exactly as the DAL gives it. Unlike the single-item reads,
             ' there is no Catch that turns a missing record into Nothing, so every exception
@@ -345,7 +345,7 @@ Public Class ProfileRechercheSIS
     ''' <remarks>
     ''' </remarks>
     Public Shared Sub RemoveOptionsFromProfileRecherche(ByVal optionID As Long, ByVal profileRechercheID As Long, ByVal objSession As DALSession)
-        Dim objProfileDAL As IProfileRechercheSimplifieeDAL = DirectCast(DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL)
+        Dim objProfileDAL As IProfileRechercheSimplifieeDAL = DirectCast(DALFactory.GetDAL(objSession, "ProfileRechercheSimplifiee"), IProfileRechercheSimplifieeDAL)
         Try
             ' The caller's session is used and left open. A failure is logged, then rethrown
             ' to the caller.

@@ -284,7 +284,7 @@ Public Class SecurityGEDUtils
                 End If
 
                 'Transfert Groupe des Profils recherche simplifiée
-                objProfileRechercheSISUser = CType(GEDEntite.DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL).GetProfileRechercheForGroup(groupeCode)
+                objProfileRechercheSISUser = CType(GEDEntite.DALFactory.GetDAL(objSession, "ProfileRechercheSimplifiee"), IProfileRechercheSimplifieeDAL).GetProfileRechercheForGroup(groupeCode)
 
             Next
 
@@ -531,7 +531,7 @@ Public Class SecurityGEDUtils
             Dim profileRechercheUser As New ProfileRechercheSIS
             Dim compProfileRechercheUser As New ProfileRechercheSIS
             If blnConserveHistoriqueDetaille = True Then
-                compProfileRechercheUser = CType(GEDEntite.DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL).GetProfileRechercheForUser(username)
+                compProfileRechercheUser = CType(GEDEntite.DALFactory.GetDAL(objSession, "ProfileRechercheSimplifiee"), IProfileRechercheSimplifieeDAL).GetProfileRechercheForUser(username)
             End If
 
             ' The search profile is also replaced as a whole. An ID above 0 means a group
@@ -598,7 +598,7 @@ Public Class SecurityGEDUtils
             Dim convSecList As SortableBindingList(Of ConventionSecurity) = ConventionSecurity.GetAllConventionSecurity(userNameSource, objSession)
             Dim profSecurList As ProfileSecuriteList = CType(GEDEntite.DALFactory.GetDAL(objSession, "RoleProvider"), IRoleProviderDAL).GetProfileSecuriteForUser(userNameSource)
 
-            Dim objProfileRechercheSISSource As ProfileRechercheSIS = CType(GEDEntite.DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL).GetProfileRechercheForUser(userNameSource)
+            Dim objProfileRechercheSISSource As ProfileRechercheSIS = CType(GEDEntite.DALFactory.GetDAL(objSession, "ProfileRechercheSimplifiee"), IProfileRechercheSimplifieeDAL).GetProfileRechercheForUser(userNameSource)
 
             Dim profileUserDAL As IGroupeDAL = CType(GEDEntite.DALFactory.GetDAL(objSession, "Groupe"), IGroupeDAL)
 
@@ -690,7 +690,7 @@ Public Class SecurityGEDUtils
             Dim compProfileRechercheUser As New ProfileRechercheSIS
 
             If blnHistoEntite = True Then
-                compProfileRechercheUser = CType(GEDEntite.DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL).GetProfileRechercheForUser(userNameDest)
+                compProfileRechercheUser = CType(GEDEntite.DALFactory.GetDAL(objSession, "ProfileRechercheSimplifiee"), IProfileRechercheSimplifieeDAL).GetProfileRechercheForUser(userNameDest)
             End If
 
             ProfileRechercheSIS.DeleteProfileRechercheFromUser(objMembershipUserDataDest.Id, objSession)
@@ -752,7 +752,7 @@ Public Class SecurityGEDUtils
             convSecList = ConventionSecurity.GetAllConventionSecurity(objGroupSourceData.Id, objSession)
             profSecurList = CType(GEDEntite.DALFactory.GetDAL(objSession, "RoleProvider"), IRoleProviderDAL).GetProfileSecuriteForGroup(objGroupSourceData.Id)
 
-            objProfileRechercheSISDATA = CType(GEDEntite.DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL).GetProfileRechercheForGroup(groupNameSource)
+            objProfileRechercheSISDATA = CType(GEDEntite.DALFactory.GetDAL(objSession, "ProfileRechercheSimplifiee"), IProfileRechercheSimplifieeDAL).GetProfileRechercheForGroup(groupNameSource)
 
             objSession.BeginTransaction()
 
@@ -800,7 +800,7 @@ Public Class SecurityGEDUtils
             Dim compProfileRechercheUser As New ProfileRechercheSIS
 
             If blnHistoEntite = True Then
-                compProfileRechercheUser = CType(GEDEntite.DALFactory.GetDAL(objSession, "profilrecherchesimplifiee"), IProfileRechercheSimplifieeDAL).GetProfileRechercheForUser(groupNameDest)
+                compProfileRechercheUser = CType(GEDEntite.DALFactory.GetDAL(objSession, "ProfileRechercheSimplifiee"), IProfileRechercheSimplifieeDAL).GetProfileRechercheForUser(groupNameDest)
             End If
 
             ' The search profile is replaced as well, and it is added only when the source

@@ -61,7 +61,7 @@ Public Class SerieDeDossiers
 #End Region
 
   Public Shared Function GetIDAL([objSession] As Commun.DAL.DALSession) As GED.DAL.ISerieDeDossiersDAL
-    Return CType(Commun.GEDEntite.DALFactory.GetDAL([objSession], "SerieDeDossiers"), GED.DAL.ISerieDeDossiersDAL)
+    Return CType(Commun.GEDEntite.DALFactory.GetDAL([objSession], "SerieDeDossier"), GED.DAL.ISerieDeDossiersDAL)
   End Function
 
   Public Overrides Sub Delete(ByVal objSession As Commun.DAL.DALSession)

@@ -29,7 +29,7 @@ Public Class SerieDeDossiersContexte
 	Public Sub Init(ByVal oDalSession As Commun.DAL.DALSession)
 		' Resolves the DAL through the factory for the given session. The second overload lets
 		' a caller supply its own DAL instead.
-		Me.Init(oDalSession, CType(DALFactory.GetInstance.GetDAL(oDalSession, "serieDeDossiers"), DAL.ISerieDeDossiersDAL))
+		Me.Init(oDalSession, CType(DALFactory.GetInstance.GetDAL(oDalSession, "SerieDeDossier"), DAL.ISerieDeDossiersDAL))
 	End Sub
 
 	Public Sub Init(ByVal oDalSession As Commun.DAL.DALSession, ByVal iSerieDeDossiers As DAL.ISerieDeDossiersDAL)

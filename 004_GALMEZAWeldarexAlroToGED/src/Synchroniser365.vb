@@ -609,7 +609,7 @@ Public Class Synchroniser365
     End Sub
 
     Private Function GetNbrActiveMetadataOfficeParameters(objSession As DALSession) As Integer
-        Dim parametresOfficeDAL As IParametresOfficeDal = CType(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "parametresoffice"), IParametresOfficeDal)
+        Dim parametresOfficeDAL As IParametresOfficeDal = CType(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "OfficeParameters"), IParametresOfficeDal)
         Return parametresOfficeDAL.GetNbrActiveMetadataOfficeParameters
     End Function
 
@@ -624,7 +624,7 @@ Public Class Synchroniser365
 
 
     Private Function GetNbrActiveMetadataPdfParameters(objSession As DALSession) As Integer
-        Dim parametresPdfDAL As IParametresPdfDal = CType(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "parametrespdf"), IParametresPdfDal)
+        Dim parametresPdfDAL As IParametresPdfDal = CType(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "PdfParameters"), IParametresPdfDal)
         Return parametresPdfDAL.GetNbrActiveMetadataPdfParameters
     End Function
 
@@ -656,7 +656,7 @@ Public Class Synchroniser365
 
             'récupération de la liste des propriétés office actives et correspondante
             Dim activeOfficeParameters As New List(Of OfficePropertiesParameter)
-            Dim parametresOfficeDAL As IParametresOfficeDal = CType(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "parametresoffice"), IParametresOfficeDal)
+            Dim parametresOfficeDAL As IParametresOfficeDal = CType(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "OfficeParameters"), IParametresOfficeDal)
 
             activeOfficeParameters = parametresOfficeDAL.FetchAllActiveMetadataOfficeParameters
             Dim fileOfficeProperties As List(Of OfficeProperty) = extractor.ExtractAllProperties(file)
@@ -785,7 +785,7 @@ Public Class Synchroniser365
         Try
             'récupération de la liste des propriétés pdfs actives et correspondantes
             Dim activePdfParameters As New List(Of PdfPropertiesParameter)
-            Dim parametresPdfDAL As IParametresPdfDal = CType(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "parametrespdf"), IParametresPdfDal)
+            Dim parametresPdfDAL As IParametresPdfDal = CType(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "PdfParameters"), IParametresPdfDal)
 
             activePdfParameters = parametresPdfDAL.FetchAllActiveMetadataPdfParameters
             Dim filePdfProperties As List(Of PdfProperty) = GetPdfMetadaInstancesWithAspose(file)

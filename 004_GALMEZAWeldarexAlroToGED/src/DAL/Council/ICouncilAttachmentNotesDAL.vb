@@ -9,7 +9,7 @@ Namespace DAL.Council
         Inherits IBaseDal(Of CouncilAttachmentNote)
 
 #Region "Get"
-        Function [Get](ByVal councilAttachment As Council_Attachment) As Commun.SortableBindingList(Of CouncilAttachmentNote)
+        Overloads Function [Get](ByVal councilAttachment As Council_Attachment) As Commun.SortableBindingList(Of CouncilAttachmentNote)
         Function GetNotesForMember(ByVal user As String, ByVal councilItemNotes As List(Of Long)) As Commun.SortableBindingList(Of CouncilAttachmentNote)
 #End Region
 

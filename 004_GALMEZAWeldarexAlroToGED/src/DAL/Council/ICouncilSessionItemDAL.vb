@@ -9,8 +9,8 @@ Namespace DAL.Council
         Inherits Commun.DAL.IBaseDal(Of CouncilSession_Item)
 
 #Region "Get"
-        Function GetAll(ByVal councilSession As CouncilSession) As Commun.SortableBindingList(Of CouncilSession_Item)
-        Function [Get](ByVal councilSession As CouncilSession, ByVal itemID As Long, ByVal loadListCouncilItemVote As Boolean) As CouncilSession_Item
+        Overloads Function GetAll(ByVal councilSession As CouncilSession) As Commun.SortableBindingList(Of CouncilSession_Item)
+        Overloads Function [Get](ByVal councilSession As CouncilSession, ByVal itemID As Long, ByVal loadListCouncilItemVote As Boolean) As CouncilSession_Item
         Function GetByObjectId(ByVal councilSession As CouncilSession, ByVal objectid As Long, ByVal loadListCouncilItemVote As Boolean) As CouncilSession_Item
 
 #End Region

@@ -9,7 +9,7 @@ Namespace DAL.Council
         Inherits Commun.DAL.IBaseDal(Of CouncilSession_ItemNote)
 
 #Region "Get"
-        Function [Get](ByVal councilSessionItem As CouncilSession_Item, ByVal noteType As Commun.Enums.NoteTypeEnum) As Commun.SortableBindingList(Of CouncilSession_ItemNote)
+        Overloads Function [Get](ByVal councilSessionItem As CouncilSession_Item, ByVal noteType As Commun.Enums.NoteTypeEnum) As Commun.SortableBindingList(Of CouncilSession_ItemNote)
         Function GetNotesForMember(ByVal user As String, ByVal councilSessionItemIDList As List(Of Long)) As Commun.SortableBindingList(Of CouncilSession_ItemNote)
         Function HasMembersNotes(ByVal councilID As Long) As Boolean
 

@@ -10,7 +10,7 @@ Namespace DAL.Council
         Inherits IBaseDal(Of Councillor)
 
 #Region "Get"
-        Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, ByVal idConvention As Long, ByVal manageInactiveDate As Boolean, ByVal dateToValidateInactiveCoucillor? As Date,
+        Overloads Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, ByVal idConvention As Long, ByVal manageInactiveDate As Boolean, ByVal dateToValidateInactiveCoucillor? As Date,
                         Optional ByVal councilSessionID As Long = 0) As Commun.SortableBindingList(Of Councillor)
 #End Region
 

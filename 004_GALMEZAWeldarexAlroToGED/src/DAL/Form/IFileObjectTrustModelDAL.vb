@@ -37,6 +37,6 @@ Namespace DAL.Form
         ''' <summary>
         ''' Builds the link from two IDs and returns the resulting entity.
         ''' </summary>
-        Function Save(idObject As Long, idTrustModel As Long) As GED.Form.FileObjectTrustModel
+        Overloads Function Save(idObject As Long, idTrustModel As Long) As GED.Form.FileObjectTrustModel
     End Interface
 End Namespace

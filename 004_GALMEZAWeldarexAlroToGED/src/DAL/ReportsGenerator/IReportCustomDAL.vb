@@ -10,9 +10,9 @@ Namespace DAL.ReportsGenerator
         ''' The argument type picks the overload: the local ReportGeneratorType or ReportGenerator's
         ''' ReportType.
         ''' </summary>
-        Function GetAll(ByVal CustomType As Enums.ReportGeneratorType) As SortableBindingList(Of GED.ReportsGenerator.ReportCustom)
+        Overloads Function GetAll(ByVal CustomType As Enums.ReportGeneratorType) As SortableBindingList(Of GED.ReportsGenerator.ReportCustom)
 
-        Function GetAll(ByVal reportType As GALMEZA.ReportGenerator.ActiveReports.Interfaces.Business.ReportType) As SortableBindingList(Of GED.ReportsGenerator.ReportCustom)
+        Overloads Function GetAll(ByVal reportType As GALMEZA.ReportGenerator.ActiveReports.Interfaces.Business.ReportType) As SortableBindingList(Of GED.ReportsGenerator.ReportCustom)
     End Interface
 
 End Namespace

@@ -13,9 +13,9 @@ Namespace DAL.ReportsGenerator
         ''' <summary>
         ''' The argument type picks which GetAll overload applies.
         ''' </summary>
-        Function GetAll(ByVal modelType As Enums.ReportGeneratorType) As SortableBindingList(Of GED.ReportsGenerator.ReportModel)
+        Overloads Function GetAll(ByVal modelType As Enums.ReportGeneratorType) As SortableBindingList(Of GED.ReportsGenerator.ReportModel)
 
-        Function GetAll(ByVal reportType As GALMEZA.ReportGenerator.ActiveReports.Interfaces.Business.ReportType) As SortableBindingList(Of GED.ReportsGenerator.ReportModel)
+        Overloads Function GetAll(ByVal reportType As GALMEZA.ReportGenerator.ActiveReports.Interfaces.Business.ReportType) As SortableBindingList(Of GED.ReportsGenerator.ReportModel)
     End Interface
 
 End Namespace
