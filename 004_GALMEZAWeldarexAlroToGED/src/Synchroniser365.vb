@@ -30,9 +30,9 @@ Public Class Synchroniser365
             Dim objSession As DALSession = GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.OpenSession
             Dim parentDataFolder As GALMEZA.Weldarex.AlroTo.GED.Dossier = GALMEZA.Weldarex.AlroTo.GED.Dossier.GetDossier(iD, objSession)
 
-            ' Only folders whose retention calendar is EnCours are synchronised. Others are left
+            ' Only folders whose retention calendar is ACTIF are synchronised. Others are left
             ' untouched.
-            If parentDataFolder.CalendrierConservation.Etat = EtatsCalendrier.EnCours Then
+            If parentDataFolder.CalendrierConservation.Etat = EtatsCalendrier.ACTIF Then
 
                 Dim childList As GALMEZA.Weldarex.AlroTo.GED.ParentListe = GALMEZA.Weldarex.AlroTo.GED.ObjetSysteme.GetEnfantListe(parentDataFolder.ID, objSession)
 
@@ -50,7 +50,7 @@ Public Class Synchroniser365
                     If enfant.Type = GALMEZA.Weldarex.AlroTo.GED.GEDObjetTypes.Dossier365 Then
                         Dim enfantDataFolder As Dossier = GALMEZA.Weldarex.AlroTo.GED.Dossier.GetDossier(enfant.ID, objSession)
 
-                        If enfantDataFolder.CalendrierConservation.Etat = EtatsCalendrier.EnCours Then
+                        If enfantDataFolder.CalendrierConservation.Etat = EtatsCalendrier.ACTIF Then
 
                             Dim enfantChildList As GALMEZA.Weldarex.AlroTo.GED.ParentListe = GALMEZA.Weldarex.AlroTo.GED.ObjetSysteme.GetEnfantListe(enfant.ID, objSession)
 
@@ -79,8 +79,8 @@ Public Class Synchroniser365
             Dim listFolders As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Dossier) = GALMEZA.Weldarex.AlroTo.GED.Dossier.GetListOfFoldersBy(-1, "OBJECTTYPE", "15", String.Empty, -1, objSession)
 
             For Each folder As GALMEZA.Weldarex.AlroTo.GED.Dossier In listFolders
-                ' Folders whose retention calendar is not EnCours are not synchronised.
-                If folder.CalendrierConservation.Etat = EtatsCalendrier.EnCours Then
+                ' Folders whose retention calendar is not ACTIF are not synchronised.
+                If folder.CalendrierConservation.Etat = EtatsCalendrier.ACTIF Then
                     Dim childList As GALMEZA.Weldarex.AlroTo.GED.ParentListe = GALMEZA.Weldarex.AlroTo.GED.ObjetSysteme.GetEnfantListe(folder.ID, objSession)
 
                     'synchronisation en tâche de fond. 
@@ -147,7 +147,7 @@ Public Class Synchroniser365
         Dim pEvenement As GALMEZA.Weldarex.AlroTo.GED.Evenement = GALMEZA.Weldarex.AlroTo.GED.Evenement.GetEvenement(instanceEmail.IdCreatedEvent, objSession)
 
         ' Metadata needs the ID and creation event that Save assigns, so it must come after Save.
-        GetParentAndAutomaticMetadatas(objSession, dossierParent.ID, GEDObjetTypes.Email).SaveListAsMetadataSet(objSession, instanceEmail.ID, pEvenement.ID)
+        GetParentAndAutomaticMetadatas(objSession, dossierParent.ID, GEDObjetTypes.Email).SaveListAsMetadataSet(objSession, instanceEmail.ID, pEvenement.IdEvenement)
 
         If Not outlookMessage Is Nothing Then
 
@@ -438,11 +438,11 @@ Public Class Synchroniser365
 
                 Dim dossierEnfant As Dossier = GALMEZA.Weldarex.AlroTo.GED.Dossier.GetDossier(child.ID, objSession)
 
-                ' Folders without a Microsoft 365 ID, or whose retention calendar is not EnCours,
+                ' Folders without a Microsoft 365 ID, or whose retention calendar is not ACTIF,
                 ' are never removed here.
                 If Not dossierEnfant.IdDossier Is Nothing Then
 
-                    If dossierEnfant.CalendrierConservation.Etat = GALMEZA.Weldarex.AlroTo.Commun.EtatsCalendrier.EnCours Then
+                    If dossierEnfant.CalendrierConservation.Etat = GALMEZA.Weldarex.AlroTo.Commun.EtatsCalendrier.ACTIF Then
 
                         For Each id As String In listID
                             If dossierEnfant.IdDossier = id Then
@@ -957,8 +957,8 @@ Public Class Synchroniser365
                 'supprimer le dossier
                 If Not folder.IdDossier Is Nothing Then
                     ' Only a 404 leads to deletion, and only for a folder with a Microsoft 365 ID
-                    ' whose calendar is EnCours. Other Graph errors leave AlroTo unchanged.
-                    If folder.CalendrierConservation.Etat = EtatsCalendrier.EnCours Then 'supprime les dossiers de 365 au return de 404 de 365
+                    ' whose calendar is ACTIF. Other Graph errors leave AlroTo unchanged.
+                    If folder.CalendrierConservation.Etat = EtatsCalendrier.ACTIF Then 'supprime les dossiers de 365 au return de 404 de 365
                         Dim objSession As DALSession = Nothing
                         Try
                             objSession = GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.OpenSession
@@ -1097,9 +1097,9 @@ Public Class Synchroniser365
                             Dim dos As GALMEZA.Weldarex.AlroTo.GED.Dossier = Nothing
                             If Me.FolderExistsInAnotherFolder(driveItem.Id, dos, objSession) Then
                                 ' A folder found elsewhere is moved only while its retention
-                                ' calendar is EnCours. Otherwise it stays where it is and nothing
+                                ' calendar is ACTIF. Otherwise it stays where it is and nothing
                                 ' is created.
-                                If Not dos Is Nothing AndAlso dos.CalendrierConservation.Etat = EtatsCalendrier.EnCours Then
+                                If Not dos Is Nothing AndAlso dos.CalendrierConservation.Etat = EtatsCalendrier.ACTIF Then
                                     Dim commande As DéplacerDossierCommand = New DéplacerDossierCommand(dos.ID, folder.ID, createdByUsername, True, objSession)
                                     commande.AllowMoving365 = True
                                     commande.ParentMicrosoft365IDDrive = driveid
@@ -1135,10 +1135,10 @@ Public Class Synchroniser365
                         Dim sydFolder As GALMEZA.Weldarex.AlroTo.GED.Dossier = GALMEZA.Weldarex.AlroTo.GED.Dossier.GetDossier365(driveItem.Id, objSession)
 
                         ' An existing folder is updated only when the Graph modified time differs
-                        ' from ModifieLe and its retention calendar is EnCours. Only the title and
+                        ' from ModifieLe and its retention calendar is ACTIF. Only the title and
                         ' the Microsoft 365 dates change.
                         If driveItem.LastModifiedDateTime.HasValue Then
-                            If driveItem.LastModifiedDateTime.Value.LocalDateTime <> sydFolder.ModifieLe AndAlso sydFolder.CalendrierConservation.Etat = EtatsCalendrier.EnCours Then
+                            If driveItem.LastModifiedDateTime.Value.LocalDateTime <> sydFolder.ModifieLe AndAlso sydFolder.CalendrierConservation.Etat = EtatsCalendrier.ACTIF Then
 
                                 'ici on uniquement ce qui peut etre en metadonnee: la date  de modif  365 et son titre puisque le reste n'a pas le droit de changer
                                 sydFolder.ModifiedDateMicrosoft365 = driveItem.LastModifiedDateTime.Value.LocalDateTime
@@ -1171,15 +1171,15 @@ Public Class Synchroniser365
                                 If Not sydFile Is Nothing Then
 
                                     ' Files and emails found elsewhere are moved only when their
-                                    ' retention calendar is EnCours.
-                                    If sydFile.CalendrierConservation.Etat = EtatsCalendrier.EnCours Then
+                                    ' retention calendar is ACTIF.
+                                    If sydFile.CalendrierConservation.Etat = EtatsCalendrier.ACTIF Then
                                         sydFile.Deplacer(folder.ID, createdByUsername, True, objSession)
                                         ListeGEDObjet.Add(sydFile)
                                     End If
                                 End If
 
                                 If Not sydMail Is Nothing Then
-                                    If sydMail.CalendrierConservation.Etat = EtatsCalendrier.EnCours Then
+                                    If sydMail.CalendrierConservation.Etat = EtatsCalendrier.ACTIF Then
                                         sydMail.Deplacer(folder.ID, createdByUsername, True, objSession)
                                         ListeGEDObjet.Add(sydMail)
                                     End If
@@ -1340,9 +1340,9 @@ Public Class Synchroniser365
 
                             If Not driveItem.LastModifiedDateTime Is Nothing Then
                                 ' The Graph time is converted to server local time before
-                                ' comparing with ModifieLe. A file whose calendar is not EnCours
+                                ' comparing with ModifieLe. A file whose calendar is not ACTIF
                                 ' is never versioned.
-                                If driveItem.LastModifiedDateTime.Value.LocalDateTime <> sydFichier.ModifieLe AndAlso sydFichier.CalendrierConservation.Etat = EtatsCalendrier.EnCours Then
+                                If driveItem.LastModifiedDateTime.Value.LocalDateTime <> sydFichier.ModifieLe AndAlso sydFichier.CalendrierConservation.Etat = EtatsCalendrier.ACTIF Then
 
                                     Dim oldMetadataList As InstanceMetadonneeList = Nothing
 
