@@ -5,10 +5,6 @@ Partial Public Class OracleContenantReportEntityDAL
   Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IContenantReportEntityDAL
 
 
-  Private Const SQLFETCHNBRDOCPHYS As String = "SELECT	COUNT(*) FROM   OBJET " & "WHERE	IDPARENT = :IdParent AND TYPE = 7" 'DocumentPhysique
-  Private Const SQLFETCHDATEMINDOCPHYS As String = "SELECT	MIN(DATEDUDOCUMENT) FROM   OBJET, SYGID_DOCUMENTPHYSIQUE " & "WHERE	OBJET.IDPARENT = :IdParent AND 		OBJET.ID = SYGID_DOCUMENTPHYSIQUE.IDDOCUMENTPHYSIQUE "
-  Private Const SQLFETCHDATEMAXDOCPHYS As String = "SELECT	MAX(DATEDUDOCUMENT) FROM   OBJET, SYGID_DOCUMENTPHYSIQUE " & "WHERE	OBJET.IDPARENT = :IdParent AND 		OBJET.ID = SYGID_DOCUMENTPHYSIQUE.IDDOCUMENTPHYSIQUE "
-
   ''' <returns>contenants dont dateexpedition est non vide</returns>
   ''' <remarks>Archives imprimées</remarks>
   Public Function GetArchivesImprimees(ByVal osession As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession, ByVal idconvention As Long, ByVal typeRapport As String, ByVal typeTri As Long,
@@ -18,7 +14,7 @@ Partial Public Class OracleContenantReportEntityDAL
                                        ByVal deSigleCours As String, ByVal aSigleCours As String, ByVal deOrganisme As String, ByVal aOrganisme As String,
                                        ByVal deAnneePublication As String, ByVal aAnneePublication As String, ByVal deDimension As String, ByVal aDimension As String,
                                        ByVal UnitAdmList As List(Of Long),
-                                       statut() As String) As GALMEZA.Weldarex.AlroTo.Commun.SortableBindingList(Of ContenantReportEntity)
+                                       statut() As String) As GALMEZA.Weldarex.AlroTo.Commun.SortableBindingList(Of ContenantReportEntity) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IContenantReportEntityDAL.GetArchivesImprimees
 
     ' Returns an empty list when no row matches. Each row is one summary content of a container,
     ' not one container.

@@ -331,7 +331,7 @@ Public Class OracleMetadataInstanceDAL
         Try
             ' Only the call that opens the transaction commits or rolls it back. Nested calls join
             ' the outer transaction and leave that decision to it.
-            If Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.TransactionNotInProgress Then
+            If Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.NoTransaction Then
                 ' Aucune transaction. Alors ajouter un marqueur de transaction dans 'Session', 
                 ' Pour ne pas écraser la transaction des autres fonctions qui appèleront l'actuelle
                 MarquerTransactionCourante = True
@@ -412,7 +412,7 @@ Public Class OracleMetadataInstanceDAL
                 If propageRequise Then
                     ' The requested mode is kept in a local variable, and the object is returned
                     ' to the caller with AucunePropagation.
-                    Dim OriginalPropagationValue As GALMEZA.Weldarex.AlroTo.GED.Facades.InstanceMetadonnee.TypesPropagation = .Propagation
+                    Dim OriginalPropagationValue As GALMEZA.Weldarex.AlroTo.GED.InstanceMetadonnee.TypesPropagation = .Propagation
                     .Propagation = InstanceMetadonnee.TypesPropagation.AucunePropagation
                     ' Any mode other than the two tested here means no propagation. For included
                     ' objects, a mandatory instance with no value (Nothing or "") goes only to
@@ -475,7 +475,7 @@ Public Class OracleMetadataInstanceDAL
         End If
 
         Try
-            If Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.TransactionNotInProgress Then
+            If Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.NoTransaction Then
                 ' Aucune transaction. Alors ajouter un marqueur de transaction dans 'Session', 
                 ' Pour ne pas écraser la transaction des autres fonctions qui appèleront l'actuelle
                 MarquerTransactionCourante = True
@@ -538,7 +538,7 @@ Public Class OracleMetadataInstanceDAL
 
                 ' Propager la metadonnee a ses parents
                 If propageRequise Then
-                    Dim OriginalPropagationValue As GALMEZA.Weldarex.AlroTo.GED.Facades.InstanceMetadonnee.TypesPropagation = .Propagation
+                    Dim OriginalPropagationValue As GALMEZA.Weldarex.AlroTo.GED.InstanceMetadonnee.TypesPropagation = .Propagation
                     .Propagation = InstanceMetadonnee.TypesPropagation.AucunePropagation
                     If OriginalPropagationValue = InstanceMetadonnee.TypesPropagation.PropageVersObjetsDesParents Then
                         PropagateInstanceMetadonneeToFolders(newInstanceMetadonnee, .IdObjetProprietaire, False) ' ne pas propager vers les objets
@@ -634,7 +634,7 @@ Public Class OracleMetadataInstanceDAL
         Dim sqlUpdate As String
         Dim objCommand As OracleCommand = Nothing
         Dim MarquerTransactionCourante As Boolean
-        If Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.TransactionNotInProgress Then
+        If Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             ' Aucune transaction. Alors ajouter un marqueur de transaction dans 'Session', 
             ' Pour ne pas écraser la transaction des autres fonctions qui appèleront l'actuelle
             MarquerTransactionCourante = True
@@ -814,7 +814,7 @@ Public Class OracleMetadataInstanceDAL
             Dim objTempObjEvent As Evenement
 
             Dim MarquerTransactionCourante As Boolean = False
-            If Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.TransactionNotInProgress Then
+            If Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.NoTransaction Then
                 ' Aucune transaction. Alors ajouter un marqueur de transaction dans 'Session', 
                 ' Pour ne pas écraser la transaction des autres fonctions qui appèleront l'actuelle
                 MarquerTransactionCourante = True
@@ -1215,7 +1215,7 @@ Public Class OracleMetadataInstanceDAL
     ''' off. Every other type passes, including the contsummary, task and dos365 types that the list
     ''' queries filter on. ModelMetadata must not be Nothing.
     ''' </summary>
-    Public Overloads Function typeValidation(ByVal newInstanceMetadonnée As InstanceMetadonnee, ByVal typeObj As GEDObjetTypes) As Boolean Implements IMetadataInstanceDAL.typeValidation
+    Public Overloads Function typeValidation(ByVal newInstanceMetadonnée As InstanceMetadonnee, ByVal typeObj As GEDObjetTypes) As Boolean
 
         Dim m_objModele As ModeleMetadonnee
         m_objModele = newInstanceMetadonnée.ModelMetadata

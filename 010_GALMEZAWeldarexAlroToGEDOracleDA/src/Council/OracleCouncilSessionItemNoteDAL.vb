@@ -83,7 +83,7 @@ Namespace Council
             ' bMustCommit is True only when this method calls BeginTransaction itself. Only then
             ' does it commit or roll back. Otherwise the outcome is left to whoever owns the
             ' session's transaction.
-            If (MyBase.Session.TransactionState = DALSession.TransactionStates.OpenTransaction) Then
+            If (MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
                 bMustCommit = True
                 MyBase.Session.BeginTransaction()
             End If
@@ -128,7 +128,7 @@ Namespace Council
         ''' <param name="id">Identifiant unique de l'élément à retourner.</param>
         ''' <returns>La note chargée.</returns>
         ''' <remarks></remarks>
-        Public Function [Get](ByVal id As Long) As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_ItemNote Implements GALMEZA.Weldarex.AlroTo.GED.DAL.Council.ICouncilSessionItemNoteDAL.Get
+        Public Function [Get](ByVal id As Long) As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_ItemNote Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of CouncilSession_ItemNote).Get
             Throw New NotSupportedException
         End Function
 
@@ -139,7 +139,7 @@ Namespace Council
         ''' <param name="loadAllChild">N'a aucun effet.</param>
         ''' <returns>Une instance du type.</returns>
         ''' <remarks></remarks>
-        Public Function [Get](ByVal id As Long, ByVal loadAllChild As Boolean) As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_ItemNote Implements GALMEZA.Weldarex.AlroTo.GED.DAL.Council.ICouncilSessionItemNoteDAL.Get
+        Public Function [Get](ByVal id As Long, ByVal loadAllChild As Boolean) As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_ItemNote Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of CouncilSession_ItemNote).Get
             Throw New NotSupportedException
         End Function
 
@@ -308,7 +308,7 @@ Namespace Council
             Dim oracleCmd As OracleCommand = Nothing
             Dim bmustCommit As Boolean
 
-            If (MyBase.Session.TransactionState = DALSession.TransactionStates.OpenTransaction) Then
+            If (MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
                 bmustCommit = True
                 MyBase.Session.BeginTransaction()
             End If
@@ -329,7 +329,7 @@ Namespace Council
                         OracleCommon.AddParamToCommand(oracleCmd, "Modifiele", OracleDbType.Date, .ModifieLe)
                         OracleCommon.AddParamToCommand(oracleCmd, "ModifiePar", OracleDbType.NVarchar2, .ModifiePar)
 
-                        OracleCommon.AddParamToCommand(oraCmd:=oracleCmd, pParamName:="COUNCILITEMID", pDbType:=OracleDbType.Int64, value:=.CouncilSession_Item.Id)
+                        OracleCommon.AddParamToCommand(objCommand:=oracleCmd, name:="COUNCILITEMID", Type:=OracleDbType.Int64, value:=.CouncilSession_Item.Id)
                         ' A null or empty note is stored as a single space, and the note object
                         ' itself is changed. On load the reader trims it back, so "" becomes " "
                         ' and then "" again.
@@ -348,9 +348,9 @@ Namespace Council
                         ' An empty Note2 is written as NULL, so empty and missing are stored the
                         ' same way.
                         If String.IsNullOrEmpty(.Note2) Then
-                            OracleCommon.AddParamToCommand(oraCmd:=oracleCmd, pParamName:="notes_2", pDbType:=OracleDbType.NVarchar2, value:=DBNull.Value)
+                            OracleCommon.AddParamToCommand(objCommand:=oracleCmd, name:="notes_2", Type:=OracleDbType.NVarchar2, value:=DBNull.Value)
                         Else
-                            OracleCommon.AddParamToCommand(oraCmd:=oracleCmd, pParamName:="notes_2", pDbType:=OracleDbType.NVarchar2, value:=.Note2)
+                            OracleCommon.AddParamToCommand(objCommand:=oracleCmd, name:="notes_2", Type:=OracleDbType.NVarchar2, value:=.Note2)
                         End If
 
                         ' This output parameter carries the Id from the RETURNING ... INTO :Id
@@ -365,7 +365,7 @@ Namespace Council
                     Else
                         oracleCmd = OracleCommon.CreateOracleTextCommand(SQL_UPDATE, DataSourceConnection)
                         MyBase.Session.BindToTransaction(oracleCmd)
-                        OracleCommon.AddParamToCommand(oraCmd:=oracleCmd, pParamName:="COUNCILITEMID", pDbType:=OracleDbType.Int64, value:=.CouncilSession_Item.Id)
+                        OracleCommon.AddParamToCommand(objCommand:=oracleCmd, name:="COUNCILITEMID", Type:=OracleDbType.Int64, value:=.CouncilSession_Item.Id)
                         If (String.IsNullOrEmpty(.Note)) Then
                             .Note = " "
                         End If
@@ -385,9 +385,9 @@ Namespace Council
                         End If
 
                         If String.IsNullOrEmpty(.Note2) Then
-                            OracleCommon.AddParamToCommand(oraCmd:=oracleCmd, pParamName:="notes_2", pDbType:=OracleDbType.NVarchar2, value:=DBNull.Value)
+                            OracleCommon.AddParamToCommand(objCommand:=oracleCmd, name:="notes_2", Type:=OracleDbType.NVarchar2, value:=DBNull.Value)
                         Else
-                            OracleCommon.AddParamToCommand(oraCmd:=oracleCmd, pParamName:="notes_2", pDbType:=OracleDbType.NVarchar2, value:=.Note2)
+                            OracleCommon.AddParamToCommand(objCommand:=oracleCmd, name:="notes_2", Type:=OracleDbType.NVarchar2, value:=.Note2)
                         End If
 
                         oracleCmd.ExecuteNonQuery()
@@ -500,7 +500,7 @@ Namespace Council
                 "(SELECT NOTES.COUNCILITEMID FROM CSP_COUNCILITEMNOTES NOTES))"
 
             Dim bMustCommit As Boolean
-            If (MyBase.Session.TransactionState = DALSession.TransactionStates.OpenTransaction) Then
+            If (MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
                 bMustCommit = True
                 MyBase.Session.BeginTransaction()
             End If
