@@ -288,14 +288,14 @@ Partial Public Class AlroToWebDALService
                         AddMetadataToObject(userID, newFichier.ID, item.TitreMetadonnee, item.ValeurMetadonnee)
                     Next
 
-                    If sess.TransactionState = DALSession.TransactionStates.CommittableTransaction Then
+                    If sess.TransactionState = DALSession.TransactionStates.InTransaction Then
                         sess.CommitTransaction()
                     End If
                 End If
             Catch ex As Exception
                 m_logger.Error("Fonction AddNewFileWithLienGED, l'erreur suivante est survenu : " + ex.Message.ToString())
 
-                If sess.TransactionState = DALSession.TransactionStates.CommittableTransaction Then
+                If sess.TransactionState = DALSession.TransactionStates.InTransaction Then
                     'Si le commit a échoué, on annule tout
                     sess.RollbackTransaction()
                 End If

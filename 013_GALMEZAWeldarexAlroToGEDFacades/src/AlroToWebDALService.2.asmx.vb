@@ -136,7 +136,7 @@ Partial Public Class AlroToWebDALService
                 End If
 
             Catch ex As Exception
-                If objsession.TransactionState = DALSession.TransactionStates.tsOpened Then
+                If objsession.TransactionState = DALSession.TransactionStates.InTransaction Then
                     objsession.RollbackTransaction()
                 End If
                 ret = -1
@@ -303,12 +303,12 @@ Partial Public Class AlroToWebDALService
 
                             Next
 
-                            If objsession.TransactionState = DALSession.TransactionStates.tsOpened Then
+                            If objsession.TransactionState = DALSession.TransactionStates.InTransaction Then
                                 objsession.CommitTransaction()
                             End If
                         End If
                     Catch ex As Exception
-                        If objsession.TransactionState = DALSession.TransactionStates.tsOpened Then
+                        If objsession.TransactionState = DALSession.TransactionStates.InTransaction Then
                             objsession.RollbackTransaction()
                         End If
                         ret = -1
@@ -322,7 +322,7 @@ Partial Public Class AlroToWebDALService
 
 
             Catch ex As Exception
-                If objsession.TransactionState = DALSession.TransactionStates.tsOpened Then
+                If objsession.TransactionState = DALSession.TransactionStates.InTransaction Then
                     objsession.RollbackTransaction()
                 End If
                 ret = -1

@@ -56,7 +56,7 @@ Partial Public Class AlroToWebDALService
                     Throw New InvalidFileException("Invalid file Format: ." & GetExtension(fileName))
                 End If
 
-                If over.TransactionState = DALSession.TransactionStates.tsTerminated Then
+                If over.TransactionState = DALSession.TransactionStates.NoTransaction Then
                     over.BeginTransaction()
                 End If
 
@@ -201,14 +201,14 @@ Partial Public Class AlroToWebDALService
 
                 over.CommitTransaction()
             Catch ErrValidationMetaDonneeException As ErreurValidationMetadonneeException
-                If over.TransactionState = DALSession.TransactionStates.tsInProgress Then
+                If over.TransactionState = DALSession.TransactionStates.InTransaction Then
                     over.RollbackTransaction()
                 End If
 
                 idCreateFile = -3
                 m_logger.Debug(ErrValidationMetaDonneeException.Message)
             Catch DossierGIDNoUnitOUEx As DossierGIDUnitAdmException
-                If over.TransactionState = DALSession.TransactionStates.tsInProgress Then
+                If over.TransactionState = DALSession.TransactionStates.InTransaction Then
                     over.RollbackTransaction()
                 End If
 
@@ -216,14 +216,14 @@ Partial Public Class AlroToWebDALService
                 idCreateFile = -2
                 m_logger.Debug(DossierGIDNoUnitOUEx.Message)
             Catch ctrlerr As InvalidFileException
-                If over.TransactionState = DALSession.TransactionStates.tsInProgress Then
+                If over.TransactionState = DALSession.TransactionStates.InTransaction Then
                     over.RollbackTransaction()
                 End If
 
                 idCreateFile = -62
                 m_logger.Debug(ctrlerr.Message)
             Catch ex As Exception
-                If over.TransactionState = DALSession.TransactionStates.tsInProgress Then
+                If over.TransactionState = DALSession.TransactionStates.InTransaction Then
                     over.RollbackTransaction()
                 End If
 

@@ -243,7 +243,7 @@ Partial Public Class AlroToWebDALService
                         .CalendrierConservation.CompleterInfoCalendrier(tempFile, conventionID, sqlSession)
                     End With
 
-                    If sqlSession.TransactionState = DalSession.TransactionStates.AutoCommited Then
+                    If sqlSession.TransactionState = DalSession.TransactionStates.NoTransaction Then
                         sqlSession.BeginTransaction()
                     End If
 
@@ -344,20 +344,20 @@ Partial Public Class AlroToWebDALService
                         listeOfficeParam.SaveListAsMetadataSet(sqlSession, tempFile.ID, tempFile.IdCreatedEvent)
                     End If
 
-                    If sqlSession.TransactionState = DalSession.TransactionStates.NormalTransaction Then
+                    If sqlSession.TransactionState = DalSession.TransactionStates.InTransaction Then
                         sqlSession.CommitTransaction()
                     End If
                 End If
             Catch ex As DossierGIDUnitAdmException
                 m_logger.Error("Fonction " + MethodBase.GetCurrentMethod.Name + ", le fichier n'a pas la même unité administrative que le dossier GID dans laquelle vous ajouter le fichier.")
-                If sqlSession.TransactionState = DalSession.TransactionStates.NormalTransaction Then
+                If sqlSession.TransactionState = DalSession.TransactionStates.InTransaction Then
                     sqlSession.RollbackTransaction()
                 End If
                 result = -2
 
             Catch ex As Exception
                 m_logger.Error("Fonction " + MethodBase.GetCurrentMethod.Name + ", l'erreur suivante est survenu : " + ex.Message.ToString())
-                If sqlSession.TransactionState = DalSession.TransactionStates.NormalTransaction Then
+                If sqlSession.TransactionState = DalSession.TransactionStates.InTransaction Then
                     sqlSession.RollbackTransaction()
                 End If
                 result = -1

@@ -224,7 +224,7 @@ Partial Public Class AlroToWebDALService
                         .CalendrierConservation.CompleterInfoCalendrier(
                             objFolder, conventionID, objSession)
                     End With
-                    If objSession.TransactionState = DALSession.TransactionStates.AutoCommit Then
+                    If objSession.TransactionState = DALSession.TransactionStates.NoTransaction Then
                         objSession.BeginTransaction()
                     End If
                     m_logger.Debug("Fonction AddNewFolderWithSecurity, avant d'ajouter le dossier dans la BD.")
@@ -244,20 +244,20 @@ Partial Public Class AlroToWebDALService
                         metadatasList.SaveListAsMetadataSet(objSession, objFolder.ID, objFolder.IdCreatedEvent)
                     End If
                     ' Fin de la copie des métadonnées originales
-                    If objSession.TransactionState = DALSession.TransactionStates.ManualCommit Then
+                    If objSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                         objSession.CommitTransaction()
                     End If
                 End If
             Catch ex As DossierGIDUnitAdmException
                 ' Si l'unité administrative du dossier GID n'est pas pareille à celle du dossier à créer, retourner l'erreur -2 pour avertir les clients.
                 m_logger.Error("Fonction AddNewFileWithSecurity, le fichier n'a pas la même unité administrative que le dossier GID dans laquelle vous ajouter le fichier.")
-                If objSession.TransactionState = DALSession.TransactionStates.ManualCommit Then
+                If objSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                     objSession.RollbackTransaction()
                 End If
                 strNewFolder = -2
             Catch ex As Exception
                 m_logger.Error("Fonction AddNewFolderWithSecurity, l'erreur suivante est survenu : " + ex.Message.ToString)
-                If objSession.TransactionState = DALSession.TransactionStates.ManualCommit Then
+                If objSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                     objSession.RollbackTransaction()
                 End If
                 strNewFolder = -1
@@ -373,7 +373,7 @@ Partial Public Class AlroToWebDALService
                                                            objSession)
                 End If
 
-                If objSession.TransactionState = DALSession.TransactionStates.ManualCommit Then
+                If objSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                     objSession.RollbackTransaction()
                 End If
 
@@ -385,7 +385,7 @@ Partial Public Class AlroToWebDALService
                     End If
                 End If
 
-                If objSession.TransactionState = DALSession.TransactionStates.AutoCommit Then
+                If objSession.TransactionState = DALSession.TransactionStates.NoTransaction Then
                     objSession.BeginTransaction()
                 End If
 
@@ -395,7 +395,7 @@ Partial Public Class AlroToWebDALService
                     GEDObjet.DeleteObject(objSession, obj)
                 End If
 
-                If objSession.TransactionState = DALSession.TransactionStates.ManualCommit Then
+                If objSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                     objSession.CommitTransaction()
                 End If
 
@@ -405,12 +405,12 @@ Partial Public Class AlroToWebDALService
                 Else
                     intResultat = -4
                 End If
-                If objSession.TransactionState = DALSession.TransactionStates.ManualCommit Then
+                If objSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                     objSession.RollbackTransaction()
                 End If
             Catch ex As Exception
                 intResultat = -1
-                If objSession.TransactionState = DALSession.TransactionStates.ManualCommit Then
+                If objSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                     objSession.RollbackTransaction()
                 End If
             End Try

@@ -680,7 +680,7 @@ Partial Public Class AlroToWebDALService
                     End If
                     newInstance.Valeur = metaValue
 
-                    If (session.TransactionState = DALSession.TransactionStates.NotStarted) Then
+                    If (session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
                         session.BeginTransaction()
                     End If
 
@@ -701,7 +701,7 @@ Partial Public Class AlroToWebDALService
 
                     End If
 
-                    If (session.TransactionState = DALSession.TransactionStates.Valid) Then
+                    If (session.TransactionState = DALSession.TransactionStates.InTransaction) Then
                         session.CommitTransaction()
                     End If
 
@@ -709,7 +709,7 @@ Partial Public Class AlroToWebDALService
 
             Catch ex As Exception
 
-                If (session.TransactionState = DALSession.TransactionStates.Valid) Then
+                If (session.TransactionState = DALSession.TransactionStates.InTransaction) Then
                     session.RollbackTransaction()
                 End If
                 Return -1

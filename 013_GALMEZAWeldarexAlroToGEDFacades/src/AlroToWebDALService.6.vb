@@ -84,16 +84,16 @@ Partial Public Class AlroToWebDALService
                 ace.GrantedPermissionMask = grantedPerm
                 ace.DeniedPermissionMask = deniedPerm
 
-                If ss.TransactionState = DALSession.TransactionStates.Nothing Then
+                If ss.TransactionState = DALSession.TransactionStates.NoTransaction Then
                     ss.BeginTransaction()
                 End If
                 aclMngr.InsertACE(ss, ace)
-                If ss.TransactionState = DALSession.TransactionStates.Commited Then
+                If ss.TransactionState = DALSession.TransactionStates.InTransaction Then
                     ss.CommitTransaction()
                 End If
 
             Catch ex As Exception
-                If ss.TransactionState = DALSession.TransactionStates.Commited Then
+                If ss.TransactionState = DALSession.TransactionStates.InTransaction Then
                     ss.RollbackTransaction()
                 End If
                 Return -1

@@ -447,7 +447,7 @@ Partial Public Class AlroToWebDALService
                     m_logger.Debug($"Container Azure : {config.Container}")
 
                     Dim azureHandler As AzureStorageHandler = New AzureStorageHandler(objSession, noLien)
-                    Task.Run(Async Function()
+                    System.Threading.Tasks.Task.Run(Async Function()
                                  Await azureHandler.PutStream(strGuid, fileMemoryStream)
                              End Function).Wait()
 

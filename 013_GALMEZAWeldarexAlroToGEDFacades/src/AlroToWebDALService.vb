@@ -113,7 +113,7 @@ Partial Public Class AlroToWebDALService
             Thread.CurrentPrincipal = principalAlroto
 
             Try
-                If session.TransactionState = DALSession.TransactionStates.NONE Then
+                If session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                     session.BeginTransaction()
                 End If
 
@@ -186,17 +186,17 @@ Partial Public Class AlroToWebDALService
 
                 Return newEmailId
             Catch ex As ErreurValidationMetadonneeException
-                If session.TransactionState = DALSession.TransactionStates.DEFFERED Then
+                If session.TransactionState = DALSession.TransactionStates.InTransaction Then
                     session.RollbackTransaction()
                 End If
                 Return -3
             Catch ex As DossierGIDUnitAdmException
-                If session.TransactionState = DALSession.TransactionStates.DEFFERED Then
+                If session.TransactionState = DALSession.TransactionStates.InTransaction Then
                     session.RollbackTransaction()
                 End If
                 Return -2
             Catch ex As Exception
-                If session.TransactionState = DALSession.TransactionStates.DEFFERED Then
+                If session.TransactionState = DALSession.TransactionStates.InTransaction Then
                     session.RollbackTransaction()
                 End If
                 Return -1
@@ -283,7 +283,7 @@ ByVal from As String, ByVal sentTo As String, ByVal copyTo As String, ByVal blin
 
         Using session
             Try
-                If session.TransactionState = DALSession.TransactionStates.NONE Then
+                If session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                     session.BeginTransaction()
                 End If
 
@@ -330,7 +330,7 @@ ByVal from As String, ByVal sentTo As String, ByVal copyTo As String, ByVal blin
                 session.CommitTransaction()
             Catch ex As Exception
                 resultValue = -1
-                If session.TransactionState = DALSession.TransactionStates.DEFFERED Then
+                If session.TransactionState = DALSession.TransactionStates.InTransaction Then
                     session.RollbackTransaction()
                 End If
 
@@ -371,7 +371,7 @@ ByVal from As String, ByVal sentTo As String, ByVal copyTo As String, ByVal blin
                 memStream.Position = 0
 
 
-                If session.TransactionState = DALSession.TransactionStates.NONE Then
+                If session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                     session.BeginTransaction()
                 End If
 
@@ -390,7 +390,7 @@ ByVal from As String, ByVal sentTo As String, ByVal copyTo As String, ByVal blin
             Catch ex As Exception
                 resultValue = -1
 
-                If session.TransactionState = DALSession.TransactionStates.DEFFERED Then
+                If session.TransactionState = DALSession.TransactionStates.InTransaction Then
                     session.RollbackTransaction()
                 End If
                 CleanupObjectWithSecurity(String.Empty, AlroToEmailID, False, False, False)
@@ -417,7 +417,7 @@ ByVal from As String, ByVal sentTo As String, ByVal copyTo As String, ByVal blin
 
         Using session
             Try
-                If session.TransactionState = DALSession.TransactionStates.NONE Then
+                If session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                     session.BeginTransaction()
                 End If
                 'Vérifie si le format du fichier à insérer est permis dans AlroTo.
@@ -437,7 +437,7 @@ ByVal from As String, ByVal sentTo As String, ByVal copyTo As String, ByVal blin
                 End If
                 session.CommitTransaction()
             Catch ex As InvalidFileException
-                If session.TransactionState = DALSession.TransactionStates.DEFFERED Then
+                If session.TransactionState = DALSession.TransactionStates.InTransaction Then
                     session.RollbackTransaction()
                 End If
                 resultValue = -62
@@ -446,7 +446,7 @@ ByVal from As String, ByVal sentTo As String, ByVal copyTo As String, ByVal blin
 
                 resultValue = -1
 
-                If session.TransactionState = DALSession.TransactionStates.DEFFERED Then
+                If session.TransactionState = DALSession.TransactionStates.InTransaction Then
                     session.RollbackTransaction()
                 End If
 

@@ -672,7 +672,7 @@ Public Class CMISService
                         .CalendrierConservation.CompleterInfoCalendrier(fichier, conventionID, ds)
                     End With
 
-                    If ds.TransactionState = DALSession.TransactionStates.None Then ds.BeginTransaction()
+                    If ds.TransactionState = DALSession.TransactionStates.NoTransaction Then ds.BeginTransaction()
                     fileStream = New IO.MemoryStream
                     fileStream.Write(fileData, 0, fileData.Length)
                     fileStream.Position = 0
@@ -717,15 +717,15 @@ Public Class CMISService
                         metadataInstanceList.SaveListAsMetadataSet(ds, fichier.ID, fichier.IdCreatedEvent)
                     End If
 
-                    If ds.TransactionState = DALSession.TransactionStates.Inactive Then ds.CommitTransaction()
+                    If ds.TransactionState = DALSession.TransactionStates.InTransaction Then ds.CommitTransaction()
                 End If
 
             Catch edgApiComEx As GALMEZA.Weldarex.AlroTo.Commun.DAL.DossierGIDUnitAdmException
-                If ds.TransactionState = DALSession.TransactionStates.Inactive Then ds.RollbackTransaction()
+                If ds.TransactionState = DALSession.TransactionStates.InTransaction Then ds.RollbackTransaction()
                 returnVal = -2
 
             Catch ex As Exception
-                If ds.TransactionState = DALSession.TransactionStates.Inactive Then ds.RollbackTransaction()
+                If ds.TransactionState = DALSession.TransactionStates.InTransaction Then ds.RollbackTransaction()
                 returnVal = -1
             Finally
                 If fileStream IsNot Nothing Then
@@ -1144,7 +1144,7 @@ Public Class CMISService
                         .CalendrierConservation.CompleterInfoCalendrier(folder, conventionID, ds)
                     End With
                     '
-                    If ds.TransactionState = DALSession.TransactionStates.None Then ds.BeginTransaction()
+                    If ds.TransactionState = DALSession.TransactionStates.NoTransaction Then ds.BeginTransaction()
                     folder.Save(ds)
                     returnVal = folder.ID
 
@@ -1155,15 +1155,15 @@ Public Class CMISService
                         metadataInstanceList.SaveListAsMetadataSet(ds, folder.ID, folder.IdCreatedEvent)
                     End If
 
-                    If ds.TransactionState = DALSession.TransactionStates.Inactive Then ds.CommitTransaction()
+                    If ds.TransactionState = DALSession.TransactionStates.InTransaction Then ds.CommitTransaction()
                 End If
 
             Catch ex As GALMEZA.Weldarex.AlroTo.Commun.DAL.DossierGIDUnitAdmException
-                If ds.TransactionState = DALSession.TransactionStates.Inactive Then ds.RollbackTransaction()
+                If ds.TransactionState = DALSession.TransactionStates.InTransaction Then ds.RollbackTransaction()
                 returnVal = -2
 
             Catch ex As Exception
-                If ds.TransactionState = DALSession.TransactionStates.Inactive Then ds.RollbackTransaction()
+                If ds.TransactionState = DALSession.TransactionStates.InTransaction Then ds.RollbackTransaction()
                 returnVal = -1
 
             Finally
@@ -1231,7 +1231,7 @@ Public Class CMISService
             If ds IsNot Nothing Then ds.RollbackTransaction()
             Throw ex
         Catch ex As MaxObjSupprException
-            If ds.TransactionState = DALSession.TransactionStates.Inactive Then ds.RollbackTransaction()
+            If ds.TransactionState = DALSession.TransactionStates.InTransaction Then ds.RollbackTransaction()
             Throw New Exception("Impossible de supprimer cet objet. La liste d'objets supprimés est à pleine capacité.")
         Catch ex As TaskInProgressFoundException
             If ds IsNot Nothing Then ds.RollbackTransaction()

@@ -1013,7 +1013,7 @@ Namespace Council
 
                         ' A transaction is opened only if none is running. It is committed or
                         ' rolled back here either way, including a transaction the caller opened.
-                        If session.TransactionState = DALSession.TransactionStates.No Then
+                        If session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                             session.BeginTransaction()
                         End If
 
@@ -1075,17 +1075,17 @@ Namespace Council
 
                         session.CommitTransaction()
                     Catch ex As MaxVersionsException
-                        If session.TransactionState = DALSession.TransactionStates.Yes Then
+                        If session.TransactionState = DALSession.TransactionStates.InTransaction Then
                             session.RollbackTransaction()
                         End If
                         Throw
                     Catch ex As DossierGIDUnitAdmException
-                        If session.TransactionState = DALSession.TransactionStates.Yes Then
+                        If session.TransactionState = DALSession.TransactionStates.InTransaction Then
                             session.RollbackTransaction()
                         End If
 
                     Catch ex As Exception
-                        If session.TransactionState = DALSession.TransactionStates.Yes Then
+                        If session.TransactionState = DALSession.TransactionStates.InTransaction Then
                             session.RollbackTransaction()
                         End If
                     End Try

@@ -124,7 +124,7 @@ Namespace Form
                     dossierParent.GetInfoParentFolder(dosID, session, GEDObjetTypes.FormulaireDynamique, DossierMD, calendar)
                     Try
                         ' A transaction is begun only when the session has none open.
-                        If session.TransactionState = DALSession.TransactionStates.None Then session.BeginTransaction()
+                        If session.TransactionState = DALSession.TransactionStates.NoTransaction Then session.BeginTransaction()
                         calendar.CalendrierCodeClassification = CodeClassification.GetCodeClassification(session, entity.IdCodeClass)
                         Dim codeClass = CodeClassification.GetCodeClassification(session, entity.IdCodeClass)
                         ' The retention rule falls back to the first rule of the classification
@@ -170,10 +170,10 @@ Namespace Form
                     Catch ex1 As DossierGIDUnitAdmException
                         ' Rollback happens only when the session recorded an action, and the
                         ' exception is then rethrown.
-                        If session.TransactionState = DALSession.TransactionStates.HasAction Then session.RollbackTransaction()
+                        If session.TransactionState = DALSession.TransactionStates.InTransaction Then session.RollbackTransaction()
                         Throw ex1
                     Catch ex2 As Exception
-                        If session.TransactionState = DALSession.TransactionStates.HasAction Then session.RollbackTransaction()
+                        If session.TransactionState = DALSession.TransactionStates.InTransaction Then session.RollbackTransaction()
                         Throw ex2
                     End Try
                 End Using
@@ -201,7 +201,7 @@ Namespace Form
                 End If
                 Using session
                     Try
-                        If session.TransactionState = DALSession.TransactionStates.None Then
+                        If session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                             session.BeginTransaction()
                         End If
                         Dim file = Fichier.GetFichier(entity.Id, session)
@@ -248,9 +248,9 @@ Namespace Form
                         streamFichier.Close()
                         session.CommitTransaction()
                     Catch ex1 As DossierGIDUnitAdmException
-                        If session.TransactionState = DALSession.TransactionStates.HasAction Then session.RollbackTransaction()
+                        If session.TransactionState = DALSession.TransactionStates.InTransaction Then session.RollbackTransaction()
                     Catch ex2 As Exception
-                        If session.TransactionState = DALSession.TransactionStates.HasAction Then session.RollbackTransaction()
+                        If session.TransactionState = DALSession.TransactionStates.InTransaction Then session.RollbackTransaction()
                     End Try
                 End Using
             Catch ex As Exception

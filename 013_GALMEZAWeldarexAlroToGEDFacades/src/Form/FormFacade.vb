@@ -45,7 +45,7 @@ Public Class FormFacade
 #Region "Methods"
 
     Public Function SaveNewForm(ByVal id As String, ByVal idObjetParent As String, ByVal idFolder As Long, ByVal currentConv As Convention,
-                                ByVal user As String, ByVal fileStream As Stream, ByVal Attachments As Commun.SortableBindingList(Of Council.Council_Attachment),
+                                ByVal user As String, ByVal fileStream As Stream, ByVal Attachments As Commun.SortableBindingList(Of GED.Council.Council_Attachment),
                                 ByVal AbsoluteUrl As String, ByVal ordreJour As String, ByVal ordreJour2 As String, ByVal valuesFields As String,
                                 ByVal generateNoResolution As Boolean, ByVal approuverFormulaire As Boolean, ByVal ResoFolderIDGD As Long,
                                 ByVal IDConfidentiality As Long, ByVal includeDetailFormInDiary As Boolean, ByVal CodeClassIDCSP As Long, ByVal pathOcrFiles As String, ByVal ordreJourRtf As String, ByVal ordreJourRtf2 As String) As Long Implements Interfaces.Form.IFormFacade.SaveNewForm
@@ -114,7 +114,7 @@ Public Class FormFacade
                 ' With ResolutionNumberProposedBy set, only the proposer fields are added and
                 ' supportedByExist stays false.
                 If generateNoResolution AndAlso proposedByExist = False AndAlso supportedByExist = False Then
-                    Dim dynamicFormControlList As New Commun.SortableBindingList(Of Form.DynamicFormControl)
+                    Dim dynamicFormControlList As New Commun.SortableBindingList(Of GED.Form.DynamicFormControl)
                     Dim proposedByControl As DynamicFormControl
                     Dim rm As ResourceManager = My.Resources.ResourceGlobal.ResourceManager
                     Dim enCulture As New CultureInfo(currentConv.Params.CSP_Language_1)
@@ -235,7 +235,7 @@ Public Class FormFacade
     Private Function GetFirstToSendEmail(ID As Long) As Long
         Dim Idresult As Long = 0
         Dim objSession As Commun.DAL.DALSession = GEDEntite.DALFactory.OpenSession
-        Dim listTrust As SortableBindingList(Of Form.FileObjectTrustModel) = GetListFileObjectTrustModel(ID, objSession)
+        Dim listTrust As SortableBindingList(Of GED.Form.FileObjectTrustModel) = GetListFileObjectTrustModel(ID, objSession)
         If listTrust.Count > 0 Then
             Idresult = listTrust(0).Id
         Else
@@ -253,13 +253,13 @@ Public Class FormFacade
         Dim lstOfEmail = fileObjectTrustModelFacadeInstance.GetTrustList(idobject, objSession)
 
         If lstOfEmail Is Nothing Then
-            lstOfEmail = New SortableBindingList(Of Form.FileObjectTrustModel)
+            lstOfEmail = New SortableBindingList(Of GED.Form.FileObjectTrustModel)
         End If
 
         Return lstOfEmail
     End Function
 
-    Public Sub SaveVersionForm(ByVal id As String, ByVal user As String, ByVal fileStream As Stream, ByVal Attachments As Commun.SortableBindingList(Of Council.Council_Attachment),
+    Public Sub SaveVersionForm(ByVal id As String, ByVal user As String, ByVal fileStream As Stream, ByVal Attachments As Commun.SortableBindingList(Of GED.Council.Council_Attachment),
                                ByVal AbsoluteUrl As String, ByVal ordreJour As String, ByVal ordreJour2 As String, ByVal valuesFields As String, ByVal generateNoResolution As Boolean,
                                ByVal approuverFormulaire As Boolean, ByVal ResoFolderIDGD As Long, ByVal currentConv As Convention, ByVal includeDetailFormInDiary As Boolean,
                                ByVal CodeClassIDCSP As Long, ByVal pathOcrFiles As String, ByVal ordreJourRtf As String, ByVal ordreJourRtf2 As String) Implements Interfaces.Form.IFormFacade.SaveVersionForm
@@ -294,7 +294,7 @@ Public Class FormFacade
                 ' Unlike SaveNewForm, the document is not scanned: the flags saved on the form
                 ' link decide whether the proposer and seconder fields still need binding.
                 If generateNoResolution AndAlso objDynamicFormLink.HasProposedBy = False AndAlso objDynamicFormLink.HasSupportedBy = False Then
-                    Dim dynamicFormControlList As New Commun.SortableBindingList(Of Form.DynamicFormControl)
+                    Dim dynamicFormControlList As New Commun.SortableBindingList(Of GED.Form.DynamicFormControl)
                     Dim pconverter As New ConversionWithAspose.ConversionWithAspose()
 
                     Dim rm As ResourceManager = My.Resources.ResourceGlobal.ResourceManager
@@ -392,8 +392,8 @@ Public Class FormFacade
         End Try
     End Sub
 
-    Public Function LoadAttachments(ByVal id As String, ByVal objSession As Commun.DAL.DALSession) As Commun.SortableBindingList(Of Council.Council_Attachment) Implements Interfaces.Form.IFormFacade.LoadAttachments
-        Dim attachments As New Commun.SortableBindingList(Of Council.Council_Attachment)
+    Public Function LoadAttachments(ByVal id As String, ByVal objSession As Commun.DAL.DALSession) As Commun.SortableBindingList(Of GED.Council.Council_Attachment) Implements Interfaces.Form.IFormFacade.LoadAttachments
+        Dim attachments As New Commun.SortableBindingList(Of GED.Council.Council_Attachment)
         Dim idObjet As Long
         ' References are stored in either direction, so the attachment is whichever end is not the
         ' form.
@@ -439,10 +439,10 @@ Public Class FormFacade
             Dim objSession As Commun.DAL.DALSession = GEDEntite.DALFactory.OpenSession
             Dim docDAL As IDocumentDAL = CType(GEDEntite.DALFactory.GetDAL(objSession, "document"), IDocumentDAL)
             Dim formObject As Fichier = docDAL.FetchDocument(CType(idObjet, Long), True, False)
-            Dim attachments As Commun.SortableBindingList(Of Council.Council_Attachment) = LoadAttachments(idObjet, objSession)
+            Dim attachments As Commun.SortableBindingList(Of GED.Council.Council_Attachment) = LoadAttachments(idObjet, objSession)
             Dim objDAL As IEmailDAL = CType(GEDEntite.DALFactory.GetDAL(objSession, "email"), IEmailDAL)
 
-            For Each attachment As Council.Council_Attachment In attachments
+            For Each attachment As GED.Council.Council_Attachment In attachments
                 Dim objType As GEDObjetTypes = GED.ObjetSysteme.GetObjetSimple(attachment.Id, objSession).Type
                 Select Case objType
                     Case GEDObjetTypes.Fichier
@@ -494,7 +494,7 @@ Public Class FormFacade
     ''' flagged NewAttachment are linked; other existing items get their diary flag and rank updated
     ''' when updateInfos is set.
     ''' </summary>
-    Private Sub GenerateAttachments(ByVal attachments As Commun.SortableBindingList(Of Council.Council_Attachment), ByVal newFileObject As Fichier,
+    Private Sub GenerateAttachments(ByVal attachments As Commun.SortableBindingList(Of GED.Council.Council_Attachment), ByVal newFileObject As Fichier,
                                     ByVal objSession As Commun.DAL.DALSession, ByVal idFolder As Long, ByVal user As String, ByVal updateInfos As Boolean, ByVal pathOcrFiles As String)
         Try
             ' Ranks count only non-deleted items, so they stay contiguous in list order. For
@@ -554,7 +554,7 @@ Public Class FormFacade
         End Try
     End Sub
 
-    Public Sub AppendAttachmentsToForm(ByVal Attachments As Commun.SortableBindingList(Of Council.Council_Attachment), ByVal formID As String, ByVal user As String, ByVal pathOcrFiles As String) Implements IFormFacade.AppendAttachmentsToForm
+    Public Sub AppendAttachmentsToForm(ByVal Attachments As Commun.SortableBindingList(Of GED.Council.Council_Attachment), ByVal formID As String, ByVal user As String, ByVal pathOcrFiles As String) Implements IFormFacade.AppendAttachmentsToForm
         Dim objSession As Commun.DAL.DALSession = GEDEntite.DALFactory.OpenSession
         Dim fichForm As Fichier = Fichier.GetFichier(CType(formID, Long), objSession)
         If Attachments IsNot Nothing Then
@@ -606,7 +606,7 @@ Public Class FormFacade
         Dim m_count As Integer
 
         If dynamicFormTemplate IsNot Nothing AndAlso fillEmptyFields Then
-            For Each dynamicFormControl As Form.DynamicFormControl In dynamicFormTemplate.Controls
+            For Each dynamicFormControl As GED.Form.DynamicFormControl In dynamicFormTemplate.Controls
                 value = EMPTY_VALUE
                 If dynamicFormControl.Code = "ProposePar" AndAlso Not String.IsNullOrEmpty(proposePar) Then
                     value = proposePar
@@ -734,7 +734,7 @@ Public Class FormFacade
             ' Without empty-field filling, the template contributes only approval signature, name
             ' and date controls; all other values come from the stored string.
             value = EMPTY_VALUE
-            For Each dynamicFormControl As Form.DynamicFormControl In dynamicFormTemplate.Controls
+            For Each dynamicFormControl As GED.Form.DynamicFormControl In dynamicFormTemplate.Controls
                 If (dynamicFormControl.Code.Contains("PfApproverSignature") OrElse dynamicFormControl.Code.Contains("CpSignatureApprobateur")) Then
                     SignatureFound = True
                     value = GetApproverSignature(objectId, CInt(dynamicFormControl.Code.Substring(dynamicFormControl.Code.Length - 1)))
@@ -802,7 +802,7 @@ Public Class FormFacade
 
         If dynamicFormTemplate IsNot Nothing Then
             If fillEmptyFields Then
-                For Each dynamicFormControl As Form.DynamicFormControl In dynamicFormTemplate.Controls
+                For Each dynamicFormControl As GED.Form.DynamicFormControl In dynamicFormTemplate.Controls
                     ' A template control "X_rtf" is stored in the string as "X"; the list entry is
                     ' renamed back to "X_rtf" so it binds to the rich-text field.
                     If dynamicFormControl.Code.Contains("_rtf") Then
@@ -832,7 +832,7 @@ Public Class FormFacade
 
                 valuesList = newValueList
             ElseIf Not fillEmptyFields Then
-                For Each dynamicFormControl As Form.DynamicFormControl In dynamicFormTemplate.Controls
+                For Each dynamicFormControl As GED.Form.DynamicFormControl In dynamicFormTemplate.Controls
                     If dynamicFormControl.Code.Contains("_rtf") Then
                         Dim tmpStr As String = dynamicFormControl.Code.Replace("_rtf", String.Empty)
                         Dim rtfIdx As Integer = controlsList.IndexOf(tmpStr)
@@ -868,9 +868,9 @@ Public Class FormFacade
         Dim result As String = EMPTY_VALUE_SIGNATURE
         Dim objSession As DALSession = GED.GEDEntite.DALFactory.OpenSession()
         Dim dalMembershipProvider As IMembershipProviderDAL = CType(GED.GEDEntite.DALFactory.GetDAL(objSession, "MembershipProvider"), IMembershipProviderDAL)
-        Dim listTrust As SortableBindingList(Of Form.FileObjectTrustModel) = GetListFileObjectTrustModel(ID, objSession)
-        Dim MyTrust As Form.FileObjectTrustModel = Nothing
-        For Each trust As Form.FileObjectTrustModel In listTrust
+        Dim listTrust As SortableBindingList(Of GED.Form.FileObjectTrustModel) = GetListFileObjectTrustModel(ID, objSession)
+        Dim MyTrust As GED.Form.FileObjectTrustModel = Nothing
+        For Each trust As GED.Form.FileObjectTrustModel In listTrust
             ' Only the first entry with this NumberSort that is approver-level and already
             ' approved counts; otherwise the underscore placeholder is returned.
             If trust.NumberSort = rank AndAlso trust.RankLevelApprover Then
@@ -917,9 +917,9 @@ Public Class FormFacade
         Dim objSession As DALSession = GED.GEDEntite.DALFactory.OpenSession()
         Dim Language As String = ""
         Dim dalMembershipProvider As IMembershipProviderDAL = CType(GED.GEDEntite.DALFactory.GetDAL(objSession, "MembershipProvider"), IMembershipProviderDAL)
-        Dim listTrust As SortableBindingList(Of Form.FileObjectTrustModel) = GetListFileObjectTrustModel(ID, objSession)
-        Dim MyTrust As Form.FileObjectTrustModel = Nothing
-        For Each trust As Form.FileObjectTrustModel In listTrust
+        Dim listTrust As SortableBindingList(Of GED.Form.FileObjectTrustModel) = GetListFileObjectTrustModel(ID, objSession)
+        Dim MyTrust As GED.Form.FileObjectTrustModel = Nothing
+        For Each trust As GED.Form.FileObjectTrustModel In listTrust
             If trust.NumberSort = rank AndAlso trust.RankLevelApprover Then
                 If trust.ApprovalDateTime.HasValue Then
                     MyTrust = trust
@@ -1229,9 +1229,9 @@ Public Class FormFacade
     Private Function GetApprovalDateTime(ByVal ID As Long, ByVal rank As Integer) As String
         Dim result As String = EMPTY_VALUE
         Dim objSession As DALSession = GED.GEDEntite.DALFactory.OpenSession()
-        Dim listTrust As SortableBindingList(Of Form.FileObjectTrustModel) = GetListFileObjectTrustModel(ID, objSession)
-        Dim MyTrust As Form.FileObjectTrustModel = Nothing
-        For Each trust As Form.FileObjectTrustModel In listTrust
+        Dim listTrust As SortableBindingList(Of GED.Form.FileObjectTrustModel) = GetListFileObjectTrustModel(ID, objSession)
+        Dim MyTrust As GED.Form.FileObjectTrustModel = Nothing
+        For Each trust As GED.Form.FileObjectTrustModel In listTrust
             If trust.NumberSort = rank Then
                 If trust.ApprovalDateTime.HasValue Then
                     MyTrust = trust

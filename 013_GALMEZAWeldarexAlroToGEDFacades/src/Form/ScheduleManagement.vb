@@ -145,7 +145,7 @@ Namespace Form
                         ' A transaction is started only when none is running or the last one was
                         ' rolled back. Otherwise the work joins the running transaction, and the
                         ' commit below ends it.
-                        If session.TransactionState = Commun.DAL.DALSession.TransactionStates.NO_TRANSACTION_STARTED OrElse session.TransactionState = Commun.DAL.DALSession.TransactionStates.TRANSACTION_ROLLEDBACK Then
+                        If session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction OrElse session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
                             session.BeginTransaction()
                         End If
 
@@ -189,11 +189,11 @@ Namespace Form
 
                     Catch ex As Commun.DAL.DossierGIDUnitAdmException
                         ' Rollback happens only while a transaction is in the STARTED state.
-                        If session.TransactionState = Commun.DAL.DALSession.TransactionStates.STARTED Then
+                        If session.TransactionState = Commun.DAL.DALSession.TransactionStates.InTransaction Then
                             session.RollbackTransaction()
                         End If
                     Catch ex As Exception
-                        If session.TransactionState = Commun.DAL.DALSession.TransactionStates.STARTED Then
+                        If session.TransactionState = Commun.DAL.DALSession.TransactionStates.InTransaction Then
                             session.RollbackTransaction()
                         End If
                     End Try
@@ -225,7 +225,7 @@ Namespace Form
 
                     Try
 
-                        If session.TransactionState = Commun.DAL.DALSession.TransactionStates.NO_TRANSACTION_STARTED OrElse session.TransactionState = Commun.DAL.DALSession.TransactionStates.TRANSACTION_ROLLEDBACK Then
+                        If session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction OrElse session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
                             session.BeginTransaction()
                         End If
 
@@ -273,11 +273,11 @@ Namespace Form
                         session.CommitTransaction()
 
                     Catch ex As Commun.DAL.DossierGIDUnitAdmException
-                        If session.TransactionState = Commun.DAL.DALSession.TransactionStates.STARTED Then
+                        If session.TransactionState = Commun.DAL.DALSession.TransactionStates.InTransaction Then
                             session.RollbackTransaction()
                         End If
                     Catch ex As Exception
-                        If session.TransactionState = Commun.DAL.DALSession.TransactionStates.STARTED Then
+                        If session.TransactionState = Commun.DAL.DALSession.TransactionStates.InTransaction Then
                             session.RollbackTransaction()
                         End If
                     End Try

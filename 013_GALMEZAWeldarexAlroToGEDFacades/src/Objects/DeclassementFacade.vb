@@ -281,7 +281,7 @@ Public Class DeclassementFacade
             ' Task.Run with ConfigureAwait(False) keeps the Graph continuation off the caller's
             ' synchronization context, so the blocking .Result on the next line does not wait on a
             ' context it holds itself.
-            Dim tskGetDocumentStream As Task(Of Stream) = Task.Run(Async Function() Await GetStream365Async(m_GraphDataManager, graphClient, objParent.IdDrive, objFichier.Microsoft365ID, objParent.IsOneDriveFolder).ConfigureAwait(False))
+            Dim tskGetDocumentStream As Task(Of Stream) = System.Threading.Tasks.Task.Run(Async Function() Await GetStream365Async(m_GraphDataManager, graphClient, objParent.IdDrive, objFichier.Microsoft365ID, objParent.IsOneDriveFolder).ConfigureAwait(False))
             Dim docContent As Stream = tskGetDocumentStream.Result
             objVersionFichier.Titre = objFichier.VersionCourrante.Titre
             objVersionFichier.description = descrDownGrade
@@ -314,7 +314,7 @@ Public Class DeclassementFacade
     ''' Blocks until the Graph delete finishes and returns its result.
     ''' </summary>
     Private Function DeleteItem365Task(m_GraphDataManager As GraphDataManager, graphClient As GraphAPIClient, idDrive As String, idItem As String, isOneDriveFolder As Boolean) As Boolean
-        Dim tsk = Task.Run(Async Function() Await m_GraphDataManager.DeleteDriveItem(graphClient, idDrive, idItem, isOneDriveFolder).ConfigureAwait(False))
+        Dim tsk = System.Threading.Tasks.Task.Run(Async Function() Await m_GraphDataManager.DeleteDriveItem(graphClient, idDrive, idItem, isOneDriveFolder).ConfigureAwait(False))
         Return tsk.Result
     End Function
 

@@ -38,8 +38,8 @@ Namespace Objects
 
 
 #Region "methodes GetByObjetProprietaire"
-        Public Function GetByObjetProprietaire(ByVal session As DALSession, ByVal ObjetIDProprietaire As Long) As Objects.FicheDescriptive
-            Dim obj As Objects.FicheDescriptive = Nothing
+        Public Function GetByObjetProprietaire(ByVal session As DALSession, ByVal ObjetIDProprietaire As Long) As GED.FicheDescriptive
+            Dim obj As GED.FicheDescriptive = Nothing
 
             ' Looks a record up through IDObjetProperietaire, the ID of the file or email it was
             ' built from.

@@ -13,7 +13,7 @@ Namespace Parameters
 
         Default Public Overrides ReadOnly Property OnGetDal(ByVal session As Weldarex.AlroTo.Commun.DAL.DALSession) As Weldarex.AlroTo.Commun.DAL.IBaseDal(Of OfficePropertiesParameter)
             Get
-                Return DirectCast(DALFactory.GetDAL(session, "parametresoffice"), GED.DAL.IParametresOfficeDal)
+                Return DirectCast(DALFactory.GetDAL(session, "OfficeParameters"), GED.DAL.IParametresOfficeDal)
             End Get
         End Property
 
@@ -58,7 +58,7 @@ Namespace Parameters
 
                 ' Get all active Office properties
                 Dim activeParameters As List(Of OfficePropertiesParameter) = New List(Of OfficePropertiesParameter)()
-                Dim DAL As Weldarex.AlroTo.GED.DAL.IParametresOfficeDal = DirectCast(Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "parametresoffice"), GED.DAL.IParametresOfficeDal)
+                Dim DAL As Weldarex.AlroTo.GED.DAL.IParametresOfficeDal = DirectCast(Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "OfficeParameters"), GED.DAL.IParametresOfficeDal)
                 activeParameters = DAL.FetchAllActiveMetadataOfficeParameters()
 
                 ' Get all Office properties

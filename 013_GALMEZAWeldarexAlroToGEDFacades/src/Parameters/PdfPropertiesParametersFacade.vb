@@ -15,7 +15,7 @@ Namespace Parameters
 
         Default Public Overrides ReadOnly Property OnGetDal(ByVal session As Weldarex.AlroTo.Commun.DAL.DALSession) As Weldarex.AlroTo.Commun.DAL.IBaseDal(Of PdfPropertiesParameter)
             Get
-                Return DirectCast(DALFactory.GetDAL(session, "parametrespdf"), GED.DAL.IParametresPdfDal)
+                Return DirectCast(DALFactory.GetDAL(session, "PdfParameters"), GED.DAL.IParametresPdfDal)
             End Get
         End Property
 
@@ -33,7 +33,7 @@ Namespace Parameters
 
                 ' Get all active Pdf properties
                 Dim activeParameters As List(Of PdfPropertiesParameter) = New List(Of PdfPropertiesParameter)()
-                Dim DAL As Weldarex.AlroTo.GED.DAL.IParametresPdfDal = DirectCast(Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "parametrespdf"), GED.DAL.IParametresPdfDal)
+                Dim DAL As Weldarex.AlroTo.GED.DAL.IParametresPdfDal = DirectCast(Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "PdfParameters"), GED.DAL.IParametresPdfDal)
                 activeParameters = DAL.FetchAllActiveMetadataPdfParameters()
 
                 ' Get all Pdf properties
