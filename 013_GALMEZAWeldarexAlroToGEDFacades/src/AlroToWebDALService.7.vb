@@ -159,7 +159,7 @@ theEnd:
                             ' On a le droit de télécharger. 
                             ' Par ailleurs : gérons le document Versionné (le Renvoi doit lui-aussi : 
                             ' Logiquement : simple car l'utilisateur peut éditer les historique - je suis 'content de moi .
-                            Dim ett As GED.EntiteVersion
+                            Dim ett As GED.VersionFichier
                             ett = fich.VersionCourrante
                             ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
                             'TICKET #526: Indexation de la résolution dans le nom de fichier

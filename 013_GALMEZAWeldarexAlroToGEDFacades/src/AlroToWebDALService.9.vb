@@ -321,7 +321,7 @@ Partial Public Class AlroToWebDALService
                         Try
 
                             Dim dossierObj As Dossier = Dossier.GetDossier(objList.ID, objSession)
-                            Dim classificationScheme As CalendrierCodeClassification = dossierObj.CalendrierConservation.CalendrierCodeClassification
+                            Dim classificationScheme As CodeClassification = dossierObj.CalendrierConservation.CalendrierCodeClassification
 
                             If regleID > 0 Then
                                 If (dossierObj.CalendrierConservation Is Nothing) Then
@@ -440,7 +440,7 @@ Partial Public Class AlroToWebDALService
                 Try
                     Dim strGuid As String = Guid.NewGuid.ToString
                     If TenantContextService.Current IsNot Nothing Then
-                        strGuid = String.Format("{0}/{1}", TenantContextService.Current.GetTenantID, strGuid)
+                        strGuid = String.Format("{0}/{1}", TenantContextService.Current.TenantID, strGuid)
                     End If
                     fileId = strGuid
                     Dim config As AzureStorageConfig = AzureStorageConfig.GetAzureStorageConfig(objSession, noLien)

@@ -97,7 +97,7 @@ Namespace Council
             Return dal.GetIDCouncilSessionForObjectIds(objectIds)
         End Function
         Public Function IsFormIncludeInCouncilWithGeneratedResolutions(ByVal session As DALSession, ByVal idObject As Long) As Boolean
-            Dim dal = Me.CreateDal(session)
+            Dim dal As ICouncilSessionDAL = Me.CreateDal(session)
             Return dal.IsFormIncludeInCouncilWithGeneratedResolutions(idObject)
         End Function
         'Get list  id folder in council to construct new classification plan

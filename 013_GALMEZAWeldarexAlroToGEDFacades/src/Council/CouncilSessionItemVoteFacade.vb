@@ -34,26 +34,26 @@ Public Class CouncilSessionItemVoteFacade
         ''' DAL's result is returned unchanged.
         ''' </summary>
         Public Function SaveAll(ByVal list As SortableBindingList(Of CouncilSession_ItemVote), ByVal councilItemId As Long, ByVal newItem As Boolean, ByVal session As DALSession) As Boolean
-            Return CreateDal(session).SaveAll(list, councilItemId, newItem)
+            Return CType(CreateDal(session), ICouncilSessionItemVoteDAL).SaveAll(list, councilItemId, newItem)
         End Function
 
         Public Function GetAllByCouncilItem(councilItemId As Long, ByVal session As DALSession) As SortableBindingList(Of CouncilSession_ItemVote)
-            Return CreateDal(session).GetAllByCouncilItem(councilItemId)
+            Return CType(CreateDal(session), ICouncilSessionItemVoteDAL).GetAllByCouncilItem(councilItemId)
         End Function
 
         Public Function HasVoteByCouncilItem(councilItemId As Long, ByVal session As DALSession) As Boolean
-            Return CreateDal(session).HasVoteByCouncilItem(councilItemId)
+            Return CType(CreateDal(session), ICouncilSessionItemVoteDAL).HasVoteByCouncilItem(councilItemId)
         End Function
 
         Public Function CouncillorPresentInVote(ByVal councilItemId As Long, ByVal councillorId As Long, ByVal session As DALSession) As Boolean
-            Return CreateDal(session).CouncillorPresentInVote(councilItemId, councillorId)
+            Return CType(CreateDal(session), ICouncilSessionItemVoteDAL).CouncillorPresentInVote(councilItemId, councillorId)
         End Function
 
         ''' <summary>
         ''' No presence check is made first; CouncillorPresentInVote is a separate call.
         ''' </summary>
         Public Sub DeleteCouncillorFromVote(ByVal councilItemId As Long, ByVal councillorId As Long, ByVal session As DALSession)
-            CreateDal(session).DeleteCouncillorFromVote(councilItemId, councillorId)
+            CType(CreateDal(session), ICouncilSessionItemVoteDAL).DeleteCouncillorFromVote(councilItemId, councillorId)
         End Sub
 
 #End Region

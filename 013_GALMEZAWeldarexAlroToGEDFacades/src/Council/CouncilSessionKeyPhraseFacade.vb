@@ -25,7 +25,7 @@ Public Class CouncilSessionKeyPhraseFacade
 
 
         Public Function GetByType(ByVal type As KeyPhraseTypeEnum, ByVal idConvention As Long, ByVal session As DALSession) As SortableBindingList(Of CouncilSession_KeyPhrase)
-            Return CreateDal(session).GetByType(type, idConvention)
+            Return CType(CreateDal(session), ICouncilSessionKeyPhraseDAL).GetByType(type, idConvention)
         End Function
 
     End Class

@@ -29,7 +29,7 @@ Public Class CouncilSessionNotesFacade
         ''' forwarded in that order, with user passed as given.
         ''' </summary>
         Public Function GetNotesForMember(ByVal session As DALSession, ByVal user As String, ByVal councilSessionID As Long) As SortableBindingList(Of CouncilSessionNotes)
-            Return CreateDal(session).GetNotesForMember(user, councilSessionID)
+            Return CType(CreateDal(session), ICouncilSessionNotesDAL).GetNotesForMember(user, councilSessionID)
         End Function
 
 #End Region

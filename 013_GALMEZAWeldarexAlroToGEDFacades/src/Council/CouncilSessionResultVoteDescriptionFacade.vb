@@ -30,7 +30,7 @@ Public Class CouncilSessionResultVoteDescriptionFacade
     ''' check here.
     ''' </summary>
     Public Function GetByDescription(ByVal description As String, ByVal idConvention As Long, ByVal session As DALSession) As CouncilSession_ResultVoteDescription
-        Return CreateDal(session).GetByDescription(description, idConvention)
+        Return CType(CreateDal(session), ICouncilSessionResultVoteDescriptionDAL).GetByDescription(description, idConvention)
     End Function
 
 

@@ -28,7 +28,7 @@ Public Class CouncillorFacade
                                ByVal idConvention As Long, ByVal session As DALSession,
                                ByVal manageInactiveDate As Boolean, ByVal dateToValidateInactiveCoucillor? As Date,
                                Optional ByVal councilSessionID As Long = 0) As SortableBindingList(Of Councillor)
-            Return CreateDal(session).GetAll(typeSearch, textSearch, idConvention, manageInactiveDate, dateToValidateInactiveCoucillor, councilSessionID)
+            Return CType(CreateDal(session), ICouncillorDAL).GetAll(typeSearch, textSearch, idConvention, manageInactiveDate, dateToValidateInactiveCoucillor, councilSessionID)
         End Function
 
     End Class

@@ -827,7 +827,7 @@ SautCourriel:
 
                                 GestionnaireEvenements.LoguerEvenement(TypeEvenement.Approbation, idObject, GEDEntiteTypes.Fichier, subject, session)
                             Else
-                                Dim item As GALMEZA.Weldarex.AlroTo.GED.Historique_Evenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.Approbation, idObject, GEDEntiteTypes.Fichier, subject, session)
+                                Dim item As GALMEZA.Weldarex.AlroTo.GED.Evenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.Approbation, idObject, GEDEntiteTypes.Fichier, subject, session)
                                 GALMEZA.Weldarex.AlroTo.GED.History.AddHistoryItem(item.IdEvenement, GALMEZA.Weldarex.AlroTo.GED.History.HistoryColumnName.NewValue, CourrielEnvoyeHistory, session)
                             End If
 
@@ -837,7 +837,7 @@ SautCourriel:
                         ' absent-approvers text.
                         If allDelegatesAbsent Then
                             subjectEnglish = subjectEnglish + " (" + res.GetString("Message.ApprobateursAbsents", culture) + ")"
-                            Dim item As GALMEZA.Weldarex.AlroTo.GED.Historique_Evenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.AllDelegatesAbsents,
+                            Dim item As GALMEZA.Weldarex.AlroTo.GED.Evenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.AllDelegatesAbsents,
                             idObject, GEDEntiteTypes.Fichier, subjectEnglish, session)
 
                             GALMEZA.Weldarex.AlroTo.GED.History.AddHistoryItem(item.IdEvenement, GALMEZA.Weldarex.AlroTo.GED.History.HistoryColumnName.NewValue, CourrielEnvoyeHistory, session)
@@ -1035,7 +1035,7 @@ SautCourriel:
                 End If
 
                 ' The rejection event is logged only after the mail was sent.
-                Dim historyEvent As GALMEZA.Weldarex.AlroTo.GED.Historique_Evenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.Desapprobation,
+                Dim historyEvent As GALMEZA.Weldarex.AlroTo.GED.Evenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.Desapprobation,
                                                                         IdObject, GEDEntiteTypes.Fichier, EmailObject, session)
                 GALMEZA.Weldarex.AlroTo.GED.History.AddHistoryItem(historyEvent.IdEvenement, GALMEZA.Weldarex.AlroTo.GED.History.HistoryColumnName.NewValue, CourrielEnvoyeHistory, session)
 

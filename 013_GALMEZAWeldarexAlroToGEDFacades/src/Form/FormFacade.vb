@@ -600,7 +600,7 @@ Public Class FormFacade
         Dim ctrl As String
         Dim value As String
         Dim SignatureFound As Boolean = False
-        Dim objSession As DALSession = GED.GEDEntite.DALFactory.OpenSession()
+        Dim objSession As DALSession = Commun.GEDEntite.DALFactory.OpenSession()
         Dim fileObjectTrustModelDAL As IFileObjectTrustModelDAL = CType(GEDEntite.DALFactory.GetDAL(objSession, "fileobjecttrustmodel"), IFileObjectTrustModelDAL)
         Dim lstValueField As List(Of String)
         Dim m_count As Integer
@@ -866,8 +866,8 @@ Public Class FormFacade
 
     Private Function GetApproverSignature(ByVal ID As Long, ByVal rank As Integer) As String
         Dim result As String = EMPTY_VALUE_SIGNATURE
-        Dim objSession As DALSession = GED.GEDEntite.DALFactory.OpenSession()
-        Dim dalMembershipProvider As IMembershipProviderDAL = CType(GED.GEDEntite.DALFactory.GetDAL(objSession, "MembershipProvider"), IMembershipProviderDAL)
+        Dim objSession As DALSession = Commun.GEDEntite.DALFactory.OpenSession()
+        Dim dalMembershipProvider As IMembershipProviderDAL = CType(Commun.GEDEntite.DALFactory.GetDAL(objSession, "MembershipProvider"), IMembershipProviderDAL)
         Dim listTrust As SortableBindingList(Of GED.Form.FileObjectTrustModel) = GetListFileObjectTrustModel(ID, objSession)
         Dim MyTrust As GED.Form.FileObjectTrustModel = Nothing
         For Each trust As GED.Form.FileObjectTrustModel In listTrust
@@ -914,9 +914,9 @@ Public Class FormFacade
     ''' </summary>
     Private Function GetApproverName(ByVal ID As Long, ByVal rank As Integer) As String
         Dim result As String = EMPTY_VALUE_SIGNATURE
-        Dim objSession As DALSession = GED.GEDEntite.DALFactory.OpenSession()
+        Dim objSession As DALSession = Commun.GEDEntite.DALFactory.OpenSession()
         Dim Language As String = ""
-        Dim dalMembershipProvider As IMembershipProviderDAL = CType(GED.GEDEntite.DALFactory.GetDAL(objSession, "MembershipProvider"), IMembershipProviderDAL)
+        Dim dalMembershipProvider As IMembershipProviderDAL = CType(Commun.GEDEntite.DALFactory.GetDAL(objSession, "MembershipProvider"), IMembershipProviderDAL)
         Dim listTrust As SortableBindingList(Of GED.Form.FileObjectTrustModel) = GetListFileObjectTrustModel(ID, objSession)
         Dim MyTrust As GED.Form.FileObjectTrustModel = Nothing
         For Each trust As GED.Form.FileObjectTrustModel In listTrust
@@ -1228,7 +1228,7 @@ Public Class FormFacade
     ''' </summary>
     Private Function GetApprovalDateTime(ByVal ID As Long, ByVal rank As Integer) As String
         Dim result As String = EMPTY_VALUE
-        Dim objSession As DALSession = GED.GEDEntite.DALFactory.OpenSession()
+        Dim objSession As DALSession = Commun.GEDEntite.DALFactory.OpenSession()
         Dim listTrust As SortableBindingList(Of GED.Form.FileObjectTrustModel) = GetListFileObjectTrustModel(ID, objSession)
         Dim MyTrust As GED.Form.FileObjectTrustModel = Nothing
         For Each trust As GED.Form.FileObjectTrustModel In listTrust

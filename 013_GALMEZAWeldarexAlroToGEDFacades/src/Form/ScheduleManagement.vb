@@ -118,7 +118,7 @@ Namespace Form
         ''' <param name="description">Description de l'objet</param>
         ''' <returns>L'ID du document insérer</returns>
         ''' <remarks></remarks>
-        Public Function SaveScheduleObject(ByVal idFolder As Integer, ByVal titre As String, ByVal description As String, ByVal session As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession, ByVal currentConv As GED.Convention, ByVal file As System.IO.Stream, ByVal user As Security.AlrotoPrincipal, ByVal language As String) As Long
+        Public Function SaveScheduleObject(ByVal idFolder As Integer, ByVal titre As String, ByVal description As String, ByVal session As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession, ByVal currentConv As GED.Convention, ByVal file As System.IO.Stream, ByVal user As GED.AlrotoPrincipal, ByVal language As String) As Long
             Dim idDocument As Long = 0
             Try
                 ' Using disposes the session passed in when the block ends, so the caller cannot
@@ -214,7 +214,7 @@ Namespace Form
         ''' <param name="titre">Titre de l'objet</param>
         ''' <param name="description">Description de l'objet</param>
         ''' <remarks></remarks>
-        Public Sub SaveScheduleDiary(ByVal idFolder As Integer, ByVal titre As String, ByVal description As String, ByVal currentConv As GED.Convention, ByVal file As System.IO.Stream, ByVal user As Security.AlrotoPrincipal, ByRef idFichier As Long, ByVal session As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession)
+        Public Sub SaveScheduleDiary(ByVal idFolder As Integer, ByVal titre As String, ByVal description As String, ByVal currentConv As GED.Convention, ByVal file As System.IO.Stream, ByVal user As GED.AlrotoPrincipal, ByRef idFichier As Long, ByVal session As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession)
             Try
                 Using session
                     Dim objectFolder As New GED.Dossier

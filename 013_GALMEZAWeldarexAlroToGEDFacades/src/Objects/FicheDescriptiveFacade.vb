@@ -43,25 +43,25 @@ Namespace Objects
 
             ' Looks a record up through IDObjetProperietaire, the ID of the file or email it was
             ' built from.
-            obj = Me.CreateDal(session).GetByObjetProprietaire(ObjetIDProprietaire)
+            obj = CType(Me.CreateDal(session), IFicheDescriptiveDAL).GetByObjetProprietaire(ObjetIDProprietaire)
             Return obj
         End Function
 
         Public Sub DeleteFicheDescriptive(ByVal session As DALSession, ByVal obj As GEDObjet)
 
-            Me.CreateDal(session).DeleteFicheDescriptive(obj)
+            CType(Me.CreateDal(session), IFicheDescriptiveDAL).DeleteFicheDescriptive(obj)
             ' Only the soft delete logs an event; the permanent delete and the restore log
             ' nothing.
             GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, obj.ID, GEDEntiteTypes.FicheDescriptive, obj.Titre, session)
         End Sub
 
         Public Sub DeleteFicheDescriptivePermanently(ByVal session As DALSession, ByVal obj As GEDObjet)
-            Me.CreateDal(session).DeleteFicheDescriptivePermanently(obj)
+            CType(Me.CreateDal(session), IFicheDescriptiveDAL).DeleteFicheDescriptivePermanently(obj)
         End Sub
 
         Public Sub RestoreFicheDescriptive(ByVal session As DALSession, ByVal obj As GEDObjet)
 
-            Me.CreateDal(session).RestoreFicheDescriptive(obj)
+            CType(Me.CreateDal(session), IFicheDescriptiveDAL).RestoreFicheDescriptive(obj)
         End Sub
 
 #End Region

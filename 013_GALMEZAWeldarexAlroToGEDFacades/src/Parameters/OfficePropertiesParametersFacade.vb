@@ -18,6 +18,13 @@ Namespace Parameters
         End Property
 
         ''' <summary>
+        ''' Number of active Office parameters; callers extract Office properties only when it is above zero.
+        ''' </summary>
+        Public Function GetNbrActiveMetadataOfficeParameters(ByVal objSession As Weldarex.AlroTo.Commun.DAL.DALSession) As Integer
+            Return CType(Me.CreateDal(objSession), GED.DAL.IParametresOfficeDal).GetNbrActiveMetadataOfficeParameters()
+        End Function
+
+        ''' <summary>
         ''' Returns the model linked to the parameter. When the link points to no record, a text
         ''' model is created and saved instead. Other fetch errors propagate.
         ''' </summary>
@@ -26,7 +33,7 @@ Namespace Parameters
             Try
                 modal = DirectCast(Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "metadataModele"), GED.DAL.IMetadataModeleDAL).FetchModeleMetadonnee(activeParameter.Id_Modal)
             Catch m As Weldarex.AlroTo.Commun.DAL.RecordInexistantException
-                modal = New Weldarex.AlroTo.Commun.ModeleMetadonnee
+                modal = New GED.ModeleMetadonnee
                 ' The caller relinks the parameter whenever this model's Id after the save differs
                 ' from Id_Modal.
                 modal.Id = 0
@@ -34,7 +41,7 @@ Namespace Parameters
                 ' "OFFICE_Authors_Name_main".
                 modal.Nom = "OFFICE_" & AvailableOfficeProperty.GetAvailableOfficeProperty(activeParameter.Name).DisplayName.Replace(" ", "_").Replace("'", "").Replace("(", "").Replace(")", "")
                 modal.ApplyToFile = True
-                modal.Type = Weldarex.AlroTo.Commun.Metadata.MetadataTypes.Texte
+                modal.Type = GED.MetadataTypes.Texte
                 modal.Unique = True
                 modal.Obligatoire = "0"
                 modal.Taille = 0

@@ -20,6 +20,13 @@ Namespace Parameters
         End Property
 
         ''' <summary>
+        ''' Number of active Pdf parameters; callers extract Pdf properties only when it is above zero.
+        ''' </summary>
+        Public Function GetNbrActiveMetadataPdfParameters(ByVal objSession As Weldarex.AlroTo.Commun.DAL.DALSession) As Integer
+            Return CType(Me.CreateDal(objSession), GED.DAL.IParametresPdfDal).GetNbrActiveMetadataPdfParameters()
+        End Function
+
+        ''' <summary>
         ''' Generate Pdf property instances and associate it to modal metadata 
         ''' </summary>
         ''' <param name="file">File to be acalyzed</param>
@@ -39,7 +46,7 @@ Namespace Parameters
                 ' Get all Pdf properties
                 Dim converter As ConversionWithAspose.ConversionWithAspose = New ConversionWithAspose.ConversionWithAspose()
                 ' Unlike the Office facade, properties with empty values are not skipped.
-                Dim officeProperties As List(Of Conversion.PdfProperty) = converter.GetPdfMetadaInstances(file)
+                Dim officeProperties As List(Of GED.PdfProperty) = converter.GetPdfMetadaInstances(file)
 
                 For Each currentPdfProperty In officeProperties
                     ' For each pdf property, look for active metadata property and associate it with modal metadata
@@ -75,7 +82,7 @@ Namespace Parameters
             Try
                 modal = DirectCast(Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "metadataModele"), GED.DAL.IMetadataModeleDAL).FetchModeleMetadonnee(activeParameter.Id_Modal)
             Catch m As Weldarex.AlroTo.Commun.DAL.RecordInexistantException
-                modal = New Weldarex.AlroTo.Commun.ModeleMetadonnee
+                modal = New GED.ModeleMetadonnee
                 modal.Id = 0
                 ' Unlike the Office model name, this one is not stripped of spaces or punctuation.
                 modal.Nom = "PDF_" & AvailablePdfProperty.GetAvailableOfficeProperty(activeParameter.Name)
@@ -89,7 +96,7 @@ Namespace Parameters
                 modal.ApplyToPhysDoss = False
                 modal.ApplyToTask = False
                 modal.ApplyToUrl = False
-                modal.Type = Weldarex.AlroTo.Commun.Metadata.MetadataTypes.Texte
+                modal.Type = GED.MetadataTypes.Texte
                 modal.Unique = True
                 modal.Obligatoire = "0"
                 modal.Taille = 0

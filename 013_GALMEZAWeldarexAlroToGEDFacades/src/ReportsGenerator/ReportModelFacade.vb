@@ -39,7 +39,7 @@ Namespace ReportsGenerator
         Public Sub DeleteAll(session As DALSession)
 
             Try
-                CreateDal(session).DeleteAll()
+                CType(CreateDal(session), IReportModelDAL).DeleteAll()
             Catch e As System.Exception
                 m_logger.Error("Erreur à l'exécution de la fonction 'DeleteAll'", e)
                 Throw New GALMEZA.Weldarex.AlroTo.Commun.DAL.DALException(String.Format(ReportModelFacade.ERRORMESSAGE, "DeleteAll") + e.Message, e)
