@@ -59,7 +59,7 @@ Partial Public Class AlroToWebDALService
                             puAlrotoPrincipal = GetAlrotoPrincipal(AlrotoUserName, puConvention, objsession)
 
                             'cas déplacement vers une corbeille de convention
-                            If Not puAlrotoPrincipal.HasPermissions(AccessRight.Modifier, puGEDObject, True) Then ret = -10
+                            If Not puAlrotoPrincipal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.MODIFICATION, puGEDObject, True) Then ret = -10
                         End If
                     Catch ex As Exception
                         ret = -10
@@ -80,7 +80,7 @@ Partial Public Class AlroToWebDALService
                                     puAlrotoPrincipal = GetAlrotoPrincipal(AlrotoUserName, puConvention, objsession)
                                 End If
 
-                                If Not puAlrotoPrincipal.HasPermissions(AccessRight.Ajouter, puGEDObject, True) Then
+                                If Not puAlrotoPrincipal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.AJOUT, puGEDObject, True) Then
                                     ret = -8
                                     IDObjectPermissionDenied = idPuObject
                                     Exit For
@@ -104,7 +104,7 @@ Partial Public Class AlroToWebDALService
 
                     For Each oGedObject In objList
                         Select Case oGedObject.Type
-                            Case GEDObjetTypes.Document
+                            Case GEDObjetTypes.Fichier
                                 objcommand = New DéplacerDocumentCommand(oGedObject.ID, IDFolderTarget, AlrotoUserName, preserveClassification, objsession)
 
                             Case GEDObjetTypes.Raccourci
@@ -113,13 +113,13 @@ Partial Public Class AlroToWebDALService
                             Case GEDObjetTypes.URL
                                 objcommand = New DéplacerURLCommand(oGedObject.ID, IDFolderTarget, AlrotoUserName, preserveClassification, objsession)
 
-                            Case GEDObjetTypes.Dossier, GEDObjetTypes.Dossier_Sortie
+                            Case GEDObjetTypes.Dossier, GEDObjetTypes.DossierGID
                                 objcommand = New DéplacerDossierCommand(oGedObject.ID, IDFolderTarget, AlrotoUserName, preserveClassification, objsession)
 
                             Case GEDObjetTypes.EMail
                                 objcommand = New DéplacerEmailCommand(oGedObject.ID, IDFolderTarget, AlrotoUserName, preserveClassification, objsession)
 
-                            Case GEDObjetTypes.DocPhysique
+                            Case GEDObjetTypes.DocumentPhysique
                                 objcommand = New GALMEZA.Weldarex.AlroTo.GED.Command.DocumentPhysiqueCommand.DeplacerDocumentPhysiqueCommand(oGedObject.ID, IDFolderTarget, AlrotoUserName, preserveClassification, objsession)
 
                             Case GEDObjetTypes.DossierPhysique
@@ -235,7 +235,7 @@ Partial Public Class AlroToWebDALService
                         End If
                     Next
 
-                    GetInfoParentFolder(userID, folderToMove, objsession, GEDObjetTypes.Document, insertedInstanceList, puCal, AlrotoUserName, False, True)
+                    GetInfoParentFolder(userID, folderToMove, objsession, GEDObjetTypes.Fichier, insertedInstanceList, puCal, AlrotoUserName, False, True)
 
                     'Récupération des objets à déplacer
                     If ret >= 0 Then

@@ -42,7 +42,7 @@ Partial Public Class AlroToWebDALService
             Dim InstanceMetadonneeList As InstanceMetadonneeList = Nothing
             Dim Calendrier As Calendrier = Nothing
 
-            GetInfoParentFolder(userID, folderID, over, GEDObjetTypes.document, InstanceMetadonneeList, Calendrier, inooutd, True, True)
+            GetInfoParentFolder(userID, folderID, over, GEDObjetTypes.Fichier, InstanceMetadonneeList, Calendrier, inooutd, True, True)
 
             Dim objConvention As Convention = Convention.GetConvention(conventionID, over)
             Dim objAlrotoPrincipal As AlrotoPrincipal = GetAlrotoPrincipal(inooutd, objConvention, over)
@@ -79,13 +79,13 @@ Partial Public Class AlroToWebDALService
                 If objAlrotoPrincipal.CurrentConvention.Params.ManageNumericCopy = True Then
 
                     If fichier.CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisActif > 0 Then
-                        fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.primaireOriginal
+                        fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE
                     Else
-                        fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.original
+                        fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE
                     End If
 
                 Else
-                    fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.original
+                    fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE
                 End If
 
                 fichier.IdUniteAdministrative = GetUniteAdministrativeDefault(objAlrotoPrincipal, objConvention)
@@ -105,17 +105,17 @@ Partial Public Class AlroToWebDALService
 
                     If AddDocToCorrectUnitOu Then
 
-                        If fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.primaireOriginal Then
-                            fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.primaireOriginal
-                        ElseIf fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.original Then
-                            fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.original
+                        If fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE Then
+                            fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE
+                        ElseIf fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
+                            fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE
                         End If
 
                     Else
-                        If fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.primaireOriginal Then
-                            fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.primaireCopie
-                        ElseIf fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.original Then
-                            fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.copie
+                        If fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE Then
+                            fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE_NUMERIQUE
+                        ElseIf fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
+                            fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE
                         End If
 
                     End If
@@ -259,7 +259,7 @@ Partial Public Class AlroToWebDALService
                 Dim objConvention As Convention = Convention.GetConvention(objFichier.IdConvention, over)
                 Dim objAlrotoPrincipal As AlrotoPrincipal = GetAlrotoPrincipal(unAlrotoUser, objConvention, over)
 
-                If objAlrotoPrincipal.HasPermissions(GedPermissionType.AddVersion, CType(objFichier, GEDObjet), True) = False Then
+                If objAlrotoPrincipal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.MODIFICATION, CType(objFichier, GEDObjet), True) = False Then
                     iResultat = -8
                     m_logger.Debug(iResultat.ToString)
                 End If

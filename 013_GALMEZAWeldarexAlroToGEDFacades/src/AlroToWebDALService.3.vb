@@ -155,7 +155,7 @@ Partial Public Class AlroToWebDALService
                                 If state = "A" Then
                                     .Etat = EtatsCalendrier.Actif
                                 ElseIf state = "SA" Then
-                                    .Etat = EtatsCalendrier.SemiActif
+                                    .Etat = EtatsCalendrier.SEMI_ACTIF
                                 Else
                                     .Etat = EtatsCalendrier.Inactif
                                 End If
@@ -169,25 +169,25 @@ Partial Public Class AlroToWebDALService
                                 If currentConvention.Params.ManageNumericCopy Then
                                     If currentConvention.Params.ManageNumericCopy Then
                                         If initDate.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisActif > 0 Then
-                                            .TypeExemplaire = ExemplaireTypes.PrimaireSecondaire
+                                            .TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE
                                         Else
-                                            .TypeExemplaire = ExemplaireTypes.PrimaireSeulement
+                                            .TypeExemplaire = ExemplaireTypes.PRIMAIRE
                                         End If
                                     Else
-                                        .TypeExemplaire = ExemplaireTypes.PrimaireSeulement
+                                        .TypeExemplaire = ExemplaireTypes.PRIMAIRE
                                     End If
                                 End If
-                                .TypeExemplaire = ExemplaireTypes.PrimaireSeulement
+                                .TypeExemplaire = ExemplaireTypes.PRIMAIRE
 
                             ElseIf copy.ToUpper = "S" Then ' Sommaire
                                 If currentConvention.Params.ManageNumericCopy Then
                                     If initDate.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisActif > 0 Then
-                                        .TypeExemplaire = ExemplaireTypes.SecondaireSeulement
+                                        .TypeExemplaire = ExemplaireTypes.SECONDAIRE_NUMERIQUE
                                     Else
-                                        .TypeExemplaire = ExemplaireTypes.Sommaire
+                                        .TypeExemplaire = ExemplaireTypes.SECONDAIRE
                                     End If
                                 Else
-                                    .TypeExemplaire = ExemplaireTypes.Sommaire
+                                    .TypeExemplaire = ExemplaireTypes.SECONDAIRE
                                 End If
                             End If
                         End If

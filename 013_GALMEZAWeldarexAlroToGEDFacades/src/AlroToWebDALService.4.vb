@@ -34,7 +34,7 @@ Partial Public Class AlroToWebDALService
 
             Try
                 If typeOfFolder = "0" Then
-                    NewObjectType = GEDObjetTypes.DossierType
+                    NewObjectType = GEDObjetTypes.DossierGID
                 End If
 
                 'Get current convention
@@ -116,7 +116,7 @@ Partial Public Class AlroToWebDALService
                                         .Etat = EtatsCalendrier.Actif
                                     Else
                                         If state = "SA" Then
-                                            .Etat = EtatsCalendrier.SemiActif
+                                            .Etat = EtatsCalendrier.SEMI_ACTIF
                                         Else
                                             .Etat = EtatsCalendrier.Inactif
                                         End If
@@ -129,18 +129,18 @@ Partial Public Class AlroToWebDALService
                                 If copy.ToUpper = "P" Then
                                     If currentConvention.Params.ManageNumericCopy Then
                                         If .CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisActif > 0 Then
-                                            .TypeExemplaire = ExemplaireTypes.PapierNumerique
+                                            .TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE
                                         Else
-                                            .TypeExemplaire = ExemplaireTypes.Papier
+                                            .TypeExemplaire = ExemplaireTypes.PRIMAIRE
                                         End If
                                     Else
-                                        .TypeExemplaire = ExemplaireTypes.Papier
+                                        .TypeExemplaire = ExemplaireTypes.PRIMAIRE
                                     End If
 
                                 ElseIf copy.ToUpper = "S" Then
                                     If currentConvention.Params.ManageNumericCopy Then
                                         If .CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisActif > 0 Then
-                                            .TypeExemplaire = ExemplaireTypes.SecondaireNumerique
+                                            .TypeExemplaire = ExemplaireTypes.SECONDAIRE_NUMERIQUE
                                         Else
                                             .TypeExemplaire = ExemplaireTypes.Secondaire
                                         End If
@@ -202,8 +202,8 @@ Partial Public Class AlroToWebDALService
                                     Dim objRegleConservation As RegleConservation = _
                                      RegleConservation.GetRegleConservation(.CalendrierConservation.CalendrierRegleConservation.ID, objSession)
                                     If objRegleConservation IsNot Nothing AndAlso objRegleConservation.ApplyParamRulerCalDates Then
-                                        If (.CalendrierConservation.Etat = EtatsCalendrier.Actif AndAlso objRegleConservation.CalCalDatPhyASA = parametresdateValidationDossierPhysique.Annee_Financiere) OrElse _
-                                        (.CalendrierConservation.Etat <> EtatsCalendrier.Actif AndAlso objRegleConservation.CalCalDatPhySAI = parametresdateValidationDossierPhysique.Annee_Financiere) Then
+                                        If (.CalendrierConservation.Etat = EtatsCalendrier.Actif AndAlso objRegleConservation.CalCalDatPhyASA = parametresdateValidationDossierPhysique.AnneFinanciere) OrElse _
+                                        (.CalendrierConservation.Etat <> EtatsCalendrier.Actif AndAlso objRegleConservation.CalCalDatPhySAI = parametresdateValidationDossierPhysique.AnneFinanciere) Then
                                             .AnneeFinanciere = .DateOuverture.Year.ToString + "-" + .DateOuverture.Year.ToString
                                             m_logger.Debug("Fonction AddNewFolderWithSecurity, Année financière par calcule sur la règle et objFolder.AnneeFinanciere : " + .AnneeFinanciere.ToString)
                                         End If

@@ -164,7 +164,7 @@ Partial Public Class AlroToWebDALService
 
                         draftFlag = newFichier.BrouillonFlag
 
-                    ElseIf newGEDObjet.Type = GEDObjetTypes.DossierMetier Then
+                    ElseIf newGEDObjet.Type = GEDObjetTypes.DossierGID Then
                         If getGIDDates = True Then
                             newDossier = Dossier.GetDossierSimple(objectID, session)
                             If (newDossier.DateOuverture <> Nothing) Then
@@ -592,7 +592,7 @@ Partial Public Class AlroToWebDALService
                     Return -1
                 Else
 
-                    If (modeleMeta.Type = MetadataTypes.Liste OrElse modeleMeta.Type = MetadataTypes.Multiliste) Then
+                    If (modeleMeta.Type = MetadataTypes.ListeValeurs OrElse modeleMeta.Type = MetadataTypes.ListeValeurs) Then
 
                         Dim isMetaFound As Boolean = False
                         Dim valeurList As ModeleMetadonneeValeurList = modeleMeta.ValeurList(False, False)
@@ -628,7 +628,7 @@ Partial Public Class AlroToWebDALService
 
                     Select Case modeleMeta.Type
 
-                        Case MetadataTypes.Numerique
+                        Case MetadataTypes.Entier
 
                             If (String.IsNullOrEmpty(metaValue)) Then
                                 metaValue = "0"
@@ -643,7 +643,7 @@ Partial Public Class AlroToWebDALService
                                 Return -4
                             End If
 
-                        Case MetadataTypes.Date
+                        Case MetadataTypes.Date_
                             If (String.IsNullOrEmpty(metaValue)) Then
                                 metaValue = "00:00:00"
                             End If
@@ -661,7 +661,7 @@ Partial Public Class AlroToWebDALService
                     If (ObjetSimple.Type = GEDObjetTypes.Dossier AndAlso modeleMeta.ApplyToFolder = False) Then
                         Return -5
                     End If
-                    If (ObjetSimple.Type = GEDObjetTypes.DossierMetier AndAlso modeleMeta.ApplyToImdFolder = False) Then
+                    If (ObjetSimple.Type = GEDObjetTypes.DossierGID AndAlso modeleMeta.ApplyToImdFolder = False) Then
                         Return -5
                     End If
                     If (ObjetSimple.Type = GEDObjetTypes.EMail AndAlso modeleMeta.ApplyToEmail = False) Then
@@ -686,14 +686,14 @@ Partial Public Class AlroToWebDALService
 
                     newInstance.Save(session)
 
-                    Dim loggedEvent As Evenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.AjoutMetadonneeAObjet, ObjetSimple.ID, GEDEntiteTypes.ObjetSysteme, ObjetSimple.Titre, session)
+                    Dim loggedEvent As Evenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.AjoutMetadonnee, ObjetSimple.ID, GEDEntiteTypes.GEDObjet, ObjetSimple.Titre, session)
 
                     'Si on n'a aucune clé dans le fichier de parametre c'est que 
                     'le client souhaite tracer l'historique même si cela crée énormement de données
                     If ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = Nothing OrElse ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = "TRUE" Then
 
                         Dim historyEntry As New History
-                        historyEntry.IdColumnName = History.HistoryColumnName.Metadonnees
+                        historyEntry.IdColumnName = History.HistoryColumnName.ModificationMétadonnées
                         historyEntry.ColumnValue = newInstance.Valeur
                         historyEntry.ColumnTitle = newInstance.Nom
                         historyEntry.IdEvenement = loggedEvent.IdEvenement

@@ -54,32 +54,32 @@ Partial Public Class AlroToWebDALService
                 Dim deniedPerm As Integer = 0
 
                 If grantDelete = True Then
-                    grantedPerm = grantedPerm Or PermissionType.Delete
+                    grantedPerm = grantedPerm Or PermissionType.DESTRUCTION
                 End If
                 If grantWrite = True Then
-                    grantedPerm = grantedPerm Or PermissionType.Write
+                    grantedPerm = grantedPerm Or PermissionType.MODIFICATION
                 End If
                 If grantRead = True Then
-                    grantedPerm = grantedPerm Or PermissionType.Read
+                    grantedPerm = grantedPerm Or PermissionType.LECTURE
                 End If
 
                 If grantDelete = False Then
-                    deniedPerm = deniedPerm Or PermissionType.Delete
+                    deniedPerm = deniedPerm Or PermissionType.DESTRUCTION
                 End If
                 If grantWrite = False Then
-                    deniedPerm = deniedPerm Or PermissionType.Write
+                    deniedPerm = deniedPerm Or PermissionType.MODIFICATION
                 End If
                 If grantRead = False Then
-                    deniedPerm = deniedPerm Or PermissionType.Read
+                    deniedPerm = deniedPerm Or PermissionType.LECTURE
                 End If
 
                 ace = New ACE()
                 ace.IdACL = obj.GetSID()
                 ace.Identite = addSecurityFor
                 If group IsNot Nothing Then
-                    ace.IdentiteType = GALMEZA.Weldarex.AlroTo.Commun.ACL.IdentiteType.GROUP
+                    ace.IdentiteType = GALMEZA.Weldarex.AlroTo.Commun.ACL.IdentiteType.GROUPE
                 Else
-                    ace.IdentiteType = GALMEZA.Weldarex.AlroTo.Commun.ACL.IdentiteType.USER
+                    ace.IdentiteType = GALMEZA.Weldarex.AlroTo.Commun.ACL.IdentiteType.USAGER
                 End If
                 ace.GrantedPermissionMask = grantedPerm
                 ace.DeniedPermissionMask = deniedPerm
@@ -221,7 +221,7 @@ Partial Public Class AlroToWebDALService
                                 End If
                             End If
 
-                            If principal.HasPermissions(PermissionType.Read, fichier, True) Then
+                            If principal.HasPermissions(PermissionType.LECTURE, fichier, True) Then
                                 listFileIDs.Add(fichier.ID)
                                 listFileNames.Add(version.NomFichier)
                                 If getThumbnails = True Then
@@ -312,7 +312,7 @@ Partial Public Class AlroToWebDALService
                                 End If
                             End If
 
-                            If principal.HasPermissions(PermissionType.Read, fichier, True) Then
+                            If principal.HasPermissions(PermissionType.LECTURE, fichier, True) Then
                                 listFileIDs.Add(fichier.ID)
 
                                 If Not String.IsNullOrEmpty(fichier.Titre) Then
@@ -444,7 +444,7 @@ Partial Public Class AlroToWebDALService
                                 End If
                             End If
 
-                            If principal.HasPermissions(PermissionType.Read, fichier, True) Then
+                            If principal.HasPermissions(PermissionType.LECTURE, fichier, True) Then
                                 listFileIDs.Add(fichier.ID)
                                 listFileNames.Add(version.NomFichier)
                                 If getThumbnails = True Then
@@ -559,7 +559,7 @@ Partial Public Class AlroToWebDALService
                                 End If
                             End If
 
-                            If principal.HasPermissions(PermissionType.Read, fichier, True) Then
+                            If principal.HasPermissions(PermissionType.LECTURE, fichier, True) Then
                                 listFileIDs.Add(fichier.ID)
                                 listFileNames.Add(version.NomFichier)
                                 If getThumbnails = True Then
@@ -683,15 +683,15 @@ Partial Public Class AlroToWebDALService
 
                 If retVal = 1 Then
                     ' determine if user had the permission
-                    Dim perm As PermissionType = PermissionType.Delete
+                    Dim perm As PermissionType = PermissionType.DESTRUCTION
 
                     Select Case permission.ToUpper()
                         Case "READ"
-                            perm = PermissionType.Read
+                            perm = PermissionType.LECTURE
                         Case "ADD"
-                            perm = PermissionType.AddChild
+                            perm = PermissionType.AJOUT
                         Case "MODIFY"
-                            perm = PermissionType.Write
+                            perm = PermissionType.MODIFICATION
                         Case Else
                     End Select
 

@@ -254,7 +254,7 @@ theEnd:
                     Else
                         ' audit.
                         Dim ev As GED.Evenement
-                        ev = New GED.Evenement(GED.TypeEvenement.DOWNLOAD, UserNameAlroto, fileID, GEDEntiteTypes.Fichier, fich.Titre)
+                        ev = New GED.Evenement(GED.TypeEvenement.Consulter, UserNameAlroto, fileID, GEDEntiteTypes.Document, fich.Titre)
                         ev.Save(session)
                     End If
 

@@ -307,13 +307,13 @@ Partial Public Class AlroToWebDALService
     ''' </summary>
     Private Sub SetStateInSecurityOnState(ByRef principal As AlrotoPrincipal, ByRef calender As Calendrier)
         m_logger.Debug("Début de la sub SetStateInSecurityOnState")
-        ' Applies only to non-administrators who lack rights on the Creation state. ConserverActif
-        ' is preferred over ConserverFige, and if neither is allowed the state is left unchanged.
-        If Not principal.IsAdministrator AndAlso Not principal.IsValidSecurityOnState(EtatsCalendrier.Creation) Then
-            If principal.IsValidSecurityOnState(EtatsCalendrier.ConserverActif) Then
-                calender.Etat = EtatsCalendrier.ConserverActif
-            ElseIf principal.IsValidSecurityOnState(EtatsCalendrier.ConserverFige) Then
-                calender.Etat = EtatsCalendrier.ConserverFige
+        ' Applies only to non-administrators who lack rights on the active state. Semi-active
+        ' is preferred over inactive, and if neither is allowed the state is left unchanged.
+        If Not principal.IsAdministrator AndAlso Not principal.IsValidSecurityOnState(EtatsCalendrier.ACTIF) Then
+            If principal.IsValidSecurityOnState(EtatsCalendrier.SEMI_ACTIF) Then
+                calender.Etat = EtatsCalendrier.SEMI_ACTIF
+            ElseIf principal.IsValidSecurityOnState(EtatsCalendrier.INACTIF) Then
+                calender.Etat = EtatsCalendrier.INACTIF
 
             End If
         End If
@@ -549,7 +549,7 @@ Partial Public Class AlroToWebDALService
                 objProfileData.Prenom = prenom
                 objProfileData.Nom = nom
                 objProfileData.UserName = mpUser.UserName
-                objProfileData.TypeOfUser = Enums.UserType.UTILISATEUR_ALROTO
+                objProfileData.TypeOfUser = Enums.UserType.Standard
                 objProfileData.AdminAllRepository = True
 
 
@@ -572,7 +572,7 @@ Partial Public Class AlroToWebDALService
                 End If
 
                 If saveDeatailsHistoInProfile Then
-                    objProfileHistoUtils.SaveHisto(objSession, TypeEvenement.Creation, objProfileData.ID, objProfileData.UserName, GEDEntiteTypes.Utilisateur, "")
+                    objProfileHistoUtils.SaveHisto(objSession, TypeEvenement.Ajouter, objProfileData.ID, objProfileData.UserName, GEDEntiteTypes.Usager, "")
                 End If
                 ' The commit comes after the history write, so both are kept or discarded
                 ' together.
@@ -635,7 +635,7 @@ Partial Public Class AlroToWebDALService
                     'validate user updated
                     profileUserHisto.ValiderModificationsUsager(mpAncientUser, mpUser)
                     'save histo
-                    profileUserHisto.SaveHisto(objSession, TypeEvenement.Suppression, profile.ID, userName, GEDEntiteTypes.Utilisateur, "")
+                    profileUserHisto.SaveHisto(objSession, TypeEvenement.Supprimer, profile.ID, userName, GEDEntiteTypes.Usager, "")
                 End If
             End If
 

@@ -117,7 +117,7 @@ Partial Public Class AlroToWebDALService
 
         Try
 
-            GestionnaireEvenements.LoguerEvenement(typeEvenement, fileId, GEDEntiteTypes.Fichier, fileTitle, objSession, userName)
+            GestionnaireEvenements.LoguerEvenement(typeEvenement, fileId, GEDEntiteTypes.Document, fileTitle, objSession, userName)
 
             result = 1
 

@@ -120,12 +120,12 @@ Partial Public Class AlroToWebDALService
                 Dim emailObject As New Email(CType(type, Email.EMAILTYPE), conventionID, folderID, cal, "**** Processing ****")
                 If principalAlroto.CurrentConvention.Params.ManageNumericCopy Then
                     If emailObject.CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisActif > 0 Then
-                        emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.NUMERIQUE
+                        emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE
                     Else
-                        emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PHYSIQUE
+                        emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE
                     End If
                 Else
-                    emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PHYSIQUE
+                    emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE
                 End If
                 emailObject.IdUniteAdministrative = GetUniteAdministrativeDefault(principalAlroto, conv)
                 Dim contexte As New UniteAdmGroupeContexte(session)
@@ -142,16 +142,16 @@ Partial Public Class AlroToWebDALService
                 If listeUADGroupCalendar.Count > 0 Then
                     If Not listeUADGroupCalendar(0).IsDetOuvert Then
                         If uaDossierExiste Then
-                            If emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.NUMERIQUE Then
-                                emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.NUMERIQUE
-                            ElseIf emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PHYSIQUE Then
-                                emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PHYSIQUE
+                            If emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE Then
+                                emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE
+                            ElseIf emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
+                                emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE
                             End If
                         Else
-                            If emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.NUMERIQUE Then
-                                emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.HYBRIDE
-                            ElseIf emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PHYSIQUE Then
-                                emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.HYBRIDEAVEC
+                            If emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE Then
+                                emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE_NUMERIQUE
+                            ElseIf emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
+                                emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE
                             End If
                         End If
                     End If
@@ -220,7 +220,7 @@ Partial Public Class AlroToWebDALService
 
         Dim me_type As GEDObjetTypes
         If type = 2 Then
-            me_type = GEDObjetTypes.SousDossier
+            me_type = GEDObjetTypes.Dossier
         Else
             me_type = GEDObjetTypes.Fichier
         End If

@@ -127,7 +127,7 @@ Public Class CMISService
                     Return Nothing
                 End If
 
-                If principal.IsAdministrator OrElse principal.HasPermissions(DroitType.Lecture, objetToReturn, True) Then
+                If principal.IsAdministrator OrElse principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.LECTURE, objetToReturn, True) Then
                     Return objetToReturn
                 End If
 
@@ -268,7 +268,7 @@ Public Class CMISService
                     Try
                         fichier = Fichier.GetFichier(fileID, ds)
 
-                        If principal.HasPermissions(DroitType.Lecture, fichier, True) Then
+                        If principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.LECTURE, fichier, True) Then
                             Dim currentVers As VersionFichier = fichier.VersionCourrante
                             filename = currentVers.NomFichier
                             mimeType = currentVers.ContentType
@@ -347,17 +347,17 @@ Public Class CMISService
                 Dim parametres As Parametres = convention.Params
                 Dim objet As GEDObjet = ObjetSysteme.GetObjet(Int64.Parse(folderID), ds)
                 principal = GetAlrotoPrincipal(userName, convention, ds)
-                If principal.HasPermissions(DroitType.Lecture, objet) Then
+                If principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.LECTURE, objet) Then
 
                     objetParentList = ObjetSysteme.GetChildren(ds, Int64.Parse(folderID), "", False, principal.SecurityUnitAdmList, principal.ConfidentialityLevelList, principal.SecurUnitAdmGrantReadList, parametres)
                 End If
                 If Not principal.IsAdministrator AndAlso parametres.HideDeniedObjects Then
                     Dim GEDObjetList As New DetailParentListe()
                     For Each item As ObjetSysteme In objetParentList
-                        If Not principal.HasPermissions(DroitType.Lecture, item) Then
+                        If Not principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.LECTURE, item) Then
                             item.Titre = "*** Objet non autorisé  ***"
                             GEDObjetList.Add(item)
-                        ElseIf principal.HasPermissions(DroitType.Lecture, item) Then
+                        ElseIf principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.LECTURE, item) Then
                             GEDObjetList.Add(item)
                         End If
                     Next
@@ -465,7 +465,7 @@ Public Class CMISService
                 End If
 
                 For Each objet As GEDObjet In objetDoc
-                    If principal.IsAdministrator OrElse principal.HasPermissions(DroitType.Lecture, objet, True) Then
+                    If principal.IsAdministrator OrElse principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.LECTURE, objet, True) Then
                         Dim parentId As Long = objet.IDParent
                         Dim pp As String = "/" & Title
                         While parentId <> convention.DossierId
@@ -612,7 +612,7 @@ Public Class CMISService
                             If state = "A" Then
                                 calen.Etat = EtatsCalendrier.Actif
                             ElseIf state = "SA" Then
-                                calen.Etat = EtatsCalendrier.SemiActif
+                                calen.Etat = EtatsCalendrier.SEMI_ACTIF
                             Else
                                 calen.Etat = EtatsCalendrier.Inactif
                             End If
@@ -621,9 +621,9 @@ Public Class CMISService
 
                     If Not String.IsNullOrEmpty(copy) Then
                         If copy.ToUpper = "P" Then
-                            calen.TypeExemplaire = ExemplaireTypes.Original
+                            calen.TypeExemplaire = ExemplaireTypes.PRIMAIRE
                         ElseIf copy.ToUpper = "S" Then
-                            calen.TypeExemplaire = ExemplaireTypes.Copie
+                            calen.TypeExemplaire = ExemplaireTypes.SECONDAIRE
                         End If
                     End If
 
@@ -946,8 +946,8 @@ Public Class CMISService
     Private Shared Sub SetStateInSecurityOnState(ByRef principal As AlrotoPrincipal, ByRef calender As Calendrier)
         If principal.IsAdministrator = False Then
             If principal.IsValidSecurityOnState(EtatsCalendrier.Actif) = False Then
-                If principal.IsValidSecurityOnState(EtatsCalendrier.SemiActif) Then
-                    calender.Etat = EtatsCalendrier.SemiActif
+                If principal.IsValidSecurityOnState(EtatsCalendrier.SEMI_ACTIF) Then
+                    calender.Etat = EtatsCalendrier.SEMI_ACTIF
                 ElseIf principal.IsValidSecurityOnState(EtatsCalendrier.Inactif) Then
                     calender.Etat = EtatsCalendrier.Inactif
                 End If
@@ -1079,7 +1079,7 @@ Public Class CMISService
                                 If state = "A" Then
                                     calen.Etat = EtatsCalendrier.Actif
                                 ElseIf state = "SA" Then
-                                    calen.Etat = EtatsCalendrier.SemiActif
+                                    calen.Etat = EtatsCalendrier.SEMI_ACTIF
                                 Else
                                     calen.Etat = EtatsCalendrier.Inactif
                                 End If
@@ -1088,9 +1088,9 @@ Public Class CMISService
 
                         If Not String.IsNullOrEmpty(copy) Then
                             If copy.ToUpper = "P" Then
-                                calen.TypeExemplaire = ExemplaireTypes.Original
+                                calen.TypeExemplaire = ExemplaireTypes.PRIMAIRE
                             ElseIf copy.ToUpper = "S" Then
-                                calen.TypeExemplaire = ExemplaireTypes.Copie
+                                calen.TypeExemplaire = ExemplaireTypes.SECONDAIRE
                             End If
                         End If
                     End If

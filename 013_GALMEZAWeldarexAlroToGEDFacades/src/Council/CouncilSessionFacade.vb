@@ -259,8 +259,8 @@ Namespace Council
 
                 ' The schedule stream is built once and shared by all items and languages.
                 Dim objScheduleStream As Stream = objConvFacade.GetScheduleFile(objCouncilSession.IdFolder, currentConv.ID, objSession, language)
-                Dim allNotesBeforeDic As Dictionary(Of String, CouncilSession_ItemNote) = GenerateComment(objCouncilSession, GALMEZA.Weldarex.AlroTo.Commun.Enums.NoteTypeEnum.PUBLIC_BEFORE)
-                Dim allNotesAfterDic As Dictionary(Of String, CouncilSession_ItemNote) = GenerateComment(objCouncilSession, GALMEZA.Weldarex.AlroTo.Commun.Enums.NoteTypeEnum.PUBLIC_AFTER)
+                Dim allNotesBeforeDic As Dictionary(Of String, CouncilSession_ItemNote) = GenerateComment(objCouncilSession, GALMEZA.Weldarex.AlroTo.Commun.Enums.NoteTypeEnum.ByItemBefore)
+                Dim allNotesAfterDic As Dictionary(Of String, CouncilSession_ItemNote) = GenerateComment(objCouncilSession, GALMEZA.Weldarex.AlroTo.Commun.Enums.NoteTypeEnum.ByItemAfter)
                 Dim listCouncillorPresent As SortableBindingList(Of Councillor) = New SortableBindingList(Of Councillor)
                 Dim allMembers As SortableBindingList(Of Councillor)
                 allMembers = objCouncillorFacade.GetAll(Nothing, Nothing, currentConv.ID, objSession, True, objCouncilSession.CouncilSessionDate, objCouncilSession.Id)
@@ -1007,7 +1007,7 @@ Namespace Council
                     ' Integer.Parse throws OverflowException for a folder id above
                     ' Integer.MaxValue (2147483647). instanceMetaList and objCalendar go in as
                     ' Nothing and are used afterwards for a new document.
-                    objFolder.GetInfoParentFolder(Integer.Parse(objCouncilSession.IdFolder.ToString()), session, GEDObjetTypes.Sous_dossier, instanceMetaList, objCalendar)
+                    objFolder.GetInfoParentFolder(Integer.Parse(objCouncilSession.IdFolder.ToString()), session, GEDObjetTypes.Dossier, instanceMetaList, objCalendar)
 
                     Try
 
@@ -1142,12 +1142,12 @@ Namespace Council
             For Each item As CouncilSession_Item In objCouncilSession.Items
                 If Not item.LstComments Is Nothing AndAlso item.LstComments.Count > 0 Then
                     For Each note As CouncilSession_ItemNote In item.LstComments
-                        If noteType = Enums.NoteTypeEnum.PUBLIC_BEFORE Then
-                            If (note.NoteType = Enums.NoteTypeEnum.PUBLIC_BEFORE AndAlso (Not String.IsNullOrEmpty(note.Note) OrElse Not String.IsNullOrEmpty(note.Note2)) AndAlso (note.ApplyTo = 3 OrElse note.ApplyTo = 2)) Then
+                        If noteType = Enums.NoteTypeEnum.ByItemBefore Then
+                            If (note.NoteType = Enums.NoteTypeEnum.ByItemBefore AndAlso (Not String.IsNullOrEmpty(note.Note) OrElse Not String.IsNullOrEmpty(note.Note2)) AndAlso (note.ApplyTo = 3 OrElse note.ApplyTo = 2)) Then
                                 ChargeNoteToItem(item, note.ApplyTo, note.Note, note.Note2, objCouncilSession.Items, allNotesDic, noteType)
                             End If
                         Else
-                            If (note.NoteType = Enums.NoteTypeEnum.PUBLIC_AFTER AndAlso (Not String.IsNullOrEmpty(note.Note) OrElse Not String.IsNullOrEmpty(note.Note2)) AndAlso (note.ApplyTo = 3 OrElse note.ApplyTo = 2)) Then
+                            If (note.NoteType = Enums.NoteTypeEnum.ByItemAfter AndAlso (Not String.IsNullOrEmpty(note.Note) OrElse Not String.IsNullOrEmpty(note.Note2)) AndAlso (note.ApplyTo = 3 OrElse note.ApplyTo = 2)) Then
                                 ChargeNoteToItem(item, note.ApplyTo, note.Note, note.Note2, objCouncilSession.Items, allNotesDic, noteType)
                             End If
                         End If
@@ -1179,7 +1179,7 @@ Namespace Council
                         End If
                     End If
 
-                    If note.NoteType = Enums.NoteTypeEnum.PUBLIC_BEFORE Then
+                    If note.NoteType = Enums.NoteTypeEnum.ByItemBefore Then
                         If Not String.IsNullOrEmpty(noteToShow) Then
                             ' All-items notes (ApplyTo 4) build up in noteForAllItemBefore, which
                             ' the caller keeps across items. Such a note therefore reaches this
@@ -1215,7 +1215,7 @@ Namespace Council
                             End If
 
                         End If
-                    ElseIf note.NoteType = Enums.NoteTypeEnum.PUBLIC_AFTER Then
+                    ElseIf note.NoteType = Enums.NoteTypeEnum.ByItemAfter Then
                         If Not String.IsNullOrEmpty(noteToShow) Then
 
                             If Not String.IsNullOrEmpty(noteForAllItemAfter) AndAlso note.ApplyTo = 4 Then

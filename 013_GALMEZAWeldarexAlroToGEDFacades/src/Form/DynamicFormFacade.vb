@@ -121,7 +121,7 @@ Namespace Form
                     Dim calendar As Calendrier = Nothing
                     ' calendar must come back non-null from this call, because its properties are
                     ' set right after.
-                    dossierParent.GetInfoParentFolder(dosID, session, GEDObjetTypes.FormulaireDynamique, DossierMD, calendar)
+                    dossierParent.GetInfoParentFolder(dosID, session, GEDObjetTypes.Fichier, DossierMD, calendar)
                     Try
                         ' A transaction is begun only when the session has none open.
                         If session.TransactionState = DALSession.TransactionStates.NoTransaction Then session.BeginTransaction()

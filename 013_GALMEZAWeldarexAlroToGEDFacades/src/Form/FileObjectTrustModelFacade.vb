@@ -325,7 +325,7 @@ Namespace Form
                                                         ' this file's convention.
                                                         Dim secretaryModelP As AlrotoPrincipal = GetAlrotoPrincipal(delegateUserData.UserName, conv)
 
-                                                        If secretaryModelP.HasPermissions(AlrotoPermissions.Read, gedObj, True) = False OrElse secretaryModelP.HasPermissions(AlrotoPermissions.Write, gedObj, True) = False Then
+                                                        If secretaryModelP.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.LECTURE, gedObj, True) = False OrElse secretaryModelP.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.MODIFICATION, gedObj, True) = False Then
                                                             ' Read and write are granted only when the
                                                             ' convention both manages permissive security and
                                                             ' lets delegation grant rights. Otherwise the
@@ -364,7 +364,7 @@ Namespace Form
                                                                                   isApproved, autoApprove, True, precedentApprove, True, UserData.GetUser(session, String.Empty, itemA.DelegateID, 0, False).Nom, False, Nothing)
                                                                         Dim secretaryModelP As AlrotoPrincipal = GetAlrotoPrincipal(userCurrent.UserName, conv)
 
-                                                                        If secretaryModelP.HasPermissions(AlrotoPermissions.Read, gedObj, True) = False OrElse secretaryModelP.HasPermissions(AlrotoPermissions.Write, gedObj, True) = False Then
+                                                                        If secretaryModelP.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.LECTURE, gedObj, True) = False OrElse secretaryModelP.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.MODIFICATION, gedObj, True) = False Then
                                                                             If conv.Params.IsManagePermissiveSecurity AndAlso conv.Params.DelegationGrantPermissions Then
                                                                                 Dim prm As New PermissiveSecurity
                                                                                 prm.ObjectId = gedObj.ID
@@ -815,7 +815,7 @@ SautCourriel:
                         ' before the approval event itself.
                         If form.isApproveProcessStarted(idObject, session) = False Then
                             Dim eventText As String = res.GetString("Message.DemarrageApprobation", culture)
-                            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Approbation, idObject, GEDEntiteTypes.Fichier, eventText, session)
+                            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Approbation, idObject, GEDEntiteTypes.Document, eventText, session)
                         End If
 
                         If isApproved Then
@@ -825,10 +825,10 @@ SautCourriel:
                                 currentUserData = UserData.GetUser(session, String.Empty, idCurrentUser, 0, False)
                                 subject = subject + " (" + res.GetString("Message.ApprobationAutomatique", culture) + " " + currentUserData.Nom + ")"
 
-                                GestionnaireEvenements.LoguerEvenement(TypeEvenement.Approbation, idObject, GEDEntiteTypes.Fichier, subject, session)
+                                GestionnaireEvenements.LoguerEvenement(TypeEvenement.Approbation, idObject, GEDEntiteTypes.Document, subject, session)
                             Else
-                                Dim item As GALMEZA.Weldarex.AlroTo.GED.Evenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.Approbation, idObject, GEDEntiteTypes.Fichier, subject, session)
-                                GALMEZA.Weldarex.AlroTo.GED.History.AddHistoryItem(item.IdEvenement, GALMEZA.Weldarex.AlroTo.GED.History.HistoryColumnName.NewValue, CourrielEnvoyeHistory, session)
+                                Dim item As GALMEZA.Weldarex.AlroTo.GED.Evenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.Approbation, idObject, GEDEntiteTypes.Document, subject, session)
+                                GALMEZA.Weldarex.AlroTo.GED.History.AddHistoryItem(item.IdEvenement, GALMEZA.Weldarex.AlroTo.GED.History.HistoryColumnName.Courriel, CourrielEnvoyeHistory, session)
                             End If
 
                         End If
@@ -837,10 +837,10 @@ SautCourriel:
                         ' absent-approvers text.
                         If allDelegatesAbsent Then
                             subjectEnglish = subjectEnglish + " (" + res.GetString("Message.ApprobateursAbsents", culture) + ")"
-                            Dim item As GALMEZA.Weldarex.AlroTo.GED.Evenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.AllDelegatesAbsents,
-                            idObject, GEDEntiteTypes.Fichier, subjectEnglish, session)
+                            Dim item As GALMEZA.Weldarex.AlroTo.GED.Evenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.ApprobateursAbsents,
+                            idObject, GEDEntiteTypes.Document, subjectEnglish, session)
 
-                            GALMEZA.Weldarex.AlroTo.GED.History.AddHistoryItem(item.IdEvenement, GALMEZA.Weldarex.AlroTo.GED.History.HistoryColumnName.NewValue, CourrielEnvoyeHistory, session)
+                            GALMEZA.Weldarex.AlroTo.GED.History.AddHistoryItem(item.IdEvenement, GALMEZA.Weldarex.AlroTo.GED.History.HistoryColumnName.Courriel, CourrielEnvoyeHistory, session)
                         End If
 
                     End If
@@ -1036,8 +1036,8 @@ SautCourriel:
 
                 ' The rejection event is logged only after the mail was sent.
                 Dim historyEvent As GALMEZA.Weldarex.AlroTo.GED.Evenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.Desapprobation,
-                                                                        IdObject, GEDEntiteTypes.Fichier, EmailObject, session)
-                GALMEZA.Weldarex.AlroTo.GED.History.AddHistoryItem(historyEvent.IdEvenement, GALMEZA.Weldarex.AlroTo.GED.History.HistoryColumnName.NewValue, CourrielEnvoyeHistory, session)
+                                                                        IdObject, GEDEntiteTypes.Document, EmailObject, session)
+                GALMEZA.Weldarex.AlroTo.GED.History.AddHistoryItem(historyEvent.IdEvenement, GALMEZA.Weldarex.AlroTo.GED.History.HistoryColumnName.Courriel, CourrielEnvoyeHistory, session)
 
             Catch ex As System.Net.Mail.SmtpFailedRecipientException
                 m_logger.[Error]("Erreur avec le serveur smtp lors de l'envoie du courriel" + ex.Message, ex)

@@ -383,8 +383,8 @@ Namespace Form
                     If Not objCouncilSession.Items Is Nothing AndAlso objCouncilSession.Items.Count > 0 Then
                         Dim councillorDal As GED.DAL.Council.ICouncillorDAL = CType(GEDEntite.DALFactory.GetDAL(objSession, "councillor"), GED.DAL.Council.ICouncillorDAL)
                         ' Both comment sets are built once for the whole session.
-                        Dim normalComments As Dictionary(Of String, GED.Council.CouncilSession_ItemNote) = facade.GenerateComment(objCouncilSession, Commun.Enums.NoteTypeEnum.Simple)
-                        Dim privateComments As Dictionary(Of String, GED.Council.CouncilSession_ItemNote) = facade.GenerateComment(objCouncilSession, Commun.Enums.NoteTypeEnum.Private)
+                        Dim normalComments As Dictionary(Of String, GED.Council.CouncilSession_ItemNote) = facade.GenerateComment(objCouncilSession, Commun.Enums.NoteTypeEnum.ByItemBefore)
+                        Dim privateComments As Dictionary(Of String, GED.Council.CouncilSession_ItemNote) = facade.GenerateComment(objCouncilSession, Commun.Enums.NoteTypeEnum.PersonalNote)
                         ' These strings are declared once outside the loop and are not reset
                         ' between items.
                         Dim beforeComments As String = String.Empty

@@ -34,19 +34,19 @@ Public Class DeclassementFacade
             objCalendrierConservation = New Calendrier()
         End If
 
-        If objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExSecondaire Then
+        If objCalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE Then
             objDA = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisActif)
-        ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExNumeriqueSecondaire Then
+        ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE_NUMERIQUE Then
             objDA = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisActif)
-        ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExPrimaire Then
+        ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
             objDA = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisActif)
-        ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExNumeriquePrimaire Then
+        ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE Then
             objDA = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisActif)
         End If
 
 
         If objCalendrierConservation.Etat = EtatsCalendrier.Actif Then
-            If objDA.TypeDelais = DelaisType.Annee OrElse objDA.TypeDelais = DelaisType.Mois OrElse objDA.TypeDelais = DelaisType.Jour Then
+            If objDA.TypeDelais = DelaisType.ANNEES OrElse objDA.TypeDelais = DelaisType.Mois OrElse objDA.TypeDelais = DelaisType.JOURS Then
                 ' Date compared with Nothing means the default Date, so an unset transfer date
                 ' leaves the record untouched.
                 If objCalendrierConservation.DateTransfert <> Nothing Then
@@ -63,7 +63,7 @@ Public Class DeclassementFacade
                     objObjet.CalendrierConservation = objCalendrierConservation
 
                     CreateDalObjet(objSession).UpdateObjet(objObjet, True, True)
-                    GestionnaireEvenements.LoguerEvenement(TypeEvenement.ModificationCalendrier, id, GEDEntiteTypes.Objet, objObjet.Titre, objSession)
+                    GestionnaireEvenements.LoguerEvenement(TypeEvenement.Prolonger, id, GEDEntiteTypes.GEDObjet, objObjet.Titre, objSession)
                 End If
             End If
         End If
@@ -106,59 +106,59 @@ Public Class DeclassementFacade
 
                 Dim objDelaiActif As DelaisConservation = Nothing
 
-                If objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExSecondaire Then
+                If objCalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE Then
                     objDelaiActif = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisSemiActif)
-                ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExNumeriqueSecondaire Then
+                ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE_NUMERIQUE Then
                     objDelaiActif = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisSemiActif)
-                ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExPrimaire Then
+                ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
                     objDelaiActif = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisSemiActif)
-                ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExNumeriquePrimaire Then
+                ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE Then
                     objDelaiActif = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisSemiActif)
                 End If
                 ' A semi-active delay whose code is numeric zero means the semi-active stage is
                 ' skipped, and the inactive delay decides the new state. IsNumeric guards the CInt
                 ' against a non-numeric code.
                 If IsNumeric(objDelaiActif.Code) AndAlso CInt(objDelaiActif.Code) = 0 Then
-                    If objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExSecondaire Then
+                    If objCalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE Then
                         objDelaiActif = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisInactif)
-                    ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExNumeriqueSecondaire Then
+                    ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE_NUMERIQUE Then
                         objDelaiActif = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisInactif)
-                    ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExPrimaire Then
+                    ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
                         objDelaiActif = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisInactif)
-                    ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExNumeriquePrimaire Then
+                    ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE Then
                         objDelaiActif = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisInactif)
                     End If
                     ' An immediate inactive delay sends the record straight to destroyed, dated
                     ' with the downgrade date.
                     If objDelaiActif.TypeDelais = DelaisType.Immediat Then
-                        objCalendrierConservation.Etat = EtatsCalendrier.Detruite
+                        objCalendrierConservation.Etat = EtatsCalendrier.DETRUIT
                         objCalendrierConservation.DateDestruction = dateDeclass
                     Else
                         objCalendrierConservation.Etat = EtatsCalendrier.Inactif
                     End If
                     Select Case type
-                        Case GEDObjetTypes.DossierPhysique, GEDObjetTypes.Dossier, GEDObjetTypes.DossierTravail
+                        Case GEDObjetTypes.DossierPhysique, GEDObjetTypes.Dossier, GEDObjetTypes.DossierGID
                             ' A parameter of -1 leaves the current confidentiality unchanged.
-                            ' Physical folders, folders and work folders use the paper setting;
-                            ' files and work-folder versions use the _ELEC setting; other types
+                            ' Physical folders, folders and GID folders use the paper setting;
+                            ' files and e-mails use the _ELEC setting; other types
                             ' are never changed.
                             If objParametres.DeclasConfidentAINA <> -1 Then
                                 objObjet.IdConfidentiality = objParametres.DeclasConfidentAINA
                             End If
-                        Case GEDObjetTypes.Fichier, GEDObjetTypes.VersionDossierTravail
+                        Case GEDObjetTypes.Fichier, GEDObjetTypes.Email
                             If objParametres.DeclasConfidentAINA_ELEC <> -1 Then
                                 objObjet.IdConfidentiality = objParametres.DeclasConfidentAINA_ELEC
                             End If
 
                     End Select
                 Else
-                    objCalendrierConservation.Etat = EtatsCalendrier.SemiActif
+                    objCalendrierConservation.Etat = EtatsCalendrier.SEMI_ACTIF
                     Select Case type
-                        Case GEDObjetTypes.DossierPhysique, GEDObjetTypes.Dossier, GEDObjetTypes.DossierTravail
+                        Case GEDObjetTypes.DossierPhysique, GEDObjetTypes.Dossier, GEDObjetTypes.DossierGID
                             If objParametres.DeclasConfidentASA <> -1 Then
                                 objObjet.IdConfidentiality = objParametres.DeclasConfidentASA
                             End If
-                        Case GEDObjetTypes.Fichier, GEDObjetTypes.VersionDossierTravail
+                        Case GEDObjetTypes.Fichier, GEDObjetTypes.Email
                             If objParametres.DeclasConfidentASA_ELEC <> -1 Then
                                 objObjet.IdConfidentiality = objParametres.DeclasConfidentASA_ELEC
                             End If
@@ -169,13 +169,13 @@ Public Class DeclassementFacade
                 ' financial-year active delays, the transfer date becomes the downgrade date and
                 ' the disposal date is recomputed from it; other delay types keep their stored
                 ' dates.
-                If objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExSecondaire Then
+                If objCalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE Then
                     objDelaiActif = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisActif)
-                ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExNumeriqueSecondaire Then
+                ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE_NUMERIQUE Then
                     objDelaiActif = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisActif)
-                ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExPrimaire Then
+                ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
                     objDelaiActif = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisActif)
-                ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExNumeriquePrimaire Then
+                ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE Then
                     objDelaiActif = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisActif)
                 End If
                 Select Case objDelaiActif.TypeDelais
@@ -189,7 +189,7 @@ Public Class DeclassementFacade
                             Case GEDObjetTypes.DossierPhysique
                                 Dim objDossierPhysique As DossierPhysique = DossierPhysique.ObtenirDossierPhysique(id, objSession)
                                 objCalendrierConservation.CalculerDateDisposition(objDossierPhysique, objParametres)
-                            Case GEDObjetTypes.Dossier, GEDObjetTypes.DossierTravail
+                            Case GEDObjetTypes.Dossier, GEDObjetTypes.DossierGID
                                 Dim objDossier As Dossier = Dossier.GetDossier(id, objSession)
                                 objCalendrierConservation.CalculerDateDisposition(objDossier, objParametres)
                             Case Else
@@ -201,7 +201,7 @@ Public Class DeclassementFacade
 
             objObjet.CalendrierConservation = objCalendrierConservation
             ' The event is logged first so every history row below can carry its IdEvenement.
-            Dim objEvenement As Evenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.Declassement, id, GEDEntiteTypes.Objet, objObjet.Titre, objSession)
+            Dim objEvenement As Evenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.Declasser, id, GEDEntiteTypes.GEDObjet, objObjet.Titre, objSession)
             '#23055 - Sauvegarder plus de details par historique quand configuration est a oui
             If ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = Nothing OrElse ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = "TRUE" Then
                 ' History is collected and saved before UpdateObjet; the rows are tagged with this
@@ -340,23 +340,23 @@ Public Class DeclassementFacade
             objCalendrierConservation = New Calendrier()
         End If
 
-        If objCalendrierConservation.Etat = EtatsCalendrier.SemiActif Then
+        If objCalendrierConservation.Etat = EtatsCalendrier.SEMI_ACTIF Then
             If objObjet.CalendrierConservation.CalendrierRegleConservation Is Nothing OrElse objObjet.CalendrierConservation.CalendrierRegleConservation.ID = 0 Then
                 Throw New Exception("ERROR NO RULER")
             Else
                 Dim objDelaiInactif As DelaisConservation = Nothing
 
-                If objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExSecondaire Then
+                If objCalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE Then
                     objDelaiInactif = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisInactif)
-                ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExNumeriqueSecondaire Then
+                ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE_NUMERIQUE Then
                     objDelaiInactif = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisInactif)
-                ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExPrimaire Then
+                ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
                     objDelaiInactif = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisInactif)
-                ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExNumeriquePrimaire Then
+                ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE Then
                     objDelaiInactif = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisInactif)
                 End If
                 If objDelaiInactif.TypeDelais = DelaisType.Immediat Then
-                    objCalendrierConservation.Etat = EtatsCalendrier.Detruite
+                    objCalendrierConservation.Etat = EtatsCalendrier.DETRUIT
                     objCalendrierConservation.DateDestruction = dateDeclass
                 Else
                     objCalendrierConservation.Etat = EtatsCalendrier.Inactif
@@ -364,23 +364,23 @@ Public Class DeclassementFacade
 
                 Dim objParametres As Parametres = Parametres.GetParameters(objSession, objObjet.IdConvention)
                 Select Case type
-                    Case GEDObjetTypes.DossierPhysique, GEDObjetTypes.Dossier, GEDObjetTypes.DossierTravail
+                    Case GEDObjetTypes.DossierPhysique, GEDObjetTypes.Dossier, GEDObjetTypes.DossierGID
                         If objParametres.DeclasConfidentSAINA <> -1 Then
                             objObjet.IdConfidentiality = objParametres.DeclasConfidentSAINA
                         End If
-                    Case GEDObjetTypes.Fichier, GEDObjetTypes.VersionDossierTravail
+                    Case GEDObjetTypes.Fichier, GEDObjetTypes.Email
                         If objParametres.DeclasConfidentSAINA_ELEC <> -1 Then
                             objObjet.IdConfidentiality = objParametres.DeclasConfidentSAINA_ELEC
                         End If
                 End Select
 
-                If objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExSecondaire Then
+                If objCalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE Then
                     objDelaiInactif = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisSemiActif)
-                ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExNumeriqueSecondaire Then
+                ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE_NUMERIQUE Then
                     objDelaiInactif = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisSemiActif)
-                ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExPrimaire Then
+                ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
                     objDelaiInactif = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisSemiActif)
-                ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExNumeriquePrimaire Then
+                ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE Then
                     objDelaiInactif = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisSemiActif)
                 End If
                 ' For year-based semi-active delays the disposal date becomes the downgrade date
@@ -393,7 +393,7 @@ Public Class DeclassementFacade
 
             objObjet.CalendrierConservation = objCalendrierConservation
 
-            Dim objEvenement As Evenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.Declassement, id, GEDEntiteTypes.Objet, objObjet.Titre, objSession)
+            Dim objEvenement As Evenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.Declasser, id, GEDEntiteTypes.GEDObjet, objObjet.Titre, objSession)
             '#23055 - Sauvegarder plus de details par historique quand configuration est a oui
             If ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = Nothing OrElse ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = "TRUE" Then
                 Dim listHistory As HistoryList = GEDObjet.ValiderModificationsObjet(objObjet)
@@ -485,16 +485,16 @@ Public Class DeclassementFacade
         End If
         If objCalendrierConservation.Etat <> newState Then
             ' Leaving the destroyed state clears the destruction date.
-            If objCalendrierConservation.Etat = EtatsCalendrier.Detruite Then
+            If objCalendrierConservation.Etat = EtatsCalendrier.DETRUIT Then
                 objCalendrierConservation.DateDestruction = Nothing
             End If
-            If objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExSecondaire Then
+            If objCalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE Then
                 objDA = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisActif)
-            ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExNumeriqueSecondaire Then
+            ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE_NUMERIQUE Then
                 objDA = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisActif)
-            ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExPrimaire Then
+            ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
                 objDA = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisActif)
-            ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.ExNumeriquePrimaire Then
+            ElseIf objCalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE Then
                 objDA = DelaisConservation.GetDelaisConservation(objSession, objCalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisActif)
             End If
             ' Year-based transfer and disposal dates are set at downgrade time, so going back to
@@ -512,7 +512,7 @@ Public Class DeclassementFacade
             Dim sendIndexationCmd As SendIndexingRequestCommand = New SendIndexingRequestCommand(objObjet.ID, objObjet.IdConvention, objSession)
             sendIndexationCmd.Executer()
 
-            GestionnaireEvenements.LoguerEvenement(TypeEvenement.AnnulationDeclassement, id, GEDEntiteTypes.Objet, objObjet.Titre, objSession)
+            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Annulation, id, GEDEntiteTypes.GEDObjet, objObjet.Titre, objSession)
         End If
     End Sub
 
@@ -560,7 +560,7 @@ Public Class DeclassementFacade
             ' Contenant.ETAT and EtatsCalendrier sharing numeric values. An open container holding
             ' an inactive record is accepted; any other mismatch is reported to the caller.
             If CInt(oldContainer.EtatCourant) <> CInt(calendrierATraiter.Etat) Then
-                If oldContainer.EtatCourant = Contenant.ETAT.Ouvert AndAlso calendrierATraiter.Etat = EtatsCalendrier.Inactif Then
+                If oldContainer.EtatCourant = Contenant.ETAT.ACTIF AndAlso calendrierATraiter.Etat = EtatsCalendrier.Inactif Then
                 Else
                     contChange = True
                 End If
@@ -570,7 +570,7 @@ Public Class DeclassementFacade
         '#23055 - Sauvegarder plus de details par historique quand configuration est a oui
         If ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = Nothing OrElse ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = "TRUE" Then
             Dim objContainerHistory As History = New History()
-            objContainerHistory.IdColumnName = History.HistoryColumnName.Contenant
+            objContainerHistory.IdColumnName = History.HistoryColumnName.ModificationLocalisationBase
             Dim manager As System.Resources.ResourceManager = My.Resources.ResourceGlobal.ResourceManager
             objContainerHistory.ColumnTitle = manager.GetString("Container")
             objContainerHistory.ColumnValue = contNoformat

@@ -52,7 +52,7 @@ Namespace Objects
             CType(Me.CreateDal(session), IFicheDescriptiveDAL).DeleteFicheDescriptive(obj)
             ' Only the soft delete logs an event; the permanent delete and the restore log
             ' nothing.
-            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, obj.ID, GEDEntiteTypes.FicheDescriptive, obj.Titre, session)
+            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, obj.ID, GEDEntiteTypes.GEDObjet, obj.Titre, session)
         End Sub
 
         Public Sub DeleteFicheDescriptivePermanently(ByVal session As DALSession, ByVal obj As GEDObjet)
@@ -82,7 +82,7 @@ Namespace Objects
             Dim historiqueCreation As New HistoryList()
             Dim TransactionDemander As Boolean
             Dim idObjet As Long
-            Dim typeEven As TypeEvenement = TypeEvenement.Creer
+            Dim typeEven As TypeEvenement = TypeEvenement.Ajouter
             Try
                 ' A transaction is opened only when the caller has none. Nested calls join the
                 ' caller's transaction, and only the call that opened it commits or rolls it back.
@@ -127,7 +127,7 @@ Namespace Objects
                     Dim objCommand As SendIndexingRequestCommand = New SendIndexingRequestCommand(obj.ID, obj.IdConvention, objSession)
                     objCommand.Executer()
 
-                    Dim objEvent As Evenement = GestionnaireEvenements.LoguerEvenement(typeEven, obj.ID, GEDEntiteTypes.FicheDescriptive, obj.Titre, objSession)
+                    Dim objEvent As Evenement = GestionnaireEvenements.LoguerEvenement(typeEven, obj.ID, GEDEntiteTypes.GEDObjet, obj.Titre, objSession)
                     ' Every history row and metadata entry saved below is stamped with this event
                     ' ID, so the event must be logged before any of them.
                     obj.IdCreatedEvent = objEvent.IdEvenement
@@ -139,7 +139,7 @@ Namespace Objects
                                 historique.Save(objSession)
                             Next
                         End If
-                    ElseIf typeEven = TypeEvenement.Creer Then
+                    ElseIf typeEven = TypeEvenement.Ajouter Then
                         If m_historiqueCreation IsNot Nothing AndAlso m_historiqueCreation.Count > 0 Then
                             For Each historique As History In m_historiqueCreation
                                 historique.IdEvenement = obj.IdCreatedEvent
@@ -233,7 +233,7 @@ Namespace Objects
 
             Dim objEmail As Email = Email.GetEmail(idEmail, objSession)
 
-            objFiche.FicheDescriptiveType = FicheDescriptive.FicheDescriptiveTypes.Email
+            objFiche.FicheDescriptiveType = FicheDescriptive.FicheDescriptiveTypes.Courriel
             objFiche.Type = GEDObjetTypes.FicheDescriptive
             objFiche.IdConvention = objEmail.IdConvention
             objFiche.IDParent = objEmail.IDParent
@@ -265,7 +265,7 @@ Namespace Objects
         Private Sub ConserverHistoriqueCreationFicheDescriptive(ByVal obj As FicheDescriptive, ByVal objSession As DALSession)
 
             Dim enrgHistory As History = New History
-            enrgHistory.IdColumnName = History.HistoryColumnName.DateDocument
+            enrgHistory.IdColumnName = History.HistoryColumnName.ModificationObjet
             ' The date is stored in the fixed "yyyy-MM-dd" form, year then month then day, each
             ' zero-padded.
             enrgHistory.ColumnValue = obj.DateDuDocument.ToString("yyyy-MM-dd")

@@ -334,7 +334,7 @@ Namespace Objects
                 metaModal.ApplyToPhysDoss = False
                 metaModal.ApplyToTask = False
                 metaModal.ApplyToUrl = False
-                metaModal.Type = MetadataTypes.NUMERIC
+                metaModal.Type = MetadataTypes.Entier
                 metaModal.Unique = False
                 metaModal.Obligatoire = "0"
                 metaModal.Taille = 0
@@ -363,7 +363,7 @@ Namespace Objects
                 Dim metaModal = New ModeleMetadonnee With {.Id = 0,
                                                            .Nom = "PHOTO_" & activeParameter.Name.Replace(" ", "_").Replace("'", "").Replace("(", "").Replace(")", ""),
                                                            .ApplyToFile = True,
-                                                           .Type = MetadataTypes.TEXT,
+                                                           .Type = MetadataTypes.Texte,
                                                            .Unique = True,
                                                            .Obligatoire = "0",
                                                            .Taille = 0}

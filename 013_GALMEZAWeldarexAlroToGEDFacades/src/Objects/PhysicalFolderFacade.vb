@@ -43,10 +43,10 @@ Namespace Objects
             Dim calDal = DirectCast(DALFactory.GetDAL(Of ICalendrierDAL)(objSession, "Calendrier"), ICalendrierDAL)
             If params.IsActivationNoSeqDossierPhysique Then
                 Dim RepCourantCopie As GEDObjet = ObjetSysteme.GetObjet(DosPhysCopie.IDParent, objSession)
-                ' A copy placed in a Volume reuses the volume's sequence number when the volume
+                ' A copy placed in a physical folder (volume) reuses the volume's sequence number when the volume
                 ' has one. Otherwise it takes the next number for its classification code and
                 ' subdivisions.
-                If RepCourantCopie.Type = GEDObjetTypes.Volume Then
+                If RepCourantCopie.Type = GEDObjetTypes.DossierPhysique Then
                     If (Not RepCourantCopie.CalendrierConservation Is Nothing AndAlso
                     Not String.IsNullOrEmpty(RepCourantCopie.CalendrierConservation.NumeroSequence)) Then
                         DosPhysCopie.CalendrierConservation.NumeroSequence = RepCourantCopie.CalendrierConservation.NumeroSequence
