@@ -295,7 +295,7 @@ Namespace Form
                                             ' Sorting by Rank is required, because rank boundaries
                                             ' are found by comparing each delegate with the next
                                             ' one.
-                                            delegateUsers.SortList("Rank", SortEnum.Ascending)
+                                            delegateUsers.SortList("Rank", System.ComponentModel.ListSortDirection.Ascending)
 
                                             ' Only delegates whose Rank equals currentRank are
                                             ' acted on. currentRank starts at 1 and grows by one
@@ -348,7 +348,7 @@ Namespace Form
                                                         If delegateUsersUserDelegate.Count > 0 Then
                                                             Dim ind2 As Integer = 0
                                                             Dim currentRankV2 As Integer = 1
-                                                            delegateUsersUserDelegate.SortList("Rank", SortEnum.Ascending)
+                                                            delegateUsersUserDelegate.SortList("Rank", System.ComponentModel.ListSortDirection.Ascending)
                                                             For Each itemAV2 As UserDelegate In delegateUsersUserDelegate
                                                                 If itemAV2.Rank = currentRankV2 Then
                                                                     If Not UserAbsence.IsUserAbsent(itemAV2.DelegateID, session) Then

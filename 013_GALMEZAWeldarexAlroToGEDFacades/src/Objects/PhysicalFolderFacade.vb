@@ -124,7 +124,7 @@ Namespace Objects
                 If lstObjRef.Count > 0 Then
                     For Each objRef In lstObjRef
                         ' Attachment references are not copied.
-                        If objRef.TypeRef = TypesRefObject.Piece_jointe Then
+                        If objRef.TypeRef = ObjetRefTypes.AutomaticObjectRef Then
                             Continue For
                         Else
                             ' The side that pointed at the original is moved to the copy, and the
@@ -168,7 +168,7 @@ Namespace Objects
                             lstRef = ObjetRef.GetObjetRefBiDirection(objSession, docPhys.ID)
                             If lstRef.Count > 0 Then
                                 For Each ref In lstRef
-                                    If ref.TypeRef = TypesRefObject.Piece_jointe Then
+                                    If ref.TypeRef = ObjetRefTypes.AutomaticObjectRef Then
                                         Continue For
                                     Else
                                         If ref.IdObjet1 = docPhys.ID Then
