@@ -226,7 +226,7 @@ theEnd:
                                         Catch
                                         End Try
                                         Dim azureHandler As New AzureStorageHandler(session, noLienGed)
-                                        Dim asyncTask As Task(Of IO.Stream) = System.Threading.Tasks.Task.Run(Function() azureHandler.GetDocumentContent(ett.NomFichierUnique))
+                                        Dim asyncTask As Task(Of IO.Stream) = System.Threading.Tasks.Task.Run(Function() azureHandler.GetStream(ett.NomFichierUnique))
                                         stramDoc = asyncTask.Result()
                                     Else
                                         stramDoc = AlroToUtils.ReadFileFromDisk(ett.NomFichierUnique)

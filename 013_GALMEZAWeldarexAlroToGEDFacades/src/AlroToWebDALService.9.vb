@@ -22,7 +22,7 @@ Partial Public Class AlroToWebDALService
         lstMergeFields = Nothing
         Dim ret As Long = 1
 
-        Dim objSession As DALSession = DALFactory.OpenSession()
+        Dim objSession As DALSession = GEDEntite.DALFactory.OpenSession()
         Dim lstInternalLabelsCode = New List(Of String)
         Try
             Dim lstFields = New SortableBindingList(Of DynamicFormControl)
@@ -89,7 +89,7 @@ Partial Public Class AlroToWebDALService
 
         Dim result As Long = -1
 
-        Dim objSession As DALSession = DALFactory.OpenSession()
+        Dim objSession As DALSession = GEDEntite.DALFactory.OpenSession()
 
         Try
 
@@ -113,7 +113,7 @@ Partial Public Class AlroToWebDALService
     Public Function AddHistoryToFile(ByVal typeEvenement As TypeEvenement, ByVal fileId As Long, ByVal typeObjet As GEDEntiteTypes, fileTitle As String, userName As String) As Long
         Dim result As Long = -1
 
-        Dim objSession As DALSession = DALFactory.OpenSession()
+        Dim objSession As DALSession = GEDEntite.DALFactory.OpenSession()
 
         Try
 
@@ -167,7 +167,7 @@ Partial Public Class AlroToWebDALService
 
         Try
 
-            Dim objSession As DALSession = DALFactory.OpenSession()
+            Dim objSession As DALSession = GEDEntite.DALFactory.OpenSession()
 
             userName = Commun.UserData.GetUniqueUserNameViaMail(objSession, mail, False)
             result = 1
@@ -185,7 +185,7 @@ Partial Public Class AlroToWebDALService
 
         Try
 
-            Dim objSession As DALSession = DALFactory.OpenSession()
+            Dim objSession As DALSession = GEDEntite.DALFactory.OpenSession()
             Dim currentUser = System.Web.Security.Membership.GetUser(userLogin)
             If currentUser IsNot Nothing Then
                 result = currentUser.Email
@@ -199,7 +199,7 @@ Partial Public Class AlroToWebDALService
 
     Public Function GetExternalUserName(ByVal login As String, ByVal hasExternalAuthentification As Boolean) As String
 
-        Dim objSession As DALSession = DALFactory.OpenSession()
+        Dim objSession As DALSession = GEDEntite.DALFactory.OpenSession()
         Dim result As String = String.Empty
         If EnvironementUsingAzureAD() = 1 OrElse System.Configuration.ConfigurationManager.AppSettings("ActiveDirectory") = "TRUE" Then
             result = login
@@ -235,7 +235,7 @@ Partial Public Class AlroToWebDALService
         Dim internalUserName As String = String.Empty
         Try
 
-            objSession = DALFactory.OpenSession()
+            objSession = GEDEntite.DALFactory.OpenSession()
             internalUserName = GetAlrotoUserName(userID, False, objSession)
             If String.IsNullOrEmpty(internalUserName) Then
                 returnCode = -6
@@ -354,7 +354,7 @@ Partial Public Class AlroToWebDALService
         Dim lstAuroraLiens As New SortableBindingList(Of AuroraAlroToLien)
         Dim lstLiens As New List(Of SerializableLienGED)
         Try
-            lstAuroraLiens = AuroraAlroToLien.FetchAuroraAlroToLienList(DALFactory.OpenSession)
+            lstAuroraLiens = AuroraAlroToLien.FetchAuroraAlroToLienList(GEDEntite.DALFactory.OpenSession)
             If lstAuroraLiens.Count > 0 Then
                 For Each auroraLien As AuroraAlroToLien In lstAuroraLiens
                     lstLiens.Add(New SerializableLienGED() With {.NoLien = auroraLien.NoLien, .Description = auroraLien.DescriptionLien})
@@ -378,7 +378,7 @@ Partial Public Class AlroToWebDALService
         Dim lien As AuroraAlroToLien = Nothing
         Dim objSession As DALSession = Nothing
         Try
-            objSession = DALFactory.OpenSession()
+            objSession = GEDEntite.DALFactory.OpenSession()
             Try
                 lien = AuroraAlroToLien.FetchAuroraAlroToLienByNumber(objSession, noLien)
             Catch ex As Exception
@@ -435,7 +435,7 @@ Partial Public Class AlroToWebDALService
 
         Dim result As Long = -1
 
-        Using objSession As DALSession = DALFactory.OpenSession()
+        Using objSession As DALSession = GEDEntite.DALFactory.OpenSession()
             Using fileMemoryStream = New IO.MemoryStream(fileData, False)
                 Try
                     Dim strGuid As String = Guid.NewGuid.ToString
@@ -448,7 +448,7 @@ Partial Public Class AlroToWebDALService
 
                     Dim azureHandler As AzureStorageHandler = New AzureStorageHandler(objSession, noLien)
                     System.Threading.Tasks.Task.Run(Async Function()
-                                 Await azureHandler.PutStream(strGuid, fileMemoryStream)
+                                 Await azureHandler.UploadStream(strGuid, fileMemoryStream)
                              End Function).Wait()
 
                     result = 1
@@ -466,7 +466,7 @@ Partial Public Class AlroToWebDALService
 
         Dim result As Long = -1
 
-        Using objSession As DALSession = DALFactory.OpenSession()
+        Using objSession As DALSession = GEDEntite.DALFactory.OpenSession()
             Try
                 Dim config As AzureStorageConfig = AzureStorageConfig.GetAzureStorageConfig(objSession, noLien)
                 m_logger.Debug($"Container Azure : {config.Container}")
@@ -491,7 +491,7 @@ Partial Public Class AlroToWebDALService
 
         Dim result As Long = -1
 
-        Using objSession As DALSession = DALFactory.OpenSession()
+        Using objSession As DALSession = GEDEntite.DALFactory.OpenSession()
             Try
                 Dim config As AzureStorageConfig = AzureStorageConfig.GetAzureStorageConfig(objSession, noLien)
                 m_logger.Debug($"Container Azure : {config.Container}")

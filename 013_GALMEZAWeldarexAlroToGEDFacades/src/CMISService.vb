@@ -349,7 +349,7 @@ Public Class CMISService
                 principal = GetAlrotoPrincipal(userName, convention, ds)
                 If principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.LECTURE, objet) Then
 
-                    objetParentList = ObjetSysteme.GetChildren(ds, Int64.Parse(folderID), "", False, principal.SecurityUnitAdmList, principal.ConfidentialityLevelList, principal.SecurUnitAdmGrantReadList, parametres)
+                    objetParentList = ObjetSysteme.GetChildren(ds, Int64.Parse(folderID), "", False, principal.SecurityUnitAdmList, principal.ConfidentialityLevelList, principal.SecurUnitAdmGrantReadList, parametres, String.Empty, String.Empty, String.Empty, False)
                 End If
                 If Not principal.IsAdministrator AndAlso parametres.HideDeniedObjects Then
                     Dim GEDObjetList As New DetailParentListe()

@@ -73,7 +73,7 @@ Namespace Objects
                                  ByVal resolutionGenerated As Boolean) Implements IObjectFacade.AddNewFileVersion
             Try
 
-                Dim objSession = DALFactory.OpenSession()
+                Dim objSession = GEDEntite.DALFactory.OpenSession()
                 Dim fich = Fichier.GetFichier(CLng(id), objSession)
 
                 ' The new version starts as a copy of the current one, so every property not set
@@ -124,7 +124,7 @@ Namespace Objects
                                  ByVal verrouille As Boolean,
                                  ByVal file As FileStream) Implements IObjectFacade.AddPdfFileVersion
             Try
-                Dim objSession = DALFactory.OpenSession()
+                Dim objSession = GEDEntite.DALFactory.OpenSession()
                 Dim fich = Fichier.GetFichier(CLng(id), objSession)
 
                 Dim newVF = fich.VersionCourrante.CloneVersion
@@ -158,7 +158,7 @@ Namespace Objects
             Dim legarelativepath = pathOcrFiles.Substring(0, pathOcrFiles.LastIndexOf("\"))
             legarelativepath &= "\OCR_LANG"
             Try
-                Dim objSession = DALFactory.OpenSession()
+                Dim objSession = GEDEntite.DALFactory.OpenSession()
                 Dim fichierOCR As FileStream = Nothing
                 'RECUPERATION DE LA VERSION DE CONVENTION A OCRISER
                 Dim fich = Fichier.GetFichier(idFichier, objSession)
@@ -281,7 +281,7 @@ Namespace Objects
             Dim activeMetaExif As New List(Of ExifMetadataParameter)
 
             ' Les métadonnées associées aux données EXIF actives.
-            activeMetaExif = DirectCast(DALFactory.GetDAL(objSession, "parametresexif"),
+            activeMetaExif = DirectCast(GEDEntite.DALFactory.GetDAL(objSession, "parametresexif"),
                                    IParametresExifDAL).FetchAllActiveMetadataExifParameters
 
             Dim lstTags = GALMEZA.ExifExtractor.ExifTagExtractor.GetPictureTags(file)
@@ -314,7 +314,7 @@ Namespace Objects
         End Function
 
         Public Function GetIMAPMetadataModal(ByVal objSession As DALSession) As ModeleMetadonnee Implements IObjectFacade.GetIMAPMetadataModal
-            Dim metaModal = DirectCast(DALFactory.GetDAL(objSession, "metadataModele"),
+            Dim metaModal = DirectCast(GEDEntite.DALFactory.GetDAL(objSession, "metadataModele"),
                                    IMetadataModeleDAL).FetchModeleMetadonneeTitle("ID_IMAP")
             ' The model is found by its name "ID_IMAP". It is created only once, as a numeric
             ' model that applies to e-mails only.
@@ -356,7 +356,7 @@ Namespace Objects
                                           ByVal activeParameter As ExifMetadataParameter) As ModeleMetadonnee
 
             Try
-                Return DirectCast(DALFactory.GetDAL(objSession, "metadataModele"),
+                Return DirectCast(GEDEntite.DALFactory.GetDAL(objSession, "metadataModele"),
                                    IMetadataModeleDAL).FetchModeleMetadonnee(activeParameter.IdModal)
 
             Catch ex As RecordInexistantException
@@ -387,7 +387,7 @@ Namespace Objects
                                  ByVal verrouille As Boolean,
                                  ByVal file As FileStream)
             Try
-                Dim objSession = DALFactory.OpenSession()
+                Dim objSession = GEDEntite.DALFactory.OpenSession()
                 Dim fich = Fichier.GetFichier(CLng(id), objSession)
 
                 Dim newVF = fich.VersionCourrante.CloneVersion
