@@ -155,7 +155,7 @@ Partial Public Class AlroToWebDALService
                                 If state = "A" Then
                                     .Etat = EtatsCalendrier.Actif
                                 ElseIf state = "SA" Then
-                                    .Etat = EtatsCalendrier.SemiActif
+                                    .Etat = EtatsCalendrier.SEMI_ACTIF
                                 Else
                                     .Etat = EtatsCalendrier.Inactif
                                 End If
@@ -169,25 +169,25 @@ Partial Public Class AlroToWebDALService
                                 If currentConvention.Params.ManageNumericCopy Then
                                     If currentConvention.Params.ManageNumericCopy Then
                                         If initDate.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisActif > 0 Then
-                                            .TypeExemplaire = ExemplaireTypes.PrimaireSecondaire
+                                            .TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE
                                         Else
-                                            .TypeExemplaire = ExemplaireTypes.PrimaireSeulement
+                                            .TypeExemplaire = ExemplaireTypes.PRIMAIRE
                                         End If
                                     Else
-                                        .TypeExemplaire = ExemplaireTypes.PrimaireSeulement
+                                        .TypeExemplaire = ExemplaireTypes.PRIMAIRE
                                     End If
                                 End If
-                                .TypeExemplaire = ExemplaireTypes.PrimaireSeulement
+                                .TypeExemplaire = ExemplaireTypes.PRIMAIRE
 
                             ElseIf copy.ToUpper = "S" Then ' Sommaire
                                 If currentConvention.Params.ManageNumericCopy Then
                                     If initDate.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisActif > 0 Then
-                                        .TypeExemplaire = ExemplaireTypes.SecondaireSeulement
+                                        .TypeExemplaire = ExemplaireTypes.SECONDAIRE_NUMERIQUE
                                     Else
-                                        .TypeExemplaire = ExemplaireTypes.Sommaire
+                                        .TypeExemplaire = ExemplaireTypes.SECONDAIRE
                                     End If
                                 Else
-                                    .TypeExemplaire = ExemplaireTypes.Sommaire
+                                    .TypeExemplaire = ExemplaireTypes.SECONDAIRE
                                 End If
                             End If
                         End If
@@ -243,7 +243,7 @@ Partial Public Class AlroToWebDALService
                         .CalendrierConservation.CompleterInfoCalendrier(tempFile, conventionID, sqlSession)
                     End With
 
-                    If sqlSession.TransactionState = DalSession.TransactionStates.AutoCommited Then
+                    If sqlSession.TransactionState = DalSession.TransactionStates.NoTransaction Then
                         sqlSession.BeginTransaction()
                     End If
 
@@ -344,20 +344,20 @@ Partial Public Class AlroToWebDALService
                         listeOfficeParam.SaveListAsMetadataSet(sqlSession, tempFile.ID, tempFile.IdCreatedEvent)
                     End If
 
-                    If sqlSession.TransactionState = DalSession.TransactionStates.NormalTransaction Then
+                    If sqlSession.TransactionState = DalSession.TransactionStates.InTransaction Then
                         sqlSession.CommitTransaction()
                     End If
                 End If
             Catch ex As DossierGIDUnitAdmException
                 m_logger.Error("Fonction " + MethodBase.GetCurrentMethod.Name + ", le fichier n'a pas la même unité administrative que le dossier GID dans laquelle vous ajouter le fichier.")
-                If sqlSession.TransactionState = DalSession.TransactionStates.NormalTransaction Then
+                If sqlSession.TransactionState = DalSession.TransactionStates.InTransaction Then
                     sqlSession.RollbackTransaction()
                 End If
                 result = -2
 
             Catch ex As Exception
                 m_logger.Error("Fonction " + MethodBase.GetCurrentMethod.Name + ", l'erreur suivante est survenu : " + ex.Message.ToString())
-                If sqlSession.TransactionState = DalSession.TransactionStates.NormalTransaction Then
+                If sqlSession.TransactionState = DalSession.TransactionStates.InTransaction Then
                     sqlSession.RollbackTransaction()
                 End If
                 result = -1

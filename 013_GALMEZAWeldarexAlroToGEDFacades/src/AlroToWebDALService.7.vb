@@ -159,7 +159,7 @@ theEnd:
                             ' On a le droit de télécharger. 
                             ' Par ailleurs : gérons le document Versionné (le Renvoi doit lui-aussi : 
                             ' Logiquement : simple car l'utilisateur peut éditer les historique - je suis 'content de moi .
-                            Dim ett As GED.EntiteVersion
+                            Dim ett As GED.VersionFichier
                             ett = fich.VersionCourrante
                             ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
                             'TICKET #526: Indexation de la résolution dans le nom de fichier
@@ -226,7 +226,7 @@ theEnd:
                                         Catch
                                         End Try
                                         Dim azureHandler As New AzureStorageHandler(session, noLienGed)
-                                        Dim asyncTask As Task(Of IO.Stream) = Task.Run(Function() azureHandler.GetDocumentContent(ett.NomFichierUnique))
+                                        Dim asyncTask As Task(Of IO.Stream) = System.Threading.Tasks.Task.Run(Function() azureHandler.GetStream(ett.NomFichierUnique))
                                         stramDoc = asyncTask.Result()
                                     Else
                                         stramDoc = AlroToUtils.ReadFileFromDisk(ett.NomFichierUnique)
@@ -254,7 +254,7 @@ theEnd:
                     Else
                         ' audit.
                         Dim ev As GED.Evenement
-                        ev = New GED.Evenement(GED.TypeEvenement.DOWNLOAD, UserNameAlroto, fileID, GEDEntiteTypes.Fichier, fich.Titre)
+                        ev = New GED.Evenement(GED.TypeEvenement.Consulter, UserNameAlroto, fileID, GEDEntiteTypes.Document, fich.Titre)
                         ev.Save(session)
                     End If
 
@@ -603,7 +603,7 @@ theEnd:
             newMetadata.Valeur = Value
 
             Try
-                If session.TransactionState = DALSession.TransactionStates.None Then
+                If session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                     session.BeginTransaction()
                 End If
 

@@ -127,7 +127,7 @@ Public Class CMISService
                     Return Nothing
                 End If
 
-                If principal.IsAdministrator OrElse principal.HasPermissions(DroitType.Lecture, objetToReturn, True) Then
+                If principal.IsAdministrator OrElse principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.LECTURE, objetToReturn, True) Then
                     Return objetToReturn
                 End If
 
@@ -268,7 +268,7 @@ Public Class CMISService
                     Try
                         fichier = Fichier.GetFichier(fileID, ds)
 
-                        If principal.HasPermissions(DroitType.Lecture, fichier, True) Then
+                        If principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.LECTURE, fichier, True) Then
                             Dim currentVers As VersionFichier = fichier.VersionCourrante
                             filename = currentVers.NomFichier
                             mimeType = currentVers.ContentType
@@ -347,17 +347,17 @@ Public Class CMISService
                 Dim parametres As Parametres = convention.Params
                 Dim objet As GEDObjet = ObjetSysteme.GetObjet(Int64.Parse(folderID), ds)
                 principal = GetAlrotoPrincipal(userName, convention, ds)
-                If principal.HasPermissions(DroitType.Lecture, objet) Then
+                If principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.LECTURE, objet) Then
 
-                    objetParentList = ObjetSysteme.GetChildren(ds, Int64.Parse(folderID), "", False, principal.SecurityUnitAdmList, principal.ConfidentialityLevelList, principal.SecurUnitAdmGrantReadList, parametres)
+                    objetParentList = ObjetSysteme.GetChildren(ds, Int64.Parse(folderID), "", False, principal.SecurityUnitAdmList, principal.ConfidentialityLevelList, principal.SecurUnitAdmGrantReadList, parametres, String.Empty, String.Empty, String.Empty, False)
                 End If
                 If Not principal.IsAdministrator AndAlso parametres.HideDeniedObjects Then
                     Dim GEDObjetList As New DetailParentListe()
                     For Each item As ObjetSysteme In objetParentList
-                        If Not principal.HasPermissions(DroitType.Lecture, item) Then
+                        If Not principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.LECTURE, item) Then
                             item.Titre = "*** Objet non autorisé  ***"
                             GEDObjetList.Add(item)
-                        ElseIf principal.HasPermissions(DroitType.Lecture, item) Then
+                        ElseIf principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.LECTURE, item) Then
                             GEDObjetList.Add(item)
                         End If
                     Next
@@ -465,7 +465,7 @@ Public Class CMISService
                 End If
 
                 For Each objet As GEDObjet In objetDoc
-                    If principal.IsAdministrator OrElse principal.HasPermissions(DroitType.Lecture, objet, True) Then
+                    If principal.IsAdministrator OrElse principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.LECTURE, objet, True) Then
                         Dim parentId As Long = objet.IDParent
                         Dim pp As String = "/" & Title
                         While parentId <> convention.DossierId
@@ -612,7 +612,7 @@ Public Class CMISService
                             If state = "A" Then
                                 calen.Etat = EtatsCalendrier.Actif
                             ElseIf state = "SA" Then
-                                calen.Etat = EtatsCalendrier.SemiActif
+                                calen.Etat = EtatsCalendrier.SEMI_ACTIF
                             Else
                                 calen.Etat = EtatsCalendrier.Inactif
                             End If
@@ -621,9 +621,9 @@ Public Class CMISService
 
                     If Not String.IsNullOrEmpty(copy) Then
                         If copy.ToUpper = "P" Then
-                            calen.TypeExemplaire = ExemplaireTypes.Original
+                            calen.TypeExemplaire = ExemplaireTypes.PRIMAIRE
                         ElseIf copy.ToUpper = "S" Then
-                            calen.TypeExemplaire = ExemplaireTypes.Copie
+                            calen.TypeExemplaire = ExemplaireTypes.SECONDAIRE
                         End If
                     End If
 
@@ -672,7 +672,7 @@ Public Class CMISService
                         .CalendrierConservation.CompleterInfoCalendrier(fichier, conventionID, ds)
                     End With
 
-                    If ds.TransactionState = DALSession.TransactionStates.None Then ds.BeginTransaction()
+                    If ds.TransactionState = DALSession.TransactionStates.NoTransaction Then ds.BeginTransaction()
                     fileStream = New IO.MemoryStream
                     fileStream.Write(fileData, 0, fileData.Length)
                     fileStream.Position = 0
@@ -717,15 +717,15 @@ Public Class CMISService
                         metadataInstanceList.SaveListAsMetadataSet(ds, fichier.ID, fichier.IdCreatedEvent)
                     End If
 
-                    If ds.TransactionState = DALSession.TransactionStates.Inactive Then ds.CommitTransaction()
+                    If ds.TransactionState = DALSession.TransactionStates.InTransaction Then ds.CommitTransaction()
                 End If
 
             Catch edgApiComEx As GALMEZA.Weldarex.AlroTo.Commun.DAL.DossierGIDUnitAdmException
-                If ds.TransactionState = DALSession.TransactionStates.Inactive Then ds.RollbackTransaction()
+                If ds.TransactionState = DALSession.TransactionStates.InTransaction Then ds.RollbackTransaction()
                 returnVal = -2
 
             Catch ex As Exception
-                If ds.TransactionState = DALSession.TransactionStates.Inactive Then ds.RollbackTransaction()
+                If ds.TransactionState = DALSession.TransactionStates.InTransaction Then ds.RollbackTransaction()
                 returnVal = -1
             Finally
                 If fileStream IsNot Nothing Then
@@ -946,8 +946,8 @@ Public Class CMISService
     Private Shared Sub SetStateInSecurityOnState(ByRef principal As AlrotoPrincipal, ByRef calender As Calendrier)
         If principal.IsAdministrator = False Then
             If principal.IsValidSecurityOnState(EtatsCalendrier.Actif) = False Then
-                If principal.IsValidSecurityOnState(EtatsCalendrier.SemiActif) Then
-                    calender.Etat = EtatsCalendrier.SemiActif
+                If principal.IsValidSecurityOnState(EtatsCalendrier.SEMI_ACTIF) Then
+                    calender.Etat = EtatsCalendrier.SEMI_ACTIF
                 ElseIf principal.IsValidSecurityOnState(EtatsCalendrier.Inactif) Then
                     calender.Etat = EtatsCalendrier.Inactif
                 End If
@@ -1079,7 +1079,7 @@ Public Class CMISService
                                 If state = "A" Then
                                     calen.Etat = EtatsCalendrier.Actif
                                 ElseIf state = "SA" Then
-                                    calen.Etat = EtatsCalendrier.SemiActif
+                                    calen.Etat = EtatsCalendrier.SEMI_ACTIF
                                 Else
                                     calen.Etat = EtatsCalendrier.Inactif
                                 End If
@@ -1088,9 +1088,9 @@ Public Class CMISService
 
                         If Not String.IsNullOrEmpty(copy) Then
                             If copy.ToUpper = "P" Then
-                                calen.TypeExemplaire = ExemplaireTypes.Original
+                                calen.TypeExemplaire = ExemplaireTypes.PRIMAIRE
                             ElseIf copy.ToUpper = "S" Then
-                                calen.TypeExemplaire = ExemplaireTypes.Copie
+                                calen.TypeExemplaire = ExemplaireTypes.SECONDAIRE
                             End If
                         End If
                     End If
@@ -1144,7 +1144,7 @@ Public Class CMISService
                         .CalendrierConservation.CompleterInfoCalendrier(folder, conventionID, ds)
                     End With
                     '
-                    If ds.TransactionState = DALSession.TransactionStates.None Then ds.BeginTransaction()
+                    If ds.TransactionState = DALSession.TransactionStates.NoTransaction Then ds.BeginTransaction()
                     folder.Save(ds)
                     returnVal = folder.ID
 
@@ -1155,15 +1155,15 @@ Public Class CMISService
                         metadataInstanceList.SaveListAsMetadataSet(ds, folder.ID, folder.IdCreatedEvent)
                     End If
 
-                    If ds.TransactionState = DALSession.TransactionStates.Inactive Then ds.CommitTransaction()
+                    If ds.TransactionState = DALSession.TransactionStates.InTransaction Then ds.CommitTransaction()
                 End If
 
             Catch ex As GALMEZA.Weldarex.AlroTo.Commun.DAL.DossierGIDUnitAdmException
-                If ds.TransactionState = DALSession.TransactionStates.Inactive Then ds.RollbackTransaction()
+                If ds.TransactionState = DALSession.TransactionStates.InTransaction Then ds.RollbackTransaction()
                 returnVal = -2
 
             Catch ex As Exception
-                If ds.TransactionState = DALSession.TransactionStates.Inactive Then ds.RollbackTransaction()
+                If ds.TransactionState = DALSession.TransactionStates.InTransaction Then ds.RollbackTransaction()
                 returnVal = -1
 
             Finally
@@ -1231,7 +1231,7 @@ Public Class CMISService
             If ds IsNot Nothing Then ds.RollbackTransaction()
             Throw ex
         Catch ex As MaxObjSupprException
-            If ds.TransactionState = DALSession.TransactionStates.Inactive Then ds.RollbackTransaction()
+            If ds.TransactionState = DALSession.TransactionStates.InTransaction Then ds.RollbackTransaction()
             Throw New Exception("Impossible de supprimer cet objet. La liste d'objets supprimés est à pleine capacité.")
         Catch ex As TaskInProgressFoundException
             If ds IsNot Nothing Then ds.RollbackTransaction()
