@@ -764,7 +764,7 @@ Public Class frm_massiveExport
                 ' property.
                 Me.removeInvalidChar(dossier.Titre)
                 If Me.chkCodeClassExport.Checked = True Then
-                    If dossier.Type = GEDObjetTypes.CodeClassification Then
+                    If dossier.Type = GEDObjetTypes.DossierGID Then
                         dossier.Titre = dossier.CalendrierConservation.CalendrierCodeClassComplet
                     End If
                 End If
@@ -794,7 +794,7 @@ Public Class frm_massiveExport
                     dossier.Titre = HttpUtility.HtmlDecode(dossier.Titre)
                     Me.removeInvalidChar(dossier.Titre)
                     If Me.chkCodeClassExport.Checked = True Then
-                        If dossier.Type = GEDObjetTypes.CodeClassification Then
+                        If dossier.Type = GEDObjetTypes.DossierGID Then
                             dossier.Titre = dossier.CalendrierConservation.CalendrierCodeClassComplet
                         End If
                     End If
@@ -847,7 +847,7 @@ Public Class frm_massiveExport
                         dossier.Titre = HttpUtility.HtmlDecode(dossier.Titre)
                         Me.removeInvalidChar(dossier.Titre)
                         If Me.chkCodeClassExport.Checked = True Then
-                            If dossier.Type = GEDObjetTypes.CodeClassification Then
+                            If dossier.Type = GEDObjetTypes.DossierGID Then
                                 dossier.Titre = dossier.CalendrierConservation.CalendrierCodeClassComplet
                             End If
                         End If
@@ -874,7 +874,7 @@ Public Class frm_massiveExport
                             dossier.Titre = HttpUtility.HtmlDecode(dossier.Titre)
                             Me.removeInvalidChar(dossier.Titre)
                             If Me.chkCodeClassExport.Checked = True Then
-                                If dossier.Type = GEDObjetTypes.CodeClassification Then
+                                If dossier.Type = GEDObjetTypes.DossierGID Then
                                     dossier.Titre = dossier.CalendrierConservation.CalendrierCodeClassComplet
                                 End If
                             End If
@@ -910,7 +910,7 @@ Public Class frm_massiveExport
                                         dossierParents(i).Titre = HttpUtility.HtmlDecode(dossierParents(i).Titre)
                                         Me.removeInvalidChar(dossierParents(i).Titre)
                                         If Me.chkCodeClassExport.Checked = True Then
-                                            If dossier.Type = GEDObjetTypes.CodeClassification Then
+                                            If dossier.Type = GEDObjetTypes.DossierGID Then
                                                 dossier.Titre = dossier.CalendrierConservation.CalendrierCodeClassComplet
                                             End If
                                         End If
@@ -945,7 +945,7 @@ Public Class frm_massiveExport
                             dossier.Titre = HttpUtility.HtmlDecode(dossier.Titre)
                             Me.removeInvalidChar(dossier.Titre)
                             If Me.chkCodeClassExport.Checked = True Then
-                                If dossier.Type = GEDObjetTypes.CodeClassification Then
+                                If dossier.Type = GEDObjetTypes.DossierGID Then
                                     dossier.Titre = dossier.CalendrierConservation.CalendrierCodeClassComplet
                                 End If
                             End If
