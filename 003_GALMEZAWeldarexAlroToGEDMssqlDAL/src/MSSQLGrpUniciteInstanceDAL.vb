@@ -172,7 +172,7 @@ Public Class MssqlGrpUniciteInstanceDAL
         ' neither commits nor rolls back, and the caller stays in control.
         Dim mustCommitTransaction As Boolean
 
-        If (Me.Session.TransactionState = DALSession.TransactionStates.Closed) Then
+        If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             'Pas de transaction on en démarre une 
             mustCommitTransaction = True
             Me.Session.BeginTransaction()

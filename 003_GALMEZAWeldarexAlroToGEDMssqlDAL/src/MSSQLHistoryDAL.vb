@@ -200,7 +200,7 @@ Public Class MSSQLHistoryDAL
         Dim mustCommitTransaction As Boolean
         Dim command As System.Data.SqlClient.SqlCommand = Nothing
 
-        If Me.Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             'Pas de transaction on en démarre une 
             mustCommitTransaction = True
             Me.Session.BeginTransaction()
@@ -294,7 +294,7 @@ Public Class MSSQLHistoryDAL
         ' only a transaction it began itself.
         Dim mustCommitTransaction As Boolean
 
-        If Me.Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             'Pas de transaction on en démarre une 
             mustCommitTransaction = True
             Me.Session.BeginTransaction()
@@ -354,7 +354,7 @@ Public Class MSSQLHistoryDAL
             If Not .IsDBNull(1) Then objHistory.IdEvenement = .GetInt64(1)
             ' The stored number is cast straight to the enum; a value with no named member is
             ' kept as an unnamed enum value rather than rejected.
-            If Not .IsDBNull(2) Then objHistory.IdColumnName = CType(.GetInt64(2), Metadonnees.History.HistoryColumnName)
+            If Not .IsDBNull(2) Then objHistory.IdColumnName = CType(.GetInt64(2), GED.History.HistoryColumnName)
             If Not .IsDBNull(3) Then objHistory.ColumnValue = BaseDAL.EncodeString(.GetString(3))
             If Not .IsDBNull(4) Then objHistory.ColumnTitle = BaseDAL.EncodeString(.GetString(4))
         End With

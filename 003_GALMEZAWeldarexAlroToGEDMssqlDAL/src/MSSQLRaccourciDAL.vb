@@ -80,7 +80,7 @@ Public Class MssqlRaccourciDAL
         ' A transaction is started only when none is open. This call then owns it and alone
         ' commits or rolls it back. Inside a caller's transaction the work joins it, and the
         ' caller decides the outcome.
-        If Me.Session.TransactionState = DALSession.TransactionStates.NONE Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             bEndTransaction = True
             Me.Session.BeginTransaction()
         End If
@@ -163,7 +163,7 @@ Public Class MssqlRaccourciDAL
     Public Function InsertRaccourci(ByVal NewRaccourci As Raccourci) As Raccourci Implements IRaccourciDAL.InsertRaccourci
         Dim bEndTransaction As Boolean
 
-        If Me.Session.TransactionState = DALSession.TransactionStates.NONE Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             bEndTransaction = True
             Me.Session.BeginTransaction()
         End If
@@ -215,7 +215,7 @@ Public Class MssqlRaccourciDAL
         Dim bEndTransaction As Boolean
         Dim cmdToExecute As New SqlClient.SqlCommand
 
-        If Me.Session.TransactionState = DALSession.TransactionStates.NONE Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             bEndTransaction = True
             Me.Session.BeginTransaction()
         End If

@@ -262,7 +262,7 @@ Public Class MssqlAuroraAlroToLienDAL
 
         ' Opens a transaction only when none is active. A delete called inside a caller's
         ' transaction is committed or rolled back by that caller, not here.
-        If Session.TransactionState = DALSession.TransactionStates.NotInTransaction Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             IsTransactional = True
             Session.BeginTransaction()
         End If

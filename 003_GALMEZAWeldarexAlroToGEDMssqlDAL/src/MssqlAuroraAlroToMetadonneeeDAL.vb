@@ -223,7 +223,7 @@ Public Class MssqlAuroraAlroToMetadonneeeDAL
 
         ' Remember whether the transaction was started here, so only that transaction is ended by
         ' this method; a caller's transaction is left for the caller to finish.
-        If Me.Session.TransactionState = DALSession.TransactionStates.NotSet Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             startedTransaction = True
             Me.Session.BeginTransaction()
         End If

@@ -220,7 +220,7 @@ Public Class MssqlAuroraAlroToStructureDAL
 
         ' Opens its own transaction only when the caller has none, so a caller's transaction
         ' is never committed or rolled back by this method.
-        If (MyBase.Session.TransactionState = DALSession.TransactionStates.NOT_STARTED) Then
+        If (MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             auto = True
             MyBase.Session.BeginTransaction()
         End If

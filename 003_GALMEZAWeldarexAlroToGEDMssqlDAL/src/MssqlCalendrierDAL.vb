@@ -99,7 +99,7 @@ Public Class MssqlCalendrierDAL
         End If
 
         ' The deletability checks above run before this transaction is opened.
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.None Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             bNeedTransaction = True
             Session.BeginTransaction()
         End If
@@ -167,7 +167,7 @@ Public Class MssqlCalendrierDAL
             End Try
         End If
 
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.None Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             bNeedTransaction = True
             Session.BeginTransaction()
         End If
@@ -206,7 +206,7 @@ Public Class MssqlCalendrierDAL
     Public Function InsertCalendrier(ByVal newCalendrier As Calendrier) As Calendrier
         Dim bNeedTransaction As Boolean
         Dim oCommand As SqlCommand = Nothing
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.None Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             bNeedTransaction = True
             Session.BeginTransaction()
         End If
@@ -321,7 +321,7 @@ Public Class MssqlCalendrierDAL
         Dim oCommand As SqlCommand = Nothing
         Dim bNeedTransaction As Boolean
 
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.None Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             bNeedTransaction = True
             Session.BeginTransaction()
         End If
@@ -428,7 +428,7 @@ Public Class MssqlCalendrierDAL
         Dim bNeedTransaction As Boolean
         Dim objCalendrier As New Calendrier
 
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.None Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             bNeedTransaction = True
             Session.BeginTransaction()
         End If
@@ -486,7 +486,7 @@ Public Class MssqlCalendrierDAL
         Dim oCommand As SqlCommand = Nothing
         Dim bNeedTransaction As Boolean
 
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.None Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             bNeedTransaction = True
             Session.BeginTransaction()
         End If

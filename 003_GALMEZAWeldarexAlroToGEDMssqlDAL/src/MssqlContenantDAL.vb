@@ -782,7 +782,7 @@ Public Class MssqlContenantDAL
 		' Opens a transaction only when none is active, so UpdateObjet and this UPDATE commit
 		' together. It commits only a transaction it opened itself; an outer caller's transaction
 		' is left for that caller.
-		If Me.Session.TransactionState = DALSession.TransactionStates.Closed Then
+		If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 			beginTransaction = True
 			Me.Session.BeginTransaction()
 		End If

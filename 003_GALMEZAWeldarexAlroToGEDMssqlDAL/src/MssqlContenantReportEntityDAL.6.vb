@@ -13,81 +13,7 @@ Partial Public Class MssqlContenantReportEntityDAL
     Inherits MssqlObjetDAL
     Implements IContenantReportEntityDAL
 
-    ''' <summary>
-    ''' Lists the contents of one agreement's containers that are due for microfilming. Contents
-    ''' must have a 'T' metadata equal to 'CON', a 'Cote', and a 'CodeTraitement' containing
-    ''' 'AM'. These are inner joins, so contents missing either metadata are left out. Deleted
-    ''' objects ('O') are excluded. The text ends inside WHERE, so each appended filter must
-    ''' start with " AND ".
-    ''' </summary>
-    Const SQLFETCHCONTRATSAMICROFILMER As String = "SELECT " & _
- "CONVENTION.CODE, " & _
- "SYGID_CONTENANT.NOCONTENANT, " & _
- "SYGID_LOCALISATIONETENDUE.CODE, " & _
- "       OBJET1.TITRE, " & _
- "SYGID_CONTENUSOMMAIRE.IDCONTENUSOMMAIRE, " & _
- "       GED_INSTANCEMETADONNEE1.VALEURE as CoteContrat " & _
- "FROM" & _
- vbTab & "CONVENTION, OBJET, OBJET AS OBJET1, " & _
- vbTab & "    " & _
- "SYGID_CONTENANT LEFT OUTER JOIN SYGID_LOCALISATIONETENDUE ON SYGID_CONTENANT.IDLOCALISATIONETENDUE = SYGID_LOCALISATIONETENDUE.IDLOCALISATIONETENDUE, " & _
- vbTab & vbTab & "SYGID_CONTENUSOMMAIRE, " & _
- vbTab & vbTab & "GED_INSTANCEMETADONNEE, " & _
- vbTab & vbTab & "GED_INSTANCEMETADONNEE AS GED_INSTANCEMETADONNEE1, " & _
- "       GED_INSTANCEMETADONNEE AS GED_INSTANCEMETADONNEE2 " & _
- "WHERE" & vbTab & _
- "OBJET.IDCONVENTION = @IdConvention AND " & _
- "       CONVENTION.OBJETID = OBJET.IDCONVENTION AND OBJET.SUPPRIME <> 'O' AND " & _
- "       OBJET.ID = SYGID_CONTENANT.IDCONTENANT AND SYGID_CONTENANT.IDCONTENANT = SYGID_CONTENUSOMMAIRE.IDCONTENANT " & _
- " AND " & _
- "       OBJET1.ID = SYGID_CONTENUSOMMAIRE.IDCONTENUSOMMAIRE AND OBJET1.SUPPRIME <> 'O' AND " & _
- "       OBJET1.ID = GED_INSTANCEMETADONNEE.IDOBJETPROPRIETAIRE AND GED_INSTANCEMETADONNEE.TITRE = 'T' AND " & _
- "       GED_INSTANCEMETADONNEE.VALEURE = 'CON' AND " & _
- "       OBJET1.ID = GED_INSTANCEMETADONNEE1.IDOBJETPROPRIETAIRE AND GED_INSTANCEMETADONNEE1.TITRE = 'Cote' AND " & _
- "       OBJET1.ID = GED_INSTANCEMETADONNEE2.IDOBJETPROPRIETAIRE AND GED_INSTANCEMETADONNEE2.TITRE = 'CodeTraitement' AND " & _
- "       GED_INSTANCEMETADONNEE2.VALEURE like '%AM%' "
 
-    ''' <summary>
-    ''' Describes archived contents ('T' = 'AHI') of one agreement. All seven metadata titles
-    ''' and an administrative unit are required through inner joins, so a content missing any of
-    ''' them is dropped. The location is an outer join, so containers without one still appear.
-    ''' </summary>
-    Const SQLFETCHHITORYARCHIVE As String = "select " & _
-     "convention.code, " & _
-     "sygid_contenant.nocontenant, " & _
-     "sygid_contenant.idcontenant,  " & _
-     " objet.description, " & _
-     "SYGID_LOCALISATIONETENDUE.CODE, " & _
-     "sygid_contenusommaire.dateouverture,  " & _
-     " sygid_contenusommaire.datefermeture, " & _
-     "OBJET1.titre, OBJET1.CREELE, OBJET1.MODIFIELE,   " & _
-     " GED_INSTANCEMETADONNEE1.VALEURE AS MetadonneeCote,   " & _
-     "GED_INSTANCEMETADONNEE2.VALEURE AS MetadonneeDescription, GED_INSTANCEMETADONNEE3.VALEURE AS MetadonneeRemarque,   " & _
-     "GED_INSTANCEMETADONNEE4.VALEURE AS MetadonneeLangue, GED_INSTANCEMETADONNEE5.VALEURE AS MetadonneeTypeSupport,    " & _
-     "GED_INSTANCEMETADONNEE6.VALEURE AS MetadonneeIdentificateur, GED_INSTANCEMETADONNEE7.VALEURE AS MetadonneeDescripteur,   " & _
-     " SYGID_UNITEADMINISTRATIVE.CODE, " & _
-     "SYGID_UNITEADMINISTRATIVE.DESCRIPTION " & _
-     "from " & _
-     "CONVENTION, OBJET,   " & _
-     " OBJET AS OBJET1    INNER JOIN SYGID_UNITEADMINISTRATIVE ON OBJET1.IDUNITEADMINISTRATIVE = SYGID_UNITEADMINISTRATIVE.idUNITEADMINISTRATIVE, " & _
-     "   SYGID_CONTENANT LEFT OUTER JOIN SYGID_LOCALISATIONETENDUE ON SYGID_CONTENANT.IDLOCALISATIONETENDUE = SYGID_LOCALISATIONETENDUE.IDLOCALISATIONETENDUE,   " & _
-     " SYGID_CONTENUSOMMAIRE, GED_INSTANCEMETADONNEE, GED_INSTANCEMETADONNEE AS GED_INSTANCEMETADONNEE1,  " & _
-     " GED_INSTANCEMETADONNEE AS GED_INSTANCEMETADONNEE2, GED_INSTANCEMETADONNEE AS GED_INSTANCEMETADONNEE3,  " & _
-     " GED_INSTANCEMETADONNEE AS GED_INSTANCEMETADONNEE4, GED_INSTANCEMETADONNEE AS GED_INSTANCEMETADONNEE5,   " & _
-     " GED_INSTANCEMETADONNEE AS GED_INSTANCEMETADONNEE6," & vbTab & "GED_INSTANCEMETADONNEE AS GED_INSTANCEMETADONNEE7 " & _
-     "where " & _
-     "convention.ObjetID = @IdConvention AND  " & _
-     " CONVENTION.OBJETID = OBJET.IDCONVENTION AND OBJET.SUPPRIME <> 'O' AND  " & _
-     " OBJET.ID = SYGID_CONTENANT.IDCONTENANT AND SYGID_CONTENANT.IDCONTENANT = SYGID_CONTENUSOMMAIRE.IDCONTENANT AND   " & _
-     " OBJET1.ID = SYGID_CONTENUSOMMAIRE.IDCONTENUSOMMAIRE AND OBJET1.SUPPRIME <> 'O' AND   " & _
-     " OBJET1.ID = GED_INSTANCEMETADONNEE.IDOBJETPROPRIETAIRE AND GED_INSTANCEMETADONNEE.TITRE = 'T' AND GED_INSTANCEMETADONNEE.VALEURE = 'AHI' AND   " & _
-     " OBJET1.ID = GED_INSTANCEMETADONNEE1.IDOBJETPROPRIETAIRE AND GED_INSTANCEMETADONNEE1.TITRE = 'Cote' AND   " & _
-     " OBJET1.ID = GED_INSTANCEMETADONNEE2.IDOBJETPROPRIETAIRE AND GED_INSTANCEMETADONNEE2.TITRE = 'Description' AND   " & _
-     " OBJET1.ID = GED_INSTANCEMETADONNEE3.IDOBJETPROPRIETAIRE AND GED_INSTANCEMETADONNEE3.TITRE = 'Remarque' AND   " & _
-     " OBJET1.ID = GED_INSTANCEMETADONNEE4.IDOBJETPROPRIETAIRE AND GED_INSTANCEMETADONNEE4.TITRE = 'Langue' AND   " & _
-     " OBJET1.ID = GED_INSTANCEMETADONNEE5.IDOBJETPROPRIETAIRE AND GED_INSTANCEMETADONNEE5.TITRE = 'Type_Support' AND" & vbTab & _
-     "OBJET1.ID = GED_INSTANCEMETADONNEE6.IDOBJETPROPRIETAIRE AND GED_INSTANCEMETADONNEE6.TITRE = 'Identificateur' AND   " & _
-     " OBJET1.ID = GED_INSTANCEMETADONNEE7.IDOBJETPROPRIETAIRE AND GED_INSTANCEMETADONNEE7.TITRE = 'Descripteur'  "
 
 #Region "Methodes"
     ''' <summary>
@@ -191,7 +117,7 @@ Partial Public Class MssqlContenantReportEntityDAL
     ''' Returns the archived-content description for one agreement. Every range pair is skipped
     ''' when either bound is "TOUS", or Nothing for dates. typeTri picks the sort.
     ''' </summary>
-    Public Function GetDescriptionDocumentFonds(ByVal osession As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession, ByVal idconvention As Long, ByVal typeTri As Long, ByVal deNoContenant As String, ByVal aNoContenant As String, ByVal deCote As String, ByVal aCote As String, ByVal deDateOuverture As Date, ByVal aDateOuverture As Date, ByVal deDateFermeture As Date, ByVal aDateFermeture As Date, ByVal deTitreDateCollation As String, ByVal aTitreDateCollation As String, ByVal dePorteeContenu As String, ByVal aPorteeContenu As String, ByVal deNotes As String, ByVal aNotes As String, ByVal deCodeSupport As String, ByVal aCodeSupport As String, ByVal deIdentificateur As String, ByVal aIdentificateur As String, ByVal deDescripteur As String, ByVal aDescripteur As String, ByVal UnitAdmList As List(Of Long), ByVal statut As String()) As System.Collections.Generic.List(Of GALMEZA.Weldarex.AlroTo.GED.Facades.ContenantReportEntity) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IContenantReportEntityDAL.GetDescriptionDocumentFonds
+    Public Function GetDescriptionDocumentFonds(ByVal osession As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession, ByVal idconvention As Long, ByVal typeTri As Long, ByVal deNoContenant As String, ByVal aNoContenant As String, ByVal deCote As String, ByVal aCote As String, ByVal deDateOuverture As Date, ByVal aDateOuverture As Date, ByVal deDateFermeture As Date, ByVal aDateFermeture As Date, ByVal deTitreDateCollation As String, ByVal aTitreDateCollation As String, ByVal dePorteeContenu As String, ByVal aPorteeContenu As String, ByVal deNotes As String, ByVal aNotes As String, ByVal deCodeSupport As String, ByVal aCodeSupport As String, ByVal deIdentificateur As String, ByVal aIdentificateur As String, ByVal deDescripteur As String, ByVal aDescripteur As String, ByVal UnitAdmList As List(Of Long), ByVal statut As String()) As System.Collections.Generic.List(Of GALMEZA.Weldarex.AlroTo.GED.ContenantReportEntity) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IContenantReportEntityDAL.GetDescriptionDocumentFonds
         Dim reportEntity As List(Of ContenantReportEntity) = New List(Of ContenantReportEntity)
         Dim cmd As SqlCommand = New SqlCommand()
         Dim dr As SqlDataReader = Nothing

@@ -12,26 +12,8 @@ Partial Public Class MssqlContenantReportEntityDAL
 
 #Region "Members - Constants"
 
-    Private Const SQLFETCHNBRDOCPHYS As String =
-      "SELECT	COUNT(*) " &
-      "FROM   OBJET " &
-      "WHERE	IDPARENT = @IdParent AND TYPE = 7"
 
-    ''' <summary>
-    ''' Children without a SYGID_DOCUMENTPHYSIQUE row are ignored. With no matching row, MIN
-    ''' returns NULL.
-    ''' </summary>
-    Private Const SQLFETCHDATEMINDOCPHYS As String =
-      "SELECT	MIN(DATEDUDOCUMENT) " &
-      "FROM   OBJET, SYGID_DOCUMENTPHYSIQUE " &
-      "WHERE	OBJET.IDPARENT = @IdParent AND " &
-      "		OBJET.ID = SYGID_DOCUMENTPHYSIQUE.IDDOCUMENTPHYSIQUE "
 
-    Private Const SQLFETCHDATEMAXDOCPHYS As String =
-        "SELECT	MAX(DATEDUDOCUMENT) " &
-        "FROM   OBJET, SYGID_DOCUMENTPHYSIQUE " &
-        "WHERE	OBJET.IDPARENT = @IdParent AND " &
-        "		OBJET.ID = SYGID_DOCUMENTPHYSIQUE.IDDOCUMENTPHYSIQUE "
 
 
 #End Region

@@ -236,7 +236,7 @@ Partial Public Class MssqlContenantReportEntityDAL
                         result.TypeDocument = GetMeta(result.IdContenuSommaire, "TypeDocument")
 
                         ' Only classification-request events are loaded for this folder.
-                        Dim oListeEvenements As EvenementList = GEDObjet.GetListeEvenement(result.IdContenuSommaire, Integer.Parse(Evenement.TYPEEVENEMENT.DEMANDECLASSIFICATION), -1)
+                        Dim oListeEvenements As EvenementList = GEDObjet.GetListeEvenement(result.IdContenuSommaire, Integer.Parse(TypeEvenement.DEMANDECLASSIFICATION), -1)
 
                         ' Sorting is skipped when there are fewer than two events. After any
                         ' sort, the first event supplies the responsible user.

@@ -150,7 +150,7 @@ Public Class MssqlDataFichierDAL
                 ' GET_FILESTREAM_TRANSACTION_CONTEXT returns NULL outside a transaction, so
                 ' one is opened here if none exists. Only a transaction opened here is
                 ' committed or rolled back by this method.
-                If MyBase.Session.TransactionState = DALSession.TransactionStates.None Then
+                If MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                     cmdTransaction = True
                     'On s'assure qu'un transaction est en cours pour que l'on puisse lire en mode FILESTREAM
                     MyBase.Session.BeginTransaction()
@@ -280,7 +280,7 @@ Public Class MssqlDataFichierDAL
 
                     If isFileStream = 1 Then
 
-                        If MyBase.Session.TransactionState = DALSession.TransactionStates.None Then
+                        If MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                             cmdTransaction = True
                             'On s'assure qu'un transaction est en cours pour que l'on puisse écrire dans un fichier FILESTREAM
                             MyBase.Session.BeginTransaction()
@@ -341,7 +341,7 @@ Public Class MssqlDataFichierDAL
 
 
                     Else
-                        If MyBase.Session.TransactionState = DALSession.TransactionStates.None Then
+                        If MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                             cmdTransaction = True
                             MyBase.Session.BeginTransaction()
                         End If
@@ -371,13 +371,13 @@ Public Class MssqlDataFichierDAL
             'Début 06/09/2017 Traitement de l'exception OutOfMemoryException
         Catch ex As System.OutOfMemoryException
             ' A rollback happens only if this method opened the transaction and it is still in
-            ' the Started state.
-            If cmdTransaction And MyBase.Session.TransactionState = DALSession.TransactionStates.Started Then MyBase.Session.RollbackTransaction()
+            ' the InTransaction state.
+            If cmdTransaction And MyBase.Session.TransactionState = DALSession.TransactionStates.InTransaction Then MyBase.Session.RollbackTransaction()
             m_logger.Error("Erreur à l'exécution de la fonction " & "Save'", ex)
             Throw
 
         Catch ex As System.Exception
-            If cmdTransaction And MyBase.Session.TransactionState = DALSession.TransactionStates.Started Then MyBase.Session.RollbackTransaction()
+            If cmdTransaction And MyBase.Session.TransactionState = DALSession.TransactionStates.InTransaction Then MyBase.Session.RollbackTransaction()
             'Fin 06/09/2017 Traitement de l'exception OutOfMemoryException
             m_logger.Error("Erreur à l'exécution de la fonction " & "Save'", ex)
             Throw New DALException(String.Format(ERRORMESSAGE, "Save") & ex.Message, ex)

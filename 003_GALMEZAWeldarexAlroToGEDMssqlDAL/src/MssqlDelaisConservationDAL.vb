@@ -39,7 +39,7 @@ Public Class MssqlDelaisConservationDAL
     ' The transaction is begun here only when the session has none. The local flag then limits
     ' commit and rollback to the transaction this method opened, and leaves the caller's
     ' transaction for the caller to end.
-    If Me.Session.TransactionState = DALSession.TransactionStates.Disponible Then
+    If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
       bLocalTransaction = True
       Me.Session.BeginTransaction()
     End If
@@ -191,7 +191,7 @@ Public Class MssqlDelaisConservationDAL
   Public Function InsertDelais(ByVal NewDelaisConservation As DelaisConservation) As DelaisConservation Implements IDelaisConservationDAL.InsertDelais
     Dim bLocalTransaction As Boolean
 
-    If Me.Session.TransactionState = DALSession.TransactionStates.Disponible Then
+    If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
       bLocalTransaction = True
       Me.Session.BeginTransaction()
     End If
@@ -274,7 +274,7 @@ Public Class MssqlDelaisConservationDAL
     Dim cmd As SqlCommand = Nothing
     Dim bLocalTransaction As Boolean
 
-    If Me.Session.TransactionState = DALSession.TransactionStates.Disponible Then
+    If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
       bLocalTransaction = True
       Me.Session.BeginTransaction()
     End If

@@ -68,7 +68,7 @@ Public Class MssqlDiffusionDAL
         Dim cmd As SqlClient.SqlCommand = Nothing
 
         'Debut de transaction
-        If Me.Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             mustCloseTransaction = True
             Me.Session.BeginTransaction()
         End If
@@ -141,7 +141,7 @@ Public Class MssqlDiffusionDAL
         Dim paramIdentity As SqlClient.SqlParameter
 
         'Debut de transaction
-        If Me.Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             mustCloseTransaction = True
             Me.Session.BeginTransaction()
         End If
@@ -260,7 +260,7 @@ Public Class MssqlDiffusionDAL
         Dim mustCloseTransaction As Boolean
 
         'Debut de transaction
-        If Me.Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             mustCloseTransaction = True
             Me.Session.BeginTransaction()
         End If
@@ -469,7 +469,7 @@ Public Class MssqlDiffusionDAL
         Dim paramIdentity As SqlClient.SqlParameter
 
         'Debut de transaction
-        If Me.Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             mustCloseTransaction = True
             Me.Session.BeginTransaction()
         End If
@@ -541,7 +541,7 @@ Public Class MssqlDiffusionDAL
         Dim mustCloseTransaction As Boolean
 
         'Debut de transaction
-        If Me.Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             mustCloseTransaction = True
             Me.Session.BeginTransaction()
         End If
@@ -598,7 +598,7 @@ Public Class MssqlDiffusionDAL
         Dim cmd As SqlClient.SqlCommand = Nothing
 
         'Debut de transaction
-        If Me.Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             mustCloseTransaction = True
             Me.Session.BeginTransaction()
         End If

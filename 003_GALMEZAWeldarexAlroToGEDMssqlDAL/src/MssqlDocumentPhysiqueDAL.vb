@@ -51,7 +51,7 @@ Public Class MssqlDocumentPhysiqueDAL : Inherits MssqlObjetDAL
 
         ' A transaction is begun, committed and rolled back here only when none is active.
         ' Otherwise the caller's transaction is used and the caller ends it.
-        If Session.TransactionState = DALSession.TransactionStates.NoTransStarted Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             OwnTransaction = True
             Session.BeginTransaction()
         End If
@@ -141,7 +141,7 @@ Public Class MssqlDocumentPhysiqueDAL : Inherits MssqlObjetDAL
         Dim SqlCmd As SqlCommand = Nothing
         Dim OwnTransaction As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.NoTransStarted Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             OwnTransaction = True
             Session.BeginTransaction()
         End If
@@ -197,7 +197,7 @@ Public Class MssqlDocumentPhysiqueDAL : Inherits MssqlObjetDAL
     ''' </summary>
     Public Sub SupprimerDocumentPhysiquePermanently(ByVal obj As GEDObjet) Implements IDocumentPhysiqueDAL.SupprimerDocumentPhysiquePermanently
         Dim OwnTransaction As Boolean
-        If Session.TransactionState = DALSession.TransactionStates.NoTransStarted Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             OwnTransaction = True
             Session.BeginTransaction()
         End If
@@ -218,7 +218,7 @@ Public Class MssqlDocumentPhysiqueDAL : Inherits MssqlObjetDAL
             End Using
 
             ' Suppression du ref objet associé au document physique
-            Dim objsRef As GALMEZA.Weldarex.AlroTo.Ged.Commun.ObjetRefList = ObjetRefList.GetObjetRefObjet1(Session, obj.ID)
+            Dim objsRef As GALMEZA.Weldarex.AlroTo.GED.ObjetRefList = ObjetRefList.GetObjetRefObjet1(Session, obj.ID)
             If objsRef IsNot Nothing AndAlso objsRef.Count > 0 Then
                 ' Only the first reference in the list is deleted; any further entries are
                 ' left as they are.

@@ -405,7 +405,7 @@ Public Class MssqlDossierDAL : Inherits MssqlObjetDAL : Implements IDossierDAL
         ' The transaction is opened here only when the session is in auto-commit. Otherwise
         ' the caller's transaction is used, and committing or rolling back stays with the
         ' caller.
-        If MyBase.Session.TransactionState = DALSession.TransactionStates.AutoCommit Then
+        If MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             commitNow = True
             MyBase.Session.BeginTransaction()
         End If
@@ -502,7 +502,7 @@ Public Class MssqlDossierDAL : Inherits MssqlObjetDAL : Implements IDossierDAL
         Dim commitNow As Boolean
         Dim cmd As SqlCommand = Nothing
 
-        If MyBase.Session.TransactionState = DALSession.TransactionStates.AutoCommit Then
+        If MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             commitNow = True
             MyBase.Session.BeginTransaction()
         End If
@@ -608,7 +608,7 @@ Public Class MssqlDossierDAL : Inherits MssqlObjetDAL : Implements IDossierDAL
     Sub DeleteDossierPermanently(ByVal obj As GEDObjet) Implements IDossierDAL.DeleteDossierPermanently
         Dim commitNow As Boolean
 
-        If MyBase.Session.TransactionState = DALSession.TransactionStates.AutoCommit Then
+        If MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             commitNow = True
             MyBase.Session.BeginTransaction()
         End If

@@ -48,7 +48,7 @@ Public Class MssqlDossierPhysiqueDAL : Inherits MssqlObjetDAL : Implements IDoss
         Dim isInTransaction As Boolean
         Dim objCommand As SqlCommand = Nothing
 
-        If Session.TransactionState = DALSession.TransactionStates.NotStarted Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             isInTransaction = True
             Session.BeginTransaction()
         End If
@@ -110,7 +110,7 @@ Public Class MssqlDossierPhysiqueDAL : Inherits MssqlObjetDAL : Implements IDoss
         Dim objCommand As SqlCommand = Nothing
         Dim isInTransaction As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.NotStarted Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             isInTransaction = True
             Session.BeginTransaction()
         End If
@@ -184,7 +184,7 @@ Public Class MssqlDossierPhysiqueDAL : Inherits MssqlObjetDAL : Implements IDoss
 
     Public Sub DeleteDossierPhysiquePermanently(ByVal obj As GEDObjet) Implements IDossierPhysiqueDAL.DeleteDossierPhysiquePermanently
         Dim isInTransaction As Boolean
-        If Session.TransactionState = DALSession.TransactionStates.NotStarted Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             isInTransaction = True
             Session.BeginTransaction()
         End If
@@ -197,7 +197,7 @@ Public Class MssqlDossierPhysiqueDAL : Inherits MssqlObjetDAL : Implements IDoss
                     contexteCirculation.SupprimerUneCirculationId(uneCirculation.Id)
                 Next
             End Using
-            Dim listeObjetRef As Ged.Entities.ObjetRefList = Ged.Entities.ObjetRefList.GetObjetRefObjet1(Me.Session, obj.ID)
+            Dim listeObjetRef As GED.ObjetRefList = GED.ObjetRefList.GetObjetRefObjet1(Me.Session, obj.ID)
 
             If listeObjetRef IsNot Nothing And listeObjetRef.Count > 0 Then
                 Dim objref = listeObjetRef(0)

@@ -105,7 +105,7 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
     "       LEFT OUTER JOIN OBJET " & _
     "OBJETContenant ON OBJETContenant.ID = SYGID_CONTENANT.IDCONTENANT " & _
     "WHERE OBJET.IDCONVENTION = @IdConvention AND OBJET.TYPE = 8 AND OBJET.SU" & _
-    "PRIME <> 'O'"
+    "PPRIME <> 'O'"
     Private Const SQLFETCHTItrePlan As String = "SELECT	IDPARENT, TITRE " & _
     "FROM	    CODECLASSIFICATION " & _
     "WHERE	CODECLASSIFICATION.ID = @Id "
@@ -144,7 +144,7 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
     "       LEFT OUTER JOIN OBJET " & _
     "OBJETContenant ON OBJETContenant.ID = SYGID_CONTENANT.IDCONTENANT " & _
     "WHERE OBJET.IDCONVENTION = @IdConvention AND OBJET.TYPE = 8 AND OBJET.SU" & _
-    "PRIME <> 'O'"
+    "PPRIME <> 'O'"
     ''' <summary>
     ''' The GED_INSTANCEMETADONNEE copies are listed with commas and tied to OBJET in WHERE, so
     ''' each one behaves as an inner join. An object is returned only if it has a 'T' entry

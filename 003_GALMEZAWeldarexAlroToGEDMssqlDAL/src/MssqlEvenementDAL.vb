@@ -59,11 +59,11 @@ Public Class MssqlEvenementDAL
         Dim cmdDeleteEvenement As SqlCommand = Nothing
         Dim beginTransaction As Boolean
 
-        ' A transaction is opened here only when the session is in the TransactionReady state.
+        ' A transaction is opened here only when the session is in the NoTransaction state.
         ' In any other state the command joins the session's current transaction, and the
         ' caller commits or rolls back. The flag ensures that only a transaction opened here
         ' is committed or rolled back here.
-        If Session.TransactionState = DALSession.TransactionStates.TransactionReady Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             beginTransaction = True
             Session.BeginTransaction()
         End If
@@ -339,7 +339,7 @@ Public Class MssqlEvenementDAL
         Dim cmdInsertEvenement As SqlCommand = Nothing
 
         ' Same rule as DeleteEvenement: commit or roll back only a transaction started here.
-        If Session.TransactionState = DALSession.TransactionStates.TransactionReady Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             beginTransaction = True
             Session.BeginTransaction()
         End If

@@ -89,7 +89,7 @@ Public Class MssqlExternalUserIDDAL
         Dim bIsInTransaction As Boolean
 
         'Use transaction if there's no pending transaction
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             bIsInTransaction = True
             Session.BeginTransaction()
         End If
@@ -150,7 +150,7 @@ Public Class MssqlExternalUserIDDAL
         Dim bIsInTransaction As Boolean
 
         'Use transaction if there's no pending transaction
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             bIsInTransaction = True
             Session.BeginTransaction()
         End If
@@ -206,7 +206,7 @@ Public Class MssqlExternalUserIDDAL
         sSQL = "DELETE FROM GED_EXTERNALUSERID WHERE ID = @id"
 
         'Use transaction if there's no pending transaction
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             bIsInTransaction = True
             Session.BeginTransaction()
         End If

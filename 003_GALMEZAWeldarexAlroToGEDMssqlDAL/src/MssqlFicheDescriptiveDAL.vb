@@ -134,7 +134,7 @@ Public Class MssqlFicheDescriptiveDAL
 
         ' A transaction is opened here only if none is active. When the caller already holds
         ' one, the caller decides whether to commit or roll back.
-        If (Session.TransactionState = DALSession.TransactionStates.None) Then
+        If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             immediateTransaction = True
             Session.BeginTransaction()
         End If
@@ -321,7 +321,7 @@ Public Class MssqlFicheDescriptiveDAL
     Private Sub DeleteFicheDescriptivePermanently(ByVal obj As GEDObjet) Implements IFicheDescriptiveDAL.DeleteFicheDescriptivePermanently
         Dim immediateTransaction As Boolean
 
-        If (Session.TransactionState = DALSession.TransactionStates.None) Then
+        If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             immediateTransaction = True
             Session.BeginTransaction()
         End If

@@ -229,7 +229,7 @@ Public Class MssqlIndexationServiceMessagesDAL
         ' wasInTransaction is True when the session had no open transaction, meaning this
         ' method began one and must commit or roll it back. A transaction opened by the caller
         ' is left for the caller to finish.
-        If Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             wasInTransaction = True
             Session.BeginTransaction()
         End If
@@ -284,7 +284,7 @@ Public Class MssqlIndexationServiceMessagesDAL
         Dim sqlComm As SqlClient.SqlCommand = Nothing
 
         Try
-            If Session.TransactionState = DALSession.TransactionStates.Closed Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 wasInTransaction = True
                 Session.BeginTransaction()
             End If
@@ -351,7 +351,7 @@ Public Class MssqlIndexationServiceMessagesDAL
         Dim sqlComm As SqlClient.SqlCommand = Nothing
 
         Try
-            If Session.TransactionState = DALSession.TransactionStates.Closed Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 wasInTransaction = True
                 Session.BeginTransaction()
             End If

@@ -34,7 +34,7 @@ Public Class MssqlMajIndexationDAL
 
         ' If a caller's transaction is already open, it is joined rather than nested, and the
         ' caller keeps control of the commit.
-        If Me.Session.TransactionState = DALSession.TransactionStates.None Then 'Si la procedure courante ne s'inscrit pas dans le cadre d'une transaction existante 
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then 'Si la procedure courante ne s'inscrit pas dans le cadre d'une transaction existante 
             'En créer une puis déclarer que l'on est à l'origine de la transaction
             TransactionIsLocallyCreated = True
             Me.Session.BeginTransaction()

@@ -381,7 +381,7 @@ Public Class MssqlMetadataGroupeDAL
         ' The method opens a transaction only when the session has none, and then commits or rolls
         ' back only that one. Inside a caller's transaction, the caller decides the outcome. This
         ' check sits outside the Try, so a failure here is not logged or wrapped.
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             mustCloseTransaction = True
             Me.Session.BeginTransaction()
         End If
@@ -462,7 +462,7 @@ Public Class MssqlMetadataGroupeDAL
 
             ' Same ownership rule as DeleteGroupeMetadonnee: commit or roll back only a
             ' transaction opened here.
-            If Session.TransactionState = DALSession.TransactionStates.None Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 mustCloseTransaction = True
                 Me.Session.BeginTransaction()
             End If

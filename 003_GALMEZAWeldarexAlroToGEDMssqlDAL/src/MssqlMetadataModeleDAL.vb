@@ -573,7 +573,7 @@ Public Class MssqlMetadataModeleDAL
 
         ' This check and BeginTransaction sit outside the Try, so a failure to begin is not
         ' wrapped in a DALException.
-        If (Session.TransactionState = DALSession.TransactionStates.None) Then
+        If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             aTransactionWasStarted = True
             Session.BeginTransaction()
         End If

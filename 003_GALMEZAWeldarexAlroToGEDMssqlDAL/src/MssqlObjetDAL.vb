@@ -115,7 +115,7 @@ Public Class MssqlObjetDAL
 		' rolls back itself; otherwise the caller's transaction decides, and nothing here is
 		' committed early. The same rule applies in every write method below.
 		Dim bInTransaction As Boolean
-           If Session.TransactionState = DALSession.TransactionStates.None Then
+           If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                bInTransaction = True
                Session.BeginTransaction()
            End If
@@ -235,7 +235,7 @@ Public Class MssqlObjetDAL
        ''' </summary>
        Protected Sub UpdateObjet(ByVal objObjet As GEDObjet, Optional ByVal updateDates As Boolean = True, Optional ByVal updateCalender As Boolean = True)
            Dim bInTransaction As Boolean
-           If Session.TransactionState = DALSession.TransactionStates.None Then
+           If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                bInTransaction = True
                Session.BeginTransaction()
            End If
@@ -427,7 +427,7 @@ Public Class MssqlObjetDAL
        ''' <remarks></remarks>
        Protected Sub UpdateIdConvention(ByVal idConv As Long, ByVal id As Long)
            Dim bInTransaction As Boolean
-           If Session.TransactionState = DALSession.TransactionStates.None Then
+           If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                bInTransaction = True
                Session.BeginTransaction()
            End If
@@ -468,7 +468,7 @@ Public Class MssqlObjetDAL
        Protected Sub DeleteObjet(ByVal obj As GEDObjet)
            Dim bInTransaction As Boolean
            Dim cmd As SqlCommand = Nothing
-           If Session.TransactionState = DALSession.TransactionStates.None Then
+           If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                bInTransaction = True
                Session.BeginTransaction()
            End If
@@ -584,7 +584,7 @@ Public Class MssqlObjetDAL
        Protected Sub DeleteObjetPermanently(ByVal obj As GEDObjet)
            Dim bInTransaction As Boolean
            Dim cmd As SqlCommand = Nothing
-           If Session.TransactionState = DALSession.TransactionStates.None Then
+           If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                bInTransaction = True
                Session.BeginTransaction()
            End If
@@ -634,7 +634,7 @@ Public Class MssqlObjetDAL
 	''' <remarks></remarks>
 	Protected Sub RestoreObjet(ByVal obj As GEDObjet)
            Dim bInTransaction As Boolean
-           If Session.TransactionState = DALSession.TransactionStates.None Then
+           If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                bInTransaction = True
                Session.BeginTransaction()
            End If

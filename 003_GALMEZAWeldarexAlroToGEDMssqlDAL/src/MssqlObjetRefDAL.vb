@@ -41,7 +41,7 @@ Public Class MssqlObjetRefDAL
 
         ' The transaction is owned here only when none was already open. bMustCommit keeps
         ' commit and rollback limited to that case.
-        If MyBase.Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.NONE Then
+        If MyBase.Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             bMustCommit = True
             MyBase.Session.BeginTransaction()
         End If
@@ -80,7 +80,7 @@ Public Class MssqlObjetRefDAL
         Dim cmd As System.Data.SqlClient.SqlCommand = Nothing
 
 
-        If MyBase.Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.NONE Then
+        If MyBase.Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             bMustCommit = True
             MyBase.Session.BeginTransaction()
         End If
@@ -275,7 +275,7 @@ Public Class MssqlObjetRefDAL
         Dim bMustCommit As Boolean
         Dim cmd As System.Data.SqlClient.SqlCommand = Nothing
 
-        If MyBase.Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.NONE Then
+        If MyBase.Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             bMustCommit = True
             MyBase.Session.BeginTransaction()
         End If
@@ -382,7 +382,7 @@ Public Class MssqlObjetRefDAL
         ' This method opens a transaction only when none is open, so both directions are
         ' committed or rolled back together. Inside an outer transaction, committing or
         ' rolling back is left to the caller.
-        If MyBase.Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.NONE Then
+        If MyBase.Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             bMustCommit = True
             MyBase.Session.BeginTransaction()
         End If

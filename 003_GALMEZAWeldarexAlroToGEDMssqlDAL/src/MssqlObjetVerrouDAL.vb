@@ -49,7 +49,7 @@ Public Class MssqlObjetVerrouDAL
         Dim command As SqlClient.SqlCommand = Nothing
         ' A transaction is opened only when none is open. If the caller already has one, this
         ' method joins it, and dbTransaction records that the caller still owns the commit.
-        If Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             dbTransaction = True
             Session.BeginTransaction()
         End If
@@ -94,7 +94,7 @@ Public Class MssqlObjetVerrouDAL
     Public Sub InsertObjetVerrou(ByVal NewObjetVerrou As ObjetVerrou) Implements Ged.DAL.IObjetVerrouDAL.InsertObjetVerrou
         Dim dbTransaction As Boolean = False
         Dim command As SqlClient.SqlCommand = Nothing
-        If Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             dbTransaction = True
             Session.BeginTransaction()
         End If
@@ -312,7 +312,7 @@ Public Class MssqlObjetVerrouDAL
         Dim dbTransaction As Boolean
         ' Same ownership rule as the insert and delete: commit or roll back only when this
         ' method opened the transaction.
-        If Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             dbTransaction = True
             Session.BeginTransaction()
         End If

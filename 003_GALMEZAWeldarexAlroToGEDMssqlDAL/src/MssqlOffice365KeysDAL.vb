@@ -132,7 +132,7 @@ Public Class MssqlOffice365KeysDAL
     Public Sub DeleteOffice365Keys(ByVal Id As Long) Implements IOffice365KeysDAL.DeleteOffice365Keys
         Dim deleteCommand As SqlCommand = Nothing
         Dim ownTransaction As Boolean
-        If (Session.TransactionState = DALSession.TransactionStates.None) Then
+        If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             ownTransaction = True
             Session.BeginTransaction()
         End If

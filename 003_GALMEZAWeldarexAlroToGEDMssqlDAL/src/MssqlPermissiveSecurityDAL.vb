@@ -104,7 +104,7 @@ Public Class MssqlPermissiveSecurityDAL
         Dim cmd As SqlClient.SqlCommand = Nothing
         ' The update runs only when the session has no transaction open. Otherwise the method
         ' returns without writing anything.
-        If Session.TransactionState <> DALSession.TransactionStates.NoTransactionOpen Then Exit Sub
+        If Session.TransactionState <> DALSession.TransactionStates.NoTransaction Then Exit Sub
         'Je teste la présence d'une transaction réelle
         Dim transactionStarted As Boolean = True
         ' The update opens its own transaction. It commits after the UPDATE succeeds, and on

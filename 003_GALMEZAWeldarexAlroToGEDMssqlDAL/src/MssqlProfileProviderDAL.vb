@@ -113,7 +113,7 @@ Public Class MssqlProfileProviderDAL
     ''' </summary>
     ''' <param name="objProfile">Objet qu'on envoie àla base de données</param>
     ''' <remarks></remarks>
-    Public Sub UpdateProfileData(ByVal objProfile As ProfileData, ByVal objProfileUserHistoUtils As GALMEZA.Weldarex.AlroTo.Commun.ProfileUserHistoUtils, ByVal verificationSecuriteEtat As Boolean, ByVal verificationSecuriteTache As Boolean) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IProfileProviderDAL.UpdateProfileData
+    Public Sub UpdateProfileData(ByVal objProfile As ProfileData, ByVal objProfileUserHistoUtils As GALMEZA.Weldarex.AlroTo.GED.ProfileUserHistoUtils, ByVal verificationSecuriteEtat As Boolean, ByVal verificationSecuriteTache As Boolean) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IProfileProviderDAL.UpdateProfileData
         'Check if the function scope hat to manage the transaction
         Dim mustCleanupTransaction As Boolean
         If Session.TransactionState = GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession.TransactionStates.NoTransaction Then
@@ -262,7 +262,7 @@ Public Class MssqlProfileProviderDAL
     ''' <param name="newProfile">le nouvel enregistrement à insérer</param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function InsertProfileData(ByVal newProfile As ProfileData, ByVal objProfileUserHistoUtils As GALMEZA.Weldarex.AlroTo.Commun.ProfileUserHistoUtils, ByVal verificationSecuriteEtat As Boolean, ByVal verificationSecuriteTache As Boolean) As ProfileData Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IProfileProviderDAL.InsertProfileData
+    Public Function InsertProfileData(ByVal newProfile As ProfileData, ByVal objProfileUserHistoUtils As GALMEZA.Weldarex.AlroTo.GED.ProfileUserHistoUtils, ByVal verificationSecuriteEtat As Boolean, ByVal verificationSecuriteTache As Boolean) As ProfileData Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IProfileProviderDAL.InsertProfileData
         Dim commandToExecute As String = "INSERT INTO PGDOC_Profile (USERNAME, PRENOM, NOM, LANGAGE, TELEPHONE, POSTE, DATEDERNIEREACTIVITE, CREELE, CREEPAR, DATEMODIFICATION, MODIFIEPAR, HiddenUser, IsSystemUser, IsExpDest, TASKSGRANTREAD, TASKSGRANTADD, TASKSGRANTMODIFY, TASKSGRANTDELETE, STATEACTIVEGRANT, STATESEMIACTIVEGRANT, STATEINACTIVEGRANT, EXTRACTIONARCHIVING, NOSYNCHROSECURGRP, DEFAULTCONFIDENTIALITY, USERTYPE, BRANCHELDAP, SHAREDFOLDERNAME, DOMAINPATHAD, ADMINAllREPOSITORY, IMAP_SERVER, IMAP_PORT, IMAP_SSLENABLED, IMAP_USERNAME, IMAP_PASSWORD, IMAP_AUTHENTICATEMODE, GMAILLINKENABLED, GOOGLEDRIVELINKENABLED, GOOGLEACCOUNTUSERNAME, GOOGLEACCOUNTPASSWORD, CONNECTTOSYGEDSIMPLIFIED) VALUES (@pUSERNAME, @pPRENOM, @pNOM, @pLANGAGE, @pTELEPHONE, @pPOSTE, @pDATEDERNIEREACTIVITE, @Creele, @CreePar, @Modifiele, @ModifiePar, @HiddenUser, @IsSystemUser, @IsExpDest, @tasksgrantread, @tasksgrantadd, @tasksgrantmodify, @tasksgrantdelete, @stateactivegrant, @statesemiactivegrant, @stateinactivegrant, @extractionarchiving, @nosynchrosecurgrp, @DefaultConfidentiality, @usertype, @brancheldap, @sharedfoldername, @domainpathad, @adminallrepository, @imapserver, @imapport, @imapsslenabled, @imapusername, @imappassword, @imapauthenticatemode, @gmaillinkenabled, @googledrivelinkenabled, @googleaccountusername, @googleaccountpassword, @connecttosygedsimplified) SET @Id = SCOPE_IDENTITY()"
 
         'Check if the function scope hat to manage the transaction

@@ -190,7 +190,7 @@ Public Class MssqlProfileRechercheSimplifieeDAL
         ' Begins a transaction only when none is open, and commits or rolls back only if it
         ' began here. Inside a caller's transaction, the caller decides the outcome, and a
         ' failure here leaves that transaction for the caller to roll back.
-        If Me.Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 
             transactionIsStartedHere = True
 
@@ -236,7 +236,7 @@ Public Class MssqlProfileRechercheSimplifieeDAL
         Dim command As SqlCommand = Nothing
         Dim transactionIsStartedHere As Boolean
 
-        If Me.Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 
             transactionIsStartedHere = True
 
@@ -355,7 +355,7 @@ Public Class MssqlProfileRechercheSimplifieeDAL
         Dim command As SqlCommand = Nothing
         Dim transactionIsStartedHere As Boolean
 
-        If Me.Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 
             transactionIsStartedHere = True
             Me.Session.BeginTransaction()
@@ -399,7 +399,7 @@ Public Class MssqlProfileRechercheSimplifieeDAL
         Dim command As SqlCommand = Nothing
         Dim transactionIsStartedHere As Boolean
 
-        If Me.Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 
             transactionIsStartedHere = True
 
@@ -722,7 +722,7 @@ Public Class MssqlProfileRechercheSimplifieeDAL
         Dim command As SqlCommand = Nothing
         Dim transactionIsStartedHere As Boolean
 
-        If Me.Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 
             transactionIsStartedHere = True
             Me.Session.BeginTransaction()
@@ -764,7 +764,7 @@ Public Class MssqlProfileRechercheSimplifieeDAL
         Dim command As SqlCommand = Nothing
         Dim transactionIsStartedHere As Boolean
 
-        If Me.Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 
             transactionIsStartedHere = True
             Me.Session.BeginTransaction()
@@ -823,7 +823,7 @@ Public Class MssqlProfileRechercheSimplifieeDAL
         Dim command As SqlCommand = Nothing
         Dim transactionIsStartedHere As Boolean
 
-        If Me.Session.TransactionState = DALSession.TransactionStates.Closed Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 
             transactionIsStartedHere = True
 

@@ -184,7 +184,7 @@ Public Class MssqlRecueilConservationDAL
     Public Sub DeleteRecueilConservation(ByVal recId As Long) Implements IRecueilConservationDAL.DeleteRecueilConservation
         Dim cmdDeleteRecueil As SqlCommand = Nothing
         Dim ownTransaction As Boolean
-        If (Session.TransactionState = DALSession.TransactionStates.None) Then
+        If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             ownTransaction = True
             Session.BeginTransaction()
         End If

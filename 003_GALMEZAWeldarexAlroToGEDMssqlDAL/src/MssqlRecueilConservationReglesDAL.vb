@@ -271,7 +271,7 @@ Public Class MssqlRecueilConservationReglesDAL
 
         ' Same rule as the other deletes: this method commits or rolls back only a transaction
         ' it opened itself.
-        If Session.TransactionState = DALSession.TransactionStates.NotInTransaction Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             IsTransactional = True
             Session.BeginTransaction()
         End If

@@ -19,7 +19,7 @@ Partial Public Class MssqlRegleConservationDAL
         ' A transaction is opened only when the session has none. localTransaction records
         ' that this call owns it, so only this call commits or rolls it back. When the caller
         ' already has a transaction, this method leaves its outcome to the caller.
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.notInTransaction Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             localTransaction = True
             'récupération de la connexion à la base de données de GED
             Session.BeginTransaction()

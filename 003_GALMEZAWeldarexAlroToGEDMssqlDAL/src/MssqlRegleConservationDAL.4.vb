@@ -15,14 +15,14 @@ Partial Public Class MssqlRegleConservationDAL
 
 #Region " Mise à jour d'un élément "
 
-    Public Sub UpdateRegleConservation(ByVal objRegle As Ged.Facades.RegleConservation) Implements IRegleConservationDAL.UpdateRegleConservation
+    Public Sub UpdateRegleConservation(ByVal objRegle As Ged.RegleConservation) Implements IRegleConservationDAL.UpdateRegleConservation
         Dim doCommitOnError As Boolean
         Dim objCommand As SqlClient.SqlCommand = Nothing
         ' The transaction is begun here only when none is open. doCommitOnError then records
         ' that this method owns it and must commit or roll it back. When a caller's
         ' transaction is already open, this method neither commits nor rolls back, so the
         ' caller decides the outcome of the whole unit.
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NONE Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             doCommitOnError = True
             Session.BeginTransaction()
         End If

@@ -146,7 +146,7 @@ Partial Public Class MssqlRegleConservationDAL
     ''' <param name="objReader">DataReader contenant le résultat de la commande SQL</param>
     ''' <returns>Nouvel objet RegleConservation</returns>
     Private Function CreateRegleDelaisFromDataReader(ByRef objReader As SqlClient.SqlDataReader) As RegleConservationDelais
-        Dim objRegleTmp As New Commun.RegleConservationDelais
+        Dim objRegleTmp As New GED.RegleConservationDelais
 
         With objReader
             ' Reading the delay rows depends on the column order of SQLFETCHREGLEDELAI. Only
@@ -216,7 +216,7 @@ Partial Public Class MssqlRegleConservationDAL
         ' A transaction is opened only when the session has none. In that case this method
         ' owns it and must commit or roll it back. Otherwise the caller's transaction is left
         ' untouched, for the caller to finish.
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoInstanciate Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             bIsInTransaction = True
             Session.BeginTransaction()
         End If
@@ -260,9 +260,9 @@ Partial Public Class MssqlRegleConservationDAL
     ''' <param name="idconvention">id de la convention</param>
     ''' <returns>retourne la liste des regles de conservation</returns>
     ''' <remarks></remarks>
-    Public Function GetListeReglesDelaisParConvention(ByVal idconvention As Int64) As Commun.RegleConservationDelaisList
+    Public Function GetListeReglesDelaisParConvention(ByVal idconvention As Int64) As GED.RegleConservationDelaisList
 
-        Dim mCol As New Commun.RegleConservationDelaisList
+        Dim mCol As New GED.RegleConservationDelaisList
         Dim mReader As SqlClient.SqlDataReader = Nothing
         Dim mCmd As New SqlClient.SqlCommand
 
@@ -312,7 +312,7 @@ Partial Public Class MssqlRegleConservationDAL
         Dim m_cmdGetRecords As SqlClient.SqlCommand = Nothing
         Dim m_cmdCount As SqlClient.SqlCommand = Nothing
         Dim m_dr As SqlClient.SqlDataReader = Nothing
-        Dim m_ColRules As New Commun.RegleConservationList
+        Dim m_ColRules As New GED.RegleConservationList
         Dim strCountCondition As String = String.Empty
         Dim strOrderBy As String = String.Empty
 

@@ -130,7 +130,7 @@ Public Class MssqlSearchQueryDAL
 
         ' The transaction is committed or rolled back here only when this method began it.
         ' Inside a caller's transaction, the caller decides the outcome.
-        If (Session.TransactionState = DALSession.TransactionStates.OutOfTransaction) Then
+        If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             createTransaction = True
             Session.BeginTransaction()
         End If
@@ -211,7 +211,7 @@ Public Class MssqlSearchQueryDAL
         Dim cmd As Data.SqlClient.SqlCommand = Nothing
         Dim createTransaction As Boolean
 
-        If (Session.TransactionState = DALSession.TransactionStates.OutOfTransaction) Then
+        If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             createTransaction = True
             Session.BeginTransaction()
         End If
@@ -424,7 +424,7 @@ Public Class MssqlSearchQueryDAL
         Dim cmdParamOutput As Data.SqlClient.SqlParameter
         Dim createTransaction As Boolean
 
-        If (Session.TransactionState = DALSession.TransactionStates.OutOfTransaction) Then
+        If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             createTransaction = True
             Session.BeginTransaction()
         End If
@@ -485,7 +485,7 @@ Public Class MssqlSearchQueryDAL
         Dim cmd As Data.SqlClient.SqlCommand = Nothing
         Dim createTransaction As Boolean
 
-        If (Session.TransactionState = DALSession.TransactionStates.OutOfTransaction) Then
+        If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             createTransaction = True
             Session.BeginTransaction()
         End If

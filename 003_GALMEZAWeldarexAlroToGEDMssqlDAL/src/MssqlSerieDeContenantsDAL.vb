@@ -348,7 +348,7 @@ Public Class MssqlSerieDeContenantsDAL
         aCommand = Handler(Of System.Data.IDbCommand)(Function() MyBase.Session.Connection.CreateCommand, "DeleteSerieDeContenants")
         ' Only a transaction started here is committed or rolled back here. A transaction the
         ' caller already owns is left for the caller to finish.
-        If MyBase.Session.TransactionState = DALSession.TransactionStates.None Then
+        If MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             'initiate a transaction if there is none
             localTransaction = True
             MyBase.Session.BeginTransaction()

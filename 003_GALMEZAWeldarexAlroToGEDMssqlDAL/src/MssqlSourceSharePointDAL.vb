@@ -48,7 +48,7 @@ Public Class MssqlSourceSharePointDAL : Inherits BaseDAL : Implements ISourceSha
     ' A transaction is opened only when none is active, and only then is it committed or rolled
     ' back here. Inside a caller's transaction, the caller decides the outcome and this method
     ' only rethrows.
-    If (Session.TransactionState = DALSession.TransactionStates.NotOpened) Then
+    If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
       myTransactionQui = True
       Session.BeginTransaction()
     End If
@@ -222,7 +222,7 @@ Public Class MssqlSourceSharePointDAL : Inherits BaseDAL : Implements ISourceSha
     Dim cmd As SqlCommand = Nothing
 
 
-    If (Me.Session.TransactionState = DALSession.TransactionStates.NotOpened) Then
+    If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
       temp = True
       Me.Session.BeginTransaction()
     End If
@@ -272,7 +272,7 @@ Public Class MssqlSourceSharePointDAL : Inherits BaseDAL : Implements ISourceSha
     Dim cmd As SqlCommand = Nothing
 
 
-    If (Me.Session.TransactionState = DALSession.TransactionStates.NotOpened) Then
+    If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
       temp = True
       Me.Session.BeginTransaction()
     End If
@@ -315,7 +315,7 @@ Public Class MssqlSourceSharePointDAL : Inherits BaseDAL : Implements ISourceSha
     Dim temp As Boolean
     Dim cmd As SqlCommand = Nothing
 
-    If (Me.Session.TransactionState = DALSession.TransactionStates.NotOpened) Then
+    If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
       temp = True
       Me.Session.BeginTransaction()
     End If
@@ -385,7 +385,7 @@ Public Class MssqlSourceSharePointDAL : Inherits BaseDAL : Implements ISourceSha
     Dim cmd As SqlCommand = Nothing
     Dim temp As Boolean
 
-    If (Me.Session.TransactionState = DALSession.TransactionStates.NotOpened) Then
+    If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
       temp = True
       Me.Session.BeginTransaction()
     End If

@@ -224,7 +224,7 @@ Public Class MssqlSubdGroupeDAL
         ' A transaction is opened here only when none is in progress. When this method opened
         ' it, it also commits or rolls it back. Otherwise the caller's transaction decides the
         ' outcome.
-        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransactionInProgress Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             localTransaction = True
             Me.Session.BeginTransaction()
         End If
@@ -272,7 +272,7 @@ Public Class MssqlSubdGroupeDAL
 
         ' The transaction is opened here only if none is running, so the delete can also be
         ' part of a larger caller-owned unit of work.
-        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransactionInProgress Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             localTransaction = True
             Me.Session.BeginTransaction()
         End If
@@ -380,7 +380,7 @@ Public Class MssqlSubdGroupeDAL
         Dim localTransaction As Boolean
         Dim objCommand As SqlCommand = Nothing
 
-        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransactionInProgress Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             localTransaction = True
             Me.Session.BeginTransaction()
         End If

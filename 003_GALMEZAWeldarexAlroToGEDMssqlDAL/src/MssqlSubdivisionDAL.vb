@@ -52,7 +52,7 @@ Public Class MssqlSubdivisionDAL
         ' A transaction is opened only when the session has none. Commit and rollback happen
         ' only for a transaction opened here. Inside a caller's transaction, the caller
         ' decides whether the insert persists.
-        If Me.Session.TransactionState = DALSession.TransactionStates.None Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             IsOwnTransaction = True
             Me.Session.BeginTransaction()
         End If
@@ -110,7 +110,7 @@ Public Class MssqlSubdivisionDAL
     Public Sub MettreAJourUneSubdivision(ByVal oSubdivision As Subdivision) Implements ISubdivisionDAL.MettreAJourUneSubdivision
         Dim oSqlCmd As SqlCommand = Nothing
         Dim bIsOwnTransaction As Boolean
-        If Me.Session.TransactionState = DALSession.TransactionStates.None Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             bIsOwnTransaction = True
             Me.Session.BeginTransaction()
         End If
@@ -279,7 +279,7 @@ Public Class MssqlSubdivisionDAL
     Public Sub SupprimerUneSubdivision(ByVal idSubdivision As Long) Implements ISubdivisionDAL.SupprimerUneSubdivision
         Dim oSqlCmd As SqlCommand = Nothing
         Dim bIsOwnTransaction As Boolean
-        If Me.Session.TransactionState = DALSession.TransactionStates.None Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             bIsOwnTransaction = True
             Me.Session.BeginTransaction()
         End If
@@ -521,7 +521,7 @@ Public Class MssqlSubdivisionDAL
     Public Sub MettreAjourRegleConservationList(ByVal IdSubdivision As Long, listIdRegle As List(Of Long)) Implements ISubdivisionDAL.MettreAjourRegleConservationList
         Dim oSqlCmd As SqlCommand = Nothing
         Dim bIsOwnTransaction As Boolean
-        If Me.Session.TransactionState = DALSession.TransactionStates.None Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             bIsOwnTransaction = True
             Me.Session.BeginTransaction()
         End If

@@ -665,7 +665,7 @@ Public Class MssqlTaskDAL
         Dim useTransaction As Boolean
 
         ' demarre la gestion de transaction
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             useTransaction = True
             Session.BeginTransaction()
         End If
@@ -899,7 +899,7 @@ Public Class MssqlTaskDAL
         Dim command As SqlCommand = Nothing
 
         ' démarre la transaction
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             useTransaction = True
             Session.BeginTransaction()
         End If
@@ -1058,7 +1058,7 @@ Public Class MssqlTaskDAL
         ' verifie si la transaction a démarré, sinon elle est locale à la fonction
         Dim useTransaction As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             useTransaction = True
             Session.BeginTransaction()
         End If
@@ -2888,7 +2888,7 @@ Public Class MssqlTaskDAL
         Dim tansaStarted As Boolean = True
         ' tansaStarted is True when the caller already had a transaction, so commit and rollback
         ' below run only when it is False.
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             tansaStarted = False
             Session.BeginTransaction()
         End If
@@ -2940,7 +2940,7 @@ Public Class MssqlTaskDAL
         ' caller's transaction commit together.
         Dim command As SqlCommand = Nothing
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             useTransaction = True
             Session.BeginTransaction()
         End If

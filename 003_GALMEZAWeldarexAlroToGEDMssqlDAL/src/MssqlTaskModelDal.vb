@@ -54,9 +54,9 @@ Public Class MssqlTaskModelDAL
 #Region " ITaskModelDAL "
 
 
-    Public Function FetchTaskModel(ByVal IdTaskModel As Long) As Commun.TaskModel Implements ITaskModelDAL.FetchTaskModel
+    Public Function FetchTaskModel(ByVal IdTaskModel As Long) As GED.TaskModel Implements ITaskModelDAL.FetchTaskModel
 
-        Dim objTaskModel As New Commun.TaskModel
+        Dim objTaskModel As New GED.TaskModel
         Dim objCmd As SqlClient.SqlCommand
         Dim objReader As SqlClient.SqlDataReader = Nothing
 
@@ -113,8 +113,8 @@ Public Class MssqlTaskModelDAL
     ''' -1 returns every template without the join. A positive idParent returns its children, and 0
     ''' with readFirstLevel returns first-level templates.
     ''' </summary>
-    Public Function FetchTaskModelList(ByVal idParent As Long, ByVal readFirstLevel As Boolean) As Commun.TaskModelList Implements ITaskModelDAL.FetchTaskModelList
-        Dim objTaskModelList As New Commun.TaskModelList
+    Public Function FetchTaskModelList(ByVal idParent As Long, ByVal readFirstLevel As Boolean) As GED.TaskModelList Implements ITaskModelDAL.FetchTaskModelList
+        Dim objTaskModelList As New GED.TaskModelList
         Dim objReader As SqlClient.SqlDataReader = Nothing
         Dim objCmd As New SqlClient.SqlCommand
         objCmd.CommandType = CommandType.Text
@@ -162,8 +162,8 @@ Public Class MssqlTaskModelDAL
         Return objTaskModelList
     End Function
     ' Methode qui recupere une liste de taskModels par leur titre
-    Public Function FetchTaskModelListByTitre(titre As String, ByVal idParent As Long, ByVal readFirstLevel As Boolean) As Commun.TaskModelList Implements ITaskModelDAL.FetchTaskModelListByTitre
-        Dim objTaskModelList As New Commun.TaskModelList
+    Public Function FetchTaskModelListByTitre(titre As String, ByVal idParent As Long, ByVal readFirstLevel As Boolean) As GED.TaskModelList Implements ITaskModelDAL.FetchTaskModelListByTitre
+        Dim objTaskModelList As New GED.TaskModelList
         Dim objReader As SqlClient.SqlDataReader = Nothing
         Dim objCmd As New SqlClient.SqlCommand
         objCmd.CommandType = CommandType.Text
@@ -222,8 +222,8 @@ Public Class MssqlTaskModelDAL
         Return objTaskModelList
     End Function
 
-    Public Function FetchTaskModelDDListAvailable(ByVal idTaskModel As Long, ByVal LLevel As Integer) As Commun.TaskModelList Implements ITaskModelDAL.FetchTaskModelDDListAvailable
-        Dim objTaskModelList As New Commun.TaskModelList
+    Public Function FetchTaskModelDDListAvailable(ByVal idTaskModel As Long, ByVal LLevel As Integer) As GED.TaskModelList Implements ITaskModelDAL.FetchTaskModelDDListAvailable
+        Dim objTaskModelList As New GED.TaskModelList
         Dim objReader As SqlClient.SqlDataReader = Nothing
         Dim objCmd As New SqlClient.SqlCommand
 
@@ -267,7 +267,7 @@ Public Class MssqlTaskModelDAL
     ''' Returns the new identity value. Returns 0 only when an exception is thrown, and in that case
     ''' it is never reached.
     ''' </summary>
-    Public Function InsertTaskModel(ByVal newTaskModel As Commun.TaskModel) As Long Implements ITaskModelDAL.InsertTaskModel
+    Public Function InsertTaskModel(ByVal newTaskModel As GED.TaskModel) As Long Implements ITaskModelDAL.InsertTaskModel
 
         Dim objCmd As SqlClient.SqlCommand = Nothing
         Dim createTransaction As Boolean = False
@@ -280,7 +280,7 @@ Public Class MssqlTaskModelDAL
         ' A transaction is opened here only when the session has none. Commit and rollback below
         ' run only for a transaction this method opened. Inside a caller's transaction, the error
         ' is rethrown and the caller decides.
-        If Session.TransactionState = DALSession.TransactionStates.InactiveTransaction Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             createTransaction = True
             Session.BeginTransaction()
         End If
@@ -365,7 +365,7 @@ Public Class MssqlTaskModelDAL
     ''' <summary>
     ''' Rows are matched on IdTaskModel. An unknown id updates nothing and raises no error.
     ''' </summary>
-    Public Sub UpdateTaskModel(ByVal objTaskModel As Commun.TaskModel) Implements ITaskModelDAL.UpdateTaskModel
+    Public Sub UpdateTaskModel(ByVal objTaskModel As GED.TaskModel) Implements ITaskModelDAL.UpdateTaskModel
 
         Dim objCmd As SqlClient.SqlCommand = Nothing
         Dim createTransaction As Boolean = False
@@ -379,7 +379,7 @@ Public Class MssqlTaskModelDAL
         "COURRIELMANDATAIRE=@CourrielMandataire " & _
         "where IdTaskModel = @IdTaskModel"
 
-        If Session.TransactionState = DALSession.TransactionStates.InactiveTransaction Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             createTransaction = True
             Session.BeginTransaction()
         End If
@@ -464,7 +464,7 @@ Public Class MssqlTaskModelDAL
             Throw
         End Try
 
-        If Session.TransactionState = DALSession.TransactionStates.InactiveTransaction Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             createTransaction = True
             Session.BeginTransaction()
         End If
@@ -556,8 +556,8 @@ Public Class MssqlTaskModelDAL
     ''' CreeLe to 5 and COURRIELMANDATAIRE to 10. A reader over the plain SELECT must go through
     ''' CreateTaskModelFromDataReaderSansParent, whose ordinals from 4 onward are one lower.
     ''' </summary>
-    Private Function CreateTaskModelFromDataReader(ByRef objReader As SqlClient.SqlDataReader) As Commun.TaskModel
-        Dim objTaskModel As New Commun.TaskModel
+    Private Function CreateTaskModelFromDataReader(ByRef objReader As SqlClient.SqlDataReader) As GED.TaskModel
+        Dim objTaskModel As New GED.TaskModel
 
         With objReader
             objTaskModel.IdTaskModel = .GetInt64(0)
@@ -572,11 +572,11 @@ Public Class MssqlTaskModelDAL
             If Not .IsDBNull(10) Then objTaskModel.CourrielMandataire = Commun.Mssql.MssqlCommun.SetBooleanFromChar(BaseDAL.EncodeString(.GetString(10)))
         End With
 
-        If Not objReader.IsDBNull(3) Then objTaskModel.TitreType = Commun.TaskType.GetTaskType(Session, objTaskModel.IdTaskType).Titre
+        If Not objReader.IsDBNull(3) Then objTaskModel.TitreType = GED.TaskType.GetTaskType(Session, objTaskModel.IdTaskType).Titre
         ' Parent 0 marks the first level, and CanDeleteTaskModel also ignores idparent = 0 links.
         ' So only a non-zero parent triggers a lookup of its title. Each row then costs one more
         ' fetch through the same session, on top of the task type lookup above.
-        If Not objReader.IsDBNull(4) AndAlso objReader.GetInt64(4) <> 0 Then objTaskModel.TitreParent = Commun.TaskModel.GetTaskModel(Session, objReader.GetInt64(4)).Titre
+        If Not objReader.IsDBNull(4) AndAlso objReader.GetInt64(4) <> 0 Then objTaskModel.TitreParent = GED.TaskModel.GetTaskModel(Session, objReader.GetInt64(4)).Titre
 
         Return objTaskModel
     End Function
@@ -585,8 +585,8 @@ Public Class MssqlTaskModelDAL
     ''' Expects the column order of the plain SELECT: CreeLe at 4 through COURRIELMANDATAIRE at 9,
     ''' with no IdParent column.
     ''' </summary>
-    Private Function CreateTaskModelFromDataReaderSansParent(ByRef objReader As SqlClient.SqlDataReader) As Commun.TaskModel
-        Dim objTaskModel As New Commun.TaskModel
+    Private Function CreateTaskModelFromDataReaderSansParent(ByRef objReader As SqlClient.SqlDataReader) As GED.TaskModel
+        Dim objTaskModel As New GED.TaskModel
 
         With objReader
             objTaskModel.IdTaskModel = .GetInt64(0)
@@ -602,7 +602,7 @@ Public Class MssqlTaskModelDAL
         End With
 
         ' One task type fetch per row that has a type. A NULL IdTaskType leaves TitreType unset.
-        If Not objReader.IsDBNull(3) Then objTaskModel.TitreType = Commun.TaskType.GetTaskType(Session, objTaskModel.IdTaskType).Titre
+        If Not objReader.IsDBNull(3) Then objTaskModel.TitreType = GED.TaskType.GetTaskType(Session, objTaskModel.IdTaskType).Titre
 
         Return objTaskModel
     End Function
@@ -612,10 +612,10 @@ Public Class MssqlTaskModelDAL
     ''' <summary>
     ''' Adds one parent link. Passing 0 as IdParent places the template at the first level.
     ''' </summary>
-    Public Sub InsertTaskModelParent(newTaskModelParent As Commun.TaskModelParent) Implements ITaskModelDAL.InsertTaskModelParent
+    Public Sub InsertTaskModelParent(newTaskModelParent As GED.TaskModelParent) Implements ITaskModelDAL.InsertTaskModelParent
         Dim sqlcmd As SqlClient.SqlCommand = Nothing
         Dim createTransaction As Boolean
-        If Session.TransactionState = DALSession.TransactionStates.InactiveTransaction Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             createTransaction = True
             Session.BeginTransaction()
         End If
@@ -651,7 +651,7 @@ Public Class MssqlTaskModelDAL
     Public Sub DeleteTaskModelParent(idTaskModel As Long, idParent As Long) Implements ITaskModelDAL.DeleteTaskModelParent
         Dim sqlcmd As SqlClient.SqlCommand = Nothing
         Dim createTransaction As Boolean
-        If Session.TransactionState = DALSession.TransactionStates.InactiveTransaction Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             createTransaction = True
             Session.BeginTransaction()
         End If
@@ -683,9 +683,9 @@ Public Class MssqlTaskModelDAL
     ''' <summary>
     ''' Returns the link rows whose IdParent equals idParent, that is, the direct children only.
     ''' </summary>
-    Public Function GetChildThisParent_TaskModelParent(ByVal idParent As Long) As Commun.SortableBindingList(Of Commun.TaskModelParent) Implements ITaskModelDAL.GetChildThisParent_TaskModelParent
-        Dim allChildTaskModelParents As New Commun.SortableBindingList(Of Commun.TaskModelParent)
-        Dim objChildTaskModelParent As Commun.TaskModelParent = Nothing
+    Public Function GetChildThisParent_TaskModelParent(ByVal idParent As Long) As Commun.SortableBindingList(Of GED.TaskModelParent) Implements ITaskModelDAL.GetChildThisParent_TaskModelParent
+        Dim allChildTaskModelParents As New Commun.SortableBindingList(Of GED.TaskModelParent)
+        Dim objChildTaskModelParent As GED.TaskModelParent = Nothing
         Dim objCommand As New SqlClient.SqlCommand
         Dim objReader As SqlClient.SqlDataReader = Nothing
         Try
@@ -701,7 +701,7 @@ Public Class MssqlTaskModelDAL
 
             objReader = objCommand.ExecuteReader
             Do While objReader.Read
-                objChildTaskModelParent = New Commun.TaskModelParent(objReader.GetInt64(0), objReader.GetInt64(1))
+                objChildTaskModelParent = New GED.TaskModelParent(objReader.GetInt64(0), objReader.GetInt64(1))
                 allChildTaskModelParents.Add(objChildTaskModelParent)
                 objChildTaskModelParent.Dispose()
             Loop
@@ -724,7 +724,7 @@ Public Class MssqlTaskModelDAL
     Public Sub UpdateTaskModelParent(idTaskModel As Long, idParent As Long, idTaskModelNew As Long, idParentNew As Long) Implements ITaskModelDAL.UpdateTaskModelParent
         Dim sqlcmd As SqlClient.SqlCommand = Nothing
         Dim createTransaction As Boolean
-        If Session.TransactionState = DALSession.TransactionStates.InactiveTransaction Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             createTransaction = True
             Session.BeginTransaction()
         End If

@@ -71,7 +71,7 @@ Public Class MssqlTaskTypeDAL
         ' A transaction is opened only when none is active, so the level check above always
         ' runs before it. When a caller already holds a transaction, commit and rollback are
         ' left to that caller.
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             beginTransaction = True
             Session.BeginTransaction()
         End If
@@ -172,7 +172,7 @@ Public Class MssqlTaskTypeDAL
         Dim beginTransaction As Boolean
         Dim param As SqlParameter
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             beginTransaction = True
             Session.BeginTransaction()
         End If
@@ -225,11 +225,11 @@ Public Class MssqlTaskTypeDAL
         Return NewTaskType
     End Function
 
-    Public Sub UpdateTaskType(ByVal ObjTaskType As Facades.TaskType) Implements ITaskTypeDAL.UpdateTaskType
+    Public Sub UpdateTaskType(ByVal ObjTaskType As GED.TaskType) Implements ITaskTypeDAL.UpdateTaskType
         Dim cmd As SqlCommand = Nothing
         Dim beginTransaction As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             beginTransaction = True
             Session.BeginTransaction()
         End If
@@ -280,7 +280,7 @@ Public Class MssqlTaskTypeDAL
         End Try
     End Sub
 
-    Public Function FetchTaskTypeListLLevel(ByVal LLevel As Integer) As Facades.TaskTypeList Implements ITaskTypeDAL.FetchTaskTypeListLLevel
+    Public Function FetchTaskTypeListLLevel(ByVal LLevel As Integer) As GED.TaskTypeList Implements ITaskTypeDAL.FetchTaskTypeListLLevel
         Dim ObjList As New TaskTypeList
         Dim cmd As SqlCommand = Nothing
         Dim dr As SqlDataReader = Nothing

@@ -168,7 +168,7 @@ Public Class MssqlTaxonomieTitreDAL : Inherits Commun.DAL.BaseDAL
 
         ' Starts its own transaction only when the caller has none, and then alone commits or
         ' rolls it back. A caller's transaction is left for the caller to end.
-        If Me.Session.TransactionState = Commun.DAL.DALSession.TransactionStates.TransactionNotInProgress Then
+        If Me.Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             internalTransactionFlag = True
             Me.Session.BeginTransaction()
         End If

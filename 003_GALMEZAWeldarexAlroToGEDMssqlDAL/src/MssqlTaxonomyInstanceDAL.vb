@@ -145,7 +145,7 @@ Public Class MssqlTaxonomyInstanceDAL
     Public Sub DeleteInstanceTaxonomy(ByVal Id As Long) Implements ITaxonomyInstanceDAL.DeleteInstanceTaxonomy
         Dim DeleteCommand As SqlCommand = Nothing
         Dim ownTransaction As Boolean
-        If (Session.TransactionState = DALSession.TransactionStates.None) Then
+        If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             ownTransaction = True
             Session.BeginTransaction()
         End If

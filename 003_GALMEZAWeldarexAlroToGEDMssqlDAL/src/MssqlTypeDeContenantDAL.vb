@@ -33,7 +33,7 @@ Public Class MssqlTypeDeContenantDAL
 #Region "TYPES DE CONTENANT"
     Public Sub CreerUnTypeDeContenant(aTypeDeContenant As TypeDeContenant) Implements ITypeDeContenantDAL.CreerUnTypeDeContenant
 
-        Dim cmd As IDbCommand = DoWithThrowable(AddressOf Me.Session.Connection.CreateCommand, "CreerUnTypeDeContenant")
+        Dim cmd As IDbCommand = MyTableConfiguration.Handler(AddressOf Me.Session.Connection.CreateCommand, "CreerUnTypeDeContenant")
 
         Dim param As IDataParameter = cmd.CreateParameter
         cmd.CommandText = insertClause
@@ -83,7 +83,7 @@ Public Class MssqlTypeDeContenantDAL
         param.Direction = ParameterDirection.Output
         cmd.Parameters.Add(param)
 
-        DoWithThrowable(AddressOf cmd.ExecuteNonQuery, "creerUnTypeDeContenant")
+        MyTableConfiguration.Handler(AddressOf cmd.ExecuteNonQuery, "creerUnTypeDeContenant")
 
         ' The output parameter is only filled once ExecuteNonQuery has run, so Id must be read
         ' after execution and never before.
@@ -98,7 +98,7 @@ Public Class MssqlTypeDeContenantDAL
 
     Public Sub MettreAJourUnTypeDeContenant(aTypeDeContenant As TypeDeContenant) Implements ITypeDeContenantDAL.MettreAJourUnTypeDeContenant
 
-        Dim cmd As IDbCommand = DoWithThrowable(AddressOf Me.Session.Connection.CreateCommand, "MettrAJourUnTypeDeContenant")
+        Dim cmd As IDbCommand = MyTableConfiguration.Handler(AddressOf Me.Session.Connection.CreateCommand, "MettrAJourUnTypeDeContenant")
 
         Dim param As IDataParameter = cmd.CreateParameter
         cmd.CommandText = updateClause
@@ -139,7 +139,7 @@ Public Class MssqlTypeDeContenantDAL
 
         ' The affected-row count is not checked, so updating an id that does not exist changes
         ' nothing and raises no error here.
-        DoWithThrowable(AddressOf cmd.ExecuteNonQuery, "MettreAJourUnTypeDeContenant")
+        MyTableConfiguration.Handler(AddressOf cmd.ExecuteNonQuery, "MettreAJourUnTypeDeContenant")
 
         If Not cmd Is Nothing Then
             cmd.Dispose()
@@ -152,7 +152,7 @@ Public Class MssqlTypeDeContenantDAL
 
         Dim cmd As IDbCommand
 
-        cmd = DoWithThrowable(AddressOf Me.Session.Connection.CreateCommand, "obtenirListeTypeDeContenant")
+        cmd = MyTableConfiguration.Handler(AddressOf Me.Session.Connection.CreateCommand, "obtenirListeTypeDeContenant")
         cmd.CommandText = sqlClause
         Me.Session.BindToTransaction(cmd)
 
@@ -164,7 +164,7 @@ Public Class MssqlTypeDeContenantDAL
 
     Public Function ObtenirTypeDeContenant(id As Long) As TypeDeContenant Implements ITypeDeContenantDAL.ObtenirTypeDeContenant
 
-        Dim cmd As IDbCommand = DoWithThrowable(AddressOf Me.Session.Connection.CreateCommand, "obtenirUnTypeDeContenant")
+        Dim cmd As IDbCommand = MyTableConfiguration.Handler(AddressOf Me.Session.Connection.CreateCommand, "obtenirUnTypeDeContenant")
         Dim param As IDataParameter = cmd.CreateParameter
         Dim l As List(Of TypeDeContenant)
         Dim typedecontenant As TypeDeContenant = Nothing
@@ -235,7 +235,7 @@ Public Class MssqlTypeDeContenantDAL
 
     Public Sub SupprimerUnTypeDeContenant(id As Long) Implements ITypeDeContenantDAL.SupprimerUnTypeDeContenant
 
-        Dim cmd As IDbCommand = DoWithThrowable(AddressOf Me.Session.Connection.CreateCommand, "SupprimerUnTypeDeContenant")
+        Dim cmd As IDbCommand = MyTableConfiguration.Handler(AddressOf Me.Session.Connection.CreateCommand, "SupprimerUnTypeDeContenant")
         Dim param As IDataParameter = cmd.CreateParameter
 
         cmd.CommandText = deleteClause
@@ -247,7 +247,7 @@ Public Class MssqlTypeDeContenantDAL
 
         ' The affected-row count is ignored, so deleting an id that does not exist completes
         ' silently.
-        DoWithThrowable(AddressOf cmd.ExecuteNonQuery, "SupprimerUnTypeDeContenant")
+        MyTableConfiguration.Handler(AddressOf cmd.ExecuteNonQuery, "SupprimerUnTypeDeContenant")
 
         If Not cmd Is Nothing Then
             cmd.Dispose()
@@ -258,7 +258,7 @@ Public Class MssqlTypeDeContenantDAL
 
 
     Public Function ObtenirListeTypeDeContenantPar(idConvention As Long) As List(Of TypeDeContenant) Implements ITypeDeContenantDAL.ObtenirListeTypeDeContenantPar
-        Dim cmd As IDbCommand = DoWithThrowable(AddressOf Me.Session.Connection.CreateCommand, "obtenirUnTypeDeContenant")
+        Dim cmd As IDbCommand = MyTableConfiguration.Handler(AddressOf Me.Session.Connection.CreateCommand, "obtenirUnTypeDeContenant")
         Dim param As IDataParameter = cmd.CreateParameter
 
         ' SQL equality never matches NULL, so rows with no IDCONVENTION are never returned

@@ -36,11 +36,11 @@ Public Class MssqlURLDAL
     Public Sub DeleteURL(ByVal obj As GEDObjet) Implements IURLDAL.DeleteURL
         Try
             Me.DeleteObjet(obj)
-        Catch de As DAL.DALException
+        Catch de As DALException
             Throw
         Catch ex As Exception
             m_logger.[Error]("Erreur à l'exécution de la fonction 'DeleteURL'", ex)
-            Throw New DAL.DALException(String.Format(ERRORMESSAGE, "DeleteURL") & ex.Message, ex)
+            Throw New DALException(String.Format(ERRORMESSAGE, "DeleteURL") & ex.Message, ex)
         End Try
     End Sub
 
@@ -81,7 +81,7 @@ Public Class MssqlURLDAL
             End If
 
             m_logger.[Error]("Erreur à l'exécution de la fonction 'DeleteURLPermanently'", ex)
-            Throw New DAL.DALException(String.Format(ERRORMESSAGE, "DeleteURLPermanently") & ex.Message, ex)
+            Throw New DALException(String.Format(ERRORMESSAGE, "DeleteURLPermanently") & ex.Message, ex)
         End Try
     End Sub
 
@@ -90,7 +90,7 @@ Public Class MssqlURLDAL
             Me.RestoreObjet(obj)
         Catch ex As Exception
             m_logger.[Error]("Erreur à l'exécution de la fonction 'RestoreURL'", ex)
-            Throw New DAL.DALException(String.Format(ERRORMESSAGE, "RestoreURL") & ex.Message, ex)
+            Throw New DALException(String.Format(ERRORMESSAGE, "RestoreURL") & ex.Message, ex)
         End Try
     End Sub
 
@@ -117,13 +117,13 @@ Public Class MssqlURLDAL
             Else
                 ' This is thrown inside the Try, so the catch below must come before the general
                 ' catch. That keeps "record not found" distinguishable from a data source failure.
-                Throw New DAL.RecordInexistantException("Aucun enregistrement ne correspond à l'URL ID #" & URLID)
+                Throw New RecordInexistantException("Aucun enregistrement ne correspond à l'URL ID #" & URLID)
             End If
-        Catch ex As DAL.RecordInexistantException
+        Catch ex As RecordInexistantException
             Throw
         Catch ex As Exception
             m_logger.[Error]("Erreur à l'exécution de la fonction 'FetchURL'", ex)
-            Throw New DAL.DALException(String.Format(ERRORMESSAGE, "FetchURL") & ex.Message, ex)
+            Throw New DALException(String.Format(ERRORMESSAGE, "FetchURL") & ex.Message, ex)
         Finally
             If cmdFetchURL IsNot Nothing Then
                 cmdFetchURL.Dispose()
@@ -175,7 +175,7 @@ Public Class MssqlURLDAL
             End If
 
             m_logger.[Error]("Erreur à l'exécution de la fonction 'InsertURL'", ex)
-            Throw New DAL.DALException(String.Format(ERRORMESSAGE, "InsertURL") & ex.Message, ex)
+            Throw New DALException(String.Format(ERRORMESSAGE, "InsertURL") & ex.Message, ex)
         Finally
             If cmdInsertURL IsNot Nothing Then
                 cmdInsertURL.Dispose()
@@ -221,7 +221,7 @@ Public Class MssqlURLDAL
             End If
 
             m_logger.[Error]("Erreur à l'exécution de la fonction 'UpdateURL'", ex)
-            Throw New DAL.DALException(String.Format(ERRORMESSAGE, "UpdateURL") & ex.Message, ex)
+            Throw New DALException(String.Format(ERRORMESSAGE, "UpdateURL") & ex.Message, ex)
         Finally
             If cmdUpdateURL IsNot Nothing Then
                 cmdUpdateURL.Dispose()

@@ -197,7 +197,7 @@ Public Class MssqlUniciteMetadonneeDAL
         ' A transaction is opened only when none is active. A caller's transaction is left for
         ' the caller to commit or roll back, and this delete then joins it. Because this check
         ' sits outside the Try, a failure in BeginTransaction reaches the caller unwrapped.
-        If Session.TransactionState = DALSession.TransactionStates.NotStarted Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             mustRestoreRwRwTransactionState = True
             Session.BeginTransaction()
         End If
@@ -237,7 +237,7 @@ Public Class MssqlUniciteMetadonneeDAL
         Try
             ' Unlike the delete, this check sits inside the Try, so a failure to begin the
             ' transaction is also reported as a DALException.
-            If Session.TransactionState = DALSession.TransactionStates.NotStarted Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 mustRestoreRwRwTransactionState = True
                 Session.BeginTransaction()
             End If

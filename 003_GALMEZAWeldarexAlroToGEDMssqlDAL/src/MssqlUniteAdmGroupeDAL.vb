@@ -48,7 +48,7 @@ Public Class MssqlUniteAdmGroupeDAL
         ' A transaction is opened only when the session has none, and only the method that opened
         ' it commits or rolls it back. Inside a caller's transaction, this method leaves the
         ' commit and the rollback to the caller.
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NotInTransaction Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             CreateTransaction = True
             Session.BeginTransaction()
         End If
@@ -126,7 +126,7 @@ Public Class MssqlUniteAdmGroupeDAL
         Dim cmd As SqlCommand = Nothing
         Dim CreateTransaction As Boolean
 
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NotInTransaction Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             CreateTransaction = True
             Session.BeginTransaction()
         End If
@@ -407,7 +407,7 @@ Public Class MssqlUniteAdmGroupeDAL
         Dim cmd As SqlCommand = Nothing
         Dim CreateTransaction As Boolean
 
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NotInTransaction Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             CreateTransaction = True
             Session.BeginTransaction()
         End If

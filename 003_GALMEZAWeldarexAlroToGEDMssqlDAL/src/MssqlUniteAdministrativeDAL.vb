@@ -475,13 +475,13 @@ Public Class MssqlUniteAdministrativeDAL
         With reader
             uniteAdmin.Id = .GetInt64(0)
             If (Not reader.IsDBNull(1)) Then
-                uniteAdmin.Convention = New Facades.Convention()
+                uniteAdmin.Convention = New GED.Convention()
                 uniteAdmin.Convention.ID = reader.GetInt64(1)
             End If
             If (Not .IsDBNull(2)) Then uniteAdmin.Code = EncodeString(.GetString(2))
             If (Not .IsDBNull(3)) Then uniteAdmin.Description = EncodeString(.GetString(3))
             If (Not reader.IsDBNull(4)) Then
-                uniteAdmin.Emplacement = New Facades.Emplacement
+                uniteAdmin.Emplacement = New GED.Emplacement
                 uniteAdmin.Emplacement.Id = reader.GetInt64(4)
             End If
         End With
@@ -500,12 +500,12 @@ Public Class MssqlUniteAdministrativeDAL
             If (Not .IsDBNull(6)) Then uniteAdmin.ModifiePar = EncodeString(.GetString(6))
             If (Not .IsDBNull(7)) Then uniteAdmin.InactiveDate = .GetDateTime(7)
             If (Not reader.IsDBNull(8)) Then
-                uniteAdmin.Convention = New Facades.Convention()
+                uniteAdmin.Convention = New GED.Convention()
                 uniteAdmin.Convention.ID = reader.GetInt64(8)
             End If
             If (Not reader.IsDBNull(9)) Then
                 Dim idEmplacement As Long = reader.GetInt64(9)
-                uniteAdmin.Emplacement = New Facades.Emplacement()
+                uniteAdmin.Emplacement = New GED.Emplacement()
                 uniteAdmin.Emplacement.Id = idEmplacement
                 ' When a location id is present, column 10 (E.TITRE) fills both Titre and
                 ' EmplacementDescr.

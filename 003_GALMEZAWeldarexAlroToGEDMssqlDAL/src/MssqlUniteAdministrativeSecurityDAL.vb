@@ -308,7 +308,7 @@ Public Class MssqlUniteAdministrativeSecurityDAL
         Dim blnTransChk As Boolean
 
         ' Assure la gestion de la Transaction
-        If (Me.Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NotInProgress) Then
+        If (Me.Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction) Then
             ' This method opens a transaction only when none is in progress. Only in that case
             ' does it commit or roll back. Otherwise the caller keeps control of the
             ' transaction.

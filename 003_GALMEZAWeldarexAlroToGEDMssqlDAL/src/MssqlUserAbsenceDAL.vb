@@ -10,7 +10,7 @@ Imports System.Data.SqlClient
 ''' join one the session already has.
 ''' </summary>
 Public Class MssqlUserAbsenceDAL
-    Inherits DAL.BaseDAL
+    Inherits BaseDAL
     Implements IUserAbsenceDAL
 
     Private Const ERRORMESSAGE As String = "The following exception has been thrown while attempting to execute the '{0}' command on the Mssql data source: "
@@ -47,7 +47,7 @@ Public Class MssqlUserAbsenceDAL
             command.ExecuteNonQuery()
         Catch ex As Exception
             m_logger.[Error]("Erreur à l'exécution de la fonction 'DeleteAllUserAbsence'", ex)
-            Throw New DAL.DALException(String.Format(ERRORMESSAGE, "DeleteAllUserAbsence") & ex.Message, ex)
+            Throw New DALException(String.Format(ERRORMESSAGE, "DeleteAllUserAbsence") & ex.Message, ex)
         Finally
             If command IsNot Nothing Then
                 command.Dispose()
@@ -84,7 +84,7 @@ Public Class MssqlUserAbsenceDAL
             End While
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'GetAllUserAbsence'", ex)
-            Throw New DAL.DALException(String.Format(ERRORMESSAGE, "GetAllUserAbsence") & ex.Message, ex)
+            Throw New DALException(String.Format(ERRORMESSAGE, "GetAllUserAbsence") & ex.Message, ex)
         Finally
             If command IsNot Nothing Then
                 command.Dispose()
@@ -117,7 +117,7 @@ Public Class MssqlUserAbsenceDAL
             command.ExecuteNonQuery()
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'SaveUserAbsence'", ex)
-            Throw New DAL.DALException(String.Format(ERRORMESSAGE, "SaveUserAbsence") & ex.Message, ex)
+            Throw New DALException(String.Format(ERRORMESSAGE, "SaveUserAbsence") & ex.Message, ex)
         Finally
             If command IsNot Nothing Then
                 command.Dispose()

@@ -55,7 +55,7 @@ Public Class MssqlUserLogTimeMFADAL
             End If
 
             m_logger.[Error]("Erreur à l'exécution de la fonction 'SaveUserLogTimeMFA'", ex)
-            Throw New DAL.DALException(String.Format(ERRORMESSAGE, "SaveUserLogTimeMFA") & ex.Message, ex)
+            Throw New DALException(String.Format(ERRORMESSAGE, "SaveUserLogTimeMFA") & ex.Message, ex)
         Finally
             If command IsNot Nothing Then
                 command.Dispose()
@@ -96,7 +96,7 @@ Public Class MssqlUserLogTimeMFADAL
             End If
 
             m_logger.[Error]("Erreur à l'exécution de la fonction 'DeleteUserLogTimeMFA'", ex)
-            Throw New DAL.DALException(String.Format(ERRORMESSAGE, "DeleteUserLogTimeMFA") & ex.Message, ex)
+            Throw New DALException(String.Format(ERRORMESSAGE, "DeleteUserLogTimeMFA") & ex.Message, ex)
         Finally
             If command IsNot Nothing Then
                 command.Dispose()
@@ -126,7 +126,7 @@ Public Class MssqlUserLogTimeMFADAL
             End While
         Catch ex As Exception
             m_logger.[Error]("Erreur à l'exécution de la fonction 'GetUserLogTimeMFAList'", ex)
-            Throw New DAL.DALException(String.Format(ERRORMESSAGE, "GetUserLogTimeMFAList") & ex.Message, ex)
+            Throw New DALException(String.Format(ERRORMESSAGE, "GetUserLogTimeMFAList") & ex.Message, ex)
         Finally
             If command IsNot Nothing Then
                 command.Dispose()
@@ -167,7 +167,7 @@ Public Class MssqlUserLogTimeMFADAL
                 End While
             Catch ex As Exception
                 m_logger.[Error]("Erreur à l'exécution de la fonction 'GetUserLogTimeMFA'", ex)
-                Throw New DAL.DALException(String.Format(ERRORMESSAGE, "GetUserLogTimeMFA") & ex.Message, ex)
+                Throw New DALException(String.Format(ERRORMESSAGE, "GetUserLogTimeMFA") & ex.Message, ex)
             Finally
                 If command IsNot Nothing Then
                     command.Dispose()

@@ -63,7 +63,7 @@ Public Class MssqlUserPreferenceDAL
         ' This method commits or rolls back only a transaction it began itself. When the
         ' caller already has one open, the caller decides its outcome and a failure here is
         ' only rethrown.
-        If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransactionOpened) Then
+        If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             mustCommitTransaction = True
             Me.Session.BeginTransaction()
         End If
@@ -127,7 +127,7 @@ Public Class MssqlUserPreferenceDAL
         Dim command As SqlCommand = Nothing
         Dim mustCommitTransaction As Boolean
 
-        If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransactionOpened) Then
+        If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             mustCommitTransaction = True
             Me.Session.BeginTransaction()
         End If
@@ -182,7 +182,7 @@ Public Class MssqlUserPreferenceDAL
 
         ' This method commits or rolls back only a transaction it began itself. Otherwise the
         ' caller's transaction governs the delete.
-        If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransactionOpened) Then
+        If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             mustCommitTransaction = True
             Me.Session.BeginTransaction()
         End If

@@ -10,7 +10,7 @@ Imports System.Data.SqlClient
 ''' one the session already has.
 ''' </summary>
 Public Class MssqlUserTokenDAL
-    Inherits DAL.BaseDAL
+    Inherits BaseDAL
     Implements IUserTokenDAL
 
     Private Const ERRORMESSAGE As String = "The following exception has been thrown while attempting to execute the '{0}' command on the Mssql data source: "
@@ -44,7 +44,7 @@ Public Class MssqlUserTokenDAL
             command.ExecuteNonQuery()
         Catch ex As Exception
             m_logger.[Error]("Erreur à l'exécution de la fonction 'DeleteUserToken'", ex)
-            Throw New DAL.DALException(String.Format(ERRORMESSAGE, "DeleteUserToken") & ex.Message, ex)
+            Throw New DALException(String.Format(ERRORMESSAGE, "DeleteUserToken") & ex.Message, ex)
         Finally
             If command IsNot Nothing Then
                 command.Dispose()
@@ -79,7 +79,7 @@ Public Class MssqlUserTokenDAL
             End If
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'GetUserToken'", ex)
-            Throw New DAL.DALException(String.Format(ERRORMESSAGE, "GetUserToken") & ex.Message, ex)
+            Throw New DALException(String.Format(ERRORMESSAGE, "GetUserToken") & ex.Message, ex)
         Finally
             If command IsNot Nothing Then
                 command.Dispose()
@@ -108,7 +108,7 @@ Public Class MssqlUserTokenDAL
             command.ExecuteNonQuery()
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'UpdateUserToken'", ex)
-            Throw New DAL.DALException(String.Format(ERRORMESSAGE, "UpdateUserToken") & ex.Message, ex)
+            Throw New DALException(String.Format(ERRORMESSAGE, "UpdateUserToken") & ex.Message, ex)
         Finally
             If command IsNot Nothing Then
                 command.Dispose()
@@ -135,7 +135,7 @@ Public Class MssqlUserTokenDAL
             command.ExecuteNonQuery()
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'SaveUserToken'", ex)
-            Throw New DAL.DALException(String.Format(ERRORMESSAGE, "SaveUserToken") & ex.Message, ex)
+            Throw New DALException(String.Format(ERRORMESSAGE, "SaveUserToken") & ex.Message, ex)
         Finally
             If command IsNot Nothing Then
                 command.Dispose()

@@ -88,7 +88,7 @@ Public Class MssqlVouteModeleDeclassementDAL
         Dim bTransaction As Boolean
         ' This method opens and closes a transaction only when the caller has none active. Under
         ' an existing transaction the commit or rollback is left to the caller.
-        If Session.TransactionState = DALSession.TransactionStates.NoActiveTransaction Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             bTransaction = True
             Session.BeginTransaction()
         End If

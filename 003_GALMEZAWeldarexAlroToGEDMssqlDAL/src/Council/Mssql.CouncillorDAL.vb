@@ -91,7 +91,7 @@ Namespace Council
             Dim objCmd As SqlCommand = Nothing
             Dim commitInProgress As Boolean
             ' #### Begin a transaction, if necessary 
-            If Session.TransactionState = DALSession.TransactionStates.NotInTransaction Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 ' commitInProgress marks that this call opened the transaction and so must commit
                 ' or roll it back. Inside a caller's transaction, both are left to the caller.
                 commitInProgress = True
@@ -330,7 +330,7 @@ Namespace Council
             Dim commitInProgress As Boolean
             Dim objCmd As SqlCommand = Nothing
             ' #### Begin a transaction, if necessary 
-            If Session.TransactionState = DALSession.TransactionStates.NotInTransaction Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 commitInProgress = True
                 Session.BeginTransaction()
             End If

@@ -156,7 +156,7 @@ Public Class MssqlCouncilSessionDAL
 
     Private ReadOnly Property CouncilSession_CouncillorDAL As ICouncilSession_CouncillorDAL
         Get
-            If m_MssqlCouncilSession_CouncillorDAL Is Nothing Then m_MssqlCouncilSession_CouncillorDAL = CType(Factory.GetDAL(Session, "councilsessioncouncillor"), ICouncilSession_CouncillorDAL)
+            If m_MssqlCouncilSession_CouncillorDAL Is Nothing Then m_MssqlCouncilSession_CouncillorDAL = CType(Factory.GetDAL(Session, "CouncilSession_Councillor"), ICouncilSession_CouncillorDAL)
             Return m_MssqlCouncilSession_CouncillorDAL
         End Get
     End Property
@@ -184,7 +184,7 @@ Public Class MssqlCouncilSessionDAL
         Dim cmd1 As SqlCommand = Nothing
         ' Opens and commits its own transaction only when none is open. Otherwise the caller owns
         ' commit and rollback.
-        If (Session.TransactionState = DALSession.TransactionStates.Closed) Then
+        If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             internalTransactionOpened = True
             Session.BeginTransaction()
         End If
@@ -440,7 +440,7 @@ Public Class MssqlCouncilSessionDAL
         Dim cmd As SqlCommand = Nothing
         ' Opens and commits a transaction of its own only when none is open. Inside a caller's
         ' transaction it neither commits nor rolls back; both are left to the caller.
-        If (Session.TransactionState = DALSession.TransactionStates.Closed) Then
+        If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             internalTransactionOpened = True
             Session.BeginTransaction()
         End If

@@ -159,7 +159,7 @@ Namespace Council
             ' The call that finds no transaction open is the only one that opens, commits or rolls
             ' it back. When the caller already has one, this call joins it and leaves commit or
             ' rollback to the caller.
-            If Session.TransactionState = DALSession.TransactionStates.Closed Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 TransactionOpened = True
 
                 Session.BeginTransaction()
@@ -391,7 +391,7 @@ Namespace Council
 
             ' Same transaction rule as in Delete. The item row, its notes and its comments commit
             ' or roll back together only when this call opened the transaction.
-            If Session.TransactionState = DALSession.TransactionStates.Closed Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 TransactionOpened = True
 
                 Session.BeginTransaction()
@@ -615,7 +615,7 @@ Namespace Council
             Dim TransactionOpened As Boolean = False
             Dim cmd As SqlCommand = Nothing
 
-            If Session.TransactionState = DALSession.TransactionStates.Closed Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 TransactionOpened = True
 
                 Session.BeginTransaction()

@@ -52,7 +52,7 @@ Public Class MssqlCouncilSessionKeyPhraseDAL
 
         ' A transaction is opened here only when the session has none; otherwise the caller owns
         ' the commit or rollback and this method joins its transaction.
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 
             localTransaction = True
             Session.BeginTransaction()
@@ -238,7 +238,7 @@ Public Class MssqlCouncilSessionKeyPhraseDAL
         Dim sc As SqlClient.SqlCommand = Nothing
 
         ' Same rule as Delete: only a transaction opened here is committed or rolled back here.
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             localTransaction = True
             Session.BeginTransaction()
         End If

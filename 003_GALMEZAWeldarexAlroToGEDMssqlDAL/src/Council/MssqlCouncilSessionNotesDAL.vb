@@ -36,7 +36,7 @@ Namespace Council
 
             ' A transaction is opened here only when the caller has none; otherwise the caller's
             ' transaction decides commit or rollback, and this method leaves it open.
-            If Me.Session.TransactionState = DALSession.TransactionStates.None Then
+            If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 needCommit = True
                 Me.Session.BeginTransaction()
             End If
@@ -146,7 +146,7 @@ Namespace Council
             Dim command As SqlCommand = Nothing
             Dim needCommit As Boolean
 
-            If Me.Session.TransactionState = DALSession.TransactionStates.None Then
+            If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 needCommit = True
                 Me.Session.BeginTransaction()
             End If

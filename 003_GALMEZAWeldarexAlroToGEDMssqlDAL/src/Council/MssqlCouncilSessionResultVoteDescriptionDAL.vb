@@ -43,7 +43,7 @@ Public Class MssqlCouncilSessionResultVoteDescriptionDAL
 
         ' Only a transaction opened here is committed or rolled back here. When the caller already
         ' holds one, the delete joins it and the caller decides the outcome.
-        If MyBase.Session.TransactionState = DALSession.TransactionStates.Inactive Then
+        If MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             internalBeginTrans = True
             MyBase.Session.BeginTransaction()
         End If
@@ -185,7 +185,7 @@ Public Class MssqlCouncilSessionResultVoteDescriptionDAL
         Dim internalBeginTrans As Boolean
         Dim mssqlCmd As SqlCommand = Nothing
 
-        If MyBase.Session.TransactionState = DALSession.TransactionStates.Inactive Then
+        If MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             internalBeginTrans = True
             MyBase.Session.BeginTransaction()
         End If

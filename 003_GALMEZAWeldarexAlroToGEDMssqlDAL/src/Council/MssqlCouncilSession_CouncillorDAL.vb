@@ -51,7 +51,7 @@ Public Class MssqlCouncilSession_CouncillorDAL
         Dim blnIsLocalTransaction As Boolean = False
 
         ' début de transaction or vérification statut transaction
-        If (MyBase.Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NotActive) Then
+        If (MyBase.Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction) Then
             blnIsLocalTransaction = True
             MyBase.Session.BeginTransaction()
         End If
@@ -132,7 +132,7 @@ Public Class MssqlCouncilSession_CouncillorDAL
         Dim blnIsLocalTransaction As Boolean = False
 
         ' début de transaction or vérification statut transaction
-        If (MyBase.Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NotActive) Then
+        If (MyBase.Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction) Then
             blnIsLocalTransaction = True
             MyBase.Session.BeginTransaction()
         End If

@@ -168,7 +168,7 @@ Namespace Form
 			' isInTransaction is True only when this method began the transaction itself. If the
 			' caller already has one open, the delete joins it and the caller decides whether to
 			' commit or roll back.
-			If Session.TransactionState = DALSession.TransactionStates.NotStarted Then
+			If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 				isInTransaction = True
 
 				Session.BeginTransaction()
@@ -228,7 +228,7 @@ Namespace Form
 
 			' As in DeleteAll, bInTransaction marks a transaction owned by this call, so the
 			' insert can join a caller's transaction.
-			If Session.TransactionState = DALSession.TransactionStates.NotStarted Then
+			If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 				bInTransaction = True
 
 				Session.BeginTransaction()

@@ -116,7 +116,7 @@ Namespace Form
 
             ' The method commits or rolls back only a transaction it began itself. When the caller
             ' already has one open, the command just joins it and the caller decides its outcome.
-            Dim bIsAloneInTransaction As Boolean = (Session.TransactionState = DALSession.TransactionStates.DALSession_TransactionState_NONE)
+            Dim bIsAloneInTransaction As Boolean = (Session.TransactionState = DALSession.TransactionStates.NoTransaction)
             If (bIsAloneInTransaction) Then
                 Session.BeginTransaction()
             End If
@@ -170,7 +170,7 @@ Namespace Form
 
             Dim cmd As SqlCommand = Nothing
 
-            Dim bIsAloneInTransaction As Boolean = (Session.TransactionState = DALSession.TransactionStates.DALSession_TransactionState_NONE)
+            Dim bIsAloneInTransaction As Boolean = (Session.TransactionState = DALSession.TransactionStates.NoTransaction)
             If (bIsAloneInTransaction) Then
                 Session.BeginTransaction()
             End If
@@ -459,7 +459,7 @@ Namespace Form
 
             Dim cmd As SqlCommand = Nothing
 
-            Dim bIsAloneInTransaction As Boolean = (Session.TransactionState = DALSession.TransactionStates.DALSession_TransactionState_NONE)
+            Dim bIsAloneInTransaction As Boolean = (Session.TransactionState = DALSession.TransactionStates.NoTransaction)
             If (bIsAloneInTransaction) Then
                 Session.BeginTransaction()
             End If

@@ -66,7 +66,7 @@ Namespace Form
             ' the caller.
             Dim local_transaction As Boolean, local_command As SqlClient.SqlCommand = Nothing
             'Démarre une transaction local si nécessaire uniquement
-            If (Me.Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransactionStarted) Then
+            If (Me.Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction) Then
                 local_transaction = True
                 Me.Session.BeginTransaction()
             End If
@@ -310,7 +310,7 @@ Namespace Form
         Public Function Save(ByVal DynamicForm As Ged.Form.DynamicForm) As Ged.Form.DynamicForm Implements Ged.DAL.Form.IDynamicFormDAL.Save
             Dim local_transaction As Boolean, local_command As SqlClient.SqlCommand = Nothing
             'Démarre une transaction local si nécessaire uniquement
-            If (Me.Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransactionStarted) Then
+            If (Me.Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction) Then
                 local_transaction = True
                 Me.Session.BeginTransaction()
             End If

@@ -372,7 +372,7 @@ Namespace Form
             ' A transaction is opened here only when the session has none. In that case this
             ' method commits or rolls back itself; otherwise the caller owns the transaction and
             ' nothing is committed here.
-            If Session.TransactionState = DALSession.TransactionStates.noTrans Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 myTransaction = True
                 Session.BeginTransaction()
             End If

@@ -72,7 +72,7 @@ Namespace Form
 
             ' Same ownership rule as the other writes: this method commits or rolls back only when
             ' it opened the transaction itself.
-            If Session.TransactionState = DALSession.TransactionStates.AutoCommit Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 bCommit = True
                 Me.Session.BeginTransaction()
             End If
@@ -115,7 +115,7 @@ Namespace Form
             Dim bCommit As Boolean
 
             ' Commits or rolls back here only when this method opened the transaction.
-            If Session.TransactionState = DALSession.TransactionStates.AutoCommit Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 bCommit = True
                 Me.Session.BeginTransaction()
             End If
@@ -263,7 +263,7 @@ Namespace Form
 
             Dim command As SqlCommand = Nothing
             Dim bCommit As Boolean
-            If Session.TransactionState = DALSession.TransactionStates.AutoCommit Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 bCommit = True
                 Me.Session.BeginTransaction()
             End If
@@ -308,7 +308,7 @@ Namespace Form
             Dim bCommit As Boolean
             ' A transaction is started and finished here only in auto-commit mode. Inside a
             ' caller's transaction, commit and rollback are left to the caller.
-            If Session.TransactionState = DALSession.TransactionStates.AutoCommit Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 bCommit = True
                 Me.Session.BeginTransaction()
             End If
@@ -468,7 +468,7 @@ Namespace Form
                         ' The transaction is opened only when there are users to insert. In
                         ' auto-commit mode all rows of the new chain then commit or roll back
                         ' together; otherwise the caller's transaction owns them.
-                        If Session.TransactionState = DALSession.TransactionStates.AutoCommit Then
+                        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                             bCommit = True
                             Me.Session.BeginTransaction()
                         End If

@@ -51,7 +51,7 @@ Namespace Form
 
             ' Only the call that began the transaction commits or rolls it back. Inside a caller's
             ' transaction, the outcome is left to that caller.
-            If Me.Session.TransactionState = DALSession.TransactionStates.None Then
+            If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 hasBeginTransaction = True
                 Me.Session.BeginTransaction()
             End If
@@ -180,7 +180,7 @@ Namespace Form
 
             Dim hasBeginTransaction = False
 
-            If Me.Session.TransactionState = DALSession.TransactionStates.None Then
+            If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 hasBeginTransaction = True
                 Me.Session.BeginTransaction()
             End If

@@ -59,7 +59,7 @@ Namespace Form
             Dim hasBeginTransaction As Boolean
             ' A transaction is begun, committed and rolled back here only when none is already
             ' active on the session.
-            If Me.Session.TransactionState = DALSession.TransactionStates.None Then
+            If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 hasBeginTransaction = True
                 Me.Session.BeginTransaction()
             End If
@@ -177,7 +177,7 @@ Namespace Form
         ''' </summary>
         Public Function Save(modelValue As ModelDynamicControlValue) As ModelDynamicControlValue Implements IModelDynamicControlValueDAL.Save
             Dim objSqlCommand As SqlCommand = Nothing
-            If Me.Session.TransactionState = DALSession.TransactionStates.None Then
+            If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 Me.Session.BeginTransaction()
             End If
             'Gestion de la transaction

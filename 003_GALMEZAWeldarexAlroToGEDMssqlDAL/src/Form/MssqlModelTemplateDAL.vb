@@ -46,7 +46,7 @@ Public Class MssqlModelTemplateDAL
         ' When the session has no open transaction, this method opens its own and must commit or
         ' roll it back. When a transaction is already active, the caller owns it, and errors here
         ' are only rethrown, never rolled back.
-        If Me.Session.TransactionState = DALSession.TransactionStates.NotActive Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             withEnclosingTransaction = True
             Me.Session.BeginTransaction()
         End If
@@ -172,7 +172,7 @@ Public Class MssqlModelTemplateDAL
         Dim withEnclosingTransaction As Boolean
         Dim cmd As SqlCommand = Nothing
 
-        If Me.Session.TransactionState = DALSession.TransactionStates.NotActive Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             withEnclosingTransaction = True
             Me.Session.BeginTransaction()
         End If

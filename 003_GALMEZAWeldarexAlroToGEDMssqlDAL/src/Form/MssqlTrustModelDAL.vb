@@ -61,10 +61,10 @@ Namespace Form
             Dim objCommand As SqlCommand = Nothing
             Dim autoCommitTransaction As Boolean
 
-            ' Only in the EXTERN_TRANSACTION state does this method begin, commit and roll back
+            ' Only in the NoTransaction state does this method begin, commit and roll back
             ' its own transaction. In any other state the command joins the session's current
             ' transaction and the caller decides the commit.
-            If Session.TransactionState = DALSession.TransactionStates.EXTERN_TRANSACTION Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 autoCommitTransaction = True
                 Session.BeginTransaction()
             End If
@@ -222,7 +222,7 @@ Namespace Form
             Dim objCommand As SqlCommand = Nothing
             Dim prmIdModel As SqlParameter
             Dim autoCommitTransaction As Boolean
-            If Session.TransactionState = DALSession.TransactionStates.EXTERN_TRANSACTION Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 autoCommitTransaction = True
                 Session.BeginTransaction()
             End If

@@ -62,9 +62,9 @@ Namespace Form
             Dim objCommand As SqlCommand = Nothing
             Dim autoCommitTransaction As Boolean
 
-            ' Same rule as the trust model DAL: an own transaction only in the EXTERN_TRANSACTION
+            ' Same rule as the trust model DAL: an own transaction only in the NoTransaction
             ' state, otherwise the session's current one.
-            If Session.TransactionState = DALSession.TransactionStates.EXTERN_TRANSACTION Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 autoCommitTransaction = True
                 Session.BeginTransaction()
             End If
@@ -106,7 +106,7 @@ Namespace Form
             Dim objCommand As SqlCommand = Nothing
             Dim autoCommitTransaction As Boolean
 
-            If Session.TransactionState = DALSession.TransactionStates.EXTERN_TRANSACTION Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 autoCommitTransaction = True
                 Session.BeginTransaction()
             End If

@@ -62,7 +62,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
             ' When the session already holds a transaction, the caller owns it. This method then
             ' neither commits nor rolls back, and its change becomes final only when the caller
             ' commits.
-            If Session.TransactionState = DALSession.TransactionStates.None Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 isLocalTransaction = True
                 Session.BeginTransaction()
             End If
@@ -104,7 +104,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
         ''' </summary>
         Public Sub Detruire(ByVal id As Long) Implements IGroupeDAL.Detruire
             Dim isLocalTransaction As Boolean
-            If (Session.TransactionState = DALSession.TransactionStates.None) Then
+            If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
                 isLocalTransaction = True
                 Session.BeginTransaction()
             End If
@@ -336,7 +336,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
         Public Function Inserer(ByVal grp As Groupe, ByVal objProfileUserHistoUtils As ProfileUserHistoUtils, ByVal verificationSecuriteEtat As Boolean, ByVal verificationSecuriteTache As Boolean) As Groupe Implements IGroupeDAL.Inserer
             Dim isLocalTransaction As Boolean
             Dim cmd As SqlCommand = Nothing
-            If (Session.TransactionState = DALSession.TransactionStates.None) Then
+            If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
                 isLocalTransaction = True
                 Session.BeginTransaction()
             End If
@@ -437,7 +437,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
             Dim isLocalTransaction As Boolean
             Dim sqlCmd As SqlCommand = Nothing
 
-            If Session.TransactionState = DALSession.TransactionStates.None Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 isLocalTransaction = True
                 Session.BeginTransaction()
             End If
@@ -474,7 +474,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
         Public Sub Update(ByVal grp As Groupe, ByVal objProfileUserHistoUtils As ProfileUserHistoUtils, ByVal verificationSecuriteEtat As Boolean, ByVal verificationSecuriteTache As Boolean) Implements IGroupeDAL.Update
             Dim isLocalTransaction As Boolean
             Dim cmd As SqlCommand = Nothing
-            If (Session.TransactionState = DALSession.TransactionStates.None) Then
+            If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
                 isLocalTransaction = True
                 Session.BeginTransaction()
             End If

@@ -34,7 +34,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
             Dim bIsTransaction As Boolean
 
             ' Démarrage de la transaction si besoin
-            If Session.TransactionState = DALSession.TransactionStates.tsNone Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 bIsTransaction = True
                 Session.BeginTransaction()
             End If

@@ -21,16 +21,16 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
         ''' <summary>
         ''' Supprimer les paramètres 
         ''' </summary>
-        Private Sub SupprimerUnParametre(oParametres As DAL.Parametres) Implements DAL.IParametresDAL.SupprimerUnParametre
+        Private Sub SupprimerUnParametre(oParametres As GED.DAL.Parametres) Implements GED.DAL.IParametresDAL.SupprimerUnParametre
             ' Deletes by IDPARAMETRES, the row key, not by agreement. An id that matches no row
             ' deletes nothing and raises no error.
             Dim cmd As SqlClient.SqlCommand = Nothing
             Dim bCommandeExterne As Boolean
 
-            ' When the session reports TransactionPending, this method begins the transaction and
+            ' When the session reports NoTransaction, this method begins the transaction and
             ' is the one that commits or rolls it back. Otherwise the command is only bound to the
             ' session's transaction, and committing is left to its owner.
-            If Session.TransactionState = DALSession.TransactionStates.TransactionPending Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 bCommandeExterne = True
                 Session.BeginTransaction()
             End If
@@ -62,7 +62,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
         ''' <summary>
         ''' Count params which are not null and in ONCONVENTION            
         ''' </summary>
-        Private Function CountIsSecurityOnConvention() As Long Implements DAL.IParametresDAL.CountIsSecurityOnConvention
+        Private Function CountIsSecurityOnConvention() As Long Implements GED.DAL.IParametresDAL.CountIsSecurityOnConvention
             ' Counts over the whole table, not one agreement, and only rows whose flag is exactly
             ' 'O'. COUNT(*) comes back as an int, and CLng widens it.
             Dim cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand
@@ -88,12 +88,12 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
         ''' <summary>
         ''' Update NBROBJSUPPR on convention with increment         
         ''' </summary>
-        Private Sub UpdateNbrObjSuppr(ByVal idConvention As Long, ByVal Incr As Integer) Implements DAL.IParametresDAL.UpdateNbrObjSuppr
+        Private Sub UpdateNbrObjSuppr(ByVal idConvention As Long, ByVal Incr As Integer) Implements GED.DAL.IParametresDAL.UpdateNbrObjSuppr
             Dim bCommandeExterne As Boolean
             Dim cmd As SqlClient.SqlCommand = Nothing
             Dim dr As SqlClient.SqlDataReader = Nothing
 
-            If Session.TransactionState = DALSession.TransactionStates.TransactionPending Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 bCommandeExterne = True
                 Session.BeginTransaction()
             End If
@@ -166,11 +166,11 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
         ''' Stores the given number as it is. The caller decides the value, and nothing is
         ''' incremented here.
         ''' </summary>
-        Private Sub UpdateNextResolutionNumber(ByVal idConvention As Long, ByVal NextResolutionNumber As Long) Implements DAL.IParametresDAL.UpdateNextResolutionNumber
+        Private Sub UpdateNextResolutionNumber(ByVal idConvention As Long, ByVal NextResolutionNumber As Long) Implements GED.DAL.IParametresDAL.UpdateNextResolutionNumber
             Dim bCommandeExterne As Boolean
             Dim cmd As New SqlClient.SqlCommand
 
-            If Session.TransactionState = DALSession.TransactionStates.TransactionPending Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 bCommandeExterne = True
                 Session.BeginTransaction()
             End If
@@ -203,11 +203,11 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
         ''' Overwrites the static part of the resolution number for one agreement. The value is sent
         ''' as VarChar, and no row is created when the agreement has none.
         ''' </summary>
-        Private Sub UpdateResolutionNumberStaticPart(ByVal idConvention As Long, ByVal resolutionNumberStaticPart As String) Implements DAL.IParametresDAL.UpdateResolutionNumberStaticPart
+        Private Sub UpdateResolutionNumberStaticPart(ByVal idConvention As Long, ByVal resolutionNumberStaticPart As String) Implements GED.DAL.IParametresDAL.UpdateResolutionNumberStaticPart
             Dim bCommandeExterne As Boolean
             Dim cmd As New SqlClient.SqlCommand
 
-            If Session.TransactionState = DALSession.TransactionStates.TransactionPending Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 bCommandeExterne = True
                 Session.BeginTransaction()
             End If
@@ -238,11 +238,11 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
         ''' Overwrites the council session number for one agreement. The value is sent as VarChar,
         ''' and nothing changes when no row matches.
         ''' </summary>
-        Private Sub UpdateCouncilSessionNumber(ByVal idConvention As Long, ByVal councilSessionNumber As String) Implements DAL.IParametresDAL.UpdateCouncilSessionNumber
+        Private Sub UpdateCouncilSessionNumber(ByVal idConvention As Long, ByVal councilSessionNumber As String) Implements GED.DAL.IParametresDAL.UpdateCouncilSessionNumber
             Dim bCommandeExterne As Boolean
             Dim cmd As New SqlClient.SqlCommand
 
-            If Session.TransactionState = DALSession.TransactionStates.TransactionPending Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 bCommandeExterne = True
                 Session.BeginTransaction()
             End If
@@ -275,7 +275,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
         ''' <summary>
         ''' récupérer la valeur de SEQUENCE_SEPARATOR
         ''' </summary>
-        Private Function GetParamSequenceSeparator(ByVal idConvention As Long) As String Implements DAL.IParametresDAL.GetParamSequenceSeparator
+        Private Function GetParamSequenceSeparator(ByVal idConvention As Long) As String Implements GED.DAL.IParametresDAL.GetParamSequenceSeparator
             Dim cmd As SqlClient.SqlCommand = Nothing
             Dim dr As SqlClient.SqlDataReader = Nothing
             Dim TheString As String = String.Empty
@@ -314,7 +314,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
         ''' <summary>
         ''' récupérer la valeur de AUTO_LOCK_MODIFY_FILE
         ''' </summary>
-        Private Function GetParamAutoLockModifyFile(ByVal idConvention As Long) As Boolean Implements DAL.IParametresDAL.GetParamAutoLockModifyFile
+        Private Function GetParamAutoLockModifyFile(ByVal idConvention As Long) As Boolean Implements GED.DAL.IParametresDAL.GetParamAutoLockModifyFile
             Dim cmd As SqlClient.SqlCommand = Nothing
             Dim dr As SqlClient.SqlDataReader = Nothing
             Dim AutoLockModifyFile As Boolean = False
@@ -351,7 +351,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
         ''' <summary>
         ''' récupérer la valeur de CSP_CONV
         ''' </summary>
-        Private Function GetParamIsCspConv(ByVal idConvention As Long) As Boolean Implements DAL.IParametresDAL.GetParamIsCspConv
+        Private Function GetParamIsCspConv(ByVal idConvention As Long) As Boolean Implements GED.DAL.IParametresDAL.GetParamIsCspConv
             Dim cmd As SqlClient.SqlCommand = Nothing
             Dim dr As SqlClient.SqlDataReader = Nothing
             Dim IsCspConv As Boolean = False
@@ -391,7 +391,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
         ''' <summary>
         ''' récupérer la valeur de SECUR_PERMISSIVE
         ''' </summary>
-        Private Function GetParamsPermissiveSecurity(ByVal idConvention As Long, ByRef isManagePermissiveSecurity As Boolean) As Boolean Implements DAL.IParametresDAL.GetParamsPermissiveSecurity
+        Private Function GetParamsPermissiveSecurity(ByVal idConvention As Long, ByRef isManagePermissiveSecurity As Boolean) As Boolean Implements GED.DAL.IParametresDAL.GetParamsPermissiveSecurity
             ' The output is reset first so the caller reads False when no row matches or the
             ' column is NULL.
             isManagePermissiveSecurity = False
@@ -433,7 +433,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
         ''' <summary>
         ''' REcupere la valeur du parametre EXTRACT_CONTENT_FORM
         ''' </summary>
-        Private Function GetParamExtractContentForm(ByVal idConvention As Long) As Boolean Implements DAL.IParametresDAL.GetParamExtractContentForm
+        Private Function GetParamExtractContentForm(ByVal idConvention As Long) As Boolean Implements GED.DAL.IParametresDAL.GetParamExtractContentForm
             Dim cmd As SqlClient.SqlCommand = Nothing
             Dim dr As SqlClient.SqlDataReader = Nothing
 
@@ -471,7 +471,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
         ''' <summary>
         ''' Verifie si une convention est de type CSP
         ''' </summary>
-        Private Function HasCspConvInBD() As Boolean Implements DAL.IParametresDAL.HasCspConvInBD
+        Private Function HasCspConvInBD() As Boolean Implements GED.DAL.IParametresDAL.HasCspConvInBD
             Dim cmd As SqlClient.SqlCommand = Nothing
             Dim dr As SqlClient.SqlDataReader = Nothing
 
@@ -544,7 +544,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
         ''' <summary>
         ''' récupérer le prochain numéro de certificat de crédit à attribuer
         ''' </summary>
-        Private Function GetNextNumberCreditCertificate(ByVal idConvention As Long) As Long Implements DAL.IParametresDAL.GetNextNumberCreditCertificate
+        Private Function GetNextNumberCreditCertificate(ByVal idConvention As Long) As Long Implements GED.DAL.IParametresDAL.GetNextNumberCreditCertificate
             ' Hands out a number. It returns the value stored for the agreement and writes that
             ' value plus one, so a stored 41 returns 41 and leaves 42 for the next call. The read
             ' and the write share a transaction that this method commits only when it opened that
@@ -554,7 +554,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
             Dim dr As SqlClient.SqlDataReader = Nothing
             Dim nextNumber As Long
 
-            If Session.TransactionState = DALSession.TransactionStates.TransactionPending Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 bCommandeExterne = True
                 Session.BeginTransaction()
             End If
@@ -608,7 +608,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
         ''' <summary>
         ''' REcupere la valeur du parametre CREATE_FACT_SHEET
         ''' </summary>
-        Private Function GetCreateFactSheet(ByVal idConvention As Long) As Boolean Implements DAL.IParametresDAL.GetCreateFactSheet
+        Private Function GetCreateFactSheet(ByVal idConvention As Long) As Boolean Implements GED.DAL.IParametresDAL.GetCreateFactSheet
 
             Dim cmd As SqlClient.SqlCommand = Nothing
             Dim dr As SqlClient.SqlDataReader = Nothing

@@ -8,10 +8,10 @@ Imports GALMEZA.Weldarex.AlroTo.Commun.Mssql
 
 ''' <summary>
 ''' Reads and writes GED_MODEL_DOCUMENT rows. Delete and Save open, commit and roll back their
-''' own transaction only when the session is in PendingBegin; in any other state they run inside
+''' own transaction only when the session is in NoTransaction; in any other state they run inside
 ''' the caller's transaction and leave the commit to the caller.
 ''' </summary>
-Public Class MssqlLModelDocumentDAL
+Public Class MssqlModelDocumentDAL
     Inherits BaseDAL
     Implements IModelDocumentDAL
 
@@ -55,7 +55,7 @@ Public Class MssqlLModelDocumentDAL
 
         ' The session asked for a transaction that is not open yet: this method opens it and
         ' owns both its commit and its rollback.
-        If (Session.TransactionState = DALSession.TransactionStates.PendingBegin) Then
+        If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             commitWasPerformed = True
             Session.BeginTransaction()
         End If
@@ -248,7 +248,7 @@ Public Class MssqlLModelDocumentDAL
         Dim commitWasPerformed As Boolean
         Dim objCommand As SqlCommand = Nothing
         ' Same transaction ownership rule as in Delete.
-        If (Session.TransactionState = DALSession.TransactionStates.PendingBegin) Then
+        If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             commitWasPerformed = True
             Session.BeginTransaction()
         End If
