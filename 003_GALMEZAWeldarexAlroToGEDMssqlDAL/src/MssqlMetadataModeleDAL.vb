@@ -40,7 +40,7 @@ Public Class MssqlMetadataModeleDAL
         End Get
     End Property
 
-    Public Function FetchModeleMetadonneeList(ByVal typeObj As Enumerations.GEDObjetTypes, ByVal manageInactiveDate As Boolean, ByVal getCreationAuto As Boolean) As ModeleMetadonneeList Implements IMetadataModeleDAL.FetchModeleMetadonneeList
+    Public Function FetchModeleMetadonneeList(ByVal typeObj As GEDObjetTypes, ByVal manageInactiveDate As Boolean, ByVal getCreationAuto As Boolean) As ModeleMetadonneeList Implements IMetadataModeleDAL.FetchModeleMetadonneeList
 
         Dim objMDMList As New ModeleMetadonneeList()
 
@@ -52,32 +52,32 @@ Public Class MssqlMetadataModeleDAL
 
         Try
 
-            ' Inconnu, or a type with no applyto_ column below, adds no type filter, so
+            ' All, or a type with no applyto_ column below, adds no type filter, so
             ' templates for every object type are returned.
-            If (typeObj <> Enumerations.GEDObjetTypes.Inconnu) Then
+            If (typeObj <> GEDObjetTypes.All) Then
                 Dim nameColumn As String = String.Empty
 
                 Select Case typeObj
 
-                    Case Enumerations.GEDObjetTypes.DossierGED
+                    Case GEDObjetTypes.Dossier
                         nameColumn = "applyto_folder"
-                    Case Enumerations.GEDObjetTypes.ImdGEDDossier
+                    Case GEDObjetTypes.DossierGID
                         nameColumn = "applyto_imdfolder"
-                    Case Enumerations.GEDObjetTypes.DocumentGED
+                    Case GEDObjetTypes.Fichier
                         nameColumn = "applyto_file"
-                    Case Enumerations.GEDObjetTypes.DossierPhysique
+                    Case GEDObjetTypes.DossierPhysique
                         nameColumn = "applyto_physdoss"
-                    Case Enumerations.GEDObjetTypes.DocumentPhysique
+                    Case GEDObjetTypes.DocumentPhysique
                         nameColumn = "applyto_physdoc"
-                    Case Enumerations.GEDObjetTypes.Url
+                    Case GEDObjetTypes.URL
                         nameColumn = "applyto_url"
-                    Case Enumerations.GEDObjetTypes.EmailGED
+                    Case GEDObjetTypes.Email
                         nameColumn = "applyto_email"
-                    Case Enumerations.GEDObjetTypes.ExtraitDocumentPhysique
+                    Case GEDObjetTypes.ContenuSommaire
                         nameColumn = "applyto_contsummary"
-                    Case Enumerations.GEDObjetTypes.TacheGED
+                    Case GEDObjetTypes.Task
                         nameColumn = "applyto_task"
-                    Case Enumerations.GEDObjetTypes.Dossier365
+                    Case GEDObjetTypes.Dossier365
                         nameColumn = "applyto_dos365"
                     Case Else
                         nameColumn = String.Empty
@@ -608,7 +608,7 @@ Public Class MssqlMetadataModeleDAL
 
     End Sub
 
-    Private Function FetchModeleMetadonneeListForAGroup(ByVal groupeMetadonneeID As Long, ByVal typeObj As Enumerations.GEDObjetTypes, ByVal manageInactiveDate As Boolean) As ModeleMetadonneeList Implements IMetadataModeleDAL.FetchModeleMetadonneeListForAGroup
+    Private Function FetchModeleMetadonneeListForAGroup(ByVal groupeMetadonneeID As Long, ByVal typeObj As GEDObjetTypes, ByVal manageInactiveDate As Boolean) As ModeleMetadonneeList Implements IMetadataModeleDAL.FetchModeleMetadonneeListForAGroup
         Dim objMDMList As New ModeleMetadonneeList()
 
         ''
@@ -620,29 +620,29 @@ Public Class MssqlMetadataModeleDAL
 
         ' Same object-type mapping as FetchModeleMetadonneeList; keep both Select Case blocks
         ' in step when a type is added.
-        If (typeObj <> Enumerations.GEDObjetTypes.Inconnu) Then
+        If (typeObj <> GEDObjetTypes.All) Then
             Dim nameColumn As String = String.Empty
 
             Select Case typeObj
-                Case Enumerations.GEDObjetTypes.DossierGED
+                Case GEDObjetTypes.Dossier
                     nameColumn = "applyto_folder"
-                Case Enumerations.GEDObjetTypes.ImdGEDDossier
+                Case GEDObjetTypes.DossierGID
                     nameColumn = "applyto_imdfolder"
-                Case Enumerations.GEDObjetTypes.DocumentGED
+                Case GEDObjetTypes.Fichier
                     nameColumn = "applyto_file"
-                Case Enumerations.GEDObjetTypes.DossierPhysique
+                Case GEDObjetTypes.DossierPhysique
                     nameColumn = "applyto_physdoss"
-                Case Enumerations.GEDObjetTypes.DocumentPhysique
+                Case GEDObjetTypes.DocumentPhysique
                     nameColumn = "applyto_physdoc"
-                Case Enumerations.GEDObjetTypes.Url
+                Case GEDObjetTypes.URL
                     nameColumn = "applyto_url"
-                Case Enumerations.GEDObjetTypes.EmailGED
+                Case GEDObjetTypes.Email
                     nameColumn = "applyto_email"
-                Case Enumerations.GEDObjetTypes.ExtraitDocumentPhysique
+                Case GEDObjetTypes.ContenuSommaire
                     nameColumn = "applyto_contsummary"
-                Case Enumerations.GEDObjetTypes.TacheGED
+                Case GEDObjetTypes.Task
                     nameColumn = "applyto_task"
-                Case Enumerations.GEDObjetTypes.Dossier365
+                Case GEDObjetTypes.Dossier365
                     nameColumn = "applyto_dos365"
                 Case Else
                     nameColumn = String.Empty

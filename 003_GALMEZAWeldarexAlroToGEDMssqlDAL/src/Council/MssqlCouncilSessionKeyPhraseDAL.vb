@@ -45,7 +45,7 @@ Public Class MssqlCouncilSessionKeyPhraseDAL
 
 #Region "Methods"
 
-    Public Function Delete(ByVal id As Long) As Boolean Implements Commun.DAL.ICrudDAL(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase, Long).Delete
+    Public Function Delete(ByVal id As Long) As Boolean Implements ICouncilSessionKeyPhraseDAL.Delete
 
         Dim localTransaction As Boolean
         Dim sc As SqlClient.SqlCommand = Nothing
@@ -86,7 +86,7 @@ Public Class MssqlCouncilSessionKeyPhraseDAL
 
     End Function
 
-    Public Function [Get](ByVal id As Long) As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase Implements Commun.DAL.ICrudDAL(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase, Long).Get
+    Public Function [Get](ByVal id As Long) As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase Implements ICouncilSessionKeyPhraseDAL.Get
 
         Dim m_KeyPhrase As New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase
         Dim sqlSelect As String = SQL_SELECT & " WHERE Id = @id"
@@ -132,7 +132,7 @@ Public Class MssqlCouncilSessionKeyPhraseDAL
 
     End Function
 
-    Public Function [Get](ByVal id As Long, ByVal loadAllChild As Boolean) As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase Implements Commun.DAL.ICrudDAL(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase, Long).Get
+    Public Function [Get](ByVal id As Long, ByVal loadAllChild As Boolean) As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase Implements ICouncilSessionKeyPhraseDAL.Get
 
         Dim KeyPhrase As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase
         KeyPhrase = [Get](id)
@@ -140,25 +140,25 @@ Public Class MssqlCouncilSessionKeyPhraseDAL
 
     End Function
 
-    Public Function GetAll(ByVal idConvention As Long) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase) Implements Commun.DAL.ICrudDAL(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase, Long).GetAll
+    Public Function GetAll(ByVal idConvention As Long) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase) Implements ICouncilSessionKeyPhraseDAL.GetAll
 
         Return GetAll(Nothing, Nothing, idConvention)
 
     End Function
 
-    Public Function GetAll(ByVal idConvention As Long, ByVal loadAllChild As Boolean) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase) Implements Commun.DAL.ICrudDAL(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase, Long).GetAll
+    Public Function GetAll(ByVal idConvention As Long, ByVal loadAllChild As Boolean) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase) Implements ICouncilSessionKeyPhraseDAL.GetAll
 
         Return GetAll(Nothing, Nothing, idConvention)
 
     End Function
 
-    Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, ByVal loadAllChild As Boolean, idConvention As Long) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase) Implements Commun.DAL.ICrudDAL(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase, Long).GetAll
+    Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, ByVal loadAllChild As Boolean, idConvention As Long) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase) Implements ICouncilSessionKeyPhraseDAL.GetAll
 
         Return GetAll(Nothing, Nothing, idConvention)
 
     End Function
 
-    Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, ByVal idConvention As Long) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase) Implements Commun.DAL.ICrudDAL(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase, Long).GetAll
+    Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, ByVal idConvention As Long) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase) Implements ICouncilSessionKeyPhraseDAL.GetAll
 
         ' Lists the phrases of one convention; only idConvention filters the rows.
         Dim collKeyPhrase As New SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase)
@@ -232,7 +232,7 @@ Public Class MssqlCouncilSessionKeyPhraseDAL
 
     End Function
 
-    Public Function Save(ByVal entity As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase) As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase Implements Commun.DAL.ICrudDAL(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase, Long).Save
+    Public Function Save(ByVal entity As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase) As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase Implements ICouncilSessionKeyPhraseDAL.Save
 
         Dim localTransaction As Boolean
         Dim sc As SqlClient.SqlCommand = Nothing
