@@ -217,7 +217,7 @@ Namespace ReportsGenerator
 				If Not .IsDBNull(.GetOrdinal("Type")) Then reportModel.Type = .GetInt32(.GetOrdinal("Type"))
 				If Not .IsDBNull(.GetOrdinal("ModelType")) Then reportModel.ModelType = .GetInt32(.GetOrdinal("ModelType"))
 				' The BLOB value is wrapped in a new MemoryStream positioned at 0.
-				If Not .IsDBNull(.GetOrdinal("ModelFile")) Then reportModel.ReportFile = New IO.MemoryStream(.GetValue(.GetOrdinal("ModelFile")))
+				If Not .IsDBNull(.GetOrdinal("ModelFile")) Then reportModel.ReportFile = New IO.MemoryStream(CType(.GetValue(.GetOrdinal("ModelFile")), Byte()))
 			End With
 			Return reportModel
 		End Function
@@ -303,7 +303,7 @@ Namespace ReportsGenerator
 		End Function
 
 
-		Public Function GetAll(ByVal idConvention As Long, ByVal loadAllChild As Boolean) As SortableBindingList(Of GED.ReportsGenerator.ReportModel)
+		Public Function GetAll(ByVal idConvention As Long, ByVal loadAllChild As Boolean) As SortableBindingList(Of GED.ReportsGenerator.ReportModel) Implements IReportModelDAL.GetAll
 			Return GetAll(idConvention)
 		End Function
 
