@@ -1,0 +1,48 @@
+Imports GALMEZA.Weldarex.AlroTo.Commun
+Imports GALMEZA.Weldarex.AlroTo.Commun.Command
+Imports GALMEZA.Weldarex.AlroTo.Commun.DAL
+Imports GALMEZA.Weldarex.AlroTo.GED
+Imports GALMEZA.Weldarex.AlroTo.GED.Command
+
+' The GED jobs of part 004 on the Oracle back-end (parts 010 and 007), run on the private MariaDB of
+' scripts/start-db.sh through stubs/Oracle.DataAccess, as the programs call them: the factory of the
+' "default" connection string (providerName Oracle.DataAccess.Client) set on GEDEntite and
+' AbstractCommand, then the GED classes and commands.
+<Collection("Database")>
+Public Class OracleGedJobsTests
+
+    Private ReadOnly m_factory As DALFactory
+
+    Public Sub New()
+        m_factory = DALFactory.GetInstance()
+        GEDEntite.DALFactory = m_factory
+        AbstractCommand.DALFactory = m_factory
+        ' The programs run the GED classes for a signed-in user; objects record who created them.
+        Threading.Thread.CurrentPrincipal = New Security.Principal.GenericPrincipal(New Security.Principal.GenericIdentity("tester"), New String() {})
+    End Sub
+
+    Private Shared Function NewCode(prefix As String) As String
+        Return prefix & Guid.NewGuid().ToString("N").Substring(0, 8)
+    End Function
+
+    ''' <summary>A repository created as the programs create one (AjouterConventionCommand).</summary>
+    Private Shared Function NewConvention(session As DALSession) As Long
+        Dim command As New AjouterConventionCommand(NewCode("C"), "Convention de test", NewCode("Titre "), 5, "tester", session, "0", 30, 1, "0")
+        command.Executer()
+        Return command.IdConvention
+    End Function
+
+    <Fact>
+    Public Sub Convention_CreatedReadAndListed()
+        Using session As DALSession = m_factory.OpenSession()
+            Dim id As Long = NewConvention(session)
+
+            Dim convention As Convention = Convention.GetConvention(id, session)
+            Assert.Equal(id, convention.ID)
+            Assert.True(convention.DossierId > 0)
+            Assert.Equal(5, convention.nbVersionMax)
+            Assert.Contains(Convention.ObtenirConventionList(session).Cast(Of Convention)(), Function(c) c.ID = id)
+        End Using
+    End Sub
+
+End Class
