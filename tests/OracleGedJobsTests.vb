@@ -32,6 +32,14 @@ Public Class OracleGedJobsTests
         Return command.IdConvention
     End Function
 
+    ''' <summary>A folder created as the programs create one (AjouterDossierCommand).</summary>
+    Private Shared Function NewFolder(session As DALSession, idConvention As Long, idParent As Long, titre As String) As Dossier
+        Dim folder As New Dossier With {.Titre = titre, .description = titre, .IdConvention = idConvention, .IDParent = idParent, .Type = GEDObjetTypes.Dossier, .NumeroIcone = "dossier"}
+        Dim command As New AjouterDossierCommand(folder, "tester", Nothing, Nothing, Nothing, session)
+        command.Executer()
+        Return folder
+    End Function
+
     <Fact>
     Public Sub Convention_CreatedReadAndListed()
         Using session As DALSession = m_factory.OpenSession()
@@ -42,6 +50,23 @@ Public Class OracleGedJobsTests
             Assert.True(convention.DossierId > 0)
             Assert.Equal(5, convention.nbVersionMax)
             Assert.Contains(Convention.ObtenirConventionList(session).Cast(Of Convention)(), Function(c) c.ID = id)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Folder_CreatedDeletedToTheRecycleBinAndRestored()
+        Using session As DALSession = m_factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim root As Long = Convention.GetConvention(idConvention, session).DossierId
+            Dim parent As Dossier = NewFolder(session, idConvention, root, "Parent")
+            Dim child As Dossier = NewFolder(session, idConvention, parent.ID, "Enfant")
+            Assert.Equal(parent.ID, Dossier.GetDossier(child.ID, session).IDParent)
+            Assert.Contains(Dossier.GetDossierListByConvention(idConvention, session).Cast(Of Dossier)(), Function(d) d.ID = child.ID)
+
+            Dossier.GetDossier(child.ID, session).Delete(session)
+            Assert.Equal("O", Dossier.GetDossier(child.ID, session).Supprime)
+            Dossier.GetDossier(child.ID, session).Restore(session)
+            Assert.NotEqual("O", Dossier.GetDossier(child.ID, session).Supprime)
         End Using
     End Sub
 
