@@ -40,6 +40,27 @@ Public Class OracleGedJobsTests
         Return folder
     End Function
 
+    ''' <summary>A document added with its file as the programs add one (AjouterDocumentCommand).</summary>
+    Private Shared Function NewDocument(session As DALSession, idConvention As Long, idFolder As Long, fileName As String, content As String) As Fichier
+        Dim bytes As Byte() = Text.Encoding.UTF8.GetBytes(content)
+        Dim document As New Fichier With {.Titre = "", .IdConvention = idConvention}
+        Using stream As New IO.MemoryStream(bytes)
+            Call New AjouterDocumentCommand(document, stream, bytes.Length, "text/plain", False, fileName, idFolder, "tester", Nothing, session).Executer()
+        End Using
+        Return document
+    End Function
+
+    ''' <summary>
+    ''' A setting of App.config the job reads. Under Mono, System.Web's HttpUtility (reached through part
+    ''' 002's encoding) swaps the configuration for a web one without App.config's appSettings; the
+    ''' setting is then written back where it went missing.
+    ''' </summary>
+    Private Shared Sub EnsureSetting(key As String, value As String)
+        If Configuration.ConfigurationManager.AppSettings(key) Is Nothing Then
+            Configuration.ConfigurationManager.AppSettings(key) = value
+        End If
+    End Sub
+
     <Fact>
     Public Sub Convention_CreatedReadAndListed()
         Using session As DALSession = m_factory.OpenSession()
@@ -67,6 +88,37 @@ Public Class OracleGedJobsTests
             Assert.Equal("O", Dossier.GetDossier(child.ID, session).Supprime)
             Dossier.GetDossier(child.ID, session).Restore(session)
             Assert.NotEqual("O", Dossier.GetDossier(child.ID, session).Supprime)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Document_AddedWithItsFileStoredNewVersionCheckedOutAndIn()
+        Using session As DALSession = m_factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim folder As Dossier = NewFolder(session, idConvention, Convention.GetConvention(idConvention, session).DossierId, "Documents")
+            EnsureSetting("StoreFileIntoFileSystem", "TRUE")
+            EnsureSetting("FileSystemPath", "filestore")
+            Dim document As Fichier = NewDocument(session, idConvention, folder.ID, "note.txt", "premiere version")
+
+            Dim stored As Fichier = Fichier.GetFichier(document.ID, session)
+            Assert.Equal("note.txt", stored.Titre)
+            Assert.Equal(folder.ID, stored.IDParent)
+            Dim versions As VersionFichierList = Fichier.FetchListeVersionsFichier(document.ID, session)
+            Assert.Equal(1, versions.Count)
+            Using stored1 As IO.FileStream = AlroToUtils.ReadFileFromDisk(versions(0).NomFichierUnique), reader As New IO.StreamReader(stored1)
+                Assert.Equal("premiere version", reader.ReadToEnd())
+            End Using
+
+            Dim bytes As Byte() = Text.Encoding.UTF8.GetBytes("seconde version")
+            Using stream As New IO.MemoryStream(bytes)
+                Call New AjouterVersionDocumentCommand(New VersionFichier With {.NomFichier = "note.txt"}, stream, bytes.Length, document.ID, "tester", session).Executer()
+            End Using
+            Assert.Equal(2, Fichier.FetchListeVersionsFichier(document.ID, session).Count)
+
+            stored.Verrouiller("tester")
+            Assert.True(Fichier.GetFichier(document.ID, session).EstVerrouille)
+            Fichier.GetFichier(document.ID, session).Deverrouiller("tester", False)
+            Assert.False(Fichier.GetFichier(document.ID, session).EstVerrouille)
         End Using
     End Sub
 
