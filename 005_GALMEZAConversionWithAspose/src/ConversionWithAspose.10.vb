@@ -531,16 +531,16 @@ Partial Public Class ConversionWithAspose
                                         ' lists. For any other type, acceptedFields and
                                         ' fieldsValue stay Nothing until they are replaced
                                         ' with empty lists after this block.
-                                        If typeOfGeneration = GenerateResolutionByEnum.CreateEverytime Then
+                                        If typeOfGeneration = GenerateResolutionByEnum.Council Then
 
 
                                             FillValuesFields(formBuilder.DynamicFormTemplate, formBuilder.Valuefields, True, proposed, seconded,
                              proposedBil, secondedBil, acceptedFields, fieldsValue, numFor, numAgainst, numAbs, res, resBil, currentConv.Params.IsBilingualCouncil, currentConv.Params.CreditCertifCode, item.NoCertificatCredit, item.ObjectId, currentConv.Params, False)
 
-                                        ElseIf typeOfGeneration = GenerateResolutionByEnum.GenerateInContinuous Then
+                                        ElseIf typeOfGeneration = GenerateResolutionByEnum.Schedule Then
 
                                             FillValuesFields(formBuilder.DynamicFormTemplate, formBuilder.Valuefields, True, proposed, seconded,
-                             proposedBil, secondedBil, acceptedFields, fieldsValue, numFor, numAgainst, numAbs, res, resBil, currentConv.Params.IsBilingualCouncil, currentConv.Params.CreditCertifCode, item.NoCertificatCredit, item.ObjectId, currentConv.Params, typeOfGeneration = GenerateResolutionByEnum.GenerateInContinuous)
+                             proposedBil, secondedBil, acceptedFields, fieldsValue, numFor, numAgainst, numAbs, res, resBil, currentConv.Params.IsBilingualCouncil, currentConv.Params.CreditCertifCode, item.NoCertificatCredit, item.ObjectId, currentConv.Params, typeOfGeneration = GenerateResolutionByEnum.Schedule)
                                         End If
                                     End If
                                     GetData(versionFile, objSession, reportTempStream)
@@ -611,7 +611,7 @@ nextStep:
                                     Dim sectionLine As IO.Stream = New MemoryStream
                                     ' With form extraction on and bookmarks in the form, only
                                     ' the bookmarked text is used as content. In modes other
-                                    ' than CreateEverytime without project resolutions, the
+                                    ' than Council without project resolutions, the
                                     ' item is marked scheduleExtracted: it adds no body pages,
                                     ' gets start page 0, and its bookmark page is resolved
                                     ' later from the detailed-form bookmarks.
@@ -621,7 +621,7 @@ nextStep:
                                         Dim bookmarkFound As Boolean = HasBookmark(reportTempStream)
                                         Dim streamTemplateText As Stream = Nothing
                                         If bookmarkFound Then
-                                            If typeOfGeneration = GenerateResolutionByEnum.CreateEverytime Then
+                                            If typeOfGeneration = GenerateResolutionByEnum.Council Then
                                                 streamTemplateText = ExtractTextBookmark(reportTempStream, tmpFolderTextResult, language, currentConv.Params)
                                             Else
                                                 If includeProjectResolution Then
@@ -640,7 +640,7 @@ nextStep:
                                                             Dim tmpAcceptedFields As New List(Of String)
                                                             Dim tmpFieldsValue As New List(Of String)
                                                             FillValuesFields(formBuilder.DynamicFormTemplate, formBuilder.Valuefields, True, proposed, seconded,
-                                 proposedBil, secondedBil, tmpAcceptedFields, tmpFieldsValue, numFor, numAgainst, numAbs, res, resBil, currentConv.Params.IsBilingualCouncil, currentConv.Params.CreditCertifCode, item.NoCertificatCredit, item.ObjectId, currentConv.Params, typeOfGeneration = GenerateResolutionByEnum.GenerateInContinuous)
+                                 proposedBil, secondedBil, tmpAcceptedFields, tmpFieldsValue, numFor, numAgainst, numAbs, res, resBil, currentConv.Params.IsBilingualCouncil, currentConv.Params.CreditCertifCode, item.NoCertificatCredit, item.ObjectId, currentConv.Params, typeOfGeneration = GenerateResolutionByEnum.Schedule)
                                                             sectionLine.Position = 0
                                                             Dim newFile As String = SaveResolutionTo(sectionLine, tmpAcceptedFields, tmpFieldsValue, False, numLine, currentConv, item, Nothing, objCouncilSession, streamScheduleFile, listMembersFields,
                                                                                             False, False, listMembersFromBD, formBuilder.ResoFolderIdGD, printDate, language, UseRtfTitle, versionFile.GetExtension().ToLower)
