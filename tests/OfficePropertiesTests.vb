@@ -13,29 +13,44 @@ Friend Module OfficeFiles
         Return Path.Combine(Path.GetTempPath(), "hlibs-" & Guid.NewGuid().ToString("N") & extension)
     End Function
 
-    ''' <summary>A .docx whose paragraphs are the given texts; "{{NAME}}" becomes a MERGEFIELD NAME.</summary>
+    ''' <summary>
+    ''' A .docx whose paragraphs are the given texts; "{{NAME}}" becomes a MERGEFIELD NAME, and a text
+    ''' starting with "|" becomes a one-row table whose cells are split on "|".
+    ''' </summary>
     Public Function MakeDocx(author As String, title As String, ParamArray paragraphs As String()) As String
         Dim file = TempPath(".docx")
         Using doc = WordprocessingDocument.Create(file, WordprocessingDocumentType.Document)
             Dim main = doc.AddMainDocumentPart()
             Dim body As New Wp.Body()
             For Each para In paragraphs
-                Dim p As New Wp.Paragraph()
-                Dim parts = Text.RegularExpressions.Regex.Split(para, "\{\{(\w+)\}\}")
-                For i = 0 To parts.Length - 1
-                    If i Mod 2 = 0 Then
-                        If parts(i).Length > 0 Then p.Append(New Wp.Run(New Wp.Text(parts(i)) With {.Space = SpaceProcessingModeValues.Preserve}))
-                    Else
-                        p.Append(New Wp.SimpleField(New Wp.Run(New Wp.Text(ChrW(171) & parts(i) & ChrW(187)))) With {.Instruction = " MERGEFIELD " & parts(i) & " "})
-                    End If
-                Next
-                body.Append(p)
+                If para.StartsWith("|") Then
+                    Dim row As New Wp.TableRow()
+                    For Each cellText In para.Substring(1).Split("|"c)
+                        row.Append(New Wp.TableCell(MakeParagraph(cellText)))
+                    Next
+                    body.Append(New Wp.Table(New Wp.TableProperties(), row))
+                Else
+                    body.Append(MakeParagraph(para))
+                End If
             Next
             main.Document = New Wp.Document(body)
             doc.PackageProperties.Creator = author
             doc.PackageProperties.Title = title
         End Using
         Return file
+    End Function
+
+    Private Function MakeParagraph(text As String) As Wp.Paragraph
+        Dim p As New Wp.Paragraph()
+        Dim parts = System.Text.RegularExpressions.Regex.Split(text, "\{\{(\w+)\}\}")
+        For i = 0 To parts.Length - 1
+            If i Mod 2 = 0 Then
+                If parts(i).Length > 0 Then p.Append(New Wp.Run(New Wp.Text(parts(i)) With {.Space = SpaceProcessingModeValues.Preserve}))
+            Else
+                p.Append(New Wp.SimpleField(New Wp.Run(New Wp.Text(ChrW(171) & parts(i) & ChrW(187)))) With {.Instruction = " MERGEFIELD " & parts(i) & " "})
+            End If
+        Next
+        Return p
     End Function
 
     ''' <summary>A one-sheet .xlsx with the given rows (inline strings).</summary>
