@@ -256,6 +256,10 @@ Friend NotInheritable Class DocxWriter
             If sectPr IsNot Nothing Then
                 sectPr.Elements().Where(Function(e) (e.Name = WN + "headerReference" OrElse e.Name = WN + "footerReference") AndAlso Not ids.Contains(CStr(e.Attribute(W.R + "id")))).Remove()
             End If
+            If s.HeadersFooters.Count > 0 Then
+                If sectPr Is Nothing Then sectPr = New XElement(WN + "sectPr")
+                WriteHeadersFooters(s, sectPr, ctx)
+            End If
             If i < sections.Count - 1 Then
                 ' A section ends with a paragraph carrying its w:sectPr.
                 Dim last = blocks.LastOrDefault()
@@ -285,6 +289,43 @@ Friend NotInheritable Class DocxWriter
                 styles.Save(s)
             End Using
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Writes the headers and footers built in the section (DocumentBuilder.MoveToHeaderFooter) as
+    ''' header/footer parts, referenced from the section's w:sectPr in place of any of the same kind.
+    ''' </summary>
+    Private Shared Sub WriteHeadersFooters(section As Section, sectPr As XElement, ctx As WriteContext)
+        For Each hf In section.HeadersFooters
+            Dim kind As String
+            Select Case hf.HeaderFooterType
+                Case HeaderFooterType.HeaderFirst, HeaderFooterType.FooterFirst : kind = "first"
+                Case HeaderFooterType.HeaderEven, HeaderFooterType.FooterEven : kind = "even"
+                Case Else : kind = "default"
+            End Select
+            Dim content = hf.Children.Select(Function(n) WriteBlock(n, ctx)).Where(Function(x) x IsNot Nothing).ToList()
+            If content.Count = 0 Then content.Add(New XElement(WN + "p"))
+            Dim root As New XElement(WN + If(hf.IsHeader, "hdr", "ftr"),
+                                     New XAttribute(XNamespace.Xmlns + "w", WN.NamespaceName),
+                                     New XAttribute(XNamespace.Xmlns + "r", W.R.NamespaceName), content)
+            Dim part As OpenXmlPart
+            If hf.IsHeader Then
+                part = ctx.Main.AddNewPart(Of HeaderPart)()
+            Else
+                part = ctx.Main.AddNewPart(Of FooterPart)()
+            End If
+            Using stream = part.GetStream(FileMode.Create, FileAccess.Write)
+                Dim xml As New XDocument(root)
+                xml.Save(stream)
+            End Using
+            Dim rid = ctx.Main.GetIdOfPart(part)
+            ctx.Ids.Add(rid)
+            Dim refName = WN + If(hf.IsHeader, "headerReference", "footerReference")
+            sectPr.Elements(refName).Where(Function(e) CStr(e.Attribute(WN + "type")) = kind).Remove()
+            ' References come first in w:sectPr.
+            sectPr.AddFirst(New XElement(refName, New XAttribute(WN + "type", kind), New XAttribute(W.R + "id", rid)))
+            If kind = "first" AndAlso sectPr.Element(WN + "titlePg") Is Nothing Then sectPr.Add(New XElement(WN + "titlePg"))
+        Next
     End Sub
 
     Private Class WriteContext

@@ -929,19 +929,16 @@ Public Class Bookmark
         Return result
     End Function
 
+    ''' <summary>The text between the bookmark's start and end (paragraph breaks included).</summary>
     Public Property Text As String
         Get
             Dim sb As New StringBuilder()
-            Dim nodes = Inner()
-            For Each n In nodes
-                If TypeOf n Is CompositeNode Then
-                    If TypeOf n Is Paragraph AndAlso n IsNot nodes.LastOrDefault(Function(x) TypeOf x Is Paragraph) Then
-                        ' paragraph marks inside the bookmark
-                    End If
-                Else
+            For Each n In Inner()
+                If TypeOf n Is Paragraph Then
+                    If sb.Length > 0 Then sb.Append(ControlChar.Cr)
+                ElseIf Not TypeOf n Is CompositeNode Then
                     sb.Append(n.GetText())
                 End If
-                If TypeOf n Is Paragraph AndAlso n IsNot _start.ParentNode Then sb.Insert(0, String.Empty)
             Next
             Return sb.ToString()
         End Get
