@@ -215,12 +215,6 @@ Public Class Cells
         End Get
     End Property
 
-    Public ReadOnly Property MaxColumn As Integer
-        Get
-            Return MaxDataColumn
-        End Get
-    End Property
-
     Private Function Value(row As Integer, column As Integer) As Object
         If row < Rows.Count AndAlso column < Rows(row).Length Then Return Rows(row)(column)
         Return Nothing

@@ -148,9 +148,9 @@ Public Class SaveOptions
         SaveType = type
     End Sub
 
-    Public ReadOnly Property SaveType As MailMessageSaveType
+    Friend ReadOnly Property SaveType As MailMessageSaveType
 
-    Public Shared ReadOnly Property DefaultEml As SaveOptions
+    Friend Shared ReadOnly Property DefaultEml As SaveOptions
         Get
             Return New EmlSaveOptions(MailMessageSaveType.EmlFormat)
         End Get
@@ -162,11 +162,6 @@ Public Class SaveOptions
         End Get
     End Property
 
-    Public Shared ReadOnly Property DefaultHtml As SaveOptions
-        Get
-            Return New SaveOptions(MailMessageSaveType.HtmlFormat)
-        End Get
-    End Property
 End Class
 
 Public Class EmlSaveOptions
@@ -176,7 +171,7 @@ Public Class EmlSaveOptions
     End Sub
 End Class
 
-Public Class MhtSaveOptions
+Friend Class MhtSaveOptions
     Inherits SaveOptions
     Public Sub New()
         MyBase.New(MailMessageSaveType.MHtmlFormat)

@@ -52,13 +52,4 @@ Namespace Devices
         End Sub
     End Class
 
-    Public Class TiffDevice
-        Public Sub New(resolution As Resolution, settings As TiffSettings)
-        End Sub
-
-        Public Sub Process(document As Document, output As IO.Stream)
-            Throw New NotSupportedException("Rendering PDF pages to images is not available in this installation.")
-        End Sub
-    End Class
-
 End Namespace

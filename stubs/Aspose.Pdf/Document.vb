@@ -19,7 +19,7 @@ Public Class License
     End Sub
 End Class
 
-Public Class InvalidPdfFileFormatException
+Friend Class InvalidPdfFileFormatException
     Inherits Exception
     Public Sub New(message As String, inner As Exception)
         MyBase.New(message, inner)
@@ -156,9 +156,6 @@ Public Class Document
         Return False
     End Function
 
-    Public Sub Optimize()
-    End Sub
-
     Public Sub Dispose() Implements IDisposable.Dispose
         Inner.Dispose()
     End Sub
@@ -226,14 +223,6 @@ Public Class DocumentInfo
         End Get
         Set(value As String)
             Inner.Creator = If(value, String.Empty)
-        End Set
-    End Property
-
-    Public Property Producer As String
-        Get
-            Return Inner.Producer
-        End Get
-        Set(value As String)
         End Set
     End Property
 
@@ -536,8 +525,6 @@ Public Class ImageStamp
     Public Property YIndent As Double
     Public Property Width As Double
     Public Property Height As Double
-    Public Property Opacity As Double = 1
-    Public Property Background As Boolean
 End Class
 
 ''' <summary>A colour (for bookmark titles and stamps).</summary>
@@ -573,7 +560,7 @@ End Class
 
 Namespace Text
 
-    Public Class TextState
+    Friend Class TextState
         Public Property FontSize As Single = 11
     End Class
 
@@ -588,7 +575,7 @@ Namespace Text
         End Sub
 
         Public Property Text As String = String.Empty
-        Public ReadOnly Property TextState As New TextState()
+        Friend ReadOnly Property TextState As New TextState()
     End Class
 
 End Namespace

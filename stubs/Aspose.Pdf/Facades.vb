@@ -48,7 +48,7 @@ Namespace Facades
         End Sub
 
         Public Property Text As String
-        Public Property TextColor As System.Drawing.Color = System.Drawing.Color.Black
+        Friend Property TextColor As System.Drawing.Color = System.Drawing.Color.Black
         Public Property FontStyle As FontStyle = FontStyle.TimesRoman
         Public Property FontSize As Single = 12
 
@@ -162,23 +162,9 @@ Namespace Facades
             End Get
         End Property
 
-        Public ReadOnly Property IsPdfFile As Boolean
-            Get
-                Try
-                    Using d = Open()
-                        Return True
-                    End Using
-                Catch
-                    Return False
-                End Try
-            End Get
-        End Property
     End Class
 
     Public Class PdfFileEditor
-
-        Public Property AllowConcatenateExceptions As Boolean
-        Public Property CopyOutlines As Boolean = True
 
         ''' <summary>Appends the pages of each input to one output (PDFsharp import).</summary>
         Private Shared Function Merge(inputs As IEnumerable(Of Byte())) As Byte()
@@ -222,7 +208,6 @@ Namespace Facades
         Public Property Level As Integer = 1
         Public Property TitleColor As System.Drawing.Color = System.Drawing.Color.Black
         Public Property BoldFlag As Boolean
-        Public Property ItalicFlag As Boolean
         Public Property Open As Boolean
         Public Property ChildItems As New Bookmarks()
     End Class
@@ -243,7 +228,7 @@ Namespace Facades
 
         Private Sub AddOutline(parent As PdfOutlineCollection, bookmark As Bookmark)
             Dim d = Doc()
-            Dim style = If(bookmark.BoldFlag, PdfOutlineStyle.Bold, PdfOutlineStyle.Regular) Or If(bookmark.ItalicFlag, PdfOutlineStyle.Italic, PdfOutlineStyle.Regular)
+            Dim style = If(bookmark.BoldFlag, PdfOutlineStyle.Bold, PdfOutlineStyle.Regular)
             Dim outline As PdfOutline
             If bookmark.PageNumber >= 1 AndAlso bookmark.PageNumber <= d.PageCount Then
                 outline = parent.Add(If(bookmark.Title, String.Empty), d.Pages(bookmark.PageNumber - 1), bookmark.Open, style, XColor.FromArgb(bookmark.TitleColor.ToArgb()))
@@ -269,33 +254,9 @@ Namespace Facades
             Next
         End Sub
 
-        Public Sub CreateBookmarkOfPage(bookmarkName As String, pageNumber As Integer)
-            CreateBookmarks(New Bookmark With {.Title = bookmarkName, .PageNumber = pageNumber})
-        End Sub
-
         Public Sub DeleteBookmarks()
             Doc().Outlines.Clear()
         End Sub
-
-        Public Function ExtractBookmarks() As Bookmarks
-            Dim result As New Bookmarks()
-            Dim d = Doc()
-            Dim walk As Action(Of PdfOutlineCollection, Bookmarks, Integer) = Nothing
-            walk = Sub(outlines, target, level)
-                       For Each o As PdfOutline In outlines
-                           Dim b As New Bookmark With {.Title = o.Title, .Level = level}
-                           If o.DestinationPage IsNot Nothing Then
-                               For i = 0 To d.PageCount - 1
-                                   If d.Pages(i) Is o.DestinationPage Then b.PageNumber = i + 1
-                               Next
-                           End If
-                           target.Add(b)
-                           walk(o.Outlines, b.ChildItems, level + 1)
-                       Next
-                   End Sub
-            walk(d.Outlines, result, 1)
-            Return result
-        End Function
 
         Public Sub Save(fileName As String)
             File.WriteAllBytes(fileName, PdfFiles.Save(Doc()))
@@ -336,10 +297,6 @@ Namespace Facades
 
         Public Sub AddHeader(text As FormattedText, topMargin As Single, leftMargin As Single, rightMargin As Single)
             AddHeader(text, topMargin)
-        End Sub
-
-        Public Sub AddFooter(text As FormattedText, bottomMargin As Single)
-            _footers.Add(Tuple.Create(text, CDbl(bottomMargin)))
         End Sub
 
         ''' <summary>Page number at the bottom centre; "#" in the text stands for the number.</summary>
@@ -462,10 +419,6 @@ Namespace Facades
         End Sub
 
         Public Property SignatureAppearance As String
-
-        Public Function GetSignNames() As IList(Of String)
-            Return Bound.Form.Fields.OfType(Of Forms.SignatureField)().Select(Function(f) f.FullName).ToList()
-        End Function
 
         ''' <summary>Removes the named signature field from the bound document.</summary>
         Public Sub RemoveSignature(signName As String)

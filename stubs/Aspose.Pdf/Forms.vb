@@ -83,12 +83,6 @@ Namespace Forms
             End Get
         End Property
 
-        Public ReadOnly Property PartialName As String
-            Get
-                Return FullName
-            End Get
-        End Property
-
         Public ReadOnly Property Rect As Rectangle
             Get
                 Dim r = Dict.Elements.GetRectangle("/Rect")
@@ -127,14 +121,11 @@ Namespace Forms
     ''' <summary>A PKCS#7 signature made from a certificate file.</summary>
     Public Class PKCS7
         Public Sub New(pfxFile As String, password As String)
-            Me.PfxFile = pfxFile
             Me.Password = password
         End Sub
 
-        Public ReadOnly Property PfxFile As String
         Public ReadOnly Property Password As String
         Public Property Reason As String
-        Public Property ContactInfo As String
         Public Property Location As String
     End Class
 

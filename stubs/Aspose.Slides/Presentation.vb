@@ -40,7 +40,6 @@ End Namespace
 
 Public Interface ISlide
     Property Hidden As Boolean
-    ReadOnly Property SlideNumber As Integer
 End Interface
 
 Public Class Slide
@@ -49,7 +48,6 @@ Public Class Slide
     Friend Text As String = String.Empty
 
     Public Property Hidden As Boolean Implements ISlide.Hidden
-    Public Property SlideNumber As Integer Implements ISlide.SlideNumber
 End Class
 
 Public Class SlideCollection
@@ -115,7 +113,6 @@ Public Class Presentation
                         End Using
                         Dim p As XNamespace = "http://schemas.openxmlformats.org/presentationml/2006/main"
                         Dim r As XNamespace = "http://schemas.openxmlformats.org/officeDocument/2006/relationships"
-                        Dim number = 1
                         For Each id In xml.Root.Descendants(p + "sldId")
                             Dim slidePart = DirectCast(part.GetPartById(CStr(id.Attribute(r + "id"))), SlidePart)
                             Dim slideXml As XDocument
@@ -124,8 +121,7 @@ Public Class Presentation
                             End Using
                             Dim show = CStr(slideXml.Root.Attribute("show"))
                             Dim texts = slideXml.Descendants(a + "p").Select(Function(x) String.Concat(x.Descendants(a + "t").Select(Function(t) t.Value))).Where(Function(t) t.Length > 0)
-                            _slides.Items.Add(New Slide With {.Hidden = show = "0" OrElse show = "false", .SlideNumber = number, .Text = String.Join(vbLf, texts)})
-                            number += 1
+                            _slides.Items.Add(New Slide With {.Hidden = show = "0" OrElse show = "false", .Text = String.Join(vbLf, texts)})
                         Next
                     End Using
                 End Using
@@ -134,7 +130,7 @@ Public Class Presentation
                 Dim count = CInt(builtIn.First(Function(kv) kv.Key = "Slides").Value)
                 Dim hidden = CInt(builtIn.First(Function(kv) kv.Key = "HiddenSlides").Value)
                 For i = 1 To count
-                    _slides.Items.Add(New Slide With {.SlideNumber = i, .Hidden = i > count - hidden})
+                    _slides.Items.Add(New Slide With {.Hidden = i > count - hidden})
                 Next
             Case Else
                 Throw New InvalidDataException("The file is not a presentation.")
@@ -334,16 +330,8 @@ Public Class DocumentProperties
         End Set
     End Property
 
-    Public Function ContainsCustomProperty(name As String) As Boolean
-        Return _custom.Any(Function(kv) String.Equals(kv.Key, name, StringComparison.OrdinalIgnoreCase))
-    End Function
-
     Public Function RemoveCustomProperty(name As String) As Boolean
         Return _custom.RemoveAll(Function(kv) String.Equals(kv.Key, name, StringComparison.OrdinalIgnoreCase)) > 0
     End Function
-
-    Public Sub ClearCustomProperties()
-        _custom.Clear()
-    End Sub
 
 End Class

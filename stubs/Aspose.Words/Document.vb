@@ -41,19 +41,6 @@ Public Class LoadOptions
     Public Sub New()
     End Sub
 
-    Public Sub New(password As String)
-        Me.Password = password
-    End Sub
-
-    Public Sub New(loadFormat As LoadFormat, password As String, baseUri As String)
-        Me.LoadFormat = loadFormat
-        Me.Password = password
-        Me.BaseUri = baseUri
-    End Sub
-
-    Public Property LoadFormat As LoadFormat = LoadFormat.Auto
-    Public Property Password As String
-    Public Property BaseUri As String
     Public Property Encoding As Text.Encoding
 End Class
 
@@ -118,8 +105,6 @@ Public Class Document
         Dim info = FileFormatUtil.Detect(bytes)
         If info.IsEncrypted Then Throw New IncorrectPasswordException("The document password is incorrect.")
         Dim format = info.LoadFormat
-        If options IsNot Nothing AndAlso options.LoadFormat <> LoadFormat.Auto Then format = options.LoadFormat
-        If format = LoadFormat.Doc AndAlso info.LoadFormat = LoadFormat.Docx Then format = LoadFormat.Docx
         SourceFormat = format
         Select Case format
             Case LoadFormat.Docx, LoadFormat.Docm, LoadFormat.Dotx
@@ -211,20 +196,6 @@ Public Class Document
 
     Public Property AutomaticallyUpdateSyles As Boolean
 
-    Public Property AutomaticallyUpdateStyles As Boolean
-
-    Public Sub UpdateFields()
-    End Sub
-
-    Public Sub UpdatePageLayout()
-    End Sub
-
-    Public Sub AcceptAllRevisions()
-    End Sub
-
-    Public Sub RemoveMacros()
-    End Sub
-
     ''' <summary>Appends the sections of another document (deep copies).</summary>
     Public Sub AppendDocument(srcDoc As Document, importFormatMode As ImportFormatMode)
         For Each s In srcDoc.Sections.ToList()
@@ -260,14 +231,6 @@ Public Class Document
         Using fs As New FileStream(fileName, FileMode.Create, FileAccess.Write)
             Save(fs, saveFormat)
         End Using
-    End Sub
-
-    Public Sub Save(fileName As String, saveOptions As Saving.SaveOptions)
-        Save(fileName, saveOptions.SaveFormat)
-    End Sub
-
-    Public Sub Save(stream As Stream, saveOptions As Saving.SaveOptions)
-        Save(stream, saveOptions.SaveFormat)
     End Sub
 
     Public Sub Save(stream As Stream, saveFormat As SaveFormat)

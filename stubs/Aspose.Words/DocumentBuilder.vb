@@ -55,12 +55,6 @@ Public Class DocumentBuilder
         End Get
     End Property
 
-    Public ReadOnly Property CurrentStory As Story
-        Get
-            Return DirectCast(_para.GetAncestor(GetType(Story)), Story)
-        End Get
-    End Property
-
     Public ReadOnly Property Font As Font
         Get
             Return _font
@@ -79,23 +73,9 @@ Public Class DocumentBuilder
         End Get
     End Property
 
-    Public ReadOnly Property RowFormat As New RowFormat()
-
     Public ReadOnly Property PageSetup As PageSetup
         Get
             Return If(CurrentSection, _doc.LastSection).PageSetup
-        End Get
-    End Property
-
-    Public ReadOnly Property IsAtStartOfParagraph As Boolean
-        Get
-            Return _before Is Nothing AndAlso Not _para.HasChildNodes OrElse _before Is _para.FirstChild
-        End Get
-    End Property
-
-    Public ReadOnly Property IsAtEndOfParagraph As Boolean
-        Get
-            Return _before Is Nothing
         End Get
     End Property
 
@@ -119,12 +99,6 @@ Public Class DocumentBuilder
         s.EnsureMinimum()
         Dim p = s.Body.Descendants().OfType(Of Paragraph)().Last()
         MoveToParagraphNode(p, True)
-    End Sub
-
-    Public Sub MoveToSection(sectionIndex As Integer)
-        Dim s = _doc.Sections(sectionIndex)
-        s.EnsureMinimum()
-        MoveToParagraphNode(s.Body.FirstParagraph, False)
     End Sub
 
     Public Sub MoveToHeaderFooter(headerFooterType As HeaderFooterType)
@@ -156,20 +130,6 @@ Public Class DocumentBuilder
         End If
     End Sub
 
-    Public Function MoveToParagraph(paragraphIndex As Integer, characterIndex As Integer) As Boolean
-        Dim paragraphs = _doc.Descendants().OfType(Of Paragraph)().Where(Function(p) TypeOf p.ParentNode Is Body).ToList()
-        If paragraphIndex < 0 Then paragraphIndex += paragraphs.Count
-        MoveToParagraphNode(paragraphs(paragraphIndex), characterIndex <> 0)
-        Return True
-    End Function
-
-    Public Sub MoveToCell(tableIndex As Integer, rowIndex As Integer, columnIndex As Integer, characterIndex As Integer)
-        Dim table = CurrentStory.Descendants().OfType(Of Table)().ElementAt(tableIndex)
-        Dim cell = table.Rows(rowIndex).Cells(columnIndex)
-        cell.EnsureMinimum()
-        MoveToParagraphNode(cell.FirstParagraph, characterIndex <> 0)
-    End Sub
-
     ''' <summary>Moves to the merge field of that name and (as Aspose does) removes the field.</summary>
     Public Function MoveToMergeField(fieldName As String) As Boolean
         Return MoveToMergeField(fieldName, False, True)
@@ -195,22 +155,6 @@ Public Class DocumentBuilder
             _before = If(isAfter, after, field.Start)
         End If
         _paraFormat = New ParagraphFormat() With {.Pending = If(para.PPr Is Nothing, New Xml.Linq.XElement(W.W + "pPr"), New Xml.Linq.XElement(para.PPr))}
-        Return True
-    End Function
-
-    Public Function MoveToBookmark(bookmarkName As String) As Boolean
-        Return MoveToBookmark(bookmarkName, False, True)
-    End Function
-
-    Public Function MoveToBookmark(bookmarkName As String, isStart As Boolean, isAfter As Boolean) As Boolean
-        Dim bookmark = _doc.Range.Bookmarks(bookmarkName)
-        If bookmark Is Nothing Then Return False
-        Dim mark As Node = If(isStart, CType(bookmark.BookmarkStart, Node), bookmark.BookmarkEnd)
-        If mark Is Nothing Then Return False
-        Dim para = TryCast(mark.ParentNode, Paragraph)
-        If para Is Nothing Then Return False
-        _para = para
-        _before = If(isAfter, mark.NextSibling, mark)
         Return True
     End Function
 
@@ -264,31 +208,6 @@ Public Class DocumentBuilder
         Return ended
     End Function
 
-    Public Sub InsertBreak(breakType As BreakType)
-        Select Case breakType
-            Case BreakType.ParagraphBreak
-                InsertParagraph()
-            Case BreakType.LineBreak
-                InsertInline(NewRun(ControlChar.LineBreak))
-            Case BreakType.PageBreak, BreakType.ColumnBreak
-                InsertInline(NewRun(ControlChar.PageBreak))
-            Case Else
-                ' Section break: the content after the cursor goes into a new section.
-                InsertParagraph()
-                Dim section = CurrentSection
-                Dim body = section.Body
-                Dim newSection = DirectCast(section.CloneTo(_doc, False), Section)
-                newSection.AppendChild(New Body(_doc))
-                _doc.InsertAfter(newSection, section)
-                Dim index = body.IndexOf(_para)
-                For Each n In body.Children.Skip(index).ToList()
-                    newSection.Body.AppendChild(n)
-                Next
-                body.EnsureMinimum()
-                newSection.PageSetup.SectionStart = If(breakType = BreakType.SectionBreakContinuous, SectionStart.Continuous, SectionStart.NewPage)
-        End Select
-    End Sub
-
     Public Function InsertField(fieldCode As String) As Field
         Return InsertField(fieldCode, Nothing)
     End Function
@@ -340,15 +259,6 @@ Public Class DocumentBuilder
         Next
     End Sub
 
-    Public Function InsertNode(node As Node) As Node
-        If TypeOf node Is Paragraph OrElse TypeOf node Is Table Then
-            _para.ParentNode.InsertBefore(node, _para)
-        Else
-            InsertInline(node)
-        End If
-        Return node
-    End Function
-
     Public Function InsertImage(image As Byte()) As Drawing.Shape
         Dim shape As New Drawing.Shape(_doc, Drawing.ShapeType.Image) With {.ImageBytes = image}
         Try
@@ -393,18 +303,6 @@ Public Class DocumentBuilder
         s.Width = width
         s.Height = height
         Return s
-    End Function
-
-    Public Function StartBookmark(bookmarkName As String) As BookmarkStart
-        Dim b As New BookmarkStart(_doc, bookmarkName)
-        InsertInline(b)
-        Return b
-    End Function
-
-    Public Function EndBookmark(bookmarkName As String) As BookmarkEnd
-        Dim b As New BookmarkEnd(_doc, bookmarkName)
-        InsertInline(b)
-        Return b
     End Function
 
     ' ------------------------------------------------------------------------ tables

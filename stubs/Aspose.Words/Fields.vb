@@ -184,7 +184,7 @@ Namespace Fields
             Return result
         End Function
 
-        Public Function GetFieldCode() As String
+        Friend Function GetFieldCode() As String
             Dim sb As New StringBuilder()
             For Each n In Nodes().Skip(1)
                 If TypeOf n Is FieldSeparator OrElse TypeOf n Is FieldEnd Then Exit For
@@ -231,16 +231,6 @@ Namespace Fields
                 fend.ParentNode.InsertBefore(New Run(Start.Document, value), fend)
             End Set
         End Property
-
-        ''' <summary>Replaces the field by its result text.</summary>
-        Public Function Unlink() As Boolean
-            Dim text = Result
-            Dim parent = Start.ParentNode
-            If parent Is Nothing Then Return False
-            parent.InsertBefore(New Run(Start.Document, text) With {.RPr = Node.CopyXml(Start.RPr)}, Start)
-            Remove()
-            Return True
-        End Function
 
         Public Sub Remove()
             For Each n In Nodes()

@@ -3,7 +3,7 @@
 
 Imports Aspose.Words.Internal
 
-Public Enum LoadFormat
+Friend Enum LoadFormat
     Auto = 0
     Doc = 10
     Dot = 11
@@ -29,7 +29,7 @@ Public Enum SaveFormat
 End Enum
 
 Public Class FileFormatInfo
-    Public Property LoadFormat As LoadFormat
+    Friend Property LoadFormat As LoadFormat
     Public Property IsEncrypted As Boolean
 End Class
 
@@ -61,7 +61,8 @@ Public NotInheritable Class FileFormatUtil
                 Dim head = Text.Encoding.ASCII.GetString(bytes, 0, Math.Min(bytes.Length, 512)).TrimStart()
                 If head.StartsWith("{\rtf") Then
                     info.LoadFormat = LoadFormat.Rtf
-                ElseIf head.IndexOf("<html", StringComparison.OrdinalIgnoreCase) >= 0 OrElse head.StartsWith("<!DOCTYPE", StringComparison.OrdinalIgnoreCase) Then
+                ElseIf head.IndexOf("<html", StringComparison.OrdinalIgnoreCase) >= 0 OrElse head.StartsWith("<!DOCTYPE", StringComparison.OrdinalIgnoreCase) OrElse
+                       (head.StartsWith("<") AndAlso Text.RegularExpressions.Regex.IsMatch(head, "<(body|p|div|span|table|br|h[1-6]|b|i|u|ul|ol|font)\b", Text.RegularExpressions.RegexOptions.IgnoreCase)) Then
                     info.LoadFormat = LoadFormat.Html
                 Else
                     info.LoadFormat = LoadFormat.Text
@@ -73,14 +74,6 @@ Public NotInheritable Class FileFormatUtil
 End Class
 
 Public Class IncorrectPasswordException
-    Inherits Exception
-
-    Public Sub New(message As String)
-        MyBase.New(message)
-    End Sub
-End Class
-
-Public Class UnsupportedFileFormatException
     Inherits Exception
 
     Public Sub New(message As String)

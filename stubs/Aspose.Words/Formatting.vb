@@ -58,26 +58,6 @@ Public Enum ParagraphAlignment
     Distributed = 4
 End Enum
 
-Public Enum StyleIdentifier
-    Normal = 0
-    Heading1 = 1
-    Heading2 = 2
-    Heading3 = 3
-    Title = 62
-End Enum
-
-Public Enum BreakType
-    ParagraphBreak = 0
-    PageBreak = 1
-    ColumnBreak = 2
-    SectionBreakContinuous = 3
-    SectionBreakNewColumn = 4
-    SectionBreakNewPage = 5
-    SectionBreakEvenPage = 6
-    SectionBreakOddPage = 7
-    LineBreak = 8
-End Enum
-
 Public Class Border
     Friend Shared Function Xml(name As XName, style As LineStyle, width As Double, color As System.Drawing.Color) As XElement
         Dim val As String = "single"
@@ -128,16 +108,6 @@ Public Class BorderCollection
         End Set
     End Property
 
-    Public Property LineWidth As Double
-        Get
-            Return _width
-        End Get
-        Set(value As Double)
-            _width = value
-            Apply()
-        End Set
-    End Property
-
     Public Property Color As System.Drawing.Color
         Get
             Return _color
@@ -153,26 +123,6 @@ Public Class BorderCollection
     Public Sub ClearFormatting()
         LineStyle = LineStyle.None
     End Sub
-End Class
-
-Public Class Shading
-    Private ReadOnly _props As Func(Of XElement)
-    Friend Sub New(props As Func(Of XElement))
-        _props = props
-    End Sub
-
-    Public Property BackgroundPatternColor As System.Drawing.Color
-        Get
-            Return System.Drawing.Color.Empty
-        End Get
-        Set(value As System.Drawing.Color)
-            Dim p = _props()
-            If p Is Nothing Then Return
-            p.Elements(W.W + "shd").Remove()
-            p.Add(New XElement(W.W + "shd", New XAttribute(W.W + "val", "clear"), New XAttribute(W.W + "color", "auto"),
-                               New XAttribute(W.W + "fill", String.Format("{0:X2}{1:X2}{2:X2}", value.R, value.G, value.B))))
-        End Set
-    End Property
 End Class
 
 ''' <summary>Character formatting of a run (w:rPr), or the pending formatting of a DocumentBuilder.</summary>
@@ -236,15 +186,6 @@ Public Class Font
         End Set
     End Property
 
-    Public Property StrikeThrough As Boolean
-        Get
-            Return IsOn(Props(), "strike")
-        End Get
-        Set(value As Boolean)
-            Toggle("strike", value)
-        End Set
-    End Property
-
     Public Property Underline As Underline
         Get
             Dim v = GetVal(Props(), "u")
@@ -291,8 +232,6 @@ Public Class Font
         End Set
     End Property
 
-    Public Property HighlightColor As System.Drawing.Color
-
     Public Sub ClearFormatting()
         Props().RemoveAll()
     End Sub
@@ -333,7 +272,7 @@ Public Class ParagraphFormat
         End Set
     End Property
 
-    Public Property StyleName As String
+    Friend Property StyleName As String
         Get
             Return GetVal(Props(), "pStyle")
         End Get
@@ -342,8 +281,6 @@ Public Class ParagraphFormat
             Props().AddFirst(New XElement(W.W + "pStyle", New XAttribute(W.W + "val", value.Replace(" ", ""))))
         End Set
     End Property
-
-    Public Property StyleIdentifier As StyleIdentifier
 
     ''' <summary>The paragraph's style (Normal when it names none).</summary>
     Public Property Style As Style
@@ -360,7 +297,7 @@ Public Class ParagraphFormat
 
     Public Property KeepTogether As Boolean
     Public Property KeepWithNext As Boolean
-    Public Property PageBreakBefore As Boolean
+    Friend Property PageBreakBefore As Boolean
         Get
             Return IsOn(Props(), "pageBreakBefore")
         End Get
@@ -368,13 +305,6 @@ Public Class ParagraphFormat
             If value Then SetVal(Props(), "pageBreakBefore", Nothing) Else Props().Elements(W.W + "pageBreakBefore").Remove()
         End Set
     End Property
-
-    Public Property SpaceAfter As Double
-    Public Property SpaceBefore As Double
-    Public Property LeftIndent As Double
-    Public Property RightIndent As Double
-    Public Property FirstLineIndent As Double
-    Public Property LineSpacing As Double
 
     Public ReadOnly Property Borders As BorderCollection
         Get
@@ -518,57 +448,12 @@ Public Class PageSetup
         End Set
     End Property
 
-    Public Property TopMargin As Double
-        Get
-            Return Twips("pgMar", "top", 72)
-        End Get
-        Set(value As Double)
-            SetTwips("pgMar", "top", value)
-        End Set
-    End Property
-
-    Public Property BottomMargin As Double
-        Get
-            Return Twips("pgMar", "bottom", 72)
-        End Get
-        Set(value As Double)
-            SetTwips("pgMar", "bottom", value)
-        End Set
-    End Property
-
-    Public Property LeftMargin As Double
+    Friend Property LeftMargin As Double
         Get
             Return Twips("pgMar", "left", 72)
         End Get
         Set(value As Double)
             SetTwips("pgMar", "left", value)
-        End Set
-    End Property
-
-    Public Property RightMargin As Double
-        Get
-            Return Twips("pgMar", "right", 72)
-        End Get
-        Set(value As Double)
-            SetTwips("pgMar", "right", value)
-        End Set
-    End Property
-
-    Public Property HeaderDistance As Double
-        Get
-            Return Twips("pgMar", "header", 35.4)
-        End Get
-        Set(value As Double)
-            SetTwips("pgMar", "header", value)
-        End Set
-    End Property
-
-    Public Property FooterDistance As Double
-        Get
-            Return Twips("pgMar", "footer", 35.4)
-        End Get
-        Set(value As Double)
-            SetTwips("pgMar", "footer", value)
         End Set
     End Property
 
@@ -611,17 +496,6 @@ Public Class PageSetup
         End Set
     End Property
 
-    Public Property DifferentFirstPageHeaderFooter As Boolean
-        Get
-            Return IsOn(Props(), "titlePg")
-        End Get
-        Set(value As Boolean)
-            If value Then SetVal(Props(), "titlePg", Nothing) Else Props().Elements(W.W + "titlePg").Remove()
-        End Set
-    End Property
-
-    Public Property OddAndEvenPagesHeaderFooter As Boolean
-
 End Class
 
 ''' <summary>A style of the document (w:style in the styles part); its font is the style's w:rPr.</summary>
@@ -643,7 +517,7 @@ Public Class Style
         End Get
     End Property
 
-    Public ReadOnly Property StyleId As String
+    Friend ReadOnly Property StyleId As String
         Get
             Return CStr(Element.Attribute(W.W + "styleId"))
         End Get

@@ -35,21 +35,21 @@ End Enum
 
 Public Module ControlChar
     Public Const Cell As String = ChrW(7)
-    Public Const Tab As String = ChrW(9)
-    Public Const LineFeed As String = ChrW(10)
+    Friend Const Tab As String = ChrW(9)
+    Friend Const LineFeed As String = ChrW(10)
     Public Const LineBreak As String = ChrW(11)
-    Public Const PageBreak As String = ChrW(12)
+    Friend Const PageBreak As String = ChrW(12)
     Public Const SectionBreak As String = ChrW(12)
-    Public Const ParagraphBreak As String = ChrW(13)
+    Friend Const ParagraphBreak As String = ChrW(13)
     Public Const Cr As String = ChrW(13)
     Public Const CrLf As String = ChrW(13) & ChrW(10)
-    Public Const ColumnBreak As String = ChrW(14)
-    Public Const NonBreakingSpace As String = ChrW(160)
-    Public Const CellChar As Char = ChrW(7)
-    Public Const ParagraphBreakChar As Char = ChrW(13)
-    Public Const LineBreakChar As Char = ChrW(11)
-    Public Const PageBreakChar As Char = ChrW(12)
-    Public Const SectionBreakChar As Char = ChrW(12)
+    Friend Const ColumnBreak As String = ChrW(14)
+    Friend Const NonBreakingSpace As String = ChrW(160)
+    Friend Const CellChar As Char = ChrW(7)
+    Friend Const ParagraphBreakChar As Char = ChrW(13)
+    Friend Const LineBreakChar As Char = ChrW(11)
+    Friend Const PageBreakChar As Char = ChrW(12)
+    Friend Const SectionBreakChar As Char = ChrW(12)
 End Module
 
 Public MustInherit Class Node
@@ -75,12 +75,6 @@ Public MustInherit Class Node
         End Get
     End Property
 
-    Public Overridable ReadOnly Property IsComposite As Boolean
-        Get
-            Return False
-        End Get
-    End Property
-
     Public ReadOnly Property NextSibling As Node
         Get
             If _parent Is Nothing Then Return Nothing
@@ -89,7 +83,7 @@ Public MustInherit Class Node
         End Get
     End Property
 
-    Public ReadOnly Property PreviousSibling As Node
+    Friend ReadOnly Property PreviousSibling As Node
         Get
             If _parent Is Nothing Then Return Nothing
             Dim i = _parent.Children.IndexOf(Me)
@@ -150,18 +144,6 @@ Public MustInherit Class Node
         Return Nothing
     End Function
 
-    Public Function PreviousPreOrder(rootNode As Node) As Node
-        If Me Is rootNode Then Return Nothing
-        Dim prev = PreviousSibling
-        If prev Is Nothing Then Return _parent
-        Dim composite = TryCast(prev, CompositeNode)
-        While composite IsNot Nothing AndAlso composite.Children.Count > 0
-            prev = composite.Children(composite.Children.Count - 1)
-            composite = TryCast(prev, CompositeNode)
-        End While
-        Return prev
-    End Function
-
     Public ReadOnly Property Range As Range
         Get
             Return New Range(Me)
@@ -194,18 +176,6 @@ Public MustInherit Class CompositeNode
         MyBase.New(doc)
     End Sub
 
-    Public Overrides ReadOnly Property IsComposite As Boolean
-        Get
-            Return True
-        End Get
-    End Property
-
-    Public ReadOnly Property ChildNodes As NodeCollection
-        Get
-            Return New NodeCollection(Me, NodeType.Any, False)
-        End Get
-    End Property
-
     Public ReadOnly Property HasChildNodes As Boolean
         Get
             Return Children.Count > 0
@@ -218,7 +188,7 @@ Public MustInherit Class CompositeNode
         End Get
     End Property
 
-    Public ReadOnly Property LastChild As Node
+    Friend ReadOnly Property LastChild As Node
         Get
             Return If(Children.Count > 0, Children(Children.Count - 1), Nothing)
         End Get
@@ -226,12 +196,6 @@ Public MustInherit Class CompositeNode
 
     Public Function GetChildNodes(type As NodeType, isDeep As Boolean) As NodeCollection
         Return New NodeCollection(Me, type, isDeep)
-    End Function
-
-    Public Function GetChild(type As NodeType, index As Integer, isDeep As Boolean) As Node
-        Dim nodes = GetChildNodes(type, isDeep)
-        If index < 0 Then index += nodes.Count
-        Return If(index >= 0 AndAlso index < nodes.Count, nodes(index), Nothing)
     End Function
 
     Public Function IndexOf(child As Node) As Integer
@@ -251,7 +215,7 @@ Public MustInherit Class CompositeNode
         Return newChild
     End Function
 
-    Public Function PrependChild(newChild As Node) As Node
+    Friend Function PrependChild(newChild As Node) As Node
         Adopt(newChild)
         Children.Insert(0, newChild)
         Return newChild
@@ -264,16 +228,11 @@ Public MustInherit Class CompositeNode
         Return newChild
     End Function
 
-    Public Function InsertBefore(newChild As Node, refChild As Node) As Node
+    Friend Function InsertBefore(newChild As Node, refChild As Node) As Node
         If refChild Is Nothing Then Return AppendChild(newChild)
         Adopt(newChild)
         Children.Insert(Children.IndexOf(refChild), newChild)
         Return newChild
-    End Function
-
-    Public Function RemoveChild(oldChild As Node) As Node
-        oldChild.Remove()
-        Return oldChild
     End Function
 
     Public Sub RemoveAllChildren()
@@ -532,22 +491,9 @@ Public Class Section
         End If
     End Sub
 
-    Public Sub EnsureMinimum()
+    Friend Sub EnsureMinimum()
         If Body Is Nothing Then AppendChild(New Body(Document))
         If Body.FirstParagraph Is Nothing Then Body.AppendChild(New Paragraph(Document))
-    End Sub
-
-    Public Sub AppendContent(sourceSection As Section)
-        For Each n In sourceSection.Body.Children.ToList()
-            Body.AppendChild(n.CloneTo(Document, True))
-        Next
-    End Sub
-
-    Public Sub PrependContent(sourceSection As Section)
-        Dim first = Body.FirstChild
-        For Each n In sourceSection.Body.Children.ToList()
-            Body.InsertBefore(n.CloneTo(Document, True), first)
-        Next
     End Sub
 
     Public Overrides Function GetText() As String
@@ -626,17 +572,11 @@ Public MustInherit Class Story
         End Get
     End Property
 
-    Public ReadOnly Property LastParagraph As Paragraph
+    Friend ReadOnly Property LastParagraph As Paragraph
         Get
             Return Children.OfType(Of Paragraph)().LastOrDefault()
         End Get
     End Property
-
-    Public Sub DeleteShapes()
-        For Each s In Descendants().OfType(Of Drawing.Shape)().ToList()
-            s.Remove()
-        Next
-    End Sub
 
 End Class
 
@@ -653,7 +593,7 @@ Public Class Body
         End Get
     End Property
 
-    Public Sub EnsureMinimum()
+    Friend Sub EnsureMinimum()
         If FirstParagraph Is Nothing Then AppendChild(New Paragraph(Document))
     End Sub
 
@@ -690,7 +630,7 @@ Public Class HeaderFooter
 
     Public ReadOnly Property HeaderFooterType As HeaderFooterType
 
-    Public ReadOnly Property IsHeader As Boolean
+    Friend ReadOnly Property IsHeader As Boolean
         Get
             Return HeaderFooterType = HeaderFooterType.HeaderPrimary OrElse HeaderFooterType = HeaderFooterType.HeaderFirst OrElse HeaderFooterType = HeaderFooterType.HeaderEven
         End Get
@@ -733,21 +673,9 @@ Public Class Paragraph
         End Get
     End Property
 
-    Public ReadOnly Property ParagraphBreakFont As Font
-        Get
-            Return New Font(Me)
-        End Get
-    End Property
-
     Public ReadOnly Property IsEndOfSection As Boolean
         Get
             Return ParentNode IsNot Nothing AndAlso ParentNode.NodeType = NodeType.Body AndAlso ParentNode.LastChild Is Me
-        End Get
-    End Property
-
-    Public ReadOnly Property IsInCell As Boolean
-        Get
-            Return ParentNode IsNot Nothing AndAlso ParentNode.NodeType = NodeType.Cell
         End Get
     End Property
 
@@ -776,12 +704,6 @@ Public MustInherit Class Inline
     Public ReadOnly Property Font As Font
         Get
             Return New Font(Me)
-        End Get
-    End Property
-
-    Public ReadOnly Property ParentParagraph As Paragraph
-        Get
-            Return TryCast(ParentNode, Paragraph)
         End Get
     End Property
 
@@ -1084,8 +1006,5 @@ Public Class Range
         Next
         Return count
     End Function
-
-    Public Sub UpdateFields()
-    End Sub
 
 End Class

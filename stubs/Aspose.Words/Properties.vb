@@ -17,14 +17,6 @@ Namespace Properties
             Return Convert.ToDouble(Value, Globalization.CultureInfo.InvariantCulture)
         End Function
 
-        Public Function ToInt() As Integer
-            Return Convert.ToInt32(Value, Globalization.CultureInfo.InvariantCulture)
-        End Function
-
-        Public Function ToBool() As Boolean
-            Return Convert.ToBoolean(Value)
-        End Function
-
         Public Function ToDateTime() As DateTime
             Return Convert.ToDateTime(Value)
         End Function

@@ -11,7 +11,7 @@ Namespace Tables
         FixedColumnWidths = 2
     End Enum
 
-    Public Enum PreferredWidthType
+    Friend Enum PreferredWidthType
         Auto = 0
         Percent = 1
         Points = 2
@@ -23,7 +23,7 @@ Namespace Tables
             Me.Value = value
         End Sub
 
-        Public ReadOnly Property Type As PreferredWidthType
+        Friend ReadOnly Property Type As PreferredWidthType
         Public ReadOnly Property Value As Double
 
         Public Shared ReadOnly Auto As New PreferredWidth(PreferredWidthType.Auto, 0)
@@ -32,7 +32,7 @@ Namespace Tables
             Return New PreferredWidth(PreferredWidthType.Percent, percent)
         End Function
 
-        Public Shared Function FromPoints(points As Double) As PreferredWidth
+        Friend Shared Function FromPoints(points As Double) As PreferredWidth
             Return New PreferredWidth(PreferredWidthType.Points, points)
         End Function
 
@@ -106,27 +106,6 @@ Namespace Tables
             End If
         End Sub
 
-        Public Sub ClearBorders()
-            Props().Elements(W.W + "tblBorders").Remove()
-        End Sub
-
-        Public Sub SetBorders(lineStyle As LineStyle, lineWidth As Double, color As System.Drawing.Color)
-            Props().Elements(W.W + "tblBorders").Remove()
-            Dim borders As New XElement(W.W + "tblBorders")
-            For Each side In {"top", "left", "bottom", "right", "insideH", "insideV"}
-                borders.Add(Border.Xml(W.W + side, lineStyle, lineWidth, color))
-            Next
-            Props().Add(borders)
-        End Sub
-
-        Public Sub EnsureMinimum()
-            If FirstRow Is Nothing Then
-                Dim r As New Row(Document)
-                AppendChild(r)
-                r.EnsureMinimum()
-            End If
-        End Sub
-
         Public Overrides Function GetText() As String
             Return MyBase.GetText()
         End Function
@@ -166,12 +145,6 @@ Namespace Tables
             End Get
         End Property
 
-        Public ReadOnly Property LastCell As Cell
-            Get
-                Return Children.OfType(Of Cell)().LastOrDefault()
-            End Get
-        End Property
-
         Public ReadOnly Property ParentTable As Table
             Get
                 Return TryCast(ParentNode, Table)
@@ -183,20 +156,6 @@ Namespace Tables
                 Return ParentTable IsNot Nothing AndAlso ParentTable.FirstRow Is Me
             End Get
         End Property
-
-        Public ReadOnly Property IsLastRow As Boolean
-            Get
-                Return ParentTable IsNot Nothing AndAlso ParentTable.LastRow Is Me
-            End Get
-        End Property
-
-        Public Sub EnsureMinimum()
-            If FirstCell Is Nothing Then
-                Dim c As New Cell(Document)
-                AppendChild(c)
-                c.EnsureMinimum()
-            End If
-        End Sub
 
         Public Overrides Function GetText() As String
             Return MyBase.GetText() & ControlChar.Cell
@@ -225,31 +184,13 @@ Namespace Tables
             End Get
         End Property
 
-        Public ReadOnly Property ParentRow As Row
-            Get
-                Return TryCast(ParentNode, Row)
-            End Get
-        End Property
-
         Public ReadOnly Property CellFormat As CellFormat
             Get
                 Return New CellFormat(Me)
             End Get
         End Property
 
-        Public ReadOnly Property IsFirstCell As Boolean
-            Get
-                Return ParentRow IsNot Nothing AndAlso ParentRow.FirstCell Is Me
-            End Get
-        End Property
-
-        Public ReadOnly Property IsLastCell As Boolean
-            Get
-                Return ParentRow IsNot Nothing AndAlso ParentRow.LastCell Is Me
-            End Get
-        End Property
-
-        Public Sub EnsureMinimum()
+        Friend Sub EnsureMinimum()
             If FirstParagraph Is Nothing Then AppendChild(New Paragraph(Document))
         End Sub
 
@@ -266,18 +207,6 @@ Namespace Tables
         End Function
 
     End Class
-
-    Public Enum CellVerticalAlignment
-        Top = 0
-        Center = 1
-        Bottom = 2
-    End Enum
-
-    Public Enum CellMerge
-        None = 0
-        First = 1
-        Previous = 2
-    End Enum
 
     ''' <summary>Cell formatting written into the cell's w:tcPr.</summary>
     Public Class CellFormat
@@ -298,7 +227,6 @@ Namespace Tables
             Dim target As New CellFormat(cell)
             If _preferred.Type <> PreferredWidthType.Auto Then target.PreferredWidth = _preferred
             If _width > 0 Then target.Width = _width
-            If _verticalAlignment <> CellVerticalAlignment.Top Then target.VerticalAlignment = _verticalAlignment
             If _borders IsNot Nothing AndAlso _borders.LineStyle <> LineStyle.None Then target.Borders.LineStyle = _borders.LineStyle
         End Sub
 
@@ -334,28 +262,6 @@ Namespace Tables
             End Set
         End Property
 
-        Private _verticalAlignment As CellVerticalAlignment
-        Public Property VerticalAlignment As CellVerticalAlignment
-            Get
-                Return _verticalAlignment
-            End Get
-            Set(value As CellVerticalAlignment)
-                _verticalAlignment = value
-                If Props() IsNot Nothing Then
-                    Props().Elements(W.W + "vAlign").Remove()
-                    Props().Add(New XElement(W.W + "vAlign", New XAttribute(W.W + "val", {"top", "center", "bottom"}(CInt(value)))))
-                End If
-            End Set
-        End Property
-
-        Public Property HorizontalMerge As CellMerge
-        Public Property VerticalMerge As CellMerge
-        Public Property WrapText As Boolean = True
-        Public Property FitText As Boolean
-        Public Property TopPadding As Double
-        Public Property BottomPadding As Double
-        Public Property LeftPadding As Double
-        Public Property RightPadding As Double
 
         Private _borders As BorderCollection
         Public ReadOnly Property Borders As BorderCollection
@@ -365,26 +271,13 @@ Namespace Tables
             End Get
         End Property
 
-        Public ReadOnly Property Shading As Shading
-            Get
-                Return New Shading(AddressOf Props)
-            End Get
-        End Property
-
         Public Sub ClearFormatting()
             _width = 0
             _preferred = PreferredWidth.Auto
-            _verticalAlignment = CellVerticalAlignment.Top
             _borders = Nothing
             If _cell IsNot Nothing Then _cell.TcPr = Nothing
         End Sub
 
-    End Class
-
-    Public Class RowFormat
-        Public Property HeadingFormat As Boolean
-        Public Property AllowBreakAcrossPages As Boolean = True
-        Public Property Height As Double
     End Class
 
 End Namespace

@@ -8,18 +8,11 @@ Namespace GALMEZA.ExifExtractor
 
         Public Property Id As Integer
 
-        ''' <summary>Resource key of the tag (GDI+ PropertyTag name), e.g. "EquipMake".</summary>
-        Public Property Key As String
-
         Public Property Name As String
 
         Public Property Description As String
 
         Public Property Value As String
-
-        Public Overrides Function ToString() As String
-            Return Name & " : " & Value
-        End Function
 
     End Class
 

@@ -150,11 +150,9 @@ Namespace GALMEZA.ExifExtractor
                     Dim key As String = Nothing
                     Dim tag As New ExifTag With {.Id = t.Type, .Value = value}
                     If TagKeys.TryGetValue(t.Type, key) Then
-                        tag.Key = key
                         tag.Name = My.Resources.PropertyName.ResourceManager.GetString(key)
                         tag.Description = My.Resources.PropertyDescription.ResourceManager.GetString(key)
                     Else
-                        tag.Key = t.Name
                         tag.Name = t.Name
                     End If
                     result.Add(tag)

@@ -8,15 +8,6 @@ Namespace Drawing
         TextBox = 202
     End Enum
 
-    Public Enum WrapType
-        None = 0
-        Inline = 1
-        TopBottom = 2
-        Square = 3
-        Tight = 4
-        Through = 5
-    End Enum
-
     Public Class Shape
         Inherits Inline
 
@@ -33,19 +24,12 @@ Namespace Drawing
             End Get
         End Property
 
-        Public ReadOnly Property ShapeType As ShapeType
+        Friend ReadOnly Property ShapeType As ShapeType
         Public Property Width As Double
         Public Property Height As Double
-        Public Property WrapType As WrapType = WrapType.Inline
-
-        Public ReadOnly Property HasImage As Boolean
-            Get
-                Return ImageBytes IsNot Nothing
-            End Get
-        End Property
 
         Friend Overrides Function CloneTo(doc As DocumentBase, deep As Boolean) As Node
-            Return New Shape(doc, ShapeType) With {.ImageBytes = ImageBytes, .Width = Width, .Height = Height, .RPr = CopyXml(RPr), .WrapType = WrapType}
+            Return New Shape(doc, ShapeType) With {.ImageBytes = ImageBytes, .Width = Width, .Height = Height, .RPr = CopyXml(RPr)}
         End Function
 
     End Class

@@ -25,8 +25,7 @@ Namespace MailMerging
         End Sub
 
         Public Property CleanupOptions As MailMergeCleanupOptions
-        Public Property TrimWhitespaces As Boolean = True
-        Public Property UseNonMergeFields As Boolean
+        Friend Property TrimWhitespaces As Boolean = True
 
         Private Function MergeFields() As List(Of Field)
             Return _doc.Descendants().OfType(Of FieldStart)().
@@ -57,16 +56,6 @@ Namespace MailMerging
 
         Public Sub Execute(table As DataTable)
             If table.Rows.Count > 0 Then Execute(table.Rows(0))
-        End Sub
-
-        Public Sub ExecuteWithRegions(table As DataTable)
-            Execute(table)
-        End Sub
-
-        Public Sub DeleteFields()
-            For Each f In MergeFields()
-                f.Remove()
-            Next
         End Sub
 
         Private Sub Merge(values As Dictionary(Of String, Object))
