@@ -266,14 +266,14 @@ Partial Public Class ConversionWithAspose
             End If
 
             'generate commentaire
-            Dim commentDictionnaryFor As Dictionary(Of String, CouncilSession_ItemNote) = GenerateComment(objCouncilSession, NoteTypeEnum.ProposedComment)
-            Dim commentDictionnaryAgainst As Dictionary(Of String, CouncilSession_ItemNote) = GenerateComment(objCouncilSession, NoteTypeEnum.SecondedComment)
+            Dim commentDictionnaryFor As Dictionary(Of String, CouncilSession_ItemNote) = GenerateComment(objCouncilSession, NoteTypeEnum.ByItemBefore)
+            Dim commentDictionnaryAgainst As Dictionary(Of String, CouncilSession_ItemNote) = GenerateComment(objCouncilSession, NoteTypeEnum.ByItemAfter)
             'Liste des conseillers
             Dim listMembersPresent As New SortableBindingList(Of Councillor)
             ' Reference list of councillors active for this convention on the session date,
             ' ordered by councillor number. Presence and absence are both computed against it.
             Dim listMembersFromBD As SortableBindingList(Of Councillor) = councillorDal.GetAll(Nothing, Nothing, currentConv.ID, True, objCouncilSession.CouncilSessionDate, objCouncilSession.Id)
-            listMembersFromBD.SortList("CouncillorNumber")
+            listMembersFromBD.SortList("CouncillorNumber", 0)
             Councillor.RemoveInactiveConcillors(listMembersFromBD)
 
             If isFirstTime Then
@@ -531,16 +531,16 @@ Partial Public Class ConversionWithAspose
                                         ' lists. For any other type, acceptedFields and
                                         ' fieldsValue stay Nothing until they are replaced
                                         ' with empty lists after this block.
-                                        If typeOfGeneration = GenerateResolutionByEnum.CreateEverytime Then
+                                        If typeOfGeneration = GenerateResolutionByEnum.Council Then
 
 
                                             FillValuesFields(formBuilder.DynamicFormTemplate, formBuilder.Valuefields, True, proposed, seconded,
                              proposedBil, secondedBil, acceptedFields, fieldsValue, numFor, numAgainst, numAbs, res, resBil, currentConv.Params.IsBilingualCouncil, currentConv.Params.CreditCertifCode, item.NoCertificatCredit, item.ObjectId, currentConv.Params, False)
 
-                                        ElseIf typeOfGeneration = GenerateResolutionByEnum.GenerateInContinuous Then
+                                        ElseIf typeOfGeneration = GenerateResolutionByEnum.Schedule Then
 
                                             FillValuesFields(formBuilder.DynamicFormTemplate, formBuilder.Valuefields, True, proposed, seconded,
-                             proposedBil, secondedBil, acceptedFields, fieldsValue, numFor, numAgainst, numAbs, res, resBil, currentConv.Params.IsBilingualCouncil, currentConv.Params.CreditCertifCode, item.NoCertificatCredit, item.ObjectId, currentConv.Params, typeOfGeneration = GenerateResolutionByEnum.GenerateInContinuous)
+                             proposedBil, secondedBil, acceptedFields, fieldsValue, numFor, numAgainst, numAbs, res, resBil, currentConv.Params.IsBilingualCouncil, currentConv.Params.CreditCertifCode, item.NoCertificatCredit, item.ObjectId, currentConv.Params, typeOfGeneration = GenerateResolutionByEnum.Schedule)
                                         End If
                                     End If
                                     GetData(versionFile, objSession, reportTempStream)
@@ -577,9 +577,9 @@ Partial Public Class ConversionWithAspose
                                                     End If
                                                 End If
                                             Next
-                                            item.MembersListFor.SortList("CouncillorNumber")
-                                            item.MembersListAgainst.SortList("CouncillorNumber")
-                                            item.MembersListAbstention.SortList("CouncillorNumber")
+                                            item.MembersListFor.SortList("CouncillorNumber", 0)
+                                            item.MembersListAgainst.SortList("CouncillorNumber", 0)
+                                            item.MembersListAbstention.SortList("CouncillorNumber", 0)
                                         Else
                                             objCouncilSession.MembersListPresent = listMembersPresent
                                             objCouncilSession.MembersListAbsent = listMembersAbsent
@@ -602,8 +602,8 @@ Partial Public Class ConversionWithAspose
 ' The vote-based and session-wide paths meet here. Both lists are ordered by councillor number
 ' before the resolution uses them.
 nextStep:
-                                    objCouncilSession.MembersListPresent.SortList("CouncillorNumber")
-                                    objCouncilSession.MembersListAbsent.SortList("CouncillorNumber")
+                                    objCouncilSession.MembersListPresent.SortList("CouncillorNumber", 0)
+                                    objCouncilSession.MembersListAbsent.SortList("CouncillorNumber", 0)
 
                                     'TRES IMPORTANT: ce code implique que la première version de la FICHE est TOUJOURS transformée en resolution selon les propriétés de la fiche, donc pas la bonne version s'il y a eu remplacement manuel lors de la conversion en resolution.
                                     reportTempStream.Position = 0
@@ -611,7 +611,7 @@ nextStep:
                                     Dim sectionLine As IO.Stream = New MemoryStream
                                     ' With form extraction on and bookmarks in the form, only
                                     ' the bookmarked text is used as content. In modes other
-                                    ' than CreateEverytime without project resolutions, the
+                                    ' than Council without project resolutions, the
                                     ' item is marked scheduleExtracted: it adds no body pages,
                                     ' gets start page 0, and its bookmark page is resolved
                                     ' later from the detailed-form bookmarks.
@@ -621,7 +621,7 @@ nextStep:
                                         Dim bookmarkFound As Boolean = HasBookmark(reportTempStream)
                                         Dim streamTemplateText As Stream = Nothing
                                         If bookmarkFound Then
-                                            If typeOfGeneration = GenerateResolutionByEnum.CreateEverytime Then
+                                            If typeOfGeneration = GenerateResolutionByEnum.Council Then
                                                 streamTemplateText = ExtractTextBookmark(reportTempStream, tmpFolderTextResult, language, currentConv.Params)
                                             Else
                                                 If includeProjectResolution Then
@@ -640,7 +640,7 @@ nextStep:
                                                             Dim tmpAcceptedFields As New List(Of String)
                                                             Dim tmpFieldsValue As New List(Of String)
                                                             FillValuesFields(formBuilder.DynamicFormTemplate, formBuilder.Valuefields, True, proposed, seconded,
-                                 proposedBil, secondedBil, tmpAcceptedFields, tmpFieldsValue, numFor, numAgainst, numAbs, res, resBil, currentConv.Params.IsBilingualCouncil, currentConv.Params.CreditCertifCode, item.NoCertificatCredit, item.ObjectId, currentConv.Params, typeOfGeneration = GenerateResolutionByEnum.GenerateInContinuous)
+                                 proposedBil, secondedBil, tmpAcceptedFields, tmpFieldsValue, numFor, numAgainst, numAbs, res, resBil, currentConv.Params.IsBilingualCouncil, currentConv.Params.CreditCertifCode, item.NoCertificatCredit, item.ObjectId, currentConv.Params, typeOfGeneration = GenerateResolutionByEnum.Schedule)
                                                             sectionLine.Position = 0
                                                             Dim newFile As String = SaveResolutionTo(sectionLine, tmpAcceptedFields, tmpFieldsValue, False, numLine, currentConv, item, Nothing, objCouncilSession, streamScheduleFile, listMembersFields,
                                                                                             False, False, listMembersFromBD, formBuilder.ResoFolderIdGD, printDate, language, UseRtfTitle, versionFile.GetExtension().ToLower)

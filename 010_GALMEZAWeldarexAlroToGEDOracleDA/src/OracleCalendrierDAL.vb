@@ -112,7 +112,7 @@ Public Class OracleCalendrierDAL
         End If
 
         'Start a new local transaction if the the Session is idle
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.Idle Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             ' The session is idle only when no caller has a transaction open. In that case this
             ' method owns the transaction and alone commits or rolls it back. Otherwise the
             ' caller's transaction decides.
@@ -195,7 +195,7 @@ Public Class OracleCalendrierDAL
         End If
 
         'Start a new local transaction if the the Session is idle
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.Idle Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             bOuterTransaction = True
             Session.BeginTransaction()
         End If
@@ -258,7 +258,7 @@ Public Class OracleCalendrierDAL
         Dim objCommand As OracleCommand = Nothing
 
         'Start a new local transaction if the the Session is idle
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.Idle Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             bOuterTransaction = True
             Session.BeginTransaction()
         End If
@@ -398,7 +398,7 @@ Public Class OracleCalendrierDAL
         Dim bOuterTransaction As Boolean
 
         'Start a new local transaction if the the Session is idle
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.Idle Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             bOuterTransaction = True
             Session.BeginTransaction()
         End If
@@ -526,7 +526,7 @@ Public Class OracleCalendrierDAL
         Dim bOuterTransaction As Boolean
 
         'Start a new local transaction if the the Session is idle
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.Idle Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             bOuterTransaction = True
             Session.BeginTransaction()
         End If
@@ -601,7 +601,7 @@ Public Class OracleCalendrierDAL
         Dim bOuterTransaction As Boolean
 
         'Start a new local transaction if the the Session is idle
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.Idle Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             bOuterTransaction = True
             Session.BeginTransaction()
         End If
@@ -811,7 +811,7 @@ Public Class OracleCalendrierDAL
     ''' object's administrative unit. It covers one classification code, or all codes when
     ''' selectMaxGlobal is True.
     ''' </summary>
-    Public Function GetNumeroSequence(ByVal IDCode As Long, ByVal IDSubdUniforme As Long, ByVal IDSubdNominative As Long, ByVal IDSubdSpecifique As Long, Optional ByVal selectMaxGlobal As Boolean = False) As DataTable
+    Public Function GetNumeroSequence(ByVal IDCode As Long, ByVal IDSubdUniforme As Long, ByVal IDSubdNominative As Long, ByVal IDSubdSpecifique As Long, Optional ByVal selectMaxGlobal As Boolean = False) As DataTable Implements ICalendrierDAL.GetNumeroSequence
         Dim dt As DataTable = New DataTable
 
         Dim sqlSum As String = "SELECT CALENDRIER.NUMEROSEQUENCE, SYGID_UNITEADMINISTRATIVE.CODE, SYGID_UNITEADMINISTRATIVE.DESCRIPTION " & _
@@ -885,7 +885,7 @@ Public Class OracleCalendrierDAL
     ''' ignored. A subdivision argument of -1 or lower leaves that subdivision unfiltered, while 0
     ''' or more requires equality.
     ''' </summary>
-    Public Function GetNextNumeroSequence(ByVal IDCode As Long, ByVal IDSubdUniforme As Long, ByVal IDSubdNominative As Long, ByVal IDSubdSpecifique As Long, ByVal MasqueSequence As String, Optional ByVal selectMaxGlobal As Boolean = False) As String
+    Public Function GetNextNumeroSequence(ByVal IDCode As Long, ByVal IDSubdUniforme As Long, ByVal IDSubdNominative As Long, ByVal IDSubdSpecifique As Long, ByVal MasqueSequence As String, Optional ByVal selectMaxGlobal As Boolean = False) As String Implements ICalendrierDAL.GetNextNumeroSequence
         ' An empty mask means no numbering, and the database is not queried.
         If MasqueSequence = "" Then Return String.Empty
 

@@ -74,7 +74,7 @@ Public Class OracleFicheDescriptiveDAL
     ''' This single-argument overload is not part of IFicheDescriptiveDAL; the interface Get
     ''' always throws NotSupportedException.
     ''' </summary>
-    Public Function [Get](ByVal id As Long) As FicheDescriptive
+    Public Function [Get](ByVal id As Long) As FicheDescriptive Implements IBaseDal(Of FicheDescriptive).Get
         Dim dataReader As OracleDataReader = Nothing
 
         ' Create the select command
@@ -134,7 +134,7 @@ Public Class OracleFicheDescriptiveDAL
     ''' <summary>
     ''' Looks up a record by its owner's ObjetID rather than by its own ID.
     ''' </summary>
-    Public Function GetByObjetProprietaire(ByVal id As Long) As FicheDescriptive
+    Public Function GetByObjetProprietaire(ByVal id As Long) As FicheDescriptive Implements IFicheDescriptiveDAL.GetByObjetProprietaire
         Dim dataReader As OracleDataReader = Nothing
         Dim objFicheDescriptive As FicheDescriptive = Nothing
 
@@ -194,7 +194,7 @@ Public Class OracleFicheDescriptiveDAL
         ' A transaction is started only when none is in progress. In that case this method
         ' commits or rolls back itself. Otherwise the caller's transaction is reused, and the
         ' caller alone decides whether to commit.
-        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransactionInProgress Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             ' A transaction is not in progress so we must start one
             isNewTransaction = True
 
@@ -472,7 +472,7 @@ Public Class OracleFicheDescriptiveDAL
     Public Sub DeleteFicheDescriptivePermanently(ByVal obj As GEDObjet) Implements IFicheDescriptiveDAL.DeleteFicheDescriptivePermanently
         Dim isNewTransaction As Boolean
 
-        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransactionInProgress Then
+        If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             ' A transaction is not in progress so we must start one
             isNewTransaction = True
 

@@ -527,7 +527,7 @@ Public Class OracleMetadataModeleDAL
         ' The delete commits or rolls back on its own only when no transaction is open. Inside
         ' a caller's transaction it only executes, and commit and rollback are left to that
         ' caller.
-        If MyBase.Session.TransactionState = DALSession.TransactionStates.OutsideTransaction Then
+        If MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             manageTransaction = True
             MyBase.Session.BeginTransaction()
         End If
@@ -559,7 +559,7 @@ Public Class OracleMetadataModeleDAL
         End Try
     End Sub
 
-    Public Function FetchModeleMetadonneeListForAGroup(ByVal groupeMetadonneeID As Long, ByVal typeObj As GEDObjetTypes, ByVal manageInactiveDate As Boolean) As ModeleMetadonneeList
+    Public Function FetchModeleMetadonneeListForAGroup(ByVal groupeMetadonneeID As Long, ByVal typeObj As GEDObjetTypes, ByVal manageInactiveDate As Boolean) As ModeleMetadonneeList Implements IMetadataModeleDAL.FetchModeleMetadonneeListForAGroup
         Dim metadonneeModeleList As New ModeleMetadonneeList()
         Dim modeleMetadonneeReader As OracleDataReader = Nothing
         Dim modeleMetadonneeCmd As OracleCommand = Nothing

@@ -32,13 +32,13 @@ Public Class OracleObjetVerrouDAL : Inherits OracleObjetDAL
         End Get
     End Property
 
-    Public Sub DeleteObjetVerrou(ByVal idObjet As Long)
+    Public Sub DeleteObjetVerrou(ByVal idObjet As Long) Implements IObjetVerrouDAL.DeleteObjetVerrou
         Dim isOwnerOftransaction As Boolean
         Dim objCmd As New OracleCommand
 
         ' The method owns the transaction only when none is open. A caller's transaction is
         ' then never committed or rolled back here, so the caller decides its outcome.
-        If (Me.Session.TransactionState = DALSession.TransactionStates.None) Then
+        If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             isOwnerOftransaction = True
             Me.Session.BeginTransaction()
         End If
@@ -74,11 +74,11 @@ Public Class OracleObjetVerrouDAL : Inherits OracleObjetDAL
         End Try
     End Sub
 
-    Public Sub InsertObjetVerrou(ByVal NewObjetVerrou As ObjetVerrou)
+    Public Sub InsertObjetVerrou(ByVal NewObjetVerrou As ObjetVerrou) Implements IObjetVerrouDAL.InsertObjetVerrou
         Dim cmd As OracleCommand = Nothing
         Dim isOwnerOftransaction As Boolean
 
-        If (Me.Session.TransactionState = DALSession.TransactionStates.None) Then
+        If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             isOwnerOftransaction = True
             Me.Session.BeginTransaction()
         End If
@@ -326,7 +326,7 @@ Public Class OracleObjetVerrouDAL : Inherits OracleObjetDAL
         Dim cmd As OracleCommand = Nothing
         Dim isOwnerOftransaction As Boolean
 
-        If (Me.Session.TransactionState = DALSession.TransactionStates.None) Then
+        If (Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
             isOwnerOftransaction = True
             Me.Session.BeginTransaction()
         End If

@@ -34,7 +34,7 @@ Partial Public Class AlroToWebDALService
 
             Try
                 If typeOfFolder = "0" Then
-                    NewObjectType = GEDObjetTypes.DossierType
+                    NewObjectType = GEDObjetTypes.DossierGID
                 End If
 
                 'Get current convention
@@ -116,7 +116,7 @@ Partial Public Class AlroToWebDALService
                                         .Etat = EtatsCalendrier.Actif
                                     Else
                                         If state = "SA" Then
-                                            .Etat = EtatsCalendrier.SemiActif
+                                            .Etat = EtatsCalendrier.SEMI_ACTIF
                                         Else
                                             .Etat = EtatsCalendrier.Inactif
                                         End If
@@ -129,18 +129,18 @@ Partial Public Class AlroToWebDALService
                                 If copy.ToUpper = "P" Then
                                     If currentConvention.Params.ManageNumericCopy Then
                                         If .CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisActif > 0 Then
-                                            .TypeExemplaire = ExemplaireTypes.PapierNumerique
+                                            .TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE
                                         Else
-                                            .TypeExemplaire = ExemplaireTypes.Papier
+                                            .TypeExemplaire = ExemplaireTypes.PRIMAIRE
                                         End If
                                     Else
-                                        .TypeExemplaire = ExemplaireTypes.Papier
+                                        .TypeExemplaire = ExemplaireTypes.PRIMAIRE
                                     End If
 
                                 ElseIf copy.ToUpper = "S" Then
                                     If currentConvention.Params.ManageNumericCopy Then
                                         If .CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisActif > 0 Then
-                                            .TypeExemplaire = ExemplaireTypes.SecondaireNumerique
+                                            .TypeExemplaire = ExemplaireTypes.SECONDAIRE_NUMERIQUE
                                         Else
                                             .TypeExemplaire = ExemplaireTypes.Secondaire
                                         End If
@@ -202,8 +202,8 @@ Partial Public Class AlroToWebDALService
                                     Dim objRegleConservation As RegleConservation = _
                                      RegleConservation.GetRegleConservation(.CalendrierConservation.CalendrierRegleConservation.ID, objSession)
                                     If objRegleConservation IsNot Nothing AndAlso objRegleConservation.ApplyParamRulerCalDates Then
-                                        If (.CalendrierConservation.Etat = EtatsCalendrier.Actif AndAlso objRegleConservation.CalCalDatPhyASA = parametresdateValidationDossierPhysique.Annee_Financiere) OrElse _
-                                        (.CalendrierConservation.Etat <> EtatsCalendrier.Actif AndAlso objRegleConservation.CalCalDatPhySAI = parametresdateValidationDossierPhysique.Annee_Financiere) Then
+                                        If (.CalendrierConservation.Etat = EtatsCalendrier.Actif AndAlso objRegleConservation.CalCalDatPhyASA = parametresdateValidationDossierPhysique.AnneFinanciere) OrElse _
+                                        (.CalendrierConservation.Etat <> EtatsCalendrier.Actif AndAlso objRegleConservation.CalCalDatPhySAI = parametresdateValidationDossierPhysique.AnneFinanciere) Then
                                             .AnneeFinanciere = .DateOuverture.Year.ToString + "-" + .DateOuverture.Year.ToString
                                             m_logger.Debug("Fonction AddNewFolderWithSecurity, Année financière par calcule sur la règle et objFolder.AnneeFinanciere : " + .AnneeFinanciere.ToString)
                                         End If
@@ -224,7 +224,7 @@ Partial Public Class AlroToWebDALService
                         .CalendrierConservation.CompleterInfoCalendrier(
                             objFolder, conventionID, objSession)
                     End With
-                    If objSession.TransactionState = DALSession.TransactionStates.AutoCommit Then
+                    If objSession.TransactionState = DALSession.TransactionStates.NoTransaction Then
                         objSession.BeginTransaction()
                     End If
                     m_logger.Debug("Fonction AddNewFolderWithSecurity, avant d'ajouter le dossier dans la BD.")
@@ -244,20 +244,20 @@ Partial Public Class AlroToWebDALService
                         metadatasList.SaveListAsMetadataSet(objSession, objFolder.ID, objFolder.IdCreatedEvent)
                     End If
                     ' Fin de la copie des métadonnées originales
-                    If objSession.TransactionState = DALSession.TransactionStates.ManualCommit Then
+                    If objSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                         objSession.CommitTransaction()
                     End If
                 End If
             Catch ex As DossierGIDUnitAdmException
                 ' Si l'unité administrative du dossier GID n'est pas pareille à celle du dossier à créer, retourner l'erreur -2 pour avertir les clients.
                 m_logger.Error("Fonction AddNewFileWithSecurity, le fichier n'a pas la même unité administrative que le dossier GID dans laquelle vous ajouter le fichier.")
-                If objSession.TransactionState = DALSession.TransactionStates.ManualCommit Then
+                If objSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                     objSession.RollbackTransaction()
                 End If
                 strNewFolder = -2
             Catch ex As Exception
                 m_logger.Error("Fonction AddNewFolderWithSecurity, l'erreur suivante est survenu : " + ex.Message.ToString)
-                If objSession.TransactionState = DALSession.TransactionStates.ManualCommit Then
+                If objSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                     objSession.RollbackTransaction()
                 End If
                 strNewFolder = -1
@@ -373,7 +373,7 @@ Partial Public Class AlroToWebDALService
                                                            objSession)
                 End If
 
-                If objSession.TransactionState = DALSession.TransactionStates.ManualCommit Then
+                If objSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                     objSession.RollbackTransaction()
                 End If
 
@@ -385,7 +385,7 @@ Partial Public Class AlroToWebDALService
                     End If
                 End If
 
-                If objSession.TransactionState = DALSession.TransactionStates.AutoCommit Then
+                If objSession.TransactionState = DALSession.TransactionStates.NoTransaction Then
                     objSession.BeginTransaction()
                 End If
 
@@ -395,7 +395,7 @@ Partial Public Class AlroToWebDALService
                     GEDObjet.DeleteObject(objSession, obj)
                 End If
 
-                If objSession.TransactionState = DALSession.TransactionStates.ManualCommit Then
+                If objSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                     objSession.CommitTransaction()
                 End If
 
@@ -405,12 +405,12 @@ Partial Public Class AlroToWebDALService
                 Else
                     intResultat = -4
                 End If
-                If objSession.TransactionState = DALSession.TransactionStates.ManualCommit Then
+                If objSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                     objSession.RollbackTransaction()
                 End If
             Catch ex As Exception
                 intResultat = -1
-                If objSession.TransactionState = DALSession.TransactionStates.ManualCommit Then
+                If objSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                     objSession.RollbackTransaction()
                 End If
             End Try

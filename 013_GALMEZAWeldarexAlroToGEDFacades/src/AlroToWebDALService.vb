@@ -113,19 +113,19 @@ Partial Public Class AlroToWebDALService
             Thread.CurrentPrincipal = principalAlroto
 
             Try
-                If session.TransactionState = DALSession.TransactionStates.NONE Then
+                If session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                     session.BeginTransaction()
                 End If
 
                 Dim emailObject As New Email(CType(type, Email.EMAILTYPE), conventionID, folderID, cal, "**** Processing ****")
                 If principalAlroto.CurrentConvention.Params.ManageNumericCopy Then
                     If emailObject.CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisActif > 0 Then
-                        emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.NUMERIQUE
+                        emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE
                     Else
-                        emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PHYSIQUE
+                        emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE
                     End If
                 Else
-                    emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PHYSIQUE
+                    emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE
                 End If
                 emailObject.IdUniteAdministrative = GetUniteAdministrativeDefault(principalAlroto, conv)
                 Dim contexte As New UniteAdmGroupeContexte(session)
@@ -142,16 +142,16 @@ Partial Public Class AlroToWebDALService
                 If listeUADGroupCalendar.Count > 0 Then
                     If Not listeUADGroupCalendar(0).IsDetOuvert Then
                         If uaDossierExiste Then
-                            If emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.NUMERIQUE Then
-                                emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.NUMERIQUE
-                            ElseIf emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PHYSIQUE Then
-                                emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PHYSIQUE
+                            If emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE Then
+                                emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE
+                            ElseIf emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
+                                emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE
                             End If
                         Else
-                            If emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.NUMERIQUE Then
-                                emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.HYBRIDE
-                            ElseIf emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PHYSIQUE Then
-                                emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.HYBRIDEAVEC
+                            If emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE Then
+                                emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE_NUMERIQUE
+                            ElseIf emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
+                                emailObject.CalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE
                             End If
                         End If
                     End If
@@ -186,17 +186,17 @@ Partial Public Class AlroToWebDALService
 
                 Return newEmailId
             Catch ex As ErreurValidationMetadonneeException
-                If session.TransactionState = DALSession.TransactionStates.DEFFERED Then
+                If session.TransactionState = DALSession.TransactionStates.InTransaction Then
                     session.RollbackTransaction()
                 End If
                 Return -3
             Catch ex As DossierGIDUnitAdmException
-                If session.TransactionState = DALSession.TransactionStates.DEFFERED Then
+                If session.TransactionState = DALSession.TransactionStates.InTransaction Then
                     session.RollbackTransaction()
                 End If
                 Return -2
             Catch ex As Exception
-                If session.TransactionState = DALSession.TransactionStates.DEFFERED Then
+                If session.TransactionState = DALSession.TransactionStates.InTransaction Then
                     session.RollbackTransaction()
                 End If
                 Return -1
@@ -220,7 +220,7 @@ Partial Public Class AlroToWebDALService
 
         Dim me_type As GEDObjetTypes
         If type = 2 Then
-            me_type = GEDObjetTypes.SousDossier
+            me_type = GEDObjetTypes.Dossier
         Else
             me_type = GEDObjetTypes.Fichier
         End If
@@ -283,7 +283,7 @@ ByVal from As String, ByVal sentTo As String, ByVal copyTo As String, ByVal blin
 
         Using session
             Try
-                If session.TransactionState = DALSession.TransactionStates.NONE Then
+                If session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                     session.BeginTransaction()
                 End If
 
@@ -330,7 +330,7 @@ ByVal from As String, ByVal sentTo As String, ByVal copyTo As String, ByVal blin
                 session.CommitTransaction()
             Catch ex As Exception
                 resultValue = -1
-                If session.TransactionState = DALSession.TransactionStates.DEFFERED Then
+                If session.TransactionState = DALSession.TransactionStates.InTransaction Then
                     session.RollbackTransaction()
                 End If
 
@@ -371,7 +371,7 @@ ByVal from As String, ByVal sentTo As String, ByVal copyTo As String, ByVal blin
                 memStream.Position = 0
 
 
-                If session.TransactionState = DALSession.TransactionStates.NONE Then
+                If session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                     session.BeginTransaction()
                 End If
 
@@ -390,7 +390,7 @@ ByVal from As String, ByVal sentTo As String, ByVal copyTo As String, ByVal blin
             Catch ex As Exception
                 resultValue = -1
 
-                If session.TransactionState = DALSession.TransactionStates.DEFFERED Then
+                If session.TransactionState = DALSession.TransactionStates.InTransaction Then
                     session.RollbackTransaction()
                 End If
                 CleanupObjectWithSecurity(String.Empty, AlroToEmailID, False, False, False)
@@ -417,7 +417,7 @@ ByVal from As String, ByVal sentTo As String, ByVal copyTo As String, ByVal blin
 
         Using session
             Try
-                If session.TransactionState = DALSession.TransactionStates.NONE Then
+                If session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                     session.BeginTransaction()
                 End If
                 'Vérifie si le format du fichier à insérer est permis dans AlroTo.
@@ -437,7 +437,7 @@ ByVal from As String, ByVal sentTo As String, ByVal copyTo As String, ByVal blin
                 End If
                 session.CommitTransaction()
             Catch ex As InvalidFileException
-                If session.TransactionState = DALSession.TransactionStates.DEFFERED Then
+                If session.TransactionState = DALSession.TransactionStates.InTransaction Then
                     session.RollbackTransaction()
                 End If
                 resultValue = -62
@@ -446,7 +446,7 @@ ByVal from As String, ByVal sentTo As String, ByVal copyTo As String, ByVal blin
 
                 resultValue = -1
 
-                If session.TransactionState = DALSession.TransactionStates.DEFFERED Then
+                If session.TransactionState = DALSession.TransactionStates.InTransaction Then
                     session.RollbackTransaction()
                 End If
 

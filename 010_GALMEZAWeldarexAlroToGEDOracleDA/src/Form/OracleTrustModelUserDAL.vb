@@ -53,12 +53,12 @@ Namespace Form
         ''' Removes every user of the model, and commits by itself only when the session had no
         ''' transaction.
         ''' </summary>
-        Public Function DeleteAll(ByVal idModel As Long) As Boolean
+        Public Function DeleteAll(ByVal idModel As Long) As Boolean Implements ITrustModelUserDAL.DeleteAll
 
             Dim commitTransaction As Boolean
             Dim objCmd As OracleCommand = Nothing
 
-            If Session.TransactionState = DALSession.TransactionStates.None Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 commitTransaction = True
                 Session.BeginTransaction()
             End If
@@ -93,7 +93,7 @@ Namespace Form
             Dim commitTransaction As Boolean
             Dim objCmd As OracleCommand = Nothing
 
-            If Session.TransactionState = DALSession.TransactionStates.None Then
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 commitTransaction = True
                 Session.BeginTransaction()
             End If
