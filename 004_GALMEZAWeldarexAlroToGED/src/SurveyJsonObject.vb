@@ -45,8 +45,8 @@ Public Class SurveyJsonObject
 
         Select Case dfc.ControlType
             Case ControlTypeEnum.[String]
-                ' Only Text, Tag, HTML and Table defaults are JavaScript-string encoded. File and
-                ' Combo defaults are used as given.
+                ' Only String, Multiline, RTF and Tableau defaults are JavaScript-string encoded. Image and
+                ' LstValues defaults are used as given.
                 _defaultValue = System.Web.HttpUtility.JavaScriptStringEncode(_defaultValue)
                 type = "text"
             Case ControlTypeEnum.Multiline
