@@ -6,12 +6,12 @@ Imports GALMEZA.AntiXSSProtection
 Public Class AntiXSSProtectionTests
 
     Private Shared Sub WithSetting(key As String, value As String, action As Action)
-        Dim old = ConfigurationManager.AppSettings(key)
         ConfigurationManager.AppSettings(key) = value
         Try
             action()
         Finally
-            ConfigurationManager.AppSettings(key) = old
+            ' Under Mono a value set here hides the file's other keys until the section is read again.
+            ConfigurationManager.RefreshSection("appSettings")
         End Try
     End Sub
 
