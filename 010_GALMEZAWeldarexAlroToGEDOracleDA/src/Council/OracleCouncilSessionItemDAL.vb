@@ -125,11 +125,11 @@ Namespace Council
         ''' <summary>
         ''' Only the overload that takes a CouncilSession is implemented.
         ''' </summary>
-        Public Function [Get](id As Long) As CouncilSession_Item Implements ICouncilSessionItemDAL.Get
+        Public Function [Get](id As Long) As CouncilSession_Item Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of CouncilSession_Item).Get
             Throw New System.NotSupportedException
         End Function
 
-        Public Function [Get](id As Long, loadAllChild As Boolean) As CouncilSession_Item Implements ICouncilSessionItemDAL.Get
+        Public Function [Get](id As Long, loadAllChild As Boolean) As CouncilSession_Item Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of CouncilSession_Item).Get
             Throw New System.NotSupportedException
         End Function
 
@@ -242,19 +242,19 @@ Namespace Council
         ''' <summary>
         ''' Only the overload that takes a CouncilSession is implemented.
         ''' </summary>
-        Public Function GetAll(idConvention As Long) As SortableBindingList(Of CouncilSession_Item) Implements ICouncilSessionItemDAL.GetAll
+        Public Function GetAll(idConvention As Long) As SortableBindingList(Of CouncilSession_Item) Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of CouncilSession_Item).GetAll
             Throw New System.NotSupportedException
         End Function
 
-        Public Function GetAll(idConvention As Long, loadAllChild As Boolean) As SortableBindingList(Of CouncilSession_Item) Implements ICouncilSessionItemDAL.GetAll
+        Public Function GetAll(idConvention As Long, loadAllChild As Boolean) As SortableBindingList(Of CouncilSession_Item) Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of CouncilSession_Item).GetAll
             Throw New System.NotSupportedException
         End Function
 
-        Public Function GetAll(typeSearch As String, textSearch As String, loadAllChild As Boolean, idConvention As Long) As SortableBindingList(Of CouncilSession_Item) Implements ICouncilSessionItemDAL.GetAll
+        Public Function GetAll(typeSearch As String, textSearch As String, loadAllChild As Boolean, idConvention As Long) As SortableBindingList(Of CouncilSession_Item) Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of CouncilSession_Item).GetAll
             Throw New System.NotSupportedException
         End Function
 
-        Public Function GetAll(typeSearch As String, textSearch As String, idConvention As Long) As SortableBindingList(Of CouncilSession_Item) Implements ICouncilSessionItemDAL.GetAll
+        Public Function GetAll(typeSearch As String, textSearch As String, idConvention As Long) As SortableBindingList(Of CouncilSession_Item) Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of CouncilSession_Item).GetAll
             Throw New System.NotSupportedException
         End Function
 
@@ -817,7 +817,7 @@ Namespace Council
                     Dim idCodeClassification As Long = CouncilSessionItem.IDParent
                     If idCodeClassification > 0 Then
                         Try
-                            Dim codeClass As CodeClassification = Metier.CodeClassification.GetCodeClassification(Session, idCodeClassification)
+                            Dim codeClass As CodeClassification = GED.CodeClassification.GetCodeClassification(Session, idCodeClassification)
                             If (codeClass IsNot Nothing) Then
                                 If Not String.IsNullOrEmpty(codeClass.Remarque) Then
                                     CouncilSessionItem.Remarque = codeClass.Remarque
@@ -835,7 +835,7 @@ Namespace Council
                 ' CType fails if GetObjetSimple returns a GEDObjet that is not an ObjetSysteme. A
                 ' result of Nothing passes through as Nothing.
                 If (CouncilSessionItem.ObjectId > 0) Then
-                    Dim objetSimple As GEDObjet = Metier.ObjetSysteme.GetObjetSimple(CouncilSessionItem.ObjectId, Session)
+                    Dim objetSimple As GEDObjet = GED.ObjetSysteme.GetObjetSimple(CouncilSessionItem.ObjectId, Session)
                     CouncilSessionItem.ObjectForm = CType(objetSimple, ObjetSysteme)
                 End If
 

@@ -66,7 +66,7 @@ Public Class OracleModelTemplateDAL
 
         ' The transaction is opened, committed or rolled back here only when no outer transaction
         ' is active. Otherwise the caller owns it.
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.None Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             isTransactionStartedHere = True
             Session.BeginTransaction()
         End If
@@ -225,7 +225,7 @@ Public Class OracleModelTemplateDAL
         Dim isTransactionStartedHere As Boolean
         Dim cmd As Global.Oracle.DataAccess.Client.OracleCommand = Nothing
 
-        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.None Then
+        If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
             isTransactionStartedHere = True
             Session.BeginTransaction()
         End If
@@ -308,7 +308,7 @@ Public Class OracleModelTemplateDAL
     ''' An empty list adds no type filter. A null list fails in the loop and comes out as a
     ''' DALException.
     ''' </summary>
-    Public Function GetAllByTypeTemplate(ByVal listTypeTemplate As List(Of Commun.Enums.TemplateTypeEnum), idConvention As Long) As Commun.SortableBindingList(Of ModelTemplate)
+    Public Function GetAllByTypeTemplate(ByVal listTypeTemplate As List(Of Commun.Enums.TemplateTypeEnum), idConvention As Long) As Commun.SortableBindingList(Of ModelTemplate) Implements IModelTemplateDAL.GetAllByTypeTemplate
 
         Dim oModels As New Commun.SortableBindingList(Of ModelTemplate)
         Dim oReader As Global.Oracle.DataAccess.Client.OracleDataReader = Nothing
@@ -379,7 +379,7 @@ Public Class OracleModelTemplateDAL
     ''' Counts rows in CSP_MODEL_TEMPLATE alone, without the OBJET join. It can therefore return
     ''' True for an id that Get rejects as nonexistent.
     ''' </summary>
-    Public Function ModelExists(ByVal id As Long) As Boolean
+    Public Function ModelExists(ByVal id As Long) As Boolean Implements IModelTemplateDAL.ModelExists
         Dim returnValue As Boolean
         Dim cmd As Global.Oracle.DataAccess.Client.OracleCommand = Nothing
 
