@@ -108,7 +108,7 @@ Namespace Objects
             DosPhysCopie.CalendrierConservation.DateTransfert = Date.MinValue
             DosPhysCopie.CalendrierConservation.DateDisposition = Date.MinValue
             DosPhysCopie.CalendrierConservation.DateDestruction = Date.MinValue
-            DosPhysCopie.CalendrierConservation.Etat = EtatsCalendrier.Inconnu
+            DosPhysCopie.CalendrierConservation.Etat = EtatsCalendrier.Aucun
             DosPhysCopie.CalendrierConservation = DosPhysCopie.CalendrierConservation.CompleterInfoCalendrier(DosPhysCopie, DosPhysCopie.IdConvention, objSession)
             ' The copy is saved before metadata, references, documents and locations, because all
             ' of them need its new ID.
