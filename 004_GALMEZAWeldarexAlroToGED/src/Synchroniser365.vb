@@ -30,14 +30,14 @@ Public Class Synchroniser365
             Dim objSession As DALSession = GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.OpenSession
             Dim parentDataFolder As GALMEZA.Weldarex.AlroTo.GED.Dossier = GALMEZA.Weldarex.AlroTo.GED.Dossier.GetDossier(iD, objSession)
 
-            ' Only folders whose retention calendar is EnCours are synchronised. Others are left
+            ' Only folders whose retention calendar is ACTIF are synchronised. Others are left
             ' untouched.
-            If parentDataFolder.CalendrierConservation.Etat = EtatsCalendrier.EnCours Then
+            If parentDataFolder.CalendrierConservation.Etat = EtatsCalendrier.ACTIF Then
 
                 Dim childList As GALMEZA.Weldarex.AlroTo.GED.ParentListe = GALMEZA.Weldarex.AlroTo.GED.ObjetSysteme.GetEnfantListe(parentDataFolder.ID, objSession)
 
                 'synchronisation en tâche de fond de tous les fichiers enfants 365
-                Task.Run(Async Function()
+                System.Threading.Tasks.Task.Run(Async Function()
                              ' The task is not awaited. This method returns before the sync ends,
                              ' and the Catch below never sees failures inside the task.
                              Return Await GetAndSyncFolderDataFromGraphSource(childList, parentDataFolder).ConfigureAwait(False)
@@ -50,11 +50,11 @@ Public Class Synchroniser365
                     If enfant.Type = GALMEZA.Weldarex.AlroTo.GED.GEDObjetTypes.Dossier365 Then
                         Dim enfantDataFolder As Dossier = GALMEZA.Weldarex.AlroTo.GED.Dossier.GetDossier(enfant.ID, objSession)
 
-                        If enfantDataFolder.CalendrierConservation.Etat = EtatsCalendrier.EnCours Then
+                        If enfantDataFolder.CalendrierConservation.Etat = EtatsCalendrier.ACTIF Then
 
                             Dim enfantChildList As GALMEZA.Weldarex.AlroTo.GED.ParentListe = GALMEZA.Weldarex.AlroTo.GED.ObjetSysteme.GetEnfantListe(enfant.ID, objSession)
 
-                            Task.Run(Async Function()
+                            System.Threading.Tasks.Task.Run(Async Function()
                                          Return Await GetAndSyncFolderDataFromGraphSource(enfantChildList, enfantDataFolder).ConfigureAwait(False)
                                      End Function)
                         End If
@@ -79,12 +79,12 @@ Public Class Synchroniser365
             Dim listFolders As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Dossier) = GALMEZA.Weldarex.AlroTo.GED.Dossier.GetListOfFoldersBy(-1, "OBJECTTYPE", "15", String.Empty, -1, objSession)
 
             For Each folder As GALMEZA.Weldarex.AlroTo.GED.Dossier In listFolders
-                ' Folders whose retention calendar is not EnCours are not synchronised.
-                If folder.CalendrierConservation.Etat = EtatsCalendrier.EnCours Then
+                ' Folders whose retention calendar is not ACTIF are not synchronised.
+                If folder.CalendrierConservation.Etat = EtatsCalendrier.ACTIF Then
                     Dim childList As GALMEZA.Weldarex.AlroTo.GED.ParentListe = GALMEZA.Weldarex.AlroTo.GED.ObjetSysteme.GetEnfantListe(folder.ID, objSession)
 
                     'synchronisation en tâche de fond. 
-                    Task.Run(Async Function()
+                    System.Threading.Tasks.Task.Run(Async Function()
                                  ' One unawaited task per folder. Overlapping runs for the same
                                  ' folder are turned away by the TaskSyncDossier365 record in
                                  ' SyncWithDriveItemChilds.
@@ -147,7 +147,7 @@ Public Class Synchroniser365
         Dim pEvenement As GALMEZA.Weldarex.AlroTo.GED.Evenement = GALMEZA.Weldarex.AlroTo.GED.Evenement.GetEvenement(instanceEmail.IdCreatedEvent, objSession)
 
         ' Metadata needs the ID and creation event that Save assigns, so it must come after Save.
-        GetParentAndAutomaticMetadatas(objSession, dossierParent.ID, GEDObjetTypes.Email).SaveListAsMetadataSet(objSession, instanceEmail.ID, pEvenement.ID)
+        GetParentAndAutomaticMetadatas(objSession, dossierParent.ID, GEDObjetTypes.Email).SaveListAsMetadataSet(objSession, instanceEmail.ID, pEvenement.IdEvenement)
 
         If Not outlookMessage Is Nothing Then
 
@@ -272,7 +272,7 @@ Public Class Synchroniser365
             Dim dossierParent As Dossier = Dossier.GetDossier(objFichierExistant.IDParent, objSession)
             Dim fileStream As IO.Stream
 
-            Dim streamTask As Task(Of IO.Stream) = Task.Run(Async Function() Await Synchroniser365.GetStream365Async(Me.m_GraphDataManager, graphClient, dossierParent.IdDrive, objFichierExistant.Microsoft365ID, dossierParent.IsOneDriveFolder).ConfigureAwait(False))
+            Dim streamTask As Task(Of IO.Stream) = System.Threading.Tasks.Task.Run(Async Function() Await Synchroniser365.GetStream365Async(Me.m_GraphDataManager, graphClient, dossierParent.IdDrive, objFichierExistant.Microsoft365ID, dossierParent.IsOneDriveFolder).ConfigureAwait(False))
             ' The download runs through Task.Run and is then blocked on with Result. Its await
             ' therefore never needs the ASP.NET request context that the blocking call holds.
             fileStream = streamTask.Result
@@ -438,11 +438,11 @@ Public Class Synchroniser365
 
                 Dim dossierEnfant As Dossier = GALMEZA.Weldarex.AlroTo.GED.Dossier.GetDossier(child.ID, objSession)
 
-                ' Folders without a Microsoft 365 ID, or whose retention calendar is not EnCours,
+                ' Folders without a Microsoft 365 ID, or whose retention calendar is not ACTIF,
                 ' are never removed here.
                 If Not dossierEnfant.IdDossier Is Nothing Then
 
-                    If dossierEnfant.CalendrierConservation.Etat = GALMEZA.Weldarex.AlroTo.Commun.EtatsCalendrier.EnCours Then
+                    If dossierEnfant.CalendrierConservation.Etat = GALMEZA.Weldarex.AlroTo.Commun.EtatsCalendrier.ACTIF Then
 
                         For Each id As String In listID
                             If dossierEnfant.IdDossier = id Then
@@ -609,7 +609,7 @@ Public Class Synchroniser365
     End Sub
 
     Private Function GetNbrActiveMetadataOfficeParameters(objSession As DALSession) As Integer
-        Dim parametresOfficeDAL As IParametresOfficeDal = CType(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "parametresoffice"), IParametresOfficeDal)
+        Dim parametresOfficeDAL As IParametresOfficeDal = CType(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "OfficeParameters"), IParametresOfficeDal)
         Return parametresOfficeDAL.GetNbrActiveMetadataOfficeParameters
     End Function
 
@@ -624,7 +624,7 @@ Public Class Synchroniser365
 
 
     Private Function GetNbrActiveMetadataPdfParameters(objSession As DALSession) As Integer
-        Dim parametresPdfDAL As IParametresPdfDal = CType(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "parametrespdf"), IParametresPdfDal)
+        Dim parametresPdfDAL As IParametresPdfDal = CType(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "PdfParameters"), IParametresPdfDal)
         Return parametresPdfDAL.GetNbrActiveMetadataPdfParameters
     End Function
 
@@ -656,7 +656,7 @@ Public Class Synchroniser365
 
             'récupération de la liste des propriétés office actives et correspondante
             Dim activeOfficeParameters As New List(Of OfficePropertiesParameter)
-            Dim parametresOfficeDAL As IParametresOfficeDal = CType(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "parametresoffice"), IParametresOfficeDal)
+            Dim parametresOfficeDAL As IParametresOfficeDal = CType(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "OfficeParameters"), IParametresOfficeDal)
 
             activeOfficeParameters = parametresOfficeDAL.FetchAllActiveMetadataOfficeParameters
             Dim fileOfficeProperties As List(Of OfficeProperty) = extractor.ExtractAllProperties(file)
@@ -785,7 +785,7 @@ Public Class Synchroniser365
         Try
             'récupération de la liste des propriétés pdfs actives et correspondantes
             Dim activePdfParameters As New List(Of PdfPropertiesParameter)
-            Dim parametresPdfDAL As IParametresPdfDal = CType(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "parametrespdf"), IParametresPdfDal)
+            Dim parametresPdfDAL As IParametresPdfDal = CType(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "PdfParameters"), IParametresPdfDal)
 
             activePdfParameters = parametresPdfDAL.FetchAllActiveMetadataPdfParameters
             Dim filePdfProperties As List(Of PdfProperty) = GetPdfMetadaInstancesWithAspose(file)
@@ -957,8 +957,8 @@ Public Class Synchroniser365
                 'supprimer le dossier
                 If Not folder.IdDossier Is Nothing Then
                     ' Only a 404 leads to deletion, and only for a folder with a Microsoft 365 ID
-                    ' whose calendar is EnCours. Other Graph errors leave AlroTo unchanged.
-                    If folder.CalendrierConservation.Etat = EtatsCalendrier.EnCours Then 'supprime les dossiers de 365 au return de 404 de 365
+                    ' whose calendar is ACTIF. Other Graph errors leave AlroTo unchanged.
+                    If folder.CalendrierConservation.Etat = EtatsCalendrier.ACTIF Then 'supprime les dossiers de 365 au return de 404 de 365
                         Dim objSession As DALSession = Nothing
                         Try
                             objSession = GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.OpenSession
@@ -1097,9 +1097,9 @@ Public Class Synchroniser365
                             Dim dos As GALMEZA.Weldarex.AlroTo.GED.Dossier = Nothing
                             If Me.FolderExistsInAnotherFolder(driveItem.Id, dos, objSession) Then
                                 ' A folder found elsewhere is moved only while its retention
-                                ' calendar is EnCours. Otherwise it stays where it is and nothing
+                                ' calendar is ACTIF. Otherwise it stays where it is and nothing
                                 ' is created.
-                                If Not dos Is Nothing AndAlso dos.CalendrierConservation.Etat = EtatsCalendrier.EnCours Then
+                                If Not dos Is Nothing AndAlso dos.CalendrierConservation.Etat = EtatsCalendrier.ACTIF Then
                                     Dim commande As DéplacerDossierCommand = New DéplacerDossierCommand(dos.ID, folder.ID, createdByUsername, True, objSession)
                                     commande.AllowMoving365 = True
                                     commande.ParentMicrosoft365IDDrive = driveid
@@ -1135,10 +1135,10 @@ Public Class Synchroniser365
                         Dim sydFolder As GALMEZA.Weldarex.AlroTo.GED.Dossier = GALMEZA.Weldarex.AlroTo.GED.Dossier.GetDossier365(driveItem.Id, objSession)
 
                         ' An existing folder is updated only when the Graph modified time differs
-                        ' from ModifieLe and its retention calendar is EnCours. Only the title and
+                        ' from ModifieLe and its retention calendar is ACTIF. Only the title and
                         ' the Microsoft 365 dates change.
                         If driveItem.LastModifiedDateTime.HasValue Then
-                            If driveItem.LastModifiedDateTime.Value.LocalDateTime <> sydFolder.ModifieLe AndAlso sydFolder.CalendrierConservation.Etat = EtatsCalendrier.EnCours Then
+                            If driveItem.LastModifiedDateTime.Value.LocalDateTime <> sydFolder.ModifieLe AndAlso sydFolder.CalendrierConservation.Etat = EtatsCalendrier.ACTIF Then
 
                                 'ici on uniquement ce qui peut etre en metadonnee: la date  de modif  365 et son titre puisque le reste n'a pas le droit de changer
                                 sydFolder.ModifiedDateMicrosoft365 = driveItem.LastModifiedDateTime.Value.LocalDateTime
@@ -1171,15 +1171,15 @@ Public Class Synchroniser365
                                 If Not sydFile Is Nothing Then
 
                                     ' Files and emails found elsewhere are moved only when their
-                                    ' retention calendar is EnCours.
-                                    If sydFile.CalendrierConservation.Etat = EtatsCalendrier.EnCours Then
+                                    ' retention calendar is ACTIF.
+                                    If sydFile.CalendrierConservation.Etat = EtatsCalendrier.ACTIF Then
                                         sydFile.Deplacer(folder.ID, createdByUsername, True, objSession)
                                         ListeGEDObjet.Add(sydFile)
                                     End If
                                 End If
 
                                 If Not sydMail Is Nothing Then
-                                    If sydMail.CalendrierConservation.Etat = EtatsCalendrier.EnCours Then
+                                    If sydMail.CalendrierConservation.Etat = EtatsCalendrier.ACTIF Then
                                         sydMail.Deplacer(folder.ID, createdByUsername, True, objSession)
                                         ListeGEDObjet.Add(sydMail)
                                     End If
@@ -1197,7 +1197,7 @@ Public Class Synchroniser365
 
                                     Dim instanceMetadonnCreerauto As New InstanceMetadonneeList
 
-                                    Dim streamTask As Task(Of IO.Stream) = Task.Run(Async Function() Await Synchroniser365.GetStream365Async(Me.m_GraphDataManager, graphClient, driveid, driveItem.Id, folder.IsOneDriveFolder).ConfigureAwait(False))
+                                    Dim streamTask As Task(Of IO.Stream) = System.Threading.Tasks.Task.Run(Async Function() Await Synchroniser365.GetStream365Async(Me.m_GraphDataManager, graphClient, driveid, driveItem.Id, folder.IsOneDriveFolder).ConfigureAwait(False))
 
                                     ' This blocks the calling async method until the whole file is
                                     ' downloaded. The same stream goes to the add command, the
@@ -1340,9 +1340,9 @@ Public Class Synchroniser365
 
                             If Not driveItem.LastModifiedDateTime Is Nothing Then
                                 ' The Graph time is converted to server local time before
-                                ' comparing with ModifieLe. A file whose calendar is not EnCours
+                                ' comparing with ModifieLe. A file whose calendar is not ACTIF
                                 ' is never versioned.
-                                If driveItem.LastModifiedDateTime.Value.LocalDateTime <> sydFichier.ModifieLe AndAlso sydFichier.CalendrierConservation.Etat = EtatsCalendrier.EnCours Then
+                                If driveItem.LastModifiedDateTime.Value.LocalDateTime <> sydFichier.ModifieLe AndAlso sydFichier.CalendrierConservation.Etat = EtatsCalendrier.ACTIF Then
 
                                     Dim oldMetadataList As InstanceMetadonneeList = Nothing
 
@@ -1361,7 +1361,7 @@ Public Class Synchroniser365
                                         CreerVersionFichier(sydFichier, graphClient, objSession, oldMetadataList)
                                     Else
                                         Dim dossierParent As Dossier = Dossier.GetDossier(sydFichier.IDParent, objSession)
-                                        Dim fileStream As IO.Stream = Task.Run(Async Function() Await Synchroniser365.GetStream365Async(Me.m_GraphDataManager, graphClient, dossierParent.IdDrive, sydFichier.Microsoft365ID, dossierParent.IsOneDriveFolder).ConfigureAwait(False)).Result
+                                        Dim fileStream As IO.Stream = System.Threading.Tasks.Task.Run(Async Function() Await Synchroniser365.GetStream365Async(Me.m_GraphDataManager, graphClient, dossierParent.IdDrive, sydFichier.Microsoft365ID, dossierParent.IsOneDriveFolder).ConfigureAwait(False)).Result
                                         sydFichier.VersionCourrante.Save(objSession, fileStream)
 
                                     End If

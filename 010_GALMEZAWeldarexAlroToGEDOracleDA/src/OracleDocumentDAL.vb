@@ -104,7 +104,7 @@ Public Class OracleDocumentDAL
         Dim shouldCommitTx As Boolean
         ' The transaction is begun, committed or rolled back here only if none was open.
         ' Otherwise the work joins the caller's transaction and the caller ends it.
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommitTx = True
             Session.BeginTransaction()
         End If
@@ -218,7 +218,7 @@ Public Class OracleDocumentDAL
         Dim cmd As OracleCommand = Nothing
         Dim shouldCommitTx As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommitTx = True
             Session.BeginTransaction()
         End If
@@ -317,7 +317,7 @@ Public Class OracleDocumentDAL
 
         Dim reader As OracleDataReader = Nothing
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommitTx = True
             Session.BeginTransaction()
         End If
@@ -373,7 +373,7 @@ Public Class OracleDocumentDAL
         Dim objetRefList As ObjetRefList
         Dim objetRef As ObjetRef
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommitTx = True
             Session.BeginTransaction()
         End If
@@ -447,7 +447,7 @@ Public Class OracleDocumentDAL
         Dim countVersion As Long
         Dim currentRestoredVersions As Integer
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommitTx = True
             Session.BeginTransaction()
         End If
@@ -862,7 +862,7 @@ Public Class OracleDocumentDAL
         Dim cmd As OracleCommand = Nothing
         Dim shouldCommitTx As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommitTx = True
             Session.BeginTransaction()
         End If
@@ -1007,7 +1007,7 @@ Public Class OracleDocumentDAL
         Dim cmd As OracleCommand = Nothing
         Dim shouldCommitTx As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommitTx = True
             Session.BeginTransaction()
         End If
@@ -1116,7 +1116,7 @@ Public Class OracleDocumentDAL
         Dim cmd As OracleCommand = Nothing
         Dim shouldCommitTx As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommitTx = True
             Session.BeginTransaction()
         End If
@@ -1254,7 +1254,7 @@ Public Class OracleDocumentDAL
         Dim cmd As OracleCommand = Nothing
         Dim shouldCommitTx As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommitTx = True
             Session.BeginTransaction()
         End If
@@ -1294,7 +1294,7 @@ Public Class OracleDocumentDAL
         Dim cmd As OracleCommand = Nothing
         Dim shouldCommitTx As Boolean
 
-        If Session.TransactionState = DALSession.TransactionStates.None Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             shouldCommitTx = True
             Session.BeginTransaction()
         End If
@@ -1500,7 +1500,7 @@ Public Class OracleDocumentDAL
     ''' <param name="idConvention">Identifiant de la convention</param>
     ''' <returns>Liste ordonnée par document et numéro de version </returns>
     ''' <remarks></remarks>
-    Public Function FetchAllListeVersionsFichier(idConvention As Long) As VersionFichierList
+    Public Function FetchAllListeVersionsFichier(idConvention As Long) As VersionFichierList Implements IDocumentDAL.FetchAllListeVersionsFichier
 
         Dim strSQL As String = SQLFETCHVERSIONFICHIER + " where versionfichier.objetid = objet.id and objet.IDCONVENTION = :idConvention ORDER BY FICHIERID, NUMEROVERSION"
         Dim cmd As OracleCommand = Nothing
@@ -1552,7 +1552,7 @@ Public Class OracleDocumentDAL
     ''' <param name="idConvention"> Identifiant de la convention</param>
     ''' <returns> Une liste de VersionFichier </returns>
     ''' <remarks></remarks>
-    Public Function FetchListeVersionFichierImage(ByVal idConvention As Long) As VersionFichierList
+    Public Function FetchListeVersionFichierImage(ByVal idConvention As Long) As VersionFichierList Implements IDocumentDAL.FetchListeVersionFichierImage
 
 
         Dim strSQL As String = "SELECT id, idparent, modifiele, creele, objet.titre, description, creepar, modifiepar, type, fichierID, rawDataID, numeroVersion, typeContenu, tailleFichier, nomFichier, verrouille, nomfichierunique, checksum, miniatureID, nomminiatureunique, resolutiongenerated, urlmicrosoft365 FROM objet INNER JOIN versionFichier ON objet.id = versionFichier.objetid WHERE idconvention = :idConvention AND Supprime <> 'O'AND MINIATUREID IS NULL AND NOMMINIATUREUNIQUE IS NULL"

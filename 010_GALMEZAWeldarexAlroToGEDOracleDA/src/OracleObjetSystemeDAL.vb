@@ -745,7 +745,7 @@ Public Class OracleObjetSystemeDAL : Inherits OracleObjetDAL : Implements IObjet
                                             , ByVal modifiedDateFrom As Date, ByVal modifiedDateTo As Date _
                                             , ByVal createdBy As String, ByVal modifiedBy As String _
                                             , ByVal classificationCodeFrom As String, ByVal classificationCodeTo As String _
-                                            , ByVal unitAdm As Long, ByVal etat As String) As List(Of Long)
+                                            , ByVal unitAdm As Long, ByVal etat As String) As List(Of Long) Implements IObjetSystemeDAL.FetchIndexableObjectsFromConventionExportMassif
 
         Dim GetIndexableObjectsFromConventionQuery As String = "SELECT OBJET.id, OBJET.type FROM OBJET LEFT OUTER JOIN " & _
          "CALENDRIER ON OBJET.ID = CALENDRIER.IDOBJET LEFT OUTER JOIN CODECLASSIFICATION " & _
@@ -1117,7 +1117,7 @@ Public Class OracleObjetSystemeDAL : Inherits OracleObjetDAL : Implements IObjet
                     Dim objRefList As ObjetRefList = ObjetRef.GetObjetRefBiDirection(Session, objGEDObjet.ID)
                     If objRefList.Count > 0 Then
                         For Each objRef As ObjetRef In objRefList
-                            If objRef.TypeRef = Convert.ToInt16(ObjetRef.ObjetRefTypes.ObjectTask) Then
+                            If objRef.TypeRef = Convert.ToInt16(GED.ObjetRefTypes.ObjectTask) Then
                                 AddResult = False
                                 Exit For
                             End If
@@ -1302,7 +1302,7 @@ Public Class OracleObjetSystemeDAL : Inherits OracleObjetDAL : Implements IObjet
     ''' hidden-form filtering, in id order. The child count in column 0 includes hidden forms.
     ''' Rows use the same shifted layout, with the id at ordinal 4.
     ''' </summary>
-    Function GetChildrens(ByVal idParent As Long, ByVal securUnitAdmList As Generic.List(Of Long), ByVal confidentialityLevelList As Generic.List(Of Integer), ByVal securUnitAdmGrantReadList As Generic.List(Of Long), ByRef params As Parametres, ByVal filterByObjectType As String, ByVal filterByObjectState As String, ByVal TitleFilter As String, ByVal formsOnlyFilter As Boolean) As DetailParentListe
+    Function GetChildrens(ByVal idParent As Long, ByVal securUnitAdmList As Generic.List(Of Long), ByVal confidentialityLevelList As Generic.List(Of Integer), ByVal securUnitAdmGrantReadList As Generic.List(Of Long), ByRef params As Parametres, ByVal filterByObjectType As String, ByVal filterByObjectState As String, ByVal TitleFilter As String, ByVal formsOnlyFilter As Boolean) As DetailParentListe Implements IObjetSystemeDAL.GetChildrens
         Const ERRMSGGETDETAILPARENTLISTE As String = "Erreur à l'exécution de la fonction 'GetDetailParentListe'"
         Dim objDetailParentList As New DetailParentListe
         Dim objCommand As OracleCommand

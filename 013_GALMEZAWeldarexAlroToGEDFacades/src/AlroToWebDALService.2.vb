@@ -42,7 +42,7 @@ Partial Public Class AlroToWebDALService
             Dim InstanceMetadonneeList As InstanceMetadonneeList = Nothing
             Dim Calendrier As Calendrier = Nothing
 
-            GetInfoParentFolder(userID, folderID, over, GEDObjetTypes.document, InstanceMetadonneeList, Calendrier, inooutd, True, True)
+            GetInfoParentFolder(userID, folderID, over, GEDObjetTypes.Fichier, InstanceMetadonneeList, Calendrier, inooutd, True, True)
 
             Dim objConvention As Convention = Convention.GetConvention(conventionID, over)
             Dim objAlrotoPrincipal As AlrotoPrincipal = GetAlrotoPrincipal(inooutd, objConvention, over)
@@ -56,7 +56,7 @@ Partial Public Class AlroToWebDALService
                     Throw New InvalidFileException("Invalid file Format: ." & GetExtension(fileName))
                 End If
 
-                If over.TransactionState = DALSession.TransactionStates.tsTerminated Then
+                If over.TransactionState = DALSession.TransactionStates.NoTransaction Then
                     over.BeginTransaction()
                 End If
 
@@ -79,13 +79,13 @@ Partial Public Class AlroToWebDALService
                 If objAlrotoPrincipal.CurrentConvention.Params.ManageNumericCopy = True Then
 
                     If fichier.CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisActif > 0 Then
-                        fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.primaireOriginal
+                        fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE
                     Else
-                        fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.original
+                        fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE
                     End If
 
                 Else
-                    fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.original
+                    fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE
                 End If
 
                 fichier.IdUniteAdministrative = GetUniteAdministrativeDefault(objAlrotoPrincipal, objConvention)
@@ -105,17 +105,17 @@ Partial Public Class AlroToWebDALService
 
                     If AddDocToCorrectUnitOu Then
 
-                        If fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.primaireOriginal Then
-                            fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.primaireOriginal
-                        ElseIf fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.original Then
-                            fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.original
+                        If fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE Then
+                            fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE
+                        ElseIf fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
+                            fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE
                         End If
 
                     Else
-                        If fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.primaireOriginal Then
-                            fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.primaireCopie
-                        ElseIf fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.original Then
-                            fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.copie
+                        If fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE Then
+                            fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE_NUMERIQUE
+                        ElseIf fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
+                            fichier.CalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE
                         End If
 
                     End If
@@ -201,14 +201,14 @@ Partial Public Class AlroToWebDALService
 
                 over.CommitTransaction()
             Catch ErrValidationMetaDonneeException As ErreurValidationMetadonneeException
-                If over.TransactionState = DALSession.TransactionStates.tsInProgress Then
+                If over.TransactionState = DALSession.TransactionStates.InTransaction Then
                     over.RollbackTransaction()
                 End If
 
                 idCreateFile = -3
                 m_logger.Debug(ErrValidationMetaDonneeException.Message)
             Catch DossierGIDNoUnitOUEx As DossierGIDUnitAdmException
-                If over.TransactionState = DALSession.TransactionStates.tsInProgress Then
+                If over.TransactionState = DALSession.TransactionStates.InTransaction Then
                     over.RollbackTransaction()
                 End If
 
@@ -216,14 +216,14 @@ Partial Public Class AlroToWebDALService
                 idCreateFile = -2
                 m_logger.Debug(DossierGIDNoUnitOUEx.Message)
             Catch ctrlerr As InvalidFileException
-                If over.TransactionState = DALSession.TransactionStates.tsInProgress Then
+                If over.TransactionState = DALSession.TransactionStates.InTransaction Then
                     over.RollbackTransaction()
                 End If
 
                 idCreateFile = -62
                 m_logger.Debug(ctrlerr.Message)
             Catch ex As Exception
-                If over.TransactionState = DALSession.TransactionStates.tsInProgress Then
+                If over.TransactionState = DALSession.TransactionStates.InTransaction Then
                     over.RollbackTransaction()
                 End If
 
@@ -259,7 +259,7 @@ Partial Public Class AlroToWebDALService
                 Dim objConvention As Convention = Convention.GetConvention(objFichier.IdConvention, over)
                 Dim objAlrotoPrincipal As AlrotoPrincipal = GetAlrotoPrincipal(unAlrotoUser, objConvention, over)
 
-                If objAlrotoPrincipal.HasPermissions(GedPermissionType.AddVersion, CType(objFichier, GEDObjet), True) = False Then
+                If objAlrotoPrincipal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.MODIFICATION, CType(objFichier, GEDObjet), True) = False Then
                     iResultat = -8
                     m_logger.Debug(iResultat.ToString)
                 End If

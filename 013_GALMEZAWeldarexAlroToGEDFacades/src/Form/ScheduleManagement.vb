@@ -118,7 +118,7 @@ Namespace Form
         ''' <param name="description">Description de l'objet</param>
         ''' <returns>L'ID du document insérer</returns>
         ''' <remarks></remarks>
-        Public Function SaveScheduleObject(ByVal idFolder As Integer, ByVal titre As String, ByVal description As String, ByVal session As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession, ByVal currentConv As GED.Convention, ByVal file As System.IO.Stream, ByVal user As Security.AlrotoPrincipal, ByVal language As String) As Long
+        Public Function SaveScheduleObject(ByVal idFolder As Integer, ByVal titre As String, ByVal description As String, ByVal session As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession, ByVal currentConv As GED.Convention, ByVal file As System.IO.Stream, ByVal user As GED.AlrotoPrincipal, ByVal language As String) As Long
             Dim idDocument As Long = 0
             Try
                 ' Using disposes the session passed in when the block ends, so the caller cannot
@@ -145,7 +145,7 @@ Namespace Form
                         ' A transaction is started only when none is running or the last one was
                         ' rolled back. Otherwise the work joins the running transaction, and the
                         ' commit below ends it.
-                        If session.TransactionState = Commun.DAL.DALSession.TransactionStates.NO_TRANSACTION_STARTED OrElse session.TransactionState = Commun.DAL.DALSession.TransactionStates.TRANSACTION_ROLLEDBACK Then
+                        If session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction OrElse session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
                             session.BeginTransaction()
                         End If
 
@@ -189,11 +189,11 @@ Namespace Form
 
                     Catch ex As Commun.DAL.DossierGIDUnitAdmException
                         ' Rollback happens only while a transaction is in the STARTED state.
-                        If session.TransactionState = Commun.DAL.DALSession.TransactionStates.STARTED Then
+                        If session.TransactionState = Commun.DAL.DALSession.TransactionStates.InTransaction Then
                             session.RollbackTransaction()
                         End If
                     Catch ex As Exception
-                        If session.TransactionState = Commun.DAL.DALSession.TransactionStates.STARTED Then
+                        If session.TransactionState = Commun.DAL.DALSession.TransactionStates.InTransaction Then
                             session.RollbackTransaction()
                         End If
                     End Try
@@ -214,7 +214,7 @@ Namespace Form
         ''' <param name="titre">Titre de l'objet</param>
         ''' <param name="description">Description de l'objet</param>
         ''' <remarks></remarks>
-        Public Sub SaveScheduleDiary(ByVal idFolder As Integer, ByVal titre As String, ByVal description As String, ByVal currentConv As GED.Convention, ByVal file As System.IO.Stream, ByVal user As Security.AlrotoPrincipal, ByRef idFichier As Long, ByVal session As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession)
+        Public Sub SaveScheduleDiary(ByVal idFolder As Integer, ByVal titre As String, ByVal description As String, ByVal currentConv As GED.Convention, ByVal file As System.IO.Stream, ByVal user As GED.AlrotoPrincipal, ByRef idFichier As Long, ByVal session As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession)
             Try
                 Using session
                     Dim objectFolder As New GED.Dossier
@@ -225,7 +225,7 @@ Namespace Form
 
                     Try
 
-                        If session.TransactionState = Commun.DAL.DALSession.TransactionStates.NO_TRANSACTION_STARTED OrElse session.TransactionState = Commun.DAL.DALSession.TransactionStates.TRANSACTION_ROLLEDBACK Then
+                        If session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction OrElse session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
                             session.BeginTransaction()
                         End If
 
@@ -273,11 +273,11 @@ Namespace Form
                         session.CommitTransaction()
 
                     Catch ex As Commun.DAL.DossierGIDUnitAdmException
-                        If session.TransactionState = Commun.DAL.DALSession.TransactionStates.STARTED Then
+                        If session.TransactionState = Commun.DAL.DALSession.TransactionStates.InTransaction Then
                             session.RollbackTransaction()
                         End If
                     Catch ex As Exception
-                        If session.TransactionState = Commun.DAL.DALSession.TransactionStates.STARTED Then
+                        If session.TransactionState = Commun.DAL.DALSession.TransactionStates.InTransaction Then
                             session.RollbackTransaction()
                         End If
                     End Try
@@ -383,8 +383,8 @@ Namespace Form
                     If Not objCouncilSession.Items Is Nothing AndAlso objCouncilSession.Items.Count > 0 Then
                         Dim councillorDal As GED.DAL.Council.ICouncillorDAL = CType(GEDEntite.DALFactory.GetDAL(objSession, "councillor"), GED.DAL.Council.ICouncillorDAL)
                         ' Both comment sets are built once for the whole session.
-                        Dim normalComments As Dictionary(Of String, GED.Council.CouncilSession_ItemNote) = facade.GenerateComment(objCouncilSession, Commun.Enums.NoteTypeEnum.Simple)
-                        Dim privateComments As Dictionary(Of String, GED.Council.CouncilSession_ItemNote) = facade.GenerateComment(objCouncilSession, Commun.Enums.NoteTypeEnum.Private)
+                        Dim normalComments As Dictionary(Of String, GED.Council.CouncilSession_ItemNote) = facade.GenerateComment(objCouncilSession, Commun.Enums.NoteTypeEnum.ByItemBefore)
+                        Dim privateComments As Dictionary(Of String, GED.Council.CouncilSession_ItemNote) = facade.GenerateComment(objCouncilSession, Commun.Enums.NoteTypeEnum.PersonalNote)
                         ' These strings are declared once outside the loop and are not reset
                         ' between items.
                         Dim beforeComments As String = String.Empty

@@ -40,13 +40,13 @@ Namespace Objects
             If (DosPhysCopie.CalendrierConservation.IDSubdivisionUniforme > 0) Then
                 idSubDivUni = DosPhysCopie.CalendrierConservation.IDSubdivisionUniforme
             End If
-            Dim calDal = DirectCast(DALFactory.GetDAL(Of ICalendrierDAL)(objSession, "Calendrier"), ICalendrierDAL)
+            Dim calDal = DirectCast(GEDEntite.DALFactory.GetDAL(Of ICalendrierDAL)(objSession, "Calendrier"), ICalendrierDAL)
             If params.IsActivationNoSeqDossierPhysique Then
                 Dim RepCourantCopie As GEDObjet = ObjetSysteme.GetObjet(DosPhysCopie.IDParent, objSession)
-                ' A copy placed in a Volume reuses the volume's sequence number when the volume
+                ' A copy placed in a physical folder (volume) reuses the volume's sequence number when the volume
                 ' has one. Otherwise it takes the next number for its classification code and
                 ' subdivisions.
-                If RepCourantCopie.Type = GEDObjetTypes.Volume Then
+                If RepCourantCopie.Type = GEDObjetTypes.DossierPhysique Then
                     If (Not RepCourantCopie.CalendrierConservation Is Nothing AndAlso
                     Not String.IsNullOrEmpty(RepCourantCopie.CalendrierConservation.NumeroSequence)) Then
                         DosPhysCopie.CalendrierConservation.NumeroSequence = RepCourantCopie.CalendrierConservation.NumeroSequence
@@ -124,7 +124,7 @@ Namespace Objects
                 If lstObjRef.Count > 0 Then
                     For Each objRef In lstObjRef
                         ' Attachment references are not copied.
-                        If objRef.TypeRef = TypesRefObject.Piece_jointe Then
+                        If objRef.TypeRef = ObjetRefTypes.AutomaticObjectRef Then
                             Continue For
                         Else
                             ' The side that pointed at the original is moved to the copy, and the
@@ -168,7 +168,7 @@ Namespace Objects
                             lstRef = ObjetRef.GetObjetRefBiDirection(objSession, docPhys.ID)
                             If lstRef.Count > 0 Then
                                 For Each ref In lstRef
-                                    If ref.TypeRef = TypesRefObject.Piece_jointe Then
+                                    If ref.TypeRef = ObjetRefTypes.AutomaticObjectRef Then
                                         Continue For
                                     Else
                                         If ref.IdObjet1 = docPhys.ID Then
