@@ -211,7 +211,7 @@ Public Class MssqlRaccourciDAL
     ''' The objet part is updated first, then the raccourci row, in the same transaction as the
     ''' objet update. When the caller owns the transaction, a failure leaves rollback to the caller.
     ''' </summary>
-    Public Sub UpdateRaccourci(ByVal objRaccourci As Raccourci)
+    Public Sub UpdateRaccourci(ByVal objRaccourci As Raccourci) Implements IRaccourciDAL.UpdateRaccourci
         Dim bEndTransaction As Boolean
         Dim cmdToExecute As New SqlClient.SqlCommand
 

@@ -278,7 +278,7 @@ Public Class MssqlAuroraAlroToMetadonneeeDAL
         ' DAL's session and transaction. It runs once per row, so a list of N records makes N
         ' lookups.
         If auroraAlroTo.IdModeleMetadonnee > 0 Then
-            Dim modeleMetadonnee = ModeleMetadonnee.GetModeleMetadonnee(GEDEntite.DALFactory.OpenSession(), auroraAlroTo.IdModeleMetadonnee)
+            Dim modeleMetadonnee = GED.ModeleMetadonnee.GetModeleMetadonnee(GEDEntite.DALFactory.OpenSession(), auroraAlroTo.IdModeleMetadonnee)
             auroraAlroTo.TitreMetadonnee = modeleMetadonnee.Nom
             ' Integer and Text copy the template size. Date sets only the type, so
             ' TailleMetadonnee keeps its default. Any other type leaves both type and size unset,

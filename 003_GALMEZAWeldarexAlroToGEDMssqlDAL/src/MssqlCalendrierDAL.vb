@@ -1,6 +1,7 @@
 Imports GALMEZA.Weldarex.AlroTo.Commun.DAL
 Imports System.Data.SqlClient
 Imports GALMEZA.Weldarex.AlroTo.Commun.Mssql.MssqlCommun
+Imports GALMEZA.Weldarex.AlroTo.Commun.Mssql
 Imports GALMEZA.Weldarex.AlroTo.Commun
 Imports GALMEZA.Weldarex.AlroTo.GED
 Imports GALMEZA.Weldarex.AlroTo.GED.DAL
@@ -22,7 +23,7 @@ Public Class MssqlCalendrierDAL
 
     Private Shared m_logger As Commun.Logger = LoggingManager.GetLogger
 
-    Public Function FetchCalendrier(ByVal IDObjet As Long) As Calendrier
+    Public Function FetchCalendrier(ByVal IDObjet As Long) As Calendrier Implements ICalendrierDAL.FetchCalendrier
         Dim objReader As SqlDataReader = Nothing
         Dim objCommand As SqlCommand = MssqlCommun.CreateMssqlTextCommand(SQLFETCHCALENDRIER & " WHERE IDOBJET = @IDOBJET", DataSourceConnection)
 
@@ -51,7 +52,7 @@ Public Class MssqlCalendrierDAL
             If objCommand IsNot Nothing Then objCommand.Dispose()
         End Try
     End Function
-    Public Sub DeleteCalendrier(ByVal IdObjet As Long)
+    Public Sub DeleteCalendrier(ByVal IdObjet As Long) Implements ICalendrierDAL.DeleteCalendrier
         Dim bNeedTransaction As Boolean
         Dim oCalend As Calendrier
         Dim oCommand As SqlCommand
@@ -125,7 +126,7 @@ Public Class MssqlCalendrierDAL
         End Try
     End Sub
 
-    Public Sub DeleteCalendrierPermanently(ByVal IdObjet As Long)
+    Public Sub DeleteCalendrierPermanently(ByVal IdObjet As Long) Implements ICalendrierDAL.DeleteCalendrierPermanently
         Dim bNeedTransaction As Boolean
         Dim oCalend As Calendrier
         Dim oCommand As SqlCommand
@@ -203,7 +204,7 @@ Public Class MssqlCalendrierDAL
         End Try
     End Sub
 
-    Public Function InsertCalendrier(ByVal newCalendrier As Calendrier) As Calendrier
+    Public Function InsertCalendrier(ByVal newCalendrier As Calendrier) As Calendrier Implements ICalendrierDAL.InsertCalendrier
         Dim bNeedTransaction As Boolean
         Dim oCommand As SqlCommand = Nothing
         If Session.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then
@@ -317,7 +318,7 @@ Public Class MssqlCalendrierDAL
         Return newCalendrier
     End Function
 
-    Public Sub UpdateCalendrier(ByVal objCalendrier As Calendrier)
+    Public Sub UpdateCalendrier(ByVal objCalendrier As Calendrier) Implements ICalendrierDAL.UpdateCalendrier
         Dim oCommand As SqlCommand = Nothing
         Dim bNeedTransaction As Boolean
 
@@ -664,7 +665,7 @@ Public Class MssqlCalendrierDAL
         Return bResult
     End Function
 
-    Public Function GetNumeroSequence(ByVal IDCode As Long, ByVal IDSubdUniforme As Long, ByVal IDSubdNominative As Long, ByVal IDSubdSpecifique As Long, Optional ByVal selectMaxGlobal As Boolean = False) As System.Data.DataTable
+    Public Function GetNumeroSequence(ByVal IDCode As Long, ByVal IDSubdUniforme As Long, ByVal IDSubdNominative As Long, ByVal IDSubdSpecifique As Long, Optional ByVal selectMaxGlobal As Boolean = False) As System.Data.DataTable Implements ICalendrierDAL.GetNumeroSequence
 
         ' Returns one row per numbered entry with its number and the code and description of
         ' its object's administrative unit. Entries whose object or unit does not match the
@@ -739,7 +740,7 @@ Public Class MssqlCalendrierDAL
 
     End Function
 
-    Public Function GetNextNumeroSequence(ByVal IDCode As Long, ByVal IDSubdUniforme As Long, ByVal IDSubdNominative As Long, ByVal IDSubdSpecifique As Long, ByVal MasqueSequence As String, Optional ByVal selectMaxGlobal As Boolean = False) As String
+    Public Function GetNextNumeroSequence(ByVal IDCode As Long, ByVal IDSubdUniforme As Long, ByVal IDSubdNominative As Long, ByVal IDSubdSpecifique As Long, ByVal MasqueSequence As String, Optional ByVal selectMaxGlobal As Boolean = False) As String Implements ICalendrierDAL.GetNextNumeroSequence
 
         'Utilise un param pour determiner si le numéro de séquence doit être recherché uniquement pour le code passé en param ou pour toutes les classifications
         If MasqueSequence = "" Then

@@ -137,7 +137,7 @@ Public Class MssqlCodeClassificationDAL
     ''' Returns the same rows as FetchCodeClassificationList as an untyped DataSet. There is no
     ''' ORDER BY, so rows come in whatever order the server returns.
     ''' </summary>
-    Public Function FetchDatasetOfCodeClassificationList(ByVal IDConvention As Long) As DataSet
+    Public Function FetchDatasetOfCodeClassificationList(ByVal IDConvention As Long) As DataSet Implements ICodeClassificationDAL.FetchDatasetOfCodeClassificationList
 
         Dim objDataSet As New DataSet()
         Dim objCommand As SqlCommand = Nothing

@@ -26,7 +26,7 @@ Partial Public Class MssqlContenantReportEntityDAL
             ByVal deDateOuverture As Date, ByVal aDateOuverture As Date, ByVal deDateDisposition As Date, ByVal aDateDisposition As Date, _
             ByVal etat() As String, ByVal serieContenant() As String, _
             ByVal disposition() As String, ByVal version As String, ByVal unitAdmList As List(Of Long), ByVal tri As Long _
-            ) As SortableBindingList(Of ContenantReportEntity)
+            ) As SortableBindingList(Of ContenantReportEntity) Implements IContenantReportEntityDAL.GetSerieContenantReport
         Dim oContenantEntityList As New SortableBindingList(Of ContenantReportEntity)
         Dim cmd As New SqlCommand()
         Dim datareader As SqlDataReader = Nothing

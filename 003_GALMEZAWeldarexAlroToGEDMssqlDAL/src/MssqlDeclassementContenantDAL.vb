@@ -205,7 +205,7 @@ Public Class MssqlDeclassementContenantDAL
         MssqlCommun.AddParamToCommand(cmdGetInfo, "monStatut", SqlDbType.BigInt, CType(0, Contenant.STATUT))
         'Pour ne pas mélanger les contenants rattachés et réservés
         cmdGetInfo.CommandText &= " AND SYGID_CONTENANT.ETAT = @monEtat"
-        MssqlCommun.AddParamToCommand(cmdGetInfo, "monEtat", SqlDbType.Char, CStr(EtatObjet.Actif))
+        MssqlCommun.AddParamToCommand(cmdGetInfo, "monEtat", SqlDbType.Char, CStr(Contenant.ETAT.ACTIF))
         ' A Disposition of 0 means the search is not filtered by disposition.
         If mesValeurs.Disposition <> 0 Then
             cmdGetInfo.CommandText &= " AND SYGID_CONTENANT.DISPOSITION = @Disposition"
@@ -255,7 +255,7 @@ Public Class MssqlDeclassementContenantDAL
             If Not .IsDBNull(4) Then objContenant.TypeContenuCourant = CInt(BaseDAL.EncodeString(objReader.GetString(4)))
             If Not .IsDBNull(5) Then objContenant.description = BaseDAL.EncodeString(objReader.GetString(5))
             ' ETAT is stored as numeric text, which is why searches compare it with CStr of an
-            ' EtatObjet value rather than with a number.
+            ' Contenant.ETAT value rather than with a number.
             If Not .IsDBNull(6) Then objContenant.EtatCourant = CInt(BaseDAL.EncodeString(objReader.GetString(6)))
             If Not .IsDBNull(7) Then objContenant.DispositionCourant = objReader.GetInt64(7)
             If Not .IsDBNull(8) Then objContenant.DispositionPrevu = objReader.GetDateTime(8)

@@ -471,7 +471,7 @@ Public Class MssqlDelaisConservationDAL
   ''' <summary>
   ''' The caller owns the returned reader and the open result set, and must close the reader.
   ''' </summary>
-  Public Function FetchDelaisConservationReader(idConvention As Long) As IDataReader
+  Public Function FetchDelaisConservationReader(idConvention As Long) As IDataReader Implements IDelaisConservationDAL.FetchDelaisConservationReader
     Dim cmd As New SqlCommand("SELECT ID, IDCONVENTION, CODE, DESCRIPTION, ISACTIF, ISINACTIF, ISSEMIACTIF, TYPEDELAIS, DELAISJOURS" & _
                               ", CREELE, CREEPAR, MODIFIELE, MODIFIEPAR" &
                               " FROM DELAISCONSERVATION WHERE IDCONVENTION = @idconvention ", Me.DataSourceConnection)
@@ -479,7 +479,7 @@ Public Class MssqlDelaisConservationDAL
     Return cmd.ExecuteReader
   End Function
 
-  Public Function FetchDelaisConservationReader() As IDataReader
+  Public Function FetchDelaisConservationReader() As IDataReader Implements IDelaisConservationDAL.FetchDelaisConservationReader
     ' Column order follows the table definition rather than SQLFETCHDELAIS, so these rows must
     ' not be passed to CreateDelaisFromDataReader unless the two orders match.
     Dim cmd As New SqlCommand("SELECT * FROM DELAISCONSERVATION", Me.DataSourceConnection)

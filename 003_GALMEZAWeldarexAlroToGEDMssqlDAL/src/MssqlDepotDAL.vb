@@ -182,7 +182,7 @@ Public Class MssqlDepotDAL
     ''' Retourne la liste de tous les depots d'un emplacement donné
     ''' </summary>
     ''' <returns> Une liste de depots dans un List (Of Depot)</returns>
-    Public Function GetDepositListByLocation(idLocation As Long) As List(Of Depot)
+    Public Function GetDepositListByLocation(idLocation As Long) As List(Of Depot) Implements IDepotDAL.GetDepositListByLocation
         Dim command As IDbCommand = MyTableConfiguration.Handler(AddressOf Session.Connection.CreateCommand, "GetListeDepotPar")
         Dim leparameter As IDataParameter
         command.CommandText = Me.selectQuery & " WHERE U.IDEMPLACEMENT = @idEmplacement "
@@ -201,7 +201,7 @@ Public Class MssqlDepotDAL
     ''' Cette méthode permet d'exécurer une selecte command et de retourner les 
     ''' entités trouvées sous forme de liste
     ''' </summary>
-    Private Function ExecuteSelectCommand(ByVal aCommand As IDbCommand) As List(Of Depot) Implements IDepotDAL.ExecuteSelectCommand
+    Private Function ExecuteSelectCommand(ByVal aCommand As IDbCommand) As List(Of Depot)
         ' With no row the result is an empty list, never Nothing.
         Dim lesDepot As New List(Of Depot)
         Dim lereader As IDataReader = Nothing

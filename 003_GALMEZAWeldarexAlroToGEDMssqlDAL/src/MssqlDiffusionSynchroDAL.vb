@@ -175,7 +175,7 @@ Public Class MssqlDiffusionSynchroDAL
     ''' This method never opens a transaction. It joins the session's transaction only if one is
     ''' active.
     ''' </summary>
-    Public Function FetchListOfDiffusionSynchro(ByVal idDiffDest As Long, ByVal idConvention As Long) As SortableBindingList(Of DiffusionSynchro)
+    Public Function FetchListOfDiffusionSynchro(ByVal idDiffDest As Long, ByVal idConvention As Long) As SortableBindingList(Of DiffusionSynchro) Implements IDiffusionSynchroDAL.FetchListOfDiffusionSynchro
         Dim objList As New SortableBindingList(Of DiffusionSynchro)
         Dim m_reader As SqlDataReader = Nothing
         Dim m_cmd As SqlCommand = Nothing

@@ -292,7 +292,7 @@ Public Class MssqlDossierDAL : Inherits MssqlObjetDAL : Implements IDossierDAL
         End Try
 
         ' Sorted in memory by title, because the query itself has no ORDER BY.
-        dossierList.SortList("titre")
+        dossierList.SortList("titre", 0)
 
         Return dossierList
 
@@ -1089,7 +1089,7 @@ Public Class MssqlDossierDAL : Inherits MssqlObjetDAL : Implements IDossierDAL
     ''' Returns folders whose upper-cased title contains the value, optionally restricted to
     ''' direct children of fromFolderId.
     ''' </summary>
-    Public Function GetListOfFoldersByTitle(idConvention As Long, valueToSearch As String, fromFolderId As Long) As SortableBindingList(Of Dossier)
+    Public Function GetListOfFoldersByTitle(idConvention As Long, valueToSearch As String, fromFolderId As Long) As SortableBindingList(Of Dossier) Implements IDossierDAL.GetListOfFoldersByTitle
         Dim result As New SortableBindingList(Of Dossier)
         Dim cmd As SqlCommand = Nothing
         Dim dataReader As SqlDataReader = Nothing

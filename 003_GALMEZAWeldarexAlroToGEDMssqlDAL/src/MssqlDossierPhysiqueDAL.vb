@@ -309,7 +309,7 @@ Public Class MssqlDossierPhysiqueDAL : Inherits MssqlObjetDAL : Implements IDoss
     End Property
 
 
-    Public Function GetListeDossiers(sqlWhere As String) As DossierPhysiqueList Implements IDossierPhysiqueDAL.GetListeDossiers
+    Public Function GetListeDossiers(sqlWhere As String) As DossierPhysiqueList
         Dim objLst As New DossierPhysiqueList()
         Dim objReader As SqlDataReader = Nothing
         Dim objCommand As New SqlCommand()

@@ -15,7 +15,7 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
     Public Function GetDossierPhysiqueLabelBinder(ByVal oSession As DALSession,
                                      ByVal idConvention As Long, ByVal Codede As String, ByVal Codea As String,
                                      ByVal seqDe As String, ByVal seqA As String, ByVal affVolume As String, ByVal UnitAdmList As List(Of Long), ByVal selectionMult As List(Of String),
-                                     ByVal Choix As String, ByVal etat() As String, ByVal LabelPosition As Integer) As List(Of DossierPhysiqueReportEntity)
+                                     ByVal Choix As String, ByVal etat() As String, ByVal LabelPosition As Integer) As List(Of DossierPhysiqueReportEntity) Implements IDossierPhysiqueReportEntityDAL.GetDossierPhysiqueLabelBinder
 
         Dim l_oDossierPhysiqueReportEntitys As New List(Of DossierPhysiqueReportEntity)
         Dim l_oSqlCmd As New SqlClient.SqlCommand

@@ -29,7 +29,7 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
                                    ByVal DeAnAcquisPubli As String, _
                                    ByVal AAnAcquisPubli As String, _
                                    ByVal DeCote As String, _
-                                   ByVal ACote As String) As List(Of DossierPhysiqueReportEntity)
+                                   ByVal ACote As String) As List(Of DossierPhysiqueReportEntity) Implements IDossierPhysiqueReportEntityDAL.GetDossiersCatalographiques
         Dim _list As New List(Of DossierPhysiqueReportEntity)
         Dim _cmd As New SqlClient.SqlCommand
         Dim _reader As SqlClient.SqlDataReader = Nothing
@@ -125,13 +125,13 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
     ''' </summary>
     Public Function GetCorrespondances(ByVal oSession As DALSession, ByVal TraitementParGestionTaches As Boolean, ByVal IdsTaches As List(Of Long),
                                     ByVal idConvention As Long, ByVal deTitre As String, ByVal aTitre As String,
-                                    ByVal deCodeClass As String, ByVal aCodeClass As String, ByVal deSeq As String, ByVal aSeq As String, ByVal etat() As String, ByVal exemplaire As String, ByVal UnitAdmList As List(Of Long), ByVal tri As Long, ByVal taskNumberActivate As Boolean) As List(Of DossierPhysiqueReportEntity)
+                                    ByVal deCodeClass As String, ByVal aCodeClass As String, ByVal deSeq As String, ByVal aSeq As String, ByVal etat() As String, ByVal exemplaire As String, ByVal UnitAdmList As List(Of Long), ByVal tri As Long, ByVal taskNumberActivate As Boolean) As List(Of DossierPhysiqueReportEntity) Implements IDossierPhysiqueReportEntityDAL.GetCorrespondances
         Dim i As Integer
         Dim _list As New List(Of DossierPhysiqueReportEntity)
         Dim _cmd As New SqlClient.SqlCommand
         Dim _reader As SqlClient.SqlDataReader = Nothing
         Dim executeCommand As Boolean
-        Dim arrayTypeTask As Integer() = {TaskType.Placement, TaskType.FolderMovement, TaskType.Mail}
+        Dim arrayTypeTask As Integer() = {GEDObjetTypes.DocumentPhysique, GEDObjetTypes.Fichier, GEDObjetTypes.Email}
         Try
 
             For Each typeTask As Integer In arrayTypeTask
@@ -146,11 +146,11 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
                 Session.BindToTransaction(_cmd)
 
                 Select Case typeTask
-                    Case TaskType.Placement
+                    Case GEDObjetTypes.DocumentPhysique
                         _cmd.CommandText = SQLFETCHCORRESPONDANCES
-                    Case TaskType.FolderMovement
+                    Case GEDObjetTypes.Fichier
                         _cmd.CommandText = SQLFETCHCORRESPONDANCES_Fichier
-                    Case TaskType.Mail
+                    Case GEDObjetTypes.Email
                         _cmd.CommandText = SQLFETCHCORRESPONDANCES_Courriel
                 End Select
 
@@ -172,14 +172,14 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
                     MssqlCommun.AddParamToCommand(_cmd, "IdConvention", SqlDbType.Int, idConvention)
 
                     If (deTitre <> "TOUS" And aTitre <> "TOUS") Then
-                        ' Placement rows filter the title on OBJET2, while folder and mail rows
+                        ' DocumentPhysique rows filter the title on OBJET2, while folder and mail rows
                         ' filter it on OBJET1. The unit filter and the sort follow the same split.
                         Select Case typeTask
-                            Case TaskType.Placement
+                            Case GEDObjetTypes.DocumentPhysique
                                 _cmd.CommandText += " AND OBJET2.TITRE BETWEEN @de AND @a "
-                            Case TaskType.FolderMovement
+                            Case GEDObjetTypes.Fichier
                                 _cmd.CommandText += " AND OBJET1.TITRE BETWEEN @de AND @a "
-                            Case TaskType.Mail
+                            Case GEDObjetTypes.Email
                                 _cmd.CommandText += " AND OBJET1.TITRE BETWEEN @de AND @a "
                         End Select
                         MssqlCommun.AddParamToCommand(_cmd, "de", SqlDbType.VarChar, deTitre)
@@ -234,11 +234,11 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
                     If UnitAdmList.Count > 0 Then
                         Dim strUnitAdm As New StringBuilder
                         Select Case typeTask
-                            Case TaskType.Placement
+                            Case GEDObjetTypes.DocumentPhysique
                                 strUnitAdm.Append(" AND OBJET2.IDUNITEADMINISTRATIVE IN (")
-                            Case TaskType.FolderMovement
+                            Case GEDObjetTypes.Fichier
                                 strUnitAdm.Append(" AND OBJET1.IDUNITEADMINISTRATIVE IN (")
-                            Case TaskType.Mail
+                            Case GEDObjetTypes.Email
                                 strUnitAdm.Append(" AND OBJET1.IDUNITEADMINISTRATIVE IN (")
                         End Select
 
@@ -258,14 +258,14 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
                 End If
 
                 If executeCommand Then
-                    ' Results are appended in the order Placement, FolderMovement, Mail. Each
+                    ' Results are appended in the order DocumentPhysique, Fichier, Email. Each
                     ' block is sorted on its own, so the final list is not sorted as a whole.
                     Select Case typeTask
-                        Case TaskType.Placement
+                        Case GEDObjetTypes.DocumentPhysique
                             _cmd.CommandText += " ORDER BY OBJET2.TITRE, OBJET1.TITRE, WOFL_TASK.IDTASK, WOFL_TASK.idtasktype, WOFL_TASK.rank, WOFL_TASKASSIGNEDTO.CC, WOFL_TASKASSIGNEDTO.IDTASKASSIGNEDTO "
-                        Case TaskType.FolderMovement
+                        Case GEDObjetTypes.Fichier
                             _cmd.CommandText += " ORDER BY OBJET1.TITRE, WOFL_TASK.IDTASK, WOFL_TASK.idtasktype, WOFL_TASK.rank, WOFL_TASKASSIGNEDTO.CC, WOFL_TASKASSIGNEDTO.IDTASKASSIGNEDTO "
-                        Case TaskType.Mail
+                        Case GEDObjetTypes.Email
                             _cmd.CommandText += " ORDER BY OBJET1.TITRE, WOFL_TASK.IDTASK, WOFL_TASK.idtasktype, WOFL_TASK.rank, WOFL_TASKASSIGNEDTO.CC, WOFL_TASKASSIGNEDTO.IDTASKASSIGNEDTO "
                     End Select
 
@@ -314,13 +314,13 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
                                    ByVal usagerDeA As String, _
                                    ByVal IdUsager As Long, _
                                    ByVal IdUsagerFonction As Long, _
-                                   ByVal typeTache As String, ByVal dateDe As Date, ByVal dateA As Date, ByVal idUniteAdm As Long, ByVal taskNumberActivate As Boolean) As List(Of DossierPhysiqueReportEntity)
+                                   ByVal typeTache As String, ByVal dateDe As Date, ByVal dateA As Date, ByVal idUniteAdm As Long, ByVal taskNumberActivate As Boolean) As List(Of DossierPhysiqueReportEntity) Implements IDossierPhysiqueReportEntityDAL.GetAvisRelance
         Dim _list As New List(Of DossierPhysiqueReportEntity)
         Dim _cmd As New SqlClient.SqlCommand
         Dim _reader As SqlClient.SqlDataReader = Nothing
         Dim requestIds As String = String.Empty
         Dim traitement As Boolean = False
-        Dim arrayTypeTask As Integer() = {TaskType.FolderMovement, TaskType.DocumentMovement, TaskType.Mail}
+        Dim arrayTypeTask As Integer() = {GEDObjetTypes.Fichier, GEDObjetTypes.DocumentPhysique, GEDObjetTypes.Email}
 
 
         ' Outside task management, the task ids are looked up from the user, task type and date
@@ -332,7 +332,7 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
         ' With no task ids, or when GetIds yields nothing, no query runs and an empty list is
         ' returned.
         If IdsTaches.Count > 0 Then
-            requestIds = GetIds(IdsTaches, TaskType.FolderMovement & "," & 4)
+            requestIds = GetIds(IdsTaches, Task.StatusType.Completed & "," & 4)
             If Not String.IsNullOrEmpty(requestIds) Then
                 traitement = True
             End If
@@ -351,11 +351,11 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
                     _cmd.CommandTimeout = Parametres.CommandTimeOutSelect
 
                     Select Case typeTask
-                        Case TaskType.FolderMovement
+                        Case GEDObjetTypes.Fichier
                             _cmd.CommandText = SQLFETCHAVIS_Fichier
-                        Case TaskType.DocumentMovement
+                        Case GEDObjetTypes.DocumentPhysique
                             _cmd.CommandText = SQLFETCHAVIS_DocumentPhysique
-                        Case TaskType.Mail
+                        Case GEDObjetTypes.Email
                             _cmd.CommandText = SQLFETCHAVIS_Courriel
                     End Select
 
@@ -375,13 +375,13 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
                         MssqlCommun.AddParamToCommand(_cmd, "idUniteAdm", SqlDbType.Int, idUniteAdm)
                     End If
                     Select Case typeTask
-                        Case TaskType.FolderMovement
+                        Case GEDObjetTypes.Fichier
                             _cmd.CommandText += " ORDER BY OBJET1.ID, WOFL_TASK.IDTASK, WOFL_TASK.IDTASKTYPE, WOFL_TASK.RANK "
-                        Case TaskType.DocumentMovement
+                        Case GEDObjetTypes.DocumentPhysique
                             ' Document movement rows are grouped by physical document rather than
                             ' by OBJET1.ID.
                             _cmd.CommandText += " ORDER BY SYGID_DOCUMENTPHYSIQUE.IDDOCUMENTPHYSIQUE, WOFL_TASK.IDTASK, WOFL_TASK.IDTASKTYPE, WOFL_TASK.RANK "
-                        Case TaskType.Mail
+                        Case GEDObjetTypes.Email
                             _cmd.CommandText += " ORDER BY OBJET1.ID, WOFL_TASK.IDTASK, WOFL_TASK.IDTASKTYPE, WOFL_TASK.RANK "
                     End Select
 
@@ -424,7 +424,7 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
                                    ByVal idconvention As Long, _
                                    ByVal deNoBoite As String, _
                                    ByVal aNoBoite As String, _
-                                   ByVal etat() As String, ByVal idUniteAdm As Long, ByVal params As Parametres) As List(Of DossierPhysiqueReportEntity)
+                                   ByVal etat() As String, ByVal idUniteAdm As Long, ByVal params As Parametres) As List(Of DossierPhysiqueReportEntity) Implements IDossierPhysiqueReportEntityDAL.GetBordereauTransfertCDSA
         Dim i As Integer
         Dim _list As New List(Of DossierPhysiqueReportEntity)
         Dim _cmd As New SqlClient.SqlCommand

@@ -224,8 +224,8 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
 
     ''' <summary>
     ''' Builds a correspondence/task entry. Columns 0-9 are common to every typeObjet. From column
-    ''' 10 on, the layout depends on typeObjet. DOCUMENTPHYSIQUE expects 55 columns (0-54).
-    ''' DOSSIERPHYSIQUE and TACHE expect 50 (0-49), because five document-only columns are absent
+    ''' 10 on, the layout depends on typeObjet. DocumentPhysique expects 55 columns (0-54).
+    ''' Fichier and Email expect 50 (0-49), because five document-only columns are absent
     ''' and the rest shift down. For any other typeObjet, nothing past column 9 is read. Returns
     ''' Nothing when the row's hidden-task flag is set, so callers must skip Nothing results.
     ''' </summary>
@@ -304,7 +304,7 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
 
 
         Select Case typeObjet
-            Case CommunTypeObjet.DOCUMENTPHYSIQUE
+            Case GEDObjetTypes.DocumentPhysique
                 If Not dataReader.IsDBNull(10) Then
                     ' Convert.ToInt64 on a Decimal rounds to the nearest integer, with ties to
                     ' even: 2.5 gives 2, 3.5 gives 4.
@@ -520,7 +520,7 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
             ' confidentiality, IdDossierPhysique and Titre. Each later index is shifted down
             ' accordingly (TitreObjet at 10 here, 12 there), so adding a column to one query means
             ' renumbering only that branch.
-            Case CommunTypeObjet.DOSSIERPHYSIQUE, CommunTypeObjet.TACHE
+            Case GEDObjetTypes.Fichier, GEDObjetTypes.Email
 
                 If Not dataReader.IsDBNull(10) Then
                     documentPhysiqueReport.TitreObjet = EncodeString(dataReader.GetString(10))

@@ -82,7 +82,7 @@ Public Class MssqlEmailDAL
     ''' Permanently removes an email. The steps run in order: first processing link, object,
     ''' event log, datafichier rows of attachments, then files on disk.
     ''' </summary>
-    Public Sub DeleteEmailPermanently(ByVal obj As GEDObjet)
+    Public Sub DeleteEmailPermanently(ByVal obj As GEDObjet) Implements IEmailDAL.DeleteEmailPermanently
         Dim sb As StringBuilder
         Dim sbFiles As StringBuilder
         Dim listeFile() As String

@@ -47,7 +47,7 @@ Public Class MssqlLocalisationEtendueDAL
 #End Region
 #Region "Implémentation des méthodes de ILocalisationEtendueDAL"
 
-    Public Sub CreerLocalisationEtendue(ByVal objet As LocalisationEtendue)
+    Public Sub CreerLocalisationEtendue(ByVal objet As LocalisationEtendue) Implements ILocalisationEtendueDAL.CreerLocalisationEtendue
         Dim command As IDbCommand = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Me.Session.Connection.CreateCommand, "CreerLocalisationEtendue")
         Dim param As IDataParameter = command.CreateParameter()
 
@@ -125,7 +125,7 @@ Public Class MssqlLocalisationEtendueDAL
     ''' <summary>
     ''' Rewrites every editable column of the row identified by IdLocalisationEtendue.
     ''' </summary>
-    Public Sub MettreAJourLocalisationEtendue(ByVal objet As LocalisationEtendue)
+    Public Sub MettreAJourLocalisationEtendue(ByVal objet As LocalisationEtendue) Implements ILocalisationEtendueDAL.MettreAJourLocalisationEtendue
         Dim command As IDbCommand = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Me.Session.Connection.CreateCommand, "MettreAJourLocalisation")
         Dim param As IDataParameter = command.CreateParameter()
 
@@ -184,7 +184,7 @@ Public Class MssqlLocalisationEtendueDAL
     ''' Returns every location of the agreement, used and free alike. ObtenirItems disposes the
     ''' command.
     ''' </summary>
-    Public Function ObtenirListeLocalisationEtenduePar(ByVal idconvention As Long) As System.Collections.Generic.List(Of LocalisationEtendue)
+    Public Function ObtenirListeLocalisationEtenduePar(ByVal idconvention As Long) As System.Collections.Generic.List(Of LocalisationEtendue) Implements ILocalisationEtendueDAL.ObtenirListeLocalisationEtenduePar
         Dim command As IDbCommand = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Me.Session.Connection.CreateCommand, "ObtenirListeLocalisationEtenduePar")
         Dim param As IDataParameter = command.CreateParameter()
 
@@ -202,7 +202,7 @@ Public Class MssqlLocalisationEtendueDAL
     ''' The row is deleted by IdLocalisationEtendue only, and the other fields of objet are
     ''' ignored.
     ''' </summary>
-    Public Sub SupprimerLocalisationEtendue(ByVal objet As LocalisationEtendue)
+    Public Sub SupprimerLocalisationEtendue(ByVal objet As LocalisationEtendue) Implements ILocalisationEtendueDAL.SupprimerLocalisationEtendue
         Dim command As IDbCommand = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Me.Session.Connection.CreateCommand, "SupprimerLocalisationEtendue")
         Dim param As IDataParameter = command.CreateParameter()
 
@@ -220,7 +220,7 @@ Public Class MssqlLocalisationEtendueDAL
 
 #End Region 'Implémentation des méthodes de ILocalisationEtendueDAL
 
-    Public Function ObtenirLocalisationEtendue(ByVal idLocal As Long) As LocalisationEtendue
+    Public Function ObtenirLocalisationEtendue(ByVal idLocal As Long) As LocalisationEtendue Implements ILocalisationEtendueDAL.ObtenirLocalisationEtendue
         Dim command As IDbCommand = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Me.Session.Connection.CreateCommand, "ObtenirListeLocalisationEtenduePar")
         Dim param As IDataParameter = command.CreateParameter()
         Dim localisationEtendue As LocalisationEtendue = Nothing
@@ -328,7 +328,7 @@ Public Class MssqlLocalisationEtendueDAL
     ''' yields one row per container, so DISTINCT collapses a location with two containers back
     ''' to a single row.
     ''' </summary>
-    Public Function ObtenirLocalisationEtendueLibre(ByVal idconvention As Long) As System.Collections.Generic.List(Of LocalisationEtendue)
+    Public Function ObtenirLocalisationEtendueLibre(ByVal idconvention As Long) As System.Collections.Generic.List(Of LocalisationEtendue) Implements ILocalisationEtendueDAL.ObtenirLocalisationEtendueLibre
         'le cas ou idlocalisationetendue (suite a une modification) mais lors de la modification 
         'il voit second contenant qui avait remplacer le premier ...
         Dim sqlCommand As String = "SELECT DISTINCT L.IDLOCALISATIONETENDUE, L.IDCONVENTION, L.CODE, L.DESCRIPTION, (SELECT COUNT(*) FROM SYGID_CONTENANT C WHERE C.IDLOCALISATIONETENDUE = L.IDLOCALISATIONETENDUE) ETAT, L.IDDEPOT, L.CREELE, L.CREEPAR, L.MODIFIELE, L.MODIFIEPAR, L.TJRSDISPONIBLE, D.CODE " & _
@@ -353,7 +353,7 @@ Public Class MssqlLocalisationEtendueDAL
     ''' Because D.IDDEPOT is tested in the WHERE clause, locations without a depot are never
     ''' returned here despite the outer join.
     ''' </summary>
-    Public Function ObtenirLocalisationEtendueLibreParDepot(ByVal idconvention As Long, ByVal depot As Long) As System.Collections.Generic.List(Of LocalisationEtendue)
+    Public Function ObtenirLocalisationEtendueLibreParDepot(ByVal idconvention As Long, ByVal depot As Long) As System.Collections.Generic.List(Of LocalisationEtendue) Implements ILocalisationEtendueDAL.ObtenirLocalisationEtendueLibreParDepot
         'le cas ou idlocalisationetendue (suite a une modification) mais lors de la modification 
         'il voit second contenant qui avait remplacer le premier ...
         Dim sqlCommand As String = "SELECT DISTINCT L.IDLOCALISATIONETENDUE, L.IDCONVENTION, L.CODE, L.DESCRIPTION, (SELECT COUNT(*) FROM SYGID_CONTENANT C WHERE C.IDLOCALISATIONETENDUE = L.IDLOCALISATIONETENDUE) ETAT, L.IDDEPOT, L.CREELE, L.CREEPAR, L.MODIFIELE, L.MODIFIEPAR, L.TJRSDISPONIBLE, D.CODE " & _
@@ -406,7 +406,7 @@ Public Class MssqlLocalisationEtendueDAL
         Return newLocal
     End Function
 
-    Public Function FindLocalisationEtendueByCode(ByVal Code As String, ByVal pageSize As Integer, ByVal pageIndex As Integer, ByRef totalRecords As Integer, ByVal idConvention As Long) As SortableBindingList(Of LocalisationEtendue)
+    Public Function FindLocalisationEtendueByCode(ByVal Code As String, ByVal pageSize As Integer, ByVal pageIndex As Integer, ByRef totalRecords As Integer, ByVal idConvention As Long) As SortableBindingList(Of LocalisationEtendue) Implements ILocalisationEtendueDAL.FindLocalisationEtendueByCode
 
         Dim selectCommand As SqlCommand = Nothing
         Dim selectCountCommand As SqlCommand = Nothing
@@ -499,7 +499,7 @@ Public Class MssqlLocalisationEtendueDAL
         Return liste
     End Function
 
-    Public Function FindLocalisationEtendueByDescription(ByVal Description As String, ByVal pageSize As Integer, ByVal pageIndex As Integer, ByRef totalRecords As Integer, ByVal idConvention As Long) As SortableBindingList(Of LocalisationEtendue)
+    Public Function FindLocalisationEtendueByDescription(ByVal Description As String, ByVal pageSize As Integer, ByVal pageIndex As Integer, ByRef totalRecords As Integer, ByVal idConvention As Long) As SortableBindingList(Of LocalisationEtendue) Implements ILocalisationEtendueDAL.FindLocalisationEtendueByDescription
         Dim selectCommand As SqlCommand = Nothing
         Dim selectCountCommand As SqlCommand = Nothing
         Dim readerEventuelClient As SqlDataReader = Nothing
@@ -573,7 +573,7 @@ Public Class MssqlLocalisationEtendueDAL
         Return liste
     End Function
 
-    Public Function FindLocalisationEtendueByEtat(ByVal Etat As String, ByVal pageSize As Integer, ByVal pageIndex As Integer, ByRef totalRecords As Integer, ByVal idConvention As Long) As SortableBindingList(Of LocalisationEtendue)
+    Public Function FindLocalisationEtendueByEtat(ByVal Etat As String, ByVal pageSize As Integer, ByVal pageIndex As Integer, ByRef totalRecords As Integer, ByVal idConvention As Long) As SortableBindingList(Of LocalisationEtendue) Implements ILocalisationEtendueDAL.FindLocalisationEtendueByEtat
         Dim selectCommand As SqlCommand = Nothing
         Dim selectCountCommand As SqlCommand = Nothing
         Dim readerEventuelClient As SqlDataReader = Nothing
@@ -632,7 +632,7 @@ Public Class MssqlLocalisationEtendueDAL
     ''' The search is on the depot code. Locations without a depot have a NULL D.Code and never
     ''' match.
     ''' </summary>
-    Public Function FindLocalisationEtendueByDepot(ByVal Depot As String, ByVal pageSize As Integer, ByVal pageIndex As Integer, ByRef totalRecords As Integer, ByVal idconvention As Long) As SortableBindingList(Of LocalisationEtendue)
+    Public Function FindLocalisationEtendueByDepot(ByVal Depot As String, ByVal pageSize As Integer, ByVal pageIndex As Integer, ByRef totalRecords As Integer, ByVal idconvention As Long) As SortableBindingList(Of LocalisationEtendue) Implements ILocalisationEtendueDAL.FindLocalisationEtendueByDepot
         Dim selectCommand As SqlCommand = Nothing
         Dim selectCountCommand As SqlCommand = Nothing
         Dim readerEventuelClient As SqlDataReader = Nothing

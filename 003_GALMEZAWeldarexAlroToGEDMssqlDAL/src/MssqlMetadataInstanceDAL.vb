@@ -1252,7 +1252,7 @@ Public Class MssqlMetadataInstanceDAL
     ''' CInt, so it must be numeric text within Int32 range. Errors surface as raw exceptions,
     ''' not DALException.
     ''' </summary>
-    Public Function FindInstanceMetadonne(ByVal idModele As String, ByVal Valeur As String) As Boolean
+    Public Function FindInstanceMetadonne(ByVal idModele As String, ByVal Valeur As String) As Boolean Implements GED.DAL.IMetadataInstanceDAL.FindInstanceMetadonne
         Dim objCommand As SqlClient.SqlCommand = Commun.Mssql.MssqlCommun.CreateMssqlTextCommand("Select COUNT(*) as compte FROM GED_INSTANCEMETADONNEE WHERE IDModeleMetadonnee = @idModeleMetadonnee AND VALEURE = @valeur", Me.DataSourceConnection)
         Me.Session.BindToTransaction(objCommand)
         Commun.Mssql.MssqlCommun.AddParamToCommand(objCommand, "IDModeleMetadonnee", SqlDbType.BigInt, CInt(idModele))
@@ -1272,7 +1272,7 @@ Public Class MssqlMetadataInstanceDAL
     ''' True when the owner already has an instance with this title in ged_instanceMetadonnee,
     ''' whatever its model. Errors are not wrapped.
     ''' </summary>
-    Public Function FindDoublonMeta(ByVal IdObjetProprietaire As Long, ByVal Titre As String) As Boolean
+    Public Function FindDoublonMeta(ByVal IdObjetProprietaire As Long, ByVal Titre As String) As Boolean Implements GED.DAL.IMetadataInstanceDAL.FindDoublonMeta
         Dim objCommand As SqlClient.SqlCommand = Commun.Mssql.MssqlCommun.CreateMssqlTextCommand("Select COUNT(*) as compte FROM GED_INSTANCEMETADONNEE WHERE IdObjetProprietaire = @IdObjetProprietaire AND TITRE = @Titre", Me.DataSourceConnection)
         Me.Session.BindToTransaction(objCommand)
         Commun.Mssql.MssqlCommun.AddParamToCommand(objCommand, "IdObjetProprietaire", SqlDbType.BigInt, IdObjetProprietaire)

@@ -229,4 +229,94 @@ Partial Public Class MssqlMetadataModeleValeurDAL
 
     End Sub
 
+    ''' <summary>
+    ''' Reads one value by its Id; Nothing when no row has it.
+    ''' </summary>
+    Public Function FetchModeleMetadonneeValeur(ByVal ID As Long) As ModeleMetadonneeValeur Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IMetadataModeleValeurDAL.FetchModeleMetadonneeValeur
+        Dim res As ModeleMetadonneeValeur = Nothing
+        Dim objReader As SqlDataReader = Nothing
+        Dim objCommand As SqlCommand = Nothing
+
+        Try
+            objCommand = MssqlCommun.CreateMssqlTextCommand(String.Concat(SQLFETCHMETADATAMODELEVALEUR, " WHERE id = @Id"), DataSourceConnection)
+            Session.BindToTransaction(objCommand)
+            MssqlCommun.AddParamToCommand(objCommand, "Id", SqlDbType.BigInt, ID)
+
+            objReader = objCommand.ExecuteReader()
+            If objReader.Read Then
+                res = CreateModeleMetadonneeValeurFromDataReader(objReader)
+            End If
+
+        Catch ex As Exception
+            m_logger.Error("Erreur à l'exécution de la fonction 'FetchModeleMetadonneeValeur'", ex)
+            Throw New DALException(String.Format(ERRORMESSAGE, "FetchModeleMetadonneeValeur") & ex.Message, ex)
+        Finally
+            If Not objCommand Is Nothing Then
+                objCommand.Dispose()
+            End If
+
+            If Not objReader Is Nothing AndAlso Not objReader.IsClosed Then
+                objReader.Close()
+            End If
+        End Try
+
+        Return res
+    End Function
+
+    ''' <summary>
+    ''' Writes the text and the disable date of a stored value; a missing DisableDate is stored
+    ''' as NULL, as on insert.
+    ''' </summary>
+    Public Sub UpdateMetadataModeleValeur(ByVal objMDModeleValeur As ModeleMetadonneeValeur) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IMetadataModeleValeurDAL.UpdateMetadataModeleValeur
+        Dim objCommand As SqlCommand = Nothing
+
+        Try
+            With objMDModeleValeur
+                objCommand = MssqlCommun.CreateMssqlTextCommand("UPDATE ged_modeleMetadonneeValeur SET valeur = @valeur, disabledate = @disabledate WHERE id = @Id", Me.DataSourceConnection)
+                Session.BindToTransaction(objCommand)
+
+                MssqlCommun.AddParamToCommand(objCommand, "valeur", SqlDbType.NVarChar, .Valeur)
+                If .DisableDate IsNot Nothing Then
+                    MssqlCommun.AddParamToCommand(objCommand, "disabledate", SqlDbType.DateTime, .DisableDate)
+                Else
+                    MssqlCommun.AddParamToCommand(objCommand, "disabledate", SqlDbType.DateTime, DBNull.Value)
+                End If
+                MssqlCommun.AddParamToCommand(objCommand, "Id", SqlDbType.BigInt, .Id)
+
+                objCommand.ExecuteNonQuery()
+            End With
+
+        Catch ex As Exception
+            m_logger.Error("Erreur à l'exécution de la fonction 'UpdateMetadataModeleValeur'", ex)
+            Throw New DALException(String.Format(ERRORMESSAGE, "UpdateMetadataModeleValeur") & ex.Message, ex)
+        Finally
+            If Not objCommand Is Nothing Then
+                objCommand.Dispose()
+            End If
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Removes one value by its Id; an Id that matches no row is not an error.
+    ''' </summary>
+    Public Sub DeleteMetadataModeleValeur(ByVal ID As Long) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IMetadataModeleValeurDAL.DeleteMetadataModeleValeur
+        Dim objCommand As SqlCommand = Nothing
+
+        Try
+            objCommand = MssqlCommun.CreateMssqlTextCommand("DELETE FROM ged_modeleMetadonneeValeur WHERE id = @Id", DataSourceConnection)
+            Session.BindToTransaction(objCommand)
+            MssqlCommun.AddParamToCommand(objCommand, "Id", SqlDbType.BigInt, ID)
+
+            objCommand.ExecuteNonQuery()
+
+        Catch ex As Exception
+            m_logger.Error("Erreur à l'exécution de la fonction 'DeleteMetadataModeleValeur'", ex)
+            Throw New DALException(String.Format(ERRORMESSAGE, "DeleteMetadataModeleValeur") & ex.Message, ex)
+        Finally
+            If Not objCommand Is Nothing Then
+                objCommand.Dispose()
+            End If
+        End Try
+    End Sub
+
 End Class

@@ -361,7 +361,7 @@ Public Class MssqlObjetDAL
                End If
            End Try
        End Sub
-       Private Sub UpdateObjet_Iface(ByVal objObjet As GEDObjet, ByVal updateDates As Boolean, ByVal updateCalender As Boolean) Implements IObjetDAL.UpdateObjet
+       Private Sub UpdateObjet_Iface(ByVal objObjet As GEDObjet, Optional ByVal updateDates As Boolean = True, Optional ByVal updateCalender As Boolean = True) Implements IObjetDAL.UpdateObjet
            UpdateObjet(objObjet, updateDates, updateCalender)
        End Sub
 
@@ -978,7 +978,7 @@ Public Class MssqlObjetDAL
                If cmd IsNot Nothing Then cmd.Dispose()
            End Try
        End Function
-       Public Function IsParentExist(ByVal idParent As Long) As Boolean
+       Public Function IsParentExist(ByVal idParent As Long) As Boolean Implements IObjetDAL.IsParentExist
            Dim result As Boolean = False
            Dim cmd As SqlCommand = Nothing
            Dim sql = "select * from objet where id = @idPArent"

@@ -374,7 +374,7 @@ Public Class MssqlObjetRefDAL
     ''' <param name="idObjet2">Id joint de l'objet</param>
     ''' <param name="isIncludeInDiary">Indicateur de prise en compte dans le diary</param>
     ''' <param name="rank">Rang de la jointure</param>
-    Public Sub UpdateObjetRef(ByVal idObjet1 As Long, ByVal idObjet2 As Long, ByVal isIncludeInDiary As Boolean, ByVal rank As Integer)
+    Public Sub UpdateObjetRef(ByVal idObjet1 As Long, ByVal idObjet2 As Long, ByVal isIncludeInDiary As Boolean, ByVal rank As Integer) Implements IObjetRefDAL.UpdateObjetRef
         Dim bMustCommit As Boolean
         Dim cmd As System.Data.SqlClient.SqlCommand = Nothing
         Dim cmd2 As System.Data.SqlClient.SqlCommand = Nothing

@@ -1570,7 +1570,7 @@ Public Class MssqlObjetSystemeDAL
             ByVal filterByObjectState As String, _
             ByVal TitleFilter As String, _
             ByVal formsOnlyFilter As Boolean _
-        ) As DetailParentListe
+        ) As DetailParentListe Implements IObjetSystemeDAL.GetChildrens
 
         ' Unpaged counterpart of GetDetailParentListe: it returns all matching children
         ' ordered by objet.id, with TotalMatches from a separate count. It has no unit filter

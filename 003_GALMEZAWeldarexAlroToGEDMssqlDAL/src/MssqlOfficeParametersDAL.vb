@@ -229,7 +229,7 @@ Public Class MssqlOfficeParametersDAL
         End Try
     End Function
 
-    Public Overloads Function [Get](ByVal name As String) As OfficePropertiesParameter Implements IParametresOfficeDal.Get
+    Public Overloads Function [Get](ByVal name As String) As OfficePropertiesParameter
         Dim retVal As New OfficePropertiesParameter
         Dim sql As String = "SELECT id, enabled, creele, creepar, modifiele, modifiepar, name, id_modal " & _
                             "FROM pgdoc_Parametres_Office WHERE name = @name"
@@ -310,7 +310,7 @@ Public Class MssqlOfficeParametersDAL
         Return [Get](id)
     End Function
 
-    Public Overloads Function GetAll() As SortableBindingList(Of OfficePropertiesParameter) Implements IParametresOfficeDal.GetAll
+    Public Overloads Function GetAll() As SortableBindingList(Of OfficePropertiesParameter)
         ' Same query as FetchAllMetadataOfficeParameters, but it fills a SortableBindingList
         ' instead of a List.
         Dim RetVal As New SortableBindingList(Of OfficePropertiesParameter)

@@ -246,7 +246,7 @@ Public Class MssqlPdfParametersDAL
         End Try
     End Function
 
-    Public Function [Get](name As String) As PdfPropertiesParameter Implements IParametresPdfDal.Get
+    Public Function [Get](name As String) As PdfPropertiesParameter
         Dim pdfParameterInstance As PdfPropertiesParameter = New PdfPropertiesParameter()
         Dim sqlQuery As String = "SELECT id, enabled, creele, creepar, modifiele, modifiepar, name, id_modal FROM pgdoc_Parametres_Pdf WHERE name = @name"
 
@@ -338,7 +338,7 @@ Public Class MssqlPdfParametersDAL
         Return [Get](id)
     End Function
 
-    Public Function GetAll() As SortableBindingList(Of PdfPropertiesParameter) Implements IParametresPdfDal.GetAll
+    Public Function GetAll() As SortableBindingList(Of PdfPropertiesParameter)
         Dim result As SortableBindingList(Of PdfPropertiesParameter) = New SortableBindingList(Of PdfPropertiesParameter)
         ' Unfiltered, so disabled rows are included.
         Dim sqlQuery As String = "SELECT id, enabled, creele, creepar, modifiele, modifiepar, name, id_modal FROM pgdoc_parametres_Pdf"

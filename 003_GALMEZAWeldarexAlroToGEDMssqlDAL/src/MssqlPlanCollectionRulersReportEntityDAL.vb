@@ -34,7 +34,7 @@ Public Class MssqlPlanCollectionRulersReportEntityDAL
     ''' list.
     ''' </summary>
     Public Function GetDataReport(recueil As Long, IDConvention As Long, objSession As DALSession, TypeReport As Char, deCode As String, aCode As String, includeRemarks As Boolean,
-                                     includeCalender As Boolean, Remarque As String, processusActivite As Boolean) As SortableBindingList(Of PlanCollectionRulersReportEntity)
+                                     includeCalender As Boolean, Remarque As String, processusActivite As Boolean) As SortableBindingList(Of PlanCollectionRulersReportEntity) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.IPlanCollectionRulersReportEntity.GetDataReport
         Dim returnReportEntity As New SortableBindingList(Of PlanCollectionRulersReportEntity)
         Dim cmd As SqlClient.SqlCommand = Nothing
         Dim dataReader As SqlClient.SqlDataReader = Nothing

@@ -1564,7 +1564,7 @@ Public Class MssqlPlanRulersReportEntityDAL
 
         Try
             ' This session is disposed in the Finally block whether the lookup succeeds or fails.
-            dalSession = DALFactory.OpenSession()
+            dalSession = GEDEntite.DALFactory.OpenSession()
 
             objCodeClassificationList = RegleConservation.GetCodeClassListByRegle(dalSession, TypeOfSearch, RegleCode, IdConvention)
 

@@ -57,7 +57,7 @@ Public Class MssqlProfileProviderDAL
     ''' </summary>
     ''' <param name="username">Nom d'utilisateur du profil à supprimer</param>
     ''' <remarks>Pourrait baisser le flag IsDeleted</remarks>
-    Public Function DeleteProfile(ByVal username As String) As Integer
+    Public Function DeleteProfile(ByVal username As String) As Integer Implements IProfileProviderDAL.DeleteProfile
 
         Dim mustCleanupTransaction As Boolean
 
@@ -121,8 +121,8 @@ Public Class MssqlProfileProviderDAL
             Session.BeginTransaction()
         End If
 
-        If Configuration.ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = Nothing _
-                    OrElse Configuration.ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = "TRUE" Then
+        If System.Configuration.ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = Nothing _
+                    OrElse System.Configuration.ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = "TRUE" Then
             Dim objProfileProviderDal As IProfileProviderDAL = CType(Factory.GetDAL(session:=Session, dalType:="ProfileProvider"), IProfileProviderDAL)
             'Pas besoin de AutoCorrection car c'est seulement une alerte. Si l'usager acquiert tout de même la tache lors de la modif, il 
             'l,obtient ailleurs dans la structure qu'il doit acquerir; donc, le IMessagerie sert seulement a valider snr l,usager donné a 
@@ -272,8 +272,8 @@ Public Class MssqlProfileProviderDAL
             Session.BeginTransaction()
         End If
 
-        If Configuration.ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = Nothing _
-                    OrElse Configuration.ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = "TRUE" Then
+        If System.Configuration.ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = Nothing _
+                    OrElse System.Configuration.ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = "TRUE" Then
             'ajout historique 
             'Pas besoin de AutoCorrection car seulement une alerte. Si l,usager est réeelemnt habilite, l,objet qui correspond aux droits d,usagers
             'Va le permettre ou non.
@@ -629,7 +629,7 @@ Public Class MssqlProfileProviderDAL
         Return returnValue
     End Function
 
-    Public Function CountUserAdmin() As Integer
+    Public Function CountUserAdmin() As Integer Implements IProfileProviderDAL.CountUserAdmin
         Dim count As Integer = 0
 
         Dim objCommand As New SqlCommand()

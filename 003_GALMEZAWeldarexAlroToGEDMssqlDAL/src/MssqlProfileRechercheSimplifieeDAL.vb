@@ -51,7 +51,7 @@ Public Class MssqlProfileRechercheSimplifieeDAL
     ''' Looks up an option by exact OPTNAME. When none matches, it throws
     ''' RecordInexistantException. SingleRow keeps only the first row if names repeat.
     ''' </summary>
-    Public Function GetOptionRecherche(OptionRechercheName As String) As OptionRechercheData
+    Public Function GetOptionRecherche(OptionRechercheName As String) As OptionRechercheData Implements IProfileRechercheSimplifieeDAL.GetOptionRecherche
 
         Dim command As SqlCommand = Nothing
         Dim reader As SqlDataReader = Nothing
@@ -91,7 +91,7 @@ Public Class MssqlProfileRechercheSimplifieeDAL
     ''' <summary>
     ''' Every option name in the table. An empty table gives an empty array, never Nothing.
     ''' </summary>
-    Public Function GetAllOptionRecherche() As String()
+    Public Function GetAllOptionRecherche() As String() Implements IProfileRechercheSimplifieeDAL.GetAllOptionRecherche
 
         Dim command As SqlCommand = Nothing
         Dim reader As SqlDataReader = Nothing

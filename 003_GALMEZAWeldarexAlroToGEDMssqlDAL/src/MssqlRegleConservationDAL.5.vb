@@ -209,7 +209,7 @@ Partial Public Class MssqlRegleConservationDAL
     ''' </summary>
     ''' <param name="regleId">ID de la règle de conservation à supprimer</param>
     ''' <remarks></remarks>
-    Public Sub DeleteRegleConservation(ByVal regleId As Int64)
+    Public Sub DeleteRegleConservation(ByVal regleId As Int64) Implements IRegleConservationDAL.DeleteRegleConservation
         Dim m_cmd As New SqlClient.SqlCommand
         Dim bIsInTransaction As Boolean
 
@@ -260,7 +260,7 @@ Partial Public Class MssqlRegleConservationDAL
     ''' <param name="idconvention">id de la convention</param>
     ''' <returns>retourne la liste des regles de conservation</returns>
     ''' <remarks></remarks>
-    Public Function GetListeReglesDelaisParConvention(ByVal idconvention As Int64) As GED.RegleConservationDelaisList
+    Public Function GetListeReglesDelaisParConvention(ByVal idconvention As Int64) As GED.RegleConservationDelaisList Implements IRegleConservationDAL.GetListeReglesDelaisParConvention
 
         Dim mCol As New GED.RegleConservationDelaisList
         Dim mReader As SqlClient.SqlDataReader = Nothing

@@ -24,7 +24,7 @@ Partial Public Class MssqlRegleConservationDAL
   ''' descriptions of their twelve periods, ordered by rule code. Returns an empty list when
   ''' nothing matches.
   ''' </summary>
-  Public Function FindReglesDelaisByTitre(ByVal idconvention As Long, ByVal Titre As String) As RegleConservationDelaisList
+  Public Function FindReglesDelaisByTitre(ByVal idconvention As Long, ByVal Titre As String) As RegleConservationDelaisList Implements IRegleConservationDAL.FindReglesDelaisByTitre
     Dim listforReturn As New RegleConservationDelaisList
     Dim cmd As New SqlCommand
     Dim datareader As SqlDataReader = Nothing
@@ -120,7 +120,7 @@ Partial Public Class MssqlRegleConservationDAL
   ''' Same query as FindReglesDelaisByTitre except for the NUMEROCALENDRIER filter; the select
   ''' list, joins and filters must be kept in step with it.
   ''' </summary>
-  Public Function FindReglesDelaisByNoCalendrier(ByVal idconvention As Long, ByVal noCalendrier As String) As RegleConservationDelaisList
+  Public Function FindReglesDelaisByNoCalendrier(ByVal idconvention As Long, ByVal noCalendrier As String) As RegleConservationDelaisList Implements IRegleConservationDAL.FindReglesDelaisByNoCalendrier
     Dim listforReturn As New RegleConservationDelaisList
     Dim cmd As New SqlCommand
     Dim datareader As SqlDataReader = Nothing

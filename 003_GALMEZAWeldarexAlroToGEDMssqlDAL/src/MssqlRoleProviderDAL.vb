@@ -55,7 +55,7 @@ Public Class MssqlRoleProviderDAL
   ''' <summary>
   ''' This method is not part of IRoleProviderDAL and can be reached only through this class.
   ''' </summary>
-  Public Function GetRole(ByVal roleName As String) As RoleData
+  Public Function GetRole(ByVal roleName As String) As RoleData Implements IRoleProviderDAL.GetRole
     Dim objCmd As SqlCommand = Nothing
     Dim objReader As SqlDataReader = Nothing
     Dim objRole As RoleData

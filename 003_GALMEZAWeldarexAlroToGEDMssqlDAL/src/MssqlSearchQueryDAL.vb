@@ -47,7 +47,7 @@ Public Class MssqlSearchQueryDAL
     ''' DeleteAllSearchCriterias. It never begins, commits or rolls back a transaction, and it
     ''' is not part of ISearchQueryDAL.
     ''' </summary>
-    Public Sub DeleteSearchQuery(ByVal id As Long)
+    Public Sub DeleteSearchQuery(ByVal id As Long) Implements GED.DAL.ISearchQueryDAL.DeleteSearchQuery
 
         Dim SQLCommand As String = "DELETE FROM SearchQuery WHERE id = @id"
         Dim cmd As Data.SqlClient.SqlCommand = Nothing

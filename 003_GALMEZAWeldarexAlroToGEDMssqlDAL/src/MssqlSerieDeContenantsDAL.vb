@@ -59,7 +59,7 @@ Public Class MssqlSerieDeContenantsDAL
     Public Sub CreerUneSerieDeContenants(ByVal objet As SerieDeContenants) Implements ISerieDeContenantsDAL.CreerUneSerieDeContenants
         ' Inserts a new row and stores the generated identity in objet.Id. Parameters are matched
         ' by name, so the order they are added in does not matter.
-        Dim aCommand As IDbCommand = Handler(Of System.Data.IDbCommand)(Function() MyBase.Session.Connection.CreateCommand, "CreerUneSerieDeContenants")
+        Dim aCommand As IDbCommand = MyTableConfiguration.Handler(Of System.Data.IDbCommand)(Function() MyBase.Session.Connection.CreateCommand, "CreerUneSerieDeContenants")
         Dim aParam As IDataParameter = aCommand.CreateParameter
 
         aCommand.CommandText = insertClause
@@ -115,7 +115,7 @@ Public Class MssqlSerieDeContenantsDAL
         }
         aCommand.Parameters.Add(aParam)
 
-        Handler(Of Integer)(AddressOf aCommand.ExecuteNonQuery, "CreerUneSerieDeContenants")
+        MyTableConfiguration.Handler(Of Integer)(AddressOf aCommand.ExecuteNonQuery, "CreerUneSerieDeContenants")
 
         ' If no identity came back, the value is DBNull and the CType to Long throws.
         objet.Id = CType(aParam.Value, Long)
@@ -131,7 +131,7 @@ Public Class MssqlSerieDeContenantsDAL
         ' Rewrites the code, description, convention and modification audit columns of the row
         ' matching objet.Id. The affected-row count is discarded, so an Id with no row finishes
         ' without error.
-        Dim aCommand As IDbCommand = Handler(Of System.Data.IDbCommand)(Function() MyBase.Session.Connection.CreateCommand, "MettreAJourUneSerieDeContenants")
+        Dim aCommand As IDbCommand = MyTableConfiguration.Handler(Of System.Data.IDbCommand)(Function() MyBase.Session.Connection.CreateCommand, "MettreAJourUneSerieDeContenants")
         Dim aParam As IDataParameter
 
         aCommand.CommandText = updateClause
@@ -175,7 +175,7 @@ Public Class MssqlSerieDeContenantsDAL
         aParam.Value = objet.Id
         aCommand.Parameters.Add(aParam)
 
-        Handler(Of Integer)(AddressOf aCommand.ExecuteNonQuery, "MettreAJourUneSerieDeContenantst")
+        MyTableConfiguration.Handler(Of Integer)(AddressOf aCommand.ExecuteNonQuery, "MettreAJourUneSerieDeContenantst")
         If aCommand IsNot Nothing Then aCommand.Dispose()
     End Sub
 
@@ -186,7 +186,7 @@ Public Class MssqlSerieDeContenantsDAL
     ''' <remarks></remarks>
     Public Function ObtenirListeSerieDeContenants() As List(Of SerieDeContenants) Implements ISerieDeContenantsDAL.ObtenirListeSerieDeContenants
         ' Returns every row without a filter or ORDER BY. RunSelectCommand disposes the command.
-        Dim aCommand As IDbCommand = Handler(Of System.Data.IDbCommand)(Function() MyBase.Session.Connection.CreateCommand, "obtenirListeTypeDeContenant")
+        Dim aCommand As IDbCommand = MyTableConfiguration.Handler(Of System.Data.IDbCommand)(Function() MyBase.Session.Connection.CreateCommand, "obtenirListeTypeDeContenant")
 
         aCommand.CommandText = sqlClause
         MyBase.Session.BindToTransaction(aCommand)
@@ -202,7 +202,7 @@ Public Class MssqlSerieDeContenantsDAL
     Public Function ObtenirSerieDeContenants(ByVal id As Long) As SerieDeContenants Implements ISerieDeContenantsDAL.ObtenirSerieDeContenants
         ' Returns Nothing when no row has this id, whereas ObtenirUneSerieDeDossiers throws in
         ' that case.
-        Dim aCommand As IDbCommand = Handler(Of System.Data.IDbCommand)(Function() MyBase.Session.Connection.CreateCommand, "ObtenirSerieDeContenants")
+        Dim aCommand As IDbCommand = MyTableConfiguration.Handler(Of System.Data.IDbCommand)(Function() MyBase.Session.Connection.CreateCommand, "ObtenirSerieDeContenants")
         Dim aParam As IDataParameter
         Dim results As List(Of SerieDeContenants)
 
@@ -234,7 +234,7 @@ Public Class MssqlSerieDeContenantsDAL
     ''' <remarks></remarks>
     Public Function ObtenirSerieDeContenantsPar(ByVal idconvention As Long) As List(Of SerieDeContenants) Implements ISerieDeContenantsDAL.ObtenirSerieDeContenantsPar
         ' Returns an empty list when the convention has no series.
-        Dim aCommand As IDbCommand = Handler(Of System.Data.IDbCommand)(Function() MyBase.Session.Connection.CreateCommand, "ObtenirSerieDeContenantsPar")
+        Dim aCommand As IDbCommand = MyTableConfiguration.Handler(Of System.Data.IDbCommand)(Function() MyBase.Session.Connection.CreateCommand, "ObtenirSerieDeContenantsPar")
         Dim aParam As IDataParameter
 
         aCommand.CommandText = sqlClause & " WHERE IDCONVENTION = @idconvention "
@@ -288,7 +288,7 @@ Public Class MssqlSerieDeContenantsDAL
             m_logger.Error("Erreur à l'exécution de la fcontion 'RunSelectCommand'", ex)
             ' A failure partway through discards the rows already read, and the caller receives
             ' only the wrapped exception.
-            Throw GetDALException("RunSelectCommand", ex)
+            Throw MyTableConfiguration.GetDALException("RunSelectCommand", ex)
         Finally
             If aCommand IsNot Nothing Then aCommand.Dispose()
             If Not aReader Is Nothing Then
@@ -308,7 +308,7 @@ Public Class MssqlSerieDeContenantsDAL
     ''' DeleteSerieDeContenants applies.
     ''' </summary>
     Public Sub SupprimerUneSerieDeContenants(ByVal id As Long) Implements ISerieDeContenantsDAL.SupprimerUneSerieDeContenants
-        Dim aCommand As IDbCommand = Handler(Of System.Data.IDbCommand)(Function() MyBase.Session.Connection.CreateCommand, "SupprimerUneSerieDeContenants")
+        Dim aCommand As IDbCommand = MyTableConfiguration.Handler(Of System.Data.IDbCommand)(Function() MyBase.Session.Connection.CreateCommand, "SupprimerUneSerieDeContenants")
         Dim aParam As IDataParameter
 
         aCommand.CommandText = deleteClause
@@ -319,7 +319,7 @@ Public Class MssqlSerieDeContenantsDAL
         aParam.Value = id
         aCommand.Parameters.Add(aParam)
 
-        Handler(Of Integer)(AddressOf aCommand.ExecuteNonQuery, "SupprimerUneSerieDeContenants")
+        MyTableConfiguration.Handler(Of Integer)(AddressOf aCommand.ExecuteNonQuery, "SupprimerUneSerieDeContenants")
         If aCommand IsNot Nothing Then aCommand.Dispose()
     End Sub
 
@@ -345,7 +345,7 @@ Public Class MssqlSerieDeContenantsDAL
             m_logger.Info("Destruction non valide du Code", ex)
             Throw
         End Try
-        aCommand = Handler(Of System.Data.IDbCommand)(Function() MyBase.Session.Connection.CreateCommand, "DeleteSerieDeContenants")
+        aCommand = MyTableConfiguration.Handler(Of System.Data.IDbCommand)(Function() MyBase.Session.Connection.CreateCommand, "DeleteSerieDeContenants")
         ' Only a transaction started here is committed or rolled back here. A transaction the
         ' caller already owns is left for the caller to finish.
         If MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then

@@ -176,7 +176,7 @@ Public Class MssqlSerieDeDossierDAL
     ''' caller unwrapped. If several rows match, only the first is read, and with no ORDER BY
     ''' which one comes first is not defined.
     ''' </summary>
-    Public Function ObtenirUneSerieDeDossiersCode(ByVal idConvention As Long, ByVal CodeDos As String) As SerieDeDossiers
+    Public Function ObtenirUneSerieDeDossiersCode(ByVal idConvention As Long, ByVal CodeDos As String) As SerieDeDossiers Implements ISerieDeDossiersDAL.ObtenirUneSerieDeDossiersCode
 
         Dim oSerieDeDossier As SerieDeDossiers = Nothing
         'Instancier une connexion à la source de données

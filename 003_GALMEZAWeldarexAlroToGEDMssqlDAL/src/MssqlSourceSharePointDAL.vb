@@ -162,7 +162,7 @@ Public Class MssqlSourceSharePointDAL : Inherits BaseDAL : Implements ISourceSha
   ''' retourne la liste des nom d'utilisateur associé à la source
   ''' </summary>
   ''' <param name="idSource">Identifieur unique de la source</param>
-  Function FetchUserListInSource(ByVal idSource As Long) As List(Of String)
+  Function FetchUserListInSource(ByVal idSource As Long) As List(Of String) Implements ISourceSharePointDAL.FetchUserListInSource
     ' Returns the usernames linked to the source. The list is empty when there is none or the
     ' source does not exist.
     Dim cmdJunctionTable As SqlCommand = Nothing
@@ -216,7 +216,7 @@ Public Class MssqlSourceSharePointDAL : Inherits BaseDAL : Implements ISourceSha
   ''' This and RemoveUserFromSource are public members outside ISourceSharePointDAL. Callers must
   ''' hold this class type to reach them.
   ''' </summary>
-  Public Sub AssignUserToSource(ByVal username As String, ByVal sourceid As Long)
+  Public Sub AssignUserToSource(ByVal username As String, ByVal sourceid As Long) Implements ISourceSharePointDAL.AssignUserToSource
     'insère un lien entre un usager et une source SharePoint
     Dim temp As Boolean
     Dim cmd As SqlCommand = Nothing
@@ -266,7 +266,7 @@ Public Class MssqlSourceSharePointDAL : Inherits BaseDAL : Implements ISourceSha
     End Try
   End Sub
 
-  Public Sub RemoveUserFromSource(ByVal username As String, ByVal sourceid As Long)
+  Public Sub RemoveUserFromSource(ByVal username As String, ByVal sourceid As Long) Implements ISourceSharePointDAL.RemoveUserFromSource
     'enlève un lien entre un usager et une source SharePoint
     Dim temp As Boolean
     Dim cmd As SqlCommand = Nothing

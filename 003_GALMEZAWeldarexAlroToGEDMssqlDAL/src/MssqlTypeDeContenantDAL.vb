@@ -219,7 +219,7 @@ Public Class MssqlTypeDeContenantDAL
         Catch ex As Exception
 
             m_logger.Error("Erreur à l'exécution de la fonction 'RunSelectCommand'", ex)
-            GetDALException("RunSelectCommand", ex)
+            MyTableConfiguration.GetDALException("RunSelectCommand", ex)
 
         Finally
             If Not aCommand Is Nothing Then

@@ -107,7 +107,7 @@ Public Class MssqlUserLogTimeMFADAL
     ''' <summary>
     ''' Returns every row with no filter. The list is empty when the table is.
     ''' </summary>
-    Public Function GetUserLogTimeMFAList() As UserLogTimeMFAList
+    Public Function GetUserLogTimeMFAList() As UserLogTimeMFAList Implements IUserLogTimeMFADAL.GetUserLogTimeMFAList
         Dim list As New UserLogTimeMFAList()
         Dim command As New SqlCommand()
         Dim dr As SqlDataReader = Nothing

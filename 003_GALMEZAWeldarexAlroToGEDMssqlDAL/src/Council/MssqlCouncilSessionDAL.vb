@@ -284,13 +284,13 @@ Public Class MssqlCouncilSessionDAL
 
     'façade
 
-    Public Overloads Function GetAll(idConvention As Long) As SortableBindingList(Of CouncilSession)
+    Public Overloads Function GetAll(idConvention As Long) As SortableBindingList(Of CouncilSession) Implements IBaseDal(Of CouncilSession).GetAll
         Return GetAll(Nothing, Nothing, idConvention)
     End Function
 
     'façade
 
-    Public Overloads Function GetAll(idConvention As Long, withDtl As Boolean) As SortableBindingList(Of CouncilSession)
+    Public Overloads Function GetAll(idConvention As Long, withDtl As Boolean) As SortableBindingList(Of CouncilSession) Implements IBaseDal(Of CouncilSession).GetAll
         Return GetAll(Nothing, Nothing, idConvention)
     End Function
 
@@ -939,7 +939,7 @@ Public Class MssqlCouncilSessionDAL
     ''' Returns Nothing when no session references idObject, unlike Get, which throws. With several
     ''' matches, the first row read is used. Councillors and items are loaded.
     ''' </summary>
-    Public Function GetCouncilByIdObjectMinutes(idObject As Long) As CouncilSession
+    Public Function GetCouncilByIdObjectMinutes(idObject As Long) As CouncilSession Implements ICouncilSessionDAL.GetCouncilByIdObjectMinutes
         Dim oCouncilSession As New CouncilSession
         Dim SQL_SELECT As String = "select CSP_Council.ID, CSP_Council.ASSEMBLYTYPEID, CSP_Council.COUNCILDATE, CSP_Council.GENERALDIRECTOR, " _
             & "CSP_Council.SESSIONPRESIDENT, CSP_Council.RESOLUTIONGENERATE, CSP_Council.CREELE, CSP_Council.CREEPAR, " _
@@ -988,7 +988,7 @@ Public Class MssqlCouncilSessionDAL
     ''' <summary>Permet de vérifier si un formulaire est inclus dans un PV de session dont les résolutions ont été générées.</summary>
     ''' <param name="idObject">id du formulaire</param>
     ''' <returns>True si inclus</returns>
-    Function IsFormIncludeInCouncilWithGeneratedResolutions(idObject As Long) As Boolean
+    Function IsFormIncludeInCouncilWithGeneratedResolutions(idObject As Long) As Boolean Implements ICouncilSessionDAL.IsFormIncludeInCouncilWithGeneratedResolutions
         ' Counts items of this form across every session whose resolutions are generated. Any
         ' count above zero gives True. The '1' literal converts implicitly to the bit column.
         Dim sql As String = "SELECT COUNT(*) FROM CSP_COUNCIL JOIN CSP_COUNCILITEM ON CSP_COUNCIL.ID = CSP_COUNCILITEM.CSP_COUNCILID " _

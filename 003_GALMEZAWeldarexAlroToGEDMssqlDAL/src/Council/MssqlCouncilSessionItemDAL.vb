@@ -206,7 +206,7 @@ Namespace Council
             Throw New NotSupportedException
         End Function
 
-        Public Function [Get](ByVal councilSession As CouncilSession, ByVal id As Long, ByVal loadListCouncilItemVote As Boolean) As CouncilSession_Item
+        Public Function [Get](ByVal councilSession As CouncilSession, ByVal id As Long, ByVal loadListCouncilItemVote As Boolean) As CouncilSession_Item Implements ICouncilSessionItemDAL.Get
             ' This instance is either replaced by the loaded item or the method throws; it is
             ' never returned empty.
             Dim myCouncilSession_Item As New CouncilSession_Item
@@ -263,7 +263,7 @@ Namespace Council
         ''' <param name="id"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Public Function GetByObjectId(ByVal councilSession As CouncilSession, ByVal id As Long, ByVal loadListCouncilItemVote As Boolean) As CouncilSession_Item
+        Public Function GetByObjectId(ByVal councilSession As CouncilSession, ByVal id As Long, ByVal loadListCouncilItemVote As Boolean) As CouncilSession_Item Implements ICouncilSessionItemDAL.GetByObjectId
             Dim ReturnValue As CouncilSession_Item = Nothing
 
             ' When the document appears on several agendas, ordering by id descending returns the
@@ -334,7 +334,7 @@ Namespace Council
         ''' <param name="councilSession"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Public Function GetAll(ByVal councilSession As CouncilSession) As SortableBindingList(Of CouncilSession_Item)
+        Public Function GetAll(ByVal councilSession As CouncilSession) As SortableBindingList(Of CouncilSession_Item) Implements ICouncilSessionItemDAL.GetAll
             Dim ReturnValue As New SortableBindingList(Of CouncilSession_Item)
             Dim reader As SqlDataReader = Nothing
             Dim cmd As SqlCommand = Nothing

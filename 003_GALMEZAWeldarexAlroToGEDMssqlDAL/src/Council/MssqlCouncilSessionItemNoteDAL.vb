@@ -101,7 +101,7 @@ Namespace Council
         ''' </summary>
         ''' <returns>A SortableBindingList <see cref="CouncilSession_ItemNote" /></returns>
         ''' <remarks></remarks>
-        Public Shadows Function [Get](ByVal councilSessionItem As CouncilSession_Item, ByVal noteType As NoteTypeEnum) As SortableBindingList(Of CouncilSession_ItemNote) Implements ICouncilSessionItemNoteDAL.Get
+        Public Function [Get](ByVal councilSessionItem As CouncilSession_Item, ByVal noteType As NoteTypeEnum) As SortableBindingList(Of CouncilSession_ItemNote) Implements ICouncilSessionItemNoteDAL.Get
             Dim councilSessionItemNoteList = New SortableBindingList(Of CouncilSession_ItemNote)()
             Dim objReader As System.Data.SqlClient.SqlDataReader = Nothing
 

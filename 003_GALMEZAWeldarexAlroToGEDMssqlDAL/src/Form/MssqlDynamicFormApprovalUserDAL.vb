@@ -106,7 +106,7 @@ Namespace Form
 
 		End Function
 
-		Public Function GetAll(ByVal idForm As Long) As SortableBindingList(Of DynamicFormApprovalUser)
+		Public Function GetAll(ByVal idForm As Long) As SortableBindingList(Of DynamicFormApprovalUser) Implements IDynamicFormApprovalUserDAL.GetAll
 
 			Dim listOfUsers As New SortableBindingList(Of DynamicFormApprovalUser)
 			Dim objReader As SqlDataReader = Nothing

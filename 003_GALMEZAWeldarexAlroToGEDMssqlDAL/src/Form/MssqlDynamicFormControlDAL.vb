@@ -110,7 +110,7 @@ Namespace Form
         ''' <param name="id">the dynamic form control id to delete.</param>
         ''' <returns>True if the dynamic form control was successfully deleted, false otherwise.</returns>
         ''' <remarks></remarks>   
-        Public Function Delete(ByVal id As Long) As Boolean
+        Public Function Delete(ByVal id As Long) As Boolean Implements IDynamicFormControlDAL.Delete
 
             Dim cmd As SqlCommand = Nothing
 
@@ -166,7 +166,7 @@ Namespace Form
         ''' <param name="objectID">Parent object ID.</param>
         ''' <returns>True if successfully deleted, false otherwise.</returns>
         ''' <remarks></remarks>
-        Public Function DeletetAll(ByVal objectID As Long) As Boolean
+        Public Function DeletetAll(ByVal objectID As Long) As Boolean Implements IDynamicFormControlDAL.DeletetAll
 
             Dim cmd As SqlCommand = Nothing
 
@@ -309,7 +309,7 @@ Namespace Form
         ''' <param name="id">the dynamic form control id to load.</param>
         ''' <returns>A DynamicFormControl object.</returns>
         ''' <remarks></remarks>  
-        Public Function [Get](ByVal id As Long) As DynamicFormControl
+        Public Function [Get](ByVal id As Long) As DynamicFormControl Implements IDynamicFormControlDAL.Get
 
 
             'Initialisation
@@ -383,7 +383,7 @@ Namespace Form
         ''' renvoi la liste des DynamicFormControl attachés à un objet 
         ''' </summary> 
         ''' <remarks></remarks>   
-        Public Function GetAll(ByVal objectID As Long) As SortableBindingList(Of DynamicFormControl)
+        Public Function GetAll(ByVal objectID As Long) As SortableBindingList(Of DynamicFormControl) Implements IDynamicFormControlDAL.GetAll
 
             'Initialisation
             Dim list As SortableBindingList(Of DynamicFormControl) = New SortableBindingList(Of DynamicFormControl)
@@ -455,7 +455,7 @@ Namespace Form
         ''' </summary>
         ''' <param name="dynamicFormControl">the dynamic form control to save.</param>
         ''' <returns>the DynamicFormControl object (as it does not have to be modified by this call).</returns>        
-        Public Function Save(ByVal dynamicFormControl As DynamicFormControl) As DynamicFormControl
+        Public Function Save(ByVal dynamicFormControl As DynamicFormControl) As DynamicFormControl Implements IDynamicFormControlDAL.Save
 
             Dim cmd As SqlCommand = Nothing
 
@@ -633,7 +633,7 @@ Namespace Form
         ''' <param name="list">liste des DynamicFormControl.</param>
         ''' <param name="objectID">l'objet parent</param> 
         ''' <remarks></remarks>
-        Public Function SaveAll(ByVal list As SortableBindingList(Of DynamicFormControl), ByVal objectID As Long) As Boolean
+        Public Function SaveAll(ByVal list As SortableBindingList(Of DynamicFormControl), ByVal objectID As Long) As Boolean Implements IDynamicFormControlDAL.SaveAll
 
             Dim resultat As Boolean = True
             Try

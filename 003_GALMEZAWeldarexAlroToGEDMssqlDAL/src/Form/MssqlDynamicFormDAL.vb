@@ -165,7 +165,7 @@ Namespace Form
         End Function
 
 
-        Public Function [Get](ByVal id As Long, ByVal loadAllInfos As Boolean) As Ged.Form.DynamicForm
+        Public Function [Get](ByVal id As Long, ByVal loadAllInfos As Boolean) As Ged.Form.DynamicForm Implements GALMEZA.Weldarex.AlroTo.GED.DAL.Form.IDynamicFormDAL.Get
             Dim result As New Ged.Form.DynamicForm
             Dim local_sqlText As String
 
@@ -225,7 +225,7 @@ Namespace Form
             Return result
         End Function
 
-        Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, ByVal loadAllInfos As Boolean, ByVal idConvention As Long) As SortableBindingList(Of Ged.Form.DynamicForm)
+        Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, ByVal loadAllInfos As Boolean, ByVal idConvention As Long) As SortableBindingList(Of Ged.Form.DynamicForm) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.Form.IDynamicFormDAL.GetAll
             Dim result As New SortableBindingList(Of Ged.Form.DynamicForm)
             Dim local_reader As SqlDataReader = Nothing
             Dim local_command As SqlClient.SqlCommand = Nothing

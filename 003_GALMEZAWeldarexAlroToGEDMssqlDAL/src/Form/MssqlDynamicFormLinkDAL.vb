@@ -230,7 +230,7 @@ Namespace Form
         ''' </remarks>
         ''' -----------------------------------------------------------------------------
         Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, _
-                                ByVal loadAllInfos As Boolean, ByVal idConvention As Long) As SortableBindingList(Of DynamicFormLink)
+                                ByVal loadAllInfos As Boolean, ByVal idConvention As Long) As SortableBindingList(Of DynamicFormLink) Implements IBaseDal(Of DynamicFormLink).GetAll
             Dim forms As New SortableBindingList(Of DynamicFormLink)
             ' Only idConvention filters the list; typeSearch, textSearch and loadAllInfos are
             ' accepted but do not change the query. The inner join on OBJET leaves out links whose

@@ -327,7 +327,7 @@ Public Class MssqlModelTemplateDAL
     ''' The argument is an object ID compared with IDOBJECT, not a template ID. The result is True
     ''' if any template references that object, whatever the object's SUPPRIME flag.
     ''' </summary>
-    Public Function IsUsedInModelTemplate(ByVal ID As Long) As Boolean
+    Public Function IsUsedInModelTemplate(ByVal ID As Long) As Boolean Implements IModelTemplateDAL.IsUsedInModelTemplate
         Dim cmd As SqlCommand = Nothing
 
         Dim objReader As SqlDataReader = Nothing

@@ -58,7 +58,7 @@ Namespace Form
         ''' <summary>
         ''' Deletes every user row of the model; zero matching rows is not an error.
         ''' </summary>
-        Public Function DeleteAll(ByVal idModel As Long) As Boolean
+        Public Function DeleteAll(ByVal idModel As Long) As Boolean Implements ITrustModelUserDAL.DeleteAll
             Dim objCommand As SqlCommand = Nothing
             Dim autoCommitTransaction As Boolean
 

@@ -211,7 +211,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
         ''' first one read is returned, and the query sets no order. This overload is not part of
         ''' IGroupeDAL, so callers must hold an MssqlGroupeDAL to use it.
         ''' </summary>
-        Public Function Fetch(ByVal nom As String) As Groupe
+        Public Function Fetch(ByVal nom As String) As Groupe Implements IGroupeDAL.Fetch
             Dim cmd As SqlCommand = Nothing
             Dim returnValue As Groupe = Nothing
             Dim reader As SqlDataReader = Nothing

@@ -258,7 +258,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
 		''' </summary>
 		''' <param name="Id"></param>
 		''' <remarks></remarks>
-		Public Sub DeleteUsagerFonction(ByVal Id As Long)
+		Public Sub DeleteUsagerFonction(ByVal Id As Long) Implements IUsagerFonctionsDAL.DeleteUsagerFonction
 
 			Dim cmd As SqlCommand = Nothing
 
@@ -404,7 +404,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
 		''' <param name="Id">Fonction Identificateur</param>
 		''' <returns>UsagerFonctions</returns>
 		''' <remarks></remarks>
-        Public Function FetchUsagerFonction(ByVal Id As Long) As UsagerFonctions
+        Public Function FetchUsagerFonction(ByVal Id As Long) As UsagerFonctions Implements IUsagerFonctionsDAL.FetchUsagerFonction
 
             Dim objUsagerFcts As UsagerFonctions = Nothing
 
