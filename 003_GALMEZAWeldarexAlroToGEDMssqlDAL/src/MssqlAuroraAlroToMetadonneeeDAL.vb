@@ -284,13 +284,13 @@ Public Class MssqlAuroraAlroToMetadonneeeDAL
             ' TailleMetadonnee keeps its default. Any other type leaves both type and size unset,
             ' with only the title filled.
             Select Case modeleMetadonnee.Type
-                Case MetadataTypes.Integer
+                Case MetadataTypes.Entier
                     auroraAlroTo.TypeMetadonnee = "Entier"
                     auroraAlroTo.TailleMetadonnee = modeleMetadonnee.Taille
-                Case MetadataTypes.Text
+                Case MetadataTypes.Texte
                     auroraAlroTo.TypeMetadonnee = "Texte"
                     auroraAlroTo.TailleMetadonnee = modeleMetadonnee.Taille
-                Case MetadataTypes.Date
+                Case MetadataTypes.Date_
                     auroraAlroTo.TypeMetadonnee = "Date"
             End Select
         End If

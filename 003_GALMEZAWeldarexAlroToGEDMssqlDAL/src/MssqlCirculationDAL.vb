@@ -399,7 +399,7 @@ Public MustInherit Class MssqlCirculationDAL
         End With
     End Sub
     ''' <summary>
-    ''' LIBRE, and any state not listed, is stored as 'L'. This must stay the inverse of
+    ''' RETOUR, and any state not listed, is stored as 'L'. This must stay the inverse of
     ''' convertCharToEtatReservation, or a saved state would read back differently.
     ''' </summary>
     Private Function convertEtatReservationTo(ByVal etat As Circulation.ETATRESERVATION) As Char
@@ -415,7 +415,7 @@ Public MustInherit Class MssqlCirculationDAL
         Return res
     End Function
     Private Function convertCharToEtatReservation(ByVal value As Char) As Circulation.ETATRESERVATION
-        Dim res As Circulation.ETATRESERVATION = Circulation.ETATRESERVATION.LIBRE
+        Dim res As Circulation.ETATRESERVATION = Circulation.ETATRESERVATION.RETOUR
         If value = "E"c Then
             res = Circulation.ETATRESERVATION.EMPRUNTE
         ElseIf value = "R"c Then

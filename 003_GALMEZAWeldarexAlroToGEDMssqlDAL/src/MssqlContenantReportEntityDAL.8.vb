@@ -226,7 +226,7 @@ Partial Public Class MssqlContenantReportEntityDAL
 
             Select Case typeCont
                 Case "D"
-                    result.TypeContainer = Contenant.TYPECONTENU.DOSSIER
+                    result.TypeContainer = Contenant.TYPECONTENU.DETAILLE
                     If Not reader.IsDBNull(11) Then result.CodeClassification = EncodeString(reader.GetString(11))
                     If Not reader.IsDBNull(12) Then result.NumeroSequence = EncodeString(reader.GetString(12))
                     If Not reader.IsDBNull(13) Then
@@ -235,8 +235,8 @@ Partial Public Class MssqlContenantReportEntityDAL
                         result.AutreRegle = GetMeta(result.IdContenuSommaire, "AutreRègle")
                         result.TypeDocument = GetMeta(result.IdContenuSommaire, "TypeDocument")
 
-                        ' Only classification-request events are loaded for this folder.
-                        Dim oListeEvenements As EvenementList = GEDObjet.GetListeEvenement(result.IdContenuSommaire, Integer.Parse(TypeEvenement.DEMANDECLASSIFICATION), -1)
+                        ' Only Declasser events are loaded for this folder.
+                        Dim oListeEvenements As EvenementList = GEDObjet.GetListeEvenement(result.IdContenuSommaire, Integer.Parse(TypeEvenement.Declasser), -1)
 
                         ' Sorting is skipped when there are fewer than two events. After any
                         ' sort, the first event supplies the responsible user.
@@ -298,9 +298,9 @@ Partial Public Class MssqlContenantReportEntityDAL
                         End If
 
                     Else
-                        ' Under Toutes or Summary, the range runs from the opening date to the
+                        ' Under DateOuverture or DateFermeture, the range runs from the opening date to the
                         ' closing date.
-                        If params.CalCalDatPhySAI = parametresdateValidationDossierPhysique.Toutes OrElse params.CalCalDatPhySAI = parametresdateValidationDossierPhysique.Summary Then
+                        If params.CalCalDatPhySAI = parametresdateValidationDossierPhysique.DateOuverture OrElse params.CalCalDatPhySAI = parametresdateValidationDossierPhysique.DateFermeture Then
                             ''' S'ils existent, la DateDe = Contenant.DateOuverture et DateA = Contenant.DateFermeture
                             ''' si non Contenu "D" => DateDe = DateA = DateOuverture
                             result.DateDe = result.DateOuverture
@@ -313,9 +313,9 @@ Partial Public Class MssqlContenantReportEntityDAL
                                 result.DateA = result.DateOuverture
                             End If
                         Else
-                            ' With ParAnneeFinanciere and no fiscal year, DateDe and DateA
+                            ' With AnneFinanciere and no fiscal year, DateDe and DateA
                             ' stay unset. This branch does not fall back to the opening dates.
-                            If params.CalCalDatPhySAI = parametresdateValidationDossierPhysique.ParAnneeFinanciere AndAlso Not String.IsNullOrEmpty(result.AnneeFinanciere) Then
+                            If params.CalCalDatPhySAI = parametresdateValidationDossierPhysique.AnneFinanciere AndAlso Not String.IsNullOrEmpty(result.AnneeFinanciere) Then
                                 ' A nine-character year such as "2019-2020" gives DateDe = 1
                                 ' January 2019 and DateA = 1 January 2020. Day and month are
                                 ' both 01, so the culture's day/month order cannot change the
@@ -343,7 +343,7 @@ Partial Public Class MssqlContenantReportEntityDAL
                     End If
 
                 Case "S"
-                    result.TypeContainer = Contenant.TYPECONTENU.CONTENU
+                    result.TypeContainer = Contenant.TYPECONTENU.SOMMAIRE
                     ' The document count arrives as a decimal and is narrowed to Long.
                     If Not reader.IsDBNull(11) Then result.NbrDocumentsPhysiques = CType(reader.GetDecimal(11), Long)
                     If Not reader.IsDBNull(12) Then result.DateOuverture = reader.GetDateTime(12)

@@ -233,7 +233,7 @@ Public Class MssqlDocumentPhysiqueDAL : Inherits MssqlObjetDAL
             DeleteObjetPermanently(obj)
             ' The event is logged through Session, so it commits or rolls back together with
             ' the deletion when this method owns the transaction.
-            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Suppression_Définitive, obj.ID, GALMEZA.Weldarex.AlroTo.Commun.GEDEntiteTypes.DocumentPhysique, obj.Titre, Session)
+            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, obj.ID, GALMEZA.Weldarex.AlroTo.Commun.GEDEntiteTypes.GEDObjet, obj.Titre, Session)
 
             If OwnTransaction Then Session.CommitTransaction()
 

@@ -628,7 +628,7 @@ Public Class MssqlDossierDAL : Inherits MssqlObjetDAL : Implements IDossierDAL
             ' back when this method owns the transaction.
             DeleteObjetPermanently(obj)
 
-            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Suppression, obj.ID, GEDEntiteTypes.Dossier, obj.Titre, MyBase.Session)
+            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, obj.ID, GEDEntiteTypes.Dossier, obj.Titre, MyBase.Session)
 
             'Si on a ouvert ici la transaction, la fermer..
             If commitNow Then
@@ -908,10 +908,10 @@ Public Class MssqlDossierDAL : Inherits MssqlObjetDAL : Implements IDossierDAL
             If Not .IsDBNull(.GetOrdinal("anneefinanciere")) Then objDossier.AnneeFinanciere = EncodeString(.GetString(.GetOrdinal("anneefinanciere")))
             If Not .IsDBNull(.GetOrdinal("typedossier")) Then
                 objDossier.TypeDossier = CInt(.GetDecimal(.GetOrdinal("typedossier")))
-                ' A folder whose TypeDossier is Pliant gets its Type replaced by
-                ' PliantLecteur. The full reader does not do this.
-                If objDossier.TypeDossier = DossierVirtuelTypes.DossierVirtuelTypes.Pliant Then
-                    objDossier.Type = GEDObjetTypes.PliantLecteur
+                ' A folder whose TypeDossier is Vert gets its Type set to DossierGID, the kind
+                ' that Dossier gives Vert. The full reader does not do this.
+                If objDossier.TypeDossier = DossierVirtuelTypes.bl.Vert Then
+                    objDossier.Type = GEDObjetTypes.DossierGID
                 End If
             End If
             If Not .IsDBNull(.GetOrdinal("iddossier")) Then objDossier.IdDossier = EncodeString(.GetString(.GetOrdinal("iddossier")))

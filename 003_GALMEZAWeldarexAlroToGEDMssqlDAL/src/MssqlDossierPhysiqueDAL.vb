@@ -207,7 +207,7 @@ Public Class MssqlDossierPhysiqueDAL : Inherits MssqlObjetDAL : Implements IDoss
             End If
             Me.DeleteObjetPermanently(obj)
 
-            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Purge, obj.ID, GEDEntiteTypes.DossierPhysique, obj.Titre, Me.Session)
+            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, obj.ID, GEDEntiteTypes.GEDObjet, obj.Titre, Me.Session)
 
             If isInTransaction Then Me.Session.CommitTransaction()
         Catch ex As Exception

@@ -721,11 +721,11 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
 
         ' Report fields this query never supplies are set to empty strings, so the report receives
         ' defined values instead of the entity's defaults.
-        documentPhysiqueReport.IndexSpecialiseMEQ = String.Empty
-        documentPhysiqueReport.DestinataireMEQ = String.Empty
-        documentPhysiqueReport.RepondantMEQ = String.Empty
-        documentPhysiqueReport.SignataireMEQ = String.Empty
-        documentPhysiqueReport.CodeSuiviMEQ = String.Empty
+        documentPhysiqueReport.IndexSpecialiseELVILIA = String.Empty
+        documentPhysiqueReport.DestinataireELVILIA = String.Empty
+        documentPhysiqueReport.RepondantELVILIA = String.Empty
+        documentPhysiqueReport.SignataireELVILIA = String.Empty
+        documentPhysiqueReport.CodeSuiviELVILIA = String.Empty
         documentPhysiqueReport.Organisme = String.Empty
         documentPhysiqueReport.NomAuteur = String.Empty
         documentPhysiqueReport.Titredefonction = String.Empty
@@ -733,7 +733,7 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
         documentPhysiqueReport.TransmisA = String.Empty
         documentPhysiqueReport.Remarque = String.Empty
         documentPhysiqueReport.MemoDocument = String.Empty
-        documentPhysiqueReport.ModeReceptionMEQ = String.Empty
+        documentPhysiqueReport.ModeReceptionELVILIA = String.Empty
 
         documentPhysiqueReport.Appelation = String.Empty
         documentPhysiqueReport.DossierBSM = String.Empty
@@ -748,7 +748,7 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
         documentPhysiqueReport.Courriel = String.Empty
         documentPhysiqueReport.Langue = String.Empty
         documentPhysiqueReport.LangueCorr = String.Empty
-        documentPhysiqueReport.EvenementMEQ = String.Empty
+        documentPhysiqueReport.EvenementELVILIA = String.Empty
         documentPhysiqueReport.CodeGeographique = String.Empty
 
         ' The entry is fully built before being dropped, so every column is still read, and a bad

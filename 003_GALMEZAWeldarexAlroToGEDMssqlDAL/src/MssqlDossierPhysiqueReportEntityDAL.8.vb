@@ -224,7 +224,7 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
                 Else
                     dossierphysique.DateA = dossierphysique.DateOuverture
                 End If
-            ElseIf dossierphysique.Params.CalCalDatPhySAI = parametresdateValidationDossierPhysique.AnneeFinanciere Then
+            ElseIf dossierphysique.Params.CalCalDatPhySAI = parametresdateValidationDossierPhysique.AnneFinanciere Then
                 ' The fiscal-year text sets the range to January 1st of its years. For
                 ' example, "2019-2020" (9 characters) gives 01/01/2019 to 01/01/2020, "-2020"
                 ' gives 2020 for both, and "2019-" gives 2019 for both. Any other length
@@ -445,11 +445,11 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
         ' placeholder as well.
         If code = String.Empty Then
             Select Case type
-                Case DelaisType.Annuel
+                Case DelaisType.VERIFICATION
                     codeNotEmpety = "777"
-                Case DelaisType.Fixe
+                Case DelaisType.VIGUEUR
                     codeNotEmpety = "888"
-                Case DelaisType.Text
+                Case DelaisType.MISEAJOUR
                     codeNotEmpety = "999"
             End Select
         End If

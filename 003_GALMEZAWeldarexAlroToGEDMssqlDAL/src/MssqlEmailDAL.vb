@@ -137,7 +137,7 @@ Public Class MssqlEmailDAL
             DeleteObjetPermanently(obj)
 
             'Enregistrement de l'évènement
-            GestionnaireEvenements.LoguerEvenement(TypeEvenement.DocumentSupprimeDefinitivement, obj.ID, GEDEntiteTypes.Email, obj.Titre, Session)
+            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, obj.ID, GEDEntiteTypes.GEDObjet, obj.Titre, Session)
             ' When this method owns the transaction, the object delete and the event log are
             ' committed here, before any datafichier row is removed. Each data row then gets
             ' its own transaction, so a failure part way leaves the object deleted and the

@@ -103,7 +103,7 @@ Public Class MssqlExternalUserIDDAL
 
                 'Create parameters
                 MssqlCommun.AddParamToCommand(objSaveCommand, "username", SqlDbType.VarChar, .UserName)
-                MssqlCommun.AddParamToCommand(objSaveCommand, "externaluserid", SqlDbType.VarChar, .ExternalUserID)
+                MssqlCommun.AddParamToCommand(objSaveCommand, "externaluserid", SqlDbType.VarChar, .vl)
                 Dim objIdParam As New SqlParameter("Id", SqlDbType.BigInt)
                 objIdParam.Direction = ParameterDirection.Output
                 objSaveCommand.Parameters.Add(objIdParam)
@@ -163,7 +163,7 @@ Public Class MssqlExternalUserIDDAL
 
                 'Create parameters
                 MssqlCommun.AddParamToCommand(objSaveCommand, "username", SqlDbType.VarChar, .UserName)
-                MssqlCommun.AddParamToCommand(objSaveCommand, "externaluserid", SqlDbType.VarChar, .ExternalUserID)
+                MssqlCommun.AddParamToCommand(objSaveCommand, "externaluserid", SqlDbType.VarChar, .vl)
                 MssqlCommun.AddParamToCommand(objSaveCommand, "id", SqlDbType.BigInt, .Id)
                 objSaveCommand.ExecuteNonQuery()
 
@@ -254,7 +254,7 @@ Public Class MssqlExternalUserIDDAL
 
             myObject.Id = .GetInt64(0)
             myObject.UserName = BaseDAL.EncodeString(.GetString(1))
-            myObject.ExternalUserID = BaseDAL.EncodeString(.GetString(2))
+            myObject.vl = BaseDAL.EncodeString(.GetString(2))
 
         End With
 

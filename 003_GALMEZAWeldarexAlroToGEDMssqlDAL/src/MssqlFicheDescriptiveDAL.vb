@@ -190,7 +190,7 @@ Public Class MssqlFicheDescriptiveDAL
 
                     ' TypeEmail is stored only for Email records. For every other type it is
                     ' written as NULL, whatever the entity holds.
-                    If Not entity.FicheDescriptiveType = FicheDescriptive.FicheDescriptiveTypes.Email Then
+                    If Not entity.FicheDescriptiveType = FicheDescriptive.FicheDescriptiveTypes.Courriel Then
                         MssqlCommun.AddParamToCommand(command, "TypeEmail", SqlDbType.Int, DBNull.Value)
                     Else
                         MssqlCommun.AddParamToCommand(command, "TypeEmail", SqlDbType.Int, .TypeEmail)
@@ -248,7 +248,7 @@ Public Class MssqlFicheDescriptiveDAL
 
                     ' The same rules as the insert apply here: non-Email records get a NULL
                     ' TypeEmail.
-                    If Not entity.FicheDescriptiveType = FicheDescriptive.FicheDescriptiveTypes.Email Then
+                    If Not entity.FicheDescriptiveType = FicheDescriptive.FicheDescriptiveTypes.Courriel Then
                         MssqlCommun.AddParamToCommand(command, "TypeEmail", SqlDbType.Int, DBNull.Value)
                     Else
                         MssqlCommun.AddParamToCommand(command, "TypeEmail", SqlDbType.Int, .TypeEmail)

@@ -430,7 +430,7 @@ Public Class MssqlIndexationServiceMessagesDAL
     ''' <summary>
     ''' Keeps one conversion task per object and convention and deletes the others from both the
     ''' table and the list. The list arrives ordered by id, so walking from the end keeps the
-    ''' highest id of each key. ConversionImages and ConversionPDF build the same key, so an
+    ''' highest id of each key. OCRDataSourceDocumentsWithImages and OCRDataSourceDocuments build the same key, so an
     ''' image task and a PDF task for one object count as duplicates. Tagged tasks are included.
     ''' </summary>
     Private Sub TrimMessageList(ByRef messageList As IndexationServiceMessageList)
@@ -441,7 +441,7 @@ Public Class MssqlIndexationServiceMessagesDAL
             ' Walking backwards keeps the remaining indexes valid after RemoveAt.
             For m As Integer = messageList.Count - 1 To 0 Step -1
                 message = CType(messageList.Item(m), IndexationServiceMessage)
-                If (message.Task = IndexationServiceMessage.IndexationTasks.ConversionImages) Or (message.Task = IndexationServiceMessage.IndexationTasks.ConversionPDF) Then
+                If (message.Task = IndexationServiceMessage.IndexationTasks.OCRDataSourceDocumentsWithImages) Or (message.Task = IndexationServiceMessage.IndexationTasks.OCRDataSourceDocuments) Then
                     ' Example: object 120 in convention 8 gives the key "120_8".
                     cledoc = message.ObjectID.ToString & "_" & message.ConventionID.ToString
 

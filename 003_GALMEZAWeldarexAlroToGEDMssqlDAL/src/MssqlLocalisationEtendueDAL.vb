@@ -270,7 +270,7 @@ Public Class MssqlLocalisationEtendueDAL
                 ' Utilisee, 0 gives Libre.
                 If Not reader.IsDBNull(4) Then
                     If CLng(reader.GetValue(4)) > 0 Then
-                        newLocal.EtatCourant = LocalisationEtendue.ETAT.Utilisee
+                        newLocal.EtatCourant = LocalisationEtendue.ETAT.OCCCUPE
                     Else
                         newLocal.EtatCourant = LocalisationEtendue.ETAT.Libre
                     End If
@@ -389,7 +389,7 @@ Public Class MssqlLocalisationEtendueDAL
         If Not reader.IsDBNull(3) Then newLocal.Description = BaseDAL.EncodeString(reader.GetString(3))
         If Not reader.IsDBNull(4) Then
             If CLng(reader.GetValue(4)) > 0 Then
-                newLocal.EtatCourant = LocalisationEtendue.ETAT.Utilisee
+                newLocal.EtatCourant = LocalisationEtendue.ETAT.OCCCUPE
             Else
                 newLocal.EtatCourant = LocalisationEtendue.ETAT.Libre
             End If

@@ -381,7 +381,7 @@ Public Class MssqlMetadataInstanceDAL
                 ' default styles accepts surrounding spaces and a leading sign, so " -42 "
                 ' passes while "12.5" and "9223372036854775808" fail. The text is stored as
                 ' given, not the parsed number.
-                If .Type = MetadataTypes.Numeric_integer AndAlso Not String.IsNullOrEmpty(.Valeur) Then
+                If .Type = MetadataTypes.Entier AndAlso Not String.IsNullOrEmpty(.Valeur) Then
                     Dim iTemp As Long
                     If Not Long.TryParse(.Valeur, iTemp) Then
                         Throw New Commun.DAL.ErreurValidationMetadonneeException("La valeur de la métadonnée doit être de type 'Entier'.")
@@ -436,12 +436,12 @@ Public Class MssqlMetadataInstanceDAL
                     ' The caller gets its object back with Propagation reset to None; the
                     ' requested mode survives only in this local.
                     Dim originalPropagationMode As InstanceMetadonnee.TypesPropagation = .Propagation
-                    .Propagation = InstanceMetadonnee.TypesPropagation.None
+                    .Propagation = InstanceMetadonnee.TypesPropagation.AucunePropagation
 
-                    If originalPropagationMode = InstanceMetadonnee.TypesPropagation.Simple Then
+                    If originalPropagationMode = InstanceMetadonnee.TypesPropagation.DossiersSeulement Then
                         PropagateInstanceMetadonneeToFolders(newInstanceMetadonnee, .IdObjetProprietaire, False)
 
-                    ElseIf originalPropagationMode = InstanceMetadonnee.TypesPropagation.Complete Then
+                    ElseIf originalPropagationMode = InstanceMetadonnee.TypesPropagation.Tous Then
                         ' Worked case of the Complete mode. With Obligatoire True and Valeur
                         ' Nothing or "", includeObjects is False, so the walk reaches only
                         ' objects of types 3, 8 and 13. Any other combination gives True, and
@@ -522,7 +522,7 @@ Public Class MssqlMetadataInstanceDAL
                     bIsList = True
                 End If
 
-                If .Type = MetadataTypes.Numeric_integer AndAlso Not String.IsNullOrEmpty(.Valeur) Then
+                If .Type = MetadataTypes.Entier AndAlso Not String.IsNullOrEmpty(.Valeur) Then
                     Dim iTemp As Long
                     If Not Long.TryParse(.Valeur, iTemp) Then
                         Throw New Commun.DAL.ErreurValidationMetadonneeException("La valeur de la métadonnée doit être de type 'Entier'.")
@@ -566,12 +566,12 @@ Public Class MssqlMetadataInstanceDAL
                 If bIsList Then
 
                     Dim originalPropagationMode As InstanceMetadonnee.TypesPropagation = .Propagation
-                    .Propagation = InstanceMetadonnee.TypesPropagation.None
+                    .Propagation = InstanceMetadonnee.TypesPropagation.AucunePropagation
 
-                    If originalPropagationMode = InstanceMetadonnee.TypesPropagation.Simple Then
+                    If originalPropagationMode = InstanceMetadonnee.TypesPropagation.DossiersSeulement Then
                         PropagateInstanceMetadonneeToFolders(newInstanceMetadonnee, .IdObjetProprietaire, False)
 
-                    ElseIf originalPropagationMode = InstanceMetadonnee.TypesPropagation.Complete Then
+                    ElseIf originalPropagationMode = InstanceMetadonnee.TypesPropagation.Tous Then
                         PropagateInstanceMetadonneeToFolders(newInstanceMetadonnee, .IdObjetProprietaire, Not (.Obligatoire And .Valeur = Nothing))
 
                     End If
@@ -947,14 +947,14 @@ Public Class MssqlMetadataInstanceDAL
                         ' Permission is tested with the principal carried by the instance
                         ' passed in, not by the re-fetched copy. Descendants without
                         ' Modification rights are skipped without error or event.
-                        If objInstanceMetadonnée.InstAlrotoPrincipal.HasPermissions(Commun.GEDDroits.Modification, objObjet) Then
+                        If objInstanceMetadonnée.InstAlrotoPrincipal.HasPermissions(Commun.ACL.PermissionType.MODIFICATION, objObjet) Then
                             ' FindDoublonMeta matches on title only, so an instance with the
                             ' same title but another model counts as already present and no
                             ' copy is inserted.
                             If FindDoublonMeta(objWeldarexInstanceMetadonnee.IdObjetProprietaire, objWeldarexInstanceMetadonnee.Nom) = False Then
 
                                 'Création d'un évènement
-                                objEvenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.UpdateMetaData, objWeldarexInstanceMetadonnee.IdObjetProprietaire, Commun.GEDEntiteTypes.Evenement, objWeldarexInstanceMetadonnee.Nom, Me.Session)
+                                objEvenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.PropagationMetadata, objWeldarexInstanceMetadonnee.IdObjetProprietaire, Commun.GEDEntiteTypes.GEDObjet, objWeldarexInstanceMetadonnee.Nom, Me.Session)
                                 objWeldarexInstanceMetadonnee.IdCreatedEvent = objEvenement.IdEvenement
                                 objWeldarexInstanceMetadonnee.ID = 0 'Pour créer une nouvelle instance de métadonnée plutôt que de modifier l'instance associée au dossier principal
                                 objWeldarexInstanceMetadonnee.IDModeleMetadonnee = objInstanceMetadonnée.IDModeleMetadonnee
@@ -971,7 +971,7 @@ Public Class MssqlMetadataInstanceDAL
                                 For Each item As InstanceMetadonnee In FindDoublonMetaList(objWeldarexInstanceMetadonnee.IdObjetProprietaire, objWeldarexInstanceMetadonnee.Nom)
 
                                     'Création d'un évènnement
-                                    objEvenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.UpdateMetaData, item.IdObjetProprietaire, Commun.GEDEntiteTypes.Evenement, item.Nom, Me.Session)
+                                    objEvenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.PropagationMetadata, item.IdObjetProprietaire, Commun.GEDEntiteTypes.GEDObjet, item.Nom, Me.Session)
                                     item.IdCreatedEvent = objEvenement.IdEvenement
                                     item.Valeur = objInstanceMetadonnée.Valeur
 
@@ -1093,13 +1093,13 @@ Public Class MssqlMetadataInstanceDAL
         Dim TypesFlag As String
 
         'Filtre pour appliquer que aux bons types
-        If objType <> GEDObjetTypes.InconnuSysteme Then
+        If objType <> GEDObjetTypes.All Then
             TypesFlag = String.Empty
 
             Select Case objType
                 Case GEDObjetTypes.Dossier
                     TypesFlag = "M.applyto_folder"
-                Case GEDObjetTypes.DossierImd
+                Case GEDObjetTypes.DossierGID
                     TypesFlag = "M.applyto_imdfolder"
                 Case GEDObjetTypes.Fichier
                     TypesFlag = "M.applyto_file"
@@ -1107,15 +1107,15 @@ Public Class MssqlMetadataInstanceDAL
                     TypesFlag = "M.applyto_physdoss"
                 Case GEDObjetTypes.DocumentPhysique
                     TypesFlag = "M.applyto_physdoc"
-                Case GEDObjetTypes.DocumentURL
+                Case GEDObjetTypes.URL
                     TypesFlag = "M.applyto_url"
-                Case GEDObjetTypes.DocumentEmail
+                Case GEDObjetTypes.Email
                     TypesFlag = "M.applyto_email"
-                Case GEDObjetTypes.Consignation
+                Case GEDObjetTypes.ContenuSommaire
                     TypesFlag = "M.applyto_contsummary"
                 Case GEDObjetTypes.Task
                     TypesFlag = "M.applyto_task"
-                Case GEDObjetTypes.GEDDos365
+                Case GEDObjetTypes.Dossier365
                     TypesFlag = "applyto_dos365"
             End Select
 
@@ -1182,13 +1182,13 @@ Public Class MssqlMetadataInstanceDAL
         Dim TypesFlag As String
 
         'Filtre pour appliquer que aux bons types
-        If objType <> GEDObjetTypes.InconnuSysteme Then
+        If objType <> GEDObjetTypes.All Then
             TypesFlag = String.Empty
 
             Select Case objType
                 Case GEDObjetTypes.Dossier
                     TypesFlag = "M.applyto_folder"
-                Case GEDObjetTypes.DossierImd
+                Case GEDObjetTypes.DossierGID
                     TypesFlag = "M.applyto_imdfolder"
                 Case GEDObjetTypes.Fichier
                     TypesFlag = "M.applyto_file"
@@ -1196,15 +1196,15 @@ Public Class MssqlMetadataInstanceDAL
                     TypesFlag = "M.applyto_physdoss"
                 Case GEDObjetTypes.DocumentPhysique
                     TypesFlag = "M.applyto_physdoc"
-                Case GEDObjetTypes.DocumentURL
+                Case GEDObjetTypes.URL
                     TypesFlag = "M.applyto_url"
-                Case GEDObjetTypes.DocumentEmail
+                Case GEDObjetTypes.Email
                     TypesFlag = "M.applyto_email"
-                Case GEDObjetTypes.Consignation
+                Case GEDObjetTypes.ContenuSommaire
                     TypesFlag = "M.applyto_contsummary"
                 Case GEDObjetTypes.Task
                     TypesFlag = "M.applyto_task"
-                Case GEDObjetTypes.GEDDos365
+                Case GEDObjetTypes.Dossier365
                     TypesFlag = "applyto_dos365"
             End Select
 
@@ -1333,11 +1333,11 @@ Public Class MssqlMetadataInstanceDAL
         ' Only these seven types are checked against the model's flags; any other type, such
         ' as Task, Consignation or GEDDos365, passes. ModelMetadata must not be Nothing.
         If (typeObj = GEDObjetTypes.Dossier AndAlso Not objModeleMetadonnee.ApplyToFolder) OrElse
-            (typeObj = GEDObjetTypes.DossierImd AndAlso Not objModeleMetadonnee.ApplyToImdFolder) OrElse
+            (typeObj = GEDObjetTypes.DossierGID AndAlso Not objModeleMetadonnee.ApplyToImdFolder) OrElse
             (typeObj = GEDObjetTypes.Fichier AndAlso Not objModeleMetadonnee.ApplyToFile) OrElse
             (typeObj = GEDObjetTypes.DossierPhysique AndAlso Not objModeleMetadonnee.ApplyToPhysDoss) OrElse
             (typeObj = GEDObjetTypes.DocumentPhysique AndAlso Not objModeleMetadonnee.ApplyToPhysDoc) OrElse
-            (typeObj = GEDObjetTypes.DocumentURL AndAlso Not objModeleMetadonnee.ApplyToUrl) OrElse (typeObj = GEDObjetTypes.DocumentEmail AndAlso Not objModeleMetadonnee.ApplyToEmail) Then
+            (typeObj = GEDObjetTypes.URL AndAlso Not objModeleMetadonnee.ApplyToUrl) OrElse (typeObj = GEDObjetTypes.Email AndAlso Not objModeleMetadonnee.ApplyToEmail) Then
 
             bReturn = False
         Else

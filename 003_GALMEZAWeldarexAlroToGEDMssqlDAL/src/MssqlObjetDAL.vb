@@ -377,12 +377,12 @@ Public Class MssqlObjetDAL
        Private Sub UpdateContentDatesOfParent(ByVal idParent As Long, ByVal contenuConsulteLe As DateTime, ByVal contenuConsultePar As String, ByVal contenuModifieLe As DateTime, ByVal contenuModifiePar As String) Implements IObjetDAL.UpdateContentDatesOfParent
            Dim objParent As GEDObjet = ObjetSysteme.GetObjetSimple(idParent, Session)
 
-           ' Only folders, thumbnails and classifications carry content dates; a parent of any
+           ' Only the three folder kinds (Dossier, DossierGID, Dossier365) carry content dates; a parent of any
            ' other type is left untouched. The parent is then rewritten with updateDates and
            ' updateCalender both False. Its own modified date and author are not stamped, its
            ' retention schedule is not rewritten, and UpdateObjet does not climb on to the
            ' grandparent, so propagation stops one level up.
-           If objParent.Type = GEDObjetTypes.Repertoire OrElse objParent.Type = GEDObjetTypes.Vignette OrElse objParent.Type = GEDObjetTypes.Classification Then
+           If objParent.Type = GEDObjetTypes.Dossier OrElse objParent.Type = GEDObjetTypes.DossierGID OrElse objParent.Type = GEDObjetTypes.Dossier365 Then
                If contenuConsulteLe <> DateTime.MinValue Then
                    objParent.ContenuConsulteLe = contenuConsulteLe
                End If
@@ -482,10 +482,10 @@ Public Class MssqlObjetDAL
 
                Dim param As Parametres = Parametres.GetParameters(Session, obj.IdConvention)
 
-               ' Groups are exempt from the recycle-bin quota, and a MaxObjSuppr of 0 or less
+               ' Tasks are exempt from the recycle-bin quota, and a MaxObjSuppr of 0 or less
                ' means no limit. The check uses the count before this delete: with Max 100, a
                ' count of 99 is allowed and becomes 100, while a count of 100 is refused.
-               If obj.Type <> GEDObjetTypes.Groupe AndAlso param.MaxObjSuppr > 0 AndAlso param.MaxObjSuppr <= param.NbrObjSuppr Then
+               If obj.Type <> GEDObjetTypes.Task AndAlso param.MaxObjSuppr > 0 AndAlso param.MaxObjSuppr <= param.NbrObjSuppr Then
                    Throw New MaxObjSupprException(DALException.GetErrorMessage("MaxObjSupprException"))
                End If
 
@@ -505,11 +505,11 @@ Public Class MssqlObjetDAL
                MssqlCommun.AddParamToCommand(cmd, "dataId", SqlDbType.BigInt, obj.ID)
                cmd.ExecuteNonQuery()
 
-               ' The quota counter rises by one per object sent to the recycle bin; groups are
+               ' The quota counter rises by one per object sent to the recycle bin; tasks are
                ' not counted (see UpdateNbrObjSupprParam).
                Me.UpdateNbrObjSupprParam(obj, 1)
 
-               If obj.Type <> GEDObjetTypes.Raccourci AndAlso obj.Type <> GEDObjetTypes.Groupe Then
+               If obj.Type <> GEDObjetTypes.Raccourci AndAlso obj.Type <> GEDObjetTypes.Task Then
 
                    Dim tasks As SortableBindingList(Of Task) = Task.GetTasksReferencesForDelete(Session, obj.ID)
                    If (tasks.Count) > 0 Then
@@ -941,7 +941,7 @@ Public Class MssqlObjetDAL
        Private Sub UpdateNbrObjSupprParam(ByVal obj As GEDObjet, ByVal Incr As Integer)
            Try
                'Mise à jour le nombre d'objet supprimé par paramètre de la GED
-               If obj.Type <> GEDObjetTypes.Groupe Then Parametres.UpdateNbrObjSuppr(Session, obj.IdConvention, Incr)
+               If obj.Type <> GEDObjetTypes.Task Then Parametres.UpdateNbrObjSuppr(Session, obj.IdConvention, Incr)
            Catch ex As Exception
                m_logger.Error("Erreur à l'exécution de la fonction 'UpdateNbrObjSupprParam'", ex)
                Throw

@@ -119,18 +119,18 @@ Public Class MssqlObjetSystemeDAL
             strSQLFETCHOBJET = "SELECT objet.id, objet.titre, objet.description, objet.type, (SELECT count(*) FROM objet OBJ2 LEFT OUTER JOIN CSP_DYNAMICFORM On CSP_DYNAMICFORM.OBJECTID  = OBJ2.ID " &
                 "WHERE OBJ2.idParent = objet.id AND OBJ2.SUPPRIME  <> 'O' and ISNULL (HIDEFORM , '0') <> '1') " &
                 "FROM objet " &
-                "WHERE objet.idParent = @IdParent AND objet.Supprime <> 'O' AND objet.type in (" & CInt(GEDObjetTypes.Dossier) & "," & CInt(GEDObjetTypes.Dossiervirtuel) & ")"
+                "WHERE objet.idParent = @IdParent AND objet.Supprime <> 'O' AND objet.type in (" & CInt(GEDObjetTypes.Dossier) & "," & CInt(GEDObjetTypes.Dossier365) & ")"
         ElseIf Not listIDHideIMDFolder.Contains(idParent) Then
             strSQLFETCHOBJET = "SELECT objet.id, objet.titre, objet.description, objet.type, (SELECT count(*) FROM objet OBJ2 LEFT OUTER JOIN CSP_DYNAMICFORM On CSP_DYNAMICFORM.OBJECTID  = OBJ2.ID " &
                 "WHERE OBJ2.idParent = objet.id AND OBJ2.SUPPRIME  <> 'O' and ISNULL (HIDEFORM , '0') <> '1') " &
                 "FROM objet " &
-                "WHERE objet.idParent = @IdParent AND objet.Supprime <> 'O' AND objet.type in (" & CInt(GEDObjetTypes.Dossier) & "," & CInt(GEDObjetTypes.Dossierdemande) & "," & CInt(GEDObjetTypes.Dossiervirtuel) & ")"
+                "WHERE objet.idParent = @IdParent AND objet.Supprime <> 'O' AND objet.type in (" & CInt(GEDObjetTypes.Dossier) & "," & CInt(GEDObjetTypes.DossierGID) & "," & CInt(GEDObjetTypes.Dossier365) & ")"
         Else
             'select caché pour mode affichage popup ou gestion de modèle - ajout dossier existant de GM
             strSQLFETCHOBJET = "SELECT objet.id, objet.titre, objet.description, objet.type, (SELECT count(*) FROM objet OBJ2 LEFT OUTER JOIN CSP_DYNAMICFORM On CSP_DYNAMICFORM.OBJECTID  = OBJ2.ID " &
                 "WHERE OBJ2.idParent = objet.id AND OBJ2.SUPPRIME  <> 'O' and ISNULL (HIDEFORM , '0') <> '1') " &
                 "FROM objet " &
-                "WHERE objet.idParent = @IdParent AND objet.Supprime <> 'O' AND objet.type in (" & CInt(GEDObjetTypes.Dossier) & "," & CInt(GEDObjetTypes.Dossiervirtuel) & ")"
+                "WHERE objet.idParent = @IdParent AND objet.Supprime <> 'O' AND objet.type in (" & CInt(GEDObjetTypes.Dossier) & "," & CInt(GEDObjetTypes.Dossier365) & ")"
         End If
 
         sqlCmd.CommandText = strSQLFETCHOBJET
@@ -292,7 +292,7 @@ Public Class MssqlObjetSystemeDAL
             ' ROW_NUMBER's ORDER BY cannot refer to an alias of the same select. Types outside
             ' the CASE sort as NULL, which SQL Server places first in ascending order.
             If sortColumn = "dateOuvDoc" Then
-                strOrderBy &= "case objet.type when " & CInt(GEDObjetTypes.Dossierdemande) & " then dossier.dateouverture" & _
+                strOrderBy &= "case objet.type when " & CInt(GEDObjetTypes.DossierGID) & " then dossier.dateouverture" & _
                 " when " & CInt(GEDObjetTypes.Dossierphysique) & " then Sygid_dossierphysique.DateOuverture" & _
                 " when " & CInt(GEDObjetTypes.Fichier) & " then fichier.datedudocument" & _
                 " when " & CInt(GEDObjetTypes.Email) & " then email.datedudocument" & _
@@ -347,7 +347,7 @@ Public Class MssqlObjetSystemeDAL
                                     "objet.creepar, objet.modifiepar, objet.type, objet.objetsecuresid, objet.IdConvention, objet.Icone, " & _
                                     "Sygid_UniteAdministrative.Code as UACode, Calendrier.Etat, CodeClassification.Code as ClassCode, " & _
                                     "Calendrier.NumeroSequence, sygid_dossierphysique.volume, " & _
-                                    "(case objet.type when " & CInt(GEDObjetTypes.Dossierdemande) & " then dossier.dateouverture" & _
+                                    "(case objet.type when " & CInt(GEDObjetTypes.DossierGID) & " then dossier.dateouverture" & _
                                     " when " & CInt(GEDObjetTypes.Dossierphysique) & " then Sygid_dossierphysique.DateOuverture" & _
                                     " when " & CInt(GEDObjetTypes.Fichier) & " then fichier.datedudocument" & _
                                     " when " & CInt(GEDObjetTypes.Email) & " then email.datedudocument" & _
@@ -359,7 +359,7 @@ Public Class MssqlObjetSystemeDAL
                                     "LEFT OUTER JOIN Calendrier ON Calendrier.IDOBJET = Objet.ID " & _
                                     "LEFT OUTER JOIN CodeClassification On CodeClassification.Id = Calendrier.IdCode " & _
                                     "LEFT OUTER JOIN Sygid_dossierphysique on sygid_dossierphysique.iddossierphysique = objet.id and objet.type = " & CInt(GEDObjetTypes.Dossierphysique) & _
-                                    " LEFT OUTER JOIN Dossier on Dossier.objetid = Objet.id and (objet.type = " & CInt(GEDObjetTypes.Dossier) & " or objet.type = " & CInt(GEDObjetTypes.Dossierdemande) & " or objet.type = " & CInt(GEDObjetTypes.Dossiervirtuel) & ") " & _
+                                    " LEFT OUTER JOIN Dossier on Dossier.objetid = Objet.id and (objet.type = " & CInt(GEDObjetTypes.Dossier) & " or objet.type = " & CInt(GEDObjetTypes.DossierGID) & " or objet.type = " & CInt(GEDObjetTypes.Dossier365) & ") " & _
                                     "LEFT OUTER JOIN Fichier on Fichier.objetid = Objet.id and objet.type = " & CInt(GEDObjetTypes.Fichier) & _
                                     " LEFT OUTER JOIN Email on Email.objetid = Objet.id and objet.type = " & CInt(GEDObjetTypes.Email) & _
                                     " LEFT OUTER JOIN fichedescriptive on fichedescriptive.objetid = Objet.id and objet.type = " & CInt(GEDObjetTypes.Fichedescriptive) & _
@@ -651,7 +651,7 @@ Public Class MssqlObjetSystemeDAL
             newObject.IdConvention = .GetInt64(intIndex)
             intIndex += 1
             ' Version objects always get the fixed icon name, and the stored Icone is ignored.
-            If newObject.Type = GEDObjetTypes.Version Then
+            If newObject.Type = GEDObjetTypes.VersionFicher Then
                 newObject.NumeroIcone = "VersionFichier"
             Else
                 If Not .IsDBNull(intIndex) Then
@@ -744,7 +744,7 @@ Public Class MssqlObjetSystemeDAL
                     ' Any failure reading or converting the status here is ignored so the row
                     ' still loads.
                     Try
-                        If Convert.ToInt32(.GetDecimal(2)) = GEDObjetTypes.Tache Then
+                        If Convert.ToInt32(.GetDecimal(2)) = GEDObjetTypes.Task Then
                             newObject.PathImageTask = "~/Images/objects/task.gif"
                         End If
                     Catch exc As Exception
@@ -1379,11 +1379,11 @@ Public Class MssqlObjetSystemeDAL
         Dim sqlTextCmd As String = "WITH ObjParentAndChild (id, type, idparent, level) " & _
                             "AS (" & _
                             "SELECT a.id, a.type, a.idparent, 0 " & _
-                            "FROM objet a WHERE a.idconvention = @idconvention and a.id = @idfolder AND a.supprime <> 'O' AND a.type IN (" & CInt(GEDObjetTypes.Dossier) & ", " & CInt(GEDObjetTypes.Dossierdemande) & ") " & _
+                            "FROM objet a WHERE a.idconvention = @idconvention and a.id = @idfolder AND a.supprime <> 'O' AND a.type IN (" & CInt(GEDObjetTypes.Dossier) & ", " & CInt(GEDObjetTypes.DossierGID) & ") " & _
                             " UNION ALL " & _
                             "SELECT a.id, a.type, a.idparent, b.level + 1  " & _
                             "FROM objet a INNER JOIN ObjParentAndChild b ON a.idparent = b.id " & _
-                            " WHERE a.supprime <> 'O' AND a.type IN (" & CInt(GEDObjetTypes.Dossier) & ", " & CInt(GEDObjetTypes.Dossierdemande) & ") " & _
+                            " WHERE a.supprime <> 'O' AND a.type IN (" & CInt(GEDObjetTypes.Dossier) & ", " & CInt(GEDObjetTypes.DossierGID) & ") " & _
                             ") " & _
                             "SELECT id " & _
                             "FROM ObjParentAndChild order by id "
@@ -1616,7 +1616,7 @@ Public Class MssqlObjetSystemeDAL
                                     "objet.creepar, objet.modifiepar, objet.type, objet.objetsecuresid, objet.IdConvention, objet.Icone, " & _
                                     "Sygid_UniteAdministrative.Code as UACode, Calendrier.Etat, CodeClassification.Code as ClassCode, " & _
                                     "Calendrier.NumeroSequence, sygid_dossierphysique.volume, " & _
-                                    "(case objet.type when " & CInt(GEDObjetTypes.Dossierdemande) & " then dossier.dateouverture" & _
+                                    "(case objet.type when " & CInt(GEDObjetTypes.DossierGID) & " then dossier.dateouverture" & _
                                     " when " & CInt(GEDObjetTypes.Dossierphysique) & " then Sygid_dossierphysique.DateOuverture" & _
                                     " when " & CInt(GEDObjetTypes.Fichier) & " then fichier.datedudocument" & _
                                     " when " & CInt(GEDObjetTypes.Email) & " then email.datedudocument" & _
@@ -1627,7 +1627,7 @@ Public Class MssqlObjetSystemeDAL
                                     "LEFT OUTER JOIN Calendrier ON Calendrier.IDOBJET = Objet.ID " & _
                                     "LEFT OUTER JOIN CodeClassification On CodeClassification.Id = Calendrier.IdCode " & _
                                     "LEFT OUTER JOIN Sygid_dossierphysique on sygid_dossierphysique.iddossierphysique = objet.id and objet.type = " & CInt(GEDObjetTypes.Dossierphysique) & _
-                                    " LEFT OUTER JOIN Dossier on Dossier.objetid = Objet.id and (objet.type = " & CInt(GEDObjetTypes.Dossier) & " or objet.type = " & CInt(GEDObjetTypes.Dossierdemande) & " or objet.type = " & CInt(GEDObjetTypes.Dossiervirtuel) & ") " & _
+                                    " LEFT OUTER JOIN Dossier on Dossier.objetid = Objet.id and (objet.type = " & CInt(GEDObjetTypes.Dossier) & " or objet.type = " & CInt(GEDObjetTypes.DossierGID) & " or objet.type = " & CInt(GEDObjetTypes.Dossier365) & ") " & _
                                     "LEFT OUTER JOIN Fichier on Fichier.objetid = Objet.id and objet.type = " & CInt(GEDObjetTypes.Fichier) & _
                                     " LEFT OUTER JOIN Email on Email.objetid = Objet.id and objet.type = " & CInt(GEDObjetTypes.Email) & " " & _
                                     strCmdWhere

@@ -1795,11 +1795,11 @@ Public Class MssqlObjetsReportEntityDAL
             If Not .IsDBNull(4) Then objObjetEntity.IdTacheParent = .GetInt64(4)
 
             Dim tacheDtl As Task
-            ' The row is dropped when the follow-up or the detail task's parent is Retournee or
-            ' Annulee. These checks come before the rest of the mapping.
+            ' The row is dropped when the follow-up or the detail task's parent is Completed or
+            ' Cancelled. These checks come before the rest of the mapping.
             If objObjetEntity.IdTacheSuivi > 0 Then
                 tacheDtl = Task.GetTaskSimple(objObjetEntity.IdTacheSuivi, Session)
-                If tacheDtl.Status = Task.StatusType.Retournee OrElse tacheDtl.Status = Task.StatusType.Annulee Then
+                If tacheDtl.Status = Task.StatusType.Completed OrElse tacheDtl.Status = Task.StatusType.Cancelled Then
                     Return Nothing
                 End If
             End If
@@ -1807,7 +1807,7 @@ Public Class MssqlObjetsReportEntityDAL
             Dim tacheSuivi As Task
             If objObjetEntity.IdTacheParent > 0 Then
                 tacheSuivi = Task.GetTaskSimple(objObjetEntity.IdTacheParent, Session)
-                If tacheSuivi.Status = Task.StatusType.Retournee OrElse tacheSuivi.Status = Task.StatusType.Annulee Then
+                If tacheSuivi.Status = Task.StatusType.Completed OrElse tacheSuivi.Status = Task.StatusType.Cancelled Then
                     Return Nothing
                 End If
             End If

@@ -45,15 +45,15 @@ Partial Public Class MssqlRegleConservationDAL
 		' There is no Case Else, so an unlisted criterion leaves CommandText empty and
 		' ExecuteReader throws inside the Try, which surfaces as a DALException.
 		Select Case criteria
-			Case RegleConservationList.Critere.IdRegleRecueil
+			Case RegleConservationList.Critere.RegleRecueil
 				' SQLFETCHREGLE ends with the FROM clause and a trailing space, so each WHERE
 				' is simply appended after the alias R.
 				dataSourceCommand.CommandText = SQLFETCHREGLE & " WHERE IdRegleRecueil = @IdRegleRecueil"
 				MssqlCommun.AddParamToCommand(dataSourceCommand, "IdRegleRecueil", SqlDbType.BigInt, idCriteria)
-			Case RegleConservationList.Critere.IdRecueil
+			Case RegleConservationList.Critere.RecueilConservation
 				dataSourceCommand.CommandText = SQLFETCHREGLE & " WHERE IdRecueil = @IdRecueil"
 				MssqlCommun.AddParamToCommand(dataSourceCommand, "IdRecueil", SqlDbType.BigInt, idCriteria)
-			Case RegleConservationList.Critere.IdConvention
+			Case RegleConservationList.Critere.Convention
 				' Only this criterion also filters on SPECIFIQUE = '0', so a convention yields
 				' just its rules not flagged as specific.
 				dataSourceCommand.CommandText = SQLFETCHREGLE & " WHERE IDCONVENTION = @IdConvention AND SPECIFIQUE = '0'"

@@ -190,35 +190,35 @@ Partial Public Class MssqlRegleConservationDAL
                 AddParamToCommand(cmd, "FLR", SqlDbType.VarChar, .FLR)
                 'Règle de calcul automatique des dates de validation du dossier physique
                 AddParamToCommand(cmd, "APPLYPARAMRULERCALDATES", SqlDbType.Char, GetCharFromBoolean(.ApplyParamRulerCalDates))
-                ' None is stored as NULL. Any other value is stored as the enum's number, so
-                ' renumbering this enum, or the Electronique and Objet365 enums below, would
+                ' Blanc is stored as NULL. Any other value is stored as the enum's number, so
+                ' renumbering this enum, or ParametresDateValidationTypes below, would
                 ' change what existing rows mean.
-                If .CalCalDatPhyASA = Commun.parametresdateValidationDossierPhysique.None Then
+                If .CalCalDatPhyASA = Commun.parametresdateValidationDossierPhysique.Blanc Then
                     AddParamToCommand(cmd, "CALCDATPHYSASA", SqlDbType.Char, DBNull.Value)
                 Else
                     AddParamToCommand(cmd, "CALCDATPHYSASA", SqlDbType.Char, CInt(.CalCalDatPhyASA))
                 End If
-                If .CalCalDatPhySAI = Commun.parametresdateValidationDossierPhysique.None Then
+                If .CalCalDatPhySAI = Commun.parametresdateValidationDossierPhysique.Blanc Then
                     AddParamToCommand(cmd, "CALCDATPHYSSAI", SqlDbType.Char, DBNull.Value)
                 Else
                     AddParamToCommand(cmd, "CALCDATPHYSSAI", SqlDbType.Char, CInt(.CalCalDatPhySAI))
                 End If
-                If .CalCalDatElectASA = Commun.parametresdateValidationDossierElectronique.None Then
+                If .CalCalDatElectASA = Commun.ParametresDateValidationTypes.Blanc Then
                     AddParamToCommand(cmd, "CALCDATELECTASA", SqlDbType.Char, DBNull.Value)
                 Else
                     AddParamToCommand(cmd, "CALCDATELECTASA", SqlDbType.Char, CInt(.CalCalDatElectASA))
                 End If
-                If .CalCalDatElectSAI = Commun.parametresdateValidationDossierElectronique.None Then
+                If .CalCalDatElectSAI = Commun.ParametresDateValidationTypes.Blanc Then
                     AddParamToCommand(cmd, "CALCDATELECTSAI", SqlDbType.Char, DBNull.Value)
                 Else
                     AddParamToCommand(cmd, "CALCDATELECTSAI", SqlDbType.Char, CInt(.CalCalDatElectSAI))
                 End If
-                If .CalCalDatObj365ASA = Commun.parametresdateValidationDossierObjet365.None Then
+                If .CalCalDatObj365ASA = Commun.ParametresDateValidationTypes.Blanc Then
                     AddParamToCommand(cmd, "CALCALDATOBJ365ASA", SqlDbType.Char, DBNull.Value)
                 Else
                     AddParamToCommand(cmd, "CALCALDATOBJ365ASA", SqlDbType.Char, CInt(.CalCalDatObj365ASA))
                 End If
-                If .CalCalDatObj365SAI = Commun.parametresdateValidationDossierObjet365.None Then
+                If .CalCalDatObj365SAI = Commun.ParametresDateValidationTypes.Blanc Then
                     AddParamToCommand(cmd, "CALCALDATOBJ365SAI", SqlDbType.Char, DBNull.Value)
                 Else
                     AddParamToCommand(cmd, "CALCALDATOBJ365SAI", SqlDbType.Char, CInt(.CalCalDatObj365SAI))

@@ -233,15 +233,15 @@ Partial Public Class MssqlRegleConservationDAL
                 ' number as text.
                 If .CalCalDatPhyASA = 0 Then AddParamToCommand(objCommand, "CALCDATPHYSASA", SqlDbType.Char, System.DBNull.Value) Else AddParamToCommand(objCommand, "CALCDATPHYSASA", SqlDbType.Char, CInt(.CalCalDatPhyASA))
                 If .CalCalDatPhySAI = 0 Then AddParamToCommand(objCommand, "CALCDATPHYSSAI", SqlDbType.Char, System.DBNull.Value) Else AddParamToCommand(objCommand, "CALCDATPHYSSAI", SqlDbType.Char, CInt(.CalCalDatPhySAI))
-                ' For the electronic settings, the nondefini member plays the role of "not
+                ' For the electronic settings, the Blanc member plays the role of "not
                 ' set" and becomes NULL. Every other member is stored as its integer value.
-                If .CalCalDatElectASA = Commun.parametresdateValidationDossierElectronique.nondefini Then AddParamToCommand(objCommand, "CALCDATELECTASA", SqlDbType.Char, System.DBNull.Value) Else AddParamToCommand(objCommand, "CALCDATELECTASA", SqlDbType.Char, CInt(.CalCalDatElectASA))
-                If .CalCalDatElectSAI = Commun.parametresdateValidationDossierElectronique.nondefini Then AddParamToCommand(objCommand, "CALCDATELECTSAI", SqlDbType.Char, System.DBNull.Value) Else AddParamToCommand(objCommand, "CALCDATELECTSAI", SqlDbType.Char, CInt(.CalCalDatElectSAI))
+                If .CalCalDatElectASA = Commun.ParametresDateValidationTypes.Blanc Then AddParamToCommand(objCommand, "CALCDATELECTASA", SqlDbType.Char, System.DBNull.Value) Else AddParamToCommand(objCommand, "CALCDATELECTASA", SqlDbType.Char, CInt(.CalCalDatElectASA))
+                If .CalCalDatElectSAI = Commun.ParametresDateValidationTypes.Blanc Then AddParamToCommand(objCommand, "CALCDATELECTSAI", SqlDbType.Char, System.DBNull.Value) Else AddParamToCommand(objCommand, "CALCDATELECTSAI", SqlDbType.Char, CInt(.CalCalDatElectSAI))
 
-                ' This follows the same nondefini-to-NULL rule as the electronic settings,
-                ' using the Objet365 enum.
-                If .CalCalDatObj365ASA = Commun.parametresdateValidationObjet365Electronique.nondefini Then AddParamToCommand(objCommand, "CALCALDATOBJ365ASA", SqlDbType.Char, System.DBNull.Value) Else AddParamToCommand(objCommand, "CALCALDATOBJ365ASA", SqlDbType.Char, CInt(.CalCalDatObj365ASA))
-                If .CalCalDatObj365SAI = Commun.parametresdateValidationObjet365Electronique.nondefini Then AddParamToCommand(objCommand, "CALCALDATOBJ365SAI", SqlDbType.Char, System.DBNull.Value) Else AddParamToCommand(objCommand, "CALCALDATOBJ365SAI", SqlDbType.Char, CInt(.CalCalDatObj365SAI))
+                ' This follows the same Blanc-to-NULL rule as the electronic settings,
+                ' on the Objet365 settings.
+                If .CalCalDatObj365ASA = Commun.ParametresDateValidationTypes.Blanc Then AddParamToCommand(objCommand, "CALCALDATOBJ365ASA", SqlDbType.Char, System.DBNull.Value) Else AddParamToCommand(objCommand, "CALCALDATOBJ365ASA", SqlDbType.Char, CInt(.CalCalDatObj365ASA))
+                If .CalCalDatObj365SAI = Commun.ParametresDateValidationTypes.Blanc Then AddParamToCommand(objCommand, "CALCALDATOBJ365SAI", SqlDbType.Char, System.DBNull.Value) Else AddParamToCommand(objCommand, "CALCALDATOBJ365SAI", SqlDbType.Char, CInt(.CalCalDatObj365SAI))
 
                 ' A duration of 0 is stored as NULL rather than as zero.
                 If .GenDureeConservation = 0 Then AddParamToCommand(objCommand, "GENDUREECONSERVATION", SqlDbType.BigInt, System.DBNull.Value) Else AddParamToCommand(objCommand, "GENDUREECONSERVATION", SqlDbType.BigInt, .GenDureeConservation)

@@ -288,18 +288,18 @@ Public Class MssqlSearchQueryDAL
 
         Select Case filter
             ' Nous récupérons les requêtes privées de l'utilisateur
-            Case SearchQuery.QueryType.UserQuery
+            Case SearchQuery.QueryType.Private_
                 filterString &= "SEARCHQUERY.CREEPAR=@username AND TYPE = 2" ' SearchQuery.QUERYTYPE_QUERYUSERSAVED
                 ' A Nothing username is bound as an empty string, so it matches only rows
                 ' whose CREEPAR is empty.
                 MssqlCommun.AddParamToCommand(cmd, "username", Data.SqlDbType.VarChar, If(username, String.Empty))
 
                 ' Nous récupérons les requêtes standards
-            Case SearchQuery.QueryType.SystemDefault
+            Case SearchQuery.QueryType.Public_
                 filterString &= "TYPE = 1"  ' SearchQuery.QUERYTYPE_SUPERUSERSAVED
 
                 ' Nous récupérons les requêtes publiques
-            Case SearchQuery.QueryType.Public
+            Case SearchQuery.QueryType.UnitAdmin
                 filterString &= "TYPE = 3"  ' SearchQuery.QUERYTYPE_PUBLIC_QUERY
                 ' For public queries, an admin who has administrative units loses the admin
                 ' bypass. The rows are then kept only when ValidUserUnitAdm accepts them.
@@ -329,7 +329,7 @@ Public Class MssqlSearchQueryDAL
                 qry = CreateSearchQueryObjectFromDataReader(reader)
 
                 ' Vérifie si l'utilisateur est admin ou si c'est la query privée de l'utilisateur, audquel cas on remonte toutes les entrées
-                If isAdmin OrElse qry.Type <> SearchQuery.QueryType.Public OrElse qry.ValidUserUnitAdm(userUnitAdmList) Then
+                If isAdmin OrElse qry.Type <> SearchQuery.QueryType.UnitAdmin OrElse qry.ValidUserUnitAdm(userUnitAdmList) Then
                     SearchQueries.Add(qry)
                 End If
             End While

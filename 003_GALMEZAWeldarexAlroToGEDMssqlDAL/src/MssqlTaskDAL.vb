@@ -170,7 +170,7 @@ Public Class MssqlTaskDAL
         End With
 
         ' This branch runs only for the per-user list (loadAllInfosUser False). It returns Nothing
-        ' for any task whose group task is Approuvée, Refusée or Supprimée, unless the task type
+        ' for any task whose group task is Completed, Cancelled or Destroyed, unless the task type
         ' level is 1. At level 3 the same rule also applies to the direct parent. Every caller on
         ' this path can therefore receive Nothing for a row.
         If Not loadAllInfosUser Then
@@ -194,7 +194,7 @@ Public Class MssqlTaskDAL
 
                     If objTask.TaskLLevel <> 1 Then
 
-                        If oGroupTask.Status = Task.StatusType.Approuvée OrElse oGroupTask.Status = Task.StatusType.Refusée OrElse oGroupTask.Status = Task.StatusType.Supprimée Then
+                        If oGroupTask.Status = Task.StatusType.Completed OrElse oGroupTask.Status = Task.StatusType.Cancelled OrElse oGroupTask.Status = Task.StatusType.Destroyed Then
                             objTask = Nothing
                             Return Nothing
                         End If
@@ -204,7 +204,7 @@ Public Class MssqlTaskDAL
                                 Dim objParent As Task = FetchTask(objTask.IDParent, isAdmin, currentUser, True, taskNumberActivate, False)
 
                                 If objParent IsNot Nothing Then
-                                    If objParent.Status = Task.StatusType.Approuvée OrElse objParent.Status = Task.StatusType.Refusée OrElse objParent.Status = Task.StatusType.Supprimée Then
+                                    If objParent.Status = Task.StatusType.Completed OrElse objParent.Status = Task.StatusType.Cancelled OrElse objParent.Status = Task.StatusType.Destroyed Then
                                         objTask = Nothing
                                         Return Nothing
                                     End If
@@ -350,7 +350,7 @@ Public Class MssqlTaskDAL
         ' caller's referenceDate. Example: due on day D, completed on D+2, gives a late approved
         ' task. An approved task with no completion date keeps MinValue and is dropped by the
         ' comparison further down.
-        If objTask.Status = Task.StatusType.Approuvée Then
+        If objTask.Status = Task.StatusType.Completed Then
             expectedDate = objTask.CompletedDate
             isComplete = True
         Else
@@ -456,9 +456,9 @@ Public Class MssqlTaskDAL
             Dim oGroupTask As Task = FetchTask(objTask.GroupTask, isAdmin, currentUser, True, taskNumberActivate, False)
 
             If oGroupTask IsNot Nothing Then
-                ' A task below level 1 whose group task is Approuvée is left out, unless the
+                ' A task below level 1 whose group task is Completed is left out, unless the
                 ' status filter includes completed tasks (an empty list counts as including them).
-                If objTask.TaskLLevel <> 1 AndAlso oGroupTask.Status = Task.StatusType.Approuvée AndAlso Not hasCompletedStatus Then
+                If objTask.TaskLLevel <> 1 AndAlso oGroupTask.Status = Task.StatusType.Completed AndAlso Not hasCompletedStatus Then
                     objTask = Nothing
                     Return Nothing
                 End If
@@ -534,7 +534,7 @@ Public Class MssqlTaskDAL
 
         Dim isComplete As Boolean = False
 
-        If objTask.Status = Task.StatusType.Approuvée Then
+        If objTask.Status = Task.StatusType.Completed Then
             expectedDate = objTask.CompletedDate
             isComplete = True
         Else
@@ -616,7 +616,7 @@ Public Class MssqlTaskDAL
             Dim oGroupTask As Task = FetchTask(objTask.GroupTask, isAdmin, currentUser, True, taskNumberActivate, False)
 
             If oGroupTask IsNot Nothing Then
-                If objTask.TaskLLevel <> 1 AndAlso oGroupTask.Status = Task.StatusType.Approuvée AndAlso Not hasCompletedStatus Then
+                If objTask.TaskLLevel <> 1 AndAlso oGroupTask.Status = Task.StatusType.Completed AndAlso Not hasCompletedStatus Then
                     objTask = Nothing
                     Return Nothing
                 End If
@@ -688,7 +688,7 @@ Public Class MssqlTaskDAL
 
             ' The event is logged after the object is removed and before the commit, so a failure
             ' here rolls back the deletion when this method owns the transaction.
-            GestionnaireEvenements.LoguerEvenement(TypeEvenement.SuppressionDefinitiveEntite, obj.ID, GEDEntiteTypes.Tache, obj.Titre, Session)
+            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, obj.ID, GEDEntiteTypes.Tache, obj.Titre, Session)
 
             ' commite la transaction si on a démarré son comptage
             If useTransaction Then Session.CommitTransaction()

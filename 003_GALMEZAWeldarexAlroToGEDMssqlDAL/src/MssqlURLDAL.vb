@@ -162,7 +162,7 @@ Public Class MssqlURLDAL
             Me.Session.BindToTransaction(cmdInsertURL)
             cmdInsertURL.CommandText = "INSERT INTO url (objetid, url) VALUES (@DataId, @url)"
             AddParamToCommand(cmdInsertURL, "dataId", SqlDbType.BigInt, newURL.ID)
-            AddParamToCommand(cmdInsertURL, "url", SqlDbType.VarChar, newURL.URL)
+            AddParamToCommand(cmdInsertURL, "url", SqlDbType.VarChar, newURL.vm)
 
             cmdInsertURL.ExecuteNonQuery()
 
@@ -207,7 +207,7 @@ Public Class MssqlURLDAL
             Me.Session.BindToTransaction(cmdUpdateURL)
             cmdUpdateURL.CommandText = "UPDATE Url SET url = @url WHERE objetid = @dataId"
 
-            AddParamToCommand(cmdUpdateURL, "url", SqlDbType.VarChar, objURL.URL)
+            AddParamToCommand(cmdUpdateURL, "url", SqlDbType.VarChar, objURL.vm)
             AddParamToCommand(cmdUpdateURL, "dataId", SqlDbType.BigInt, objURL.ID)
 
             cmdUpdateURL.ExecuteNonQuery()
@@ -241,7 +241,7 @@ Public Class MssqlURLDAL
         Dim returnedURL As New URL()
 
         returnedURL.ID = objReader.GetInt64(0)
-        returnedURL.URL = EncodeString(objReader.GetString(1))
+        returnedURL.vm = EncodeString(objReader.GetString(1))
 
         ' Loading the base object's details is optional, so a plain lookup costs a single query.
         If loadAllInfos Then

@@ -541,7 +541,7 @@ Namespace Council
                         ' Stored notes are read once, before the loop, and after the item row has
                         ' been written. A newly inserted item already carries its new Id when its
                         ' notes are looked up and saved.
-                        Dim LstFromDB As SortableBindingList(Of CouncilSession_ItemNote) = Me.CouncilSessionItemNoteDAL.Get(CouncilSessionItem, NoteTypeEnum.Note)
+                        Dim LstFromDB As SortableBindingList(Of CouncilSession_ItemNote) = Me.CouncilSessionItemNoteDAL.Get(CouncilSessionItem, NoteTypeEnum.PersonalNote)
                         For Each cp As CouncilSession_ItemNote In CouncilSessionItem.LstNotes
                             ' A note flagged Duplicate is deleted by its Id, whatever its text.
                             If cp.Duplicate Then
@@ -801,8 +801,8 @@ Namespace Council
                 End If
                 ' Notes and comments are always loaded, whatever loadListCouncilItemVote says;
                 ' only the votes are optional.
-                myCouncilSession_Item.LstNotes = CouncilSessionItemNoteDAL.Get(myCouncilSession_Item, NoteTypeEnum.Note)
-                myCouncilSession_Item.LstComments = CouncilSessionItemNoteDAL.Get(myCouncilSession_Item, NoteTypeEnum.Comment)
+                myCouncilSession_Item.LstNotes = CouncilSessionItemNoteDAL.Get(myCouncilSession_Item, NoteTypeEnum.PersonalNote)
+                myCouncilSession_Item.LstComments = CouncilSessionItemNoteDAL.Get(myCouncilSession_Item, NoteTypeEnum.ByItemBefore)
             End With
 
             Return myCouncilSession_Item

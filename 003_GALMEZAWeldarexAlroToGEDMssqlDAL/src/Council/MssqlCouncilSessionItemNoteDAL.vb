@@ -107,9 +107,9 @@ Namespace Council
 
             Dim workingCommand As System.Data.SqlClient.SqlCommand = Nothing
             Dim strSQLQuery = SQL_SELECT
-            ' Any value other than NoteTypeEnum.Note selects types 2 and 3 together. Type 4 notes
+            ' Any value other than NoteTypeEnum.PersonalNote selects types 2 and 3 together. Type 4 notes
             ' are never returned here.
-            If (noteType = NoteTypeEnum.Note) Then
+            If (noteType = NoteTypeEnum.PersonalNote) Then
                 strSQLQuery += " WHERE COUNCILITEMID = @councilitemid AND NOTETYPE = 1"
             Else
                 strSQLQuery += " WHERE COUNCILITEMID = @councilitemid AND NOTETYPE in (2,3)"
