@@ -84,7 +84,23 @@ Public Class MssqlBackendTests
     End Function
 
     ''' <summary>
-    ''' Every string the sources of the parts pass to GetDAL as its dalType.
+    ''' The files a part's project leaves out of its build (its Compile Remove items), as
+    ''' patterns on the path relative to the project folder.
+    ''' </summary>
+    Private Shared Function LeftOutPatterns(ByVal projectDir As String) As List(Of Regex)
+        Dim patterns As New List(Of Regex)
+        For Each project As String In Directory.GetFiles(projectDir, "*.vbproj")
+            For Each m As Match In Regex.Matches(IO.File.ReadAllText(project), "<Compile\s+Remove=""(?<glob>[^""]+)""")
+                Dim glob As String = m.Groups("glob").Value.Replace("\", "/")
+                Dim rx As String = Regex.Escape(glob).Replace("\*\*/", "(.*/)?").Replace("\*", "[^/]*")
+                patterns.Add(New Regex("^" & rx & "$", RegexOptions.IgnoreCase))
+            Next
+        Next
+        Return patterns
+    End Function
+
+    ''' <summary>
+    ''' Every string the sources in the build pass to GetDAL as its dalType.
     ''' </summary>
     Private Shared Function NamesPassedToGetDAL() As SortedSet(Of String)
         Dim names As New SortedSet(Of String)(StringComparer.OrdinalIgnoreCase)
@@ -92,7 +108,12 @@ Public Class MssqlBackendTests
         Dim root As String = RepositoryRoot()
         Assert.True(root IsNot Nothing, "AlroTo.sln not found above " & AppDomain.CurrentDomain.BaseDirectory)
         For Each part As String In Directory.GetDirectories(root, "0*")
-            For Each file As String In Directory.GetFiles(part, "*.vb", SearchOption.AllDirectories)
+            Dim projectDir As String = Path.Combine(part, "src")
+            If Not Directory.Exists(projectDir) Then Continue For
+            Dim leftOut As List(Of Regex) = LeftOutPatterns(projectDir)
+            For Each file As String In Directory.GetFiles(projectDir, "*.vb", SearchOption.AllDirectories)
+                Dim relative As String = file.Substring(projectDir.Length + 1).Replace("\", "/")
+                If leftOut.Any(Function(rx) rx.IsMatch(relative)) Then Continue For
                 For Each m As Match In callRegex.Matches(IO.File.ReadAllText(file))
                     names.Add(m.Groups("name").Value)
                 Next
