@@ -278,19 +278,19 @@ Public Class MssqlAuroraAlroToMetadonneeeDAL
         ' DAL's session and transaction. It runs once per row, so a list of N records makes N
         ' lookups.
         If auroraAlroTo.IdModeleMetadonnee > 0 Then
-            Dim modeleMetadonnee = ModeleMetadonnee.GetModeleMetadonnee(GEDEntite.DALFactory.OpenSession(), auroraAlroTo.IdModeleMetadonnee)
+            Dim modeleMetadonnee = GED.ModeleMetadonnee.GetModeleMetadonnee(GEDEntite.DALFactory.OpenSession(), auroraAlroTo.IdModeleMetadonnee)
             auroraAlroTo.TitreMetadonnee = modeleMetadonnee.Nom
             ' Integer and Text copy the template size. Date sets only the type, so
             ' TailleMetadonnee keeps its default. Any other type leaves both type and size unset,
             ' with only the title filled.
             Select Case modeleMetadonnee.Type
-                Case MetadataTypes.Integer
+                Case MetadataTypes.Entier
                     auroraAlroTo.TypeMetadonnee = "Entier"
                     auroraAlroTo.TailleMetadonnee = modeleMetadonnee.Taille
-                Case MetadataTypes.Text
+                Case MetadataTypes.Texte
                     auroraAlroTo.TypeMetadonnee = "Texte"
                     auroraAlroTo.TailleMetadonnee = modeleMetadonnee.Taille
-                Case MetadataTypes.Date
+                Case MetadataTypes.Date_
                     auroraAlroTo.TypeMetadonnee = "Date"
             End Select
         End If
