@@ -1,9 +1,10 @@
+Imports GALMEZA.Weldarex.AlroTo
 Imports GALMEZA.Weldarex.AlroTo.Commun
 Imports GALMEZA.Weldarex.AlroTo.Commun.ACL
 Imports GALMEZA.Weldarex.AlroTo.Commun.DAL
 Imports Oracle.DataAccess.Client
 
-' Parts 007 (Commun.Oracle) and 011 on the Oracle back-end, run on the private MariaDB of
+' Parts 007 (Commun.Oracle) and 011 (and 004/010 for a missing record) on the Oracle back-end, run on the private MariaDB of
 ' scripts/start-db.sh through stubs/Oracle.DataAccess. The factory comes from the "default" connection
 ' string of App.config (providerName Oracle.DataAccess.Client), as the programs take it.
 <Collection("Database")>
@@ -192,6 +193,14 @@ Public Class OracleBackendTests
         Dim unknown As New SecuredObject With {.Sid = Guid.NewGuid().ToString(), .Owner = "alice"}
         Assert.Null(manager.GetACL(unknown.Sid))
         Assert.False(manager.PermissionEstAccorde(1, "alice", New String() {}, unknown))
+    End Sub
+
+    <Fact>
+    Public Sub MissingRecord_RaisesRecordInexistantException()
+        Using session As DALSession = m_factory.OpenSession()
+            Dim ex = Assert.Throws(Of RecordInexistantException)(Function() GED.Confidentiality.GetConfidentiality(session, 987654321L))
+            Assert.Contains("987654321", ex.Message)
+        End Using
     End Sub
 
     <Fact>
