@@ -10,7 +10,7 @@ Public Class AntiXSSProtectionTests
         Try
             action()
         Finally
-            ' Under Mono a value set here hides the file's other keys until the section is read again.
+            ' The file's values back for the other tests.
             ConfigurationManager.RefreshSection("appSettings")
         End Try
     End Sub
