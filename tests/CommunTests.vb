@@ -166,6 +166,81 @@ Public Class DALSessionTests
 End Class
 
 ''' <summary>
+''' DALFactory's back-end choice by the providerName of the connection string "default", and
+''' GetDAL's name matching over the back-end's real DAL classes (parts 007 and 008). Each case runs
+''' in its own application domain, whose configuration file holds the connection string under test.
+''' </summary>
+Public Class DALFactoryTests
+
+    ''' <summary>
+    ''' Runs in the probe domain: the back-end DALFactory.GetInstance picked, then, for each name,
+    ''' the class GetDAL created and whether it got the session and the factory.
+    ''' </summary>
+    Public Class Probe
+        Inherits MarshalByRefObject
+
+        Public Function Run(ParamArray dalTypes As String()) As String
+            Dim lines As New List(Of String)
+            Try
+                Dim factory As DALFactory = DALFactory.GetInstance()
+                lines.Add(factory.Sgbd.ToString())
+                Dim session As New DALSession(New RecordingConnection())
+                For Each dalType In dalTypes
+                    Try
+                        Dim dal As BaseDAL = DirectCast(factory.GetDAL(session, dalType), BaseDAL)
+                        lines.Add(dalType & "=" & dal.GetType().FullName & If(dal.Session Is session AndAlso dal.Factory Is factory, "", " (session or factory missing)"))
+                    Catch ex As DALException
+                        lines.Add(dalType & "=DALException")
+                    End Try
+                Next
+            Catch ex As DALException
+                lines.Add("DALException: " & ex.Message)
+            End Try
+            Return String.Join("|", lines)
+        End Function
+    End Class
+
+    Private Shared Function RunWithProvider(providerName As String, ParamArray dalTypes As String()) As String
+        Dim configFile = Path.Combine(Path.GetTempPath(), "dalfactory_" & Guid.NewGuid().ToString("N") & ".config")
+        File.WriteAllText(configFile,
+            "<?xml version=""1.0"" encoding=""utf-8""?><configuration><connectionStrings>" &
+            "<add name=""default"" connectionString=""Data Source=127.0.0.1;Port=3307;User Id=alroto;Password=alroto;Database=alroto"" providerName=""" & providerName & """ />" &
+            "</connectionStrings></configuration>")
+        Dim setup As New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, .ConfigurationFile = configFile}
+        Dim domain = AppDomain.CreateDomain("dalfactory", Nothing, setup)
+        Try
+            Dim probe = DirectCast(domain.CreateInstanceAndUnwrap(GetType(Probe).Assembly.FullName, GetType(Probe).FullName), Probe)
+            Return probe.Run(dalTypes)
+        Finally
+            AppDomain.Unload(domain)
+            File.Delete(configFile)
+        End Try
+    End Function
+
+    <Fact>
+    Public Sub OracleProvider_GetDALFindsTheOracleClassByNameIgnoringCase()
+        Assert.Equal("Oracle" &
+                     "|Config=GALMEZA.Weldarex.AlroTo.Commun.Oracle.OracleConfigDAL" &
+                     "|PERMISSION=GALMEZA.Weldarex.AlroTo.Commun.Oracle.OraclePermissionDAL" &
+                     "|userdata=GALMEZA.Weldarex.AlroTo.Commun.Oracle.OracleUserDataDAL" &
+                     "|ConfigDAL=DALException",
+                     RunWithProvider("Oracle.DataAccess.Client", "Config", "PERMISSION", "userdata", "ConfigDAL"))
+    End Sub
+
+    <Fact>
+    Public Sub SqlClientProvider_GetDALFindsTheMssqlClass()
+        Assert.Equal("SQLServer|Config=GALMEZA.Weldarex.AlroTo.Commun.Mssql.MssqlConfigDAL",
+                     RunWithProvider("System.Data.SqlClient", "Config"))
+    End Sub
+
+    <Fact>
+    Public Sub OtherProvider_IsRefused()
+        Assert.StartsWith("DALException: Unknown providerName 'System.Data.OleDb'", RunWithProvider("System.Data.OleDb", "Config"))
+    End Sub
+
+End Class
+
+''' <summary>
 ''' PGTemplate rendering templates from a directory (StringTemplate 3 syntax, $...$).
 ''' </summary>
 <Collection("AppSettings")>
