@@ -34,8 +34,8 @@ Public MustInherit Class GedDatabaseTestBase
     End Function
 
     ''' <summary>A folder created as the programs create one (AjouterDossierCommand).</summary>
-    Protected Shared Function NewFolder(session As DALSession, idConvention As Long, idParent As Long, titre As String) As Dossier
-        Dim folder As New Dossier With {.Titre = titre, .description = titre, .IdConvention = idConvention, .IDParent = idParent, .Type = GEDObjetTypes.Dossier, .NumeroIcone = "dossier"}
+    Protected Shared Function NewFolder(session As DALSession, idConvention As Long, idParent As Long, titre As String, Optional calendar As Calendrier = Nothing) As Dossier
+        Dim folder As New Dossier With {.Titre = titre, .description = titre, .IdConvention = idConvention, .IDParent = idParent, .Type = GEDObjetTypes.Dossier, .NumeroIcone = "dossier", .CalendrierConservation = calendar}
         Call New AjouterDossierCommand(folder, "tester", Nothing, Nothing, Nothing, session).Executer()
         Return folder
     End Function
@@ -56,8 +56,22 @@ Public MustInherit Class GedDatabaseTestBase
         Return document
     End Function
 
-    Protected Shared Function NewUrl(session As DALSession, folder As Dossier, titre As String, address As String) As URL
-        Dim link As New URL With {.Titre = titre, .description = titre, .vm = address, .IdConvention = folder.IdConvention, .IDParent = folder.ID, .NumeroIcone = "url"}
+    ''' <summary>A classification code of the plan with a retention rule, and a calendar on both, ready for an object.</summary>
+    Protected Shared Function NewCalendar(session As DALSession, idConvention As Long) As Calendrier
+        Dim rule As New RegleConservation With {.Code = NewCode("R"), .Titre = "Dossiers du personnel", .IdConvention = idConvention}
+        rule.Save(session)
+        Dim code As New CodeClassification With {.Code = NewCode("100-"), .Titre = "Gestion du personnel", .IdConvention = idConvention, .ValidationCodeUnique = True}
+        Dim command As New AjouterCodeClassificationCommand(session, code)
+        command.Executer()
+        code = CodeClassification.GetCodeClassification(session, command.ReturnId)
+        code.AssocierRegle(session, rule.ID)
+        code.Save(session)
+        Return New Calendrier With {.CalendrierCodeClassification = code, .CalendrierRegleConservation = rule,
+            .TypeExemplaire = ExemplaireTypes.PRIMAIRE, .DateTransfert = New Date(2030, 1, 1), .DateDisposition = New Date(2035, 1, 1)}
+    End Function
+
+    Protected Shared Function NewUrl(session As DALSession, folder As Dossier, titre As String, address As String, Optional calendar As Calendrier = Nothing) As URL
+        Dim link As New URL With {.Titre = titre, .description = titre, .vm = address, .IdConvention = folder.IdConvention, .IDParent = folder.ID, .NumeroIcone = "url", .CalendrierConservation = calendar}
         link.Save(session)
         Return link
     End Function
@@ -226,6 +240,117 @@ Public Class GedSettingsDbTests
             stored.Value = "Lettre"
             stored.Save(session)
             Assert.Equal("Lettre", dal.GetByUserGroupAndKey(userId, UserPreferenceGroup.Reports, 1).Value)
+        End Using
+    End Sub
+
+End Class
+
+''' <summary>Folders moved and duplicated; metadata, uniqueness group and taxonomy given to a folder.</summary>
+<Collection("Database")>
+Public Class GedFolderDbTests
+    Inherits GedDatabaseTestBase
+
+    <Fact>
+    Public Sub Folder_MovedAndDuplicatedWithItsContent()
+        Using session As DALSession = Factory.OpenSession()
+            ' Folders of a repository are classified in its plan: each one carries a calendar.
+            Dim idConvention As Long = NewConvention(session)
+            Dim root As Long = Convention.GetConvention(idConvention, session).DossierId
+            Dim plan As Calendrier = NewCalendar(session, idConvention)
+            Dim source As Dossier = NewFolder(session, idConvention, root, "Source", plan.Clone())
+            Dim destination As Dossier = NewFolder(session, idConvention, root, "Destination", plan.Clone())
+            Dim moved As Dossier = NewFolder(session, idConvention, source.ID, "Deplace", plan.Clone())
+            NewUrl(session, moved, "Lien", "https://example.org/l", plan.Clone())
+
+            Call New DéplacerDossierCommand(moved.ID, destination.ID, "tester", True, session).Executer()
+            Assert.Equal(destination.ID, Dossier.GetDossier(moved.ID, session).IDParent)
+
+            Call New DupliquerDossierCommand(moved.ID, source.ID, "tester", True, True, session).Executer()
+            Dim copy As Dossier = Dossier.GetDossierListByConvention(source.IdConvention, session).Cast(Of Dossier)().Single(Function(d) d.IDParent = source.ID AndAlso d.Titre = "Deplace")
+            Assert.NotEqual(moved.ID, copy.ID)
+            Assert.Contains(ObjetSysteme.GetEnfantListe(copy.ID, session), Function(o) o.Titre = "Lien")
+            Assert.Equal(destination.ID, Dossier.GetDossier(moved.ID, session).IDParent)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Metadata_ModelInstanceOnAFolderUniquenessGroupAndTaxonomy()
+        Using session As DALSession = Factory.OpenSession()
+            Dim model As New ModeleMetadonnee(NewCode("Numero_"), MetadataTypes.Texte) With {.Taille = 20, .ApplyToFolder = True, .Obligatoire = "0"}
+            model.Save(session)
+            Assert.True(model.Id > 0)
+            Assert.Equal(model.Nom, ModeleMetadonnee.GetModeleMetadonnee(session, model.Id).Nom)
+
+            Dim group As New GroupeUniciteMetadonnee With {.Nom = NewCode("Groupe "), .Avertissement = "Deja utilise", .JsonValue = "{""x"":[{""Metadata"":""" & model.Id & """}]}"}
+            group.Save(session)
+            ' The insert gives the group no id back: the programs find it again in the list.
+            group = GroupeUniciteMetadonnee.GetGroupeMetadonneeList(session).Single(Function(g) g.Nom = group.Nom)
+            group.AssocierModele(model, session)
+            Assert.Equal("Deja utilise", GroupeUniciteMetadonnee.GetGroupeMetadonnee(session, group.Id).Avertissement)
+
+            Dim instance As InstanceMetadonnee = model.CreerMetadataInstance()
+            instance.Valeur = "D-001"
+            Dim instances As New InstanceMetadonneeList From {instance}
+            Dim idConvention As Long = NewConvention(session)
+            Dim folder As New Dossier With {.Titre = "Avec metadonnees", .IdConvention = idConvention, .IDParent = Convention.GetConvention(idConvention, session).DossierId, .Type = GEDObjetTypes.Dossier, .NumeroIcone = "dossier"}
+            Dim unicity As New InstanceGrpUniciteMetadonnee With {.ListIdsModeles = group.Id.ToString()}
+            Dim taxonomy As New InstanceTaxonomy With {.IdModele = model.Id, .LstTypeObjets = "Fichier,Url"}
+            Call New AjouterDossierCommand(folder, "tester", instances, unicity, taxonomy, session).Executer()
+
+            Dim stored As InstanceMetadonnee = InstanceMetadonneeList.GetInstanceMetadonneeList(session, folder.ID).Cast(Of InstanceMetadonnee)().Single()
+            Assert.Equal("D-001", stored.Valeur)
+            Assert.Equal(model.Id, stored.IDModeleMetadonnee)
+            Assert.Equal(group.Id.ToString(), InstanceGrpUniciteMetadonnee.GetUnicityInstance(folder.ID, session).ListIdsModeles)
+            Dim storedTaxonomy As InstanceTaxonomy = InstanceTaxonomy.GetTaxonomyInstance(folder.ID, session)
+            Assert.Equal(model.Id, storedTaxonomy.IdModele)
+            Assert.True(storedTaxonomy.IsUsingTypeObjet(InstanceTaxonomy.TypeObjetApplique.Url))
+        End Using
+    End Sub
+
+End Class
+
+''' <summary>Classification plan, retention rules, their calendar on an object, rule collections.</summary>
+<Collection("Database")>
+Public Class GedRetentionDbTests
+    Inherits GedDatabaseTestBase
+
+    <Fact>
+    Public Sub ClassificationCode_WithItsRetentionRuleAndAnObjectCalendar()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Classe")
+            Dim plan As Calendrier = NewCalendar(session, folder.IdConvention)
+            Dim rule As RegleConservation = plan.CalendrierRegleConservation
+            Dim code As CodeClassification = plan.CalendrierCodeClassification
+            Assert.True(rule.ID > 0)
+            Assert.Equal(rule.Code, RegleConservation.GetRegleConservation(rule.ID, session).Code)
+            Assert.True(code.ID > 0)
+            Assert.Contains(CodeClassification.FetchReglesAssociees(code.ID, session).Cast(Of RegleConservation)(), Function(r) r.ID = rule.ID)
+            Assert.Contains(CodeClassification.GetCodeClassificationList(folder.IdConvention, session).Cast(Of CodeClassification)(), Function(c) c.ID = code.ID)
+
+            Dim link As URL = NewUrl(session, folder, "Classe au plan", "https://example.org/c")
+            plan.IdObjet = link.ID
+            plan.Save(session)
+
+            Dim stored As Calendrier = Calendrier.GetCalendrier(link.ID, session)
+            Assert.Equal(code.ID, stored.CalendrierCodeClassification.ID)
+            Assert.Equal(rule.ID, stored.CalendrierRegleConservation.ID)
+            Assert.Equal(New Date(2035, 1, 1), stored.DateDisposition)
+            Assert.False(Calendrier.CanDeleteRuler(session, rule.ID, ""))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RuleCollection_SavedWithItsRules()
+        Using session As DALSession = Factory.OpenSession()
+            Dim collection As New RecueilConservation With {.Nom = NewCode("Recueil "), .NoRecueil = NewCode("N"),
+                .ListeRegles = New SortableBindingList(Of RecueilConservationRegles) From {New RecueilConservationRegles With {.Titre = "Contrats", .NoRegle = "01"}, New RecueilConservationRegles With {.Titre = "Factures", .NoRegle = "02"}}}
+            collection.Save(session)
+            Assert.True(collection.Id > 0)
+
+            Assert.Equal(collection.Nom, RecueilConservation.FetchRecueilConservation(session, collection.Id).Nom)
+            Dim rules As List(Of RecueilConservationRegles) = RecueilConservationRegles.FetchRecueilConservationReglesListByRecueilID(session, collection.Id).ToList()
+            Assert.Equal({"01", "02"}, rules.Select(Function(r) r.NoRegle).OrderBy(Function(n) n).ToArray())
+            Assert.Contains(RecueilConservation.FetchRecueilConservationList(session), Function(r) r.Id = collection.Id)
         End Using
     End Sub
 

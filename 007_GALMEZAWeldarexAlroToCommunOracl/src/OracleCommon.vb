@@ -86,7 +86,7 @@ Public Module OracleCommon
                         .Value = CDate(Value)
                     Case OracleDbType.Decimal
                         .Value = CDec(Value)
-                    Case OracleDbType.Char, OracleDbType.Varchar2
+                    Case OracleDbType.Char, OracleDbType.Varchar2, OracleDbType.NVarchar2
                         .Value = Value.ToString
                     Case OracleDbType.Blob
                         .Value = Value
