@@ -101,15 +101,15 @@ Namespace Council
         ''' </summary>
         ''' <returns>A SortableBindingList <see cref="CouncilSession_ItemNote" /></returns>
         ''' <remarks></remarks>
-        Public Shadows Function [Get](ByVal councilSessionItem As CouncilSession_Item, ByVal noteType As NoteTypeEnum) As SortableBindingList(Of CouncilSession_ItemNote) Implements ICouncilSessionItemNoteDAL.Get
+        Public Function [Get](ByVal councilSessionItem As CouncilSession_Item, ByVal noteType As NoteTypeEnum) As SortableBindingList(Of CouncilSession_ItemNote) Implements ICouncilSessionItemNoteDAL.Get
             Dim councilSessionItemNoteList = New SortableBindingList(Of CouncilSession_ItemNote)()
             Dim objReader As System.Data.SqlClient.SqlDataReader = Nothing
 
             Dim workingCommand As System.Data.SqlClient.SqlCommand = Nothing
             Dim strSQLQuery = SQL_SELECT
-            ' Any value other than NoteTypeEnum.Note selects types 2 and 3 together. Type 4 notes
+            ' Any value other than NoteTypeEnum.PersonalNote selects types 2 and 3 together. Type 4 notes
             ' are never returned here.
-            If (noteType = NoteTypeEnum.Note) Then
+            If (noteType = NoteTypeEnum.PersonalNote) Then
                 strSQLQuery += " WHERE COUNCILITEMID = @councilitemid AND NOTETYPE = 1"
             Else
                 strSQLQuery += " WHERE COUNCILITEMID = @councilitemid AND NOTETYPE in (2,3)"
