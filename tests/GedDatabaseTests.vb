@@ -355,3 +355,57 @@ Public Class GedRetentionDbTests
     End Sub
 
 End Class
+
+''' <summary>Physical archives: deposits, locations, containers and their contents, physical folders and documents.</summary>
+<Collection("Database")>
+Public Class GedPhysicalArchivesDbTests
+    Inherits GedDatabaseTestBase
+
+    <Fact>
+    Public Sub PhysicalArchives_DepositLocationContainerContentsFolderAndDocument()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim convention As Convention = Convention.GetConvention(idConvention, session)
+            Dim plan As Calendrier = NewCalendar(session, idConvention)
+
+            Dim location As New Emplacement With {.Titre = NewCode("E"), .Convention = idConvention, .Description = "Sous-sol", .Ville = "Quebec"}
+            location.Save(session)
+            Assert.Equal("Quebec", Emplacement.ChercherEmplacement(session, location.Id).Ville)
+
+            Dim deposits As New DepotContexte(session) With {.ConventionCourante = convention}
+            Dim deposit As New Depot With {.Code = NewCode("D"), .DepotDescription = "Entrepot principal"}
+            deposits.CreerNouveauDepot(deposit)
+            deposit = deposits.FindDepotByCodeExactly(deposit.Code, idConvention)
+            Assert.Equal("Entrepot principal", deposit.DepotDescription)
+
+            Dim boxType As New TypeDeContenant With {.Code = NewCode("B"), .Description = "Boite", .IdConvention = idConvention}
+            boxType.Save(session)
+            Dim container As New Contenant With {.NoContenant = NewCode("C"), .Titre = "Boite 1", .IdConvention = idConvention, .IDParent = convention.DossierId,
+                .IdTypeDeContenant = boxType.Id, .IdDepot = deposit.DepotId}
+            container.Save(session)
+            Dim storedContainer As Contenant = Contenant.GetContenant(container.ID, session)
+            Assert.Equal(container.NoContenant, storedContainer.NoContenant)
+            Assert.Equal(deposit.DepotId, storedContainer.IdDepot)
+
+            Dim summary As New ContenuSommaire With {.Titre = "Factures", .IdConvention = idConvention, .IDParent = container.ID, .IdContenant = container.ID,
+                .AnneeFinanciere = "2023-2024", .Quantite = 3, .IdRegle = plan.CalendrierRegleConservation.ID, .IdTypeDeContenant = boxType.Id,
+                .IdCodeClassificationDebut = plan.CalendrierCodeClassification.ID, .IdCodeClassificationFin = plan.CalendrierCodeClassification.ID}
+            summary.Save(session)
+            Assert.Equal(3L, ContenuSommaire.GetContenuSommaire(summary.ID, session).Quantite)
+            Using contents As New ContenuSommaireContexte()
+                Assert.Contains(contents.ObtenirListeSommaireParContenant(container.ID), Function(c) c.ID = summary.ID)
+            End Using
+
+            Dim physicalFolder As New DossierPhysique With {.Titre = "Dossier papier", .IdConvention = idConvention, .IDParent = convention.DossierId, .CalendrierConservation = plan.Clone(),
+                .DateOuverture = New Date(2023, 1, 1)}
+            physicalFolder.Save(session)
+            Dim document As New DocumentPhysique With {.Titre = "Contrat signe", .IdConvention = idConvention, .IDParent = physicalFolder.ID, .vk = "original", .DateDuDocument = New Date(2023, 2, 1)}
+            document.Save(session)
+
+            Assert.Equal(New Date(2023, 1, 1), DossierPhysique.ObtenirDossierPhysique(physicalFolder.ID, session).DateOuverture)
+            Assert.Equal("Contrat signe", DocumentPhysique.ObtenirDocumentPhysique(document.ID, session).Titre)
+            Assert.Contains(DossierPhysique.ObtenirDossierPhysique(physicalFolder.ID, session).GetContenuDossierPhysiqueListe(session), Function(d) d.ID = document.ID)
+        End Using
+    End Sub
+
+End Class
