@@ -70,6 +70,27 @@ Public MustInherit Class GedDatabaseTestBase
             .TypeExemplaire = ExemplaireTypes.PRIMAIRE, .DateTransfert = New Date(2030, 1, 1), .DateDisposition = New Date(2035, 1, 1)}
     End Function
 
+    ''' <summary>A box-type container of a deposit, at the root of the repository.</summary>
+    Protected Shared Function NewContainer(session As DALSession, convention As Convention, etat As Contenant.ETAT) As Contenant
+        Dim deposits As New DepotContexte(session) With {.ConventionCourante = convention}
+        Dim deposit As New Depot With {.Code = NewCode("D"), .DepotDescription = "Entrepot principal"}
+        deposits.CreerNouveauDepot(deposit)
+        deposit = deposits.FindDepotByCodeExactly(deposit.Code, convention.ID)
+        Dim boxType As New TypeDeContenant With {.Code = NewCode("B"), .Description = "Boite", .IdConvention = convention.ID}
+        boxType.Save(session)
+        Dim container As New Contenant With {.NoContenant = NewCode("C"), .Titre = "Boite 1", .IdConvention = convention.ID, .IDParent = convention.DossierId,
+            .IdTypeDeContenant = boxType.Id, .IdDepot = deposit.DepotId, .EtatCourant = etat}
+        container.Save(session)
+        Return container
+    End Function
+
+    Protected Shared Function NewPhysicalFolder(session As DALSession, convention As Convention, plan As Calendrier) As DossierPhysique
+        Dim physicalFolder As New DossierPhysique With {.Titre = "Dossier papier", .IdConvention = convention.ID, .IDParent = convention.DossierId, .CalendrierConservation = plan.Clone(),
+            .DateOuverture = New Date(2023, 1, 1)}
+        physicalFolder.Save(session)
+        Return physicalFolder
+    End Function
+
     Protected Shared Function NewUrl(session As DALSession, folder As Dossier, titre As String, address As String, Optional calendar As Calendrier = Nothing) As URL
         Dim link As New URL With {.Titre = titre, .description = titre, .vm = address, .IdConvention = folder.IdConvention, .IDParent = folder.ID, .NumeroIcone = "url", .CalendrierConservation = calendar}
         link.Save(session)
@@ -372,23 +393,15 @@ Public Class GedPhysicalArchivesDbTests
             location.Save(session)
             Assert.Equal("Quebec", Emplacement.ChercherEmplacement(session, location.Id).Ville)
 
-            Dim deposits As New DepotContexte(session) With {.ConventionCourante = convention}
-            Dim deposit As New Depot With {.Code = NewCode("D"), .DepotDescription = "Entrepot principal"}
-            deposits.CreerNouveauDepot(deposit)
-            deposit = deposits.FindDepotByCodeExactly(deposit.Code, idConvention)
+            Dim container As Contenant = NewContainer(session, convention, Contenant.ETAT.ACTIF)
+            Dim deposit As Depot = DepotContexte.ObtenirUnDepot(session, container.IdDepot)
             Assert.Equal("Entrepot principal", deposit.DepotDescription)
-
-            Dim boxType As New TypeDeContenant With {.Code = NewCode("B"), .Description = "Boite", .IdConvention = idConvention}
-            boxType.Save(session)
-            Dim container As New Contenant With {.NoContenant = NewCode("C"), .Titre = "Boite 1", .IdConvention = idConvention, .IDParent = convention.DossierId,
-                .IdTypeDeContenant = boxType.Id, .IdDepot = deposit.DepotId}
-            container.Save(session)
             Dim storedContainer As Contenant = Contenant.GetContenant(container.ID, session)
             Assert.Equal(container.NoContenant, storedContainer.NoContenant)
             Assert.Equal(deposit.DepotId, storedContainer.IdDepot)
 
             Dim summary As New ContenuSommaire With {.Titre = "Factures", .IdConvention = idConvention, .IDParent = container.ID, .IdContenant = container.ID,
-                .AnneeFinanciere = "2023-2024", .Quantite = 3, .IdRegle = plan.CalendrierRegleConservation.ID, .IdTypeDeContenant = boxType.Id,
+                .AnneeFinanciere = "2023-2024", .Quantite = 3, .IdRegle = plan.CalendrierRegleConservation.ID, .IdTypeDeContenant = container.IdTypeDeContenant,
                 .IdCodeClassificationDebut = plan.CalendrierCodeClassification.ID, .IdCodeClassificationFin = plan.CalendrierCodeClassification.ID}
             summary.Save(session)
             Assert.Equal(3L, ContenuSommaire.GetContenuSommaire(summary.ID, session).Quantite)
@@ -396,15 +409,51 @@ Public Class GedPhysicalArchivesDbTests
                 Assert.Contains(contents.ObtenirListeSommaireParContenant(container.ID), Function(c) c.ID = summary.ID)
             End Using
 
-            Dim physicalFolder As New DossierPhysique With {.Titre = "Dossier papier", .IdConvention = idConvention, .IDParent = convention.DossierId, .CalendrierConservation = plan.Clone(),
-                .DateOuverture = New Date(2023, 1, 1)}
-            physicalFolder.Save(session)
+            Dim physicalFolder As DossierPhysique = NewPhysicalFolder(session, convention, plan)
             Dim document As New DocumentPhysique With {.Titre = "Contrat signe", .IdConvention = idConvention, .IDParent = physicalFolder.ID, .vk = "original", .DateDuDocument = New Date(2023, 2, 1)}
             document.Save(session)
 
             Assert.Equal(New Date(2023, 1, 1), DossierPhysique.ObtenirDossierPhysique(physicalFolder.ID, session).DateOuverture)
             Assert.Equal("Contrat signe", DocumentPhysique.ObtenirDocumentPhysique(document.ID, session).Titre)
             Assert.Contains(DossierPhysique.ObtenirDossierPhysique(physicalFolder.ID, session).GetContenuDossierPhysiqueListe(session), Function(d) d.ID = document.ID)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Circulation_APhysicalFolderLentAndNoLongerLendable()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim convention As Convention = Convention.GetConvention(idConvention, session)
+            Dim physicalFolder As DossierPhysique = NewPhysicalFolder(session, convention, NewCalendar(session, idConvention))
+
+            Using loans As New CirculationContexte()
+                loans.Init(CType(Factory.GetDAL(loans.DBSession, "DossierPhysiqueCirculation"), ICirculationDAL))
+                Dim loan As New DossierPhysiqueCirculation With {.IdConvention = idConvention, .IdDossierPhysique = physicalFolder.ID, .ReservationEmprunt = Circulation.ETATRESERVATION.EMPRUNTE,
+                    .Emprunteur = "Marie Tremblay", .Sortie = Date.Today, .RetourPrevu = Date.Today.AddDays(14)}
+                loans.InitialiserCirculation(loan)
+                Assert.True(loans.EstEmpruntable(loan))
+                loans.CreerUneCirculation(loan)
+
+                Dim active As Circulation = loans.ObtenirListActiveCirculationBy(physicalFolder.ID).Single()
+                Assert.Equal("Marie Tremblay", active.Emprunteur)
+                Assert.Equal(Date.Today.AddDays(14), active.RetourPrevu)
+                Dim second As New DossierPhysiqueCirculation With {.IdConvention = idConvention, .IdDossierPhysique = physicalFolder.ID, .ReservationEmprunt = Circulation.ETATRESERVATION.EMPRUNTE,
+                    .Emprunteur = "Paul Roy", .Sortie = Date.Today}
+                Assert.False(loans.EstEmpruntable(second))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Downgrading_ASemiActiveContainerIsDowngraded()
+        Using session As DALSession = Factory.OpenSession()
+            Dim convention As Convention = Convention.GetConvention(NewConvention(session), session)
+            Dim container As Contenant = NewContainer(session, convention, Contenant.ETAT.SEMI_ACTIF)
+
+            Call New DeclassementContenant().Declasser(container.ID)
+
+            Assert.Equal(Contenant.ETAT.INACTIF, Contenant.GetContenant(container.ID, session).EtatCourant)
+            Assert.Contains(GEDObjet.GetListeEvenement(container.ID, 0, -1).Cast(Of Evenement)(), Function(e) e.TypeEvenement = TypeEvenement.DateReelleModif)
         End Using
     End Sub
 
