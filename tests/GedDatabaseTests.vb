@@ -458,3 +458,107 @@ Public Class GedPhysicalArchivesDbTests
     End Sub
 
 End Class
+
+''' <summary>Security: administrative units and their rights, object ACLs, confidentiality; users, roles, profiles, logins.</summary>
+<Collection("Database")>
+Public Class GedSecurityDbTests
+    Inherits GedDatabaseTestBase
+
+    <Fact>
+    Public Sub AdministrativeUnit_SavedWithAUsersRights()
+        Using session As DALSession = Factory.OpenSession()
+            Dim convention As Convention = Convention.GetConvention(NewConvention(session), session)
+            Dim unit As New UniteAdministrative With {.Code = NewCode("UA"), .Description = "Service des finances", .Convention = convention}
+            unit.Save(session)
+            Assert.True(unit.Id > 0)
+            Assert.Equal("Service des finances", UniteAdministrative.GetUniteAdministrative(session, unit.Id).Description)
+            Assert.Contains(UniteAdministrative.GetUnitesAdminByConvention(session, convention.ID), Function(u) u.Id = unit.Id)
+
+            Dim rights As New UniteAdministrativeSecurity(unit.Id, True, True, False, False, True, -1) With {.UserName = "tester"}
+            rights.Save(session)
+            Dim stored As UniteAdministrativeSecurity = UniteAdministrativeSecurity.GetUniteAdmSecurity("tester", unit.Id, session)
+            Assert.True(stored.IsGrantRead)
+            Assert.True(stored.IsGrantAdd)
+            Assert.False(stored.IsGrantModify)
+            Assert.Contains(UniteAdministrativeSecurity.GetAllUniteAdmSecurity("tester", session, convention.ID), Function(s) s.Iduniteadministrative = unit.Id)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ObjectAcl_OwnerMayModifyAnotherUserMayNotRead()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Securise")
+            Dim params As Parametres = Parametres.GetParameters(session, folder.IdConvention)
+            params.IsGenSecurOnObject = True
+            Call New ParametresContexte(session).MettreAJourUnParametre(params)
+            Dim convention As Convention = Convention.GetConvention(folder.IdConvention, session)
+            Assert.True(convention.Params.IsGenSecurOnObject)
+
+            Dim owner As New AlrotoPrincipal(Threading.Thread.CurrentPrincipal, convention)
+            Assert.True(owner.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.MODIFICATION, Dossier.GetDossier(folder.ID, session)))
+            Dim other As New AlrotoPrincipal(New Security.Principal.GenericPrincipal(New Security.Principal.GenericIdentity("intrus"), New String() {}), convention)
+            Assert.False(other.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.LECTURE, Dossier.GetDossier(folder.ID, session)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Confidentiality_LevelSavedAndFoundByLevel()
+        Using session As DALSession = Factory.OpenSession()
+            Dim level As Integer = 100 + New Random().Next(100000)
+            Dim confidential As New Confidentiality(0, level, "Confidentiel")
+            confidential.Save(session)
+            Dim stored As Confidentiality = Confidentiality.GetConfidentialityByLevel(session, level)
+            Assert.Equal("Confidentiel", stored.Description)
+            Assert.Equal(level, Confidentiality.GetConfidentiality(session, stored.IDConfidentiality).Level)
+            Assert.Contains(Confidentiality.ObtenirConfidentialityList(session), Function(c) c.Level = level)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Users_CreatedValidatedWithRoleAndProfileAndLoginTime()
+        Dim userName As String = NewCode("u")
+        Dim membership As New InternalMembershipProvider()
+        membership.Initialize("AlroTo", New System.Collections.Specialized.NameValueCollection From {{"requiresQuestionAndAnswer", "false"}})
+        Dim status As Web.Security.MembershipCreateStatus
+        Dim user As Web.Security.MembershipUser = membership.CreateUser(userName, "Secret#2024ab", userName & "@example.org", "Ville natale?", "Quebec", True, Nothing, status)
+        Assert.Equal(Web.Security.MembershipCreateStatus.Success, status)
+        Assert.Equal(userName & "@example.org", membership.GetUser(userName, False).Email)
+        Assert.True(membership.ValidateUser(userName, "Secret#2024ab"))
+        Assert.False(membership.ValidateUser(userName, "Wrong#2024ab"))
+
+        Dim roles As New InternalRoleProvider()
+        roles.Initialize("AlroTo", New System.Collections.Specialized.NameValueCollection From {{"applicationName", "AlroTo"}})
+        Dim role As String = NewCode("SYT")
+        roles.CreateRole(role)
+        Assert.True(roles.RoleExists(role))
+        Assert.Contains(role, roles.GetAllRoles())
+        Assert.False(roles.IsUserInRole(userName, role))
+
+        ' The programs give a new account its profile through the profile DAL (web service, AD import).
+        Using session As DALSession = Factory.OpenSession()
+            Dim profileDal As IProfileProviderDAL = CType(Factory.GetDAL(session, "ProfileProvider"), IProfileProviderDAL)
+            profileDal.InsertProfileData(New ProfileData With {.UserName = userName, .Prenom = "Marie", .Nom = "Tremblay", .TypeOfUser = Enums.UserType.Standard}, New ProfileUserHistoUtils(), True, True)
+        End Using
+        Dim profiles As New InternalProfileProvider()
+        profiles.Initialize("AlroTo", New System.Collections.Specialized.NameValueCollection())
+        Dim context As New Configuration.SettingsContext From {{"UserName", userName}, {"IsAuthenticated", True}}
+        Dim values As New Configuration.SettingsPropertyValueCollection()
+        values.Add(New Configuration.SettingsPropertyValue(New Configuration.SettingsProperty("Nom") With {.PropertyType = GetType(String)}) With {.PropertyValue = "Gagnon"})
+        profiles.SetPropertyValues(context, values)
+        Dim wanted As New Configuration.SettingsPropertyCollection()
+        wanted.Add(New Configuration.SettingsProperty("Nom") With {.PropertyType = GetType(String)})
+        wanted.Add(New Configuration.SettingsProperty("Prenom") With {.PropertyType = GetType(String)})
+        Dim read As Configuration.SettingsPropertyValueCollection = profiles.GetPropertyValues(context, wanted)
+        Assert.Equal("Gagnon", read("Nom").PropertyValue)
+        Assert.Equal("Marie", read("Prenom").PropertyValue)
+
+        Dim guid As String = System.Guid.NewGuid().ToString()
+        Using session As DALSession = Factory.OpenSession()
+            CType(Factory.GetDAL(session, "Tracking"), ITrackingDAL).LogIN(userName, "Usager standard", "session-1", guid)
+        End Using
+        Dim logTime As New UserLogTime()
+        Assert.True(logTime.ValidateUserLogtime(userName, guid))
+        Assert.Equal(userName, logTime.GetUserLogged(guid))
+    End Sub
+
+End Class
