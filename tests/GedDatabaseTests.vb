@@ -4,6 +4,7 @@ Imports GALMEZA.Weldarex.AlroTo.Commun.DAL
 Imports GALMEZA.Weldarex.AlroTo.GED
 Imports GALMEZA.Weldarex.AlroTo.GED.Command
 Imports GALMEZA.Weldarex.AlroTo.GED.DAL
+Imports GALMEZA.Weldarex.AlroTo.GED.DAL.Council
 
 ' The jobs of part 004 whose host is the database (gaps/ged.md §1), each run once on the Oracle
 ' back-end (parts 010 and 007) over the private MariaDB of scripts/start-db.sh, through the GED
@@ -47,9 +48,9 @@ Public MustInherit Class GedDatabaseTestBase
     End Function
 
     ''' <summary>A document added with its file as the programs add one (AjouterDocumentCommand).</summary>
-    Protected Shared Function NewDocument(session As DALSession, idConvention As Long, idFolder As Long, fileName As String, content As String) As Fichier
+    Protected Shared Function NewDocument(session As DALSession, idConvention As Long, idFolder As Long, fileName As String, content As String, Optional calendar As Calendrier = Nothing) As Fichier
         Dim bytes As Byte() = Text.Encoding.UTF8.GetBytes(content)
-        Dim document As New Fichier With {.Titre = "", .IdConvention = idConvention}
+        Dim document As New Fichier With {.Titre = "", .IdConvention = idConvention, .CalendrierConservation = calendar}
         Using stream As New IO.MemoryStream(bytes)
             Call New AjouterDocumentCommand(document, stream, bytes.Length, "text/plain", False, fileName, idFolder, "tester", Nothing, session).Executer()
         End Using
@@ -559,6 +560,93 @@ Public Class GedSecurityDbTests
         Dim logTime As New UserLogTime()
         Assert.True(logTime.ValidateUserLogtime(userName, guid))
         Assert.Equal(userName, logTime.GetUserLogged(guid))
+    End Sub
+
+End Class
+
+''' <summary>Work: tasks and their models, council sessions, dynamic forms.</summary>
+<Collection("Database")>
+Public Class GedWorkDbTests
+    Inherits GedDatabaseTestBase
+
+    <Fact>
+    Public Sub Task_CreatedFromItsModel()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Taches")
+            Dim typeTitle As String = NewCode("Approbation ")
+            Dim taskType As New TaskType With {.Titre = typeTitle, .Description = "Approuver un document", .LLevel = 1}
+            taskType.Save(session)
+            taskType = TaskType.GetTaskTypeList(session).Single(Function(t) t.Titre = typeTitle)
+
+            Dim model As New TaskModel With {.Titre = NewCode("Modele "), .Description = "Approbation du budget", .IdTaskType = taskType.Id}
+            model.Save(session)
+            Assert.True(model.IdTaskModel > 0)
+            Assert.Equal(model.Titre, TaskModel.GetTaskModel(session, model.IdTaskModel).Titre)
+
+            ' A task at the top of its group: its parent is no other task.
+            Dim task As New Task(folder.IdConvention, model.Titre, model.Description, 0, 1, taskType.Id, 0, Task.StatusType.InProgress,
+                                 Date.Today, Date.Today.AddDays(7), Date.MinValue, "", Date.MinValue, 0) With {.IdTaskModel = model.IdTaskModel}
+            task.Save(session)
+            Assert.True(task.ID > 0)
+
+            Dim stored As Task = Task.GetTask(task.ID, session)
+            Assert.Equal(model.IdTaskModel, stored.IdTaskModel)
+            Assert.Equal(Task.StatusType.InProgress, stored.Status)
+            Assert.Equal(Date.Today.AddDays(7), stored.DueDate)
+            Assert.Equal(taskType.Id, stored.IdTaskType)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CouncilSession_WithAnItemAndAVote()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Seances")
+            Dim idConvention As Long = folder.IdConvention
+            Dim assemblyTypes As ICouncilSessionAssemblyTypeDAL = CType(Factory.GetDAL(session, "councilsessionassemblytype"), ICouncilSessionAssemblyTypeDAL)
+            Dim assemblyType As Council.CouncilSession_AssemblyType = assemblyTypes.Save(New Council.CouncilSession_AssemblyType With {.ConventionId = idConvention, .Title = "Seance ordinaire"})
+            Dim councillors As ICouncillorDAL = CType(Factory.GetDAL(session, "councillor"), ICouncillorDAL)
+            Dim councillor As Council.Councillor = councillors.Save(New Council.Councillor With {.ConventionId = idConvention, .CouncillorNumber = "1", .CouncillorName = "Jean Cote", .NumberOfVotes = 1})
+
+            ' A session is saved with its agenda items (UpdateDetailItems), as the council pages save it.
+            Dim item As New Council.CouncilSession_Item With {.NumberLine = "1.1", .ItemText = "Adoption de l'ordre du jour"}
+            Dim sessions As ICouncilSessionDAL = CType(Factory.GetDAL(session, "CouncilSession"), ICouncilSessionDAL)
+            Dim meeting As Council.CouncilSession = sessions.Save(New Council.CouncilSession With {.AssemblyType = assemblyType, .CouncilSessionDate = New Date(2024, 5, 6), .Clerk = "Greffier", .IdFolder = folder.ID,
+                .Items = New SortableBindingList(Of Council.CouncilSession_Item) From {item}})
+            Assert.True(meeting.Id > 0)
+            Assert.Equal(New Date(2024, 5, 6), sessions.Get(meeting.Id).CouncilSessionDate.Value)
+
+            Dim items As ICouncilSessionItemDAL = CType(Factory.GetDAL(session, "CouncilSessionItem"), ICouncilSessionItemDAL)
+            item = items.GetAll(meeting).Single()
+            Assert.Equal("Adoption de l'ordre du jour", item.ItemText)
+            Assert.Equal(1, item.OrderNumber)
+
+            Dim votes As ICouncilSessionItemVoteDAL = CType(Factory.GetDAL(session, "CouncilSessionItemVote"), ICouncilSessionItemVoteDAL)
+            votes.SaveAll(New SortableBindingList(Of Council.CouncilSession_ItemVote) From {New Council.CouncilSession_ItemVote With {.CouncilItemID = item.Id, .CouncillorID = councillor.Id, .ParticipateVote = True, .IsFor = True}}, item.Id, True)
+            Assert.True(votes.HasVoteByCouncilItem(item.Id))
+            Dim vote As Council.CouncilSession_ItemVote = votes.GetAllByCouncilItem(item.Id).Single()
+            Assert.Equal(councillor.Id, vote.CouncillorID)
+            Assert.True(vote.IsFor)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DynamicForm_SavedOnItsFileWithItsControls()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Formulaires")
+            ' A form is a classified file of the repository.
+            Dim file As Fichier = NewDocument(session, folder.IdConvention, folder.ID, "demande.html", "<p>Demande</p>", NewCalendar(session, folder.IdConvention))
+            Dim forms As DAL.Form.IDynamicFormDAL = CType(Factory.GetDAL(session, "DynamicForm"), DAL.Form.IDynamicFormDAL)
+
+            Dim form As New Form.DynamicForm With {.TitleModelForm = "Demande de permis", .Code = NewCode("F"), .TitleItem = "Permis",
+                .Controls = New SortableBindingList(Of Form.DynamicFormControl) From {New Form.DynamicFormControl With {.ControlType = Enums.ControlTypeEnum.String, .Label = "Nom du demandeur", .Code = "nom", .Enabled = True}}}
+            form.Id = file.ID
+            forms.Save(form)
+
+            Assert.True(forms.IsDynamicFormExist(file.ID))
+            Dim stored As Form.DynamicForm = forms.Get(file.ID, True)
+            Assert.Equal("Permis", stored.TitleItem)
+            Assert.Equal("Nom du demandeur", stored.Controls.Single().Label)
+        End Using
     End Sub
 
 End Class

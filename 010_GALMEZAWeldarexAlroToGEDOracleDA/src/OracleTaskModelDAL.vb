@@ -384,6 +384,8 @@ Public Class OracleTaskModelDAL
                 objCommand.Connection = DataSourceConnection
                 Session.BindToTransaction(objCommand)
                 objCommand.CommandText = strSQL
+                ' The parameters are added in another order than the placeholders (InactiveDate, CourrielMandataire).
+                objCommand.BindByName = True
 
                 ' Adds the parameters
                 OracleCommon.AddParamToCommand(objCommand, "Titre", OracleDbType.Varchar2, .Titre)
