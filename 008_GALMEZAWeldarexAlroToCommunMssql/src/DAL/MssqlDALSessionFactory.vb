@@ -95,6 +95,9 @@ Public Class MssqlDALSessionFactory
             ' the session is disposed.
             cnt.Open()
 
+            cmd = New SqlClient.SqlCommand(m_initConnectionSql, cnt)
+            cmd.ExecuteNonQuery()
+
             'créé la session et l'assigne à la connexion
             Dim newSession As New DALSession(CType(cnt, Data.IDbConnection))
             Me.ThreadSession = newSession
