@@ -206,7 +206,7 @@ Namespace Council
             Throw New NotSupportedException
         End Function
 
-        Public Function [Get](ByVal councilSession As CouncilSession, ByVal id As Long, ByVal loadListCouncilItemVote As Boolean) As CouncilSession_Item
+        Public Function [Get](ByVal councilSession As CouncilSession, ByVal id As Long, ByVal loadListCouncilItemVote As Boolean) As CouncilSession_Item Implements ICouncilSessionItemDAL.Get
             ' This instance is either replaced by the loaded item or the method throws; it is
             ' never returned empty.
             Dim myCouncilSession_Item As New CouncilSession_Item
@@ -263,7 +263,7 @@ Namespace Council
         ''' <param name="id"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Public Function GetByObjectId(ByVal councilSession As CouncilSession, ByVal id As Long, ByVal loadListCouncilItemVote As Boolean) As CouncilSession_Item
+        Public Function GetByObjectId(ByVal councilSession As CouncilSession, ByVal id As Long, ByVal loadListCouncilItemVote As Boolean) As CouncilSession_Item Implements ICouncilSessionItemDAL.GetByObjectId
             Dim ReturnValue As CouncilSession_Item = Nothing
 
             ' When the document appears on several agendas, ordering by id descending returns the
@@ -334,7 +334,7 @@ Namespace Council
         ''' <param name="councilSession"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Public Function GetAll(ByVal councilSession As CouncilSession) As SortableBindingList(Of CouncilSession_Item)
+        Public Function GetAll(ByVal councilSession As CouncilSession) As SortableBindingList(Of CouncilSession_Item) Implements ICouncilSessionItemDAL.GetAll
             Dim ReturnValue As New SortableBindingList(Of CouncilSession_Item)
             Dim reader As SqlDataReader = Nothing
             Dim cmd As SqlCommand = Nothing
@@ -541,7 +541,7 @@ Namespace Council
                         ' Stored notes are read once, before the loop, and after the item row has
                         ' been written. A newly inserted item already carries its new Id when its
                         ' notes are looked up and saved.
-                        Dim LstFromDB As SortableBindingList(Of CouncilSession_ItemNote) = Me.CouncilSessionItemNoteDAL.Get(CouncilSessionItem, NoteTypeEnum.Note)
+                        Dim LstFromDB As SortableBindingList(Of CouncilSession_ItemNote) = Me.CouncilSessionItemNoteDAL.Get(CouncilSessionItem, NoteTypeEnum.PersonalNote)
                         For Each cp As CouncilSession_ItemNote In CouncilSessionItem.LstNotes
                             ' A note flagged Duplicate is deleted by its Id, whatever its text.
                             If cp.Duplicate Then
@@ -801,8 +801,8 @@ Namespace Council
                 End If
                 ' Notes and comments are always loaded, whatever loadListCouncilItemVote says;
                 ' only the votes are optional.
-                myCouncilSession_Item.LstNotes = CouncilSessionItemNoteDAL.Get(myCouncilSession_Item, NoteTypeEnum.Note)
-                myCouncilSession_Item.LstComments = CouncilSessionItemNoteDAL.Get(myCouncilSession_Item, NoteTypeEnum.Comment)
+                myCouncilSession_Item.LstNotes = CouncilSessionItemNoteDAL.Get(myCouncilSession_Item, NoteTypeEnum.PersonalNote)
+                myCouncilSession_Item.LstComments = CouncilSessionItemNoteDAL.Get(myCouncilSession_Item, NoteTypeEnum.ByItemBefore)
             End With
 
             Return myCouncilSession_Item

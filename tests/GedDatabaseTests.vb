@@ -1,0 +1,652 @@
+Imports GALMEZA.Weldarex.AlroTo.Commun
+Imports GALMEZA.Weldarex.AlroTo.Commun.Command
+Imports GALMEZA.Weldarex.AlroTo.Commun.DAL
+Imports GALMEZA.Weldarex.AlroTo.GED
+Imports GALMEZA.Weldarex.AlroTo.GED.Command
+Imports GALMEZA.Weldarex.AlroTo.GED.DAL
+Imports GALMEZA.Weldarex.AlroTo.GED.DAL.Council
+
+' The jobs of part 004 whose host is the database (gaps/ged.md §1), each run once on the Oracle
+' back-end (parts 010 and 007) over the private MariaDB of scripts/start-db.sh, through the GED
+' classes as the programs (013's facades and web service, 012's export) call them.
+
+''' <summary>What every GED database test needs: the factory set as the programs set it, a repository, a folder.</summary>
+Public MustInherit Class GedDatabaseTestBase
+
+    Protected ReadOnly Factory As DALFactory
+
+    Protected Sub New()
+        Factory = DALFactory.GetInstance()
+        GEDEntite.DALFactory = Factory
+        AbstractCommand.DALFactory = Factory
+        ' The programs run the GED classes for a signed-in user; objects record who created them.
+        Threading.Thread.CurrentPrincipal = New Security.Principal.GenericPrincipal(New Security.Principal.GenericIdentity("tester"), New String() {})
+    End Sub
+
+    Protected Shared Function NewCode(prefix As String) As String
+        Return prefix & Guid.NewGuid().ToString("N").Substring(0, 8)
+    End Function
+
+    ''' <summary>A repository created as the programs create one (AjouterConventionCommand).</summary>
+    Protected Shared Function NewConvention(session As DALSession) As Long
+        Dim command As New AjouterConventionCommand(NewCode("C"), "Convention de test", NewCode("Titre "), 5, "tester", session, "0", 30, 1, "0")
+        command.Executer()
+        Return command.IdConvention
+    End Function
+
+    ''' <summary>A folder created as the programs create one (AjouterDossierCommand).</summary>
+    Protected Shared Function NewFolder(session As DALSession, idConvention As Long, idParent As Long, titre As String, Optional calendar As Calendrier = Nothing) As Dossier
+        Dim folder As New Dossier With {.Titre = titre, .description = titre, .IdConvention = idConvention, .IDParent = idParent, .Type = GEDObjetTypes.Dossier, .NumeroIcone = "dossier", .CalendrierConservation = calendar}
+        Call New AjouterDossierCommand(folder, "tester", Nothing, Nothing, Nothing, session).Executer()
+        Return folder
+    End Function
+
+    ''' <summary>A new repository and a folder at its root.</summary>
+    Protected Shared Function NewFolderInNewConvention(session As DALSession, titre As String) As Dossier
+        Dim idConvention As Long = NewConvention(session)
+        Return NewFolder(session, idConvention, Convention.GetConvention(idConvention, session).DossierId, titre)
+    End Function
+
+    ''' <summary>A document added with its file as the programs add one (AjouterDocumentCommand).</summary>
+    Protected Shared Function NewDocument(session As DALSession, idConvention As Long, idFolder As Long, fileName As String, content As String, Optional calendar As Calendrier = Nothing) As Fichier
+        Dim bytes As Byte() = Text.Encoding.UTF8.GetBytes(content)
+        Dim document As New Fichier With {.Titre = "", .IdConvention = idConvention, .CalendrierConservation = calendar}
+        Using stream As New IO.MemoryStream(bytes)
+            Call New AjouterDocumentCommand(document, stream, bytes.Length, "text/plain", False, fileName, idFolder, "tester", Nothing, session).Executer()
+        End Using
+        Return document
+    End Function
+
+    ''' <summary>A classification code of the plan with a retention rule, and a calendar on both, ready for an object.</summary>
+    Protected Shared Function NewCalendar(session As DALSession, idConvention As Long) As Calendrier
+        Dim rule As New RegleConservation With {.Code = NewCode("R"), .Titre = "Dossiers du personnel", .IdConvention = idConvention}
+        rule.Save(session)
+        Dim code As New CodeClassification With {.Code = NewCode("100-"), .Titre = "Gestion du personnel", .IdConvention = idConvention, .ValidationCodeUnique = True}
+        Dim command As New AjouterCodeClassificationCommand(session, code)
+        command.Executer()
+        code = CodeClassification.GetCodeClassification(session, command.ReturnId)
+        code.AssocierRegle(session, rule.ID)
+        code.Save(session)
+        Return New Calendrier With {.CalendrierCodeClassification = code, .CalendrierRegleConservation = rule,
+            .TypeExemplaire = ExemplaireTypes.PRIMAIRE, .DateTransfert = New Date(2030, 1, 1), .DateDisposition = New Date(2035, 1, 1)}
+    End Function
+
+    ''' <summary>A box-type container of a deposit, at the root of the repository.</summary>
+    Protected Shared Function NewContainer(session As DALSession, convention As Convention, etat As Contenant.ETAT) As Contenant
+        Dim deposits As New DepotContexte(session) With {.ConventionCourante = convention}
+        Dim deposit As New Depot With {.Code = NewCode("D"), .DepotDescription = "Entrepot principal"}
+        deposits.CreerNouveauDepot(deposit)
+        deposit = deposits.FindDepotByCodeExactly(deposit.Code, convention.ID)
+        Dim boxType As New TypeDeContenant With {.Code = NewCode("B"), .Description = "Boite", .IdConvention = convention.ID}
+        boxType.Save(session)
+        Dim container As New Contenant With {.NoContenant = NewCode("C"), .Titre = "Boite 1", .IdConvention = convention.ID, .IDParent = convention.DossierId,
+            .IdTypeDeContenant = boxType.Id, .IdDepot = deposit.DepotId, .EtatCourant = etat}
+        container.Save(session)
+        Return container
+    End Function
+
+    Protected Shared Function NewPhysicalFolder(session As DALSession, convention As Convention, plan As Calendrier) As DossierPhysique
+        Dim physicalFolder As New DossierPhysique With {.Titre = "Dossier papier", .IdConvention = convention.ID, .IDParent = convention.DossierId, .CalendrierConservation = plan.Clone(),
+            .DateOuverture = New Date(2023, 1, 1)}
+        physicalFolder.Save(session)
+        Return physicalFolder
+    End Function
+
+    Protected Shared Function NewUrl(session As DALSession, folder As Dossier, titre As String, address As String, Optional calendar As Calendrier = Nothing) As URL
+        Dim link As New URL With {.Titre = titre, .description = titre, .vm = address, .IdConvention = folder.IdConvention, .IDParent = folder.ID, .NumeroIcone = "url", .CalendrierConservation = calendar}
+        link.Save(session)
+        Return link
+    End Function
+
+End Class
+
+''' <summary>Objects of a folder other than folders and documents: e-mails, links, shortcuts, references, fact sheets.</summary>
+<Collection("Database")>
+Public Class GedObjectsDbTests
+    Inherits GedDatabaseTestBase
+
+    <Fact>
+    Public Sub Email_SavedReadAndListedByFolder()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Courriels")
+            Dim mail As New Email(Email.EMAILTYPE.OUTLOOK, folder.IdConvention, folder.ID, Nothing, "Bonjour")
+            mail.Titre = "Compte rendu"
+            mail.Subject = "Compte rendu"
+            mail.From = "a@example.org"
+            mail.SentTo = "b@example.org"
+            mail.DeliveredDate = New Date(2024, 3, 1)
+            mail.Save(session)
+            Assert.True(mail.ID > 0)
+
+            Dim stored As Email = Email.GetEmail(mail.ID, session)
+            Assert.Equal("Compte rendu", stored.Subject)
+            Assert.Equal("a@example.org", stored.From)
+            Assert.Equal(folder.ID, stored.IDParent)
+            Assert.Contains(Email.GetEMailsListFromFolder(folder.IdConvention, folder.ID, False, session), Function(m) m.ID = mail.ID)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Url_SavedAndRead()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Liens")
+            Dim link As URL = NewUrl(session, folder, "Site", "https://example.org/a")
+
+            Dim stored As URL = URL.GetURL(link.ID, session)
+            Assert.Equal("https://example.org/a", stored.vm)
+            Assert.Equal(folder.ID, stored.IDParent)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Shortcut_ToADocumentSavedAndListedForItsTarget()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Raccourcis")
+            Dim target As URL = NewUrl(session, folder, "Cible", "https://example.org/cible")
+            Dim other As Dossier = NewFolder(session, folder.IdConvention, folder.ID, "Ailleurs")
+
+            Dim shortcut As New Raccourci With {.Titre = "Vers la cible", .IdConvention = folder.IdConvention, .IDParent = other.ID, .CibleId = target.ID, .CibleType = GEDObjetTypes.URL, .NumeroIcone = "url"}
+            shortcut.Save(session)
+
+            Assert.Equal(target.ID, Raccourci.GetRaccourci(shortcut.ID, session).CibleId)
+            Assert.True(Raccourci.HasRaccourci(target.ID, session))
+            ' The list gives, for each shortcut to the target, the folder holding it and the shortcut's title.
+            Assert.Contains(Raccourci.GetRaccourciList(target.ID, session).Cast(Of Raccourci)(), Function(r) r.ID = other.ID AndAlso r.TitreRacc = "Vers la cible")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CrossReference_BetweenTwoObjectsSeenFromBothSides()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "References")
+            Dim a As URL = NewUrl(session, folder, "A", "https://example.org/a")
+            Dim b As URL = NewUrl(session, folder, "B", "https://example.org/b")
+
+            ObjetRef.InsertObjetRef(session, New ObjetRef(a.ID, b.ID, ObjetRefTypes.ManuallyObjectReference))
+
+            Assert.True(ObjetRef.HasReferences(session, a.ID))
+            Assert.NotNull(ObjetRef.GetObjetRefObjet(session, a.ID, b.ID))
+            Assert.Contains(ObjetRef.GetObjetRefBiDirection(session, b.ID).Cast(Of ObjetRef)(), Function(r) r.IdObjet1 = a.ID OrElse r.IdObjet2 = a.ID)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FactSheet_SavedAndFoundByItsOwner()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Fiches")
+            Dim owner As URL = NewUrl(session, folder, "Objet decrit", "https://example.org/x")
+            Dim dal As IFicheDescriptiveDAL = CType(Factory.GetDAL(session, "FicheDescriptive"), IFicheDescriptiveDAL)
+
+            Dim sheet As New FicheDescriptive With {.Titre = "Fiche", .description = "Fiche de l'objet", .IdConvention = folder.IdConvention, .IDParent = folder.ID,
+                .IDObjetProperietaire = owner.ID, .FicheDescriptiveType = FicheDescriptive.FicheDescriptiveTypes.Fichier, .Type = GEDObjetTypes.FicheDescriptive, .NumeroIcone = "fichedescriptive"}
+            sheet = dal.Save(sheet)
+            Assert.True(sheet.ID > 0)
+
+            Dim stored As FicheDescriptive = dal.GetByObjetProprietaire(owner.ID)
+            Assert.Equal(sheet.ID, stored.ID)
+            Assert.Equal("Fiche", stored.Titre)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EventsAndHistory_OfAnObjectCreatedThenModified()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Historique")
+            Dim link As URL = NewUrl(session, folder, "Avant", "https://example.org/h")
+            Dim creation As Long = link.IdCreatedEvent
+
+            link = URL.GetURL(link.ID, session)
+            link.Titre = "Apres"
+            link.Save(session)
+
+            Dim events As EvenementList = GEDObjet.GetListeEvenement(link.ID, 0, -1)
+            Assert.Contains(events.Cast(Of Evenement)(), Function(e) e.TypeEvenement = TypeEvenement.Ajouter)
+            Assert.Contains(events.Cast(Of Evenement)(), Function(e) e.TypeEvenement = TypeEvenement.Modifier)
+            Assert.Equal(TypeEvenement.Modifier, Evenement.GetEvenement(link.IdCreatedEvent, session).TypeEvenement)
+            Assert.NotEmpty(History.GetHistoryListByEvenement(creation, session).Cast(Of History)())
+            Assert.Contains(History.GetHistoryListByEvenement(link.IdCreatedEvent, session).Cast(Of History)(), Function(h) h.ColumnValue = "Apres")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AMissingRecordRaisesRecordInexistantException()
+        Using session As DALSession = Factory.OpenSession()
+            Assert.Throws(Of RecordInexistantException)(Function() URL.GetURL(987654321, session))
+        End Using
+    End Sub
+
+End Class
+
+''' <summary>Search indexing, settings and preferences.</summary>
+<Collection("Database")>
+Public Class GedSettingsDbTests
+    Inherits GedDatabaseTestBase
+
+    <Fact>
+    Public Sub SearchIndex_IndexingRequestQueuesItsMessage()
+        Using session As DALSession = Factory.OpenSession()
+            Dim queue As IIndexationServiceMessages = CType(Factory.GetDAL(session, "IndexationServiceMessages"), IIndexationServiceMessages)
+            Dim objectId As Long = 900000000 + New Random().Next(1000000)
+
+            Call New SendIndexingRequestCommand(objectId, 77, session).Executer()
+
+            Dim message As IndexationServiceMessage = queue.FetchMessageList().Cast(Of IndexationServiceMessage)().Single(Function(m) m.ObjectID = objectId)
+            Assert.Equal(IndexationServiceMessage.IndexationTasks.AddDocument, message.Task)
+            Assert.Equal(77L, message.ConventionID)
+            queue.DeleteMessage(message.ID)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ConventionParameters_ReadAndCounterUpdated()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim params As Parametres = Parametres.GetParameters(session, idConvention)
+            Assert.Equal(idConvention, params.IdConvention)
+
+            Parametres.UpdateNextResolutionNumber(session, idConvention, 42)
+            Assert.Equal(42L, Parametres.GetParameters(session, idConvention).ResolutionNumberNextNumber)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UserPreference_AddedReadAndUpdated()
+        Using session As DALSession = Factory.OpenSession()
+            Dim dal As IUserPreferenceDAL = CType(Factory.GetDAL(session, "UserPreference"), IUserPreferenceDAL)
+            Dim userId As Long = 800000000 + New Random().Next(1000000)
+            Dim preference As New UserPreference With {.UserID = userId, .Group = UserPreferenceGroup.Reports, .Key = 1, .Value = "A4"}
+            preference.Save(session)
+
+            Dim stored As UserPreference = dal.GetByUserGroupAndKey(userId, UserPreferenceGroup.Reports, 1)
+            Assert.Equal("A4", stored.Value)
+            stored.Value = "Lettre"
+            stored.Save(session)
+            Assert.Equal("Lettre", dal.GetByUserGroupAndKey(userId, UserPreferenceGroup.Reports, 1).Value)
+        End Using
+    End Sub
+
+End Class
+
+''' <summary>Folders moved and duplicated; metadata, uniqueness group and taxonomy given to a folder.</summary>
+<Collection("Database")>
+Public Class GedFolderDbTests
+    Inherits GedDatabaseTestBase
+
+    <Fact>
+    Public Sub Folder_MovedAndDuplicatedWithItsContent()
+        Using session As DALSession = Factory.OpenSession()
+            ' Folders of a repository are classified in its plan: each one carries a calendar.
+            Dim idConvention As Long = NewConvention(session)
+            Dim root As Long = Convention.GetConvention(idConvention, session).DossierId
+            Dim plan As Calendrier = NewCalendar(session, idConvention)
+            Dim source As Dossier = NewFolder(session, idConvention, root, "Source", plan.Clone())
+            Dim destination As Dossier = NewFolder(session, idConvention, root, "Destination", plan.Clone())
+            Dim moved As Dossier = NewFolder(session, idConvention, source.ID, "Deplace", plan.Clone())
+            NewUrl(session, moved, "Lien", "https://example.org/l", plan.Clone())
+
+            Call New DéplacerDossierCommand(moved.ID, destination.ID, "tester", True, session).Executer()
+            Assert.Equal(destination.ID, Dossier.GetDossier(moved.ID, session).IDParent)
+
+            Call New DupliquerDossierCommand(moved.ID, source.ID, "tester", True, True, session).Executer()
+            Dim copy As Dossier = Dossier.GetDossierListByConvention(source.IdConvention, session).Cast(Of Dossier)().Single(Function(d) d.IDParent = source.ID AndAlso d.Titre = "Deplace")
+            Assert.NotEqual(moved.ID, copy.ID)
+            Assert.Contains(ObjetSysteme.GetEnfantListe(copy.ID, session), Function(o) o.Titre = "Lien")
+            Assert.Equal(destination.ID, Dossier.GetDossier(moved.ID, session).IDParent)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Metadata_ModelInstanceOnAFolderUniquenessGroupAndTaxonomy()
+        Using session As DALSession = Factory.OpenSession()
+            Dim model As New ModeleMetadonnee(NewCode("Numero_"), MetadataTypes.Texte) With {.Taille = 20, .ApplyToFolder = True, .Obligatoire = "0"}
+            model.Save(session)
+            Assert.True(model.Id > 0)
+            Assert.Equal(model.Nom, ModeleMetadonnee.GetModeleMetadonnee(session, model.Id).Nom)
+
+            Dim group As New GroupeUniciteMetadonnee With {.Nom = NewCode("Groupe "), .Avertissement = "Deja utilise", .JsonValue = "{""x"":[{""Metadata"":""" & model.Id & """}]}"}
+            group.Save(session)
+            ' The insert gives the group no id back: the programs find it again in the list.
+            group = GroupeUniciteMetadonnee.GetGroupeMetadonneeList(session).Single(Function(g) g.Nom = group.Nom)
+            group.AssocierModele(model, session)
+            Assert.Equal("Deja utilise", GroupeUniciteMetadonnee.GetGroupeMetadonnee(session, group.Id).Avertissement)
+
+            Dim instance As InstanceMetadonnee = model.CreerMetadataInstance()
+            instance.Valeur = "D-001"
+            Dim instances As New InstanceMetadonneeList From {instance}
+            Dim idConvention As Long = NewConvention(session)
+            Dim folder As New Dossier With {.Titre = "Avec metadonnees", .IdConvention = idConvention, .IDParent = Convention.GetConvention(idConvention, session).DossierId, .Type = GEDObjetTypes.Dossier, .NumeroIcone = "dossier"}
+            Dim unicity As New InstanceGrpUniciteMetadonnee With {.ListIdsModeles = group.Id.ToString()}
+            Dim taxonomy As New InstanceTaxonomy With {.IdModele = model.Id, .LstTypeObjets = "Fichier,Url"}
+            Call New AjouterDossierCommand(folder, "tester", instances, unicity, taxonomy, session).Executer()
+
+            Dim stored As InstanceMetadonnee = InstanceMetadonneeList.GetInstanceMetadonneeList(session, folder.ID).Cast(Of InstanceMetadonnee)().Single()
+            Assert.Equal("D-001", stored.Valeur)
+            Assert.Equal(model.Id, stored.IDModeleMetadonnee)
+            Assert.Equal(group.Id.ToString(), InstanceGrpUniciteMetadonnee.GetUnicityInstance(folder.ID, session).ListIdsModeles)
+            Dim storedTaxonomy As InstanceTaxonomy = InstanceTaxonomy.GetTaxonomyInstance(folder.ID, session)
+            Assert.Equal(model.Id, storedTaxonomy.IdModele)
+            Assert.True(storedTaxonomy.IsUsingTypeObjet(InstanceTaxonomy.TypeObjetApplique.Url))
+        End Using
+    End Sub
+
+End Class
+
+''' <summary>Classification plan, retention rules, their calendar on an object, rule collections.</summary>
+<Collection("Database")>
+Public Class GedRetentionDbTests
+    Inherits GedDatabaseTestBase
+
+    <Fact>
+    Public Sub ClassificationCode_WithItsRetentionRuleAndAnObjectCalendar()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Classe")
+            Dim plan As Calendrier = NewCalendar(session, folder.IdConvention)
+            Dim rule As RegleConservation = plan.CalendrierRegleConservation
+            Dim code As CodeClassification = plan.CalendrierCodeClassification
+            Assert.True(rule.ID > 0)
+            Assert.Equal(rule.Code, RegleConservation.GetRegleConservation(rule.ID, session).Code)
+            Assert.True(code.ID > 0)
+            Assert.Contains(CodeClassification.FetchReglesAssociees(code.ID, session).Cast(Of RegleConservation)(), Function(r) r.ID = rule.ID)
+            Assert.Contains(CodeClassification.GetCodeClassificationList(folder.IdConvention, session).Cast(Of CodeClassification)(), Function(c) c.ID = code.ID)
+
+            Dim link As URL = NewUrl(session, folder, "Classe au plan", "https://example.org/c")
+            plan.IdObjet = link.ID
+            plan.Save(session)
+
+            Dim stored As Calendrier = Calendrier.GetCalendrier(link.ID, session)
+            Assert.Equal(code.ID, stored.CalendrierCodeClassification.ID)
+            Assert.Equal(rule.ID, stored.CalendrierRegleConservation.ID)
+            Assert.Equal(New Date(2035, 1, 1), stored.DateDisposition)
+            Assert.False(Calendrier.CanDeleteRuler(session, rule.ID, ""))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RuleCollection_SavedWithItsRules()
+        Using session As DALSession = Factory.OpenSession()
+            Dim collection As New RecueilConservation With {.Nom = NewCode("Recueil "), .NoRecueil = NewCode("N"),
+                .ListeRegles = New SortableBindingList(Of RecueilConservationRegles) From {New RecueilConservationRegles With {.Titre = "Contrats", .NoRegle = "01"}, New RecueilConservationRegles With {.Titre = "Factures", .NoRegle = "02"}}}
+            collection.Save(session)
+            Assert.True(collection.Id > 0)
+
+            Assert.Equal(collection.Nom, RecueilConservation.FetchRecueilConservation(session, collection.Id).Nom)
+            Dim rules As List(Of RecueilConservationRegles) = RecueilConservationRegles.FetchRecueilConservationReglesListByRecueilID(session, collection.Id).ToList()
+            Assert.Equal({"01", "02"}, rules.Select(Function(r) r.NoRegle).OrderBy(Function(n) n).ToArray())
+            Assert.Contains(RecueilConservation.FetchRecueilConservationList(session), Function(r) r.Id = collection.Id)
+        End Using
+    End Sub
+
+End Class
+
+''' <summary>Physical archives: deposits, locations, containers and their contents, physical folders and documents.</summary>
+<Collection("Database")>
+Public Class GedPhysicalArchivesDbTests
+    Inherits GedDatabaseTestBase
+
+    <Fact>
+    Public Sub PhysicalArchives_DepositLocationContainerContentsFolderAndDocument()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim convention As Convention = Convention.GetConvention(idConvention, session)
+            Dim plan As Calendrier = NewCalendar(session, idConvention)
+
+            Dim location As New Emplacement With {.Titre = NewCode("E"), .Convention = idConvention, .Description = "Sous-sol", .Ville = "Quebec"}
+            location.Save(session)
+            Assert.Equal("Quebec", Emplacement.ChercherEmplacement(session, location.Id).Ville)
+
+            Dim container As Contenant = NewContainer(session, convention, Contenant.ETAT.ACTIF)
+            Dim deposit As Depot = DepotContexte.ObtenirUnDepot(session, container.IdDepot)
+            Assert.Equal("Entrepot principal", deposit.DepotDescription)
+            Dim storedContainer As Contenant = Contenant.GetContenant(container.ID, session)
+            Assert.Equal(container.NoContenant, storedContainer.NoContenant)
+            Assert.Equal(deposit.DepotId, storedContainer.IdDepot)
+
+            Dim summary As New ContenuSommaire With {.Titre = "Factures", .IdConvention = idConvention, .IDParent = container.ID, .IdContenant = container.ID,
+                .AnneeFinanciere = "2023-2024", .Quantite = 3, .IdRegle = plan.CalendrierRegleConservation.ID, .IdTypeDeContenant = container.IdTypeDeContenant,
+                .IdCodeClassificationDebut = plan.CalendrierCodeClassification.ID, .IdCodeClassificationFin = plan.CalendrierCodeClassification.ID}
+            summary.Save(session)
+            Assert.Equal(3L, ContenuSommaire.GetContenuSommaire(summary.ID, session).Quantite)
+            Using contents As New ContenuSommaireContexte()
+                Assert.Contains(contents.ObtenirListeSommaireParContenant(container.ID), Function(c) c.ID = summary.ID)
+            End Using
+
+            Dim physicalFolder As DossierPhysique = NewPhysicalFolder(session, convention, plan)
+            Dim document As New DocumentPhysique With {.Titre = "Contrat signe", .IdConvention = idConvention, .IDParent = physicalFolder.ID, .vk = "original", .DateDuDocument = New Date(2023, 2, 1)}
+            document.Save(session)
+
+            Assert.Equal(New Date(2023, 1, 1), DossierPhysique.ObtenirDossierPhysique(physicalFolder.ID, session).DateOuverture)
+            Assert.Equal("Contrat signe", DocumentPhysique.ObtenirDocumentPhysique(document.ID, session).Titre)
+            Assert.Contains(DossierPhysique.ObtenirDossierPhysique(physicalFolder.ID, session).GetContenuDossierPhysiqueListe(session), Function(d) d.ID = document.ID)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Circulation_APhysicalFolderLentAndNoLongerLendable()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim convention As Convention = Convention.GetConvention(idConvention, session)
+            Dim physicalFolder As DossierPhysique = NewPhysicalFolder(session, convention, NewCalendar(session, idConvention))
+
+            Using loans As New CirculationContexte()
+                loans.Init(CType(Factory.GetDAL(loans.DBSession, "DossierPhysiqueCirculation"), ICirculationDAL))
+                Dim loan As New DossierPhysiqueCirculation With {.IdConvention = idConvention, .IdDossierPhysique = physicalFolder.ID, .ReservationEmprunt = Circulation.ETATRESERVATION.EMPRUNTE,
+                    .Emprunteur = "Marie Tremblay", .Sortie = Date.Today, .RetourPrevu = Date.Today.AddDays(14)}
+                loans.InitialiserCirculation(loan)
+                Assert.True(loans.EstEmpruntable(loan))
+                loans.CreerUneCirculation(loan)
+
+                Dim active As Circulation = loans.ObtenirListActiveCirculationBy(physicalFolder.ID).Single()
+                Assert.Equal("Marie Tremblay", active.Emprunteur)
+                Assert.Equal(Date.Today.AddDays(14), active.RetourPrevu)
+                Dim second As New DossierPhysiqueCirculation With {.IdConvention = idConvention, .IdDossierPhysique = physicalFolder.ID, .ReservationEmprunt = Circulation.ETATRESERVATION.EMPRUNTE,
+                    .Emprunteur = "Paul Roy", .Sortie = Date.Today}
+                Assert.False(loans.EstEmpruntable(second))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Downgrading_ASemiActiveContainerIsDowngraded()
+        Using session As DALSession = Factory.OpenSession()
+            Dim convention As Convention = Convention.GetConvention(NewConvention(session), session)
+            Dim container As Contenant = NewContainer(session, convention, Contenant.ETAT.SEMI_ACTIF)
+
+            Call New DeclassementContenant().Declasser(container.ID)
+
+            Assert.Equal(Contenant.ETAT.INACTIF, Contenant.GetContenant(container.ID, session).EtatCourant)
+            Assert.Contains(GEDObjet.GetListeEvenement(container.ID, 0, -1).Cast(Of Evenement)(), Function(e) e.TypeEvenement = TypeEvenement.DateReelleModif)
+        End Using
+    End Sub
+
+End Class
+
+''' <summary>Security: administrative units and their rights, object ACLs, confidentiality; users, roles, profiles, logins.</summary>
+<Collection("Database")>
+Public Class GedSecurityDbTests
+    Inherits GedDatabaseTestBase
+
+    <Fact>
+    Public Sub AdministrativeUnit_SavedWithAUsersRights()
+        Using session As DALSession = Factory.OpenSession()
+            Dim convention As Convention = Convention.GetConvention(NewConvention(session), session)
+            Dim unit As New UniteAdministrative With {.Code = NewCode("UA"), .Description = "Service des finances", .Convention = convention}
+            unit.Save(session)
+            Assert.True(unit.Id > 0)
+            Assert.Equal("Service des finances", UniteAdministrative.GetUniteAdministrative(session, unit.Id).Description)
+            Assert.Contains(UniteAdministrative.GetUnitesAdminByConvention(session, convention.ID), Function(u) u.Id = unit.Id)
+
+            Dim rights As New UniteAdministrativeSecurity(unit.Id, True, True, False, False, True, -1) With {.UserName = "tester"}
+            rights.Save(session)
+            Dim stored As UniteAdministrativeSecurity = UniteAdministrativeSecurity.GetUniteAdmSecurity("tester", unit.Id, session)
+            Assert.True(stored.IsGrantRead)
+            Assert.True(stored.IsGrantAdd)
+            Assert.False(stored.IsGrantModify)
+            Assert.Contains(UniteAdministrativeSecurity.GetAllUniteAdmSecurity("tester", session, convention.ID), Function(s) s.Iduniteadministrative = unit.Id)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ObjectAcl_OwnerMayModifyAnotherUserMayNotRead()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Securise")
+            Dim params As Parametres = Parametres.GetParameters(session, folder.IdConvention)
+            params.IsGenSecurOnObject = True
+            Call New ParametresContexte(session).MettreAJourUnParametre(params)
+            Dim convention As Convention = Convention.GetConvention(folder.IdConvention, session)
+            Assert.True(convention.Params.IsGenSecurOnObject)
+
+            Dim owner As New AlrotoPrincipal(Threading.Thread.CurrentPrincipal, convention)
+            Assert.True(owner.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.MODIFICATION, Dossier.GetDossier(folder.ID, session)))
+            Dim other As New AlrotoPrincipal(New Security.Principal.GenericPrincipal(New Security.Principal.GenericIdentity("intrus"), New String() {}), convention)
+            Assert.False(other.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.LECTURE, Dossier.GetDossier(folder.ID, session)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Confidentiality_LevelSavedAndFoundByLevel()
+        Using session As DALSession = Factory.OpenSession()
+            Dim level As Integer = 100 + New Random().Next(100000)
+            Dim confidential As New Confidentiality(0, level, "Confidentiel")
+            confidential.Save(session)
+            Dim stored As Confidentiality = Confidentiality.GetConfidentialityByLevel(session, level)
+            Assert.Equal("Confidentiel", stored.Description)
+            Assert.Equal(level, Confidentiality.GetConfidentiality(session, stored.IDConfidentiality).Level)
+            Assert.Contains(Confidentiality.ObtenirConfidentialityList(session), Function(c) c.Level = level)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Users_CreatedValidatedWithRoleAndProfileAndLoginTime()
+        Dim userName As String = NewCode("u")
+        Dim membership As New InternalMembershipProvider()
+        membership.Initialize("AlroTo", New System.Collections.Specialized.NameValueCollection From {{"requiresQuestionAndAnswer", "false"}})
+        Dim status As Web.Security.MembershipCreateStatus
+        Dim user As Web.Security.MembershipUser = membership.CreateUser(userName, "Secret#2024ab", userName & "@example.org", "Ville natale?", "Quebec", True, Nothing, status)
+        Assert.Equal(Web.Security.MembershipCreateStatus.Success, status)
+        Assert.Equal(userName & "@example.org", membership.GetUser(userName, False).Email)
+        Assert.True(membership.ValidateUser(userName, "Secret#2024ab"))
+        Assert.False(membership.ValidateUser(userName, "Wrong#2024ab"))
+
+        Dim roles As New InternalRoleProvider()
+        roles.Initialize("AlroTo", New System.Collections.Specialized.NameValueCollection From {{"applicationName", "AlroTo"}})
+        Dim role As String = NewCode("SYT")
+        roles.CreateRole(role)
+        Assert.True(roles.RoleExists(role))
+        Assert.Contains(role, roles.GetAllRoles())
+        Assert.False(roles.IsUserInRole(userName, role))
+
+        ' The programs give a new account its profile through the profile DAL (web service, AD import).
+        Using session As DALSession = Factory.OpenSession()
+            Dim profileDal As IProfileProviderDAL = CType(Factory.GetDAL(session, "ProfileProvider"), IProfileProviderDAL)
+            profileDal.InsertProfileData(New ProfileData With {.UserName = userName, .Prenom = "Marie", .Nom = "Tremblay", .TypeOfUser = Enums.UserType.Standard}, New ProfileUserHistoUtils(), True, True)
+        End Using
+        Dim profiles As New InternalProfileProvider()
+        profiles.Initialize("AlroTo", New System.Collections.Specialized.NameValueCollection())
+        Dim context As New Configuration.SettingsContext From {{"UserName", userName}, {"IsAuthenticated", True}}
+        Dim values As New Configuration.SettingsPropertyValueCollection()
+        values.Add(New Configuration.SettingsPropertyValue(New Configuration.SettingsProperty("Nom") With {.PropertyType = GetType(String)}) With {.PropertyValue = "Gagnon"})
+        profiles.SetPropertyValues(context, values)
+        Dim wanted As New Configuration.SettingsPropertyCollection()
+        wanted.Add(New Configuration.SettingsProperty("Nom") With {.PropertyType = GetType(String)})
+        wanted.Add(New Configuration.SettingsProperty("Prenom") With {.PropertyType = GetType(String)})
+        Dim read As Configuration.SettingsPropertyValueCollection = profiles.GetPropertyValues(context, wanted)
+        Assert.Equal("Gagnon", read("Nom").PropertyValue)
+        Assert.Equal("Marie", read("Prenom").PropertyValue)
+
+        Dim guid As String = System.Guid.NewGuid().ToString()
+        Using session As DALSession = Factory.OpenSession()
+            CType(Factory.GetDAL(session, "Tracking"), ITrackingDAL).LogIN(userName, "Usager standard", "session-1", guid)
+        End Using
+        Dim logTime As New UserLogTime()
+        Assert.True(logTime.ValidateUserLogtime(userName, guid))
+        Assert.Equal(userName, logTime.GetUserLogged(guid))
+    End Sub
+
+End Class
+
+''' <summary>Work: tasks and their models, council sessions, dynamic forms.</summary>
+<Collection("Database")>
+Public Class GedWorkDbTests
+    Inherits GedDatabaseTestBase
+
+    <Fact>
+    Public Sub Task_CreatedFromItsModel()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Taches")
+            Dim typeTitle As String = NewCode("Approbation ")
+            Dim taskType As New TaskType With {.Titre = typeTitle, .Description = "Approuver un document", .LLevel = 1}
+            taskType.Save(session)
+            taskType = TaskType.GetTaskTypeList(session).Single(Function(t) t.Titre = typeTitle)
+
+            Dim model As New TaskModel With {.Titre = NewCode("Modele "), .Description = "Approbation du budget", .IdTaskType = taskType.Id}
+            model.Save(session)
+            Assert.True(model.IdTaskModel > 0)
+            Assert.Equal(model.Titre, TaskModel.GetTaskModel(session, model.IdTaskModel).Titre)
+
+            ' A task at the top of its group: its parent is no other task.
+            Dim task As New Task(folder.IdConvention, model.Titre, model.Description, 0, 1, taskType.Id, 0, Task.StatusType.InProgress,
+                                 Date.Today, Date.Today.AddDays(7), Date.MinValue, "", Date.MinValue, 0) With {.IdTaskModel = model.IdTaskModel}
+            task.Save(session)
+            Assert.True(task.ID > 0)
+
+            Dim stored As Task = Task.GetTask(task.ID, session)
+            Assert.Equal(model.IdTaskModel, stored.IdTaskModel)
+            Assert.Equal(Task.StatusType.InProgress, stored.Status)
+            Assert.Equal(Date.Today.AddDays(7), stored.DueDate)
+            Assert.Equal(taskType.Id, stored.IdTaskType)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CouncilSession_WithAnItemAndAVote()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Seances")
+            Dim idConvention As Long = folder.IdConvention
+            Dim assemblyTypes As ICouncilSessionAssemblyTypeDAL = CType(Factory.GetDAL(session, "councilsessionassemblytype"), ICouncilSessionAssemblyTypeDAL)
+            Dim assemblyType As Council.CouncilSession_AssemblyType = assemblyTypes.Save(New Council.CouncilSession_AssemblyType With {.ConventionId = idConvention, .Title = "Seance ordinaire"})
+            Dim councillors As ICouncillorDAL = CType(Factory.GetDAL(session, "councillor"), ICouncillorDAL)
+            Dim councillor As Council.Councillor = councillors.Save(New Council.Councillor With {.ConventionId = idConvention, .CouncillorNumber = "1", .CouncillorName = "Jean Cote", .NumberOfVotes = 1})
+
+            ' A session is saved with its agenda items (UpdateDetailItems), as the council pages save it.
+            Dim item As New Council.CouncilSession_Item With {.NumberLine = "1.1", .ItemText = "Adoption de l'ordre du jour"}
+            Dim sessions As ICouncilSessionDAL = CType(Factory.GetDAL(session, "CouncilSession"), ICouncilSessionDAL)
+            Dim meeting As Council.CouncilSession = sessions.Save(New Council.CouncilSession With {.AssemblyType = assemblyType, .CouncilSessionDate = New Date(2024, 5, 6), .Clerk = "Greffier", .IdFolder = folder.ID,
+                .Items = New SortableBindingList(Of Council.CouncilSession_Item) From {item}})
+            Assert.True(meeting.Id > 0)
+            Assert.Equal(New Date(2024, 5, 6), sessions.Get(meeting.Id).CouncilSessionDate.Value)
+
+            Dim items As ICouncilSessionItemDAL = CType(Factory.GetDAL(session, "CouncilSessionItem"), ICouncilSessionItemDAL)
+            item = items.GetAll(meeting).Single()
+            Assert.Equal("Adoption de l'ordre du jour", item.ItemText)
+            Assert.Equal(1, item.OrderNumber)
+
+            Dim votes As ICouncilSessionItemVoteDAL = CType(Factory.GetDAL(session, "CouncilSessionItemVote"), ICouncilSessionItemVoteDAL)
+            votes.SaveAll(New SortableBindingList(Of Council.CouncilSession_ItemVote) From {New Council.CouncilSession_ItemVote With {.CouncilItemID = item.Id, .CouncillorID = councillor.Id, .ParticipateVote = True, .IsFor = True}}, item.Id, True)
+            Assert.True(votes.HasVoteByCouncilItem(item.Id))
+            Dim vote As Council.CouncilSession_ItemVote = votes.GetAllByCouncilItem(item.Id).Single()
+            Assert.Equal(councillor.Id, vote.CouncillorID)
+            Assert.True(vote.IsFor)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DynamicForm_SavedOnItsFileWithItsControls()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Formulaires")
+            ' A form is a classified file of the repository.
+            Dim file As Fichier = NewDocument(session, folder.IdConvention, folder.ID, "demande.html", "<p>Demande</p>", NewCalendar(session, folder.IdConvention))
+            Dim forms As DAL.Form.IDynamicFormDAL = CType(Factory.GetDAL(session, "DynamicForm"), DAL.Form.IDynamicFormDAL)
+
+            Dim form As New Form.DynamicForm With {.TitleModelForm = "Demande de permis", .Code = NewCode("F"), .TitleItem = "Permis",
+                .Controls = New SortableBindingList(Of Form.DynamicFormControl) From {New Form.DynamicFormControl With {.ControlType = Enums.ControlTypeEnum.String, .Label = "Nom du demandeur", .Code = "nom", .Enabled = True}}}
+            form.Id = file.ID
+            forms.Save(form)
+
+            Assert.True(forms.IsDynamicFormExist(file.ID))
+            Dim stored As Form.DynamicForm = forms.Get(file.ID, True)
+            Assert.Equal("Permis", stored.TitleItem)
+            Assert.Equal("Nom du demandeur", stored.Controls.Single().Label)
+        End Using
+    End Sub
+
+End Class
