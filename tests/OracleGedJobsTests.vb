@@ -68,4 +68,38 @@ Public Class OracleGedJobsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AuroraLinkStructure_SavedAndReadByItsLink()
+        Using session As DALSession = Factory.OpenSession()
+            Dim number As String = CStr(New Random().Next(100000, 999999))
+            Dim link As New AuroraAlroToLien With {.NoLien = number, .DescriptionLien = "Lien de test"}
+            CType(Factory.GetDAL(session, "AuroraAlroToLien"), GALMEZA.Weldarex.AlroTo.GED.DAL.IAuroraAlroToLienDAL).SaveLAuroraAlroToLien(link)
+            Dim stored As AuroraAlroToLien = AuroraAlroToLien.FetchAuroraAlroToLienByNumber(session, number)
+            Assert.Equal("Lien de test", stored.DescriptionLien)
+
+            Dim level As New AuroraAlroToStructure With {.IdLien = stored.Id, .NoLien = number, .Niveau = 1, .TexteFixe = "Dossier ", .Variable = "TITRE"}
+            level.Save(session)
+            Dim levels = AuroraAlroToStructure.FetchAuroraAlroToStructureListByLien(session, stored.Id)
+            Assert.Equal(1, levels.Count)
+            Assert.Equal("Dossier ", levels(0).TexteFixe)
+            Assert.Equal(1, levels(0).Niveau)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FileReport_DuplicateDocumentsListedByTheirChecksum()
+        Using session As DALSession = Factory.OpenSession()
+            ' Documents of a repository are classified in its plan: each one carries a calendar.
+            Dim idConvention As Long = NewConvention(session)
+            Dim folder As Dossier = NewFolder(session, idConvention, Convention.GetConvention(idConvention, session).DossierId, "Doublons")
+            Dim plan As Calendrier = NewCalendar(session, idConvention)
+            NewDocument(session, idConvention, folder.ID, "a.txt", "meme contenu", plan.Clone())
+            NewDocument(session, idConvention, folder.ID, "b.txt", "meme contenu", plan.Clone())
+            NewDocument(session, idConvention, folder.ID, "c.txt", "autre contenu", plan.Clone())
+
+            Dim duplicates As List(Of FichierReportEntity) = FichierReportEntity.GetDoublonFichier(session, idConvention)
+            Assert.Equal(New String() {"a.txt", "b.txt"}, duplicates.Select(Function(d) d.TitreFichier).OrderBy(Function(t) t).ToArray())
+        End Using
+    End Sub
+
 End Class
