@@ -79,7 +79,7 @@ Public Class OracleTacheSynchroAuroraDAL
             objCommand = OracleCommon.CreateOracleTextCommand("DELETE FROM TACHESYNCHROAURORA WHERE ID = :tacheId", DataSourceConnection)
             Session.BindToTransaction(objCommand)
 
-            OracleCommon.AddParamToCommand(objCommand, "id", OracleDbType.Int64, tacheId)
+            OracleCommon.AddParamToCommand(objCommand, "tacheId", OracleDbType.Int64, tacheId)
 
             ' A tacheId with no matching row deletes nothing and raises no error.
             objCommand.ExecuteNonQuery()
