@@ -650,3 +650,44 @@ Public Class GedWorkDbTests
     End Sub
 
 End Class
+
+''' <summary>Reports and external links.</summary>
+<Collection("Database")>
+Public Class GedReportsAndLinksDbTests
+    Inherits GedDatabaseTestBase
+
+    <Fact>
+    Public Sub ReportEntities_FileListOfARepositoryWithItsClassification()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Rapport")
+            Dim plan As Calendrier = NewCalendar(session, folder.IdConvention)
+            NewDocument(session, folder.IdConvention, folder.ID, "budget.txt", "budget 2024", plan.Clone())
+
+            Dim rows As List(Of FichierReportEntity) = FichierReportEntity.GetFichierListeRapport(session, folder.IdConvention, "Alpha", "TOUS", "TOUS", "", "", {"Tous"}, "TOUS", New List(Of Long))
+            Dim row As FichierReportEntity = rows.Single()
+            Assert.Equal("budget.txt", row.TitreFichier)
+            Assert.Equal(plan.CalendrierCodeClassification.Code, row.CodeClass)
+            Assert.Equal(plan.CalendrierRegleConservation.Code, row.CodeRegle)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AuroraLink_SavedWithItsStructure()
+        Using session As DALSession = Factory.OpenSession()
+            ' Link numbers are numeric.
+            Dim number As String = (100000 + New Random().Next(800000)).ToString()
+            Dim link As New AuroraAlroToLien With {.NoLien = number, .DescriptionLien = "Dossiers d'employes"}
+            link.Save(session)
+            link = AuroraAlroToLien.FetchAuroraAlroToLienByNumber(session, number)
+            Assert.Equal("Dossiers d'employes", link.DescriptionLien)
+
+            Dim level As New AuroraAlroToStructure With {.IdLien = link.Id, .NoLien = number, .Niveau = 1, .TexteFixe = "Employe ", .Variable = "NOM"}
+            level.Save(session)
+            Dim stored As AuroraAlroToStructure = AuroraAlroToStructure.FetchAuroraAlroToStructureListByLien(session, link.Id).Single()
+            Assert.Equal(1, stored.Niveau)
+            Assert.Equal("NOM", stored.Variable)
+            Assert.Equal("Employe ", stored.TexteFixe)
+        End Using
+    End Sub
+
+End Class

@@ -142,7 +142,7 @@ Public Class OracleAuroraAlroToLienDAL
             With obj
                 ' IDLIEN is not in the column list, so its value comes from the table side, and
                 ' obj.Id is not updated after the insert.
-                cmd = OracleCommon.CreateOracleTextCommand("INSERT INTO AURORA_ALROTO_LIEN (NOLIEN, DESCRIPTIONLIEN, IDCODECLASS, IDMODELEDECLASSEMENT) VALUES (:NOLIEN, :TITRELIEN, :IDCODECLASS, :IDMODELEDECLASSEMENT)", DataSourceConnection)
+                cmd = OracleCommon.CreateOracleTextCommand("INSERT INTO AURORA_ALROTO_LIEN (NOLIEN, DESCRIPTIONLIEN, IDCODECLASS, IDMODELEDECLASSEMENT) VALUES (:NOLIEN, :DESCRIPTIONLIEN, :IDCODECLASS, :IDMODELEDECLASSEMENT)", DataSourceConnection)
                 Session.BindToTransaction(cmd)
                 OracleCommon.AddParamToCommand(cmd, "NOLIEN", OracleDbType.Varchar2, .NoLien)
                 OracleCommon.AddParamToCommand(cmd, "DESCRIPTIONLIEN", OracleDbType.Varchar2, .DescriptionLien)

@@ -175,7 +175,7 @@ Public Class OracleAuroraAlroToStructureDAL
                 Session.BindToTransaction(objCommand)
 
                 OracleCommon.AddParamToCommand(objCommand, "NOLIEN", OracleDbType.Varchar2, .NoLien)
-                OracleCommon.AddParamToCommand(objCommand, "LLevel", OracleDbType.Int32, .Niveau)
+                OracleCommon.AddParamToCommand(objCommand, "NIVEAU", OracleDbType.Int32, .Niveau)
                 OracleCommon.AddParamToCommand(objCommand, "TEXTEFIXE", OracleDbType.Varchar2, .TexteFixe)
                 OracleCommon.AddParamToCommand(objCommand, "VARIABLE", OracleDbType.Varchar2, .Variable)
                 OracleCommon.AddParamToCommand(objCommand, "IDLIEN", OracleDbType.Int64, .IdLien)
@@ -204,7 +204,7 @@ Public Class OracleAuroraAlroToStructureDAL
                 Session.BindToTransaction(objCommand)
 
                 OracleCommon.AddParamToCommand(objCommand, "NOLIEN", OracleDbType.Varchar2, .NoLien)
-                OracleCommon.AddParamToCommand(objCommand, "LLevel", OracleDbType.Int32, .Niveau)
+                OracleCommon.AddParamToCommand(objCommand, "NIVEAU", OracleDbType.Int32, .Niveau)
                 OracleCommon.AddParamToCommand(objCommand, "TEXTEFIXE", OracleDbType.Varchar2, .TexteFixe)
                 OracleCommon.AddParamToCommand(objCommand, "VARIABLE", OracleDbType.Varchar2, .Variable)
                 OracleCommon.AddParamToCommand(objCommand, "IDLIEN", OracleDbType.Int64, .IdLien)
