@@ -691,3 +691,100 @@ Public Class GedReportsAndLinksDbTests
     End Sub
 
 End Class
+
+''' <summary>The generic object model, locks, subdivisions, media and locations, extraction settings, MFA logins.</summary>
+<Collection("Database")>
+Public Class GedObjectModelDbTests
+    Inherits GedDatabaseTestBase
+
+    <Fact>
+    Public Sub ObjectModel_AnyObjectReadByIdWithItsTypeParentAndLock()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Objets")
+            Dim link As URL = NewUrl(session, folder, "Lien", "https://example.org/o")
+
+            Dim read As GEDObjet = ObjetSysteme.GetObjet(link.ID, session)
+            Assert.Equal(GEDObjetTypes.URL, read.Type)
+            Assert.Equal("Lien", read.Titre)
+            Assert.Equal(folder.ID, read.IDParent)
+            Assert.Contains(ObjetSysteme.GetEnfantListe(folder.ID, session), Function(o) o.ID = link.ID)
+
+            Assert.Null(GEDObjet.IsObjetVerrouille(link.ID, "tester"))
+            GEDObjet.VerrouillerObjet(link.ID, "tester")
+            Assert.Equal("tester", GEDObjet.IsObjetVerrouille(link.ID, "autre").VerrouillePar)
+            GEDObjet.DeverouillerObjet(link.ID)
+            Assert.Null(GEDObjet.IsObjetVerrouille(link.ID, "tester"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Subdivision_SavedWithItsRetentionRules()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim plan As Calendrier = NewCalendar(session, idConvention)
+            Using subdivisions As New SubdivisionContexte(session)
+                Dim subdivision As New Subdivision With {.IdConvention = idConvention, .Code = NewCode("S"), .Titre = "Par employe", .Description = "Par employe", .Type = TypeSubdivisionEtSubdGroupe.TypeDeSubdivision.Nominative}
+                Dim id As Long = subdivisions.insererUneSubdivision(subdivision)
+                Assert.True(id > 0)
+                Assert.Equal(subdivision.Code, subdivisions.ObtenirUneSubdivision(id).Code)
+                Assert.Contains(SubdivisionContexte.ObtenirUneSubdivisionList(idConvention, session), Function(s) s.IdSubdivision = id)
+
+                subdivisions.MettreAjourRegleConservationList(id, New List(Of Long) From {plan.CalendrierRegleConservation.ID})
+                Assert.Equal(plan.CalendrierRegleConservation.ID, SubdivisionContexte.GetRegleConservationList(id, session).Cast(Of RegleConservation)().Single().ID)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Media_SavedAndFoundByCode_PhysicalFolderLocated()
+        Using session As DALSession = Factory.OpenSession()
+            Dim medium As New Support With {.Code = NewCode("M"), .Description = "Microfilm", .TypeSupport = TypeSupport.Physique}
+            medium.Save(session)
+            Dim storedMedium As Support = Support.GetSupport(session, medium.Code)
+            Assert.Equal("Microfilm", storedMedium.Description)
+            Assert.Equal(TypeSupport.Physique, storedMedium.TypeSupport)
+
+            Dim convention As Convention = Convention.GetConvention(NewConvention(session), session)
+            Dim physicalFolder As DossierPhysique = NewPhysicalFolder(session, convention, NewCalendar(session, convention.ID))
+            Dim location As New LocalisationDeBase With {.IdConvention = convention.ID, .IdDossierPhysique = physicalFolder.ID, .Local = "B-12", .Rangee = "3", .Etagere = "2"}
+            location.Save(session)
+            Using locations As New LocalisationDeBaseContexte()
+                Dim stored As LocalisationDeBase = locations.ObtenirUneLocalisationDeBaseSelonDosPhys(physicalFolder.ID)
+                Assert.Equal("B-12", stored.Local)
+                Assert.Equal("3", stored.Rangee)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ExtractionSettings_AnExifPropertyEnabledForAMetadataModel()
+        Using session As DALSession = Factory.OpenSession()
+            Dim model As New ModeleMetadonnee(NewCode("Appareil_"), MetadataTypes.Texte) With {.Taille = 100, .ApplyToFile = True, .Obligatoire = "0"}
+            model.Save(session)
+            Dim activeBefore As Integer = ExifMetadataParameter.GetNbrActiveMetadataExifParameters(session)
+
+            Dim setting As New ExifMetadataParameter(271) With {.IdModal = model.Id, .Enabled = True, .Name = "Make"}
+            setting.Save(session)
+
+            Dim stored As ExifMetadataParameter = ExifMetadataParameter.GetAllMetadataExifParameters(session).Single(Function(p) p.IdModal = model.Id)
+            Assert.Equal(271, stored.IdExif)
+            Assert.True(stored.Enabled)
+            Assert.Equal(activeBefore + 1, ExifMetadataParameter.GetNbrActiveMetadataExifParameters(session))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MfaLogin_SavedReadAndDeleted()
+        Dim userId As Long = 700000000 + New Random().Next(1000000)
+        Dim guid As String = System.Guid.NewGuid().ToString()
+        Dim mfa As New UserLogTimeMFA()
+        mfa.SaveUserLogTimeMFA(userId, guid, New Date(2024, 6, 1, 8, 30, 0))
+
+        Dim stored As UserLogTimeMFA = mfa.GetUserLogTimeMFA(userId, guid)
+        Assert.Equal(New Date(2024, 6, 1, 8, 30, 0), stored.LogInTime)
+        Assert.Contains(mfa.GetUserLogTimeListMFA().Cast(Of UserLogTimeMFA)(), Function(m) m.UserID = userId)
+        mfa.DeleteUserLogTimeMFA(userId, guid)
+        Assert.DoesNotContain(mfa.GetUserLogTimeListMFA().Cast(Of UserLogTimeMFA)(), Function(m) m.UserID = userId)
+    End Sub
+
+End Class
