@@ -326,6 +326,8 @@ Public Class GedFolderDbTests
             Dim storedTaxonomy As InstanceTaxonomy = InstanceTaxonomy.GetTaxonomyInstance(folder.ID, session)
             Assert.Equal(model.Id, storedTaxonomy.IdModele)
             Assert.True(storedTaxonomy.IsUsingTypeObjet(InstanceTaxonomy.TypeObjetApplique.Url))
+            ' A group that a folder's uniqueness instance uses cannot be deleted.
+            Assert.Throws(Of InstanceGrpUniciteIsUsedException)(Sub() group.Delete(session))
         End Using
     End Sub
 
@@ -346,6 +348,9 @@ Public Class GedRetentionDbTests
             Assert.True(rule.ID > 0)
             Assert.Equal(rule.Code, RegleConservation.GetRegleConservation(rule.ID, session).Code)
             Assert.True(code.ID > 0)
+            ' A code is unique in its repository's plan.
+            Dim sameCode As New CodeClassification With {.Code = code.Code, .Titre = "Doublon", .IdConvention = folder.IdConvention, .ValidationCodeUnique = True}
+            Assert.Throws(Of CodeClassificationValidationCodeExistantException)(Sub() sameCode.Save(session))
             Assert.Contains(CodeClassification.FetchReglesAssociees(code.ID, session).Cast(Of RegleConservation)(), Function(r) r.ID = rule.ID)
             Assert.Contains(CodeClassification.GetCodeClassificationList(folder.IdConvention, session).Cast(Of CodeClassification)(), Function(c) c.ID = code.ID)
 
