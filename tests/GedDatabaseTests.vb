@@ -367,6 +367,32 @@ Public Class GedRetentionDbTests
     End Sub
 
     <Fact>
+    Public Sub Calendar_TransferAndDispositionDatesComputedFromTheRulesDelays()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Delais")
+            Dim active As New DelaisConservation With {.ConventionId = folder.IdConvention, .Code = "2", .Description = "Deux ans", .IsActif = True, .TypeDelais = DelaisType.ANNEES}
+            active.Save(session)
+            Dim semiActive As New DelaisConservation With {.ConventionId = folder.IdConvention, .Code = "3", .Description = "Trois ans", .IsSemiActif = True, .TypeDelais = DelaisType.ANNEES}
+            semiActive.Save(session)
+            Assert.Equal(730, DelaisConservation.GetDelaisConservation(session, active.Id).DelaisJours)
+
+            Dim plan As Calendrier = NewCalendar(session, folder.IdConvention)
+            Dim rule As RegleConservation = RegleConservation.GetRegleConservation(plan.CalendrierRegleConservation.ID, session)
+            rule.ExemplairePrimaire.IDDelaisActif = active.Id
+            rule.ExemplairePrimaire.IDDelaisSemiActif = semiActive.Id
+            rule.Save(session)
+            plan.CalendrierRegleConservation = RegleConservation.GetRegleConservation(rule.ID, session)
+
+            Dim link As URL = NewUrl(session, folder, "Classe", "https://example.org/d", plan)
+            link = URL.GetURL(link.ID, session)
+            Dim calendar As Calendrier = link.CalendrierConservation.CompleterInfoCalendrier(link, folder.IdConvention, session)
+            ' The base date is the object's last modification (no date chosen in the convention's settings).
+            Assert.Equal(link.ModifieLe.AddYears(2), calendar.DateTransfert)
+            Assert.Equal(link.ModifieLe.AddYears(5), calendar.DateDisposition)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub RuleCollection_SavedWithItsRules()
         Using session As DALSession = Factory.OpenSession()
             Dim collection As New RecueilConservation With {.Nom = NewCode("Recueil "), .NoRecueil = NewCode("N"),
