@@ -139,7 +139,7 @@ Public Class GedObjectsDbTests
     End Sub
 
     <Fact>
-    Public Sub Shortcut_ToADocumentSavedAndListedForItsTarget()
+    Public Sub Shortcut_ToAnObjectSavedAndListedForItsTarget()
         Using session As DALSession = Factory.OpenSession()
             Dim folder As Dossier = NewFolderInNewConvention(session, "Raccourcis")
             Dim target As URL = NewUrl(session, folder, "Cible", "https://example.org/cible")
