@@ -707,10 +707,10 @@ Public Class GedReportsAndLinksDbTests
         Using session As DALSession = Factory.OpenSession()
             ' Link numbers are numeric.
             Dim number As String = (100000 + New Random().Next(800000)).ToString()
-            Dim link As New AuroraAlroToLien With {.NoLien = number, .DescriptionLien = "Dossiers d'employes"}
+            Dim link As New AuroraAlroToLien With {.NoLien = number, .DescriptionLien = "Dossiers des employes"}
             link.Save(session)
             link = AuroraAlroToLien.FetchAuroraAlroToLienByNumber(session, number)
-            Assert.Equal("Dossiers d'employes", link.DescriptionLien)
+            Assert.Equal("Dossiers des employes", link.DescriptionLien)
 
             Dim level As New AuroraAlroToStructure With {.IdLien = link.Id, .NoLien = number, .Niveau = 1, .TexteFixe = "Employe ", .Variable = "NOM"}
             level.Save(session)

@@ -30,13 +30,11 @@ Namespace DAL
         End Property
 
         ''' <summary>
-        ''' A string read from the database, as the entities keep it. Text is HTML-encoded on its
-        ''' way in (EncodeHTML on the command parameters) and decoded by the entities' properties
-        ''' (DecodeHTML), so the stored form is kept as is: encoding it again here would leave
-        ''' "&amp;lt;" where the entity decodes once.
+        ''' A text column as the DAL classes hand it to the entities: HTML-encoded, so a value read
+        ''' holds the encoded form rather than the stored text.
         ''' </summary>
         Public Shared Function EncodeString(ByVal value As String) As String
-            Return value
+            Return System.Web.HttpUtility.HtmlEncode(value)
         End Function
 
     End Class
