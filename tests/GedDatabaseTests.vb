@@ -139,7 +139,7 @@ Public Class GedObjectsDbTests
     End Sub
 
     <Fact>
-    Public Sub Shortcut_ToADocumentSavedAndListedForItsTarget()
+    Public Sub Shortcut_ToAnObjectSavedAndListedForItsTarget()
         Using session As DALSession = Factory.OpenSession()
             Dim folder As Dossier = NewFolderInNewConvention(session, "Raccourcis")
             Dim target As URL = NewUrl(session, folder, "Cible", "https://example.org/cible")
@@ -326,6 +326,8 @@ Public Class GedFolderDbTests
             Dim storedTaxonomy As InstanceTaxonomy = InstanceTaxonomy.GetTaxonomyInstance(folder.ID, session)
             Assert.Equal(model.Id, storedTaxonomy.IdModele)
             Assert.True(storedTaxonomy.IsUsingTypeObjet(InstanceTaxonomy.TypeObjetApplique.Url))
+            ' A group that a folder's uniqueness instance uses cannot be deleted.
+            Assert.Throws(Of InstanceGrpUniciteIsUsedException)(Sub() group.Delete(session))
         End Using
     End Sub
 
@@ -346,6 +348,9 @@ Public Class GedRetentionDbTests
             Assert.True(rule.ID > 0)
             Assert.Equal(rule.Code, RegleConservation.GetRegleConservation(rule.ID, session).Code)
             Assert.True(code.ID > 0)
+            ' A code is unique in its repository's plan.
+            Dim sameCode As New CodeClassification With {.Code = code.Code, .Titre = "Doublon", .IdConvention = folder.IdConvention, .ValidationCodeUnique = True}
+            Assert.Throws(Of CodeClassificationValidationCodeExistantException)(Sub() sameCode.Save(session))
             Assert.Contains(CodeClassification.FetchReglesAssociees(code.ID, session).Cast(Of RegleConservation)(), Function(r) r.ID = rule.ID)
             Assert.Contains(CodeClassification.GetCodeClassificationList(folder.IdConvention, session).Cast(Of CodeClassification)(), Function(c) c.ID = code.ID)
 
@@ -358,6 +363,32 @@ Public Class GedRetentionDbTests
             Assert.Equal(rule.ID, stored.CalendrierRegleConservation.ID)
             Assert.Equal(New Date(2035, 1, 1), stored.DateDisposition)
             Assert.False(Calendrier.CanDeleteRuler(session, rule.ID, ""))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Calendar_TransferAndDispositionDatesComputedFromTheRulesDelays()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Delais")
+            Dim active As New DelaisConservation With {.ConventionId = folder.IdConvention, .Code = "2", .Description = "Deux ans", .IsActif = True, .TypeDelais = DelaisType.ANNEES}
+            active.Save(session)
+            Dim semiActive As New DelaisConservation With {.ConventionId = folder.IdConvention, .Code = "3", .Description = "Trois ans", .IsSemiActif = True, .TypeDelais = DelaisType.ANNEES}
+            semiActive.Save(session)
+            Assert.Equal(730, DelaisConservation.GetDelaisConservation(session, active.Id).DelaisJours)
+
+            Dim plan As Calendrier = NewCalendar(session, folder.IdConvention)
+            Dim rule As RegleConservation = RegleConservation.GetRegleConservation(plan.CalendrierRegleConservation.ID, session)
+            rule.ExemplairePrimaire.IDDelaisActif = active.Id
+            rule.ExemplairePrimaire.IDDelaisSemiActif = semiActive.Id
+            rule.Save(session)
+            plan.CalendrierRegleConservation = RegleConservation.GetRegleConservation(rule.ID, session)
+
+            Dim link As URL = NewUrl(session, folder, "Classe", "https://example.org/d", plan)
+            link = URL.GetURL(link.ID, session)
+            Dim calendar As Calendrier = link.CalendrierConservation.CompleterInfoCalendrier(link, folder.IdConvention, session)
+            ' The base date is the object's last modification (no date chosen in the convention's settings).
+            Assert.Equal(link.ModifieLe.AddYears(2), calendar.DateTransfert)
+            Assert.Equal(link.ModifieLe.AddYears(5), calendar.DateDisposition)
         End Using
     End Sub
 
@@ -647,6 +678,144 @@ Public Class GedWorkDbTests
             Assert.Equal("Permis", stored.TitleItem)
             Assert.Equal("Nom du demandeur", stored.Controls.Single().Label)
         End Using
+    End Sub
+
+End Class
+
+''' <summary>Reports and external links.</summary>
+<Collection("Database")>
+Public Class GedReportsAndLinksDbTests
+    Inherits GedDatabaseTestBase
+
+    <Fact>
+    Public Sub ReportEntities_FileListOfARepositoryWithItsClassification()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Rapport")
+            Dim plan As Calendrier = NewCalendar(session, folder.IdConvention)
+            NewDocument(session, folder.IdConvention, folder.ID, "budget.txt", "budget 2024", plan.Clone())
+
+            Dim rows As List(Of FichierReportEntity) = FichierReportEntity.GetFichierListeRapport(session, folder.IdConvention, "Alpha", "TOUS", "TOUS", "", "", {"Tous"}, "TOUS", New List(Of Long))
+            Dim row As FichierReportEntity = rows.Single()
+            Assert.Equal("budget.txt", row.TitreFichier)
+            Assert.Equal(plan.CalendrierCodeClassification.Code, row.CodeClass)
+            Assert.Equal(plan.CalendrierRegleConservation.Code, row.CodeRegle)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AuroraLink_SavedWithItsStructure()
+        Using session As DALSession = Factory.OpenSession()
+            ' Link numbers are numeric.
+            Dim number As String = (100000 + New Random().Next(800000)).ToString()
+            Dim link As New AuroraAlroToLien With {.NoLien = number, .DescriptionLien = "Dossiers des employes"}
+            link.Save(session)
+            link = AuroraAlroToLien.FetchAuroraAlroToLienByNumber(session, number)
+            Assert.Equal("Dossiers des employes", link.DescriptionLien)
+
+            Dim level As New AuroraAlroToStructure With {.IdLien = link.Id, .NoLien = number, .Niveau = 1, .TexteFixe = "Employe ", .Variable = "NOM"}
+            level.Save(session)
+            Dim stored As AuroraAlroToStructure = AuroraAlroToStructure.FetchAuroraAlroToStructureListByLien(session, link.Id).Single()
+            Assert.Equal(1, stored.Niveau)
+            Assert.Equal("NOM", stored.Variable)
+            Assert.Equal("Employe ", stored.TexteFixe)
+        End Using
+    End Sub
+
+End Class
+
+''' <summary>The generic object model, locks, subdivisions, media and locations, extraction settings, MFA logins.</summary>
+<Collection("Database")>
+Public Class GedObjectModelDbTests
+    Inherits GedDatabaseTestBase
+
+    <Fact>
+    Public Sub ObjectModel_AnyObjectReadByIdWithItsTypeParentAndLock()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Objets")
+            Dim link As URL = NewUrl(session, folder, "Lien", "https://example.org/o")
+
+            Dim read As GEDObjet = ObjetSysteme.GetObjet(link.ID, session)
+            Assert.Equal(GEDObjetTypes.URL, read.Type)
+            Assert.Equal("Lien", read.Titre)
+            Assert.Equal(folder.ID, read.IDParent)
+            Assert.Contains(ObjetSysteme.GetEnfantListe(folder.ID, session), Function(o) o.ID = link.ID)
+
+            Assert.Null(GEDObjet.IsObjetVerrouille(link.ID, "tester"))
+            GEDObjet.VerrouillerObjet(link.ID, "tester")
+            Assert.Equal("tester", GEDObjet.IsObjetVerrouille(link.ID, "autre").VerrouillePar)
+            GEDObjet.DeverouillerObjet(link.ID)
+            Assert.Null(GEDObjet.IsObjetVerrouille(link.ID, "tester"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Subdivision_SavedWithItsRetentionRules()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim plan As Calendrier = NewCalendar(session, idConvention)
+            Using subdivisions As New SubdivisionContexte(session)
+                Dim subdivision As New Subdivision With {.IdConvention = idConvention, .Code = NewCode("S"), .Titre = "Par employe", .Description = "Par employe", .Type = TypeSubdivisionEtSubdGroupe.TypeDeSubdivision.Nominative}
+                Dim id As Long = subdivisions.insererUneSubdivision(subdivision)
+                Assert.True(id > 0)
+                Assert.Equal(subdivision.Code, subdivisions.ObtenirUneSubdivision(id).Code)
+                Assert.Contains(SubdivisionContexte.ObtenirUneSubdivisionList(idConvention, session), Function(s) s.IdSubdivision = id)
+
+                subdivisions.MettreAjourRegleConservationList(id, New List(Of Long) From {plan.CalendrierRegleConservation.ID})
+                Assert.Equal(plan.CalendrierRegleConservation.ID, SubdivisionContexte.GetRegleConservationList(id, session).Cast(Of RegleConservation)().Single().ID)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Media_SavedAndFoundByCode_PhysicalFolderLocated()
+        Using session As DALSession = Factory.OpenSession()
+            Dim medium As New Support With {.Code = NewCode("M"), .Description = "Microfilm", .TypeSupport = TypeSupport.Physique}
+            medium.Save(session)
+            Dim storedMedium As Support = Support.GetSupport(session, medium.Code)
+            Assert.Equal("Microfilm", storedMedium.Description)
+            Assert.Equal(TypeSupport.Physique, storedMedium.TypeSupport)
+
+            Dim convention As Convention = Convention.GetConvention(NewConvention(session), session)
+            Dim physicalFolder As DossierPhysique = NewPhysicalFolder(session, convention, NewCalendar(session, convention.ID))
+            Dim location As New LocalisationDeBase With {.IdConvention = convention.ID, .IdDossierPhysique = physicalFolder.ID, .Local = "B-12", .Rangee = "3", .Etagere = "2"}
+            location.Save(session)
+            Using locations As New LocalisationDeBaseContexte()
+                Dim stored As LocalisationDeBase = locations.ObtenirUneLocalisationDeBaseSelonDosPhys(physicalFolder.ID)
+                Assert.Equal("B-12", stored.Local)
+                Assert.Equal("3", stored.Rangee)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ExtractionSettings_AnExifPropertyEnabledForAMetadataModel()
+        Using session As DALSession = Factory.OpenSession()
+            Dim model As New ModeleMetadonnee(NewCode("Appareil_"), MetadataTypes.Texte) With {.Taille = 100, .ApplyToFile = True, .Obligatoire = "0"}
+            model.Save(session)
+            Dim activeBefore As Integer = ExifMetadataParameter.GetNbrActiveMetadataExifParameters(session)
+
+            Dim setting As New ExifMetadataParameter(271) With {.IdModal = model.Id, .Enabled = True, .Name = "Make"}
+            setting.Save(session)
+
+            Dim stored As ExifMetadataParameter = ExifMetadataParameter.GetAllMetadataExifParameters(session).Single(Function(p) p.IdModal = model.Id)
+            Assert.Equal(271, stored.IdExif)
+            Assert.True(stored.Enabled)
+            Assert.Equal(activeBefore + 1, ExifMetadataParameter.GetNbrActiveMetadataExifParameters(session))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MfaLogin_SavedReadAndDeleted()
+        Dim userId As Long = 700000000 + New Random().Next(1000000)
+        Dim guid As String = System.Guid.NewGuid().ToString()
+        Dim mfa As New UserLogTimeMFA()
+        mfa.SaveUserLogTimeMFA(userId, guid, New Date(2024, 6, 1, 8, 30, 0))
+
+        Dim stored As UserLogTimeMFA = mfa.GetUserLogTimeMFA(userId, guid)
+        Assert.Equal(New Date(2024, 6, 1, 8, 30, 0), stored.LogInTime)
+        Assert.Contains(mfa.GetUserLogTimeListMFA().Cast(Of UserLogTimeMFA)(), Function(m) m.UserID = userId)
+        mfa.DeleteUserLogTimeMFA(userId, guid)
+        Assert.DoesNotContain(mfa.GetUserLogTimeListMFA().Cast(Of UserLogTimeMFA)(), Function(m) m.UserID = userId)
     End Sub
 
 End Class
