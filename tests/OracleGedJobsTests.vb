@@ -102,4 +102,20 @@ Public Class OracleGedJobsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Convention_DeletedWithWhatBelongsToIt()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim folder As Dossier = NewFolder(session, idConvention, Convention.GetConvention(idConvention, session).DossierId, "A supprimer")
+            Dim document As Fichier = NewDocument(session, idConvention, folder.ID, "note.txt", "contenu")
+
+            Call New SupprimerConventionCommand(idConvention, session).Executer()
+
+            Assert.Throws(Of RecordInexistantException)(Function() Convention.GetConvention(idConvention, session))
+            Assert.DoesNotContain(Convention.ObtenirConventionList(session).Cast(Of Convention)(), Function(c) c.ID = idConvention)
+            Assert.Throws(Of RecordInexistantException)(Function() Fichier.GetFichier(document.ID, session))
+            Assert.Empty(Dossier.GetDossierListByConvention(idConvention, session).Cast(Of Dossier)())
+        End Using
+    End Sub
+
 End Class
