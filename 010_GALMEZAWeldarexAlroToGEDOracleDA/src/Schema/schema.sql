@@ -2090,6 +2090,25 @@ CREATE TABLE WOFL_TASKTYPE (
   CONSTRAINT PK_WOFL_TASKTYPE PRIMARY KEY (IDTASKTYPE)
 );
 
+-- Inserts of part 010 that write NULL into the key (OracleRoleProviderDAL.AddRolesToProfileSecurite,
+-- OracleProfileRechercheSimplifieeDAL): a trigger gives the key the next value of its sequence.
+CREATE OR REPLACE TRIGGER TRG_PGDOC_ROLEPROFILESEC_ID BEFORE INSERT ON PGDOC_ROLEPROFILESECURITE FOR EACH ROW
+BEGIN
+  IF :NEW.ID IS NULL THEN
+    :NEW.ID := SEQ_PGDOC_ROLEPROFILESECURITE.NEXTVAL;
+  END IF;
+END;
+/
+
+CREATE SEQUENCE SEQ_SIS_OPTIONPROFILRECHERCHE START WITH 1 INCREMENT BY 1;
+CREATE OR REPLACE TRIGGER TRG_SIS_OPTIONPROFILRECH_ID BEFORE INSERT ON SIS_OPTIONPROFILRECHERCHE FOR EACH ROW
+BEGIN
+  IF :NEW.ID IS NULL THEN
+    :NEW.ID := SEQ_SIS_OPTIONPROFILRECHERCHE.NEXTVAL;
+  END IF;
+END;
+/
+
 -- prc_delete_convention(a_idconvention): deletes a repository (convention) and what belongs to it.
 -- a_idconvention is the id of the convention's object (CONVENTION.OBJETID, OBJET.IDCONVENTION of every
 -- object in it). It deletes the rows that hang on the repository's objects, the repository's own
