@@ -890,7 +890,6 @@ Public Class frm_massiveExport
 
                             m_logger.Debug("Création du dossier : " + strPath)
 
-                            'Incrémente le compteur ID, s'il n'y a pas de chemlise avec meme titre, ceci va causer un mauvais path
                             idBase += 1
                         Else
                             'Construire le path de changement
@@ -914,7 +913,10 @@ Public Class frm_massiveExport
                                                 dossier.Titre = dossier.CalendrierConservation.CalendrierCodeClassComplet
                                             End If
                                         End If
-                                        If path.Count = 0 Then
+                                        ' An ancestor goes under its own parent's path, or at the top when
+                                        ' its parent is the convention root.
+                                        Dim indexParentAncetre As Integer = idCodeClass.IndexOf(dossierParents(i).IDParent)
+                                        If indexParentAncetre = -1 Then
                                             If dossier.Titre.Length > 240 Then
                                                 path.Add(dossierParents(i).Titre.Substring(0, 240) & "\")
                                             Else
@@ -922,9 +924,9 @@ Public Class frm_massiveExport
                                             End If
                                         Else
                                             If dossier.Titre.Length > 240 Then
-                                                path.Add(path(index2 - 1) & dossierParents(i).Titre.Substring(0) & "\")
+                                                path.Add(path(indexParentAncetre) & dossierParents(i).Titre.Substring(0) & "\")
                                             Else
-                                                path.Add(path(index2 - 1) & dossierParents(i).Titre & "\")
+                                                path.Add(path(indexParentAncetre) & dossierParents(i).Titre & "\")
                                             End If
                                         End If
 
@@ -933,7 +935,6 @@ Public Class frm_massiveExport
 
                                         m_logger.Debug("Création du dossier : " + strPath)
 
-                                        'Incrémente le compteur ID, s'il n'y a pas de chemlise avec meme titre, ceci va causer un mauvais path
                                         idBase += 1
 
                                     End If
@@ -958,9 +959,9 @@ Public Class frm_massiveExport
                                 End If
                             Else
                                 If dossier.Titre.Length > 240 Then
-                                    path.Add(path(idBase - 1) & dossier.Titre.Substring(0, 240) & "\")
+                                    path.Add(path(idCodeClass.IndexOf(dossier.IDParent)) & dossier.Titre.Substring(0, 240) & "\")
                                 Else
-                                    path.Add(path(idBase - 1) & dossier.Titre & "\")
+                                    path.Add(path(idCodeClass.IndexOf(dossier.IDParent)) & dossier.Titre & "\")
                                 End If
                             End If
 
@@ -969,7 +970,6 @@ Public Class frm_massiveExport
 
                             m_logger.Debug("Création du dossier : " + strPath)
 
-                            'Incrémente le compteur ID, s'il n'y a pas de chemlise avec meme titre, ceci va causer un mauvais path
                             idBase += 1
                         End If
                     End If
