@@ -722,7 +722,7 @@ Namespace Council
                             Dim hasBookmark As Boolean = objConversion.HasBookmark(cs)
                             Dim objStream As Stream = Nothing
                             If hasBookmark Then
-                                If typeOfGeneration = Enums.GenerateResolutionByEnum.Numerotation Then
+                                If typeOfGeneration = Enums.GenerateResolutionByEnum.Council Then
                                     Dim objStreamExtract As Stream = objConversion.ExtractTextBookmark(cs, tmpFilesFolder, language, currentConv.Params)
                                     objStream = objStreamExtract
                                 Else

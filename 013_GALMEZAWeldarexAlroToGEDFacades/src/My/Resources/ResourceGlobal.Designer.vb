@@ -18,7 +18,7 @@ Namespace My.Resources
         Friend Shared ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
             Get
                 If Object.ReferenceEquals(resourceMan, Nothing) Then
-                    resourceMan = New Global.System.Resources.ResourceManager("GALMEZA.Weldarex.AlroTo.GED.Facades.My.Resources.ResourceGlobal", GetType(ResourceGlobal).Assembly)
+                    resourceMan = New Global.System.Resources.ResourceManager("GALMEZA.Weldarex.AlroTo.GED.Facades.ResourceGlobal", GetType(ResourceGlobal).Assembly)
                 End If
                 Return resourceMan
             End Get

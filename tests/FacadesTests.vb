@@ -1,0 +1,118 @@
+Imports GALMEZA.Weldarex.AlroTo.Commun
+Imports GALMEZA.Weldarex.AlroTo.Commun.DAL
+Imports GALMEZA.Weldarex.AlroTo.GED
+Imports GALMEZA.Weldarex.AlroTo.GED.Facades
+Imports GALMEZA.Weldarex.AlroTo.GED.Facades.Objects
+Imports GALMEZA.Weldarex.AlroTo.GED.Facades.Parameters
+
+' Part 013's facades and CMISService on the Oracle back-end (the private MariaDB of
+' scripts/start-db.sh), from the rows of ServiceSeed (WebServiceTests.vb).
+
+''' <summary>CMISService: an object, its children and its parent, and a new folder.</summary>
+<Collection("Database")>
+Public Class CMISServiceTests
+
+    Private ReadOnly m_service As AlroToWebDALService
+
+    Public Sub New()
+        ServiceSeed.Ensure()
+        m_service = New AlroToWebDALService()
+    End Sub
+
+    <Fact>
+    Public Sub AddNewFolder_creates_a_folder_that_GetObject_returns()
+        Dim title As String = ServiceSeed.NewKey("Cmis")
+
+        Dim id As Long = CLng(CMISService.AddNewFolder(ServiceSeed.UserName, ServiceSeed.ConventionId, ServiceSeed.RootFolderId, "3", title, "par CMIS",
+                                                       String.Empty, "Aucune", String.Empty, String.Empty, String.Empty, String.Empty, "A", "P"))
+
+        Assert.True(id > 0)
+        Dim folder As GEDObjet = CMISService.GetObject(ServiceSeed.UserName, ServiceSeed.ConventionId, id)
+        Assert.Equal(title, folder.Titre)
+    End Sub
+
+    <Fact>
+    Public Sub GetChildren_and_GetFolderParent_walk_the_tree()
+        Dim parent As Long = ServiceSeed.NewFolder(m_service)
+        Dim child As Long = ServiceSeed.NewFolder(m_service, parent)
+
+        Dim children As DetailParentListe = CMISService.GetChildren(ServiceSeed.UserName, CStr(ServiceSeed.ConventionId), CStr(parent))
+
+        Assert.Equal(New Long() {child}, children.Cast(Of GEDObjet)().Select(Function(o) o.ID).ToArray())
+        Assert.Equal(parent, CMISService.GetFolderParent(CStr(ServiceSeed.ConventionId), CStr(child)).ID)
+    End Sub
+
+    <Fact>
+    Public Sub GetObject_returns_nothing_for_an_object_in_the_recycle_bin()
+        Dim folder As Long = ServiceSeed.NewFolder(m_service)
+        m_service.CleanupObjectWithSecurity(ServiceSeed.UserName, folder, True, True, False)
+
+        Assert.Null(CMISService.GetObject(ServiceSeed.UserName, ServiceSeed.ConventionId, folder))
+    End Sub
+
+End Class
+
+''' <summary>The facades of part 013, one main job each.</summary>
+<Collection("Database")>
+Public Class FacadesTests
+
+    Private ReadOnly m_service As AlroToWebDALService
+
+    Public Sub New()
+        ServiceSeed.Ensure()
+        m_service = New AlroToWebDALService()
+    End Sub
+
+    <Fact>
+    Public Sub ObjectFacade_AddNewFileVersion_adds_a_version_to_the_file()
+        Dim file As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+        Dim content As New IO.MemoryStream(Text.Encoding.UTF8.GetBytes("seconde version"))
+
+        Call New ObjectFacade().AddNewFileVersion(CStr(file), ServiceSeed.UserName, "txt", "txt", content)
+
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Assert.Equal(2L, ServiceSeed.Scalar(session, "SELECT COUNT(*) FROM VERSIONFICHIER WHERE FICHIERID = :id", "id", file))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ObjectFacade_AddOcrVersion_adds_nothing_without_a_licence()
+        Dim file As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+
+        Call New ObjectFacade().AddOcrVersion(file, ServiceSeed.UserName, "OCR\bin")
+
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Assert.Equal(1L, ServiceSeed.Scalar(session, "SELECT COUNT(*) FROM VERSIONFICHIER WHERE FICHIERID = :id", "id", file))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FicheDescriptiveFacade_saves_a_record_found_by_its_owner()
+        Dim file As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+        Dim facade As New FicheDescriptiveFacade()
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim fiche As New FicheDescriptive()
+            facade.CreerFicheDescriptiveFichier(fiche, file, session)
+            fiche.CreerPar = ServiceSeed.UserName
+            fiche.ModifiePar = ServiceSeed.UserName
+            facade.Save(fiche, New InstanceMetadonneeList(), session)
+
+            Assert.Equal(fiche.ID, facade.GetByObjetProprietaire(session, file).ID)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Parameter_facades_count_the_active_parameters_only()
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim office As Integer = New OfficePropertiesParametersFacade().GetNbrActiveMetadataOfficeParameters(session)
+            Dim pdf As Integer = New PdfPropertiesParametersFacade().GetNbrActiveMetadataPdfParameters(session)
+            ServiceSeed.Execute(session, "INSERT INTO PGDOC_PARAMETRES_OFFICE (NAME, ENABLED) VALUES (:n, 1)", "n", ServiceSeed.NewKey("Author"))
+            ServiceSeed.Execute(session, "INSERT INTO PGDOC_PARAMETRES_OFFICE (NAME, ENABLED) VALUES (:n, 0)", "n", ServiceSeed.NewKey("Title"))
+            ServiceSeed.Execute(session, "INSERT INTO PGDOC_PARAMETRES_PDF (NAME, ENABLED) VALUES (:n, 1)", "n", ServiceSeed.NewKey("Producer"))
+
+            Assert.Equal(office + 1, New OfficePropertiesParametersFacade().GetNbrActiveMetadataOfficeParameters(session))
+            Assert.Equal(pdf + 1, New PdfPropertiesParametersFacade().GetNbrActiveMetadataPdfParameters(session))
+        End Using
+    End Sub
+
+End Class
