@@ -4,6 +4,9 @@ Imports GALMEZA.Weldarex.AlroTo.GED
 Imports GALMEZA.Weldarex.AlroTo.GED.Facades
 Imports GALMEZA.Weldarex.AlroTo.GED.Facades.Objects
 Imports GALMEZA.Weldarex.AlroTo.GED.Facades.Parameters
+Imports GALMEZA.Weldarex.AlroTo.GED.Facades.Form
+Imports GALMEZA.Weldarex.AlroTo.GED.Facades.ReportsGenerator
+Imports GALMEZA.Weldarex.AlroTo.GED.Facades.EVDAVEL
 
 ' Part 013's facades and CMISService on the Oracle back-end (the private MariaDB of
 ' scripts/start-db.sh), from the rows of ServiceSeed (WebServiceTests.vb).
@@ -112,6 +115,67 @@ Public Class FacadesTests
 
             Assert.Equal(office + 1, New OfficePropertiesParametersFacade().GetNbrActiveMetadataOfficeParameters(session))
             Assert.Equal(pdf + 1, New PdfPropertiesParametersFacade().GetNbrActiveMetadataPdfParameters(session))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DynamicFormFacade_IsDynamicFormExist_finds_a_file_recorded_as_a_form()
+        Dim form As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+        Dim plain As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            ServiceSeed.Execute(session, "INSERT INTO CSP_DYNAMICFORM (OBJECTID, TITLEITEM, CREELE, CREEPAR) VALUES (:id, 'Formulaire', SYSDATE, :usr)", "id", form, "usr", ServiceSeed.UserName)
+            Dim facade As New DynamicFormFacade()
+
+            Assert.True(facade.IsDynamicFormExist(form, session))
+            Assert.False(facade.IsDynamicFormExist(plain, session))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ModelTemplateFacade_ModelExists_finds_a_stored_template()
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            ServiceSeed.Execute(session, "INSERT INTO CSP_MODEL_TEMPLATE (MODELTITLE, TYPETEMPLATE, CREELE, CREEPAR) VALUES (:t, 1, SYSDATE, :usr)", "t", ServiceSeed.NewKey("Modele"), "usr", ServiceSeed.UserName)
+            Dim id As Long = ServiceSeed.Scalar(session, "SELECT MAX(ID) FROM CSP_MODEL_TEMPLATE")
+            Dim facade As New ModelTemplateFacade()
+
+            Assert.True(facade.ModelExists(id, session))
+            Assert.False(facade.ModelExists(id + 1000, session))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReportModelFacade_GetAll_returns_the_models_of_one_generator_type()
+        Dim title As String = ServiceSeed.NewKey("Etiquette")
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            ServiceSeed.Execute(session, "INSERT INTO GED_REPORTMODEL (DESCRIPTION, MODELTYPE, TYPE, CREELE, CREEPAR) VALUES (:d, :mt, 1, SYSDATE, :usr)",
+                                "d", title, "mt", CInt(Enums.ReportGeneratorType.LabelContainerFile), "usr", ServiceSeed.UserName)
+
+            Dim labels = New ReportModelFacade().GetAll(session, Enums.ReportGeneratorType.LabelContainerFile)
+            Dim reports = New ReportModelFacade().GetAll(session, Enums.ReportGeneratorType.ReportPhysicalFile)
+
+            Assert.Contains(labels, Function(m) m.Description = title)
+            Assert.DoesNotContain(reports, Function(m) m.Description = title)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FileObjectTrustModelFacade_a_file_without_approvers_is_not_in_an_approval()
+        Dim file As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim facade As New FileObjectTrustModelFacade()
+
+            Assert.Empty(facade.GetTrustList(file, session))
+            Assert.False(facade.isFormInApproveProcess(file, session))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EVDAVEL_facades_are_joined_to_the_SQL_Server_back_end_only()
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim ex As Exception = Record.Exception(Function() New EVDAVEL_VuesFacade().CountTotalUnitesAdmin(session))
+
+            Assert.IsType(Of DALException)(ex)
+            Assert.Contains("EVDAVEL_Vues", ex.Message)
         End Using
     End Sub
 

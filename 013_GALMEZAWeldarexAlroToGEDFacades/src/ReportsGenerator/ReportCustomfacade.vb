@@ -44,7 +44,7 @@ Namespace ReportsGenerator
             ' inner exception. The message is ERRORMESSAGE with "GetAll" filled in, followed by
             ' the original message.
             Try
-                Return CreateDal(session).GetAll(CustomType)
+                Return CType(CreateDal(session), IReportCustomDAL).GetAll(CustomType)
             Catch e As System.Exception
                 m_logger.[Error]("Erreur à l'exécution de la fonction 'GetAll'", e)
                 Throw New GALMEZA.Weldarex.AlroTo.Commun.DAL.DALException(String.Format(ReportCustomfacade.ERRORMESSAGE, "GetAll") + e.Message, e)
@@ -59,7 +59,7 @@ Namespace ReportsGenerator
             ' Same wrapping as the other overload. Both log and report "GetAll", so the message
             ' does not show which overload failed.
             Try
-                Return CreateDal(session).GetAll(Type)
+                Return CType(CreateDal(session), IReportCustomDAL).GetAll(Type)
             Catch e As System.Exception
                 m_logger.[Error]("Erreur à l'exécution de la fonction 'GetAll'", e)
                 Throw New GALMEZA.Weldarex.AlroTo.Commun.DAL.DALException(String.Format(ReportCustomfacade.ERRORMESSAGE, "GetAll") + e.Message, e)

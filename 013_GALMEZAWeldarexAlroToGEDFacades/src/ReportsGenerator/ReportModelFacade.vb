@@ -53,7 +53,7 @@ Namespace ReportsGenerator
         Public Function GetAll(ByVal session As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession, ByVal CustomType As GALMEZA.Weldarex.AlroTo.Commun.Enums.ReportGeneratorType) As GALMEZA.Weldarex.AlroTo.Commun.SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.ReportsGenerator.ReportModel)
 
             Try
-                Return CreateDal(session).GetAll(CustomType)
+                Return CType(CreateDal(session), IReportModelDAL).GetAll(CustomType)
             Catch e As System.Exception
                 m_logger.Error("Erreur à l'exécution de la fonction 'GetAll'", e)
                 Throw New GALMEZA.Weldarex.AlroTo.Commun.DAL.DALException(String.Format(ReportModelFacade.ERRORMESSAGE, "GetAll") + e.Message, e)
@@ -68,7 +68,7 @@ Namespace ReportsGenerator
             ' Filters by ActiveReports report type. Errors are wrapped the same way and also name
             ' "GetAll", so the two overloads share one message.
             Try
-                Return CreateDal(session).GetAll(Type)
+                Return CType(CreateDal(session), IReportModelDAL).GetAll(Type)
             Catch e As System.Exception
                 m_logger.Error("Erreur à l'exécution de la fonction 'GetAll'", e)
                 Throw New GALMEZA.Weldarex.AlroTo.Commun.DAL.DALException(String.Format(ReportModelFacade.ERRORMESSAGE, "GetAll") + e.Message, e)
