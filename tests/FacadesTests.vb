@@ -7,6 +7,7 @@ Imports GALMEZA.Weldarex.AlroTo.GED.Facades.Parameters
 Imports GALMEZA.Weldarex.AlroTo.GED.Facades.Form
 Imports GALMEZA.Weldarex.AlroTo.GED.Facades.ReportsGenerator
 Imports GALMEZA.Weldarex.AlroTo.GED.Facades.EVDAVEL
+Imports GALMEZA.Weldarex.AlroTo.GED.Facades.Council
 
 ' Part 013's facades and CMISService on the Oracle back-end (the private MariaDB of
 ' scripts/start-db.sh), from the rows of ServiceSeed (WebServiceTests.vb).
@@ -176,6 +177,46 @@ Public Class FacadesTests
 
             Assert.IsType(Of DALException)(ex)
             Assert.Contains("EVDAVEL_Vues", ex.Message)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CouncilSessionFacade_GetAllFolderID_lists_the_folders_of_councils_shown_in_the_custom_view()
+        Dim shown As Long = ServiceSeed.NewFolder(m_service)
+        Dim hidden As Long = ServiceSeed.NewFolder(m_service)
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            ServiceSeed.Execute(session, "INSERT INTO CSP_COUNCIL (IDFOLDER, NAME, COUNCILDATE, SHOWINCUSTOMVIEW, CREELE, CREEPAR) VALUES (:f, 'Séance', SYSDATE, '1', SYSDATE, :usr)", "f", shown, "usr", ServiceSeed.UserName)
+            ServiceSeed.Execute(session, "INSERT INTO CSP_COUNCIL (IDFOLDER, NAME, COUNCILDATE, SHOWINCUSTOMVIEW, CREELE, CREEPAR) VALUES (:f, 'Séance', SYSDATE, '0', SYSDATE, :usr)", "f", hidden, "usr", ServiceSeed.UserName)
+
+            Dim folders As List(Of Long) = New CouncilSessionFacade().GetAllFolderID(session, ServiceSeed.ConventionId)
+
+            Assert.Contains(shown, folders)
+            Assert.DoesNotContain(hidden, folders)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TrustModelFacade_GetAll_lists_the_approval_models_of_the_repository()
+        Dim title As String = ServiceSeed.NewKey("Approbation")
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            ServiceSeed.Execute(session, "INSERT INTO CSP_TRUSTMODEL (IDCONVENTION, MODELTITLE, HIDEMODEL, CREELE, CREEPAR) VALUES (:conv, :t, '0', SYSDATE, :usr)",
+                                "conv", ServiceSeed.ConventionId, "t", title, "usr", ServiceSeed.UserName)
+
+            Assert.Contains(New TrustModelFacade().GetAll(ServiceSeed.ConventionId, session), Function(m) m.ModelTitle = title)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ModelDocumentFacade_Get_reads_a_document_model()
+        Dim title As String = ServiceSeed.NewKey("Gabarit")
+        Dim file As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            ServiceSeed.Execute(session, "INSERT INTO GED_MODEL_DOCUMENT (MODELTITLE, IDOBJECT, CREELE, CREEPAR) VALUES (:t, :obj, SYSDATE, :usr)", "t", title, "obj", file, "usr", ServiceSeed.UserName)
+            Dim id As Long = ServiceSeed.Scalar(session, "SELECT MAX(ID) FROM GED_MODEL_DOCUMENT WHERE MODELTITLE = :t", "t", title)
+
+            Dim model As ModelDocument = New ModelDocumentFacade().Get(id, session)
+            Assert.Equal(title, model.Title)
+            Assert.Equal(file, model.IDObject)
         End Using
     End Sub
 
