@@ -436,6 +436,16 @@ Public Class WebServiceInProcessTests
     End Sub
 
     <Fact>
+    Public Sub GetListOfConventions_lists_the_repository_of_its_owner()
+        Dim ids As Integer() = Nothing
+        Dim titles As String() = Nothing
+
+        m_service.GetListOfConventions(ServiceSeed.UserName, ids, titles)
+
+        Assert.Contains(CInt(ServiceSeed.ConventionId), ids)
+    End Sub
+
+    <Fact>
     Public Sub GetListOfFolders_lists_the_children_of_a_folder()
         Dim parent As Long = ServiceSeed.NewFolder(m_service)
         Dim child As Long = ServiceSeed.NewFolder(m_service, parent)
