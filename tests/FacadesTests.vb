@@ -1,0 +1,223 @@
+Imports GALMEZA.Weldarex.AlroTo.Commun
+Imports GALMEZA.Weldarex.AlroTo.Commun.DAL
+Imports GALMEZA.Weldarex.AlroTo.GED
+Imports GALMEZA.Weldarex.AlroTo.GED.Facades
+Imports GALMEZA.Weldarex.AlroTo.GED.Facades.Objects
+Imports GALMEZA.Weldarex.AlroTo.GED.Facades.Parameters
+Imports GALMEZA.Weldarex.AlroTo.GED.Facades.Form
+Imports GALMEZA.Weldarex.AlroTo.GED.Facades.ReportsGenerator
+Imports GALMEZA.Weldarex.AlroTo.GED.Facades.EVDAVEL
+Imports GALMEZA.Weldarex.AlroTo.GED.Facades.Council
+
+' Part 013's facades and CMISService on the Oracle back-end (the private MariaDB of
+' scripts/start-db.sh), from the rows of ServiceSeed (WebServiceTests.vb).
+
+''' <summary>CMISService: an object, its children and its parent, and a new folder.</summary>
+<Collection("Database")>
+Public Class CMISServiceTests
+
+    Private ReadOnly m_service As AlroToWebDALService
+
+    Public Sub New()
+        ServiceSeed.Ensure()
+        m_service = New AlroToWebDALService()
+    End Sub
+
+    <Fact>
+    Public Sub AddNewFolder_creates_a_folder_that_GetObject_returns()
+        Dim title As String = ServiceSeed.NewKey("Cmis")
+
+        Dim id As Long = CLng(CMISService.AddNewFolder(ServiceSeed.UserName, ServiceSeed.ConventionId, ServiceSeed.RootFolderId, "3", title, "par CMIS",
+                                                       String.Empty, "Aucune", String.Empty, String.Empty, String.Empty, String.Empty, "A", "P"))
+
+        Assert.True(id > 0)
+        Dim folder As GEDObjet = CMISService.GetObject(ServiceSeed.UserName, ServiceSeed.ConventionId, id)
+        Assert.Equal(title, folder.Titre)
+    End Sub
+
+    <Fact>
+    Public Sub GetChildren_and_GetFolderParent_walk_the_tree()
+        Dim parent As Long = ServiceSeed.NewFolder(m_service)
+        Dim child As Long = ServiceSeed.NewFolder(m_service, parent)
+
+        Dim children As DetailParentListe = CMISService.GetChildren(ServiceSeed.UserName, CStr(ServiceSeed.ConventionId), CStr(parent))
+
+        Assert.Equal(New Long() {child}, children.Cast(Of GEDObjet)().Select(Function(o) o.ID).ToArray())
+        Assert.Equal(parent, CMISService.GetFolderParent(CStr(ServiceSeed.ConventionId), CStr(child)).ID)
+    End Sub
+
+    <Fact>
+    Public Sub GetObject_returns_nothing_for_an_object_in_the_recycle_bin()
+        Dim folder As Long = ServiceSeed.NewFolder(m_service)
+        m_service.CleanupObjectWithSecurity(ServiceSeed.UserName, folder, True, True, False)
+
+        Assert.Null(CMISService.GetObject(ServiceSeed.UserName, ServiceSeed.ConventionId, folder))
+    End Sub
+
+End Class
+
+''' <summary>The facades of part 013, one main job each.</summary>
+<Collection("Database")>
+Public Class FacadesTests
+
+    Private ReadOnly m_service As AlroToWebDALService
+
+    Public Sub New()
+        ServiceSeed.Ensure()
+        m_service = New AlroToWebDALService()
+    End Sub
+
+    <Fact>
+    Public Sub ObjectFacade_AddNewFileVersion_adds_a_version_to_the_file()
+        Dim file As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+        Dim content As New IO.MemoryStream(Text.Encoding.UTF8.GetBytes("seconde version"))
+
+        Call New ObjectFacade().AddNewFileVersion(CStr(file), ServiceSeed.UserName, "txt", "txt", content)
+
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Assert.Equal(2L, ServiceSeed.Scalar(session, "SELECT COUNT(*) FROM VERSIONFICHIER WHERE FICHIERID = :id", "id", file))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ObjectFacade_AddOcrVersion_adds_nothing_without_a_licence()
+        Dim file As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+
+        Call New ObjectFacade().AddOcrVersion(file, ServiceSeed.UserName, "OCR\bin")
+
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Assert.Equal(1L, ServiceSeed.Scalar(session, "SELECT COUNT(*) FROM VERSIONFICHIER WHERE FICHIERID = :id", "id", file))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FicheDescriptiveFacade_saves_a_record_found_by_its_owner()
+        Dim file As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+        Dim facade As New FicheDescriptiveFacade()
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim fiche As New FicheDescriptive()
+            facade.CreerFicheDescriptiveFichier(fiche, file, session)
+            fiche.CreerPar = ServiceSeed.UserName
+            fiche.ModifiePar = ServiceSeed.UserName
+            facade.Save(fiche, New InstanceMetadonneeList(), session)
+
+            Assert.Equal(fiche.ID, facade.GetByObjetProprietaire(session, file).ID)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Parameter_facades_count_the_active_parameters_only()
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim office As Integer = New OfficePropertiesParametersFacade().GetNbrActiveMetadataOfficeParameters(session)
+            Dim pdf As Integer = New PdfPropertiesParametersFacade().GetNbrActiveMetadataPdfParameters(session)
+            ServiceSeed.Execute(session, "INSERT INTO PGDOC_PARAMETRES_OFFICE (NAME, ENABLED) VALUES (:n, 1)", "n", ServiceSeed.NewKey("Author"))
+            ServiceSeed.Execute(session, "INSERT INTO PGDOC_PARAMETRES_OFFICE (NAME, ENABLED) VALUES (:n, 0)", "n", ServiceSeed.NewKey("Title"))
+            ServiceSeed.Execute(session, "INSERT INTO PGDOC_PARAMETRES_PDF (NAME, ENABLED) VALUES (:n, 1)", "n", ServiceSeed.NewKey("Producer"))
+
+            Assert.Equal(office + 1, New OfficePropertiesParametersFacade().GetNbrActiveMetadataOfficeParameters(session))
+            Assert.Equal(pdf + 1, New PdfPropertiesParametersFacade().GetNbrActiveMetadataPdfParameters(session))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DynamicFormFacade_IsDynamicFormExist_finds_a_file_recorded_as_a_form()
+        Dim form As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+        Dim plain As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            ServiceSeed.Execute(session, "INSERT INTO CSP_DYNAMICFORM (OBJECTID, TITLEITEM, CREELE, CREEPAR) VALUES (:id, 'Formulaire', SYSDATE, :usr)", "id", form, "usr", ServiceSeed.UserName)
+            Dim facade As New DynamicFormFacade()
+
+            Assert.True(facade.IsDynamicFormExist(form, session))
+            Assert.False(facade.IsDynamicFormExist(plain, session))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ModelTemplateFacade_ModelExists_finds_a_stored_template()
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            ServiceSeed.Execute(session, "INSERT INTO CSP_MODEL_TEMPLATE (MODELTITLE, TYPETEMPLATE, CREELE, CREEPAR) VALUES (:t, 1, SYSDATE, :usr)", "t", ServiceSeed.NewKey("Modele"), "usr", ServiceSeed.UserName)
+            Dim id As Long = ServiceSeed.Scalar(session, "SELECT MAX(ID) FROM CSP_MODEL_TEMPLATE")
+            Dim facade As New ModelTemplateFacade()
+
+            Assert.True(facade.ModelExists(id, session))
+            Assert.False(facade.ModelExists(id + 1000, session))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReportModelFacade_GetAll_returns_the_models_of_one_generator_type()
+        Dim title As String = ServiceSeed.NewKey("Etiquette")
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            ServiceSeed.Execute(session, "INSERT INTO GED_REPORTMODEL (DESCRIPTION, MODELTYPE, TYPE, CREELE, CREEPAR) VALUES (:d, :mt, 1, SYSDATE, :usr)",
+                                "d", title, "mt", CInt(Enums.ReportGeneratorType.LabelContainerFile), "usr", ServiceSeed.UserName)
+
+            Dim labels = New ReportModelFacade().GetAll(session, Enums.ReportGeneratorType.LabelContainerFile)
+            Dim reports = New ReportModelFacade().GetAll(session, Enums.ReportGeneratorType.ReportPhysicalFile)
+
+            Assert.Contains(labels, Function(m) m.Description = title)
+            Assert.DoesNotContain(reports, Function(m) m.Description = title)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FileObjectTrustModelFacade_a_file_without_approvers_is_not_in_an_approval()
+        Dim file As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim facade As New FileObjectTrustModelFacade()
+
+            Assert.Empty(facade.GetTrustList(file, session))
+            Assert.False(facade.isFormInApproveProcess(file, session))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EVDAVEL_facades_are_joined_to_the_SQL_Server_back_end_only()
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim ex As Exception = Record.Exception(Function() New EVDAVEL_VuesFacade().CountTotalUnitesAdmin(session))
+
+            Assert.IsType(Of DALException)(ex)
+            Assert.Contains("EVDAVEL_Vues", ex.Message)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CouncilSessionFacade_GetAllFolderID_lists_the_folders_of_councils_shown_in_the_custom_view()
+        Dim shown As Long = ServiceSeed.NewFolder(m_service)
+        Dim hidden As Long = ServiceSeed.NewFolder(m_service)
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            ServiceSeed.Execute(session, "INSERT INTO CSP_COUNCIL (IDFOLDER, NAME, COUNCILDATE, SHOWINCUSTOMVIEW, CREELE, CREEPAR) VALUES (:f, 'Séance', SYSDATE, '1', SYSDATE, :usr)", "f", shown, "usr", ServiceSeed.UserName)
+            ServiceSeed.Execute(session, "INSERT INTO CSP_COUNCIL (IDFOLDER, NAME, COUNCILDATE, SHOWINCUSTOMVIEW, CREELE, CREEPAR) VALUES (:f, 'Séance', SYSDATE, '0', SYSDATE, :usr)", "f", hidden, "usr", ServiceSeed.UserName)
+
+            Dim folders As List(Of Long) = New CouncilSessionFacade().GetAllFolderID(session, ServiceSeed.ConventionId)
+
+            Assert.Contains(shown, folders)
+            Assert.DoesNotContain(hidden, folders)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TrustModelFacade_GetAll_lists_the_approval_models_of_the_repository()
+        Dim title As String = ServiceSeed.NewKey("Approbation")
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            ServiceSeed.Execute(session, "INSERT INTO CSP_TRUSTMODEL (IDCONVENTION, MODELTITLE, HIDEMODEL, CREELE, CREEPAR) VALUES (:conv, :t, '0', SYSDATE, :usr)",
+                                "conv", ServiceSeed.ConventionId, "t", title, "usr", ServiceSeed.UserName)
+
+            Assert.Contains(New TrustModelFacade().GetAll(ServiceSeed.ConventionId, session), Function(m) m.ModelTitle = title)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ModelDocumentFacade_Get_reads_a_document_model()
+        Dim title As String = ServiceSeed.NewKey("Gabarit")
+        Dim file As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            ServiceSeed.Execute(session, "INSERT INTO GED_MODEL_DOCUMENT (MODELTITLE, IDOBJECT, CREELE, CREEPAR) VALUES (:t, :obj, SYSDATE, :usr)", "t", title, "obj", file, "usr", ServiceSeed.UserName)
+            Dim id As Long = ServiceSeed.Scalar(session, "SELECT MAX(ID) FROM GED_MODEL_DOCUMENT WHERE MODELTITLE = :t", "t", title)
+
+            Dim model As ModelDocument = New ModelDocumentFacade().Get(id, session)
+            Assert.Equal(title, model.Title)
+            Assert.Equal(file, model.IDObject)
+        End Using
+    End Sub
+
+End Class
