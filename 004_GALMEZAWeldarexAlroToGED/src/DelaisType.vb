@@ -16,4 +16,9 @@ Public Enum DelaisType
   definitif = 11
   local = 12
   reglementaire = 13
+  ''' <summary>Kinds of active or inactive delay that down-grading a container (013's DeclassementFacade) reads.</summary>
+  Immediat = 14
+  AnneeCivile = 15
+  AnneeFinancier = 16
+  AnneeFinancierDate = 17
 End Enum
