@@ -220,4 +220,20 @@ Public Class FacadesTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub OfficePropertiesParametersFacade_turns_an_active_Office_property_into_metadata()
+        Dim docx As String = OfficeFiles.MakeDocx("Marie Tremblay", "Rapport annuel", "texte")
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            If ServiceSeed.Scalar(session, "SELECT COUNT(*) FROM PGDOC_PARAMETRES_OFFICE WHERE NAME = 'Author' AND ENABLED = 1") = 0 Then
+                ServiceSeed.Execute(session, "INSERT INTO PGDOC_PARAMETRES_OFFICE (NAME, ENABLED) VALUES ('Author', 1)")
+            End If
+            Using content As IO.Stream = IO.File.OpenRead(docx)
+                Dim metadata As InstanceMetadonneeList = New OfficePropertiesParametersFacade().GetOfficeMetadataInstances(session, content, "rapport.docx")
+
+                Assert.Contains(metadata.Cast(Of InstanceMetadonnee)(), Function(m) m.Valeur = "Marie Tremblay")
+                Assert.DoesNotContain(metadata.Cast(Of InstanceMetadonnee)(), Function(m) m.Valeur = "Rapport annuel")
+            End Using
+        End Using
+    End Sub
+
 End Class
