@@ -155,7 +155,8 @@ Public Class FacadesTests
             Dim reports = New ReportModelFacade().GetAll(session, Enums.ReportGeneratorType.ReportPhysicalFile)
 
             Assert.Contains(labels, Function(m) m.Description = title)
-            Assert.DoesNotContain(reports, Function(m) m.Description = title)
+            ' The DAL answers Nothing where no model of that type exists.
+            Assert.True(reports Is Nothing OrElse Not reports.Any(Function(m) m.Description = title))
         End Using
     End Sub
 
