@@ -10,7 +10,7 @@ if [ -x scripts/start-db.sh ]; then scripts/start-db.sh || exit 1; fi
 out=tests/bin/Debug/net48
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 log=$(mktemp)
-(cd "$out" && mono "$runner" Tests.dll -noshadow -parallel none "$@") 2>&1 | tee "$log"
+(cd "$out" && timeout 2400 mono "$runner" Tests.dll -noshadow -parallel none "$@") 2>&1 | tee "$log"
 rc=${PIPESTATUS[0]}
 line=$(grep -E '^=== TEST EXECUTION SUMMARY|Total: [0-9]+' "$log" | tail -1)
 total=$(echo "$line" | sed -n 's/.*Total: \([0-9]*\).*/\1/p'); failed=$(echo "$line" | sed -n 's/.*Failed: \([0-9]*\).*/\1/p')
