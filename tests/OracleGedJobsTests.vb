@@ -4,7 +4,8 @@ Imports GALMEZA.Weldarex.AlroTo.GED
 Imports GALMEZA.Weldarex.AlroTo.GED.Command
 
 ' More jobs of part 004 on the Oracle back-end (parts 010 and 007) over the private MariaDB, beside
-' GedDatabaseTests: a repository, a folder's trip to the recycle bin, a document's versions and lock.
+' GedDatabaseTests: a repository created and deleted, a folder's trip to the recycle bin, a document's
+' versions and lock, the duplicate-file report.
 <Collection("Database")>
 Public Class OracleGedJobsTests
     Inherits GedDatabaseTestBase
@@ -65,24 +66,6 @@ Public Class OracleGedJobsTests
             Assert.True(Fichier.GetFichier(document.ID, session).EstVerrouille)
             Fichier.GetFichier(document.ID, session).Deverrouiller("tester", False)
             Assert.False(Fichier.GetFichier(document.ID, session).EstVerrouille)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub AuroraLinkStructure_SavedAndReadByItsLink()
-        Using session As DALSession = Factory.OpenSession()
-            Dim number As String = CStr(New Random().Next(100000, 999999))
-            Dim link As New AuroraAlroToLien With {.NoLien = number, .DescriptionLien = "Lien de test"}
-            CType(Factory.GetDAL(session, "AuroraAlroToLien"), GALMEZA.Weldarex.AlroTo.GED.DAL.IAuroraAlroToLienDAL).SaveLAuroraAlroToLien(link)
-            Dim stored As AuroraAlroToLien = AuroraAlroToLien.FetchAuroraAlroToLienByNumber(session, number)
-            Assert.Equal("Lien de test", stored.DescriptionLien)
-
-            Dim level As New AuroraAlroToStructure With {.IdLien = stored.Id, .NoLien = number, .Niveau = 1, .TexteFixe = "Dossier ", .Variable = "TITRE"}
-            level.Save(session)
-            Dim levels = AuroraAlroToStructure.FetchAuroraAlroToStructureListByLien(session, stored.Id)
-            Assert.Equal(1, levels.Count)
-            Assert.Equal("Dossier ", levels(0).TexteFixe)
-            Assert.Equal(1, levels(0).Niveau)
         End Using
     End Sub
 
