@@ -76,12 +76,21 @@ Public Class OracleGedJobsTests
             Dim idConvention As Long = NewConvention(session)
             Dim folder As Dossier = NewFolder(session, idConvention, Convention.GetConvention(idConvention, session).DossierId, "Doublons")
             Dim plan As Calendrier = NewCalendar(session, idConvention)
-            NewDocument(session, idConvention, folder.ID, "a.txt", "meme contenu", plan.Clone())
-            NewDocument(session, idConvention, folder.ID, "b.txt", "meme contenu", plan.Clone())
+            Dim same As String = NewCode("meme contenu ")
+            Dim a As Fichier = NewDocument(session, idConvention, folder.ID, "a.txt", same, plan.Clone())
+            Dim b As Fichier = NewDocument(session, idConvention, folder.ID, "b.txt", same, plan.Clone())
             NewDocument(session, idConvention, folder.ID, "c.txt", "autre contenu", plan.Clone())
 
             Dim duplicates As List(Of FichierReportEntity) = FichierReportEntity.GetDoublonFichier(session, idConvention)
             Assert.Equal(New String() {"a.txt", "b.txt"}, duplicates.Select(Function(d) d.TitreFichier).OrderBy(Function(t) t).ToArray())
+
+            ' The document DAL names the other file of the same content, as the web service's duplicate check asks it.
+            Dim checksum As String
+            Using stream As New IO.MemoryStream(Text.Encoding.UTF8.GetBytes(same))
+                checksum = AlroToUtils.CalculateFileCheckSum(stream)
+            End Using
+            Dim documents = DirectCast(Factory.GetDAL(session, "document"), GALMEZA.Weldarex.AlroTo.GED.DAL.IDocumentDAL)
+            Assert.EndsWith("(#" & b.ID & ") ", documents.GetDuplicateFileSequence(checksum, a.ID))
         End Using
     End Sub
 

@@ -1994,10 +1994,10 @@ Public Class OracleDocumentDAL
 
         Try
             cmd = OracleCommon.CreateOracleTextCommand( _
-            " SELECT ID , TITRE FROM OBJET " & _
-            "INNER JOIN VERSIONFICHIER ON VERSIONFICHIER.FICHIERID = ID " & _
+            " SELECT OBJET.ID , TITRE FROM OBJET " & _
+            "INNER JOIN VERSIONFICHIER ON VERSIONFICHIER.FICHIERID = OBJET.ID " & _
             "INNER JOIN CONVENTION ON OBJET.IDCONVENTION = CONVENTION.OBJETID " & _
-            "where ID <> :idNotToSearch AND OBJET.SUPPRIME <> 'O' AND CHECKSUM = :checksum ORDER BY NUMEROVERSION DESC", DataSourceConnection)
+            "where OBJET.ID <> :idNotToSearch AND OBJET.SUPPRIME <> 'O' AND CHECKSUM = :checksum ORDER BY NUMEROVERSION DESC", DataSourceConnection)
             Session.BindToTransaction(cmd)
 
             OracleCommon.AddParamToCommand(cmd, "checksum", OracleDbType.Varchar2, checkSum)
