@@ -1,4 +1,3 @@
-Imports System.Data
 Imports System.IO
 Imports GALMEZA.Weldarex.AlroTo.Commun
 Imports GALMEZA.Weldarex.AlroTo.Commun.DAL

@@ -1,4 +1,3 @@
-Imports System.Xml.Linq
 Imports GALMEZA.Weldarex.AlroTo.Commun
 Imports GALMEZA.Weldarex.AlroTo.Commun.Command
 Imports GALMEZA.Weldarex.AlroTo.Commun.DAL

@@ -6,8 +6,6 @@
 ' FIB flag, the .xls FILEPASS record, the .ppt encrypted-summary stream).
 
 Imports System.IO
-Imports System.Linq
-Imports System.Xml.Linq
 Imports DocumentFormat.OpenXml.Packaging
 
 Namespace Internal

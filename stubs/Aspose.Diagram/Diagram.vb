@@ -3,9 +3,7 @@
 ' PDFsharp; a binary .vsd gives an empty page. License.SetLicense always refuses.
 
 Imports System.IO
-Imports System.Linq
 Imports System.IO.Compression
-Imports System.Xml.Linq
 Imports Aspose.Diagram.Internal
 
 Public Class License

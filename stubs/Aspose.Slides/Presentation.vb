@@ -5,7 +5,6 @@
 ' refuses: no licence can be had here.
 
 Imports System.IO
-Imports System.Xml.Linq
 Imports DocumentFormat.OpenXml.Packaging
 Imports Aspose.Slides.Internal
 

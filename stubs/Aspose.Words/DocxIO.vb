@@ -3,7 +3,6 @@
 ' numbering, headers - is kept as it was).
 
 Imports System.IO
-Imports System.Xml.Linq
 Imports DocumentFormat.OpenXml.Packaging
 Imports Aspose.Words.Fields
 Imports Aspose.Words.Tables

@@ -1,8 +1,6 @@
 ' Stand-in for Aspose.Words (paid, not served): character, paragraph, border and page formatting,
 ' written into the Word XML of the node (w:rPr, w:pPr, w:sectPr).
 
-Imports System.Xml.Linq
-
 Friend NotInheritable Class W
     Public Shared ReadOnly W As XNamespace = "http://schemas.openxmlformats.org/wordprocessingml/2006/main"
     Public Shared ReadOnly R As XNamespace = "http://schemas.openxmlformats.org/officeDocument/2006/relationships"

@@ -4,7 +4,6 @@
 ' as raw XML in its run.
 
 Imports System.Text
-Imports System.Xml.Linq
 Imports Aspose.Words.Tables
 Imports Aspose.Words.Fields
 

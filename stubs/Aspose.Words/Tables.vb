@@ -1,8 +1,6 @@
 ' Stand-in for Aspose.Words (paid, not served): tables (Table, Row, Cell) and their formats, kept
 ' as Word XML (w:tblPr, w:trPr, w:tcPr).
 
-Imports System.Xml.Linq
-
 Namespace Tables
 
     Public Enum AutoFitBehavior

@@ -1,7 +1,6 @@
 ' Stand-in for Telerik UI for WinForms' RadTreeNodeCollection (Telerik.WinControls.UI), which no
 ' registry serves. A view over a System.Windows.Forms.TreeNodeCollection that holds RadTreeNodes.
 
-Imports System.Collections
 Imports System.Windows.Forms
 
 Namespace Telerik.WinControls.UI

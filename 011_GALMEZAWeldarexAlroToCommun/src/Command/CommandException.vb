@@ -1,5 +1,3 @@
-Imports System
-
 Namespace Command
     ''' <summary>
     ''' Failure of a command (AbstractCommand.Executer).

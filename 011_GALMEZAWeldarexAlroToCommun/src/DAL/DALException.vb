@@ -1,5 +1,3 @@
-Imports System
-
 Namespace DAL
     ''' <summary>
     ''' Failure of the data access layer. The messages shown to users for the cases the callers

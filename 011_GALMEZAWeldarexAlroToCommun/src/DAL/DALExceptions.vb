@@ -1,5 +1,3 @@
-Imports System
-
 Namespace DAL
     ''' <summary>
     ''' The DAL exceptions the callers throw and catch by type. Like those of ExceptionDAL.vb, each
