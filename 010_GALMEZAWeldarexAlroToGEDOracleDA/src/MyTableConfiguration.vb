@@ -4,12 +4,6 @@ Option Strict On
 Imports GALMEZA.Weldarex.AlroTo.Commun
 Imports GALMEZA.Weldarex.AlroTo.Commun.DAL
 
-''' <summary>
-''' Parameterless function. Lets Handler wrap method groups such as CreateCommand and
-''' ExecuteNonQuery.
-''' </summary>
-Public Delegate Function Throwable(Of T)() As T
-
 Public Class MyTableConfiguration
 
     Private Shared m_logger As Logger = LoggingManager.GetLogger

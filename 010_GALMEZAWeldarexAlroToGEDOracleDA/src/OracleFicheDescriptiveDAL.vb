@@ -71,8 +71,7 @@ Public Class OracleFicheDescriptiveDAL
 #Region "User-defined Methods"
 
     ''' <summary>
-    ''' This single-argument overload is not part of IFicheDescriptiveDAL; the interface Get
-    ''' always throws NotSupportedException.
+    ''' The two-argument Get always throws NotSupportedException.
     ''' </summary>
     Public Function [Get](ByVal id As Long) As FicheDescriptive Implements IBaseDal(Of FicheDescriptive).Get
         Dim dataReader As OracleDataReader = Nothing
