@@ -52,9 +52,6 @@ Public Class MssqlRoleProviderDAL
 
 #Region "Methods"
 
-  ''' <summary>
-  ''' This method is not part of IRoleProviderDAL and can be reached only through this class.
-  ''' </summary>
   Public Function GetRole(ByVal roleName As String) As RoleData Implements IRoleProviderDAL.GetRole
     Dim objCmd As SqlCommand = Nothing
     Dim objReader As SqlDataReader = Nothing

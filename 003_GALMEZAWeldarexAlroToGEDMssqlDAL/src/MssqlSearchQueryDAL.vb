@@ -44,8 +44,7 @@ Public Class MssqlSearchQueryDAL
 
     ''' <summary>
     ''' This deletes only the SearchQuery row; criteria rows are removed by
-    ''' DeleteAllSearchCriterias. It never begins, commits or rolls back a transaction, and it
-    ''' is not part of ISearchQueryDAL.
+    ''' DeleteAllSearchCriterias. It never begins, commits or rolls back a transaction.
     ''' </summary>
     Public Sub DeleteSearchQuery(ByVal id As Long) Implements GED.DAL.ISearchQueryDAL.DeleteSearchQuery
 

@@ -208,8 +208,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
 
         ''' <summary>
         ''' Returns Nothing when no group has this name. If several rows share the name, only the
-        ''' first one read is returned, and the query sets no order. This overload is not part of
-        ''' IGroupeDAL, so callers must hold an MssqlGroupeDAL to use it.
+        ''' first one read is returned, and the query sets no order.
         ''' </summary>
         Public Function Fetch(ByVal nom As String) As Groupe Implements IGroupeDAL.Fetch
             Dim cmd As SqlCommand = Nothing
