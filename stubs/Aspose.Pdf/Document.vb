@@ -152,10 +152,6 @@ Public Class Document
         Return False
     End Function
 
-    Public Function Validate(outputLogFileName As String, format As PdfFormat) As Boolean
-        Return False
-    End Function
-
     Public Sub Dispose() Implements IDisposable.Dispose
         Inner.Dispose()
     End Sub

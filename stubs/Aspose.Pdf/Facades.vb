@@ -124,44 +124,6 @@ Namespace Facades
             End Get
         End Property
 
-        Public ReadOnly Property Title As String
-            Get
-                Using d = Open()
-                    Return d.Info.Title
-                End Using
-            End Get
-        End Property
-
-        Public ReadOnly Property Author As String
-            Get
-                Using d = Open()
-                    Return d.Info.Author
-                End Using
-            End Get
-        End Property
-
-        Public ReadOnly Property Subject As String
-            Get
-                Using d = Open()
-                    Return d.Info.Subject
-                End Using
-            End Get
-        End Property
-
-        Public ReadOnly Property Keywords As String
-            Get
-                Using d = Open()
-                    Return d.Info.Keywords
-                End Using
-            End Get
-        End Property
-
-        Public ReadOnly Property IsEncrypted As Boolean
-            Get
-                Return False
-            End Get
-        End Property
-
     End Class
 
     Public Class PdfFileEditor
