@@ -128,16 +128,16 @@ Public Class frm_massiveExport
         ' Only the five listed states get a row; any other member of InitialEtatsCalendrier is
         ' left out of the filter.
         For Each etatCalendrier As Integer In [Enum].GetValues(GetType(InitialEtatsCalendrier))
-            If etatCalendrier = InitialEtatsCalendrier.Actif Then
+            If etatCalendrier = InitialEtatsCalendrier.A Then
 
                 table.Rows.Add(etatCalendrier, "Actif")
-            ElseIf etatCalendrier = InitialEtatsCalendrier.SemiActif Then
+            ElseIf etatCalendrier = InitialEtatsCalendrier.SA Then
                 table.Rows.Add(etatCalendrier, "Semi-actif")
-            ElseIf etatCalendrier = InitialEtatsCalendrier.Inactif Then
+            ElseIf etatCalendrier = InitialEtatsCalendrier.INA Then
                 table.Rows.Add(etatCalendrier, "Inactif")
-            ElseIf etatCalendrier = InitialEtatsCalendrier.Detruit Then
+            ElseIf etatCalendrier = InitialEtatsCalendrier.D Then
                 table.Rows.Add(etatCalendrier, "Détruit")
-            ElseIf etatCalendrier = InitialEtatsCalendrier.Verse Then
+            ElseIf etatCalendrier = InitialEtatsCalendrier.V Then
                 table.Rows.Add(etatCalendrier, "Versé")
             End If
         Next
