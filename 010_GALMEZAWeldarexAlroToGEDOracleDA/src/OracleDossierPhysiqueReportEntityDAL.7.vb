@@ -429,6 +429,11 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
 
         ' Fields these reports do not use are set to String.Empty rather than left unset, so
         ' every record carries empty text in them.
+        entity.IndexSpecialiseELVILIA = String.Empty
+        entity.DestinataireELVILIA = String.Empty
+        entity.RepondantELVILIA = String.Empty
+        entity.SignataireELVILIA = String.Empty
+        entity.CodeSuiviELVILIA = String.Empty
         entity.Organisme = String.Empty
         entity.NomAuteur = String.Empty
 
@@ -439,6 +444,7 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
         entity.TransmisA = String.Empty
         entity.Remarque = String.Empty
         entity.MemoDocument = String.Empty
+        entity.ModeReceptionELVILIA = String.Empty
         entity.Appelation = String.Empty
         entity.DossierBSM = String.Empty
         entity.SyGID_SC = String.Empty
@@ -452,6 +458,7 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
         entity.Courriel = String.Empty
         entity.Langue = String.Empty
         entity.LangueCorr = String.Empty
+        entity.EvenementELVILIA = String.Empty
         entity.CodeGeographique = String.Empty
 
         ' The cancel flag is checked only after every column is read. A cancelled row gives
