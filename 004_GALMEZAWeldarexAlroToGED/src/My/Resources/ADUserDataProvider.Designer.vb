@@ -1,8 +1,3 @@
-Option Strict On
-Option Explicit On
-
-Imports System
-
 Namespace My.Resources
     
     '''<summary>
