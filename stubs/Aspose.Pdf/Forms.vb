@@ -121,12 +121,7 @@ Namespace Forms
     ''' <summary>A PKCS#7 signature made from a certificate file.</summary>
     Public Class PKCS7
         Public Sub New(pfxFile As String, password As String)
-            Me.Password = password
         End Sub
-
-        Public ReadOnly Property Password As String
-        Public Property Reason As String
-        Public Property Location As String
     End Class
 
 End Namespace

@@ -43,12 +43,6 @@ Public Class DocumentBuilder
         End Get
     End Property
 
-    Public ReadOnly Property CurrentNode As Node
-        Get
-            Return _before
-        End Get
-    End Property
-
     Public ReadOnly Property CurrentSection As Section
         Get
             Return DirectCast(_para.GetAncestor(NodeType.Section), Section)

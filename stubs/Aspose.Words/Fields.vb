@@ -155,12 +155,6 @@ Namespace Fields
             End Get
         End Property
 
-        Public ReadOnly Property Separator As FieldSeparator
-            Get
-                Return Nodes().OfType(Of FieldSeparator)().FirstOrDefault()
-            End Get
-        End Property
-
         Public ReadOnly Property [End] As FieldEnd
             Get
                 Return Nodes().OfType(Of FieldEnd)().LastOrDefault()

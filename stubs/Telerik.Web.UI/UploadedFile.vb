@@ -1,8 +1,5 @@
 ' Stand-in for Telerik.Web.UI.UploadedFile (Telerik UI for ASP.NET AJAX, not served): a file sent by a
-' browser, as part 004 (ThesaurusModule.Upload) reads it (InputStream, FileName). Built on System.Web's
-' HttpPostedFile.
-
-Imports System.Web
+' browser, as part 004 (ThesaurusModule.Upload) reads it (InputStream, FileName).
 
 Public Class UploadedFile
 
@@ -13,11 +10,6 @@ Public Class UploadedFile
         _fileName = fileName
         _inputStream = inputStream
     End Sub
-
-    ''' <summary>The file of an ASP.NET request.</summary>
-    Public Shared Function FromHttpPostedFile(ByVal file As HttpPostedFile) As UploadedFile
-        Return New UploadedFile(file.FileName, file.InputStream)
-    End Function
 
     ''' <summary>Name of the file as the client sent it.</summary>
     Public ReadOnly Property FileName As String
