@@ -991,11 +991,11 @@ Public Class ObjetSysteme
             Dim result As Boolean = False
 
             If Not Me.CalendrierConservation Is Nothing _
-            AndAlso Me.CalendrierConservation.InitialEtat = InitialEtatsCalendrier.D Then
+            AndAlso Me.CalendrierConservation.InitialEtat = InitialEtatsCalendrier.Detruit Then
                 'etat detruit
                 result = True
             ElseIf Not Me.CalendrierConservation Is Nothing _
-            AndAlso Me.CalendrierConservation.InitialEtat = InitialEtatsCalendrier.INA Then
+            AndAlso Me.CalendrierConservation.InitialEtat = InitialEtatsCalendrier.Inactif Then
                 'cas inactif, si delais tri alors etat detruit
                 Dim delais As DelaisConservation
                 If Me.CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then

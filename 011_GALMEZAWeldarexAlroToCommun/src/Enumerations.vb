@@ -3,11 +3,11 @@
 ''' so keep both enums aligned.
 ''' </summary>
 Public Enum InitialEtatsCalendrier
-    A = 0
-    SA = 1
-    INA = 2
-    D = 3
-    V = 4
+    Actif = 0
+    SemiActif = 1
+    Inactif = 2
+    Detruit = 3
+    Verse = 4
 End Enum
 
 Public Enum EtatsCalendrier

@@ -128,16 +128,16 @@ Public Class frm_massiveExport
         ' Only the five listed states get a row; any other member of InitialEtatsCalendrier is
         ' left out of the filter.
         For Each etatCalendrier As Integer In [Enum].GetValues(GetType(InitialEtatsCalendrier))
-            If etatCalendrier = InitialEtatsCalendrier.A Then
+            If etatCalendrier = InitialEtatsCalendrier.Actif Then
 
                 table.Rows.Add(etatCalendrier, "Actif")
-            ElseIf etatCalendrier = InitialEtatsCalendrier.SA Then
+            ElseIf etatCalendrier = InitialEtatsCalendrier.SemiActif Then
                 table.Rows.Add(etatCalendrier, "Semi-actif")
-            ElseIf etatCalendrier = InitialEtatsCalendrier.INA Then
+            ElseIf etatCalendrier = InitialEtatsCalendrier.Inactif Then
                 table.Rows.Add(etatCalendrier, "Inactif")
-            ElseIf etatCalendrier = InitialEtatsCalendrier.D Then
+            ElseIf etatCalendrier = InitialEtatsCalendrier.Detruit Then
                 table.Rows.Add(etatCalendrier, "Détruit")
-            ElseIf etatCalendrier = InitialEtatsCalendrier.V Then
+            ElseIf etatCalendrier = InitialEtatsCalendrier.Verse Then
                 table.Rows.Add(etatCalendrier, "Versé")
             End If
         Next
