@@ -121,7 +121,7 @@ Namespace Client
 
         ''' <summary>
         ''' Keeps the keys of the given string that MySqlConnector knows (Data Source, Port, User Id,
-        ''' Password, Database, pooling, timeouts...) and drops ODP.NET-only ones. Commands need not
+        ''' Password, Database, timeouts...) and drops ODP.NET-only ones. Commands need not
         ''' carry the transaction (IgnoreCommandTransaction), as with ODP.NET.
         ''' </summary>
         Private Shared Function ToMySqlConnectionString(ByVal oracleString As String) As String
@@ -136,6 +136,9 @@ Namespace Client
                 End Try
             Next
             target.IgnoreCommandTransaction = True
+            ' Under Mono a pooled MySqlConnector connection, once reused, may wait for ever on a reply
+            ' the server never sends; each open takes a fresh connection instead.
+            target.Pooling = False
             Return target.ConnectionString
         End Function
 
