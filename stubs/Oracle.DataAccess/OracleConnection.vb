@@ -1,6 +1,6 @@
 ' Stand-in for ODP.NET (Oracle.DataAccess.dll) on MySqlConnector/MariaDB: OracleConnection and
 ' OracleTransaction. The connection string ("Data Source=host;Port=...;User Id=...;Password=...;
-' Database=...") is handed to MySqlConnector; after every open (pooling resets the session) the
+' Database=...") is handed to MySqlConnector; after every open the
 ' session gets sql_mode=ORACLE and the database's collation. Commands run in the connection's open
 ' transaction whether or not they were given it, as on Oracle.
 
