@@ -237,4 +237,104 @@ Public Class FacadesTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub DeclassementFacade_DeclasserActive_moves_an_active_folder_to_semi_active()
+        Dim folder As Long = ServiceSeed.NewFolder(m_service)
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim rule As Long = NewRule(session)
+            ServiceSeed.Execute(session, "UPDATE CALENDRIER SET IDREGLE = :r, ETAT = 0, EXEMPLAIRE = 2 WHERE IDOBJET = :id", "r", rule, "id", folder)
+
+            Call New DeclassementFacade().DeclasserActive(folder, GEDObjetTypes.Dossier, Date.Today, session, Nothing, String.Empty, ServiceSeed.UserName, 0, String.Empty, String.Empty)
+
+            Assert.Equal(EtatsCalendrier.SEMI_ACTIF, ObjetSysteme.GetObjet(folder, session).CalendrierConservation.Etat)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PhysicalFolderFacade_CloneDossierPhys_copies_a_physical_folder_a_year_later()
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim original As New DossierPhysique With {.Titre = ServiceSeed.NewKey("Papier"), .IdConvention = ServiceSeed.ConventionId, .IDParent = ServiceSeed.RootFolderId,
+                .CalendrierConservation = New Calendrier With {.TypeExemplaire = ExemplaireTypes.PRIMAIRE}, .DateOuverture = New Date(2023, 3, 15), .AnneeFinanciere = "2023-2024"}
+            original.Save(session)
+
+            Dim copy As Long = New PhysicalFolderFacade().CloneDossierPhys(True, True, True, True, DossierPhysique.ObtenirDossierPhysique(original.ID, session), session,
+                                                                          GALMEZA.Weldarex.AlroTo.GED.DAL.Parametres.GetParameters(session, ServiceSeed.ConventionId))
+
+            Dim stored As DossierPhysique = DossierPhysique.ObtenirDossierPhysique(copy, session)
+            Assert.NotEqual(original.ID, copy)
+            Assert.Equal(original.Titre, stored.Titre)
+            Assert.Equal(New Date(2024, 3, 15), stored.DateOuverture)
+            Assert.Equal("2024-2025", stored.AnneeFinanciere)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FormFacade_SaveNewForm_files_a_form_made_from_its_template()
+        Dim docx As String = OfficeFiles.MakeDocx("Marie Tremblay", "Formulaire", "Demande")
+        Dim folder As Long = ServiceSeed.NewFolder(m_service)
+        Dim template As Long = m_service.CreateNewFileWithMetadataValue(ServiceSeed.UserName, CInt(ServiceSeed.ConventionId), CInt(folder), "gabarit.docx",
+                                                                        "application/vnd.openxmlformats-officedocument.wordprocessingml.document", IO.File.ReadAllBytes(docx), New List(Of String()), Date.Today)
+        Dim target As Long = ServiceSeed.NewFolder(m_service)
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            ServiceSeed.Execute(session, "INSERT INTO CSP_DYNAMICFORM (OBJECTID, TITLEITEM, CREELE, CREEPAR) VALUES (:id, 'Formulaire', SYSDATE, :usr)", "id", template, "usr", ServiceSeed.UserName)
+        End Using
+
+        Dim form As Long = New FormFacade().SaveNewForm("0", CStr(template), target, Convention.GetConvention(ServiceSeed.ConventionId, GEDEntite.DALFactory.OpenSession()),
+                                                        ServiceSeed.UserName, IO.File.OpenRead(docx), Nothing, String.Empty, "[Demande de permis]", String.Empty, "{}",
+                                                        False, False, 0, 0, False, 0, String.Empty, String.Empty, String.Empty)
+
+        Assert.Equal(target, ServiceSeed.ParentOf(form))
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Assert.Equal(template, ServiceSeed.Scalar(session, "SELECT OBJECTID_TEMPLATE FROM CSP_DYNAMICFORMLINK WHERE OBJECTID = :id", "id", form))
+            Assert.Equal("Demande de permis", ObjetSysteme.GetObjet(form, session).Titre)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ScheduleManagement_GenerateSchedule_lists_the_sections_of_the_classification_plan()
+        Dim title As String = ServiceSeed.NewKey("Section")
+        Dim folder As Long = ServiceSeed.NewFolder(m_service)
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim top As Long = ServiceSeed.Scalar(session, "SELECT MAX(ID) FROM CODECLASSIFICATION WHERE CODE = :code", "code", ServiceSeed.ClassCode)
+            ServiceSeed.Execute(session, "INSERT INTO CODECLASSIFICATION (CODE, TITRE, IDCONVENTION, IDPARENT, SPECIFIQUE, CREELE, CREEPAR) VALUES (:code, :t, :conv, :p, '0', SYSDATE, :usr)",
+                                "code", ServiceSeed.NewKey("110"), "t", title, "conv", ServiceSeed.ConventionId, "p", top, "usr", ServiceSeed.UserName)
+            Dim newItems As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_Item) = Nothing
+
+            Dim items = New ScheduleManagement().GenerateSchedule(folder, Nothing, newItems, False, session, False, GALMEZA.Weldarex.AlroTo.GED.DAL.Parametres.GetParameters(session, ServiceSeed.ConventionId))
+
+            Assert.Contains(items, Function(i) i.ItemText = title AndAlso i.IsMasterSection AndAlso i.FromClassificationPlan)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReportCustomfacade_GetAll_returns_the_custom_reports_of_one_generator_type()
+        Dim title As String = ServiceSeed.NewKey("Perso")
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim facade As New ReportCustomfacade()
+            facade.Save(New GALMEZA.Weldarex.AlroTo.GED.ReportsGenerator.ReportCustom With {.Description = title, .CustomType = Enums.ReportGeneratorType.LabelContainerFile,
+                        .CustomFile = New IO.MemoryStream(Text.Encoding.UTF8.GetBytes("<report/>"))}, session)
+
+            Assert.Contains(facade.GetAll(session, Enums.ReportGeneratorType.LabelContainerFile), Function(r) r.Description = title)
+            ' The DAL answers Nothing where no custom report of that type exists.
+            Dim others = facade.GetAll(session, Enums.ReportGeneratorType.ReportPhysicalFile)
+            Assert.True(others Is Nothing OrElse Not others.Any(Function(r) r.Description = title))
+        End Using
+    End Sub
+
+    ''' <summary>A retention rule of the repository whose primary copy stays 2 years active, 5 semi-active, then is destroyed.</summary>
+    Private Shared Function NewRule(session As DALSession) As Long
+        Dim delays As New List(Of Long)
+        For Each delay As String In {"2", "5", "D"}
+            ServiceSeed.Execute(session, "INSERT INTO DELAISCONSERVATION (CODE, DESCRIPTION, IDCONVENTION, TYPEDELAIS, CREELE, CREEPAR) VALUES (:c, :c, :conv, :t, SYSDATE, :usr)",
+                                "c", delay, "conv", ServiceSeed.ConventionId, "t", CInt(If(delay = "D", DelaisType.DESTRUCTION, DelaisType.ANNEES)), "usr", ServiceSeed.UserName)
+            delays.Add(ServiceSeed.Scalar(session, "SELECT MAX(ID) FROM DELAISCONSERVATION"))
+        Next
+        Dim rule As New RegleConservation With {.Code = ServiceSeed.NewKey("R"), .Titre = "Dossiers du conseil", .IdConvention = ServiceSeed.ConventionId}
+        rule.ExemplairePrimaire.IDDelaisActif = delays(0)
+        rule.ExemplairePrimaire.IDDelaisSemiActif = delays(1)
+        rule.ExemplairePrimaire.IDDelaisInactif = delays(2)
+        rule.Save(session)
+        Return rule.ID
+    End Function
+
 End Class
