@@ -321,6 +321,131 @@ Public Class FacadesTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub CouncillorFacade_GetAll_finds_a_councillor_of_the_repository_by_name()
+        Dim name As String = ServiceSeed.NewKey("Gagnon")
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim facade As New CouncillorFacade()
+            facade.Save(New GALMEZA.Weldarex.AlroTo.GED.Council.Councillor With {.ConventionId = ServiceSeed.ConventionId, .CouncillorName = name, .CouncillorNumber = "1", .NumberOfVotes = 1,
+                        .CreerPar = ServiceSeed.UserName, .ModifiePar = ServiceSeed.UserName}, session)
+
+            Assert.Contains(facade.GetAll("name", name, ServiceSeed.ConventionId, session, False, Nothing), Function(c) c.CouncillorName = name)
+            Assert.DoesNotContain(facade.GetAll("name", ServiceSeed.NewKey("Roy"), ServiceSeed.ConventionId, session, False, Nothing), Function(c) c.CouncillorName = name)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CouncilSessionAssemblyTypeFacade_GetAll_lists_the_assembly_types_of_the_repository()
+        Dim title As String = ServiceSeed.NewKey("Ordinaire")
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim facade As New CouncilSessionAssemblyTypeFacade()
+            facade.Save(New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_AssemblyType With {.ConventionId = ServiceSeed.ConventionId, .Title = title, .Title2 = title,
+                        .CreerPar = ServiceSeed.UserName, .ModifiePar = ServiceSeed.UserName}, session)
+
+            Assert.Contains(facade.GetAll(ServiceSeed.ConventionId, session), Function(t) t.Title = title)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CouncilSessionKeyPhraseFacade_GetByType_returns_the_phrases_of_that_type_only()
+        Dim text As String = ServiceSeed.NewKey("Adopte sans vote")
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim facade As New CouncilSessionKeyPhraseFacade()
+            facade.Save(New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase With {.ConventionId = ServiceSeed.ConventionId, .Title = text, .TextPhrase = text,
+                        .Type = Enums.KeyPhraseTypeEnum.CommentAfter, .CreerPar = ServiceSeed.UserName, .ModifiePar = ServiceSeed.UserName}, session)
+
+            Assert.Contains(facade.GetByType(Enums.KeyPhraseTypeEnum.CommentAfter, ServiceSeed.ConventionId, session), Function(k) k.TextPhrase = text)
+            Assert.DoesNotContain(facade.GetByType(Enums.KeyPhraseTypeEnum.CommentBefore, ServiceSeed.ConventionId, session), Function(k) k.TextPhrase = text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CouncilSessionResultVoteDescriptionFacade_GetByDescription_finds_a_vote_result()
+        Dim description As String = ServiceSeed.NewKey("Adopte")
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim facade As New CouncilSessionResultVoteDescriptionFacade()
+            facade.Save(New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_ResultVoteDescription With {.ConventionId = ServiceSeed.ConventionId, .Description = description,
+                        .Description2 = description, .ItemOrder = 1, .CreerPar = ServiceSeed.UserName, .ModifiePar = ServiceSeed.UserName}, session)
+
+            Assert.Equal(description, facade.GetByDescription(description, ServiceSeed.ConventionId, session).Description)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CouncilSessionNotesFacade_GetNotesForMember_returns_the_members_own_notes()
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim council As Long = NewCouncil(session)
+            Dim facade As New CouncilSessionNotesFacade()
+            facade.Save(New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSessionNotes With {.CouncilID = council, .Note = "A relire", .NoteType = Enums.NoteTypeEnum.MemberNote,
+                        .CreerPar = ServiceSeed.UserName, .ModifiePar = ServiceSeed.UserName}, session)
+
+            Assert.Equal({"A relire"}, facade.GetNotesForMember(session, ServiceSeed.UserName, council).Select(Function(n) n.Note).ToArray())
+            Assert.Empty(facade.GetNotesForMember(session, "autre.membre", council))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CouncilSessionItemNoteFacade_GetNotesForMember_returns_the_members_notes_on_an_item()
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim item As Long = NewCouncilItem(session, NewCouncil(session), 0)
+            Dim facade As New CouncilSessionItemNoteFacade()
+            facade.Save(New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_ItemNote With {.CouncilSession_Item = New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_Item With {.Id = item},
+                        .Note = "Question au directeur", .NoteType = Enums.NoteTypeEnum.MemberNote, .CreerPar = ServiceSeed.UserName, .ModifiePar = ServiceSeed.UserName}, session)
+
+            Assert.Equal({"Question au directeur"}, facade.GetNotesForMember(session, ServiceSeed.UserName, New List(Of Long) From {item}).Select(Function(n) n.Note).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CouncilAttachmentNoteFacade_GetNotesForMember_returns_the_members_notes_on_an_attachment()
+        Dim attachment As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim facade As New CouncilAttachmentNoteFacade()
+            facade.Save(New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilAttachmentNote With {.CouncilAttachment = New GALMEZA.Weldarex.AlroTo.GED.Council.Council_Attachment With {.Id = attachment},
+                        .Note = "Voir annexe B", .CreerPar = ServiceSeed.UserName, .ModifiePar = ServiceSeed.UserName}, session)
+
+            Assert.Equal({"Voir annexe B"}, facade.GetNotesForMember(session, ServiceSeed.UserName, New List(Of Long) From {attachment}).Select(Function(n) n.Note).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CouncilSessionItemFacade_GenerateUnanimousVote_records_every_voting_member_for_the_item()
+        Dim form As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim item As Long = NewCouncilItem(session, NewCouncil(session), form)
+            Dim councillors As New SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.Councillor)
+            For Each president As Boolean In {False, False, True}
+                Dim member As New GALMEZA.Weldarex.AlroTo.GED.Council.Councillor With {.ConventionId = ServiceSeed.ConventionId, .CouncillorName = ServiceSeed.NewKey("Elu"),
+                    .CouncillorNumber = "1", .NumberOfVotes = 2, .President = president, .CreerPar = ServiceSeed.UserName, .ModifiePar = ServiceSeed.UserName}
+                Call New CouncillorFacade().Save(member, session)
+                councillors.Add(member)
+            Next
+            Dim council As New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession With {.Councillors = councillors,
+                .Items = New SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_Item) From {New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_Item With {.Id = item, .ObjectId = form}}}
+
+            Call New CouncilSessionItemFacade().GenerateUnanimousVote(council, ServiceSeed.ConventionId, "Adopte", "Adopted", session)
+
+            Dim votes = New CouncilSessionItemVoteFacade().GetAllByCouncilItem(item, session)
+            Assert.Equal(3, votes.Count)
+            Assert.Equal(2, votes.Where(Function(v) v.IsFor AndAlso v.ParticipateVote).Count())
+            Assert.Equal(4L, ServiceSeed.Scalar(session, "SELECT COUNTFOR FROM CSP_COUNCILITEM WHERE ID = :id", "id", item))
+        End Using
+    End Sub
+
+    ''' <summary>A council meeting of the repository on a new folder.</summary>
+    Private Function NewCouncil(session As DALSession) As Long
+        Dim folder As Long = ServiceSeed.NewFolder(m_service)
+        ServiceSeed.Execute(session, "INSERT INTO CSP_COUNCIL (IDFOLDER, NAME, COUNCILDATE, SHOWINCUSTOMVIEW, CREELE, CREEPAR) VALUES (:f, 'Seance', SYSDATE, '1', SYSDATE, :usr)", "f", folder, "usr", ServiceSeed.UserName)
+        Return ServiceSeed.Scalar(session, "SELECT MAX(ID) FROM CSP_COUNCIL WHERE IDFOLDER = :f", "f", folder)
+    End Function
+
+    ''' <summary>An agenda item of the meeting, on the given document (0 for none).</summary>
+    Private Shared Function NewCouncilItem(session As DALSession, council As Long, objectId As Long) As Long
+        ServiceSeed.Execute(session, "INSERT INTO CSP_COUNCILITEM (CSP_COUNCILID, OBJECTID, NUMBERLINE, ITEMTEXT, ISMASTERSECTION, ISNONEROW, FROMCLASSIFICATIONPLAN, ORDERNUMBER) VALUES (:c, :o, '1', 'Point', '0', '0', '0', 1)",
+                            "c", council, "o", objectId)
+        Return ServiceSeed.Scalar(session, "SELECT MAX(ID) FROM CSP_COUNCILITEM WHERE CSP_COUNCILID = :c", "c", council)
+    End Function
+
     ''' <summary>A retention rule of the repository whose primary copy stays 2 years active, 5 semi-active, then is destroyed.</summary>
     Private Shared Function NewRule(session As DALSession) As Long
         Dim delays As New List(Of Long)
