@@ -237,4 +237,229 @@ Public Class FacadesTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub DeclassementFacade_DeclasserActive_moves_an_active_folder_to_semi_active()
+        Dim folder As Long = ServiceSeed.NewFolder(m_service)
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim rule As Long = NewRule(session)
+            ServiceSeed.Execute(session, "UPDATE CALENDRIER SET IDREGLE = :r, ETAT = 0, EXEMPLAIRE = 2 WHERE IDOBJET = :id", "r", rule, "id", folder)
+
+            Call New DeclassementFacade().DeclasserActive(folder, GEDObjetTypes.Dossier, Date.Today, session, Nothing, String.Empty, ServiceSeed.UserName, 0, String.Empty, String.Empty)
+
+            Assert.Equal(EtatsCalendrier.SEMI_ACTIF, ObjetSysteme.GetObjet(folder, session).CalendrierConservation.Etat)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PhysicalFolderFacade_CloneDossierPhys_copies_a_physical_folder_a_year_later()
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim original As New DossierPhysique With {.Titre = ServiceSeed.NewKey("Papier"), .IdConvention = ServiceSeed.ConventionId, .IDParent = ServiceSeed.RootFolderId,
+                .CalendrierConservation = New Calendrier With {.TypeExemplaire = ExemplaireTypes.PRIMAIRE}, .DateOuverture = New Date(2023, 3, 15), .AnneeFinanciere = "2023-2024"}
+            original.Save(session)
+
+            Dim copy As Long = New PhysicalFolderFacade().CloneDossierPhys(True, True, True, True, DossierPhysique.ObtenirDossierPhysique(original.ID, session), session,
+                                                                          GALMEZA.Weldarex.AlroTo.GED.DAL.Parametres.GetParameters(session, ServiceSeed.ConventionId))
+
+            Dim stored As DossierPhysique = DossierPhysique.ObtenirDossierPhysique(copy, session)
+            Assert.NotEqual(original.ID, copy)
+            Assert.Equal(original.Titre, stored.Titre)
+            Assert.Equal(New Date(2024, 3, 15), stored.DateOuverture)
+            Assert.Equal("2024-2025", stored.AnneeFinanciere)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FormFacade_SaveNewForm_files_a_form_made_from_its_template()
+        Dim docx As String = OfficeFiles.MakeDocx("Marie Tremblay", "Formulaire", "Demande")
+        Dim folder As Long = ServiceSeed.NewFolder(m_service)
+        Dim template As Long = m_service.CreateNewFileWithMetadataValue(ServiceSeed.UserName, CInt(ServiceSeed.ConventionId), CInt(folder), "gabarit.docx",
+                                                                        "application/vnd.openxmlformats-officedocument.wordprocessingml.document", IO.File.ReadAllBytes(docx), New List(Of String()), Date.Today)
+        Dim target As Long = ServiceSeed.NewFolder(m_service)
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            ServiceSeed.Execute(session, "INSERT INTO CSP_DYNAMICFORM (OBJECTID, TITLEITEM, CREELE, CREEPAR) VALUES (:id, 'Formulaire', SYSDATE, :usr)", "id", template, "usr", ServiceSeed.UserName)
+        End Using
+
+        Dim form As Long = New FormFacade().SaveNewForm("0", CStr(template), target, Convention.GetConvention(ServiceSeed.ConventionId, GEDEntite.DALFactory.OpenSession()),
+                                                        ServiceSeed.UserName, IO.File.OpenRead(docx), Nothing, String.Empty, "[Demande de permis]", String.Empty, "{}",
+                                                        False, False, 0, 0, False, 0, String.Empty, String.Empty, String.Empty)
+
+        Assert.Equal(target, ServiceSeed.ParentOf(form))
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Assert.Equal(template, ServiceSeed.Scalar(session, "SELECT OBJECTID_TEMPLATE FROM CSP_DYNAMICFORMLINK WHERE OBJECTID = :id", "id", form))
+            Assert.Equal("Demande de permis", ObjetSysteme.GetObjet(form, session).Titre)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ScheduleManagement_GenerateSchedule_lists_the_sections_of_the_classification_plan()
+        Dim title As String = ServiceSeed.NewKey("Section")
+        Dim folder As Long = ServiceSeed.NewFolder(m_service)
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim top As Long = ServiceSeed.Scalar(session, "SELECT MAX(ID) FROM CODECLASSIFICATION WHERE CODE = :code", "code", ServiceSeed.ClassCode)
+            ServiceSeed.Execute(session, "INSERT INTO CODECLASSIFICATION (CODE, TITRE, IDCONVENTION, IDPARENT, SPECIFIQUE, CREELE, CREEPAR) VALUES (:code, :t, :conv, :p, '0', SYSDATE, :usr)",
+                                "code", ServiceSeed.NewKey("110"), "t", title, "conv", ServiceSeed.ConventionId, "p", top, "usr", ServiceSeed.UserName)
+            Dim newItems As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_Item) = Nothing
+
+            Dim items = New ScheduleManagement().GenerateSchedule(folder, Nothing, newItems, False, session, False, GALMEZA.Weldarex.AlroTo.GED.DAL.Parametres.GetParameters(session, ServiceSeed.ConventionId))
+
+            Assert.Contains(items, Function(i) i.ItemText = title AndAlso i.IsMasterSection AndAlso i.FromClassificationPlan)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReportCustomfacade_GetAll_returns_the_custom_reports_of_one_generator_type()
+        Dim title As String = ServiceSeed.NewKey("Perso")
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim facade As New ReportCustomfacade()
+            facade.Save(New GALMEZA.Weldarex.AlroTo.GED.ReportsGenerator.ReportCustom With {.Description = title, .CustomType = Enums.ReportGeneratorType.LabelContainerFile,
+                        .CustomFile = New IO.MemoryStream(Text.Encoding.UTF8.GetBytes("<report/>"))}, session)
+
+            Assert.Contains(facade.GetAll(session, Enums.ReportGeneratorType.LabelContainerFile), Function(r) r.Description = title)
+            ' The DAL answers Nothing where no custom report of that type exists.
+            Dim others = facade.GetAll(session, Enums.ReportGeneratorType.ReportPhysicalFile)
+            Assert.True(others Is Nothing OrElse Not others.Any(Function(r) r.Description = title))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CouncillorFacade_GetAll_finds_a_councillor_of_the_repository_by_name()
+        Dim name As String = ServiceSeed.NewKey("Gagnon")
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim facade As New CouncillorFacade()
+            facade.Save(New GALMEZA.Weldarex.AlroTo.GED.Council.Councillor With {.ConventionId = ServiceSeed.ConventionId, .CouncillorName = name, .CouncillorNumber = "1", .NumberOfVotes = 1,
+                        .CreerPar = ServiceSeed.UserName, .ModifiePar = ServiceSeed.UserName}, session)
+
+            Assert.Contains(facade.GetAll("name", name, ServiceSeed.ConventionId, session, False, Nothing), Function(c) c.CouncillorName = name)
+            Assert.DoesNotContain(facade.GetAll("name", ServiceSeed.NewKey("Roy"), ServiceSeed.ConventionId, session, False, Nothing), Function(c) c.CouncillorName = name)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CouncilSessionAssemblyTypeFacade_GetAll_lists_the_assembly_types_of_the_repository()
+        Dim title As String = ServiceSeed.NewKey("Ordinaire")
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim facade As New CouncilSessionAssemblyTypeFacade()
+            facade.Save(New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_AssemblyType With {.ConventionId = ServiceSeed.ConventionId, .Title = title, .Title2 = title,
+                        .CreerPar = ServiceSeed.UserName, .ModifiePar = ServiceSeed.UserName}, session)
+
+            Assert.Contains(facade.GetAll(ServiceSeed.ConventionId, session), Function(t) t.Title = title)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CouncilSessionKeyPhraseFacade_GetByType_returns_the_phrases_of_that_type_only()
+        Dim text As String = ServiceSeed.NewKey("Adopte sans vote")
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim facade As New CouncilSessionKeyPhraseFacade()
+            facade.Save(New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase With {.ConventionId = ServiceSeed.ConventionId, .Title = text, .TextPhrase = text,
+                        .Type = Enums.KeyPhraseTypeEnum.CommentAfter, .CreerPar = ServiceSeed.UserName, .ModifiePar = ServiceSeed.UserName}, session)
+
+            Assert.Contains(facade.GetByType(Enums.KeyPhraseTypeEnum.CommentAfter, ServiceSeed.ConventionId, session), Function(k) k.TextPhrase = text)
+            Assert.DoesNotContain(facade.GetByType(Enums.KeyPhraseTypeEnum.CommentBefore, ServiceSeed.ConventionId, session), Function(k) k.TextPhrase = text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CouncilSessionResultVoteDescriptionFacade_GetByDescription_finds_a_vote_result()
+        Dim description As String = ServiceSeed.NewKey("Adopte")
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim facade As New CouncilSessionResultVoteDescriptionFacade()
+            facade.Save(New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_ResultVoteDescription With {.ConventionId = ServiceSeed.ConventionId, .Description = description,
+                        .Description2 = description, .ItemOrder = 1, .CreerPar = ServiceSeed.UserName, .ModifiePar = ServiceSeed.UserName}, session)
+
+            Assert.Equal(description, facade.GetByDescription(description, ServiceSeed.ConventionId, session).Description)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CouncilSessionNotesFacade_GetNotesForMember_returns_the_members_own_notes()
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim council As Long = NewCouncil(session)
+            Dim facade As New CouncilSessionNotesFacade()
+            facade.Save(New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSessionNotes With {.CouncilID = council, .Note = "A relire", .NoteType = Enums.NoteTypeEnum.MemberNote,
+                        .CreerPar = ServiceSeed.UserName, .ModifiePar = ServiceSeed.UserName}, session)
+
+            Assert.Equal({"A relire"}, facade.GetNotesForMember(session, ServiceSeed.UserName, council).Select(Function(n) n.Note).ToArray())
+            Assert.Empty(facade.GetNotesForMember(session, "autre.membre", council))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CouncilSessionItemNoteFacade_GetNotesForMember_returns_the_members_notes_on_an_item()
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim item As Long = NewCouncilItem(session, NewCouncil(session), 0)
+            Dim facade As New CouncilSessionItemNoteFacade()
+            facade.Save(New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_ItemNote With {.CouncilSession_Item = New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_Item With {.Id = item},
+                        .Note = "Question au directeur", .NoteType = Enums.NoteTypeEnum.MemberNote, .CreerPar = ServiceSeed.UserName, .ModifiePar = ServiceSeed.UserName}, session)
+
+            Assert.Equal({"Question au directeur"}, facade.GetNotesForMember(session, ServiceSeed.UserName, New List(Of Long) From {item}).Select(Function(n) n.Note).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CouncilAttachmentNoteFacade_GetNotesForMember_returns_the_members_notes_on_an_attachment()
+        Dim attachment As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim facade As New CouncilAttachmentNoteFacade()
+            facade.Save(New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilAttachmentNote With {.CouncilAttachment = New GALMEZA.Weldarex.AlroTo.GED.Council.Council_Attachment With {.Id = attachment},
+                        .Note = "Voir annexe B", .CreerPar = ServiceSeed.UserName, .ModifiePar = ServiceSeed.UserName}, session)
+
+            Assert.Equal({"Voir annexe B"}, facade.GetNotesForMember(session, ServiceSeed.UserName, New List(Of Long) From {attachment}).Select(Function(n) n.Note).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CouncilSessionItemFacade_GenerateUnanimousVote_records_every_voting_member_for_the_item()
+        Dim form As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim item As Long = NewCouncilItem(session, NewCouncil(session), form)
+            Dim councillors As New SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.Councillor)
+            For Each president As Boolean In {False, False, True}
+                Dim member As New GALMEZA.Weldarex.AlroTo.GED.Council.Councillor With {.ConventionId = ServiceSeed.ConventionId, .CouncillorName = ServiceSeed.NewKey("Elu"),
+                    .CouncillorNumber = "1", .NumberOfVotes = 2, .President = president, .CreerPar = ServiceSeed.UserName, .ModifiePar = ServiceSeed.UserName}
+                Call New CouncillorFacade().Save(member, session)
+                councillors.Add(member)
+            Next
+            Dim council As New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession With {.Councillors = councillors,
+                .Items = New SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_Item) From {New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_Item With {.Id = item, .ObjectId = form}}}
+
+            Call New CouncilSessionItemFacade().GenerateUnanimousVote(council, ServiceSeed.ConventionId, "Adopte", "Adopted", session)
+
+            Dim votes = New CouncilSessionItemVoteFacade().GetAllByCouncilItem(item, session)
+            Assert.Equal(3, votes.Count)
+            Assert.Equal(2, votes.Where(Function(v) v.IsFor AndAlso v.ParticipateVote).Count())
+            Assert.Equal(4L, ServiceSeed.Scalar(session, "SELECT COUNTFOR FROM CSP_COUNCILITEM WHERE ID = :id", "id", item))
+        End Using
+    End Sub
+
+    ''' <summary>A council meeting of the repository on a new folder.</summary>
+    Private Function NewCouncil(session As DALSession) As Long
+        Dim folder As Long = ServiceSeed.NewFolder(m_service)
+        ServiceSeed.Execute(session, "INSERT INTO CSP_COUNCIL (IDFOLDER, NAME, COUNCILDATE, SHOWINCUSTOMVIEW, CREELE, CREEPAR) VALUES (:f, 'Seance', SYSDATE, '1', SYSDATE, :usr)", "f", folder, "usr", ServiceSeed.UserName)
+        Return ServiceSeed.Scalar(session, "SELECT MAX(ID) FROM CSP_COUNCIL WHERE IDFOLDER = :f", "f", folder)
+    End Function
+
+    ''' <summary>An agenda item of the meeting, on the given document (0 for none).</summary>
+    Private Shared Function NewCouncilItem(session As DALSession, council As Long, objectId As Long) As Long
+        ServiceSeed.Execute(session, "INSERT INTO CSP_COUNCILITEM (CSP_COUNCILID, OBJECTID, NUMBERLINE, ITEMTEXT, ISMASTERSECTION, ISNONEROW, FROMCLASSIFICATIONPLAN, ORDERNUMBER) VALUES (:c, :o, '1', 'Point', '0', '0', '0', 1)",
+                            "c", council, "o", objectId)
+        Return ServiceSeed.Scalar(session, "SELECT MAX(ID) FROM CSP_COUNCILITEM WHERE CSP_COUNCILID = :c", "c", council)
+    End Function
+
+    ''' <summary>A retention rule of the repository whose primary copy stays 2 years active, 5 semi-active, then is destroyed.</summary>
+    Private Shared Function NewRule(session As DALSession) As Long
+        Dim delays As New List(Of Long)
+        For Each delay As String In {"2", "5", "D"}
+            ServiceSeed.Execute(session, "INSERT INTO DELAISCONSERVATION (CODE, DESCRIPTION, IDCONVENTION, TYPEDELAIS, CREELE, CREEPAR) VALUES (:c, :c, :conv, :t, SYSDATE, :usr)",
+                                "c", delay, "conv", ServiceSeed.ConventionId, "t", CInt(If(delay = "D", DelaisType.DESTRUCTION, DelaisType.ANNEES)), "usr", ServiceSeed.UserName)
+            delays.Add(ServiceSeed.Scalar(session, "SELECT MAX(ID) FROM DELAISCONSERVATION"))
+        Next
+        Dim rule As New RegleConservation With {.Code = ServiceSeed.NewKey("R"), .Titre = "Dossiers du conseil", .IdConvention = ServiceSeed.ConventionId}
+        rule.ExemplairePrimaire.IDDelaisActif = delays(0)
+        rule.ExemplairePrimaire.IDDelaisSemiActif = delays(1)
+        rule.ExemplairePrimaire.IDDelaisInactif = delays(2)
+        rule.Save(session)
+        Return rule.ID
+    End Function
+
 End Class
