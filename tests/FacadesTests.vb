@@ -275,11 +275,13 @@ Public Class FacadesTests
         Dim template As Long = m_service.CreateNewFileWithMetadataValue(ServiceSeed.UserName, CInt(ServiceSeed.ConventionId), CInt(folder), "gabarit.docx",
                                                                         "application/vnd.openxmlformats-officedocument.wordprocessingml.document", IO.File.ReadAllBytes(docx), New List(Of String()), Date.Today)
         Dim target As Long = ServiceSeed.NewFolder(m_service)
+        Dim repository As Convention
         Using session As DALSession = GEDEntite.DALFactory.OpenSession()
             ServiceSeed.Execute(session, "INSERT INTO CSP_DYNAMICFORM (OBJECTID, TITLEITEM, CREELE, CREEPAR) VALUES (:id, 'Formulaire', SYSDATE, :usr)", "id", template, "usr", ServiceSeed.UserName)
+            repository = Convention.GetConvention(ServiceSeed.ConventionId, session)
         End Using
 
-        Dim form As Long = New FormFacade().SaveNewForm("0", CStr(template), target, Convention.GetConvention(ServiceSeed.ConventionId, GEDEntite.DALFactory.OpenSession()),
+        Dim form As Long = New FormFacade().SaveNewForm("0", CStr(template), target, repository,
                                                         ServiceSeed.UserName, IO.File.OpenRead(docx), Nothing, String.Empty, "[Demande de permis]", String.Empty, "{}",
                                                         False, False, 0, 0, False, 0, String.Empty, String.Empty, String.Empty)
 
