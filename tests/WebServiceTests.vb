@@ -260,6 +260,10 @@ Public Class AsmxHostFixture
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not m_process.HasExited Then m_process.Kill()
+        ' Waits for the exit and for the end of the redirected output: under Mono a reader still blocked
+        ' on its pipe when Dispose closes it reads that descriptor number again after a signal, and the
+        ' next database connection takes that number (its reply was read there, and the run hung).
+        m_process.WaitForExit()
         m_process.Dispose()
     End Sub
 

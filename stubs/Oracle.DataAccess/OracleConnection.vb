@@ -136,8 +136,8 @@ Namespace Client
                 End Try
             Next
             target.IgnoreCommandTransaction = True
-            ' Under Mono a pooled MySqlConnector connection, once reused, may wait for ever on a reply
-            ' the server never sends; each open takes a fresh connection instead.
+            ' Sessions that the product opens and never disposes would keep their pooled connections
+            ' until collected; each open takes a fresh connection instead.
             target.Pooling = False
             Return target.ConnectionString
         End Function
