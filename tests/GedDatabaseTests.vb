@@ -296,6 +296,19 @@ Public Class GedFolderDbTests
     End Sub
 
     <Fact>
+    Public Sub Folder_TitleReadAndSavedTwiceReadsBackUnchanged()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "R&D d'été")
+            For Each description As String In {"Premier", "Second"}
+                folder = Dossier.GetDossier(folder.ID, session)
+                folder.description = description
+                folder.Save(session)
+            Next
+            Assert.Equal("R&D d'été", Dossier.GetDossier(folder.ID, session).Titre)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Metadata_ModelInstanceOnAFolderUniquenessGroupAndTaxonomy()
         Using session As DALSession = Factory.OpenSession()
             Dim model As New ModeleMetadonnee(NewCode("Numero_"), MetadataTypes.Texte) With {.Taille = 20, .ApplyToFolder = True, .Obligatoire = "0"}
@@ -707,10 +720,10 @@ Public Class GedReportsAndLinksDbTests
         Using session As DALSession = Factory.OpenSession()
             ' Link numbers are numeric.
             Dim number As String = (100000 + New Random().Next(800000)).ToString()
-            Dim link As New AuroraAlroToLien With {.NoLien = number, .DescriptionLien = "Dossiers des employes"}
+            Dim link As New AuroraAlroToLien With {.NoLien = number, .DescriptionLien = "Dossiers d'employes"}
             link.Save(session)
             link = AuroraAlroToLien.FetchAuroraAlroToLienByNumber(session, number)
-            Assert.Equal("Dossiers des employes", link.DescriptionLien)
+            Assert.Equal("Dossiers d'employes", link.DescriptionLien)
 
             Dim level As New AuroraAlroToStructure With {.IdLien = link.Id, .NoLien = number, .Niveau = 1, .TexteFixe = "Employe ", .Variable = "NOM"}
             level.Save(session)

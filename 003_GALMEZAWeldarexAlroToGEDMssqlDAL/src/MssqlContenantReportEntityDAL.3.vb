@@ -451,9 +451,7 @@ Partial Public Class MssqlContenantReportEntityDAL
             While dataReader.Read
                 strLib = String.Empty
                 If Not dataReader.IsDBNull(0) Then
-                    ' Values are encoded before the duplicate test, so duplicates are compared
-                    ' on the encoded form. A NULL becomes an empty string and is stored once
-                    ' like any other value.
+                    ' A NULL becomes an empty string and is stored once like any other value.
                     strLib = BaseDAL.EncodeString(dataReader.GetString(0))
                 End If
                 ' The SQL matches the title ignoring case, but only the exact spellings

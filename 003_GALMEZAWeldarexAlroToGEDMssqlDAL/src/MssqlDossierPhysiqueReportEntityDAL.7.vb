@@ -313,8 +313,8 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
 
                 If Not dataReader.IsDBNull(11) Then
                     Dim Exemplaire As String = EncodeString(dataReader.GetString(11))
-                    ' The match is on the encoded value. Any value other than "S" or "P" leaves
-                    ' TypeExemplaire at the entity's default rather than empty.
+                    ' Any value other than "S" or "P" leaves TypeExemplaire at the entity's
+                    ' default rather than empty.
                     Select Case Exemplaire
 
                         Case "S"
@@ -433,7 +433,6 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
                 End If
 
                 If Not dataReader.IsDBNull(37) Then
-                    ' GetUAUsager receives the already-encoded text, not the raw column value.
                     documentPhysiqueReport.UAUsagerDe = GetUAUsager(EncodeString(dataReader.GetString(37)))
                 End If
 

@@ -223,8 +223,7 @@ Public Class MssqlMetadataInstanceDAL
             Dim strValeur As String = String.Empty
             Do While objReader.Read
                 strValeur = "NULL"
-                ' The blank test runs on the encoded and trimmed text, while the value added
-                ' is encoded but not trimmed.
+                ' The blank test runs on the trimmed text, while the value added is not trimmed.
                 If objReader.IsDBNull(0) = False AndAlso Trim(EncodeString(objReader.GetString(0))) <> String.Empty Then
                     strValeur = EncodeString(objReader.GetString(0))
                 End If

@@ -348,8 +348,6 @@ Public Class MssqlUserPreferenceDAL
             If Not .IsDBNull(.GetOrdinal("USERID")) Then result.UserID = .GetInt64(.GetOrdinal("USERID"))
             If Not .IsDBNull(.GetOrdinal("GROUPE")) Then result.Group = .GetInt32(.GetOrdinal("GROUPE"))
             If Not .IsDBNull(.GetOrdinal("CLE")) Then result.Key = .GetInt32(.GetOrdinal("CLE"))
-            ' VALEUR goes through EncodeString, so Value holds the encoded form rather than
-            ' the stored text.
             If Not .IsDBNull(.GetOrdinal("VALEUR")) Then result.Value = BaseDAL.EncodeString(.GetString(.GetOrdinal("VALEUR")))
 
         End With

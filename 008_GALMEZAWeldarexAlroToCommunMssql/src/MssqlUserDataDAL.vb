@@ -178,7 +178,7 @@ Public Class MssqlUserDataDAL
                 End If
 
                 ' The function email replaces the account email only when present and
-                ' non-empty after encoding; otherwise COURRIEL is kept.
+                ' non-empty; otherwise COURRIEL is kept.
                 If Not .IsDBNull(17) AndAlso Not String.IsNullOrEmpty(EncodeString(.GetString(17))) Then
                     objUser.Email = EncodeString(.GetString(17))
                 End If

@@ -417,8 +417,7 @@ Partial Public Class OracleContenantReportEntityDAL
             While rd.Read
                 res = String.Empty
                 If Not rd.IsDBNull(0) Then
-                    ' A DBNull value is stored as an empty string. Values are encoded before
-                    ' the duplicate check, so duplicates are compared in encoded form.
+                    ' A DBNull value is stored as an empty string.
                     res = Commun.DAL.BaseDAL.EncodeString(rd.GetString(0))
                 End If
 

@@ -495,8 +495,6 @@ Public Class OracleMetadataGroupeDAL
                ' columns in the order of SQLFETCHMETADATAGROUPE. Id is read without a null check,
                ' so a row must always have an id.
                objMDGroupe.Id = .GetInt64(0)
-               ' EncodeString is applied to every string column read, so values held on the
-               ' object are not necessarily the raw database text.
                If Not .IsDBNull(1) Then objMDGroupe.Titre = EncodeString(.GetString(1))
                If Not .IsDBNull(2) Then objMDGroupe.Description = EncodeString(.GetString(2))
                If Not .IsDBNull(3) Then objMDGroupe.CreerLe = .GetDateTime(3)

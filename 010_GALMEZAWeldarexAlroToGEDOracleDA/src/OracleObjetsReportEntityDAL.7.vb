@@ -85,7 +85,7 @@ Partial Public Class OracleObjetsReportEntityDAL
 
             If Not .IsDBNull(6) Then
                 objNew.DescriptionTache = BaseDAL.EncodeString(.GetString(6))
-                ' The 300-character limit applies to the encoded text. For example, a
+                ' The 300-character limit applies to the text as read. For example, a
                 ' 450-character description becomes its first 300 characters followed by "
                 ' ...", which is 304 characters.
                 If objNew.DescriptionTache.Length > 300 Then

@@ -241,8 +241,7 @@ Public Class OracleURLDAL
 
 #Region "Private Methods"
     ''' <summary>
-    ''' Column 0 is the ID and column 1 the link. The link is stored on the object after
-    ''' BaseDAL.EncodeString, not as the raw column value.
+    ''' Column 0 is the ID and column 1 the link.
     ''' </summary>
     Private Function CreateURLObjectFromDataReader(ByRef objReader As OracleDataReader, ByVal loadAllInfos As Boolean) As URL
         Dim objURL As URL = New URL()

@@ -211,7 +211,6 @@ Public Class OracleUserLogTimeMFADAL
             End If
 
             If Not (.IsDBNull(3)) Then
-                ' The GUID on the object is the EncodeString result, not the raw column value.
                 objUserLogTimeMFA.UserGUID = BaseDAL.EncodeString(.GetString(3))
             End If
 

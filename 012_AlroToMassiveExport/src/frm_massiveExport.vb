@@ -32,8 +32,7 @@ Public Class frm_massiveExport
     Dim objSession As DALSession
     ''' <summary>
     ''' Folder ids kept index-aligned with path, so path(i) is the disk folder of idCodeClass(i).
-    ''' Both lists live as long as the form and grow with each export. Lookups take the first
-    ''' matching id.
+    ''' Both lists are emptied when an export starts. Lookups take the first matching id.
     ''' </summary>
     Dim idCodeClass As New List(Of Long)
     ''' <summary>
@@ -320,6 +319,8 @@ Public Class frm_massiveExport
 
         'Check le chemin
         Directory.CreateDirectory(pathDest)
+        idCodeClass.Clear()
+        path.Clear()
 
         ' If ExtractionConstellio exige un WriterTodisk et un resultat different
         If ConfigurationManager.AppSettings.Item("ExtractionConstellio") = Nothing OrElse ConfigurationManager.AppSettings.Item("ExtractionConstellio") = "FALSE" Then
@@ -396,6 +397,8 @@ Public Class frm_massiveExport
 
         'Check le chemin
         Directory.CreateDirectory(pathDest)
+        idCodeClass.Clear()
+        path.Clear()
 
         'selection
         WriteDossierToDiskSelection(objSession)

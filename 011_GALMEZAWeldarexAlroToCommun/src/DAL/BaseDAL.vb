@@ -30,11 +30,12 @@ Namespace DAL
         End Property
 
         ''' <summary>
-        ''' A text column as the DAL classes hand it to the entities: HTML-encoded, so a value read
-        ''' holds the encoded form rather than the stored text.
+        ''' A text column as the DAL classes hand it to the entities: the stored text as is, so a
+        ''' value read and written back unchanged reads back the same. Text encoded on its way in
+        ''' (EncodeHTML) is read in that form, and its readers decode it once.
         ''' </summary>
         Public Shared Function EncodeString(ByVal value As String) As String
-            Return System.Web.HttpUtility.HtmlEncode(value)
+            Return value
         End Function
 
     End Class

@@ -314,7 +314,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
 
         If oReader.Read Then
           If Not oReader.IsDBNull(0) Then
-            ' Convert.ToChar throws unless the encoded value is exactly one character, and that
+            ' Convert.ToChar throws unless the stored value is exactly one character, and that
             ' surfaces as a DALException. No row or NULL returns an empty string, so callers must
             ' handle an empty separator.
             sequenceSeparator = Convert.ToChar(BaseDAL.EncodeString(oReader.GetString(0)))

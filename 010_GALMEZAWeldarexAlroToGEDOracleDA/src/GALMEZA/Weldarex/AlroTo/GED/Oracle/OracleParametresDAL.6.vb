@@ -60,7 +60,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
                 If Not .IsDBNull(10) Then objParametres.IsSubdNominative = SetBooleanFromChar(BaseDAL.EncodeString(.GetString(10))) ''' (11: SSD_TYPE_SUBD_NOMINATIVE)
                 If Not .IsDBNull(11) Then objParametres.IsSubdSpecifique = SetBooleanFromChar(BaseDAL.EncodeString(.GetString(11))) ''' (12: SSD_TYPE_SUBD_SPECIFIQUE)
                 ' Masks and free text pass through DecodeHTML after EncodeString, but not every
-                ' text column does: ordinals 4, 19 to 22 and 125 are only encoded. A column added
+                ' text column does: ordinals 4, 19 to 22 and 125 are kept as read. A column added
                 ' or moved here must keep the treatment its current line gives it.
                 If Not .IsDBNull(12) Then objParametres.SubUniformeMasque = AntiXSSProtectionService.DecodeHTML(BaseDAL.EncodeString(.GetString(12))) ''' (13: SSD_SUBD_UNIFORME_MASQUE)
                 If Not .IsDBNull(13) Then objParametres.SubdNominativeMasque = AntiXSSProtectionService.DecodeHTML(BaseDAL.EncodeString(.GetString(13))) ''' (14: SSD_SUBD_NOMINATIVE_MASQUE)
