@@ -56,6 +56,143 @@ Public Class CMISServiceTests
 
 End Class
 
+''' <summary>
+''' The approval mails of FileObjectTrustModelFacade, made from the templates of the site's Templates
+''' folder and sent to a small SMTP sink on a free port of 127.0.0.1.
+''' </summary>
+<Collection("Database")>
+Public Class FileObjectTrustModelFacadeMailTests
+    Implements IDisposable
+
+    Private ReadOnly m_service As AlroToWebDALService
+    Private ReadOnly m_sink As New SmtpSink()
+    Private ReadOnly m_principal As Security.Principal.IPrincipal = Threading.Thread.CurrentPrincipal
+
+    Public Sub New()
+        ServiceSeed.Ensure()
+        m_service = New AlroToWebDALService()
+        Dim root As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
+        PGTemplate.InitialiseRepertoire(IO.Path.Combine(root, "013_GALMEZAWeldarexAlroToGEDFacades", "site", "Templates"))
+        Configuration.ConfigurationManager.AppSettings("ServeurSMTP") = "127.0.0.1"
+        Configuration.ConfigurationManager.AppSettings("PortSMTP") = CStr(m_sink.Port)
+        Configuration.ConfigurationManager.AppSettings("AdresseEnvoyeur") = "ged@example.org"
+        ' The signed-in user acts for himself.
+        Threading.Thread.CurrentPrincipal = New Security.Principal.GenericPrincipal(New Security.Principal.GenericIdentity(ServiceSeed.UserName), New String() {})
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Threading.Thread.CurrentPrincipal = m_principal
+        Configuration.ConfigurationManager.RefreshSection("appSettings")
+        PGTemplate.InitialiseRepertoire(String.Empty)
+        m_sink.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub Approve_mails_the_next_level_the_filled_subject_and_body()
+        Dim file As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+        Dim title As String, code As String, name As String
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim user As UserData = UserData.GetUser(session, ServiceSeed.UserName, 0, 0, False)
+            Dim lines As List(Of Long) = NewCircuit(session, file, user.IdUser, 2)
+            title = ObjetSysteme.GetObjet(file, session).Titre
+            code = Convention.GetConvention(ServiceSeed.ConventionId, session).Code
+            name = user.Nom
+
+            Call New FileObjectTrustModelFacade().Approve(user.IdUser, lines(0), "http://ged/formviewer.aspx?mode=2", session, False, user.IdUser, False)
+        End Using
+
+        Dim mail As MimeKit.MimeMessage = m_sink.Received()
+        Assert.Equal("Approbation demandée : " & title & " (" & code & ")", mail.Subject)
+        Assert.Equal("Bonjour " & name & "," & vbLf & vbLf & "le fichier « " & title & " » du dépôt " & code & ", de " & name & ", attend votre approbation :" & vbLf &
+                     "http://ged/consultationfichier.aspx?ID=" & file & "&ActiveTab=Approbation" & vbLf, mail.TextBody.Replace(vbCrLf, vbLf))
+    End Sub
+
+    <Fact>
+    Public Sub Disapprove_mails_the_given_subject_and_the_filled_body()
+        Dim file As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+        Dim title As String, code As String
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim lines As List(Of Long) = NewCircuit(session, file, UserData.GetUser(session, ServiceSeed.UserName, 0, 0, False).IdUser, 1)
+            title = ObjetSysteme.GetObjet(file, session).Titre
+            code = Convention.GetConvention(ServiceSeed.ConventionId, session).Code
+
+            Call New FileObjectTrustModelFacade().Disapprove(lines(0), file, ServiceSeed.UserName, "auteur@example.org", String.Empty, "Formulaire refusé",
+                                                             "Il manque la signature.", "1", "0", "http://ged/formviewer.aspx", session)
+        End Using
+
+        Dim mail As MimeKit.MimeMessage = m_sink.Received()
+        Assert.Equal("Formulaire refusé", mail.Subject)
+        Assert.Equal("Le fichier « " & title & " » du dépôt " & code & " a été désapprouvé." & vbLf & vbLf & "Il manque la signature." & vbLf & vbLf &
+                     "http://ged/consultationfichier.aspx?ID=" & file & vbLf, mail.TextBody.Replace(vbCrLf, vbLf))
+    End Sub
+
+    ''' <summary>An approval circuit of the file: one pending line per level, all for the given user; their ids by level.</summary>
+    Private Shared Function NewCircuit(session As DALSession, file As Long, idUser As Long, levels As Integer) As List(Of Long)
+        For level As Integer = 1 To levels
+            ServiceSeed.Execute(session, "INSERT INTO CSP_FICHIERTRUSTMODEL (IDOBJECT, IDMODEL, IDUSER, NUMBERSORT, IDDELEGATEUSERAPPROVING, RANKLEVELAPPROVER) VALUES (:o, 0, :u, :n, 0, '0')",
+                                "o", file, "u", idUser, "n", level)
+        Next
+        Return New FileObjectTrustModelFacade().GetTrustList(file, session).Select(Function(l) l.Id).ToList()
+    End Function
+
+    ''' <summary>An SMTP server for one message on a free port of 127.0.0.1; every network wait has a timeout.</summary>
+    Private NotInheritable Class SmtpSink
+        Implements IDisposable
+
+        Private ReadOnly m_listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        Private ReadOnly m_message As Threading.Tasks.Task(Of String)
+
+        Public Sub New()
+            m_listener.Start()
+            m_message = Threading.Tasks.Task.Run(AddressOf Serve)
+        End Sub
+
+        Public ReadOnly Property Port As Integer
+            Get
+                Return CType(m_listener.LocalEndpoint, Net.IPEndPoint).Port
+            End Get
+        End Property
+
+        ''' <summary>The message the sink took (DATA, unstuffed).</summary>
+        Public Function Received() As MimeKit.MimeMessage
+            Assert.True(m_message.Wait(TimeSpan.FromSeconds(30)), "No mail reached the SMTP sink.")
+            Return MimeKit.MimeMessage.Load(New IO.MemoryStream(Text.Encoding.UTF8.GetBytes(m_message.Result)))
+        End Function
+
+        Private Function Serve() As String
+            ' Stopping the listener (Dispose) ends a wait for a client that never comes.
+            Using client As Net.Sockets.TcpClient = m_listener.AcceptTcpClient()
+                client.ReceiveTimeout = 30000
+                client.SendTimeout = 30000
+                Dim reader As New IO.StreamReader(client.GetStream(), Text.Encoding.UTF8)
+                Dim writer As New IO.StreamWriter(client.GetStream(), Text.Encoding.ASCII) With {.AutoFlush = True, .NewLine = vbCrLf}
+                Dim data As New Text.StringBuilder()
+                writer.WriteLine("220 sink")
+                Dim line As String = reader.ReadLine()
+                While line IsNot Nothing AndAlso Not line.ToUpperInvariant().StartsWith("QUIT")
+                    If line.ToUpperInvariant().StartsWith("DATA") Then
+                        writer.WriteLine("354 end with .")
+                        line = reader.ReadLine()
+                        While line IsNot Nothing AndAlso line <> "."
+                            data.Append(If(line.StartsWith("."), line.Substring(1), line)).Append(vbCrLf)
+                            line = reader.ReadLine()
+                        End While
+                    End If
+                    writer.WriteLine("250 ok")
+                    line = reader.ReadLine()
+                End While
+                writer.WriteLine("221 bye")
+                Return data.ToString()
+            End Using
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            m_listener.Stop()
+        End Sub
+    End Class
+
+End Class
+
 ''' <summary>The facades of part 013, one main job each.</summary>
 <Collection("Database")>
 Public Class FacadesTests
