@@ -593,6 +593,23 @@ Public Class GedSecurityDbTests
         Assert.Equal(userName, logTime.GetUserLogged(guid))
     End Sub
 
+    <Fact>
+    Public Sub Users_FoundByNameAndByEmail()
+        Dim prefix As String = NewCode("f")
+        Dim membership As New InternalMembershipProvider()
+        membership.Initialize("AlroTo", New System.Collections.Specialized.NameValueCollection From {{"requiresQuestionAndAnswer", "false"}})
+        Dim status As Web.Security.MembershipCreateStatus
+        membership.CreateUser(prefix & "a", "Secret#2024ab", prefix & "a@example.org", "Ville natale?", "Quebec", True, Nothing, status)
+        membership.CreateUser(prefix & "b", "Secret#2024ab", "autre." & prefix & "@example.org", "Ville natale?", "Quebec", True, Nothing, status)
+        Dim total As Integer
+
+        Dim byName As Web.Security.MembershipUserCollection = membership.FindUsersByName(prefix, 0, 10, total)
+        Assert.Equal({prefix & "a", prefix & "b"}, byName.Cast(Of Web.Security.MembershipUser)().Select(Function(u) u.UserName))
+        Assert.Equal(2, total)
+        Dim byEmail As Web.Security.MembershipUserCollection = membership.FindUsersByEmail("autre." & prefix, 0, 10, total)
+        Assert.Equal({prefix & "b"}, byEmail.Cast(Of Web.Security.MembershipUser)().Select(Function(u) u.UserName))
+    End Sub
+
 End Class
 
 ''' <summary>Work: tasks and their models, council sessions, dynamic forms.</summary>
@@ -682,7 +699,7 @@ Public Class GedWorkDbTests
 
 End Class
 
-''' <summary>Reports and external links.</summary>
+''' <summary>Reports, external links and diffusion.</summary>
 <Collection("Database")>
 Public Class GedReportsAndLinksDbTests
     Inherits GedDatabaseTestBase
@@ -718,6 +735,45 @@ Public Class GedReportsAndLinksDbTests
             Assert.Equal(1, stored.Niveau)
             Assert.Equal("NOM", stored.Variable)
             Assert.Equal("Employe ", stored.TexteFixe)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub HttpDiffusion_PutsTheDocumentAndItsXmlFileOnTheServer()
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim root As String = "http://127.0.0.1:" & CType(probe.LocalEndpoint, Net.IPEndPoint).Port & "/"
+        probe.Stop()
+        Dim received As New Collections.Concurrent.ConcurrentDictionary(Of String, Byte())()
+        Using server As New Net.HttpListener()
+            server.Prefixes.Add(root)
+            server.Start()
+            ' A plain HTTP server: PUT stores the body, DELETE finds nothing, GET answers; closing it ends the loop.
+            Threading.Tasks.Task.Run(
+                Sub()
+                    Try
+                        Do
+                            Dim context As Net.HttpListenerContext = server.GetContext()
+                            Using body As New IO.MemoryStream()
+                                context.Request.InputStream.CopyTo(body)
+                                If context.Request.HttpMethod = "PUT" Then received(context.Request.Url.AbsolutePath) = body.ToArray()
+                            End Using
+                            context.Response.StatusCode = If(context.Request.HttpMethod = "DELETE", 404, 200)
+                            context.Response.Close()
+                        Loop
+                    Catch ex As Exception
+                    End Try
+                End Sub)
+
+            Using session As DALSession = Factory.OpenSession()
+                Dim folder As Dossier = NewFolderInNewConvention(session, "Diffusion")
+                Dim document As Fichier = NewDocument(session, folder.IdConvention, folder.ID, "avis.txt", "avis public")
+                Dim destination As New DiffusionDestination With {.Type = DiffusionDestination.TypeDest.Http, .Description = "Site public", .ValueDiffusion = root & "publics", .DiffuseXMLFile = True, .UseFileTitle = True}
+                destination.Save(session)
+                DiffusionUtils.DoDiffusion(New DiffusionObject(document.ID, document.Titre, GEDObjetTypes.Fichier, Date.Now), DiffusionUtils.GetDestination(destination.Id, session), session, Nothing, Nothing)
+            End Using
+            Assert.Equal("avis public", Text.Encoding.UTF8.GetString(received("/publics/avis.txt")))
+            Assert.Equal("XMLRELEASE", XDocument.Load(New IO.MemoryStream(received("/publics/avis.txt.xml"))).Root.Name.LocalName)
         End Using
     End Sub
 

@@ -467,6 +467,19 @@ Public Class WebServiceInProcessTests
     End Sub
 
     <Fact>
+    Public Sub SetEmailAttachedFile_attaches_a_file_and_the_email_stays_readable()
+        Dim mail As Integer = m_service.CreateNewEmailWithMetadataValue(ServiceSeed.UserName, Email.EMAILTYPE.OUTLOOK, CInt(ServiceSeed.ConventionId), CInt(ServiceSeed.NewFolder(m_service)), New List(Of String()))
+        Dim data As Byte() = Text.Encoding.UTF8.GetBytes("piece jointe")
+
+        Assert.Equal(1, m_service.SetEmailAttachedFile(mail, data, "piece.txt", "text/plain"))
+        Dim attachedIds As Long() = Nothing
+        Assert.Equal(1, m_service.GetEmailProperties(mail, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, attachedIds, Nothing, Nothing))
+        Dim read As Byte() = Nothing
+        Assert.Equal(1, m_service.GetEmailAttachedFile(CInt(attachedIds.Single()), read, Nothing))
+        Assert.Equal(data, read)
+    End Sub
+
+    <Fact>
     Public Sub AddMetadataToObject_refuses_a_metadata_name_that_does_not_exist()
         Dim file As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
 

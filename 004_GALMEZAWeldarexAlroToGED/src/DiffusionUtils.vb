@@ -748,6 +748,8 @@ Public Class DiffusionUtils
 
                     DeleteHttpFile(fichierDestXML, diffusionDest)
                     Dim xmlDoc As XmlDocument = WriteXMLFile(objFile, objSession, titre)
+                    Dim xmlData As New MemoryStream()
+                    xmlDoc.Save(xmlData)
 
                     fichierDest1 += ".xml"
 
@@ -755,14 +757,14 @@ Public Class DiffusionUtils
                         Dim request As HttpWebRequest = CType(WebRequest.Create(fichierDest1), HttpWebRequest)
                         request.Credentials = New NetworkCredential(diffusionDest.UserLogin, CryptoUtils.DecryptTripleDES(diffusionDest.UserPassword))
                         request.Method = WebRequestMethods.Http.Put
-                        request.ContentLength = data.Length
+                        request.ContentLength = xmlData.Length
                         request.SendChunked = True
                         request.Timeout = timeout
                         request.AllowWriteStreamBuffering = True
                         stream2 = Nothing
                         stream2 = request.GetRequestStream
 
-                        xmlDoc.Save(stream2)
+                        xmlData.WriteTo(stream2)
                         response = CType(request.GetResponse(), HttpWebResponse)
                     Catch ex As Exception
                         Throw

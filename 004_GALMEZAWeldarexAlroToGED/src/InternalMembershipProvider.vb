@@ -396,7 +396,7 @@ Public Class InternalMembershipProvider
         Dim ds As DALSession = Nothing
         Try
             ds = OpenSession()
-            Dim users As MembershipUserDataCollection = GetDAL(ds).FindUsersByEmail(emailToMatch, pageIndex, pageSize, totalRecords)
+            Dim users As MembershipUserDataCollection = GetDAL(ds).FindUsersByEmail(emailToMatch, pageSize, pageIndex, totalRecords)
 
             Dim myUsers As New MembershipUserCollection()
             For i As Integer = 0 To users.Count - 1
@@ -418,7 +418,7 @@ Public Class InternalMembershipProvider
         Dim ds As DALSession = Nothing
         Try
             ds = OpenSession()
-            Dim users As MembershipUserDataCollection = GetDAL(ds).FindUsersByEmail(usernameToMatch, pageIndex, pageSize, totalRecords)
+            Dim users As MembershipUserDataCollection = GetDAL(ds).FindUsersByName(usernameToMatch, pageSize, pageIndex, totalRecords)
 
             Dim myUsers As New MembershipUserCollection()
             For i As Integer = 0 To users.Count - 1

@@ -231,7 +231,7 @@ Public Class OracleMembershipProviderDAL
 
             sqlCommCount = New OracleCommand
             sqlCommCount.Connection = Me.ConnexionOracle
-            Me.Session.BindToTransaction(sqlComm)
+            Me.Session.BindToTransaction(sqlCommCount)
             sqlCommCount.CommandType = CommandType.Text
             sqlCommCount.BindByName = True
             sqlCommCount.CommandText = "select count(*) from PGDOC_Usager  where lower(Email) like :userEmail"
@@ -323,7 +323,7 @@ Public Class OracleMembershipProviderDAL
 
             sqlCommCount = New OracleCommand
             sqlCommCount.Connection = Me.ConnexionOracle
-            Me.Session.BindToTransaction(sqlComm)
+            Me.Session.BindToTransaction(sqlCommCount)
             sqlCommCount.CommandType = CommandType.Text
             sqlCommCount.BindByName = True
             sqlCommCount.CommandText = "select count(*) from PGDOC_Usager  where username like :userPattern"
