@@ -15,9 +15,6 @@ Public Class MssqlBackendTests
 
     Private Const SQLCLIENT_CONNECTION As String = "Data Source=127.0.0.1;Initial Catalog=alroto;User Id=alroto;Password=alroto"
 
-    ''' <summary>The one name the code passes that has no SQL Server class.</summary>
-    Private Const NO_SQLSERVER_CLASS As String = "document"
-
     ''' <summary>Names the code computes rather than writes (GetType(X).Name, BaseSqlTableName).</summary>
     Private Shared ReadOnly ComputedNames As String() = {"UserData", "DossierPhysique", "Councillor", "DynamicFormLink"}
 
@@ -136,7 +133,6 @@ Public Class MssqlBackendTests
         Assert.True(names.Count > 100, "only " & names.Count & " names found in the sources")
         Dim wrong As New List(Of String)
         For Each name As String In names
-            If String.Equals(name, NO_SQLSERVER_CLASS, StringComparison.OrdinalIgnoreCase) Then Continue For
             Try
                 Dim ns As String = factory.GetDAL(Nothing, name).GetType().Namespace
                 If Not (ns.StartsWith("GALMEZA.Weldarex.AlroTo.GED.Mssql") OrElse ns.StartsWith("GALMEZA.Weldarex.AlroTo.Commun.Mssql")) Then
@@ -150,8 +146,10 @@ Public Class MssqlBackendTests
     End Sub
 
     <Fact>
-    Public Sub SqlClientDefault_Document_HasNoSqlServerClass()
-        Assert.Throws(Of DALException)(Function() DALFactory.GetInstance().GetDAL(Nothing, NO_SQLSERVER_CLASS))
+    Public Sub SqlClientDefault_Document_GivesMssqlDocumentDAL()
+        Dim dal As Object = DALFactory.GetInstance().GetDAL(Nothing, "document")
+        Assert.IsType(Of GALMEZA.Weldarex.AlroTo.GED.Mssql.DAL.MssqlDocumentDAL)(dal)
+        Assert.IsAssignableFrom(Of GALMEZA.Weldarex.AlroTo.GED.DAL.IDocumentDAL)(dal)
     End Sub
 
     <Fact>
