@@ -753,26 +753,58 @@ Public Class GedReportsAndLinksDbTests
 
     <Fact>
     Public Sub HttpDiffusion_PutsTheDocumentAndItsXmlFileOnTheServer()
-        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start()
-        Dim root As String = "http://127.0.0.1:" & CType(probe.LocalEndpoint, Net.IPEndPoint).Port & "/"
-        probe.Stop()
+        Dim server As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        server.Start()
+        Dim root As String = "http://127.0.0.1:" & CType(server.LocalEndpoint, Net.IPEndPoint).Port & "/"
         Dim received As New Collections.Concurrent.ConcurrentDictionary(Of String, Byte())()
-        Using server As New Net.HttpListener()
-            server.Prefixes.Add(root)
-            server.Start()
-            ' A plain HTTP server: PUT stores the body, DELETE finds nothing, GET answers; closing it ends the loop.
+        Try
+            ' A plain HTTP server, one request a connection (System.Net's HttpListener fails under Mono once a
+            ' code-page provider is registered): PUT stores the body, DELETE finds nothing, GET answers;
+            ' stopping the listener ends the loop.
             Threading.Tasks.Task.Run(
                 Sub()
                     Try
                         Do
-                            Dim context As Net.HttpListenerContext = server.GetContext()
-                            Using body As New IO.MemoryStream()
-                                context.Request.InputStream.CopyTo(body)
-                                If context.Request.HttpMethod = "PUT" Then received(context.Request.Url.AbsolutePath) = body.ToArray()
+                            Using client As Net.Sockets.TcpClient = server.AcceptTcpClient(), stream As Net.Sockets.NetworkStream = client.GetStream()
+                                stream.ReadTimeout = 20000
+                                Dim readLine As Func(Of String) =
+                                    Function()
+                                        Dim line As New Text.StringBuilder()
+                                        Do Until line.ToString().EndsWith(vbCrLf)
+                                            line.Append(ChrW(stream.ReadByte()))
+                                        Loop
+                                        Return line.ToString(0, line.Length - 2)
+                                    End Function
+                                Dim lines As New List(Of String)
+                                Do
+                                    lines.Add(readLine())
+                                Loop Until lines(lines.Count - 1) = String.Empty
+                                Dim header As Func(Of String, String) = Function(name) lines.Where(Function(l) l.StartsWith(name & ":", StringComparison.OrdinalIgnoreCase)).Select(Function(l) l.Substring(name.Length + 1).Trim()).FirstOrDefault()
+                                If header("Expect") IsNot Nothing Then stream.Write(Text.Encoding.ASCII.GetBytes("HTTP/1.1 100 Continue" & vbCrLf & vbCrLf), 0, 25)
+                                Dim body As New IO.MemoryStream()
+                                Dim chunked As Boolean = String.Equals(header("Transfer-Encoding"), "chunked", StringComparison.OrdinalIgnoreCase)
+                                Dim size As Integer = If(chunked, Convert.ToInt32(readLine().Split(";"c)(0), 16), CInt(If(header("Content-Length"), "0")))
+                                Do While size > 0
+                                    Dim part(size - 1) As Byte
+                                    Dim read As Integer = 0
+                                    Do While read < size
+                                        Dim count As Integer = stream.Read(part, read, size - read)
+                                        If count = 0 Then Throw New IO.EndOfStreamException()
+                                        read += count
+                                    Loop
+                                    body.Write(part, 0, size)
+                                    size = 0
+                                    If chunked Then
+                                        readLine()
+                                        size = Convert.ToInt32(readLine().Split(";"c)(0), 16)
+                                    End If
+                                Loop
+                                If chunked Then readLine()
+                                Dim request As String() = lines(0).Split(" "c)
+                                If request(0) = "PUT" Then received(request(1)) = body.ToArray()
+                                Dim answer As Byte() = Text.Encoding.ASCII.GetBytes(If(request(0) = "DELETE", "HTTP/1.1 404 Not Found", "HTTP/1.1 200 OK") & vbCrLf & "Content-Length: 0" & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
+                                stream.Write(answer, 0, answer.Length)
                             End Using
-                            context.Response.StatusCode = If(context.Request.HttpMethod = "DELETE", 404, 200)
-                            context.Response.Close()
                         Loop
                     Catch ex As Exception
                     End Try
@@ -787,7 +819,9 @@ Public Class GedReportsAndLinksDbTests
             End Using
             Assert.Equal("avis public", Text.Encoding.UTF8.GetString(received("/publics/avis.txt")))
             Assert.Equal("XMLRELEASE", XDocument.Load(New IO.MemoryStream(received("/publics/avis.txt.xml"))).Root.Name.LocalName)
-        End Using
+        Finally
+            server.Stop()
+        End Try
     End Sub
 
 End Class
