@@ -222,8 +222,11 @@ Public Class FacadesTests
     End Sub
 
     <Fact>
-    Public Sub OfficePropertiesParametersFacade_turns_an_active_Office_property_into_metadata()
+    Public Sub Office_and_Pdf_properties_parameters_facades_turn_an_active_property_into_metadata()
         Dim docx As String = OfficeFiles.MakeDocx("Marie Tremblay", "Rapport annuel", "texte")
+        Dim pdf As New UglyToad.PdfPig.Writer.PdfDocumentBuilder()
+        pdf.AddPage(200, 200)
+        pdf.DocumentInformation.ModifiedDate = "D:20200102030405"
         Using session As DALSession = GEDEntite.DALFactory.OpenSession()
             If ServiceSeed.Scalar(session, "SELECT COUNT(*) FROM PGDOC_PARAMETRES_OFFICE WHERE NAME = 'Author' AND ENABLED = 1") = 0 Then
                 ServiceSeed.Execute(session, "INSERT INTO PGDOC_PARAMETRES_OFFICE (NAME, ENABLED) VALUES ('Author', 1)")
@@ -234,6 +237,20 @@ Public Class FacadesTests
                 Assert.Contains(metadata.Cast(Of InstanceMetadonnee)(), Function(m) m.Valeur = "Marie Tremblay")
                 Assert.DoesNotContain(metadata.Cast(Of InstanceMetadonnee)(), Function(m) m.Valeur = "Rapport annuel")
             End Using
+
+            ' A PDF's modification date is its own, not the time it is read (the parameter is active for this check only).
+            Dim model As New ModeleMetadonnee(ServiceSeed.NewKey("PDF_Modification"), MetadataTypes.Texte) With {.ApplyToFile = True, .Obligatoire = "0"}
+            model.Save(session)
+            ServiceSeed.Execute(session, "INSERT INTO PGDOC_PARAMETRES_PDF (NAME, ENABLED, ID_MODAL) VALUES ('ModificationDate', 1, :m)", "m", model.Id)
+            Try
+                Using content As New IO.MemoryStream(pdf.Build())
+                    Dim metadata As InstanceMetadonneeList = New PdfPropertiesParametersFacade().GetPdfMetadataInstances(session, content, "rapport.pdf")
+
+                    Assert.Equal({New Date(2020, 1, 2, 3, 4, 5).ToString()}, metadata.Cast(Of InstanceMetadonnee)().Select(Function(m) m.Valeur).ToArray())
+                End Using
+            Finally
+                ServiceSeed.Execute(session, "DELETE FROM PGDOC_PARAMETRES_PDF WHERE NAME = 'ModificationDate'")
+            End Try
         End Using
     End Sub
 

@@ -76,6 +76,24 @@ Friend Module OfficeFiles
         Return file
     End Function
 
+    ''' <summary>A binary .ppt (its property sets only) with a binary custom property _PID_GUID, as PowerPoint writes it.</summary>
+    Public Function MakePpt(guid As Byte()) As String
+        Dim file = TempPath(".ppt")
+        Dim fs As New NPOI.POIFS.FileSystem.POIFSFileSystem()
+        fs.CreateDocument(New MemoryStream(New Byte(63) {}), "PowerPoint Document")
+        Dim summary = NPOI.HPSF.PropertySetFactory.CreateDocumentSummaryInformation()
+        Dim custom As New NPOI.HPSF.CustomProperties()
+        custom.Put("_PID_GUID", New NPOI.HPSF.CustomProperty(New NPOI.HPSF.Property(2, NPOI.HPSF.Variant.VT_BLOB, guid), "_PID_GUID"))
+        summary.CustomProperties = custom
+        Dim data As New MemoryStream()
+        summary.Write(data)
+        fs.CreateDocument(New MemoryStream(data.ToArray()), NPOI.HPSF.DocumentSummaryInformation.DEFAULT_STREAM_NAME)
+        Using output = System.IO.File.Create(file)
+            fs.WriteFileSystem(output)
+        End Using
+        Return file
+    End Function
+
     ''' <summary>An OOXML file saved with a password: an OLE2 container holding EncryptionInfo.</summary>
     Public Function MakeEncrypted(extension As String) As String
         Dim file = TempPath(extension)
@@ -170,9 +188,11 @@ Public Class OfficePropertiesTests
             Assert.Equal("Auteur", author.DisplayName)
             Assert.Equal("Nom de l'auteur du document.", author.Description)
             Assert.Equal("String", author.Type)
-            ' The PowerPoint extractors' "CreatedTime" is not a resource key.
-            Assert.Null(AvailableOfficeProperty.GetAvailableOfficeProperty("CreatedTime").DisplayName)
-            Assert.Equal(33, AvailableOfficeProperty.GetAvailableOfficeProperties().Count)
+            ' The names the extractors produce beside the models' own: Bytes, PowerPoint's CreatedTime and Count.
+            Assert.Equal("Date de création de la présentation", AvailableOfficeProperty.GetAvailableOfficeProperty("CreatedTime").DisplayName)
+            Assert.Equal("Int32", AvailableOfficeProperty.GetAvailableOfficeProperty("Bytes").Type)
+            Assert.NotNull(AvailableOfficeProperty.GetAvailableOfficeProperty("Count").Description)
+            Assert.Equal(36, AvailableOfficeProperty.GetAvailableOfficeProperties().Count)
         Finally
             Thread.CurrentThread.CurrentUICulture = ui
             Thread.CurrentThread.CurrentCulture = culture

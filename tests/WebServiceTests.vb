@@ -399,10 +399,9 @@ Public Class ServiceLicenceTests
     <Fact>
     Public Sub The_OCR_gate_stays_shut_for_a_pdf_without_text()
         Dim folder As Long = ServiceSeed.NewFolder(m_service)
-        Dim pdf As Byte() = Text.Encoding.ASCII.GetBytes("%PDF-1.4" & vbLf & "1 0 obj << /Type /Catalog /Pages 2 0 R >> endobj" & vbLf &
-                                                        "2 0 obj << /Type /Pages /Kids [3 0 R] /Count 1 >> endobj" & vbLf &
-                                                        "3 0 obj << /Type /Page /Parent 2 0 R /MediaBox [0 0 200 200] >> endobj" & vbLf &
-                                                        "trailer << /Root 1 0 R >>" & vbLf & "%%EOF")
+        Dim builder As New UglyToad.PdfPig.Writer.PdfDocumentBuilder()
+        builder.AddPage(200, 200)
+        Dim pdf As Byte() = builder.Build()
 
         Dim id As Long = m_service.CreateNewFileWithMetadataValue(ServiceSeed.UserName, CInt(ServiceSeed.ConventionId), CInt(folder), "scan.pdf", "application/pdf", pdf, New List(Of String()), Date.Today)
 
@@ -411,6 +410,8 @@ Public Class ServiceLicenceTests
             Dim file As Fichier = Fichier.GetFichier(id, session)
             Assert.False(file.UtiliseOCR)
             Assert.Equal(1L, ServiceSeed.Scalar(session, "SELECT COUNT(*) FROM VERSIONFICHIER WHERE FICHIERID = :id", "id", id))
+            ' The check the gate stands on: the stored PDF has no text.
+            Assert.False(New GALMEZA.ConversionWithAspose.ConversionWithAspose().PdfHasText2(id, session))
         End Using
     End Sub
 

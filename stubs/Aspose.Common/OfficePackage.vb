@@ -324,9 +324,12 @@ Namespace Internal
                 Case OfficeContainer.Ole2
                     Dim doc = OleDocument(bytes)
                     If doc.DocumentSummaryInformation Is Nothing Then doc.CreateInformationProperties()
+                    Dim read = If(doc.DocumentSummaryInformation.CustomProperties, New NPOI.HPSF.CustomProperties()).Cast(Of System.Collections.DictionaryEntry)().Select(Function(e) DirectCast(e.Value, NPOI.HPSF.CustomProperty)).ToList()
                     Dim cp As New NPOI.HPSF.CustomProperties()
                     For Each kv In custom
                         Select Case True
+                            ' A value read as bytes (_PID_GUID, _PID_HLINKS...) is written back as it was, with its type.
+                            Case TypeOf kv.Value Is Byte() : cp.Put(kv.Key, New NPOI.HPSF.CustomProperty(New NPOI.HPSF.Property(cp.Count + 2, read.First(Function(p) p.Name = kv.Key).Type, kv.Value), kv.Key))
                             Case TypeOf kv.Value Is Boolean : cp.Put(kv.Key, CBool(kv.Value))
                             Case TypeOf kv.Value Is Integer : cp.Put(kv.Key, CInt(kv.Value))
                             Case TypeOf kv.Value Is Long : cp.Put(kv.Key, CLng(kv.Value))

@@ -1,7 +1,7 @@
 ' Part of the Aspose stand-ins (stubs/Aspose.*): shared source, compiled into each stand-in assembly.
 ' Writes plain text on PDF pages with PDFsharp (the "plain but readable" rendering of Word, Excel,
 ' PowerPoint, e-mail and text files, which no served package lays out faithfully), with a font
-' resolver that finds TrueType fonts on Linux (DejaVu, Liberation) and Windows.
+' resolver that finds TrueType fonts on Linux (DejaVu, Liberation) and Windows: Sans, Serif, Mono.
 
 Imports System.IO
 Imports PdfSharp.Drawing
@@ -20,7 +20,18 @@ Namespace Internal
             New String() {"DejaVuSans.ttf", "LiberationSans-Regular.ttf", "arial.ttf"},
             New String() {"DejaVuSans-Bold.ttf", "LiberationSans-Bold.ttf", "arialbd.ttf"},
             New String() {"DejaVuSans-Oblique.ttf", "LiberationSans-Italic.ttf", "ariali.ttf"},
-            New String() {"DejaVuSans-BoldOblique.ttf", "LiberationSans-BoldItalic.ttf", "arialbi.ttf"}}
+            New String() {"DejaVuSans-BoldOblique.ttf", "LiberationSans-BoldItalic.ttf", "arialbi.ttf"},
+            New String() {"DejaVuSerif.ttf", "LiberationSerif-Regular.ttf", "times.ttf"},
+            New String() {"DejaVuSerif-Bold.ttf", "LiberationSerif-Bold.ttf", "timesbd.ttf"},
+            New String() {"DejaVuSerif-Italic.ttf", "LiberationSerif-Italic.ttf", "timesi.ttf"},
+            New String() {"DejaVuSerif-BoldItalic.ttf", "LiberationSerif-BoldItalic.ttf", "timesbi.ttf"},
+            New String() {"DejaVuSansMono.ttf", "LiberationMono-Regular.ttf", "cour.ttf"},
+            New String() {"DejaVuSansMono-Bold.ttf", "LiberationMono-Bold.ttf", "courbd.ttf"},
+            New String() {"DejaVuSansMono-Oblique.ttf", "LiberationMono-Italic.ttf", "couri.ttf"},
+            New String() {"DejaVuSansMono-BoldOblique.ttf", "LiberationMono-BoldItalic.ttf", "courbi.ttf"}}
+
+        ''' <summary>The families asked for by name; Candidates holds four faces of each (regular, bold, italic, bold italic).</summary>
+        Private Shared ReadOnly Families As String() = {"Sans", "Serif", "Mono"}
 
         Private Shared ReadOnly Cache As New Dictionary(Of String, Byte())
         Private Shared ReadOnly Gate As New Object()
@@ -38,16 +49,16 @@ Namespace Internal
         End Sub
 
         Public Function ResolveTypeface(familyName As String, isBold As Boolean, isItalic As Boolean) As FontResolverInfo Implements IFontResolver.ResolveTypeface
-            Dim index = If(isBold, 1, 0) + If(isItalic, 2, 0)
+            Dim index = Math.Max(Array.IndexOf(Families, familyName), 0) * 4 + If(isBold, 1, 0) + If(isItalic, 2, 0)
             Return New FontResolverInfo("stand-in-face-" & index)
         End Function
 
         Public Function GetFont(faceName As String) As Byte() Implements IFontResolver.GetFont
-            Dim index = CInt(faceName.Substring(faceName.Length - 1))
+            Dim index = CInt(faceName.Substring(faceName.LastIndexOf("-"c) + 1))
             SyncLock Gate
                 Dim data As Byte() = Nothing
                 If Cache.TryGetValue(faceName, data) Then Return data
-                For Each name In Candidates(index).Concat(Candidates(0))
+                For Each name In Candidates(index).Concat(Candidates(index - index Mod 4)).Concat(Candidates(0))
                     For Each folder In Folders
                         If String.IsNullOrEmpty(folder) OrElse Not Directory.Exists(folder) Then Continue For
                         Dim found = Directory.EnumerateFiles(folder, name, SearchOption.AllDirectories).FirstOrDefault()

@@ -1,6 +1,6 @@
 ' Stand-in for Aspose.Diagram (paid, not served). A Visio drawing saved as PDF: no served package
-' draws Visio, so each page's text (the shapes' text of a .vsdx) is written on a PDF page with
-' PDFsharp; a binary .vsd gives an empty page. License.SetLicense always refuses.
+' draws Visio, so each page's text (the shapes' text of a .vsdx or a .vdx) is written on a PDF page
+' with PDFsharp; a binary .vsd gives an empty page. License.SetLicense always refuses.
 
 Imports System.IO
 Imports System.IO.Compression
@@ -30,16 +30,24 @@ Public Class Diagram
             Using zip As New ZipArchive(ms, ZipArchiveMode.Read)
                 For Each entry In zip.Entries.Where(Function(e) e.FullName.StartsWith("visio/pages/page", StringComparison.OrdinalIgnoreCase) AndAlso e.FullName.EndsWith(".xml")).OrderBy(Function(e) e.FullName)
                     Using s = entry.Open()
-                        Dim xml = XDocument.Load(s)
-                        _pages.Add(String.Join(vbLf, xml.Descendants().Where(Function(x) x.Name.LocalName = "Text").Select(Function(x) x.Value.Trim()).Where(Function(t) t.Length > 0)))
+                        _pages.Add(PageText(XDocument.Load(s)))
                     End Using
                 Next
             End Using
         Catch ex As InvalidDataException
-            ' A binary .vsd: no text is read.
+            ' Not zipped: a Visio XML drawing (.vdx) holds its pages in one XML document; a binary .vsd gives no text.
+            Try
+                _pages.AddRange(XDocument.Load(New MemoryStream(ms.ToArray())).Descendants().Where(Function(x) x.Name.LocalName = "Page").Select(AddressOf PageText))
+            Catch notXml As Xml.XmlException
+            End Try
         End Try
         If _pages.Count = 0 Then _pages.Add(String.Empty)
     End Sub
+
+    ''' <summary>The text of a page's shapes, one line per shape.</summary>
+    Private Shared Function PageText(page As XContainer) As String
+        Return String.Join(vbLf, page.Descendants().Where(Function(x) x.Name.LocalName = "Text").Select(Function(x) x.Value.Trim()).Where(Function(t) t.Length > 0))
+    End Function
 
     Public Sub New(fileName As String)
         Me.New(New MemoryStream(File.ReadAllBytes(fileName)))

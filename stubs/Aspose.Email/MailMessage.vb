@@ -67,7 +67,9 @@ Public Class MailAddressCollection
         MyBase.Add(New MailAddress(address, True))
     End Sub
 
+    ''' <summary>A recipient list of one address, parsed here: an invalid address is refused where it is assigned, not at Save.</summary>
     Public Shared Widening Operator CType(address As MailAddress) As MailAddressCollection
+        address.ToMime()
         Dim c As New MailAddressCollection()
         c.Add(address)
         Return c

@@ -1,10 +1,12 @@
 ' Stand-in for Aspose.Pdf (paid, not served): PDF documents, pages and their content. Reading,
 ' writing and page content hand on to PDFsharp; new pages' paragraphs (text, images) are drawn with
-' PDFsharp when the document is saved. PDF/A conversion and page rendering to images are not done
-' by any served package: Convert reports failure, the devices refuse. License.SetLicense always
-' refuses: no licence can be had here.
+' PDFsharp when the document is saved (GIF and TIFF images read through System.Drawing, a page per
+' TIFF frame). PDF/A conversion and page rendering to images are not done by any served package:
+' Convert reports failure, the devices refuse. License.SetLicense always refuses: no licence can be
+' had here.
 
 Imports System.IO
+Imports System.Drawing.Imaging
 Imports PdfSharp.Drawing
 Imports PdfSharp.Pdf.IO
 Imports Aspose.Pdf.Internal
@@ -95,6 +97,11 @@ Public Class Document
 
     Friend Sub New(bytes As Byte())
         Inner = PdfFiles.Open(bytes, PdfDocumentOpenMode.Modify)
+        ' PDFsharp dates a document opened for modification with the time of opening: the file's own date is put back.
+        Using original = PdfFiles.Open(bytes, PdfDocumentOpenMode.Import)
+            Dim modDate = original.Info.Elements.GetString("/ModDate")
+            If modDate.Length > 0 Then Inner.Info.Elements.SetString("/ModDate", modDate) Else Inner.Info.Elements.Remove("/ModDate")
+        End Using
         _pages = New PageCollection(Me)
         For Each p As PdfSharp.Pdf.PdfPage In Inner.Pages
             _pages.Items.Add(New Page(Me, p))
@@ -431,16 +438,23 @@ Public Class Page
             For Each item In _paragraphs.Items
                 If TypeOf item Is Image Then
                     Dim img = DirectCast(item, Image)
-                    Dim data = img.Data()
-                    If data Is Nothing Then Continue For
-                    Using ms As New MemoryStream(data)
-                        Using x = XImage.FromStream(ms)
+                    Dim frames = img.Frames()
+                    For f = 0 To frames.Count - 1
+                        ' Each further frame (of a multi-page TIFF) gets a page of its own after this one.
+                        Dim page = Inner
+                        If f > 0 Then
+                            page = _doc.Inner.Pages.Insert(_doc.Inner.Pages.Cast(Of PdfSharp.Pdf.PdfPage)().ToList().IndexOf(Inner) + f)
+                            page.Width = Inner.Width
+                            page.Height = Inner.Height
+                            y = m.Top
+                        End If
+                        Using ms As New MemoryStream(frames(f)), x = XImage.FromStream(ms), extra = If(f = 0, Nothing, XGraphics.FromPdfPage(page))
                             Dim w = If(img.FixWidth > 0, img.FixWidth, Math.Min(x.PointWidth, width))
                             Dim h = If(img.FixHeight > 0, img.FixHeight, x.PointHeight * (w / Math.Max(x.PointWidth, 1)))
-                            gfx.DrawImage(x, m.Left + img.Margin.Left, y + img.Margin.Top, w, h)
+                            Call If(extra, gfx).DrawImage(x, m.Left + img.Margin.Left, y + img.Margin.Top, w, h)
                             y += h + img.Margin.Top + img.Margin.Bottom
                         End Using
-                    End Using
+                    Next
                 ElseIf TypeOf item Is Text.TextFragment Then
                     Dim t = DirectCast(item, Text.TextFragment)
                     Dim font As New XFont("Sans", t.TextState.FontSize, XFontStyleEx.Regular)
@@ -499,6 +513,23 @@ Public Class Image
         If ImageStream IsNot Nothing Then Return PdfFiles.ReadAll(ImageStream)
         If Not String.IsNullOrEmpty(File) Then Return IO.File.ReadAllBytes(File)
         Return Nothing
+    End Function
+
+    ''' <summary>The image to draw, one per frame: a GIF or TIFF (which PDFsharp does not read) as PNG through System.Drawing, each page of a TIFF; other formats as they are.</summary>
+    Friend Function Frames() As List(Of Byte())
+        Dim bytes = Data()
+        If bytes Is Nothing Then Return New List(Of Byte())
+        Using bmp As New System.Drawing.Bitmap(New MemoryStream(bytes))
+            If Not bmp.RawFormat.Equals(ImageFormat.Gif) AndAlso Not bmp.RawFormat.Equals(ImageFormat.Tiff) Then Return New List(Of Byte()) From {bytes}
+            Return Enumerable.Range(0, If(bmp.RawFormat.Equals(ImageFormat.Tiff), bmp.GetFrameCount(FrameDimension.Page), 1)).Select(
+                Function(i)
+                    If i > 0 Then bmp.SelectActiveFrame(FrameDimension.Page, i)
+                    Using png As New MemoryStream()
+                        bmp.Save(png, ImageFormat.Png)
+                        Return png.ToArray()
+                    End Using
+                End Function).ToList()
+        End Using
     End Function
 End Class
 

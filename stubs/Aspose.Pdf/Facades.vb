@@ -36,26 +36,25 @@ Namespace Facades
             Me.Text = text
         End Sub
 
-        Public Sub New(text As String, textColor As System.Drawing.Color, backColor As System.Drawing.Color, fontStyle As FontStyle, encoding As EncodingType, embed As Boolean, fontSize As Single)
+        ''' <summary>The font is named as the callers name it: a FontStyle's name ("TimesBold", "Courier").</summary>
+        Public Sub New(text As String, textColor As System.Drawing.Color, backColor As System.Drawing.Color, fontName As String, encoding As EncodingType, embed As Boolean, fontSize As Single)
             Me.Text = text
             Me.TextColor = textColor
-            Me.FontStyle = fontStyle
+            Me.FontName = fontName
             Me.FontSize = fontSize
-        End Sub
-
-        Public Sub New(text As String, textColor As System.Drawing.Color, fontStyle As FontStyle, encoding As EncodingType, embed As Boolean, fontSize As Single)
-            Me.New(text, textColor, System.Drawing.Color.Transparent, fontStyle, encoding, embed, fontSize)
         End Sub
 
         Public Property Text As String
         Friend Property TextColor As System.Drawing.Color = System.Drawing.Color.Black
-        Public Property FontStyle As FontStyle = FontStyle.TimesRoman
+        Friend Property FontName As String = "TimesRoman"
         Public Property FontSize As Single = 12
 
+        ''' <summary>The named font's TrueType match (Times: serif, Courier: monospace, else sans), bold and italic as named.</summary>
         Friend Function Font() As XFont
             SystemFontResolver.Install()
-            Dim bold = FontStyle = FontStyle.TimesBold OrElse FontStyle = FontStyle.HelveticaBold OrElse FontStyle = FontStyle.CourierBold OrElse FontStyle = FontStyle.TimesBoldItalic
-            Return New XFont("Sans", Math.Max(FontSize, 1), If(bold, XFontStyleEx.Bold, XFontStyleEx.Regular))
+            Dim name = If(FontName, String.Empty)
+            Dim family = If(name.StartsWith("Times"), "Serif", If(name.StartsWith("Courier"), "Mono", "Sans"))
+            Return New XFont(family, Math.Max(FontSize, 1), If(name.Contains("Bold"), XFontStyleEx.Bold, XFontStyleEx.Regular) Or If(name.Contains("Italic"), XFontStyleEx.Italic, XFontStyleEx.Regular))
         End Function
     End Class
 
@@ -331,7 +330,9 @@ Namespace Facades
                 Dim first = If(StartPage > 0, StartPage, 1)
                 Dim last = If(EndPage > 0, Math.Min(EndPage, pdf.NumberOfPages), pdf.NumberOfPages)
                 For i = first To last
-                    sb.AppendLine(pdf.GetPage(i).Text)
+                    ' A page without text adds nothing, not even a line break.
+                    Dim text = pdf.GetPage(i).Text
+                    If text.Length > 0 Then sb.AppendLine(text)
                 Next
             End Using
             _text = sb.ToString()

@@ -1,5 +1,6 @@
 ' Stand-in for Aspose.Words (paid, not served): plain readers and writers for .txt, .html and .rtf.
-' They keep the text and the paragraph breaks; no served package converts these formats.
+' They keep the text and the paragraph breaks (and an .rtf's custom properties); no served package
+' converts these formats.
 
 Imports System.Text
 Imports System.Text.RegularExpressions
@@ -108,9 +109,14 @@ Friend NotInheritable Class TextReaders
 
     Public Shared Sub ReadRtf(doc As Document, bytes As Byte())
         Dim s = NewSection(doc)
-        Dim text = RtfToText(Encoding.GetEncoding(1252).GetString(bytes))
+        Dim rtf = Encoding.GetEncoding(1252).GetString(bytes)
+        Dim text = RtfToText(rtf)
         AddParagraphs(doc, s.Body, text.TrimEnd(ChrW(10)).Split(ChrW(10)))
         s.EnsureMinimum()
+        ' Custom properties: {\propname Name}\proptypeN{\staticval Value} of the \userprops group (3: integer, else text).
+        For Each m As Match In Regex.Matches(rtf, "\{\\propname ([^}]*)\}\\proptype(\d+)\s*\{\\staticval ([^}]*)\}")
+            If m.Groups(2).Value = "3" Then doc.CustomDocumentProperties.Add(RtfToText(m.Groups(1).Value), CInt(m.Groups(3).Value)) Else doc.CustomDocumentProperties.Add(RtfToText(m.Groups(1).Value), RtfToText(m.Groups(3).Value))
+        Next
     End Sub
 
 End Class
@@ -156,20 +162,31 @@ Friend NotInheritable Class TextWriters
     End Function
 
     Public Shared Function ToRtf(doc As Document) As String
-        Dim sb As New StringBuilder("{\rtf1\ansi\ansicpg1252\deff0{\fonttbl{\f0 Times New Roman;}}\f0\fs24 ")
+        Dim sb As New StringBuilder("{\rtf1\ansi\ansicpg1252\deff0{\fonttbl{\f0 Times New Roman;}}{\*\userprops ")
+        ' Custom properties, as Word writes them (\proptype 3: integer, 30: text).
+        For Each kv In doc.CustomPairs()
+            sb.Append("{\propname ").Append(Escape(kv.Key)).Append("}\proptype").Append(If(TypeOf kv.Value Is Integer, 3, 30)).Append("{\staticval ").Append(Escape(Convert.ToString(kv.Value, Globalization.CultureInfo.InvariantCulture))).Append("}")
+        Next
+        sb.Append("}\f0\fs24 ")
         For Each block In Blocks(doc)
-            For Each ch In block
-                Select Case ch
-                    Case "\"c, "{"c, "}"c : sb.Append("\"c).Append(ch)
-                    Case ChrW(10) : sb.Append("\line ")
-                    Case ChrW(9) : sb.Append("\tab ")
-                    Case Else
-                        If AscW(ch) < 128 Then sb.Append(ch) Else sb.Append("\u" & CShort(AscW(ch) - If(AscW(ch) > 32767, 65536, 0)) & "?")
-                End Select
-            Next
-            sb.Append("\par ")
+            sb.Append(Escape(block)).Append("\par ")
         Next
         sb.Append("}")
+        Return sb.ToString()
+    End Function
+
+    ''' <summary>Text as RTF: \ { } escaped, line breaks and tabs as control words, other than ASCII as \uN.</summary>
+    Private Shared Function Escape(text As String) As String
+        Dim sb As New StringBuilder()
+        For Each ch In text
+            Select Case ch
+                Case "\"c, "{"c, "}"c : sb.Append("\"c).Append(ch)
+                Case ChrW(10) : sb.Append("\line ")
+                Case ChrW(9) : sb.Append("\tab ")
+                Case Else
+                    If AscW(ch) < 128 Then sb.Append(ch) Else sb.Append("\u" & CShort(AscW(ch) - If(AscW(ch) > 32767, 65536, 0)) & "?")
+            End Select
+        Next
         Return sb.ToString()
     End Function
 
