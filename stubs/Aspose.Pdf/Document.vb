@@ -519,9 +519,12 @@ Public Class Image
     Friend Function Frames() As List(Of Byte())
         Dim bytes = Data()
         If bytes Is Nothing Then Return New List(Of Byte())
+        ' Told apart by their first bytes (GIF8, II*0, MM0*), so other images are not decoded here.
+        Dim head = System.Text.Encoding.ASCII.GetString(bytes, 0, Math.Min(4, bytes.Length))
+        Dim tiff = head = "II*" & ChrW(0) OrElse head = "MM" & ChrW(0) & "*"
+        If Not tiff AndAlso Not head.StartsWith("GIF8") Then Return New List(Of Byte()) From {bytes}
         Using bmp As New System.Drawing.Bitmap(New MemoryStream(bytes))
-            If Not bmp.RawFormat.Equals(ImageFormat.Gif) AndAlso Not bmp.RawFormat.Equals(ImageFormat.Tiff) Then Return New List(Of Byte()) From {bytes}
-            Return Enumerable.Range(0, If(bmp.RawFormat.Equals(ImageFormat.Tiff), bmp.GetFrameCount(FrameDimension.Page), 1)).Select(
+            Return Enumerable.Range(0, If(tiff, bmp.GetFrameCount(FrameDimension.Page), 1)).Select(
                 Function(i)
                     If i > 0 Then bmp.SelectActiveFrame(FrameDimension.Page, i)
                     Using png As New MemoryStream()
