@@ -28,9 +28,9 @@ Public Class PGExcelExPropertiesExtractor
 
             Dim result As New List(Of OfficeProperty)
             ' Opened read-only. A missing file raises here and becomes the generic failure below.
-            Dim fs As New System.IO.FileStream(filepath, IO.FileMode.Open, IO.FileAccess.Read)
-            result = Me.ExtractAllProperties(fs)
-            fs.Close()
+            Using fs As New System.IO.FileStream(filepath, IO.FileMode.Open, IO.FileAccess.Read)
+                result = Me.ExtractAllProperties(fs)
+            End Using
             Return result
 
         Catch ex1 As FileLockedByPassword
