@@ -25,9 +25,10 @@ Public Class PGExcelPropertiesExtractor
             End If
 
             Dim result As New List(Of OfficeProperty)
-            Dim fs As New System.IO.FileStream(filepath, IO.FileMode.Open, IO.FileAccess.Read)
-            result = Me.ExtractAllProperties(fs)
-            fs.Close()
+            Using fs As New System.IO.FileStream(filepath, IO.FileMode.Open, IO.FileAccess.Read)
+                result = Me.ExtractAllProperties(fs)
+                fs.Close()
+            End Using
             Return result
 
         Catch ex1 As FileLockedByPassword
