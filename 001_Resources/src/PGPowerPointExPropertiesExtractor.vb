@@ -32,12 +32,13 @@ Public Class PGPowerPointExPropertiesExtractor
             If String.IsNullOrEmpty(filepath) = True Then Throw New Exception("Chemin du document non valide.")
 
             Dim listPptProperties As New List(Of OfficeProperty)
-            Dim fs As New FileStream(filepath, FileMode.Open, FileAccess.Read)
-            Dim toReturn As List(Of OfficeProperty) = ExtractAllProperties(fs)
-            ' The stream overload never closes what it is given, so the file is closed here.
-            fs.Close()
+            Using fs As New FileStream(filepath, FileMode.Open, FileAccess.Read)
+                Dim toReturn As List(Of OfficeProperty) = ExtractAllProperties(fs)
+                ' The stream overload never closes what it is given, so the file is closed here.
+                fs.Close()
 
-            Return toReturn
+                Return toReturn
+            End Using
 
         Catch ex As FileLockedByPassword
             Throw New FileLockedByPassword("Impossible de faire l'extraction des métadonnées du document puisque celui est verrouillé par un mot passe.", ex)
