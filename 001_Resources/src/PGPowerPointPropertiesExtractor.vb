@@ -31,12 +31,13 @@ Public Class PGPowerPointPropertiesExtractor
             If String.IsNullOrEmpty(filepath) = True Then Throw New Exception("Chemin du document non valide.")
 
             Dim listPptProperties As New List(Of OfficeProperty)
-            Dim fs As New FileStream(filepath, FileMode.Open, FileAccess.Read)
-            Dim toReturn As List(Of OfficeProperty) = ExtractAllProperties(fs)
-            ' The stream overload does not close the stream, so it is closed here.
-            fs.Close()
+            Using fs As New FileStream(filepath, FileMode.Open, FileAccess.Read)
+                Dim toReturn As List(Of OfficeProperty) = ExtractAllProperties(fs)
+                ' The stream overload does not close the stream, so it is closed here.
+                fs.Close()
 
-            Return toReturn
+                Return toReturn
+            End Using
 
         Catch ex As FileLockedByPassword
             Throw New FileLockedByPassword("Impossible de faire l'extraction des métadonnées du document puisque celui est verrouillé par un mot passe.", ex)
@@ -58,7 +59,7 @@ Public Class PGPowerPointPropertiesExtractor
             Dim listPptProperties As New List(Of OfficeProperty)
             ' A password error while loading surfaces as InvalidPasswordException, which is mapped
             ' below.
-            Dim pps As New Aspose.Slides.Presentation(file)
+            Using pps As New Aspose.Slides.Presentation(file)
             Dim propties As Aspose.Slides.DocumentProperties = pps.DocumentProperties
             Dim pptProperty As OfficeProperty
 
@@ -156,6 +157,7 @@ Public Class PGPowerPointPropertiesExtractor
             listPptProperties.Add(pptProperty)
 
             Return listPptProperties
+            End Using
 
         Catch ex As Aspose.Slides.InvalidPasswordException
             Throw New FileLockedByPassword("Impossible de faire l'extraction des métadonnées du document puisque celui est verrouillé par un mot passe.", ex)
