@@ -30,11 +30,12 @@ Public Class PGWordExPropertiesExtractor
             If String.IsNullOrEmpty(filepath) = True Then Throw New Exception("Chemin du document non valide.")
 
             Dim listOfficeProperties As New List(Of OfficeProperty)
-            Dim fs As New FileStream(filepath, FileMode.Open, FileAccess.Read)
-            Dim toReturn As List(Of OfficeProperty) = ExtractAllProperties(fs)
-            fs.Close()
+            Using fs As New FileStream(filepath, FileMode.Open, FileAccess.Read)
+                Dim toReturn As List(Of OfficeProperty) = ExtractAllProperties(fs)
+                fs.Close()
 
-            Return toReturn
+                Return toReturn
+            End Using
 
         Catch ex As FileLockedByPassword
             Throw New FileLockedByPassword("Impossible de faire l'extraction des métadonnées du document puisque celui est verrouillé par un mot passe.", ex)
