@@ -30,9 +30,10 @@ Public Class PGWordPropertiesExtractor
             If String.IsNullOrEmpty(filepath) = True Then Throw New Exception("Chemin du document non valide.")
 
             Dim listOfficeProperties As New List(Of OfficeProperty)
-            Dim fs As New FileStream(filepath, FileMode.Open, FileAccess.Read)
-            Dim toReturn As List(Of OfficeProperty) = ExtractAllProperties(fs)
-            fs.Close()
+            Dim toReturn As List(Of OfficeProperty)
+            Using fs As New FileStream(filepath, FileMode.Open, FileAccess.Read)
+                toReturn = ExtractAllProperties(fs)
+            End Using
 
             Return toReturn
 
