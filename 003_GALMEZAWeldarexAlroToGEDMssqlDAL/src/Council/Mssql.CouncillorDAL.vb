@@ -323,7 +323,7 @@ Namespace Council
         End Function
 
         Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, ByVal loadAllChild As Boolean, ByVal idConvention As Long) As SortableBindingList(Of Councillor) Implements ICouncillorDAL.GetAll
-            Return GetAll(Nothing, Nothing, idConvention)
+            Return GetAll(typeSearch, textSearch, idConvention)
         End Function
 
         Public Function Save(ByVal Councillor As Councillor) As Councillor Implements ICouncillorDAL.Save
@@ -379,7 +379,7 @@ Namespace Council
                         End If
                         ' Both Nothing and a Nullable holding DateTime.MinValue are stored as
                         ' NULL.
-                        If .InactiveDate Is Nothing OrElse .InactiveDate = Nothing Then
+                        If .InactiveDate Is Nothing OrElse .InactiveDate.Value = Nothing Then
                             MssqlCommun.AddParamToCommand(objCmd, "InactiveDate", SqlDbType.DateTime, DBNull.Value)
                         Else
                             MssqlCommun.AddParamToCommand(objCmd, "InactiveDate", SqlDbType.DateTime, .InactiveDate)
@@ -439,7 +439,7 @@ Namespace Council
                         Else
                             MssqlCommun.AddParamToCommand(objCmd, "councillorFunctionTitle", SqlDbType.VarChar, .CouncillorFunctionTitle)
                         End If
-                        If .InactiveDate Is Nothing OrElse .InactiveDate = Nothing Then
+                        If .InactiveDate Is Nothing OrElse .InactiveDate.Value = Nothing Then
                             MssqlCommun.AddParamToCommand(objCmd, "InactiveDate", SqlDbType.DateTime, DBNull.Value)
                         Else
                             MssqlCommun.AddParamToCommand(objCmd, "InactiveDate", SqlDbType.DateTime, .InactiveDate)
