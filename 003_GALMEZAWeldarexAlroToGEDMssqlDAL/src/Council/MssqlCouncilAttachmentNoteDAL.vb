@@ -230,6 +230,7 @@ Namespace Council
                 If bTransacOpen Then
                     MyBase.Session.CommitTransaction()
                 End If
+                Return True
 
             Catch ex As Exception
                 If bTransacOpen Then
