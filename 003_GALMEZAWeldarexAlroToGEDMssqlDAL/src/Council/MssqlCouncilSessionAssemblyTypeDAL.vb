@@ -75,6 +75,8 @@ Public Class MssqlCouncilSessionAssemblyTypeDAL : Inherits BaseDAL : Implements 
                 Session.CommitTransaction()
             End If
 
+            Return True
+
         Catch ex As Exception
             If MustCommitTransaction Then Session.RollbackTransaction()
             m_logger.Error("Erreur à l'exécution de la fonction 'Delete'", ex)
