@@ -182,6 +182,7 @@ Public Class MssqlCouncilSessionDAL
         Dim internalTransactionOpened As Boolean
         Dim cmd As SqlCommand = Nothing
         Dim cmd1 As SqlCommand = Nothing
+        Dim cmd2 As SqlCommand = Nothing
         ' Opens and commits its own transaction only when none is open. Otherwise the caller owns
         ' commit and rollback.
         If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
@@ -199,8 +200,15 @@ Public Class MssqlCouncilSessionDAL
             cmd.ExecuteNonQuery()
             ' Files are touched only after the row DELETE succeeded. A failing DELETE leaves them
             ' in place.
-            If Not String.IsNullOrEmpty(oCouncilSession.MinutesHeaderNomUnique) Then
-                AlroToUtils.DeleteFileFromDisk(oCouncilSession.MinutesHeaderNomUnique)
+            If (oCouncilSession.MinutesHeaderID <> 0) Then
+                cmd2 = MssqlCommun.CreateMssqlTextCommand("DELETE FROM dataFichier WHERE id = @rawDataId", DataSourceConnection)
+                Session.BindToTransaction(cmd2)
+                MssqlCommun.AddParamToCommand(cmd2, "rawDataId", SqlDbType.BigInt, oCouncilSession.MinutesHeaderID)
+                cmd2.ExecuteNonQuery()
+            Else
+                If Not String.IsNullOrEmpty(oCouncilSession.MinutesHeaderNomUnique) Then
+                    AlroToUtils.DeleteFileFromDisk(oCouncilSession.MinutesHeaderNomUnique)
+                End If
             End If
             ' A footer with a non-zero id has its dataFichier row deleted within this transaction.
             ' Otherwise the disk copy is removed, if one is named.
@@ -215,6 +223,7 @@ Public Class MssqlCouncilSessionDAL
                 End If
             End If
             If internalTransactionOpened Then Session.CommitTransaction()
+            Return True
         Catch ex As Exception
             If internalTransactionOpened Then Session.RollbackTransaction()
             m_logger.Error("Erreur à l'exécution de la fonction 'Delete'", ex)
@@ -222,6 +231,7 @@ Public Class MssqlCouncilSessionDAL
         Finally
             If (cmd IsNot Nothing) Then cmd.Dispose()
             If (cmd1 IsNot Nothing) Then cmd1.Dispose()
+            If (cmd2 IsNot Nothing) Then cmd2.Dispose()
         End Try
     End Function
 
@@ -1039,7 +1049,7 @@ Public Class MssqlCouncilSessionDAL
             If Not .IsDBNull(.GetOrdinal("FIRSTNUMPAGE_MINUTES")) Then oCouncilSession.FirstNumPageMinutes = .GetInt64(.GetOrdinal("FIRSTNUMPAGE_MINUTES"))
             If Not .IsDBNull(.GetOrdinal("IDOBJECTMINUTES")) Then oCouncilSession.IdObjectMinutes = .GetInt64(.GetOrdinal("IDOBJECTMINUTES"))
             If Not .IsDBNull(.GetOrdinal("MINUTESHTML")) Then oCouncilSession.MinutesHTML = BaseDAL.EncodeString(.GetString(.GetOrdinal("MINUTESHTML")))
-            If Not .IsDBNull(.GetOrdinal("COUNCILCOMPLETED")) Then oCouncilSession.CouncilSessionCompleted = .GetBoolean(.GetOrdinal("COUNCILCOMPLETED"))
+            If Not .IsDBNull(.GetOrdinal("COUNCILCOMPLETED")) Then oCouncilSession.CouncilSessionCompleted = MssqlCommun.SetBooleanFromChar(BaseDAL.EncodeString(.GetString(.GetOrdinal("COUNCILCOMPLETED"))))
             If Not .IsDBNull(.GetOrdinal("MINHEADERID")) Then oCouncilSession.MinutesHeaderID = .GetInt64(.GetOrdinal("MINHEADERID"))
             If Not .IsDBNull(.GetOrdinal("MINHEADERNOMFICHIER")) Then oCouncilSession.MinutesHeaderNomFichier = BaseDAL.EncodeString(.GetString(.GetOrdinal("MINHEADERNOMFICHIER")))
             If Not .IsDBNull(.GetOrdinal("MINHEADERNOMUNIQUE")) Then oCouncilSession.MinutesHeaderNomUnique = BaseDAL.EncodeString(.GetString(.GetOrdinal("MINHEADERNOMUNIQUE")))
