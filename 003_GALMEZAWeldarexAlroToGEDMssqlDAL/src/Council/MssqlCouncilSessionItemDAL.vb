@@ -550,12 +550,10 @@ Namespace Council
                                 Dim exist As Boolean = False
                                 If Not String.IsNullOrEmpty(cp.Note) OrElse Not String.IsNullOrEmpty(cp.Note2) Then
                                     For Each cpFromDB As CouncilSession_ItemNote In LstFromDB
-                                        ' Every note returned for this item passes this test. A
-                                        ' non-empty note therefore overwrites the text of the
-                                        ' first note in LstFromDB and is not inserted itself. A
-                                        ' new note row is saved only when the item has no stored
-                                        ' note yet.
-                                        If cpFromDB.CouncilSession_Item.Id = CouncilSessionItem.Id Then
+                                        ' Only the stored note with the same Id takes this note's
+                                        ' text. A note that matches no stored row is saved below
+                                        ' as a new row.
+                                        If cpFromDB.Id = cp.Id Then
                                             exist = True
                                             cpFromDB.Note = cp.Note
                                             cpFromDB.Note2 = cp.Note2
