@@ -71,6 +71,7 @@ Namespace Council
                 If beginNewTransaction Then
                     Me.Session.CommitTransaction()
                 End If
+                Return True
 
             Catch ex As Exception
                 If beginNewTransaction Then
