@@ -295,8 +295,8 @@ Namespace Council
         Public Function SaveAll(ByVal list As SortableBindingList(Of CouncilSession_ItemVote), ByVal councilItemID As Long, ByVal newItem As Boolean) As Boolean Implements GED.DAL.Council.ICouncilSessionItemVoteDAL.SaveAll
             Dim success As Boolean = True
             Try
-                ' When newItem is False, every existing vote for the item is deleted first and the
-                ' list is then inserted or updated. A Nothing or empty list therefore leaves the
+                ' When newItem is False, every existing vote for the item is deleted first and each
+                ' vote of the list is then inserted anew. A Nothing or empty list therefore leaves the
                 ' item with no votes. If the caller has no transaction open, the delete and each
                 ' Save commit on their own, so a failure part way leaves the earlier steps
                 ' committed.
@@ -305,6 +305,9 @@ Namespace Council
                 End If
                 If list IsNot Nothing AndAlso list.Count > 0 Then
                     For Each civote As CouncilSession_ItemVote In list
+                        If Not newItem Then
+                            civote.Id = 0
+                        End If
                         Save(civote)
                     Next
                 End If
