@@ -69,6 +69,7 @@ Public Class MssqlCouncilSessionKeyPhraseDAL
             sc.ExecuteNonQuery()
 
             If localTransaction Then Session.CommitTransaction()
+            Return True
 
         Catch ex As Exception
 
