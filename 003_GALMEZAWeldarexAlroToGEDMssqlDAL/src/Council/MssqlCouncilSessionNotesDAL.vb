@@ -68,6 +68,8 @@ Namespace Council
                     command.Dispose()
                 End If
             End Try
+
+            Return True
         End Function
 
         Public Function [Get](ByVal id As Long) As CouncilSessionNotes Implements ICouncilSessionNotesDAL.Get
