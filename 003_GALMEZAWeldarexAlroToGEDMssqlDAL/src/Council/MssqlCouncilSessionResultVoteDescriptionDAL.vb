@@ -68,6 +68,8 @@ Public Class MssqlCouncilSessionResultVoteDescriptionDAL
         Finally
             If mssqlCmd IsNot Nothing Then mssqlCmd.Dispose()
         End Try
+
+        Return True
     End Function
 
 #End Region
