@@ -138,6 +138,8 @@ Namespace Form
                     Session.CommitTransaction()
                 End If
 
+                Return True
+
             Catch exp As Exception
 
                 If (bIsAloneInTransaction) Then
@@ -188,6 +190,8 @@ Namespace Form
                 If (bIsAloneInTransaction) Then
                     Session.CommitTransaction()
                 End If
+
+                Return True
 
             Catch exp As Exception
 
