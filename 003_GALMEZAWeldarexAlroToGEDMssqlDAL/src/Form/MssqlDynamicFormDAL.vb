@@ -86,6 +86,7 @@ Namespace Form
                 If (local_transaction) Then
                     Me.Session.CommitTransaction()
                 End If
+                Return True
             Catch local_exp As Exception
                 If (local_transaction) Then
                     Me.Session.RollbackTransaction()
