@@ -115,8 +115,8 @@ Namespace Form
 
             With objReader
                 ' A RecordInexistantException raised by any read below, such as the template
-                ' lookup, is swallowed here. The fields not yet set keep their defaults, and the
-                ' partly filled link is still returned to the caller.
+                ' lookup, is wrapped here in a DALException, so no partly filled link is
+                ' returned to the caller.
                 Try
                     ' SqlDataReader.GetOrdinal falls back to a case-insensitive match, so
                     ' "Objectid" finds the OBJECTID column. IdObjet is a copy of the row key,
@@ -151,6 +151,7 @@ Namespace Form
                     If Not .IsDBNull(.GetOrdinal("TITRERTF2")) Then objDynamicFormLink.TitreRTF2 = .GetString(.GetOrdinal("TITRERTF2"))
 
                 Catch ex As RecordInexistantException
+                    Throw New DALException(String.Format(ERRORMESSAGE, "CreateDynamicFormLinkFromDataReader") & ex.Message, ex)
                 End Try
             End With
 
