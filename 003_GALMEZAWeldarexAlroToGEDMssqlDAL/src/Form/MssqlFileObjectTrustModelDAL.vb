@@ -89,6 +89,7 @@ Namespace Form
                 If bCommit Then
                     Me.Session.CommitTransaction()
                 End If
+                Return True
             Catch ex As Exception
                 If bCommit Then
                     Me.Session.RollbackTransaction()
@@ -453,9 +454,12 @@ Namespace Form
         Public Function Save(ByVal idObject As Long, ByVal idTrustModel As Long) As FileObjectTrustModel Implements IFileObjectTrustModelDAL.Save
             Dim bCommit As Boolean
             Dim command As SqlCommand = Nothing
-            ' DeleteAll runs before any transaction is opened here. In auto-commit mode it commits
-            ' its own transaction, so the old chain is already deleted when the inserts below
-            ' start.
+            ' With no transaction running, one is opened before DeleteAll, so removing the old
+            ' chain and inserting the new one commit or roll back together.
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
+                bCommit = True
+                Me.Session.BeginTransaction()
+            End If
             Try
                 'First we have to detete table
                 DeleteAll(idObject)
@@ -465,16 +469,10 @@ Namespace Form
                 If idTrustModel > 0 Then
                     Dim trustmodel As TrustModel = Me.TrustModelDAL.Get(idTrustModel)
                     If Not trustmodel.Users Is Nothing AndAlso trustmodel.Users.Count > 0 Then
-                        ' The transaction is opened only when there are users to insert. In
-                        ' auto-commit mode all rows of the new chain then commit or roll back
-                        ' together; otherwise the caller's transaction owns them.
-                        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-                            bCommit = True
-                            Me.Session.BeginTransaction()
-                        End If
                         'loop on users
                         For Each trustmodeluser As TrustModelUser In trustmodel.Users
                             'command text
+                            If Not command Is Nothing Then command.Dispose()
                             command = MssqlCommun.CreateMssqlTextCommand(SQL_INSERT, Me.DataSourceConnection)
                             Me.Session.BindToTransaction(command)
                             '------------------------------
@@ -494,9 +492,9 @@ Namespace Form
                             '-------------------------------
                         Next
                     End If
-                    If bCommit Then
-                        Me.Session.CommitTransaction()
-                    End If
+                End If
+                If bCommit Then
+                    Me.Session.CommitTransaction()
                 End If
             Catch ex As Exception
                 If bCommit Then
