@@ -65,6 +65,7 @@ Namespace Form
                 objSqlCommand.ExecuteNonQuery()
 
                 If hasBeginTransaction Then Me.Session.CommitTransaction()
+                Return True
 
             Catch ex As Exception
                 If hasBeginTransaction Then Me.Session.RollbackTransaction()
