@@ -230,11 +230,16 @@ Namespace Form
         ''' </summary>
         Public Function SaveAll(list As SortableBindingList(Of TrustModelUser), idModel As Long) As Boolean Implements ITrustModelUserDAL.SaveAll
             Dim result = True
+            Dim autoCommitTransaction As Boolean
+
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
+                autoCommitTransaction = True
+                Session.BeginTransaction()
+            End If
 
             Try
-                ' Begins no transaction itself. DeleteAll and each Save check the session state
-                ' separately, so the delete and the inserts are atomic only inside one session
-                ' transaction.
+                ' With no transaction running, one own transaction covers the delete and the
+                ' inserts; otherwise DeleteAll and each Save use the session's current one.
                 DeleteAll(idModel)
                 If list IsNot Nothing AndAlso list.Count > 0 Then
                     For Each item As TrustModelUser In list
@@ -242,8 +247,14 @@ Namespace Form
                         Save(item)
                     Next
                 End If
+                If autoCommitTransaction Then
+                    Session.CommitTransaction()
+                End If
             Catch ex As Exception
                 result = False
+                If autoCommitTransaction Then
+                    Session.RollbackTransaction()
+                End If
                 Throw
             End Try
 
