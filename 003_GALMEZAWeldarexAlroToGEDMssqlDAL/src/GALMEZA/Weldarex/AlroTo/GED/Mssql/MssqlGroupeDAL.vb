@@ -345,7 +345,14 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
             ' It runs after a local transaction has begun, gets the same session, and sees grp
             ' before ModifyDateCreeUserProperties stamps it.
             If ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = Nothing OrElse ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = "TRUE" Then
-                objProfileUserHistoUtils.CreationGroupeUsager(Me.Session(), grp, verificationSecuriteEtat, verificationSecuriteTache)
+                Try
+                    objProfileUserHistoUtils.CreationGroupeUsager(Me.Session(), grp, verificationSecuriteEtat, verificationSecuriteTache)
+                Catch
+                    If isLocalTransaction Then
+                        Session.RollbackTransaction()
+                    End If
+                    Throw
+                End Try
             End If
 
             Try
@@ -481,7 +488,14 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
             ' Same switch as in Inserer: absent, empty or "TRUE" keeps the history. The validation
             ' sees grp before ModifyDateModifUserProperties stamps it.
             If ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = Nothing OrElse ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = "TRUE" Then
-                objProfileUserHistoUtils.ValiderModificationsGroupeUsager(Me.Session(), grp, verificationSecuriteEtat, verificationSecuriteTache)
+                Try
+                    objProfileUserHistoUtils.ValiderModificationsGroupeUsager(Me.Session(), grp, verificationSecuriteEtat, verificationSecuriteTache)
+                Catch
+                    If isLocalTransaction Then
+                        Session.RollbackTransaction()
+                    End If
+                    Throw
+                End Try
             End If
 
             Try
