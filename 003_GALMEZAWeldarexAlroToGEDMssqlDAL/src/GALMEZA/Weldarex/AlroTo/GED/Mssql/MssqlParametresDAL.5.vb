@@ -97,7 +97,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
                 bCommandeExterne = True
                 Session.BeginTransaction()
             End If
-            cmd = CreateMssqlTextCommand("SELECT NBROBJSUPPR FROM PGDOC_PARAMETRES WHERE IDCONVENTION = @dataid", ConnexionMssql)
+            cmd = CreateMssqlTextCommand("SELECT NBROBJSUPPR FROM PGDOC_PARAMETRES WITH (UPDLOCK, ROWLOCK) WHERE IDCONVENTION = @dataid", ConnexionMssql)
             Session.BindToTransaction(cmd)
             AddParamToCommand(cmd, "dataid", SqlDbType.BigInt, idConvention)
             Try
@@ -558,7 +558,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
                 bCommandeExterne = True
                 Session.BeginTransaction()
             End If
-            cmd = CreateMssqlTextCommand("SELECT CREDITCERTIF_NEXT_NUMBER FROM PGDOC_PARAMETRES WHERE IDCONVENTION = @dataid", ConnexionMssql)
+            cmd = CreateMssqlTextCommand("SELECT CREDITCERTIF_NEXT_NUMBER FROM PGDOC_PARAMETRES WITH (UPDLOCK, ROWLOCK) WHERE IDCONVENTION = @dataid", ConnexionMssql)
             Session.BindToTransaction(cmd)
             AddParamToCommand(cmd, "dataid", SqlDbType.BigInt, idConvention)
 
@@ -575,6 +575,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
                 ' ADO.NET allows only one open reader per connection unless MARS is enabled.
                 dr.Close()
 
+                cmd.Dispose()
                 cmd = CreateMssqlTextCommand("UPDATE PGDOC_PARAMETRES SET CREDITCERTIF_NEXT_NUMBER=@nextNumber WHERE IDCONVENTION = @dataid", ConnexionMssql)
                 Session.BindToTransaction(cmd)
                 AddParamToCommand(cmd, "nextNumber", SqlDbType.BigInt, nextNumber + 1)
