@@ -275,9 +275,11 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Mssql
             ' Runs the delete through Handler, which logs any failure and wraps it in a
             ' DALException tagged "DeleteUsagerFonctions". No transaction is begun here, and the
             ' remaining count is not checked; that check is CanDeleteUsagerFonction.
-            MyTableConfiguration.Handler(Of Integer)(AddressOf cmd.ExecuteNonQuery, "DeleteUsagerFonctions")
-
-            If cmd IsNot Nothing Then cmd.Dispose()
+            Try
+                MyTableConfiguration.Handler(Of Integer)(AddressOf cmd.ExecuteNonQuery, "DeleteUsagerFonctions")
+            Finally
+                If cmd IsNot Nothing Then cmd.Dispose()
+            End Try
 
         End Sub
 
