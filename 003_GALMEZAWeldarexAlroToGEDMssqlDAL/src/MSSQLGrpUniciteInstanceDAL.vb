@@ -1,4 +1,5 @@
 Imports System.Data.SqlClient
+Imports System.Text.RegularExpressions
 Imports GALMEZA.Weldarex.AlroTo.Commun.Mssql.MssqlCommun
 Imports GALMEZA.Weldarex.AlroTo.GED.DAL
 Imports GALMEZA.Weldarex.AlroTo.Commun.DAL
@@ -224,13 +225,15 @@ Public Class MssqlGrpUniciteInstanceDAL
             command = CreateMssqlTextCommand(cmdText, Me.DataSourceConnection)
             Me.Session.BindToTransaction(command)
             ' The id is matched as a substring. For idModele 12 the pattern is "%12%", so a
-            ' list containing 112 or 120 matches too. An empty result returns an empty list,
-            ' never Nothing.
+            ' list containing 112 or 120 is read too, but only rows where the id stands as a
+            ' whole number are kept. An empty result returns an empty list, never Nothing.
             AddParamToCommand(command, "idModele", SqlDbType.VarChar, "%" & idModele.ToString & "%")
             Reader = command.ExecuteReader()
 
             While Reader.Read()
-                colInstance.Add(CreateInstanceFromDataReader(Reader))
+                If Not Reader.IsDBNull(2) AndAlso Regex.IsMatch(Reader.GetString(2), "(?<![0-9])" & Regex.Escape(idModele.ToString) & "(?![0-9])") Then
+                    colInstance.Add(CreateInstanceFromDataReader(Reader))
+                End If
             End While
         Catch ex As DALException
             m_logger.Error("Erreur à l'exécution de la fonction 'FetchInstancecGrpUniciteListByModel'", ex)
