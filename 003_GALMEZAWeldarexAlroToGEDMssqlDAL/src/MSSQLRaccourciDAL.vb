@@ -439,6 +439,8 @@ Public Class MssqlRaccourciDAL
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'DeleteAllRaccourci'", ex)
             Throw New DALException(String.Format(ERRORMESSAGE, "DeleteAllRaccourci") & ex.Message, ex)
+        Finally
+            objSession.Dispose()
         End Try
     End Sub
 
@@ -462,6 +464,8 @@ Public Class MssqlRaccourciDAL
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'DeleteAllRaccourci'", ex)
             Throw New DALException(String.Format(ERRORMESSAGE, "DeleteAllRaccourci") & ex.Message, ex)
+        Finally
+            objSession.Dispose()
         End Try
     End Sub
 
