@@ -85,10 +85,9 @@ Public Class MssqlAlroToEmailServiceMessagesDAL
             If Not dr Is Nothing Then
                 If Not dr.IsClosed Then dr.Close()
             End If
+            cn.Close()
+            If Not cn Is Nothing Then cn.Dispose()
         End Try
-
-        cn.Close()
-        If Not cn Is Nothing Then cn.Dispose()
 
         Return oNousJoindreMsgList
 
@@ -122,10 +121,9 @@ Public Class MssqlAlroToEmailServiceMessagesDAL
             If Not dr Is Nothing Then
                 If Not dr.IsClosed Then dr.Close()
             End If
+            cn.Close()
+            If Not cn Is Nothing Then cn.Dispose()
         End Try
-
-        cn.Close()
-        If Not cn Is Nothing Then cn.Dispose()
 
     End Sub
 
@@ -261,10 +259,9 @@ Public Class MssqlAlroToEmailServiceMessagesDAL
             If Not dr Is Nothing Then
                 If Not dr.IsClosed Then dr.Close()
             End If
+            cn.Close()
+            If Not cn Is Nothing Then cn.Dispose()
         End Try
-
-        cn.Close()
-        If Not cn Is Nothing Then cn.Dispose()
 
         Return oVoeuxMsgList
 
@@ -298,10 +295,9 @@ Public Class MssqlAlroToEmailServiceMessagesDAL
             If Not dr Is Nothing Then
                 If Not dr.IsClosed Then dr.Close()
             End If
+            cn.Close()
+            If Not cn Is Nothing Then cn.Dispose()
         End Try
-
-        cn.Close()
-        If Not cn Is Nothing Then cn.Dispose()
 
     End Sub
 
