@@ -65,6 +65,7 @@ Public Class MssqlAuroraAlroToLienDAL
 
         Try
             cmd = MssqlCommun.CreateMssqlTextCommand(SQLFETCHAURORASYGEDLIEN, DataSourceConnection)
+            Session.BindToTransaction(cmd)
             dr = cmd.ExecuteReader()
 
             Do While dr.Read()
