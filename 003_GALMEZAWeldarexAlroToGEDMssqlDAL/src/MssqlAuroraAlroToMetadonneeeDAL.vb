@@ -62,6 +62,7 @@ Public Class MssqlAuroraAlroToMetadonneeeDAL
         Dim objCmd As SqlClient.SqlCommand = Nothing
         Try
             objCmd = MssqlCommun.CreateMssqlTextCommand(SQLFETCHSAURORASYGEDMETADONNEE, Me.DataSourceConnection)
+            Me.Session.BindToTransaction(objCmd)
             myReader = objCmd.ExecuteReader()
             While (myReader.Read() = True)
                 auroraAlroToMetadonneeListResult.Add(CreateAuroraSyGEDMEtadonneeFromDataReader(myReader))
