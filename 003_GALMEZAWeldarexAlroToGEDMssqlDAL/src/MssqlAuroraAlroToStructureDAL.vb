@@ -49,6 +49,7 @@ Public Class MssqlAuroraAlroToStructureDAL
         Try
 
             command = CreateMssqlTextCommand(SQLFETCHSAURORASYGEDSTRUCTURE, DataSourceConnection)
+            MyBase.Session.BindToTransaction(command)
 
             databaseReader = command.ExecuteReader()
 
