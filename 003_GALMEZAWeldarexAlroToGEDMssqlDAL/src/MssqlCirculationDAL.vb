@@ -373,6 +373,9 @@ Public MustInherit Class MssqlCirculationDAL
             If (.IsDBNull(COLS.RETOURPREVU) = False) Then
                 circObj.RetourPrevu = .GetDateTime(COLS.RETOURPREVU)
             End If
+            If (.IsDBNull(COLS.ENHISTORIQUE) = False) Then
+                circObj.EstHistorique = (.GetString(COLS.ENHISTORIQUE) = "1")
+            End If
             If (.IsDBNull(COLS.CREELE) = False) Then
                 circObj.CreerLe = .GetDateTime(COLS.CREELE)
             End If
