@@ -272,8 +272,8 @@ Public Class MssqlCirculationReportEntityDAL
 				MssqlCommun.AddParamToCommand(oCommand, "a", SqlDbType.VarChar, CodeA)
 
 				' The sequence range is added when either bound is filled in, and only on the
-				' "Num" path.
-				If seqDe <> "" Or seqA <> "" Then
+				' "Num" path, except for summary contents, whose query has no CALENDRIER.
+				If (seqDe <> "" Or seqA <> "") And choixRapport <> "Contenu sommaire" Then
 					oCommand.CommandText += " and CALENDRIER.NUMEROSEQUENCE between @seqde and @seqa "
 					MssqlCommun.AddParamToCommand(oCommand, "seqde", SqlDbType.VarChar, seqDe)
 					MssqlCommun.AddParamToCommand(oCommand, "seqa", SqlDbType.VarChar, seqA)
@@ -326,11 +326,11 @@ Public Class MssqlCirculationReportEntityDAL
 				Select Case choixRapport
 					Case "Dossier physique", "Document physique"
 						If l_nombreEtat > 1 Then
-							' The second accepted state closes the group opened by the first.
+							' Each further accepted state adds an OR term; the group is closed after the loop.
 							' With etat = {"Actif","Inactif"} on a folder report, the text
 							' becomes " AND (CALENDRIER.ETAT = @etat1 OR CALENDRIER.ETAT =
 							' @etat2)" with @etat1 = 0 and @etat2 = 2.
-							oCommand.CommandText += " OR CALENDRIER.ETAT = @etat" & l_nombreEtat & ")"
+							oCommand.CommandText += " OR CALENDRIER.ETAT = @etat" & l_nombreEtat
 						ElseIf UBound(etat) > 0 Then
 							' The first accepted state opens a parenthesis only when the array
 							' has more than one element. A one-element array gets a bare
@@ -349,7 +349,7 @@ Public Class MssqlCirculationReportEntityDAL
 
 					Case "Contenu sommaire"
 						If l_nombreEtat > 1 Then
-							oCommand.CommandText += " OR SYGID_CONTENANT.ETAT = @etat" & l_nombreEtat & ")"
+							oCommand.CommandText += " OR SYGID_CONTENANT.ETAT = @etat" & l_nombreEtat
 						ElseIf UBound(etat) > 0 Then
 							oCommand.CommandText += " AND (SYGID_CONTENANT.ETAT = @etat" & l_nombreEtat
 						Else
@@ -370,6 +370,9 @@ Public Class MssqlCirculationReportEntityDAL
 			End If
 
 		Next
+		If l_nombreEtat > 0 AndAlso UBound(etat) > 0 Then
+			oCommand.CommandText += ")"
+		End If
 		Select Case critere
 			Case 2 'en retard
 				oCommand.CommandText += " and sygid_circulation.sortie < @dateDepuis "
@@ -611,6 +614,8 @@ Public Class MssqlCirculationReportEntityDAL
 					' entity carries the 1/2/3 code.
 					listRapEmpruntReport.Add(CreateEmpruntFromDataReader(oSession, oDataReader, rowTypeObj))
 				End While
+				oDataReader.Close()
+				oCommand.Dispose()
 
 			Next
 		Catch objException As Exception
@@ -851,6 +856,8 @@ Public Class MssqlCirculationReportEntityDAL
 				While oDataReader.Read()
 					listBordereauEmprunt.Add(CreateBordereauEmpruntFromDataReader(osession, oDataReader, rowTypeObj))
 				End While
+				oDataReader.Close()
+				oCommand.Dispose()
 			Next
 
 		Catch objException As Exception
