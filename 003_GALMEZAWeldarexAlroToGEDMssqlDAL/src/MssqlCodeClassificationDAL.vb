@@ -550,6 +550,7 @@ Public Class MssqlCodeClassificationDAL
 
             ' Writes one CODEREGLE row per rule. An empty list inserts the code with no links.
             For Each r As RegleConservation In newCodeClassification.ListeRegleConservation
+                If Not cmd Is Nothing Then cmd.Dispose()
                 cmd = MssqlCommun.CreateMssqlTextCommand(strSQL, DataSourceConnection)
                 Session.BindToTransaction(cmd)
                 MssqlCommun.AddParamToCommand(cmd, "IDCODE", SqlDbType.BigInt, CodeId)
@@ -560,10 +561,12 @@ Public Class MssqlCodeClassificationDAL
             If commencedTransaction Then Session.CommitTransaction()
 
         Catch ex As RecordInexistantException
+            If commencedTransaction Then Session.RollbackTransaction()
             Throw
         Catch ex As CodeClassificationValidationCodeExistantException
             ' Wrapped in a new exception of the same type, so callers catching this type still
             ' catch it, now with the data-source prefix in the message.
+            If commencedTransaction Then Session.RollbackTransaction()
             Throw New CodeClassificationValidationCodeExistantException(String.Format(MssqlCodeClassificationDAL.ERRORMESSAGE, "InsertCodeClassification") & ex.Message, ex)
 
         Catch ex As Exception
@@ -712,8 +715,10 @@ Public Class MssqlCodeClassificationDAL
             If commencedTransaction Then Session.CommitTransaction()
 
         Catch ex As RecordInexistantException
+            If commencedTransaction Then Session.RollbackTransaction()
             Throw
         Catch ex As CodeClassificationValidationCodeExistantException
+            If commencedTransaction Then Session.RollbackTransaction()
             Throw New CodeClassificationValidationCodeExistantException(String.Format(MssqlCodeClassificationDAL.ERRORMESSAGE, "InsertCodeClassification") & ex.Message, ex)
         Catch ex As Exception
             m_logger.Error("Erreur lors de l'update d'un code de classification", ex)
