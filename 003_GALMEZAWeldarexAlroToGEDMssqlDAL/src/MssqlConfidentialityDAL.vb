@@ -265,7 +265,7 @@ Public Class MssqlConfidentialityDAL
 
             mCommand.ExecuteNonQuery()
 
-            If ok Then
+            If ok AndAlso objConfidentiality.Level = oldConf.Level Then
                 Session.CommitTransaction()
             End If
 
@@ -273,12 +273,7 @@ Public Class MssqlConfidentialityDAL
             ' description alone leaves OBJET untouched.
             If (objConfidentiality.Level <> oldConf.Level) Then
 
-                ' Inside a caller's transaction this step joins that transaction and no new
-                ' one is begun.
-                If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-                    Session.BeginTransaction()
-                End If
-
+                mCommand.Dispose()
                 mCommand = New SqlClient.SqlCommand()
                 mCommand.CommandType = CommandType.Text
                 mCommand.Connection = DataSourceConnection
