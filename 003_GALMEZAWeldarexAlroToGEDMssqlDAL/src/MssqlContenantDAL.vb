@@ -279,12 +279,15 @@ Public Class MssqlContenantDAL
 
 		creerUnContainerCommand.CommandText = String.Format(insertClause, sbInsertColumnClause.ToString.TrimEnd(","c), _
 																		sbInsertParamClause.ToString.TrimEnd(","c))
-		' The insert runs on the session transaction bound above. The command is not disposed if
+		' The insert runs on the session transaction bound above. The command is disposed even if
 		' execution throws.
-		MyTableConfiguration.Handler(Of Integer)(AddressOf creerUnContainerCommand.ExecuteNonQuery, "CreerUnContenant")
-		If Not creerUnContainerCommand Is Nothing Then
-			creerUnContainerCommand.Dispose()
-		End If
+		Try
+			MyTableConfiguration.Handler(Of Integer)(AddressOf creerUnContainerCommand.ExecuteNonQuery, "CreerUnContenant")
+		Finally
+			If Not creerUnContainerCommand Is Nothing Then
+				creerUnContainerCommand.Dispose()
+			End If
+		End Try
 	End Sub
 
 	Private Function CreateContainerFromDataReader(ByVal reader As IDataReader, _
@@ -534,6 +537,8 @@ Public Class MssqlContenantDAL
 
 				End If
 
+			Else
+				command.CommandText = command.CommandText.Replace(" AND lower(D.Code) like @textSearch", "")
 			End If
 
 			' IdConvention is always bound here, unlike FindContainersBy. A value of 0 only
