@@ -136,6 +136,8 @@ Partial Public Class MssqlContenantReportEntityDAL
                         lstrequetteEtat.Append("1")
                     Case "Détruit"
                         lstrequetteEtat.Append("3")
+                    Case Else
+                        Continue For
                 End Select
                 lstrequetteEtat.Append(",")
                 latPresentEtat = True
