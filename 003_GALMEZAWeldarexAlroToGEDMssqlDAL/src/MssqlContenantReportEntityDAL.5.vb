@@ -96,9 +96,13 @@ Partial Public Class MssqlContenantReportEntityDAL : Inherits MssqlObjetDAL : Im
                         ' starts empty. The filter parameters below can then be added again
                         ' under the same names. It needs its own connection and transaction
                         ' binding too.
+                        If Not oReader Is Nothing AndAlso Not oReader.IsClosed Then
+                            oReader.Close()
+                        End If
                         oCommand = New SqlClient.SqlCommand
                         oReader = Nothing
                         oCommand.CommandType = CommandType.Text
+                        oCommand.CommandTimeout = Parametres.CommandTimeOutSelect
                         oCommand.Connection = CType(Session.Connection, SqlConnection)
                         Session.BindToTransaction(oCommand)
                         oCommand.CommandText = SQLFETCHBORDEREAU_S
@@ -379,7 +383,9 @@ Partial Public Class MssqlContenantReportEntityDAL : Inherits MssqlObjetDAL : Im
                             If addForResp Then
                                 ' Undoes the count of the dropped row and resets the collected
                                 ' lists to lstVide, so they do not carry over to the next row.
+                                ' The flag is cleared so the end of this box is still padded.
                                 nbrEnreg -= 1
+                                addForResp = False
                                 cntLstTypeDocument = 0
                                 cntLstResponsable = 0
                                 lstTypeDocument = lstVide
@@ -416,12 +422,12 @@ Partial Public Class MssqlContenantReportEntityDAL : Inherits MssqlObjetDAL : Im
                             ' already added.
                             If Not addForResp Or (oReturnValue(oReturnValue.Count - 1).NoContenant = duplIpPrevContNoCont And DirectCast(oReturnValue(oReturnValue.Count - 1), GEDObjet).CodeUniteAdministrative = duplIpPrevContUnitAdm) Then
                                 modRest = (nbrEnreg / nbrItemsByPage) + 1
-                                firstPageEnreg = nbrEnreg
+                                firstPageEnreg = nbrEnreg - 1
                                 ' Reduces the count to the lines on the box's last page, in
                                 ' the range 1 to nbrItemsByPage. Here nbrEnreg also counts the
-                                ' row that opened the new box. With 20 lines per page, 27
-                                ' counted lines leave 7, so 13 padding lines are inserted; 40
-                                ' leave 20, so none are.
+                                ' row that opened the new box, so that row is left out. With 20
+                                ' lines per page, 27 counted lines leave 6, so 14 padding lines
+                                ' are inserted; 41 leave 20, so none are.
                                 While firstPageEnreg > nbrItemsByPage
                                     firstPageEnreg = firstPageEnreg - nbrItemsByPage
                                 End While
