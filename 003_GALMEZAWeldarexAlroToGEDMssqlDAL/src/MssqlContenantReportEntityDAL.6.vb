@@ -175,16 +175,16 @@ Partial Public Class MssqlContenantReportEntityDAL
         ' An unset Date equals Nothing (Date.MinValue), which means no date filter. Both
         ' bounds are needed.
         If (deDateOuverture <> Nothing And aDateOuverture <> Nothing) Then
-            cmd.CommandText += " and sygid_contenusommaire.dateouverture between @deDateOuverture and @aDateOuverture"
+            cmd.CommandText += " and sygid_contenusommaire.dateouverture >= @deDateOuverture and sygid_contenusommaire.dateouverture < @aDateOuverture"
             MssqlCommun.AddParamToCommand(cmd, "deDateOuverture", SqlDbType.DateTime, deDateOuverture)
             ' One day is added so the whole end day counts. An end of day D becomes D+1 at
-            ' 00:00, which catches times during D. BETWEEN is inclusive, so a row exactly at
-            ' D+1 00:00 is also kept.
+            ' 00:00, which catches times during D. The upper bound is exclusive, so a row
+            ' exactly at D+1 00:00 is left out.
             MssqlCommun.AddParamToCommand(cmd, "aDateOuverture", SqlDbType.DateTime, aDateOuverture.AddDays(1))
         End If
 
         If (deDateFermeture <> Nothing And aDateFermeture <> Nothing) Then
-            cmd.CommandText += " and sygid_contenusommaire.datefermeture between @deDateFermeture and @aDateFermeture"
+            cmd.CommandText += " and sygid_contenusommaire.datefermeture >= @deDateFermeture and sygid_contenusommaire.datefermeture < @aDateFermeture"
             MssqlCommun.AddParamToCommand(cmd, "deDateFermeture", SqlDbType.DateTime, deDateFermeture)
             MssqlCommun.AddParamToCommand(cmd, "aDateFermeture", SqlDbType.DateTime, aDateFermeture.AddDays(1))
         End If
