@@ -291,10 +291,10 @@ Partial Public Class MssqlContenantReportEntityDAL
                     ' opening and closing dates, and only when physical documents exist.
                     If reportType = "Detailed" Then
                         '' Si type = «Detailed (Contenu)», la DateDe = dateMin(Contenu.DocumentsPhysiques.DateValidation) et DateA = dateMax(Contenu.DocumentsPhysiques.DateValidation)
-                        result.NbrDocumentsPhysiques = GetNbrDocumentsPhysiques(result.ID)
+                        result.NbrDocumentsPhysiques = GetNbrDocumentsPhysiques(result.IdObjet)
                         If result.NbrDocumentsPhysiques > 0 Then
-                            result.DateOuverture = CType(GetDateDocumentsPhysiques(result.ID, "min"), Date?)
-                            result.DateFermeture = CType(GetDateDocumentsPhysiques(result.ID, "max"), Date?)
+                            result.DateOuverture = CType(GetDateDocumentsPhysiques(result.IdObjet, "min"), Date?)
+                            result.DateFermeture = CType(GetDateDocumentsPhysiques(result.IdObjet, "max"), Date?)
                         End If
 
                     Else
