@@ -43,19 +43,19 @@ Public Class MssqlContenuDetailleDAL
 
         param = command.CreateParameter
         param.ParameterName = "idconvention"
-        ' Only positive ids are sent; zero or a negative value gives Nothing instead of the
+        ' Only positive ids are sent; zero or a negative value gives a database null instead of the
         ' id.
-        param.Value = IIf(oContenu.IdConvention > 0, oContenu.IdConvention, Nothing)
+        param.Value = IIf(oContenu.IdConvention > 0, oContenu.IdConvention, DBNull.Value)
         command.Parameters.Add(param)
 
         param = command.CreateParameter
         param.ParameterName = "idcontenant"
-        param.Value = IIf(oContenu.IdContenant > 0, oContenu.IdContenant, Nothing)
+        param.Value = IIf(oContenu.IdContenant > 0, oContenu.IdContenant, DBNull.Value)
         command.Parameters.Add(param)
 
         param = command.CreateParameter
         param.ParameterName = "iddossierphysique"
-        param.Value = IIf(oContenu.IdDossPhysique > 0, oContenu.IdDossPhysique, Nothing)
+        param.Value = IIf(oContenu.IdDossPhysique > 0, oContenu.IdDossPhysique, DBNull.Value)
         command.Parameters.Add(param)
 
         ' Seulement les propriétés 'CreerLe' et 'CreerPar' seront sauvegardées en BD.
@@ -79,12 +79,14 @@ Public Class MssqlContenuDetailleDAL
         param.Direction = ParameterDirection.Output
         command.Parameters.Add(param)
 
-        MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "Creer")
-        ' The generated key is written back onto the caller's object, which is how the caller
-        ' learns the new link's id.
-        oContenu.IdContenuDetaille = CType(param.Value, Long)
-
-        If Not command Is Nothing Then command.Dispose()
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "Creer")
+            ' The generated key is written back onto the caller's object, which is how the caller
+            ' learns the new link's id.
+            oContenu.IdContenuDetaille = CType(param.Value, Long)
+        Finally
+            If Not command Is Nothing Then command.Dispose()
+        End Try
     End Sub
 
     Public Function ObtenirListeContenuDetailleParContenant(ByVal idContenant As Long) As List(Of ContenuDetaille) Implements IContenuDetailleDAL.ObtenirListeContenuDetailleParContenant
@@ -119,9 +121,11 @@ Public Class MssqlContenuDetailleDAL
         param.Value = oContenu.IdContenuDetaille
         command.Parameters.Add(param)
 
-        MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "Supprimer")
-
-        If Not command Is Nothing Then command.Dispose()
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "Supprimer")
+        Finally
+            If Not command Is Nothing Then command.Dispose()
+        End Try
     End Sub
 
 
@@ -231,10 +235,13 @@ Public Class MssqlContenuDetailleDAL
         command.Parameters.Add(param)
         ' COUNT(*) always returns one row, so the scalar is never Nothing; if its text does
         ' not parse, 0 is returned.
-        If Not Long.TryParse(command.ExecuteScalar().ToString, nb) Then
-            nb = 0
-        End If
-        If Not command Is Nothing Then command.Dispose()
+        Try
+            If Not Long.TryParse(command.ExecuteScalar().ToString, nb) Then
+                nb = 0
+            End If
+        Finally
+            If Not command Is Nothing Then command.Dispose()
+        End Try
         Return nb
     End Function
 
