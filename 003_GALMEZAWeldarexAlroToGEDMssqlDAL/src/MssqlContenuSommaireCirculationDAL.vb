@@ -84,11 +84,13 @@ Public Class MssqlContenuSommaireCirculationDAL
         param.Value = unite.IdType
         cmd.Parameters.Add(param)
 
-        MyTableConfiguration.Handler(Of Integer)(AddressOf cmd.ExecuteNonQuery, "CreerUneCirculation")
-
-        If cmd IsNot Nothing Then
-            cmd.Dispose()
-        End If
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf cmd.ExecuteNonQuery, "CreerUneCirculation")
+        Finally
+            If cmd IsNot Nothing Then
+                cmd.Dispose()
+            End If
+        End Try
     End Sub
 
     Public Overrides Function ChercherListeCirculationPar(ByVal idType As Long) As List(Of Circulation)
@@ -114,13 +116,15 @@ Public Class MssqlContenuSommaireCirculationDAL
 
         cmd.Parameters.Add(param)
 
-        MyTableConfiguration.Handler(Of Integer)(AddressOf cmd.ExecuteNonQuery, "SupprimerUneCirculation")
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf cmd.ExecuteNonQuery, "SupprimerUneCirculation")
 
-        MyBase.SupprimerUneCirculation(unite)
-
-        If cmd IsNot Nothing Then
-            cmd.Dispose()
-        End If
+            MyBase.SupprimerUneCirculation(unite)
+        Finally
+            If cmd IsNot Nothing Then
+                cmd.Dispose()
+            End If
+        End Try
     End Sub
 
     Public Overrides Function ChercherListeActiveCirculationPar(ByVal idType As Long) As List(Of Circulation)
@@ -225,7 +229,7 @@ Public Class MssqlContenuSommaireCirculationDAL
             Dim strFiltre As New StringBuilder
             Dim firstTime As Boolean = True
 
-            For Each id As Integer In idList
+            For Each id As Long In idList
                 If Not firstTime Then
                     strFiltre.Append(" OR ")
                 End If
