@@ -462,24 +462,21 @@ Public Class MssqlContenuSommaireDAL
         Dim circulationSession As DALSession
         Try
             cc = New CirculationContexte
-            ' Circulation records are removed first, through their own session, which Using
-            ' disposes once done.
-            circulationSession = GEDEntite.DALFactory.OpenSession()
-            Using (circulationSession)
+            ' Circulation records are removed first, through the current session, so they
+            ' share its transaction.
+            circulationSession = Me.Session
                 cc.Init(CType(GEDEntite.DALFactory.GetDAL(circulationSession, "ContenuSommaireCirculation"), ICirculationDAL))
                 Dim circulationList As List(Of Circulation) = cc.ObtenirListCirculationBy(obj.ID)
                 For Each aCirculation As Circulation In circulationList
                     cc.SupprimerUneCirculationId(aCirculation.Id)
                 Next
 
-            End Using
-
             ' Dependent circulation and reference records are removed before the object row
             ' itself.
             Dim rawRefContenuSommaire As ObjetRefList
             rawRefContenuSommaire = ObjetRefList.GetObjetRefObjet1(Me.Session, obj.ID)
 
-            If rawRefContenuSommaire IsNot Nothing And rawRefContenuSommaire.Count > 0 Then
+            If rawRefContenuSommaire IsNot Nothing AndAlso rawRefContenuSommaire.Count > 0 Then
                 ' Only the first reference returned for this object is deleted.
                 Dim refContenuSommaire As ObjetRef = rawRefContenuSommaire.Item(0)
                 If refContenuSommaire IsNot Nothing Then
@@ -564,12 +561,12 @@ Public Class MssqlContenuSommaireDAL
 
                     'Ticket 1068
                     'manage min date value
-                    If (unContenuSommaire.DateOuverture.Year > 8000) Then
-                        unContenuSommaire.DateOuverture = CDate((unContenuSommaire.DateOuverture.Year - 7000).ToString & "/" & unContenuSommaire.DateOuverture.Month.ToString & "/" & unContenuSommaire.DateOuverture.Day.ToString)
+                    If (unContenuSommaire.DateOuverture.Year > 7000) Then
+                        unContenuSommaire.DateOuverture = unContenuSommaire.DateOuverture.AddYears(-7000)
                     End If
 
-                    If (unContenuSommaire.DateFermeture.Year > 8000) Then
-                        unContenuSommaire.DateFermeture = CDate((unContenuSommaire.DateFermeture.Year - 7000).ToString & "/" & unContenuSommaire.DateFermeture.Month.ToString & "/" & unContenuSommaire.DateFermeture.Day.ToString)
+                    If (unContenuSommaire.DateFermeture.Year > 7000) Then
+                        unContenuSommaire.DateFermeture = unContenuSommaire.DateFermeture.AddYears(-7000)
                     End If
 
 
