@@ -94,7 +94,7 @@ Public Class MssqlDataFichierDAL
             cmd = MssqlCommun.CreateMssqlTextCommand(sql, DataSourceConnection)
             MyBase.Session.BindToTransaction(cmd)
             MssqlCommun.AddParamToCommand(cmd, "id", SqlDbType.BigInt, id)
-            cmd.ExecuteNonQuery()
+            Return cmd.ExecuteNonQuery() > 0
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la fonction '" & "Delete" & "'", ex)
             Throw New DALException(String.Format(ERRORMESSAGE, "Delete") & ex.Message, ex)
@@ -190,16 +190,20 @@ Public Class MssqlDataFichierDAL
                 ' reader is open.
                 reader.Close()
 
-                Dim sqlStream As SqlTypes.SqlFileStream = New SqlTypes.SqlFileStream(filestreamPath, filestreamContext, IO.FileAccess.Read)
-                reponse.Data = New IO.MemoryStream()
-                ' The whole file is buffered in memory in 64 KB chunks. Large files can
-                ' therefore raise OutOfMemoryException.
-                sqlStream.CopyTo(reponse.Data, 65536)  'Copie les données binaires du SqlFileStream dans un MemoryStream
-                reponse.Data.Position = 0
-
-                ' The FILESTREAM handle is closed before the commit below. SQL Server does not
-                ' allow a commit while handles opened under that transaction are still open.
-                sqlStream.Close()
+                If Not String.IsNullOrEmpty(filestreamPath) AndAlso filestreamContext IsNot Nothing Then
+                    Dim sqlStream As SqlTypes.SqlFileStream = New SqlTypes.SqlFileStream(filestreamPath, filestreamContext, IO.FileAccess.Read)
+                    Try
+                        reponse.Data = New IO.MemoryStream()
+                        ' The whole file is buffered in memory in 64 KB chunks. Large files can
+                        ' therefore raise OutOfMemoryException.
+                        sqlStream.CopyTo(reponse.Data, 65536)  'Copie les données binaires du SqlFileStream dans un MemoryStream
+                        reponse.Data.Position = 0
+                    Finally
+                        ' The FILESTREAM handle is closed before the commit below. SQL Server does not
+                        ' allow a commit while handles opened under that transaction are still open.
+                        sqlStream.Close()
+                    End Try
+                End If
 
                 If cmdTransaction Then
                     'Si la transaction a été commencée dans
@@ -323,15 +327,17 @@ Public Class MssqlDataFichierDAL
                         filestreamContext = getFSContext.ExecuteScalar()
 
                         Dim sqlStream As SqlTypes.SqlFileStream = New SqlTypes.SqlFileStream(filePath, filestreamContext, IO.FileAccess.Write)
-                        ' Copying starts at the current position of Data, so callers must
-                        ' leave Data positioned at its start. Position is reset afterwards so
-                        ' the returned object can be read again.
-                        .Data.CopyTo(sqlStream, 65536)  'Copie les données du MemoryStream vers le SqlFileStream
-                        .Data.Position = 0
-
-                        ' The handle is closed before the commit, for the same reason as in
-                        ' Get.
-                        sqlStream.Close()
+                        Try
+                            ' Copying starts at the current position of Data, so callers must
+                            ' leave Data positioned at its start. Position is reset afterwards so
+                            ' the returned object can be read again.
+                            .Data.CopyTo(sqlStream, 65536)  'Copie les données du MemoryStream vers le SqlFileStream
+                            .Data.Position = 0
+                        Finally
+                            ' The handle is closed before the commit, for the same reason as in
+                            ' Get.
+                            sqlStream.Close()
+                        End Try
 
                         If cmdTransaction Then
                             'Si la transaction a été commencée dans
