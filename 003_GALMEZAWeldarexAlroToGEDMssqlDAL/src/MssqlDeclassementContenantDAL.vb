@@ -75,7 +75,11 @@ Public Class MssqlDeclassementContenantDAL
 
         ' A container is due for destruction only when its DISPOSITION is one of the inactive
         ' destruction delays of the agreement.
-        cmdGetInfo.CommandText &= " WHERE SYGID_CONTENANT.DISPOSITION in (" & idDelaisMarque & ") "
+        If idDelaisMarque = "" Then
+            cmdGetInfo.CommandText &= " WHERE 1 = 0 "
+        Else
+            cmdGetInfo.CommandText &= " WHERE SYGID_CONTENANT.DISPOSITION in (" & idDelaisMarque & ") "
+        End If
         Dim checkClause As String = "AND SYGID_CONTENANT.IDCONTENANT IN ("
         ' Each ArrayList element is converted to Integer and written into the SQL as text. For
         ' example, 12 and 15 give "AND SYGID_CONTENANT.IDCONTENANT IN (12,15)".
@@ -137,7 +141,11 @@ Public Class MssqlDeclassementContenantDAL
         ' Declassification is the complement of destruction: the same inactive destruction
         ' delays are excluded here, so a listed container lands in exactly one of the two
         ' results.
-        cmdGetInfo.CommandText &= " WHERE SYGID_CONTENANT.DISPOSITION not in (" & idDelaisMarque & ") "
+        If idDelaisMarque = "" Then
+            cmdGetInfo.CommandText &= " WHERE 1 = 1 "
+        Else
+            cmdGetInfo.CommandText &= " WHERE SYGID_CONTENANT.DISPOSITION not in (" & idDelaisMarque & ") "
+        End If
         Dim checkClause As String = "AND SYGID_CONTENANT.IDCONTENANT IN ("
         For Each idContenant As Integer In alIdContenant
             checkClause &= idContenant & ","
