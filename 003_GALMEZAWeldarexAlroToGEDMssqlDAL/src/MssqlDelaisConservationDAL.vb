@@ -476,6 +476,7 @@ Public Class MssqlDelaisConservationDAL
                               ", CREELE, CREEPAR, MODIFIELE, MODIFIEPAR" &
                               " FROM DELAISCONSERVATION WHERE IDCONVENTION = @idconvention ", Me.DataSourceConnection)
     MssqlCommun.AddParamToCommand(cmd, "idconvention", SqlDbType.BigInt, idConvention)
+    Me.Session.BindToTransaction(cmd)
     Return cmd.ExecuteReader
   End Function
 
@@ -483,6 +484,7 @@ Public Class MssqlDelaisConservationDAL
     ' Column order follows the table definition rather than SQLFETCHDELAIS, so these rows must
     ' not be passed to CreateDelaisFromDataReader unless the two orders match.
     Dim cmd As New SqlCommand("SELECT * FROM DELAISCONSERVATION", Me.DataSourceConnection)
+    Me.Session.BindToTransaction(cmd)
     Return cmd.ExecuteReader
   End Function
 
