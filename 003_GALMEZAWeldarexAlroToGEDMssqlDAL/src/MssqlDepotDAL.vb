@@ -61,7 +61,7 @@ Public Class MssqlDepotDAL
         leparameter.ParameterName = "idconvention"
         'Nous rendons "IdConvention" facultatif, car certains type de privilèges 
         'n'en ont pas (par exemple: Privilège espace de classement)
-        leparameter.Value = IIf(unite.IdConvention <> 0, unite.IdConvention, Nothing)
+        leparameter.Value = IIf(unite.IdConvention <> 0, unite.IdConvention, DBNull.Value)
         command.Parameters.Add(leparameter)
 
         '-- Code du depot
@@ -259,7 +259,7 @@ Public Class MssqlDepotDAL
         leparameter.ParameterName = "idconvention"
         'Nous rendons "idconvention" facultatif, car certains type de privilèges 
         'n'en ont pas (par exemple: Privilège espace de classement)
-        leparameter.Value = IIf(unite.IdConvention <> 0, unite.IdConvention, Nothing)
+        leparameter.Value = IIf(unite.IdConvention <> 0, unite.IdConvention, DBNull.Value)
         command.Parameters.Add(leparameter)
 
         '-- modifiele
@@ -760,7 +760,7 @@ Public Class MssqlDepotDAL
             '-- idconvention
             If (Not .IsDBNull(9)) Then
                 ' When the column is NULL, IdConvention keeps its default. The insert and update
-                ' send Nothing for a zero IdConvention.
+                ' send DBNull.Value for a zero IdConvention.
                 unUniteDoc.IdConvention = .GetInt64(9)
             End If
 
