@@ -81,11 +81,13 @@ Public Class MssqlDocumentPhysiqueCirculationDAL
         param.Value = unite.IdType
         cmd.Parameters.Add(param)
 
-        MyTableConfiguration.Handler(Of Integer)(AddressOf cmd.ExecuteNonQuery, "CreerDocumentPhysiqueCirculation")
-
-        If cmd IsNot Nothing Then
-            cmd.Dispose()
-        End If
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf cmd.ExecuteNonQuery, "CreerDocumentPhysiqueCirculation")
+        Finally
+            If cmd IsNot Nothing Then
+                cmd.Dispose()
+            End If
+        End Try
 
     End Sub
 
@@ -112,13 +114,15 @@ Public Class MssqlDocumentPhysiqueCirculationDAL
 
         cmd.Parameters.Add(param)
 
-        MyTableConfiguration.Handler(Of Integer)(AddressOf cmd.ExecuteNonQuery, "SupprimerUneCirculation")
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf cmd.ExecuteNonQuery, "SupprimerUneCirculation")
 
-        MyBase.SupprimerUneCirculation(unite)
-
-        If cmd IsNot Nothing Then
-            cmd.Dispose()
-        End If
+            MyBase.SupprimerUneCirculation(unite)
+        Finally
+            If cmd IsNot Nothing Then
+                cmd.Dispose()
+            End If
+        End Try
 
     End Sub
 
@@ -227,7 +231,7 @@ Public Class MssqlDocumentPhysiqueCirculationDAL
             Dim strFiltre As New StringBuilder
             Dim firstTime As Boolean = True
 
-            For Each id As Integer In idList
+            For Each id As Long In idList
                 If Not firstTime Then
                     strFiltre.Append(" OR ")
                 End If
