@@ -12,7 +12,6 @@ Imports System.Data.SqlClient
 Imports GALMEZA.Weldarex.AlroTo.GED.Commun
 Imports GALMEZA.Weldarex.AlroTo.GED.Facades
 Imports GALMEZA.Weldarex.AlroTo
-Imports GALMEZA.Weldarex.AlroTo.Ged.Commun
 
 ''' <summary>
 ''' Reads and writes SYGID_DocumentPhysique rows. The shared object data is handled by the
@@ -206,16 +205,13 @@ Public Class MssqlDocumentPhysiqueDAL : Inherits MssqlObjetDAL
 
             ' Suppression des demandes en checkin pour le document physique
             Dim circulContexte As New CirculationContexte
-            ' Circulations are deleted through a session opened here rather than through
-            ' Session, and that session is disposed when the Using block ends, before the
-            ' object reference is removed.
-            Using DALSession As Commun.DAL.DALSession = GEDEntite.DALFactory.OpenSession
-                circulContexte.Init(CType(GEDEntite.DALFactory.GetDAL(DALSession, "DocumentPhysiqueCirculation"), ICirculationDAL))
-                Dim listCirculations As List(Of Circulation) = circulContexte.ObtenirListCirculationBy(obj.ID)
-                For Each circul As Circulation In listCirculations
-                    circulContexte.SupprimerUneCirculationId(circul.Id)
-                Next
-            End Using
+            ' Circulations are deleted through Session, so they commit or roll back together
+            ' with the rest of the deletion.
+            circulContexte.Init(CType(GEDEntite.DALFactory.GetDAL(Session, "DocumentPhysiqueCirculation"), ICirculationDAL))
+            Dim listCirculations As List(Of Circulation) = circulContexte.ObtenirListCirculationBy(obj.ID)
+            For Each circul As Circulation In listCirculations
+                circulContexte.SupprimerUneCirculationId(circul.Id)
+            Next
 
             ' Suppression du ref objet associé au document physique
             Dim objsRef As GALMEZA.Weldarex.AlroTo.GED.ObjetRefList = ObjetRefList.GetObjetRefObjet1(Session, obj.ID)
@@ -263,7 +259,7 @@ Public Class MssqlDocumentPhysiqueDAL : Inherits MssqlObjetDAL
         ' The ordinals depend on the column order of SELECT *: the ID is at 0 and the document
         ' date is at 1.
         objDoc.ID = objReader.GetInt64(0)
-        objDoc.DateDuDocument = objReader.GetDateTime(1)
+        If Not objReader.IsDBNull(1) Then objDoc.DateDuDocument = objReader.GetDateTime(1)
 
         If loadAllInfos Then
             ' Chargement des infos concernant l'objet
