@@ -64,11 +64,14 @@ Public Class MssqlDossierPhysiqueCirculationDAL
         param.Value = unite.IdType
         sqlcommand.Parameters.Add(param)
 
-        MyTableConfiguration.Handler(Of Integer)(AddressOf sqlcommand.ExecuteNonQuery, "CreerDossierPhysiqueCirculation")
-        If (sqlcommand IsNot Nothing) Then
-            sqlcommand.Dispose()
-            sqlcommand = Nothing
-        End If
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf sqlcommand.ExecuteNonQuery, "CreerDossierPhysiqueCirculation")
+        Finally
+            If (sqlcommand IsNot Nothing) Then
+                sqlcommand.Dispose()
+                sqlcommand = Nothing
+            End If
+        End Try
     End Sub
     Public Overrides Function ChercherListeCirculationPar(ByVal idType As Long) As System.Collections.Generic.List(Of Circulation)
         Return GetListCirculationBy(idType, " WHERE CIRCULATIONADOSSIERPHYSIQUE.IDDOSSIERPHYSIQUE = @idType ")
@@ -154,7 +157,7 @@ Public Class MssqlDossierPhysiqueCirculationDAL
         If idList.Count > 0 Then
             Dim cond As New StringBuilder
             Dim firstPass As Boolean = True
-            For Each id As Integer In idList
+            For Each id As Long In idList
                 If firstPass = False Then
                     cond.Append(" OR ")
                 End If
