@@ -190,13 +190,12 @@ Public Class MssqlDossierPhysiqueDAL : Inherits MssqlObjetDAL : Implements IDoss
         End If
         Try
             Dim contexteCirculation = New CirculationContexte()
-            Using paramSession As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim paramSession As DALSession = Me.Session
                 contexteCirculation.Init(DirectCast(GEDEntite.DALFactory.GetDAL(paramSession, "DossierPhysiqueCirculation"), ICirculationDAL))
                 Dim listCirculation As List(Of Circulation) = contexteCirculation.ObtenirListCirculationBy(obj.ID)
                 For Each uneCirculation As Circulation In listCirculation
                     contexteCirculation.SupprimerUneCirculationId(uneCirculation.Id)
                 Next
-            End Using
             Dim listeObjetRef As GED.ObjetRefList = GED.ObjetRefList.GetObjetRefObjet1(Me.Session, obj.ID)
 
             If listeObjetRef IsNot Nothing And listeObjetRef.Count > 0 Then
