@@ -48,11 +48,13 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
             MssqlCommun.AddParamToCommand(oCmd, "de", SqlDbType.VarChar, de)
             MssqlCommun.AddParamToCommand(oCmd, "a", SqlDbType.VarChar, a)
 
-            ' Applied when either bound is given. A missing bound is passed as an empty
-            ' string.
-            If seqDe <> "" Or seqA <> "" Then
-                oCmd.CommandText &= " and CALENDRIER.NUMEROSEQUENCE between @seqde and @seqa"
+            ' Each bound is applied on its own; a missing bound adds no condition.
+            If seqDe <> "" Then
+                oCmd.CommandText &= " and CALENDRIER.NUMEROSEQUENCE >= @seqde"
                 MssqlCommun.AddParamToCommand(oCmd, "seqde", SqlDbType.VarChar, seqDe)
+            End If
+            If seqA <> "" Then
+                oCmd.CommandText &= " and CALENDRIER.NUMEROSEQUENCE <= @seqa"
                 MssqlCommun.AddParamToCommand(oCmd, "seqa", SqlDbType.VarChar, seqA)
             End If
         End If
@@ -65,13 +67,9 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
             If Configure <> "" And Configure <> Nothing And Configure <> "Tous" Then
                 nbrEtat += 1
                 If nbrEtat > 1 Then
-                    oCmd.CommandText &= " OR CALENDRIER.ETAT = @etat" & nbrEtat & ")"
+                    oCmd.CommandText &= " OR CALENDRIER.ETAT = @etat" & nbrEtat
                 Else
-                    If UBound(etat) > 1 Then
-                        oCmd.CommandText &= " AND (CALENDRIER.ETAT = @etat" & nbrEtat
-                    Else
-                        oCmd.CommandText &= " AND CALENDRIER.ETAT = @etat" & nbrEtat
-                    End If
+                    oCmd.CommandText &= " AND (CALENDRIER.ETAT = @etat" & nbrEtat
                 End If
 
                 If Configure = "Actif" Then
@@ -83,6 +81,9 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
                 End If
             End If
         Next
+        If nbrEtat > 0 Then
+            oCmd.CommandText &= ")"
+        End If
 
 
         ' "P" selects copy value 2, and any other value except "TOUS" selects 1.
@@ -240,9 +241,14 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
             MssqlCommun.AddParamToCommand(oCmd, "a", SqlDbType.VarChar, aCode)
 
         ElseIf seqDe <> "" Or seqA <> "" Then
-            oCmd.CommandText &= " and CALENDRIER.NUMEROSEQUENCE BETWEEN @seqde and @seqa"
-            MssqlCommun.AddParamToCommand(oCmd, "seqde", SqlDbType.VarChar, seqDe)
-            MssqlCommun.AddParamToCommand(oCmd, "seqa", SqlDbType.VarChar, seqA)
+            If seqDe <> "" Then
+                oCmd.CommandText &= " and CALENDRIER.NUMEROSEQUENCE >= @seqde"
+                MssqlCommun.AddParamToCommand(oCmd, "seqde", SqlDbType.VarChar, seqDe)
+            End If
+            If seqA <> "" Then
+                oCmd.CommandText &= " and CALENDRIER.NUMEROSEQUENCE <= @seqa"
+                MssqlCommun.AddParamToCommand(oCmd, "seqa", SqlDbType.VarChar, seqA)
+            End If
         End If
 
         Dim nbrEtat As Integer
@@ -252,13 +258,9 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
             If Configure <> "" And Configure <> Nothing And Configure <> "Tous" Then
                 nbrEtat += 1
                 If nbrEtat > 1 Then
-                    oCmd.CommandText &= " OR CALENDRIER.ETAT = @etat" & nbrEtat & ")"
+                    oCmd.CommandText &= " OR CALENDRIER.ETAT = @etat" & nbrEtat
                 Else
-                    If UBound(etat) > 1 Then
-                        oCmd.CommandText &= " AND (CALENDRIER.ETAT = @etat" & nbrEtat
-                    Else
-                        oCmd.CommandText &= " AND CALENDRIER.ETAT = @etat" & nbrEtat
-                    End If
+                    oCmd.CommandText &= " AND (CALENDRIER.ETAT = @etat" & nbrEtat
                 End If
 
                 If Configure = "Actif" Then
@@ -270,6 +272,9 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
                 End If
             End If
         Next
+        If nbrEtat > 0 Then
+            oCmd.CommandText &= ")"
+        End If
 
         ' Date <> Nothing compares against the default Date value. The filter applies only
         ' when both bounds are set.
