@@ -150,19 +150,14 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
             If stateSearch <> "" And stateSearch <> Nothing And stateSearch <> "Tous" Then
 
                 nbEtat += 1
-                ' Every later kept state is joined with OR and appends a closing parenthesis.
+                ' Every later kept state is joined with OR inside the same parenthesis.
                 If nbEtat > 1 Then
-                    l_oSqlCmd.CommandText &= " OR CALENDRIER.ETAT = @etat" & nbEtat & ")"
+                    l_oSqlCmd.CommandText &= " OR CALENDRIER.ETAT = @etat" & nbEtat
 
                 Else
-                    ' The first kept state starts the clause with AND. It opens a parenthesis
-                    ' only when the array's upper bound exceeds 1, that is, when it has three
-                    ' or more entries.
-                    If UBound(etat) > 1 Then
-                        l_oSqlCmd.CommandText &= " AND (CALENDRIER.ETAT = @etat" & nbEtat
-                    Else
-                        l_oSqlCmd.CommandText &= " AND CALENDRIER.ETAT = @etat" & nbEtat
-                    End If
+                    ' The first kept state starts the clause with AND and opens a parenthesis,
+                    ' which is closed after the loop.
+                    l_oSqlCmd.CommandText &= " AND (CALENDRIER.ETAT = @etat" & nbEtat
                 End If
 
                 ' State names map to stored integers: Actif 0, Semi-Actif 1, Inactif 2.
@@ -182,6 +177,9 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
 
             End If
         Next
+        If nbEtat > 0 Then
+            l_oSqlCmd.CommandText &= ")"
+        End If
 
         'UnityAdm
         If UnitAdmList.Count > 0 Then
