@@ -206,8 +206,8 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
                         If (strEtat <> "" And strEtat <> Nothing And strEtat <> "Tous") Then
                             i += 1
                             If i > 1 Then
-                                _cmd.CommandText &= " OR CALENDRIER.ETAT = @etat" & i & ")"
-                            ElseIf UBound(etat) > 1 Then
+                                _cmd.CommandText &= " OR CALENDRIER.ETAT = @etat" & i
+                            ElseIf UBound(etat) > 0 Then
                                 _cmd.CommandText &= " AND (CALENDRIER.ETAT = @etat" & i
                             Else
                                 _cmd.CommandText &= " AND CALENDRIER.ETAT = @etat" & i
@@ -221,6 +221,7 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
                             End If
                         End If
                     Next
+                    If i > 0 AndAlso UBound(etat) > 0 Then _cmd.CommandText &= ")"
                     ' "P" is stored as 2. Any other value except "TOUS" is stored as 1.
                     If (exemplaire <> "TOUS") Then
                         _cmd.CommandText += " AND CALENDRIER.EXEMPLAIRE = @exemplaire "
@@ -451,8 +452,8 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
             If (strEtat <> "" And strEtat <> Nothing And strEtat <> "Tous") Then
                 i += 1
                 If i > 1 Then
-                    _cmd.CommandText &= " OR CALENDRIER.ETAT = @etat" & i & ")"
-                ElseIf UBound(etat) > 1 Then
+                    _cmd.CommandText &= " OR CALENDRIER.ETAT = @etat" & i
+                ElseIf UBound(etat) > 0 Then
                     _cmd.CommandText &= " AND (CALENDRIER.ETAT = @etat" & i
                 Else
                     _cmd.CommandText &= " AND CALENDRIER.ETAT = @etat" & i
@@ -466,6 +467,7 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
                 End If
             End If
         Next
+        If i > 0 AndAlso UBound(etat) > 0 Then _cmd.CommandText &= ")"
         ' An idUniteAdm of 0 means all units.
         If idUniteAdm <> 0 Then
             _cmd.CommandText += " AND SYGID_UNITEADMINISTRATIVE.IDUNITEADMINISTRATIVE = @idUniteAdm "
