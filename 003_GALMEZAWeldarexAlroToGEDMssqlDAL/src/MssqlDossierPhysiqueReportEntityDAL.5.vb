@@ -75,6 +75,8 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
                         ' leftmost; any other value keeps only the first title.
                         If Niv1 = "1" Then sTitreTotal = sTitre + " ► " + sTitreTotal
                     End If
+                Else
+                    idParent = 0
                 End If
             Catch oEx As Exception
                 m_logger.Error("Erreur à l'exécution de la fonction 'GetTitresPlan'", oEx)
@@ -454,6 +456,8 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
 
         If idUniteAdm <> 0 Then
             MssqlCommun.AddParamToCommand(oSqlCommand, "idUniteAdm", SqlDbType.Int, idUniteAdm)
+        Else
+            oSqlCommand.CommandText = oSqlCommand.CommandText.Replace(" = @idUniteAdm", " = SYGID_UNITEADMINISTRATIVE.IDUNITEADMINISTRATIVE")
         End If
 
         Try
