@@ -90,6 +90,7 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
                 '12
                 If Not .IsDBNull(.GetOrdinal("OBJET_CREELE")) Then newDP.DateCreation = .GetDateTime(.GetOrdinal("OBJET_CREELE"))
                 '13
+                m_nbrEtiquette = 0
                 If Not .IsDBNull(.GetOrdinal("DOSSIERPHYSIQUE_NBREETIQUETTE")) Then m_nbrEtiquette = Convert.ToInt32(.GetDecimal(.GetOrdinal("DOSSIERPHYSIQUE_NBREETIQUETTE")))
                 ' A count of 0 is stored as 1.
                 If m_nbrEtiquette = 0 Then m_nbrEtiquette = 1
@@ -354,6 +355,7 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
                 '12
                 If Not .IsDBNull(11) Then newDP.DateCreation = .GetDateTime(11)
                 '13
+                m_nbrEtiquette = 0
                 If Not .IsDBNull(12) Then m_nbrEtiquette = Convert.ToInt32(.GetDecimal(12))
                 ' A count of 0 is stored as 1, as in the named-column reader.
                 If m_nbrEtiquette = 0 Then m_nbrEtiquette = 1
@@ -408,6 +410,13 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
                 If Not .IsDBNull(32) Then newDP.DescriptionContenant = Commun.DAL.BaseDAL.EncodeString(.GetString(32))
                 '45
                 If Not .IsDBNull(33) Then newDP.DateFermeture = .GetDateTime(33)
+                If newDP.DateFermeture IsNot Nothing AndAlso Not .IsDBNull(29) Then
+                    If Commun.DAL.BaseDAL.EncodeString(.GetString(29)) = "0" Then
+                        If AnneeDossierRepetitif > 0 Then
+                            newDP.DateFermeture = newDP.DateFermeture.Value.AddYears(AnneeDossierRepetitif - newDP.DateFermeture.Value.Year)
+                        End If
+                    End If
+                End If
                 '35
                 If Not .IsDBNull(34) Then newDP.DescriptionLocalisation = Commun.DAL.BaseDAL.EncodeString(.GetString(34))
 
