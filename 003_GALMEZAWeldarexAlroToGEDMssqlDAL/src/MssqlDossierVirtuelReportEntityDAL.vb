@@ -132,9 +132,13 @@ Public Class MssqlDossierVirtuelReportEntityDAL : Inherits MssqlObjetDAL : Imple
 
         ElseIf seqDe <> "" Or seqA <> "" Then
             'filtre sequence seulement
-            objCommand.CommandText = objCommand.CommandText & " and CALENDRIER.NUMEROSEQUENCE BETWEEN @seqde and @seqa"
+            If seqA <> "" Then
+                objCommand.CommandText = objCommand.CommandText & " and CALENDRIER.NUMEROSEQUENCE BETWEEN @seqde and @seqa"
+                MssqlCommun.AddParamToCommand(objCommand, "seqa", SqlDbType.VarChar, seqA)
+            Else
+                objCommand.CommandText = objCommand.CommandText & " and CALENDRIER.NUMEROSEQUENCE >= @seqde"
+            End If
             MssqlCommun.AddParamToCommand(objCommand, "seqde", SqlDbType.VarChar, seqDe)
-            MssqlCommun.AddParamToCommand(objCommand, "seqa", SqlDbType.VarChar, seqA)
         End If
 
         ' This order is the print order of the labels, and it follows the blank entries.
