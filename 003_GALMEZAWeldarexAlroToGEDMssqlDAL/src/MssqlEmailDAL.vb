@@ -445,16 +445,17 @@ Public Class MssqlEmailDAL
             End With
 
             Mssqlcmd.ExecuteNonQuery()
-            ' When this method owns the transaction, it commits here, before the form text is
-            ' written. InsertFormText therefore runs outside it, and a failure there cannot
-            ' undo the Email row already committed.
-            If startedTransaction Then
-                Session.CommitTransaction()
-            End If
+            ' When this method owns the transaction, it commits only after the form text is
+            ' written. InsertFormText therefore runs inside it, and a failure there undoes
+            ' the Email row as well.
 
             'insertion du formText
             If newEmail.FormText IsNot Nothing Then
                 InsertFormText(New MCE_Form(newEmail.ID, newEmail.FormType, newEmail.FormText))
+            End If
+
+            If startedTransaction Then
+                Session.CommitTransaction()
             End If
 
         Catch ex As Exception
@@ -902,9 +903,9 @@ Public Class MssqlEmailDAL
             Mssqlcmd.Connection = ConnexionMssql
             Session.BindToTransaction(Mssqlcmd)
 
-            ' All three IDs must match. rawdataid = @rawDataID is never true when rawdataid is
-            ' NULL, so an attachment with no datafichier row is not removed by this statement.
-            Mssqlcmd.CommandText = "delete from ATTACHEDFILE where attachedFileID= @attachedFileID AND objetid = @dataID and rawdataid = @rawDataID"
+            ' All three IDs must match. A NULL rawdataid is compared as 0, so an attachment
+            ' with no datafichier row is removed when rawDataID is 0.
+            Mssqlcmd.CommandText = "delete from ATTACHEDFILE where attachedFileID= @attachedFileID AND objetid = @dataID and ISNULL(rawdataid, 0) = @rawDataID"
 
             MssqlCommun.AddParamToCommand(Mssqlcmd, "attachedFileID", SqlDbType.BigInt, attachedFileID)
             MssqlCommun.AddParamToCommand(Mssqlcmd, "dataID", SqlDbType.BigInt, dataID)
