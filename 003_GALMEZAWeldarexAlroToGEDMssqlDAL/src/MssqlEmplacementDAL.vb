@@ -188,9 +188,11 @@ Public Class MssqlEmplacementDAL
 
         AssignValue(aCommand, "idunite", unite.Id, System.Data.DbType.Int64)
 
-        MyTableConfiguration.Handler(Of Integer)(AddressOf aCommand.ExecuteNonQuery, "MettreAJourEmplacement")
-
-        If Not aCommand Is Nothing Then aCommand.Dispose()
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf aCommand.ExecuteNonQuery, "MettreAJourEmplacement")
+        Finally
+            If Not aCommand Is Nothing Then aCommand.Dispose()
+        End Try
 
     End Sub
 
@@ -317,11 +319,11 @@ Public Class MssqlEmplacementDAL
                                              "values (@conv, @titre, @description, @adresse1, @adresse2, @ville, @pro, @pays, @cp, @tel, @poste, @tc, @rn, @rp, @rc, @Creele, @CreePar, @Modifiele, @ModifiePar) SET @Id = SCOPE_IDENTITY()", tableName, GetColumnames())
 
         ' Only a positive Convention is bound as the value. Zero or a negative number binds
-        ' Nothing instead.
+        ' a database null instead.
         If (unite.Convention > 0) Then
             AssignValue(aCommand, "conv", unite.Convention, System.Data.DbType.Int64)
         Else
-            AssignValue(aCommand, "conv", Nothing, System.Data.DbType.Int64)
+            AssignValue(aCommand, "conv", DBNull.Value, System.Data.DbType.Int64)
         End If
         AssignValue(aCommand, "titre", unite.Titre, System.Data.DbType.String)
         AssignValue(aCommand, "description", unite.Description, System.Data.DbType.String)
@@ -358,11 +360,13 @@ Public Class MssqlEmplacementDAL
   ParameterDirection.Output
         aCommand.Parameters.Add(idParam)
 
-        MyTableConfiguration.Handler(Of Integer)(AddressOf aCommand.ExecuteNonQuery, "CreerUniteEmplacement")
-        ' The output value is only available after ExecuteNonQuery has run.
-        unite.Id = CType(idParam.Value, Long)
-
-        If Not aCommand Is Nothing Then aCommand.Dispose()
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf aCommand.ExecuteNonQuery, "CreerUniteEmplacement")
+            ' The output value is only available after ExecuteNonQuery has run.
+            unite.Id = CType(idParam.Value, Long)
+        Finally
+            If Not aCommand Is Nothing Then aCommand.Dispose()
+        End Try
 
     End Sub
 
@@ -379,11 +383,13 @@ Public Class MssqlEmplacementDAL
         aCommand.CommandText = String.Format(" delete {0} where idEmplacement = @idunite ", tableName)
         AssignValue(aCommand, "idunite", unite.Id, System.Data.DbType.Int64)
 
-        MyTableConfiguration.Handler(Of Integer)(AddressOf aCommand.ExecuteNonQuery, "SupprimerEmplacement")
-
-        If Not aCommand Is Nothing Then
-            aCommand.Dispose()
-        End If
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf aCommand.ExecuteNonQuery, "SupprimerEmplacement")
+        Finally
+            If Not aCommand Is Nothing Then
+                aCommand.Dispose()
+            End If
+        End Try
 
     End Sub
 
