@@ -126,9 +126,10 @@ Public Class MssqlFichierReportEntityDAL
          MssqlCommun.AddParamToCommand(cmd, "de", SqlDbType.VarChar, de)
          MssqlCommun.AddParamToCommand(cmd, "a", SqlDbType.VarChar, a)
          ' The sequence range applies only with "Num", and only when at least one bound is
-         ' non-empty. An empty bound is still passed and compared as an empty string.
+         ' non-empty. An empty bound is still passed but adds no comparison.
          If seqDe <> "" Or seqA <> "" Then
-            cmd.CommandText &= " and CALENDRIER.NUMEROSEQUENCE between @seqde and @seqa"
+            If seqDe <> "" Then cmd.CommandText &= " and CALENDRIER.NUMEROSEQUENCE >= @seqde"
+            If seqA <> "" Then cmd.CommandText &= " and CALENDRIER.NUMEROSEQUENCE <= @seqa"
             MssqlCommun.AddParamToCommand(cmd, "seqde", SqlDbType.VarChar, seqDe)
             MssqlCommun.AddParamToCommand(cmd, "seqa", SqlDbType.VarChar, seqA)
          End If
@@ -154,6 +155,8 @@ Public Class MssqlFichierReportEntityDAL
                MssqlCommun.AddParamToCommand(cmd, "etat" & count, SqlDbType.Int, 1)
             ElseIf tt = "Inactif" Then
                MssqlCommun.AddParamToCommand(cmd, "etat" & count, SqlDbType.Int, 2)
+            Else
+               MssqlCommun.AddParamToCommand(cmd, "etat" & count, SqlDbType.Int, DBNull.Value)
             End If
          End If
       Next
@@ -242,6 +245,7 @@ Public Class MssqlFichierReportEntityDAL
          'effectuer itérations sur unités administratives
          For Each objAdminUnit As UniteAdministrative In lstAdminUnits
             Dim objFR As FichierReportEntity = New FichierReportEntity
+            If cmd IsNot Nothing Then cmd.Dispose()
             cmd = New SqlCommand
             cmd.CommandType = CommandType.Text
             cmd.Connection = CType(Session.Connection, SqlConnection)
@@ -288,6 +292,7 @@ Public Class MssqlFichierReportEntityDAL
             'effectuer calcul de l'espace disque si des miniatures doivent être affichées
             If params.AffichageMiniatures Then
 
+               If cmdImages IsNot Nothing Then cmdImages.Dispose()
                cmdImages = New SqlCommand
                cmdImages.CommandType = CommandType.Text
                cmdImages.Connection = CType(Session.Connection, SqlConnection)
