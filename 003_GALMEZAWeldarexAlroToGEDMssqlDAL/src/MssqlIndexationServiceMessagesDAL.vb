@@ -42,6 +42,7 @@ Public Class MssqlIndexationServiceMessagesDAL
                 AddParamToCommand(sqlComm, "taskID", SqlDbType.Int, .Task)
                 AddParamToCommand(sqlComm, "conventionID", SqlDbType.BigInt, .ConventionID)
                 If CType(sqlComm.ExecuteScalar(), Integer) = 0 Then
+                    sqlComm.Dispose()
                     sqlComm = CreateMssqlTextCommand( _
                         "INSERT INTO tacheIndexation (idObjet, idAction, idConvention, timestamp) " & _
                                                                 "VALUES (@objectID, @taskID, @conventionID, @varTimestamp)", DataSourceConnection)
@@ -326,13 +327,12 @@ Public Class MssqlIndexationServiceMessagesDAL
             AddParamToCommand(sqlComm, "idconvention", SqlDbType.BigInt, idConvention)
             ' ExecuteScalar gives Nothing when no row matches, which converts to 0. A NULL
             ' value throws on conversion and is swallowed, leaving 0. Failures of the query
-            ' itself are swallowed here too, so the outer handler only sees errors from
-            ' building the command.
+            ' itself reach the outer handler.
             Try
                 'indexedcount can be like n/N for each convention. ex. 1/5, 2/5, 3/5,....
                 'thus conversion may failed
                 _indexedCount = CType(sqlComm.ExecuteScalar(), Long)
-            Catch ex As Exception
+            Catch ex As InvalidCastException
             End Try
 
         Catch ex As Exception
@@ -389,12 +389,12 @@ Public Class MssqlIndexationServiceMessagesDAL
             Session.BindToTransaction(sqlComm)
 
             AddParamToCommand(sqlComm, "idconvention", SqlDbType.BigInt, idConvention)
-            ' Same as GetIndexedCount: no row, a NULL, or any failure of the query returns 0.
+            ' Same as GetIndexedCount: no row or a NULL returns 0; query failures reach the outer handler.
             Try
                 'indexedcount can be like n/N for each convention. ex. 1/5, 2/5, 3/5,....
                 'thus conversion may failed
                 _indexedCount = CType(sqlComm.ExecuteScalar(), Long)
-            Catch ex As Exception
+            Catch ex As InvalidCastException
             End Try
 
         Catch ex As Exception
