@@ -77,6 +77,8 @@ Public Class MssqlModelDocumentDAL
                 Session.CommitTransaction()
             End If
 
+            Delete = True
+
         Catch ex As Exception
             ' Only a transaction opened here is rolled back; a caller's transaction is left
             ' untouched before the exception propagates.
