@@ -580,6 +580,19 @@ Public Class MssqlLocalisationEtendueDAL
         Dim liste As New SortableBindingList(Of LocalisationEtendue)
 
         Try
+            ''obtenir d'abord le nb total
+            selectCountCommand = New SqlCommand()
+            selectCountCommand.Connection = DataSourceConnection
+            selectCountCommand.CommandType = CommandType.Text
+            Me.Session.BindToTransaction(selectCountCommand)
+            If Etat = "0" Then
+                selectCountCommand.CommandText = selectCountClause & " where L.IDCONVENTION = @IdConvention and (SELECT COUNT(*) FROM SYGID_CONTENANT C WHERE C.IDLOCALISATIONETENDUE = L.IDLOCALISATIONETENDUE)= 0"
+            Else
+                selectCountCommand.CommandText = selectCountClause & " where L.IDCONVENTION = @IdConvention and (SELECT COUNT(*) FROM SYGID_CONTENANT C WHERE C.IDLOCALISATIONETENDUE = L.IDLOCALISATIONETENDUE)> 0"
+            End If
+            MssqlCommun.AddParamToCommand(selectCountCommand, "IdConvention", SqlDbType.BigInt, idConvention)
+            totalRecords = CType(selectCountCommand.ExecuteScalar(), Integer)
+
             selectCommand = New SqlCommand()
             selectCommand.Connection = DataSourceConnection
             selectCommand.CommandType = CommandType.Text
