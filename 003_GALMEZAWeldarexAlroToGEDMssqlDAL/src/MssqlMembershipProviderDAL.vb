@@ -278,7 +278,7 @@ Public Class MssqlMembershipProviderDAL
 
             Session.BindToTransaction(cmdCount)
 
-            cmdCount.CommandText = "select count(*) from PGDOC_Usager " & " where username like @userPattern"
+            cmdCount.CommandText = "select count(*) from PGDOC_Usager " & " where username like @userPattern and  (HiddenUser is Null or HiddenUser = '0') "
             If (username.IndexOfAny(New Char() {"%"c, "_"c}) = -1) Then
                 MssqlCommun.AddParamToCommand(cmdCount, "userPattern", SqlDbType.NVarChar, username.ToLower() & "%")
             Else
@@ -296,8 +296,8 @@ Public Class MssqlMembershipProviderDAL
 
             Session.BindToTransaction(cmd)
 
-            ' Hidden users are left out of this listing. The count query above has no
-            ' HiddenUser filter.
+            ' Hidden users are left out of this listing. The count query above uses the
+            ' same HiddenUser filter.
             cmd.CommandText = SQLFETCHUSER &
                 " where username like @userPattern and  (HiddenUser is Null or HiddenUser = '0') " &
                  " order by Username asc "
@@ -350,7 +350,7 @@ Public Class MssqlMembershipProviderDAL
 
             Session.BindToTransaction(cmdCount)
 
-            cmdCount.CommandText = SQLCOUNTUSER
+            cmdCount.CommandText = SQLCOUNTUSER & " where HiddenUser is Null or HiddenUser = '0' "
             totalRecords = CType(cmdCount.ExecuteScalar(), Integer)
 
             If (totalRecords <= 0) Then
