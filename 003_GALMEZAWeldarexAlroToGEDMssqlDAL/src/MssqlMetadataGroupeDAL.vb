@@ -81,6 +81,8 @@ Public Class MssqlMetadataGroupeDAL
 
             End If
 
+            Session.BindToTransaction(objcommand)
+
             objReader = objcommand.ExecuteReader
 
             Do While objReader.Read
