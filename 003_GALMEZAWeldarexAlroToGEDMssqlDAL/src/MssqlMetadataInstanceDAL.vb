@@ -389,6 +389,7 @@ Public Class MssqlMetadataInstanceDAL
 
                 strInsert = "INSERT INTO ged_instanceMetadonnee (idObjetProprietaire, titre, type, valeure, idModeleMetadonnee) VALUES " _
                     & "(@idObjetProprietaire, @titre, @type, @valeure, @idModeleMetadonnee) SET @Id = SCOPE_IDENTITY()"
+                objCommand.Dispose()
 
                 objCommand = Commun.Mssql.MssqlCommun.CreateMssqlTextCommand(strInsert, Me.DataSourceConnection)
                 Me.Session.BindToTransaction(objCommand)
@@ -1305,6 +1306,7 @@ Public Class MssqlMetadataInstanceDAL
         Commun.Mssql.MssqlCommun.AddParamToCommand(objCommand, "IdObjetProprietaire", SqlDbType.BigInt, IdObjetProprietaire)
         Commun.Mssql.MssqlCommun.AddParamToCommand(objCommand, "Titre", SqlDbType.NVarChar, Titre)
 
+        Try
         objReader = objCommand.ExecuteReader()
         Do While objReader.Read
             objInstanceMetadonnee = Me.FetchInstanceMetadonnee(objReader.GetInt64(0))
@@ -1313,10 +1315,12 @@ Public Class MssqlMetadataInstanceDAL
             End If
         Loop
 
+        Finally
         If Not objCommand Is Nothing Then objCommand.Dispose()
         If objReader IsNot Nothing AndAlso objReader.IsClosed = False Then
             objReader.Close()
         End If
+        End Try
 
         Return objInstanceMetadonneeList
 
