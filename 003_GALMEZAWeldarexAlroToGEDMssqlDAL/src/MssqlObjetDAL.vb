@@ -699,10 +699,10 @@ Public Class MssqlObjetDAL
 			' instead of raising an error.
 			ID = cmd.ExecuteScalar()
 
-           Catch ex As Exception
-               ' On failure the same command and @id parameter are reused against the convention
-               ' table. If exactly one convention has this ID, the ID is returned as its own
-               ' convention ID.
+           Catch ex As InvalidCastException
+               ' When the stored convention ID cannot be read, the same command and @id parameter
+               ' are reused against the convention table. If exactly one convention has this ID,
+               ' the ID is returned as its own convention ID.
                cmd.CommandText = "SELECT COUNT(*) FROM convention WHERE id = @id"
                Dim count As Long = cmd.ExecuteScalar()
                If count = 1 Then
@@ -712,6 +712,9 @@ Public Class MssqlObjetDAL
 
                m_logger.Error("Erreur à l'exécution de la fonction 'GetConventionID'", ex)
 			Throw New DALException("No record matches ID #" & objectID.ToString(), ex)
+		Catch ex As Exception
+			m_logger.Error("Erreur à l'exécution de la fonction 'GetConventionID'", ex)
+			Throw New DALException(String.Format(ERRORMESSAGE, "GetConventionID") & ex.Message, ex)
 		Finally
 			If Not cmd Is Nothing Then cmd.Dispose()
 		End Try
@@ -961,7 +964,7 @@ Public Class MssqlObjetDAL
            Dim cmd As SqlCommand = Nothing
 		' Objects in the recycle bin and the object with objetId are ignored, so an existing
 		' object can be renamed without counting itself as a duplicate.
-		Dim sql = "SELECT COUNT(*) AS NBR FROM    OBJET WHERE	TYPE = @typeObjet AND 		SUPPRIME <> 'O' AND 		TITRE = @titreObjet AND 		IDUNITEADMINISTRATIVE = @idUniteAdmin AND         ID <> @objetID"
+		Dim sql = "SELECT COUNT(*) AS NBR FROM    OBJET WHERE	TYPE = @typeObjet AND 		SUPPRIME <> 'O' AND 		TITRE = @titreObjet AND 		(IDUNITEADMINISTRATIVE = @idUniteAdmin OR (@idUniteAdmin = 0 AND IDUNITEADMINISTRATIVE IS NULL)) AND         ID <> @objetID"
            Try
                cmd = MssqlCommun.CreateMssqlTextCommand(sql, DataSourceConnection)
                Session.BindToTransaction(cmd)
