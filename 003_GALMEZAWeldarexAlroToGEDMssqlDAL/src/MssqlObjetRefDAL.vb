@@ -47,7 +47,7 @@ Public Class MssqlObjetRefDAL
         End If
 
         Try
-            cmd = MssqlCommun.CreateMssqlTextCommand("DELETE OBJET_REF WHERE Id_Objet1 = @ID", Me.DataSourceConnection)
+            cmd = MssqlCommun.CreateMssqlTextCommand("DELETE OBJET_REF WHERE Id_Objet1 = @ID OR Id_Objet2 = @ID", Me.DataSourceConnection)
             ' SqlClient refuses to execute a command on a connection with a pending local
             ' transaction unless the command is enlisted in it, so binding must precede
             ' execution.
