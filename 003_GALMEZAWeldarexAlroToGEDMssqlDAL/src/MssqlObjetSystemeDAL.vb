@@ -554,6 +554,7 @@ Public Class MssqlObjetSystemeDAL
         Dim sqlDatareader As SqlClient.SqlDataReader = Nothing
 
         sqlCmd = MssqlCommun.CreateMssqlTextCommand("SELECT ID FROM OBJET WHERE SUPPRIME = 'O' AND OBJET.IDCONVENTION = @IdConvention ORDER BY ID ", Me.DataSourceConnection)
+        Session.BindToTransaction(sqlCmd)
         MssqlCommun.AddParamToCommand(sqlCmd, "IdConvention", SqlDbType.BigInt, conventionID)
 
 
@@ -715,7 +716,7 @@ Public Class MssqlObjetSystemeDAL
                 gedObj.CalendrierConservation = New Calendrier
             End If
             If gedObj.CalendrierConservation.CalendrierCodeClassification Is Nothing Then
-                newObject.CalendrierConservation.CalendrierCodeClassification = New CodeClassification
+                gedObj.CalendrierConservation.CalendrierCodeClassification = New CodeClassification
             End If
             Dim strPrintCodeClass As String = Calendrier.GetCalendrierCodeClassComplet(gedObj, Me.Session)
             gedObj.CalendrierConservation.CalendrierCodeClassification.Code = strPrintCodeClass
