@@ -324,7 +324,7 @@ Public Class MssqlObjetVerrouDAL
 
             objSqlComm.CommandText = "UPDATE OBJET_VERROU SET VERROUILLEPAR=@verrouillepar, VERROUILLELE=@verrouillele WHERE OBJETID =@objetid"
             With ObjVerrou
-                MssqlCommun.AddParamToCommand(objSqlComm, "objetid", SqlDbType.Int, .ObjetID)
+                MssqlCommun.AddParamToCommand(objSqlComm, "objetid", SqlDbType.BigInt, .ObjetID)
                 MssqlCommun.AddParamToCommand(objSqlComm, "verrouillepar", SqlDbType.VarChar, .VerrouillePar)
                 MssqlCommun.AddParamToCommand(objSqlComm, "verrouillele", SqlDbType.DateTime, .VerrouilleLe)
             End With
