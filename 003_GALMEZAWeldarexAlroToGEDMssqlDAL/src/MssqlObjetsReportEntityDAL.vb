@@ -1095,6 +1095,10 @@ Public Class MssqlObjetsReportEntityDAL
             objCommand.CommandText = SQLFETCHREFERENCES & sqlCondition2.ToString() & _
                 " UNION " & SQLFETCHREFERENCES & _
                 sqlCondition3.ToString()
+        Else
+            objCommand.CommandText = SQLFETCHREFERENCES & " AND OBJET.ID = OBJET_REF.ID_OBJET1" & _
+                " UNION " & SQLFETCHREFERENCES & _
+                " AND OBJET.ID = OBJET_REF.ID_OBJET2"
         End If
 
         Try
@@ -1844,6 +1848,7 @@ Public Class MssqlObjetsReportEntityDAL
             If Not .IsDBNull(22) Then objObjetEntity.ObjId = .GetInt64(22)
             If Not .IsDBNull(23) Then objObjetEntity.IDParent = .GetInt64(23)
             If Not .IsDBNull(24) Then objObjetEntity.DateDocument = .GetDateTime(24)
+            If Not .IsDBNull(34) Then objObjetEntity.DateDocument = .GetDateTime(34)
             If Not .IsDBNull(25) Then objObjetEntity.ObjTitre = BaseDAL.EncodeString(.GetString(25))
             If Not .IsDBNull(26) Then objObjetEntity.ObjDescription = BaseDAL.EncodeString(.GetString(26))
             If Not .IsDBNull(27) Then objObjetEntity.ObjType = Convert.ToInt64(.GetDecimal(27))
@@ -1953,7 +1958,7 @@ Public Class MssqlObjetsReportEntityDAL
             If Not .IsDBNull(10) Then objObjetEntity.DateCompletee = .GetDateTime(10)
             Dim idTacheAction As Long = 0
             If Not .IsDBNull(11) Then idTacheAction = .GetInt64(11)
-            If Not .IsDBNull(12) Then objObjetEntity.RangTache = .GetInt64(12)
+            If Not .IsDBNull(12) Then objObjetEntity.RangTache = Convert.ToInt32(.GetDecimal(12))
             If Not .IsDBNull(13) Then objObjetEntity.IdTacheParent = .GetInt64(13)
             If Not .IsDBNull(14) Then objObjetEntity.TitreAction = BaseDAL.EncodeString(.GetString(14))
             If Not .IsDBNull(15) Then objObjetEntity.IdTacheCommande = .GetInt64(15)
@@ -2014,7 +2019,7 @@ Public Class MssqlObjetsReportEntityDAL
             If Not .IsDBNull(10) Then objObjetEntity.DateCompletee = .GetDateTime(10)
             Dim idTacheAction As Long = 0
             If Not .IsDBNull(11) Then idTacheAction = .GetInt64(11)
-            If Not .IsDBNull(12) Then objObjetEntity.RangTache = .GetInt64(12)
+            If Not .IsDBNull(12) Then objObjetEntity.RangTache = Convert.ToInt32(.GetDecimal(12))
             If Not .IsDBNull(13) Then objObjetEntity.IdTacheParent = .GetInt64(13)
             If Not .IsDBNull(14) Then objObjetEntity.TitreAction = BaseDAL.EncodeString(.GetString(14))
             If Not .IsDBNull(15) Then objObjetEntity.IdTacheCommande = .GetInt64(15)
