@@ -28,7 +28,7 @@ Public Class MssqlOfficeParametersDAL
 
             ' There is no WHERE clause, so every row is set to disabled, including rows that
             ' were already disabled.
-            cmd = CreateMssqlTextCommand("UPDATE pgdoc_Parametres_Office SET enabled=0", DataSourceConnection)
+            cmd = CreateMssqlTextCommand("UPDATE pgdoc_Parametres_Office SET enabled=0, ModifieLe=@Modifiele" & If(String.IsNullOrEmpty(System.Threading.Thread.CurrentPrincipal.Identity.Name), "", ", ModifiePar=@ModifiePar"), DataSourceConnection)
             Me.Session.BindToTransaction(cmd)
             AddParamToCommand(cmd, "Modifiele", SqlDbType.DateTime, Date.Now)
             If Not String.IsNullOrEmpty(System.Threading.Thread.CurrentPrincipal.Identity.Name) Then
@@ -218,6 +218,7 @@ Public Class MssqlOfficeParametersDAL
             Me.Session.BindToTransaction(cmd)
             AddParamToCommand(cmd, "ID", SqlDbType.BigInt, id)
             cmd.ExecuteNonQuery()
+            Return True
         Catch ex As System.Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'Delete'", ex)
             Throw
