@@ -118,11 +118,12 @@ Public Class MssqlParametresExifDAL
         Try
             ' With no WHERE clause, every row is set to 0, including rows that are already
             ' disabled.
-            cmd = MssqlCommun.CreateMssqlTextCommand("UPDATE pgdoc_Parametres_Exif SET enabled=0", DataSourceConnection)
+            cmd = MssqlCommun.CreateMssqlTextCommand("UPDATE pgdoc_Parametres_Exif SET enabled=0, ModifieLe=@Modifiele", DataSourceConnection)
             Session.BindToTransaction(cmd)
             ' Parametres
             MssqlCommun.AddParamToCommand(cmd, "Modifiele", SqlDbType.DateTime, System.DateTime.Now)
             If Not String.IsNullOrEmpty(System.Threading.Thread.CurrentPrincipal.Identity.Name) Then
+                cmd.CommandText &= ", ModifiePar=@ModifiePar"
                 MssqlCommun.AddParamToCommand(cmd, "ModifiePar", SqlDbType.VarChar, System.Threading.Thread.CurrentPrincipal.Identity.Name)
             End If
             ' Execution
