@@ -30,12 +30,13 @@ Public Class MssqlPdfParametersDAL
         Try
             ' No WHERE clause: every row gets enabled = 0, including rows that are already
             ' disabled.
-            updateCmd = CreateMssqlTextCommand("UPDATE pgdoc_Parametres_Pdf SET enabled=0", Me.DataSourceConnection)
+            updateCmd = CreateMssqlTextCommand("UPDATE pgdoc_Parametres_Pdf SET enabled=0, ModifieLe=@Modifiele", Me.DataSourceConnection)
             Me.Session.BindToTransaction(updateCmd)
 
             AddParamToCommand(updateCmd, "Modifiele", SqlDbType.DateTime, DateTime.Now)
             If Not String.IsNullOrEmpty(System.Threading.Thread.CurrentPrincipal.Identity.Name) Then
                 AddParamToCommand(updateCmd, "ModifiePar", SqlDbType.VarChar, System.Threading.Thread.CurrentPrincipal.Identity.Name)
+                updateCmd.CommandText &= ", ModifiePar=@ModifiePar"
             End If
             updateCmd.ExecuteNonQuery()
         Catch ex As Exception
@@ -236,6 +237,7 @@ Public Class MssqlPdfParametersDAL
             AddParamToCommand(deleteCmd, "ID", SqlDbType.BigInt, id)
 
             deleteCmd.ExecuteNonQuery()
+            Return True
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'Delete'", ex)
             Throw
