@@ -121,7 +121,7 @@ Public Class MssqlPlanCollectionRulersReportEntityDAL
 
             If Not .IsDBNull(0) Then objPlanReportEntity.RecueilID = .GetInt64(0)
 
-            If Not .IsDBNull(1) Then objPlanReportEntity.RegleTitre = EncodeString(.GetString(1))
+            If Not .IsDBNull(4) Then objPlanReportEntity.RegleTitre = EncodeString(.GetString(4))
 
             If Not .IsDBNull(2) Then objPlanReportEntity.RegleRecueil = EncodeString(.GetString(2))
 
