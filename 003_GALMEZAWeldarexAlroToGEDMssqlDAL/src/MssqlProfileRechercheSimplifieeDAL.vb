@@ -386,7 +386,7 @@ Public Class MssqlProfileRechercheSimplifieeDAL
             End If
         End Try
 
-        Return Nothing
+        Return True
 
     End Function
 
