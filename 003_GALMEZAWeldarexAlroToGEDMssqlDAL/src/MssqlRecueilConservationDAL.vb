@@ -98,6 +98,7 @@ Public Class MssqlRecueilConservationDAL
         Dim cmdRecueil As SqlCommand = Nothing
         Try
             cmdRecueil = MssqlCommun.CreateMssqlTextCommand(FETCH_SQL, DataSourceConnection)
+            Session.BindToTransaction(cmdRecueil)
             'process
             recueilReader = cmdRecueil.ExecuteReader()
             While recueilReader.Read()
@@ -226,7 +227,11 @@ Public Class MssqlRecueilConservationDAL
             ' The reader on this session's connection is still open here, so the rule list is
             ' read through a separately opened session.
             Dim tmpSession As DALSession = DALFactory.GetInstance.OpenSession()
-            instance.ListeRegles = RecueilConservationRegles.FetchRecueilConservationReglesListByRecueilID(tmpSession, instance.Id)
+            Try
+                instance.ListeRegles = RecueilConservationRegles.FetchRecueilConservationReglesListByRecueilID(tmpSession, instance.Id)
+            Finally
+                tmpSession.Dispose()
+            End Try
         End With
         Return instance
     End Function
