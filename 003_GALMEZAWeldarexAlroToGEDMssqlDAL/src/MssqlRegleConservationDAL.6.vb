@@ -25,7 +25,7 @@ Partial Public Class MssqlRegleConservationDAL
             CommandCount = New SqlCommand
             CommandCount.Connection = DataSourceConnection
             CommandCount.CommandType = CommandType.Text
-            Session.BindToTransaction(sqlcommand)
+            Session.BindToTransaction(CommandCount)
 
             ' This WHERE clause must stay identical to the one in the page query below, or
             ' totalRecords will not match the rows that can be paged.
@@ -120,7 +120,7 @@ Partial Public Class MssqlRegleConservationDAL
             CommandCount = New SqlCommand
             CommandCount.Connection = DataSourceConnection
             CommandCount.CommandType = CommandType.Text
-            Session.BindToTransaction(sqlcommand)
+            Session.BindToTransaction(CommandCount)
 
             CommandCount.CommandText = "select count(*) from REGLECONSERVATION " & _
                                  " where lower(Titre) like @Titre AND IDCONVENTION = @IdConvention AND SPECIFIQUE = '0'"
@@ -205,7 +205,7 @@ Partial Public Class MssqlRegleConservationDAL
             CommandCount = New SqlCommand
             CommandCount.Connection = DataSourceConnection
             CommandCount.CommandType = CommandType.Text
-            Session.BindToTransaction(sqlcommand)
+            Session.BindToTransaction(CommandCount)
 
             ' The count and the page query share GrpUnaAdmTable so that totalRecords counts
             ' the same rows that are paged.
@@ -225,9 +225,9 @@ Partial Public Class MssqlRegleConservationDAL
             sqlcommand.CommandType = CommandType.Text
             Session.BindToTransaction(sqlcommand)
 
-            ' The appended text ends with the WHERE clause, so no ORDER BY is added here. Page
-            ' boundaries follow whatever order the server returns.
-            sqlcommand.CommandText = SQLFETCHREGLE & GrpUnaAdmTable
+            ' The appended text ends with the WHERE clause, so the ORDER BY is added here to
+            ' keep page boundaries stable.
+            sqlcommand.CommandText = SQLFETCHREGLE & GrpUnaAdmTable & " ORDER BY R.CODE asc, R.ID asc"
 
             MssqlCommun.AddParamToCommand(sqlcommand, "IdConvention", SqlDbType.BigInt, idConvention)
             MssqlCommun.AddParamToCommand(sqlcommand, "grpUniteAdm", SqlDbType.NVarChar, GrpUniteAdm.ToLower)
