@@ -550,7 +550,7 @@ Public Class MssqlSearchQueryDAL
     Private Function VerifyUniqueDescription(ByVal description As String) As String
 
         ' Si la description se termine par une parenthèse
-        If description(description.Length - 1) = ")" Then
+        If description.Length > 0 AndAlso description(description.Length - 1) = ")" Then
             ' The scan runs backwards, so only the last "(" is cut: "A (b) (c)" becomes "A
             ' (b)".
             For idx As Integer = description.Length - 2 To 0 Step -1
@@ -571,6 +571,7 @@ Public Class MssqlSearchQueryDAL
             While nbrDescCandidate > 0
 
                 ' Vérifie si une requête porte déjà cette description
+                If (cmd IsNot Nothing) Then cmd.Dispose()
                 cmd = MssqlCommun.CreateMssqlTextCommand("select count(*) as nbr from SearchQuery WHERE description = @description", ConnexionMssql)
 
                 Session.BindToTransaction(cmd)
@@ -589,7 +590,8 @@ Public Class MssqlSearchQueryDAL
             Return strDescCandidate
 
         Catch ex As Exception
-            Return strDescCandidate
+            m_logger.Error("Erreur à l'exécution de la fonction 'VerifyUniqueDescription'", ex)
+            Throw New DALException(String.Format(ERRORMESSAGE, "VerifyUniqueDescription") & ex.Message, ex)
         Finally
             If (cmd IsNot Nothing) Then cmd.Dispose()
         End Try
