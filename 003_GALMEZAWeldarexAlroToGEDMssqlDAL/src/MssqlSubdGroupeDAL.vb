@@ -182,7 +182,7 @@ Public Class MssqlSubdGroupeDAL
             ' lower(Description), and a trailing % is added unless one is there, so "Dossier"
             ' becomes "dossier%", a case-insensitive prefix match. A pattern already ending in
             ' % is used as given.
-            If textSearch(textSearch.Length - 1) <> "%" Then
+            If textSearch = "" OrElse textSearch(textSearch.Length - 1) <> "%" Then
                 MssqlCommun.AddParamToCommand(objCommand, "textSearch", SqlDbType.NVarChar, textSearch.ToLower & "%")
             Else
                 MssqlCommun.AddParamToCommand(objCommand, "textSearch", SqlDbType.NVarChar, textSearch.ToLower())
@@ -192,7 +192,7 @@ Public Class MssqlSubdGroupeDAL
         End If
 
         If idConvention <> 0 Then
-            objCommand.CommandText += " AND IDCONVENTION = @IdConvention"
+            objCommand.CommandText += If(typeSearch = "Description", " AND", " WHERE") & " IDCONVENTION = @IdConvention"
             MssqlCommun.AddParamToCommand(objCommand, "IdConvention", SqlDbType.BigInt, idConvention)
         End If
 
@@ -348,6 +348,7 @@ Public Class MssqlSubdGroupeDAL
         "WHERE sygid_subdivision.idsubdgroupe = @IdGroupeSubd AND calendrier.idcode = @IdCode " &
         "AND (sygid_subdivision.idsubdivision IN(calendrier.IdSubdUniforme, calendrier.IdSubdnominative, calendrier.IdSubdspecifique))"
         Dim objCommand As New SqlCommand(commandText, ConnexionMssql)
+        Me.Session.BindToTransaction(objCommand)
         Dim count As Decimal
         count = 0
         MssqlCommun.AddParamToCommand(objCommand, "IdGroupeSubd", SqlDbType.BigInt, idGroupeSubd)
