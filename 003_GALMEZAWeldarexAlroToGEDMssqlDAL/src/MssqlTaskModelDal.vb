@@ -143,7 +143,7 @@ Public Class MssqlTaskModelDAL
             objReader = objCmd.ExecuteReader
             Do While objReader.Read
                 ' -1 pour récupérer tous les enregistrements possible qui sont au premier niveau
-                If idParent <> -1 Then
+                If idParent > 0 OrElse idParent = 0 AndAlso readFirstLevel Then
                     objTaskModelList.Add(CreateTaskModelFromDataReader(objReader))
                 Else
                     objTaskModelList.Add(CreateTaskModelFromDataReaderSansParent(objReader))
@@ -193,6 +193,7 @@ Public Class MssqlTaskModelDAL
                     "where WOFL_TASKMODELPARENT.idtaskmodel = WOFL_TASKMODEL.IdTaskModel And WOFL_TASKMODELPARENT.idparent = " & idParent.ToString
 
                 objCmd.CommandText += " and lower(WOFL_TASKMODEL.Title) like @titre"
+                objCmd.Parameters.Clear()
                 If titre.IndexOfAny(New Char() {"%"c, "_"c}) = -1 Then
                     Commun.Mssql.MssqlCommun.AddParamToCommand(objCmd, "titre", SqlDbType.NVarChar, titre.ToLower() + "%")
                 Else
@@ -205,7 +206,7 @@ Public Class MssqlTaskModelDAL
             objReader = objCmd.ExecuteReader
             Do While objReader.Read
                 ' -1 pour récupérer tous les enregistrements possible qui sont au premier niveau
-                If idParent <> -1 Then
+                If idParent > 0 OrElse idParent = 0 AndAlso readFirstLevel Then
                     objTaskModelList.Add(CreateTaskModelFromDataReader(objReader))
                 Else
                     objTaskModelList.Add(CreateTaskModelFromDataReaderSansParent(objReader))
