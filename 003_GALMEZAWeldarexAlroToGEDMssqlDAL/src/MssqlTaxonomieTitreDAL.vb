@@ -33,6 +33,7 @@ Public Class MssqlTaxonomieTitreDAL : Inherits Commun.DAL.BaseDAL
 
         Try
             objCmd = CreateMssqlTextCommand(SQLFETCHTAXONOMIETITRE, Me.DataSourceConnection)
+            Me.Session.BindToTransaction(objCmd)
             objReader = objCmd.ExecuteReader()
             While objReader.Read()
                 lstTaxonomieTitre.Add(CreateTaxonomieTitreFromDataReader(objReader))
