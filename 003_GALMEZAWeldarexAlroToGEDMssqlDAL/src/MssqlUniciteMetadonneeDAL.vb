@@ -50,6 +50,7 @@ Public Class MssqlUniciteMetadonneeDAL
 
         Try
             cmd = MssqlCommun.CreateMssqlTextCommand(SQLFETCHMETADATAGROUPE, Me.DataSourceConnection)
+            Session.BindToTransaction(cmd)
 
             objReader = cmd.ExecuteReader()
             While objReader.Read()
