@@ -375,7 +375,7 @@ Public Class MssqlUniteAdmGroupeDAL
         ' every group of every convention is returned.
         If idConvention <> 0 Then
             ' The WHERE keyword is added only when no text filter already opened the clause.
-            If typeSearch = String.Empty Then
+            If typeSearch <> "Titre" AndAlso typeSearch <> "Description" Then
                 cmd.CommandText += " WHERE IDCONVENTION = @idConvention"
             Else
                 cmd.CommandText += " AND IDCONVENTION = @idConvention"
@@ -531,6 +531,7 @@ Public Class MssqlUniteAdmGroupeDAL
     ''' </summary>
     Public Sub MettreAdmGroupeListePour(ByVal idRegle As Long, ByVal listeGroupeAssocie As UniteAdmGroupeList) Implements IUniteAdmGroupeDAL.MettreAdmGroupeListePour
         Dim cmd As IDbCommand = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Me.Session.Connection.CreateCommand, "MettreAdmGroupeListePour")
+        Try
         cmd.CommandText = m_deleteGroupesRegle
         Me.Session.BindToTransaction(cmd)
 
@@ -542,6 +543,7 @@ Public Class MssqlUniteAdmGroupeDAL
         MyTableConfiguration.Handler(Of Integer)(AddressOf cmd.ExecuteNonQuery, "Unable to execute " & m_deleteGroupesRegle)
 
         For Each assoGroupe As UniteAdmGroupe In listeGroupeAssocie
+            cmd.Dispose()
             cmd = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Me.Session.Connection.CreateCommand, "MettreAdmGroupeListePour")
             cmd.CommandText = m_InsertGroupesRegle
 
@@ -560,9 +562,11 @@ Public Class MssqlUniteAdmGroupeDAL
             MyTableConfiguration.Handler(Of Integer)(AddressOf cmd.ExecuteNonQuery, "Unable to execute " & m_InsertGroupesRegle)
         Next
 
+        Finally
         If cmd IsNot Nothing Then
             cmd.Dispose()
         End If
+        End Try
     End Sub
 
 #Region "Fusion"
@@ -585,6 +589,7 @@ Public Class MssqlUniteAdmGroupeDAL
         Dim cmd As IDbCommand = Nothing
         Dim uniteadmidparam As IDataParameter = Nothing
 
+        Try
         cmd = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Me.Session.Connection.CreateCommand, "SelectAndRun")
         cmd.CommandText = m_deleteuniteAdmAUniteAdmGroupe
         Me.Session.BindToTransaction(cmd)
@@ -597,6 +602,7 @@ Public Class MssqlUniteAdmGroupeDAL
         MyTableConfiguration.Handler(Of Integer)(AddressOf cmd.ExecuteNonQuery, "Unable to execute " & Me.m_deleteuniteAdmAUniteAdmGroupe)
 
         For Each idadmunit As Long In idadmunits
+            cmd.Dispose()
             cmd = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Me.Session.Connection.CreateCommand, "MettreAdmGroupeAAdmUnit")
             cmd.CommandText = m_insertuniteAdmAUniteAdmGroupe
             Me.Session.BindToTransaction(cmd)
@@ -613,9 +619,11 @@ Public Class MssqlUniteAdmGroupeDAL
             MyTableConfiguration.Handler(Of Integer)(AddressOf cmd.ExecuteNonQuery, "Unable to execute " & Me.m_insertuniteAdmAUniteAdmGroupe)
         Next
 
+        Finally
         If cmd IsNot Nothing Then
             cmd.Dispose()
         End If
+        End Try
     End Sub
     ''' <summary>
     ''' Returns the IDs of the units linked to the group. An unknown group gives an empty list.
