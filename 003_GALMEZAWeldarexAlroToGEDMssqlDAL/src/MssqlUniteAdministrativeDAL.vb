@@ -86,9 +86,11 @@ Public Class MssqlUniteAdministrativeDAL
         p.ParameterName = "idconvention"
 
         ' A convention with ID 0 is handled the same as no convention: in both cases the
-        ' parameter value is never assigned.
+        ' column is stored as NULL.
         If unite.Convention IsNot Nothing AndAlso unite.Convention.ID <> 0 Then
             p.Value = unite.Convention.ID
+        Else
+            p.Value = DBNull.Value
         End If
 
         command.Parameters.Add(p)
@@ -189,10 +191,12 @@ Public Class MssqlUniteAdministrativeDAL
         p = command.CreateParameter
         p.DbType = DbType.Int64
         p.ParameterName = "idconvention"
-        ' Unlike the insert, a convention with ID 0 is written here as 0 rather than left
-        ' unassigned.
+        ' Unlike the insert, a convention with ID 0 is written here as 0 rather than stored
+        ' as NULL.
         If unite.Convention IsNot Nothing Then
             p.Value = unite.Convention.ID
+        Else
+            p.Value = DBNull.Value
         End If
         command.Parameters.Add(p)
 
@@ -403,21 +407,23 @@ Public Class MssqlUniteAdministrativeDAL
         parameter.ParameterName = "IdRegle"
         command.Parameters.Add(parameter)
 
-        reader = command.ExecuteReader()
+        Try
+            reader = command.ExecuteReader()
 
-        While (reader.Read)
-            Dim unite As UniteAdministrative = CreateUniteAdminisGroupFromDataReader(reader)
-            liste.Add(unite)
-        End While
+            While (reader.Read)
+                Dim unite As UniteAdministrative = CreateUniteAdminisGroupFromDataReader(reader)
+                liste.Add(unite)
+            End While
+        Finally
+            If reader IsNot Nothing AndAlso Not reader.IsClosed Then
+                reader.Close()
+                reader.Dispose()
+            End If
 
-        If reader IsNot Nothing AndAlso Not reader.IsClosed Then
-            reader.Close()
-            reader.Dispose()
-        End If
-
-        If command IsNot Nothing Then
-            command.Dispose()
-        End If
+            If command IsNot Nothing Then
+                command.Dispose()
+            End If
+        End Try
 
         Return liste
 
@@ -631,20 +637,22 @@ Public Class MssqlUniteAdministrativeDAL
             command.CommandText += " and idConvention in (" & strNumConv.ToString & ")"
         End If
 
-        reader = command.ExecuteReader()
+        Try
+            reader = command.ExecuteReader()
 
-        While reader.Read()
-            liste.Add(EncodeString(reader.GetString(0)))
-        End While
+            While reader.Read()
+                liste.Add(EncodeString(reader.GetString(0)))
+            End While
+        Finally
+            If reader IsNot Nothing AndAlso Not reader.IsClosed Then
+                reader.Close()
+                reader.Dispose()
+            End If
 
-        If reader IsNot Nothing AndAlso Not reader.IsClosed Then
-            reader.Close()
-            reader.Dispose()
-        End If
-
-        If command IsNot Nothing Then
-            command.Dispose()
-        End If
+            If command IsNot Nothing Then
+                command.Dispose()
+            End If
+        End Try
 
         Return liste
     End Function
