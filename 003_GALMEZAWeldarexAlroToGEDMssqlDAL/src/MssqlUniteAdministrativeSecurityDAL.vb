@@ -293,7 +293,7 @@ Public Class MssqlUniteAdministrativeSecurityDAL
         Const SQLUPDATE As String = "UPDATE SYGID_UNITADMSECURITY " & _
             "SET GRANTREAD = @grantread, GRANTADD = @grantadd, GRANTMODIFY = @grantmodify, " & _
                 "GRANTDELETE = @grantdelete, DEFAULT_ = @default_, IDCONFIDENTIALITY = @idconfidentiality, IDGROUP=@idgroup " & _
-            "WHERE USERNAME = @username and IDUNITEADMINISTRATIVE = @iduniteadministrative"
+            "WHERE (USERNAME = @username OR (USERNAME IS NULL AND @username IS NULL AND IDGROUP = @idgroup)) and IDUNITEADMINISTRATIVE = @iduniteadministrative"
 
         Dim cmdToExecute As SqlClient.SqlCommand = Nothing
 
@@ -328,7 +328,8 @@ Public Class MssqlUniteAdministrativeSecurityDAL
 
 
                 ' Only the grants, the default flag, the confidentiality and the group are
-                ' changed. The user name and the unit together identify the row.
+                ' changed. The user name (or, for group rows, the group) and the unit together
+                ' identify the row.
                 MssqlCommun.AddParamToCommand(cmdToExecute, "grantread", SqlDbType.VarChar, .GrantRead)
                 MssqlCommun.AddParamToCommand(cmdToExecute, "grantadd", SqlDbType.VarChar, .GrantAdd)
                 MssqlCommun.AddParamToCommand(cmdToExecute, "grantmodify", SqlDbType.VarChar, .GrantModify)
@@ -344,9 +345,12 @@ Public Class MssqlUniteAdministrativeSecurityDAL
                 Else
                     MssqlCommun.AddParamToCommand(cmdToExecute, "idgroup", SqlDbType.BigInt, .IdGroup)
                 End If
-                ' Unlike the insert, the user name is passed as given here and is not turned
-                ' into NULL when empty.
-                MssqlCommun.AddParamToCommand(cmdToExecute, "username", SqlDbType.VarChar, .UserName)
+                ' As in the insert, an empty or Nothing user name is passed as NULL.
+                If (String.IsNullOrEmpty(.UserName)) Then
+                    MssqlCommun.AddParamToCommand(cmdToExecute, "username", SqlDbType.VarChar, DBNull.Value)
+                Else
+                    MssqlCommun.AddParamToCommand(cmdToExecute, "username", SqlDbType.VarChar, .UserName)
+                End If
                 MssqlCommun.AddParamToCommand(cmdToExecute, "iduniteadministrative", SqlDbType.BigInt, .Iduniteadministrative)
 
                 cmdToExecute.ExecuteNonQuery()
