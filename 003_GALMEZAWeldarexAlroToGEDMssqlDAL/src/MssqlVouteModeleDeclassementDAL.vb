@@ -151,6 +151,7 @@ Public Class MssqlVouteModeleDeclassementDAL
         Dim myCommand As SqlCommand = Nothing
         Try
             myCommand = MssqlCommun.CreateMssqlTextCommand(SQLFETCHVOUTEMODELEDECLASSEMENT, Me.DataSourceConnection)
+            Session.BindToTransaction(myCommand)
             objReader = myCommand.ExecuteReader()
 
             While objReader.Read
