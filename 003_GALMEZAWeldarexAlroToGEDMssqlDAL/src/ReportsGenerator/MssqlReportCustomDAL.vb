@@ -110,6 +110,7 @@ Namespace ReportsGenerator
 
                 ' Execute the command.
                 delcmd.ExecuteNonQuery()
+                Return True
 
             Catch ex As Exception
                 m_logger.Error("Erreur à l'exécution de la fonction 'Delete'", ex)
@@ -192,6 +193,7 @@ Namespace ReportsGenerator
             Dim cmd As SqlClient.SqlCommand = Nothing
             Try
                 cmd = MssqlCommun.CreateMssqlTextCommand(SQL_SELECT_ALL, DataSourceConnection)
+                Session.BindToTransaction(cmd)
 
                 dataReader = cmd.ExecuteReader()
                 If dataReader.HasRows Then
