@@ -78,6 +78,7 @@ Namespace ReportsGenerator
                 MssqlCommun.AddParamToCommand(command, "id", SqlDbType.BigInt, id)
 
                 command.ExecuteNonQuery()
+                Return True
             Catch ex As Exception
                 m_logger.Error("Erreur à l'exécution de la fonction 'Delete'", ex)
                 Throw New DALException(String.Format(ERRORMESSAGE, "Delete") + ex.Message, ex)
@@ -98,6 +99,7 @@ Namespace ReportsGenerator
                 MyBase.Session.BindToTransaction(command)
 
                 command.ExecuteNonQuery()
+                Return True
             Catch ex As Exception
                 m_logger.Error("Erreur à l'exécution de la fonction 'DeleteAll'", ex)
                 Throw New DALException(String.Format(ERRORMESSAGE, "DeleteAll") + ex.Message, ex)
@@ -217,6 +219,7 @@ Namespace ReportsGenerator
             Dim objCommand As SqlCommand = Nothing
             Try
                 objCommand = MssqlCommun.CreateMssqlTextCommand(SQL_SELECT_ALL, DataSourceConnection)
+                MyBase.Session.BindToTransaction(objCommand)
                 objReader = objCommand.ExecuteReader()
                 ' When the query returns no rows the method returns Nothing, not an empty list, so
                 ' callers must check for Nothing.
