@@ -194,6 +194,7 @@ Public Class ADUserAndGroupUtils
         Dim profileDAL As IProfileProviderDAL = CType(Commun.GEDEntite.DALFactory.GetDAL(dSession, "ProfileProvider"), IProfileProviderDAL)
 
         Try
+        Try
             profile = profileDAL.GetProfile(user.UserName, True)
 
         Catch ex As RecordInexistantException
@@ -215,9 +216,11 @@ Public Class ADUserAndGroupUtils
 
         idUser = profile.ID
 
-        If dSession IsNot Nothing Then
-            dSession.Dispose()
-        End If
+        Finally
+            If dSession IsNot Nothing Then
+                dSession.Dispose()
+            End If
+        End Try
     End Sub
 
     ''' <summary>
@@ -263,9 +266,8 @@ Public Class ADUserAndGroupUtils
 
                 Return True
             Catch ex As Exception
-                ' Any failure, including one in EditProfile, is reported as False rather than
-                ' thrown.
-                Return False
+                ' Any failure, including one in EditProfile, is passed on to the caller.
+                Throw
             Finally
                 If dSession IsNot Nothing Then
                     dSession.Dispose()
