@@ -1,4 +1,5 @@
 Imports System.DirectoryServices
+Imports System.Collections.Generic
 
 Namespace ADUserAuthentication
     Partial Public Class ADGroupDataProvider
@@ -12,6 +13,11 @@ Namespace ADUserAuthentication
 
 #Region "Attributes"
         Private _userdataprovider As ADUserDataProvider
+
+        ' Names of the groups being resolved by the current lookup, so that a group reached again
+        ' through nested membership is not resolved a second time.
+        Private _parentLookupNames As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Private _memberLookupNames As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
 #End Region
 
@@ -256,7 +262,7 @@ Namespace ADUserAuthentication
                 ' Full name Property
                 myDirectorySearcher.PropertiesToLoad.Add(ADGroupDataProvider.NameProperty)
 
-                Dim lstResults As SearchResultCollection = myDirectorySearcher.FindAll()
+                Using lstResults As SearchResultCollection = myDirectorySearcher.FindAll()
                 For Each myresult As SearchResult In lstResults
 
                     Dim myResultPropertyCollection As ResultPropertyCollection = myresult.Properties
@@ -276,6 +282,7 @@ Namespace ADUserAuthentication
 
                     lstGroups.Add(currentGroup)
                 Next
+                End Using
             Catch de As DirectoryServicesCOMException
                 ' Rethrows with the original stack; the Finally below still closes the connection.
                 Throw
@@ -314,7 +321,7 @@ Namespace ADUserAuthentication
                 ' Full name Property
                 myDirectorySearcher.PropertiesToLoad.Add(ADGroupDataProvider.NameProperty)
 
-                Dim lstResults As SearchResultCollection = myDirectorySearcher.FindAll()
+                Using lstResults As SearchResultCollection = myDirectorySearcher.FindAll()
                 For Each myresult As SearchResult In lstResults
 
                     Dim myResultPropertyCollection As ResultPropertyCollection = myresult.Properties
@@ -334,6 +341,7 @@ Namespace ADUserAuthentication
 
                     lstGroups.Add(currentGroup)
                 Next
+                End Using
             Catch de As DirectoryServicesCOMException
                 Throw
             Catch ex As Exception
@@ -363,6 +371,7 @@ Namespace ADUserAuthentication
 
             Dim currentGroup As ExternalGroup = Nothing
             Dim strGroupParentname As ExternalGroup = Nothing
+            Dim bNameAdded As Boolean = False
 
             Try
 
@@ -374,6 +383,11 @@ Namespace ADUserAuthentication
                     ' occurrence is replaced: with temporary "#" and replacement ",", "A#B"
                     ' becomes "A,B".
                     m_name = m_name.Replace(ADGroupDataProvider.ADChaineTemporaireDeRemplacementPourCN, ADGroupDataProvider.ADChaineDeReplacementPourCN)
+                End If
+
+                bNameAdded = _parentLookupNames.Add(m_name)
+                If (Not bNameAdded) Then
+                    Return Nothing
                 End If
 
 
@@ -388,7 +402,7 @@ Namespace ADUserAuthentication
                 myDirectorySearcher.PropertiesToLoad.Add(ADGroupDataProvider.WhenChangedProperty)
 
 
-                Dim lstResults As SearchResultCollection = myDirectorySearcher.FindAll()
+                Using lstResults As SearchResultCollection = myDirectorySearcher.FindAll()
 
                 If (lstResults.Count > 0) Then
 
@@ -452,12 +466,16 @@ Namespace ADUserAuthentication
                     Next
 
                 End If
+                End Using
 
             Catch de As DirectoryServicesCOMException
                 Throw
             Catch ex As Exception
                 Throw
             Finally
+                If (bNameAdded) Then
+                    _parentLookupNames.Remove(m_name)
+                End If
                 Me.CloseConnectionDirectoryEntry()
 
             End Try
@@ -479,6 +497,7 @@ Namespace ADUserAuthentication
             Dim group As ExternalGroup = Nothing
             Dim user As ExternalUser = Nothing
             Dim subgroup As ExternalGroup = Nothing
+            Dim bNameAdded As Boolean = False
 
             Try
 
@@ -488,6 +507,11 @@ Namespace ADUserAuthentication
                     ' This is the same substitution as in GetGroupByNameAndParents; keep the two
                     ' in step.
                     m_name = m_name.Replace(ADGroupDataProvider.ADChaineTemporaireDeRemplacementPourCN, ADGroupDataProvider.ADChaineDeReplacementPourCN)
+                End If
+
+                bNameAdded = _memberLookupNames.Add(m_name)
+                If (Not bNameAdded) Then
+                    Return Nothing
                 End If
 
 
@@ -507,7 +531,7 @@ Namespace ADUserAuthentication
                 ' ajout de la propriété de recuperation duwhen changed
                 myDirectorySearcher.PropertiesToLoad.Add(ADGroupDataProvider.WhenChangedProperty)
 
-                Dim lstResults As SearchResultCollection = myDirectorySearcher.FindAll()
+                Using lstResults As SearchResultCollection = myDirectorySearcher.FindAll()
                 m_logger.Debug("ADGroupDataProvider.aspx.vb : Function GetGroupByName, nombre de groupe : " & lstResults.Count.ToString())
 
                 If (lstResults.Count > 0) Then
@@ -573,7 +597,8 @@ Namespace ADUserAuthentication
                                     If (user Is Nothing) Then
                                         subgroup = GetGroupByName(tempCN)
 
-                                        ' Nothing when the subgroup name matches no entry.
+                                        ' Nothing when the subgroup name matches no entry or is
+                                        ' already being loaded higher up.
                                         If (subgroup IsNot Nothing) Then
                                             lstsubgroups.Add(subgroup)
                                         End If
@@ -597,12 +622,16 @@ Namespace ADUserAuthentication
                     Next
 
                 End If
+                End Using
 
             Catch de As DirectoryServicesCOMException
                 Throw
             Catch ex As Exception
                 Throw
             Finally
+                If (bNameAdded) Then
+                    _memberLookupNames.Remove(m_name)
+                End If
                 Me.CloseConnectionDirectoryEntry()
 
             End Try
