@@ -256,6 +256,7 @@ Public Class ADUserDataProvider
             End If
 
         Catch ex As Exception
+            Commun.LoggingManager.GetLogger.Warn(ex.ToString())
         Finally
             If session IsNot Nothing Then
                 session.Dispose()
@@ -275,9 +276,14 @@ Public Class ADUserDataProvider
 
         Dim session As Commun.DAL.DALSession = Commun.GEDEntite.DALFactory.OpenSession
 
-        Dim profilProvider As DAL.IProfileProviderDAL = Commun.GEDEntite.DALFactory.GetDAL(session, "ProfileProvider")
+        Dim profil As ProfileData = Nothing
+        Try
+            Dim profilProvider As DAL.IProfileProviderDAL = Commun.GEDEntite.DALFactory.GetDAL(session, "ProfileProvider")
 
-        Dim profil As ProfileData = profilProvider.GetProfile(m_username, True)
+            profil = profilProvider.GetProfile(m_username, True)
+        Finally
+            session.Dispose()
+        End Try
 
         Try
             ' profil is used without a check. A missing profile raises an exception that is
@@ -331,6 +337,8 @@ Public Class ADUserDataProvider
 
         If (Not String.IsNullOrEmpty(newFilter)) Then
 
+            newFilter = EscapeLdapFilterValue(newFilter).Replace("{", "{{").Replace("}", "}}")
+
             Dim beforeLength As Integer = 0
             Dim removeLength As Integer = 0
 
@@ -367,7 +375,7 @@ Public Class ADUserDataProvider
                     ' beforeLength 14 and removeLength 3, so "def" is replaced.
                     removeLength = filter.Length() - 2 - beforeLength
 
-                    If removeLength > 0 Then
+                    If removeLength > 0 AndAlso InStr(filter, "{1}=") > 0 Then
                         builder.Remove(beforeLength, removeLength)
                         builder.Insert(beforeLength, "*")
                         filter = builder.ToString()
@@ -390,7 +398,7 @@ Public Class ADUserDataProvider
                     beforeLength = InStr(filter, "{1}=") + 3
                     removeLength = filter.Length() - 2 - beforeLength
 
-                    If removeLength > 0 Then
+                    If removeLength > 0 AndAlso InStr(filter, "{1}=") > 0 Then
                         builder.Remove(beforeLength, removeLength)
                         builder.Insert(beforeLength, newFilter)
                         filter = builder.ToString()
@@ -420,7 +428,7 @@ Public Class ADUserDataProvider
             ' Load All users.
             Dim _filter As String = String.Format(filter, ADUserDataProvider.LastNameProperty, ADUserDataProvider.FirstNameProperty)
 
-            Dim myDirectorySearcher As DirectorySearcher = GetDirectorySearcher(_filter)
+            Using myDirectorySearcher As DirectorySearcher = GetDirectorySearcher(_filter)
 
             GetPropertiesToLoad(myDirectorySearcher)
 
@@ -432,7 +440,7 @@ Public Class ADUserDataProvider
             End If
 
             'Recherche et récupération des resultats
-            Dim resultCollection As SearchResultCollection = myDirectorySearcher.FindAll()
+            Using resultCollection As SearchResultCollection = myDirectorySearcher.FindAll()
 
             'Parcours des resultats de recherche et mapping dans des objets ExternalUser
             For Each aSearchResult As SearchResult In resultCollection
@@ -444,6 +452,8 @@ Public Class ADUserDataProvider
                 End If
 
             Next
+            End Using
+            End Using
 
         Catch diex As DirectoryServicesCOMException
             Throw
@@ -472,7 +482,7 @@ Public Class ADUserDataProvider
             ' literally.
             Dim _filterAccount As String = String.Format(GetByUserNameFilter, LastNameProperty, FirstNameProperty, UserNameProperty, EscapeLdapFilterValue(_username))
 
-            Dim myDirectorySearcher As DirectorySearcher = GetDirectorySearcher(_filterAccount)
+            Using myDirectorySearcher As DirectorySearcher = GetDirectorySearcher(_filterAccount)
 
             GetPropertiesToLoad(myDirectorySearcher)
 
@@ -483,11 +493,13 @@ Public Class ADUserDataProvider
             End If
 
             'Recherche et récupération des resultats
-            Dim resultCollection As SearchResultCollection = myDirectorySearcher.FindAll()
+            Using resultCollection As SearchResultCollection = myDirectorySearcher.FindAll()
 
             If resultCollection.Count > 0 Then
                 externalUser = GetInfosUser(resultCollection.Item(0), returnAccountDisable, strDomainPathAD)
             End If
+            End Using
+            End Using
 
         Catch DiEx As DirectoryServicesCOMException
             externalUser = Nothing
@@ -540,12 +552,13 @@ Public Class ADUserDataProvider
             End If
 
             logger.Debug("ADUserDataProvider.aspx.vb : Function GetUserByCN, avant myDirectorySearcher.FindAll")
-            Dim resultCollection As SearchResultCollection = myDirectorySearcher.FindAll()
+            Using resultCollection As SearchResultCollection = myDirectorySearcher.FindAll()
 
             If resultCollection.Count > 0 Then
                 logger.Debug("ADUserDataProvider.aspx.vb : Function GetUserByCN, myDirectorySearcher.FindAll.count : " & resultCollection.Count.ToString())
                 externalUser = GetInfosUser(resultCollection.Item(0), returnAccountDisable, strDomainPathAD, logger)
             End If
+            End Using
 
         Catch DiEx As DirectoryServicesCOMException
             logger.Debug("ADUserDataProvider.aspx.vb : Function GetUserByCN, l'erreur suivante est survenue dans System.DirectoryServices.DirectoryServicesCOMException : " & DiEx.Message.ToString())
@@ -583,7 +596,7 @@ Public Class ADUserDataProvider
             myDirectorySearcher.PropertiesToLoad.Add(ADUserDataProvider.MemberOfProperty)
 
             'Recherche et récupération des resultats
-            Dim resultCollection As SearchResultCollection = myDirectorySearcher.FindAll()
+            Using resultCollection As SearchResultCollection = myDirectorySearcher.FindAll()
 
             If resultCollection.Count > 0 Then
 
@@ -610,6 +623,7 @@ Public Class ADUserDataProvider
 
                 End If
             End If
+            End Using
 
         Catch DiEx As DirectoryServicesCOMException
             groups = Nothing
