@@ -166,7 +166,7 @@ Namespace ADUserAuthentication
       Get
         Dim sb As New System.Text.StringBuilder
         sb.Append(Me.GetLastName())
-        Dim firstname As String = Me.GetFirstName().Trim()
+        Dim firstname As String = If(Me.GetFirstName(), String.Empty).Trim()
         If Not String.IsNullOrEmpty(firstname) Then
           sb.Append(", " + firstname)
         End If
@@ -179,9 +179,11 @@ Namespace ADUserAuthentication
         ' Each name is followed by ", " and the final two characters are cut: groups A and B give
         ' "A, B"; no groups give an empty string.
         Dim sb As New System.Text.StringBuilder
-        For Each group As ExternalGroup In Me.ExternalGroupList
-          sb.Append(group.Name + ", ")
-        Next
+        If Me.ExternalGroupList IsNot Nothing Then
+          For Each group As ExternalGroup In Me.ExternalGroupList
+            sb.Append(group.Name + ", ")
+          Next
+        End If
         If Not String.IsNullOrEmpty(sb.ToString()) Then
           sb.Remove(sb.Length - 2, 2)
         End If
@@ -284,7 +286,7 @@ Namespace ADUserAuthentication
     End Function
 
     Public Function GetListOfProperty() As ICollection(Of String)
-      Return DirectCast(CObj(Me._dictProperty.Keys), ICollection(Of String))
+      Return Me._dictProperty.Keys.Cast(Of String)().ToList()
     End Function
 
 #End Region
