@@ -842,7 +842,7 @@ Public Class AlrotoPrincipal
             ' never compared with idFolder.
             Dim listFolder As GED.DossierList = GetDossierParentList(objetSimple.IDParent, gedSession)
             For Each unDossier As GED.Dossier In listFolder
-                If unDossier.ID = idFolder Then
+                If unDossier IsNot Nothing AndAlso unDossier.ID = idFolder Then
                     Return True
                 End If
             Next
