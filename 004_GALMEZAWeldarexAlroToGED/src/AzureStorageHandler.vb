@@ -89,6 +89,7 @@ Public Class AzureStorageHandler
         ' The whole blob is buffered in memory.
         Dim ms As New MemoryStream()
         Await blobClient.DownloadToAsync(ms)
+        ms.Position = 0
         Return ms
     End Function
 
