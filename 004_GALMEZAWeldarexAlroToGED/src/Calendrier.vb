@@ -426,6 +426,12 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
     ''' Deletes this instance.
     ''' </summary>
     Public Overrides Sub Delete(ByVal objSession As Commun.DAL.DALSession)
+        If objSession Is Nothing Then
+            Using ownSession As DALSession = DALFactory.OpenSession()
+                Delete(ownSession)
+            End Using
+            Return
+        End If
         Dim dalCalendrier As ICalendrierDAL = CreateDalCalendrier(objSession)
         ' Only DALException is logged before being rethrown. Other exceptions pass through
         ' unlogged.
@@ -441,6 +447,12 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
     '''  Sauvegarde l'état de cet Calendrier dans le système persistant.
     ''' </summary>
     Public Overrides Sub Save(ByVal objSession As Commun.DAL.DALSession)
+        If objSession Is Nothing Then
+            Using ownSession As DALSession = DALFactory.OpenSession()
+                Save(ownSession)
+            End Using
+            Return
+        End If
         Dim dalCalendrier As ICalendrierDAL = CreateDalCalendrier(objSession)
 
         ' All validation errors are thrown together in GEDException.ErreurList before any
@@ -695,7 +707,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
                     ' When the parent has no rule, the paste is refused only if
                     ' IsClasValidDureeAvecCalendrier is on. Within cases 2 and 4, that can
                     ' only be case 2.
-                    If ObjetParent.CalendrierConservation.CalendrierRegleConservation Is Nothing OrElse ObjetParent.CalendrierConservation.CalendrierRegleConservation.ID = 0 Then
+                    If ObjetParent.CalendrierConservation Is Nothing OrElse ObjetParent.CalendrierConservation.CalendrierRegleConservation Is Nothing OrElse ObjetParent.CalendrierConservation.CalendrierRegleConservation.ID = 0 Then
                         If paramètres.IsClasValidDureeAvecCalendrier Then
                             Throw New DAL.RegleConservationValidationException(String.Empty)
                         End If
@@ -703,7 +715,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
 
                     ' A parent rule with a positive ID replaces the pasted entry's rule. The
                     ' same instance is then held by both entries.
-                    If ObjetParent.CalendrierConservation.CalendrierRegleConservation IsNot Nothing AndAlso ObjetParent.CalendrierConservation.CalendrierRegleConservation.ID > 0 Then
+                    If ObjetParent.CalendrierConservation IsNot Nothing AndAlso ObjetParent.CalendrierConservation.CalendrierRegleConservation IsNot Nothing AndAlso ObjetParent.CalendrierConservation.CalendrierRegleConservation.ID > 0 Then
                         calendrierConservationP.CalendrierRegleConservation = ObjetParent.CalendrierConservation.CalendrierRegleConservation
                     End If
 
@@ -814,7 +826,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
 
             If (ObjGed.CalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisActif <> 0 AndAlso ObjGed.CalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisActif <> 0) OrElse
                    (ObjGed.CalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisActif <> 0 AndAlso ObjGed.CalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisActif <> 0) OrElse
-                   (ObjGed.CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisActif <> 0 AndAlso ObjGed.CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisActif <> 0) OrElse
+                   (ObjGed.CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisActif <> 0 AndAlso ObjGed.CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisActif <> 0) OrElse
                    (ObjGed.CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisActif <> 0 AndAlso ObjGed.CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisActif <> 0) Then
 
                 Dim parametresConvention As Parametres = Parametres.GetParameters(objSession, IdConvention)
@@ -961,6 +973,8 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
                                 ElseIf (ObjGed.Type = GEDObjetTypes.DossierGID) Then
                                     Dim d As Dossier = CType(ObjGed, Dossier)
                                     Me.DateTransfert = d.Datefermeture.AddYears(dureeRegle)
+                                Else
+                                    Me.DateTransfert = Date.MinValue
                                 End If
                             Else
                                 Me.DateTransfert = Date.MinValue
