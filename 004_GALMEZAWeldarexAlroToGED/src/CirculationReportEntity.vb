@@ -201,12 +201,11 @@ Public Class CirculationReportEntity
                 Dim oSupport2 As New Support
                 Dim oSupport3 As New Support
 
-                If CLng(value) = 0 Or value = Nothing Then
-                    value = 0
-                End If
                 ' TypeExemplaire and Etat must already be set when Support is assigned,
                 ' because the branches below read them and not the values set later.
-                oRegleConservation = RegleConservation.GetRegleConservation(CType(value, Long), OSession)
+                If value <> Nothing AndAlso CLng(value) <> 0 Then
+                    oRegleConservation = RegleConservation.GetRegleConservation(CType(value, Long), OSession)
+                End If
 
                 ' Copy type "P" reads the primary copy of the rule and "S" the secondary. Any
                 ' other copy type, or a state other than the three tested, leaves all three
