@@ -50,6 +50,10 @@ Public Class CodeClassification
         objNew.ValidationCodeUnique = Me.ValidationCodeUnique
         objNew.Titre2 = Me.Titre2
         objNew.Remarque2 = Me.Remarque2
+        objNew.IdCodeClassificationParent = Me.IdCodeClassificationParent
+        objNew.InactiveDate = Me.InactiveDate
+        objNew.ApprobationDate = Me.ApprobationDate
+        objNew.TypeIntervention = Me.TypeIntervention
 
         Return objNew
     End Function
@@ -376,7 +380,7 @@ Public Class CodeClassification
             ' The limits are 50 characters for Code, 250 for Titre, and 1000 each for Remarque
             ' and Descripteur. Unlike Code and Titre, an empty Remarque or Descripteur is
             ' accepted.
-            If Me.Code.Length > 50 Then
+            If Len(Me.Code) > 50 Then
                 MyBase.AjouterErreurValidation(My.Resources.RegleConservation.ResourceManager.GetString("CodeLength"))
             End If
 
@@ -384,15 +388,15 @@ Public Class CodeClassification
                 MyBase.AjouterErreurValidation(My.Resources.RegleConservation.ResourceManager.GetString("TitreEmpty"))
             End If
 
-            If Me.Titre.Length > 250 Then
+            If Len(Me.Titre) > 250 Then
                 MyBase.AjouterErreurValidation(My.Resources.RegleConservation.ResourceManager.GetString("TitreLength"))
             End If
 
-            If Me.Remarque.Length > 1000 Then
+            If Len(Me.Remarque) > 1000 Then
                 MyBase.AjouterErreurValidation(My.Resources.RegleConservation.ResourceManager.GetString("RemarqueLength"))
             End If
 
-            If Me.Descripteur.Length > 1000 Then
+            If Len(Me.Descripteur) > 1000 Then
                 MyBase.AjouterErreurValidation(My.Resources.RegleConservation.ResourceManager.GetString("DescripteurLength"))
             End If
 
@@ -433,7 +437,6 @@ Public Class CodeClassification
             m_logger.Error("Erreur lors de l'association d'une règle à un Code", ex)
             Throw
         End Try
-        objReg.Dispose()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
