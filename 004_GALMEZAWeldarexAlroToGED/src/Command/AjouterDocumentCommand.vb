@@ -252,7 +252,7 @@ Namespace Command
                     ' This tests the file name, not mExtensionFile. Only a name with no dot gets
                     ' the extension appended, e.g. "rapport" with extension "pdf" becomes
                     ' "rapport.pdf".
-                    If String.IsNullOrEmpty(Me.GetExtension()) Then
+                    If String.IsNullOrEmpty(Me.GetExtension()) AndAlso Not String.IsNullOrEmpty(mExtensionFile) Then
                         .NomFichier = .NomFichier & "." & mExtensionFile
                     End If
                     .Verrouille = mLocked
