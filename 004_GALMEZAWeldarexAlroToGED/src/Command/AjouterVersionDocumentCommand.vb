@@ -108,9 +108,9 @@ Namespace Command
 
                     If Not mInputStream Is Nothing Then
                         If GED.DAL.Parametres.GetParamAffichageMiniature(mObjSession) Then
-                            Select Case mExtensionFile.ToLower()
+                            Select Case mExtensionFile.TrimStart("."c).ToLower()
                                 Case "jpeg", "jpg", "bmp", "pcx", "dib", "png", "gif", "tif", "tiff"
-                                    If AlroToUtils.ExclureFichier("." + mExtensionFile) Then
+                                    If AlroToUtils.ExclureFichier("." + mExtensionFile.TrimStart("."c)) Then
                                         ' lData refers to the same stream object as mInputStream,
                                         ' which is handed to Save later.
                                         lData = mInputStream
@@ -162,9 +162,9 @@ Namespace Command
                         ' In table mode the thumbnail is its own DataFichier row;
                         ' NomMiniatureUnique stays Nothing.
                         If GED.DAL.Parametres.GetParamAffichageMiniature(mObjSession) Then
-                            Select Case mExtensionFile.ToLower()
+                            Select Case mExtensionFile.TrimStart("."c).ToLower()
                                 Case "jpeg", "jpg", "bmp", "pcx", "dib", "png", "gif", "tif", "tiff"
-                                    If AlroToUtils.ExclureFichier("." + mExtensionFile) Then
+                                    If AlroToUtils.ExclureFichier("." + mExtensionFile.TrimStart("."c)) Then
                                         lData = mInputStream
 
                                         lMiniature = mObjVersionFichier.MiniaturiserImage(lData)
