@@ -198,7 +198,9 @@ Namespace Command
             Catch ex As Exception
 
                 'On défait la transaction avec la BD...
-                objSession.RollbackTransaction()
+                If objSession IsNot Nothing Then
+                    objSession.RollbackTransaction()
+                End If
 
                 'On trace l'erreur...
                 m_logger.Error("La commande 'CollerContenuClipboardCommand' n'a pu être exécutée correctement.", ex)
