@@ -87,7 +87,9 @@ Public Class LierContenuClipboardCommand
             ' entries are still there for another try.
             mObjClipboard.Clear()
         Catch ex As Exception
-            ObjSession.RollbackTransaction()
+            If ObjSession IsNot Nothing Then
+                ObjSession.RollbackTransaction()
+            End If
             m_logger.Error("La commande 'LierContenuClipboardCommand' n'a pu être exécutée correctement.", ex)
             Throw
         Finally
