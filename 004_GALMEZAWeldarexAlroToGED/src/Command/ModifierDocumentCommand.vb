@@ -55,7 +55,7 @@ Namespace Command
 
                 ' A blank title falls back to the current version's file name, so VersionCourrante
                 ' must be loaded on the Fichier.
-                If mObjFichier.Titre.Trim() = "" OrElse mObjFichier.Titre = String.Empty OrElse mObjFichier.Titre = Nothing Then
+                If mObjFichier.Titre = Nothing OrElse mObjFichier.Titre = String.Empty OrElse mObjFichier.Titre.Trim() = "" Then
                     mObjFichier.Titre = mObjFichier.VersionCourrante.NomFichier
                 End If
 
