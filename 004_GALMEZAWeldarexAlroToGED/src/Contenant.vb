@@ -658,7 +658,7 @@ Public Class Contenant
                     ' A failing child does not stop the loop. Each error and its id are added
                     ' together, so their indexes stay paired.
                     subdestroyError.Add(ex)
-                    myParentChildrenError.Add(dosPhysique.Id)
+                    myParentChildrenError.Add(rs.IdDossPhysique)
                 End Try
             Next
         Else
