@@ -938,6 +938,7 @@ Public Class ContenantReportEntity
                     End If
                 End If
             Catch ex As Exception
+                Throw
             End Try
             Return oresult
         End Get
