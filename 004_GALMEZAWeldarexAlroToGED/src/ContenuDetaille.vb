@@ -233,18 +233,25 @@ Public Class ContenuDetaille
 		If beginTransaction Then
 			objSession.BeginTransaction()
 		End If
-		' The file's retention state is saved before the detailed content is created, inside
-		' the same transaction.
-		If m_shouldUpdateReference Then
-			UpdateReference(objSession)
-		End If
-		GetDAL(objSession).Creer(Me)
-		' Indexing is requested before the commit, on the same session.
-		Dim cmdSendToIndexingSystem As New SendIndexingRequestCommand(Me.IdDossPhysique, Me.IdConvention, objSession)
-		cmdSendToIndexingSystem.Executer()
-		If beginTransaction Then
-			objSession.CommitTransaction()
-		End If
+		Try
+			' The file's retention state is saved before the detailed content is created, inside
+			' the same transaction.
+			If m_shouldUpdateReference Then
+				UpdateReference(objSession)
+			End If
+			GetDAL(objSession).Creer(Me)
+			' Indexing is requested before the commit, on the same session.
+			Dim cmdSendToIndexingSystem As New SendIndexingRequestCommand(Me.IdDossPhysique, Me.IdConvention, objSession)
+			cmdSendToIndexingSystem.Executer()
+			If beginTransaction Then
+				objSession.CommitTransaction()
+			End If
+		Catch
+			If beginTransaction Then
+				objSession.RollbackTransaction()
+			End If
+			Throw
+		End Try
 	End Sub
 	#End Region
 
