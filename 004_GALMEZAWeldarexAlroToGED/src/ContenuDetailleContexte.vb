@@ -53,10 +53,12 @@ Public Class ContenuDetailleContexte
 		Dim list As List(Of ContenuDetaille) = m_iContenuDetaille.ObtenirListeContenuDetailleParContenant(idContenant)
 
 		Dim result As New SortableBindingList(Of ContenuDetaille)
-		' Each item gets its references loaded, meaning a file, unit and container lookup per
+		' When loadReference is set, each item gets its references loaded, meaning a file, unit and container lookup per
 		' item.
 		For Each cntnt As ContenuDetaille In list
-			cntnt.LoadReference(m_oSession)
+			If loadReference Then
+				cntnt.LoadReference(m_oSession)
+			End If
 			result.Add(cntnt)
 		Next
 
