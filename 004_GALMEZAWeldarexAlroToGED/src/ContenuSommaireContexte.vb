@@ -91,7 +91,10 @@ Public Class ContenuSommaireContexte : Implements IDisposable
   ''' </summary>
   Public Sub DesassocierContenantAContenuSommaire(ByVal idContenuSommaire As Long)
     ' Deleting goes through ContenuSommaire.Delete, so an active circulation still blocks it.
-    Me.ObtenirUnContenuSommaire(idContenuSommaire).Delete(m_oSession)
+    Dim oContenuSommaire As ContenuSommaire = Me.ObtenirUnContenuSommaire(idContenuSommaire)
+    If oContenuSommaire IsNot Nothing Then
+      oContenuSommaire.Delete(m_oSession)
+    End If
   End Sub
 #End Region
 
