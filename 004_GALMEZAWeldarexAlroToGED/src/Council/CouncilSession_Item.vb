@@ -77,11 +77,12 @@ Public Class CouncilSession_Item
 
 
     ''' <summary>
-    ''' Each read queries the "ProposePar" form link. It returns False when no form is linked or the
-    ''' lookup throws.
+    ''' Each read queries the "ProposePar" form link unless a value has been assigned. It returns
+    ''' False when no form is linked; a failed lookup throws.
     ''' </summary>
     Public Property HasProposedBy As Boolean
         Get
+            If m_hasProposedBySet Then Return m_hasProposedBy
             Dim result = False
             Try
                 If Not ObjectForm Is Nothing Then
@@ -94,23 +95,26 @@ Public Class CouncilSession_Item
 
                 End If
             Catch ex As Exception
-
+                Throw
             End Try
 
             Return result
         End Get
         Set(value As Boolean)
             m_hasProposedBy = value
+            m_hasProposedBySet = True
         End Set
     End Property
     Private m_hasProposedBy As Boolean
+    Private m_hasProposedBySet As Boolean
 
     ''' <summary>
-    ''' Each read queries the "AppuyePar" form link. It returns False when no form is linked or the
-    ''' lookup throws.
+    ''' Each read queries the "AppuyePar" form link unless a value has been assigned. It returns
+    ''' False when no form is linked; a failed lookup throws.
     ''' </summary>
     Public Property HasSupportedBy As Boolean
         Get
+            If m_hasSupportedBySet Then Return m_hasSupportedBy
             Dim result = False
             Try
                 If Not ObjectForm Is Nothing Then
@@ -123,16 +127,18 @@ Public Class CouncilSession_Item
 
                 End If
             Catch ex As Exception
-
+                Throw
             End Try
 
             Return result
         End Get
         Set(value As Boolean)
             m_hasSupportedBy = value
+            m_hasSupportedBySet = True
         End Set
     End Property
     Private m_hasSupportedBy As Boolean
+    Private m_hasSupportedBySet As Boolean
     Public Property CommentBefore As String
     Public Property CommentBefore2 As String
     Public Property CommentAfter As String
