@@ -254,9 +254,9 @@ Public Class DelaisConservation
     End Sub
 
     ''' <summary>
-    ''' Only numeric types are checked. Codes longer than 9 characters are cut to 9 before parsing
-    ''' so Integer.Parse stays within Int32. The limits keep the day count within 99999999: 273972 ×
-    ''' 365 = 99999780 and 3333333 × 30 = 99999990. A code IsNumeric accepts but Integer.Parse
+    ''' Only numeric types are checked. The whole code is parsed as a Decimal so long codes
+    ''' do not overflow. The limits keep the day count within 99999999: 273972 ×
+    ''' 365 = 99999780 and 3333333 × 30 = 99999990. A code IsNumeric accepts but the parse
     ''' rejects, such as "1.5", lands in the Catch and is reported as non-numeric.
     ''' </summary>
     Function ValidateCode() As String
@@ -264,17 +264,21 @@ Public Class DelaisConservation
             Try
                 Dim tmp As String
                 If IsNumeric(Code) Then
-                    If (Code.Length > 9) Then tmp = Code.Substring(0, 9) Else tmp = Code
+                    tmp = Code
                 Else
                     Return My.Resources.DelaisConservation.ResourceManager.GetString("CodeInvalideNumerique")
                 End If
-                If Integer.Parse(tmp) > 273972 And TypeDelais = DelaisType.ANNEES Then
+                Dim valeur As Decimal = Decimal.Parse(tmp, System.Globalization.NumberStyles.Integer)
+                If valeur < 0 Then
+                    Return My.Resources.DelaisConservation.ResourceManager.GetString("CodeInvalideNumerique")
+                End If
+                If valeur > 273972 And TypeDelais = DelaisType.ANNEES Then
                     Return My.Resources.DelaisConservation.ResourceManager.GetString("CodeNumeriqueMaxAnnee")
                 End If
-                If Integer.Parse(tmp) > 3333333 And TypeDelais = DelaisType.MOIS Then
+                If valeur > 3333333 And TypeDelais = DelaisType.MOIS Then
                     Return My.Resources.DelaisConservation.ResourceManager.GetString("CodeNumeriqueMaxMois")
                 End If
-                If Integer.Parse(tmp) > 99999999 And TypeDelais = DelaisType.JOURS Then
+                If valeur > 99999999 And TypeDelais = DelaisType.JOURS Then
                     Return My.Resources.DelaisConservation.ResourceManager.GetString("CodeNumeriqueMaxJour")
                 End If
             Catch ex As Exception
