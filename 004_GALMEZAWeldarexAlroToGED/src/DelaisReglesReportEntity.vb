@@ -260,10 +260,8 @@ Public Class DelaisReglesReportEntity
 						End If
 					End If
 					If Not (String.IsNullOrEmpty(_RegleNew.ExemplaireSecondaire.RemarqueInactif)) Then
-						If (_RegleNew.ExemplaireSecondaire.RemarqueSemiActif <> _RegleNew.ExemplaireSecondaire.RemarqueInactif) Then
-							If lstRemarquesCodes.IndexOf(_RegleNew.ExemplaireSecondaire.RemarqueInactif) > -1 Then
-								objNewDelaisRegle.RegleRefRemarqueInactif = "R" & CStr(1 + lstRemarquesCodes.IndexOf(_RegleNew.ExemplaireSecondaire.RemarqueInactif))
-							End If
+						If lstRemarquesCodes.IndexOf(_RegleNew.ExemplaireSecondaire.RemarqueInactif) > -1 Then
+							objNewDelaisRegle.RegleRefRemarqueInactif = "R" & CStr(1 + lstRemarquesCodes.IndexOf(_RegleNew.ExemplaireSecondaire.RemarqueInactif))
 						End If
 					End If
 
