@@ -130,9 +130,10 @@ Public Class Depot
     Public Function GetDepositListByLocation(ByVal idEmplacement As Long) As List(Of Depot)
         ' Opens its own session from the factory instead of taking one, so this read does not
         ' share a caller's session. No field of this instance is used.
-        Dim objSession As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession = GEDEntite.DALFactory.OpenSession
-        Dim oIdepot As IDepotDAL = CType(GEDEntite.DALFactory.GetDAL(objSession, "Depot"), IDepotDAL)
-        Return oIdepot.GetDepositListByLocation(idEmplacement)
+        Using objSession As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession = GEDEntite.DALFactory.OpenSession
+            Dim oIdepot As IDepotDAL = CType(GEDEntite.DALFactory.GetDAL(objSession, "Depot"), IDepotDAL)
+            Return oIdepot.GetDepositListByLocation(idEmplacement)
+        End Using
     End Function
 
     ''' <summary>
