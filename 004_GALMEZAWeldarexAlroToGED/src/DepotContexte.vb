@@ -210,9 +210,9 @@ Public Class DepotContexte
         ' the direction.
         If propriete <> "" Then
             Dim temp() As String = propriete.Split(New Char() {" "c})
-            Dim idirection As Integer = 1
+            Dim idirection As Integer = 0
             If temp.Length > 1 Then
-                idirection = CType(IIf(temp(1) = "DESC", 0, 1), Integer)
+                idirection = CType(IIf(temp(1) = "DESC", 1, 0), Integer)
             End If
             sortableBindingList.SortList(temp(0), idirection)
         End If
@@ -240,9 +240,9 @@ Public Class DepotContexte
 
         If propriete <> "" Then
             Dim temp() As String = propriete.Split(New Char() {" "c})
-            Dim idirection As Integer = 1
+            Dim idirection As Integer = 0
             If temp.Length > 1 Then
-                idirection = CType(IIf(temp(1) = "DESC", 0, 1), Integer)
+                idirection = CType(IIf(temp(1) = "DESC", 1, 0), Integer)
             End If
             sortableBindingList.SortList(temp(0), idirection)
         End If
@@ -274,9 +274,9 @@ Public Class DepotContexte
 
         If propriete <> "" Then
             Dim temp() As String = propriete.Split(New Char() {" "c})
-            Dim idirection As Integer = 1
+            Dim idirection As Integer = 0
             If temp.Length > 1 Then
-                idirection = CType(IIf(temp(1) = "DESC", 0, 1), Integer)
+                idirection = CType(IIf(temp(1) = "DESC", 1, 0), Integer)
             End If
             sortableBindingList.SortList(temp(0), idirection)
         End If
