@@ -77,6 +77,7 @@ Public Class DiffusionSynchro
                 ' Each kept entry is reassigned to the target passed in, whatever IdDiffDest it
                 ' carried.
                 obj.IdDiffDest = idDiffDest
+                obj.Id = 0
                 obj.Save(objSession)
             End If
         Next
