@@ -61,7 +61,7 @@ Public Class PGPowerPointExPropertiesExtractor
             Dim listPptProperties As New List(Of OfficeProperty)
             ' A password error raised while loading is caught below as InvalidPasswordException
             ' and mapped to FileLockedByPassword.
-            Dim pps As New Aspose.Slides.Presentation(file)
+            Using pps As New Aspose.Slides.Presentation(file)
             Dim propties As Aspose.Slides.DocumentProperties = pps.DocumentProperties
             Dim pptProperty As OfficeProperty
 
@@ -192,6 +192,7 @@ Public Class PGPowerPointExPropertiesExtractor
             listPptProperties.Add(pptProperty)
 
             Return listPptProperties
+            End Using
 
         Catch ex As Aspose.Slides.InvalidPasswordException
             Throw New FileLockedByPassword("Impossible de faire l'extraction des métadonnées du document puisque celui est verrouillé par un mot passe.", ex)
