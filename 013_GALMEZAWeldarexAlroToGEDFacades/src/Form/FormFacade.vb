@@ -479,7 +479,7 @@ Public Class FormFacade
         Dim dossParentList As GED.DossierList = fileObjFacade.GetDossierParentList(objet.IDParent, objSession)
 
         For Each folder As GED.Dossier In dossParentList
-            If folder.ID = idFolder Then
+            If folder IsNot Nothing AndAlso folder.ID = idFolder Then
                 isFound = True
                 Exit For
             End If
