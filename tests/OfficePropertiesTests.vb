@@ -199,4 +199,21 @@ Public Class OfficePropertiesTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ExtractAllProperties_DamagedFile_LeavesTheFileClosed()
+        For Each extension In {".doc", ".docx", ".xls", ".xlsx", ".ppt", ".pptx"}
+            Dim file = OfficeFiles.TempPath(extension)
+            IO.File.WriteAllBytes(file, New Byte() {&H50, &H4B, 3, 4, 1, 2, 3, 4, 5, 6, 7, 8})
+            Try
+                Dim extractor = New PGOfficePropertiesExtractorFactory().CreateExtractor(file)
+                Assert.ThrowsAny(Of Exception)(Function() extractor.ExtractAllProperties(file))
+                ' The failed extraction has let go of the file: it can be opened for writing, unshared.
+                Using IO.File.Open(file, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None)
+                End Using
+            Finally
+                IO.File.Delete(file)
+            End Try
+        Next
+    End Sub
+
 End Class
