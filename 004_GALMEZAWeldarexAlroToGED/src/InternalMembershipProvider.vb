@@ -176,7 +176,7 @@ Public Class InternalMembershipProvider
             Return True
         Catch ex As Exception
             m_logger.[Error](ex.Message, ex)
-            dsWriter.RollbackTransaction()
+            If dsWriter IsNot Nothing Then dsWriter.RollbackTransaction()
             Throw New ProviderException(ex.Message, ex)
         Finally
             If dsWriter IsNot Nothing Then
@@ -199,7 +199,7 @@ Public Class InternalMembershipProvider
             dsWriter.CommitTransaction()
         Catch ex As Exception
             m_logger.[Error](ex.Message, ex)
-            dsWriter.RollbackTransaction()
+            If dsWriter IsNot Nothing Then dsWriter.RollbackTransaction()
             Throw New ProviderException(ex.Message, ex)
         Finally
             If dsWriter IsNot Nothing Then
@@ -247,7 +247,7 @@ Public Class InternalMembershipProvider
             Return True
         Catch ex As Exception
             m_logger.[Error](ex.Message, ex)
-            ds.RollbackTransaction()
+            If ds IsNot Nothing Then ds.RollbackTransaction()
             Throw New ProviderException(ex.Message, ex)
         Finally
             If ds IsNot Nothing Then
@@ -275,7 +275,7 @@ Public Class InternalMembershipProvider
             Return True
         Catch ex As Exception
             m_logger.[Error](ex.Message, ex)
-            ds.RollbackTransaction()
+            If ds IsNot Nothing Then ds.RollbackTransaction()
             Throw New ProviderException(ex.Message, ex)
         Finally
             If ds IsNot Nothing Then
@@ -382,7 +382,7 @@ Public Class InternalMembershipProvider
             Return True
         Catch ex As Exception
             m_logger.[Error](ex.Message, ex)
-            ds.RollbackTransaction()
+            If ds IsNot Nothing Then ds.RollbackTransaction()
             Throw
         Finally
             If ds IsNot Nothing Then
@@ -531,7 +531,7 @@ Public Class InternalMembershipProvider
             Return u
         Catch ex As Exception
             m_logger.[Error](ex.Message, ex)
-            ds.RollbackTransaction()
+            If ds IsNot Nothing Then ds.RollbackTransaction()
             Throw New ProviderException(ex.Message, ex)
         Finally
             If ds IsNot Nothing Then
@@ -562,7 +562,7 @@ Public Class InternalMembershipProvider
             Return u
         Catch ex As Exception
             m_logger.[Error](ex.Message, ex)
-            ds.RollbackTransaction()
+            If ds IsNot Nothing Then ds.RollbackTransaction()
             Throw New ProviderException(ex.Message, ex)
         Finally
             If ds IsNot Nothing Then
@@ -670,7 +670,7 @@ Public Class InternalMembershipProvider
             ds.CommitTransaction()
         Catch ex As Exception
             m_logger.[Error](ex.Message, ex)
-            ds.RollbackTransaction()
+            If ds IsNot Nothing Then ds.RollbackTransaction()
             Throw New ProviderException(ex.Message, ex)
         Finally
             If ds IsNot Nothing Then
@@ -829,7 +829,7 @@ Public Class InternalMembershipProvider
             ds.CommitTransaction()
         Catch ex As Exception
             m_logger.[Error](ex.Message, ex)
-            ds.RollbackTransaction()
+            If ds IsNot Nothing Then ds.RollbackTransaction()
             Throw New ProviderException(ex.Message, ex)
         Finally
             If ds IsNot Nothing Then
@@ -872,7 +872,7 @@ Public Class InternalMembershipProvider
 
         Catch ex As Exception
             m_logger.[Error](ex.Message, ex)
-            ds.RollbackTransaction()
+            If ds IsNot Nothing Then ds.RollbackTransaction()
             Throw New ProviderException(ex.Message, ex)
         Finally
             If ds IsNot Nothing Then
