@@ -420,6 +420,23 @@ Public Class GedRetentionDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Calendar_TransferDateComputedFromTheDigitalPrimaryCopysActiveDelay()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Numerique")
+            Dim active As New DelaisConservation With {.ConventionId = folder.IdConvention, .Code = "2", .Description = "Deux ans", .IsActif = True, .TypeDelais = DelaisType.ANNEES}
+            active.Save(session)
+            ' Only the digital primary copy has an active delay.
+            Dim plan As Calendrier = NewCalendar(session, folder.IdConvention)
+            plan.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE
+            plan.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisActif = active.Id
+
+            Dim link As URL = NewUrl(session, folder, "Numerique", "https://example.org/n", plan)
+            Dim calendar As Calendrier = plan.CompleterInfoCalendrier(link, folder.IdConvention, session)
+            Assert.Equal(link.ModifieLe.AddYears(2), calendar.DateTransfert)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Physical archives: deposits, locations, containers and their contents, physical folders and documents.</summary>
@@ -499,6 +516,25 @@ Public Class GedPhysicalArchivesDbTests
 
             Assert.Equal(Contenant.ETAT.INACTIF, Contenant.GetContenant(container.ID, session).EtatCourant)
             Assert.Contains(GEDObjet.GetListeEvenement(container.ID, 0, -1).Cast(Of Evenement)(), Function(e) e.TypeEvenement = TypeEvenement.DateReelleModif)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CirculationReport_SupportClearedAfterARuleWithAMedium()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim medium As New Support With {.Code = NewCode("M"), .Description = "Papier", .TypeSupport = TypeSupport.Physique}
+            medium.Save(session)
+            Dim rule As New RegleConservation With {.Code = NewCode("R"), .Titre = "Pieces comptables", .IdConvention = idConvention}
+            rule.ExemplairePrimaire.IDSupportActif1 = medium.Id
+            rule.Save(session)
+
+            Dim row As New CirculationReportEntity With {.OSession = session, .TypeExemplaire = "P", .Etat = "Actif"}
+            row.Support = CStr(rule.ID)
+            Assert.Equal(medium.Code, row.Support)
+            ' A row with no rule gets no medium.
+            row.Support = ""
+            Assert.True(String.IsNullOrEmpty(row.Support))
         End Using
     End Sub
 
