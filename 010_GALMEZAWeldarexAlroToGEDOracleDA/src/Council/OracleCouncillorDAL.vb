@@ -303,7 +303,7 @@ Public Class OracleCouncillorDAL : Inherits BaseDAL : Implements GALMEZA.Weldare
     ''' </summary>
     Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, loadAllChild As Boolean, ByVal idConvention As Long) As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.Councillor) Implements GALMEZA.Weldarex.AlroTo.Commun.DAL.IBaseDal(Of Councillor).GetAll
 
-        Return GetAll(Nothing, Nothing, idConvention)
+        Return GetAll(typeSearch, textSearch, idConvention)
 
     End Function
 
