@@ -233,7 +233,7 @@ Namespace Council
         End Function
 
         Public Function GetAll(ByVal typeSearch As String, ByVal textSearch As String, ByVal loadAllChild As Boolean, ByVal idConvention As Long) As GALMEZA.Weldarex.AlroTo.Commun.SortableBindingList(Of CouncilSession_AssemblyType) Implements ICouncilSessionAssemblyTypeDAL.GetAll
-            Return GetAll(Nothing, Nothing, idConvention)
+            Return GetAll(typeSearch, textSearch, idConvention)
         End Function
 
         Public Function Save(ByVal AssemblyType As CouncilSession_AssemblyType) As CouncilSession_AssemblyType Implements ICouncilSessionAssemblyTypeDAL.Save
