@@ -241,7 +241,12 @@ Public Class OracleCouncilSessionDAL
             objCommand.ExecuteNonQuery()
 
             'Supprimer le contenu du header
-            If Not String.IsNullOrEmpty(obj.MinutesHeaderNomUnique) Then
+            If obj.MinutesHeaderID <> 0 Then
+                objRawDataCommand = OracleCommon.CreateOracleTextCommand("DELETE FROM dataFichier WHERE id = :rawDataId", Me.DataSourceConnection)
+                Me.Session.BindToTransaction(objRawDataCommand)
+                OracleCommon.AddParamToCommand(objRawDataCommand, "rawDataId", OracleDbType.Int64, obj.MinutesHeaderID)
+                objRawDataCommand.ExecuteNonQuery()
+            ElseIf Not String.IsNullOrEmpty(obj.MinutesHeaderNomUnique) Then
                 AlroToUtils.DeleteFileFromDisk(obj.MinutesHeaderNomUnique)
             End If
 
@@ -262,6 +267,7 @@ Public Class OracleCouncilSessionDAL
             If ownTransaction Then
                 Me.Session.CommitTransaction()
             End If
+            Return True
 
         Catch ex As Exception
             If ownTransaction Then
