@@ -512,8 +512,8 @@ Namespace Council
                     ' Notes are synced only after the row insert or update, so that the item has
                     ' an Id to link to. When LstNotes is Nothing, stored notes are left untouched.
                     ' Notes flagged Duplicate are deleted by Id. A note with text in Note or Note2
-                    ' is copied onto the first stored note whose item Id matches this item, and
-                    ' that stored note is saved. If none matches, the note itself is linked and
+                    ' is copied onto the stored note with the same Id, and that stored note is
+                    ' saved. If none matches, the note itself is linked and
                     ' saved. A blank note is deleted if it has an Id and ignored if its Id is 0.
                     If CouncilSessionItem.LstNotes IsNot Nothing Then
                         Dim lstNotesDb As SortableBindingList(Of CouncilSession_ItemNote) = CouncilSessionItemNoteDAL.Get(CouncilSessionItem, Enums.NoteTypeEnum.PersonalNote)
@@ -527,7 +527,7 @@ Namespace Council
                                 ' delete-or-ignore branch below.
                                 If Not String.IsNullOrEmpty(itemNote.Note) OrElse Not String.IsNullOrEmpty(itemNote.Note2) Then
                                     For Each itemNoteDb As CouncilSession_ItemNote In lstNotesDb
-                                        If itemNoteDb.CouncilSession_Item.Id = CouncilSessionItem.Id Then
+                                        If itemNoteDb.Id = itemNote.Id Then
                                             bExists = True
                                             itemNoteDb.Note = itemNote.Note
                                             itemNoteDb.Note2 = itemNote.Note2
