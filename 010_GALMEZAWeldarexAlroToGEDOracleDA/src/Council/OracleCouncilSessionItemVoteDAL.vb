@@ -302,6 +302,9 @@ Namespace Council
                 ' new item.
                 If Not list Is Nothing AndAlso list.Count > 0 Then
                     For Each itemToSave As CouncilSession_ItemVote In list
+                        If Not newItem Then
+                            itemToSave.Id = 0
+                        End If
                         Me.Save(itemToSave)
                     Next
                 End If
