@@ -187,6 +187,7 @@ Namespace Council
                 If bStartTransaction Then
                     Session.CommitTransaction()
                 End If
+                Return True
             Catch ex As Exception
 
                 ' There was an error during the delete.  Rollback the transaction, if one is open.
