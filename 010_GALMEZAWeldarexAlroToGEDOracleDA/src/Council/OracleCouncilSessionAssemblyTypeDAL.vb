@@ -84,6 +84,7 @@ Namespace Council
 
                 ' --- Commit the transaction
                 If transactionStarted Then Session.CommitTransaction()
+                Return True
 
             Catch ex As Exception
                 ' Roll back only a transaction begun by this call, then wrap the error so callers
