@@ -105,6 +105,7 @@ Namespace Council
                 If transactionIsForced Then
                     Session.CommitTransaction()
                 End If
+                Return True
             Catch ex As Exception
                 If transactionIsForced Then
                     Session.RollbackTransaction()
