@@ -168,6 +168,7 @@ Namespace Council
                 If _transactionActive Then
                     Session.CommitTransaction()
                 End If
+                Return True
 
             Catch ex As Exception
                 If _transactionActive Then
