@@ -102,6 +102,7 @@ Namespace Council
                 If isAutoCommit Then
                     Me.Session.CommitTransaction()
                 End If
+                Return True
 
             Catch ex As Exception
                 ' The rollback happens only for a transaction opened here. A caller's transaction
