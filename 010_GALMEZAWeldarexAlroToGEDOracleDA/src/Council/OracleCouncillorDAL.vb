@@ -91,6 +91,7 @@ Public Class OracleCouncillorDAL : Inherits BaseDAL : Implements GALMEZA.Weldare
             If bCommitNeed Then
                 Session.CommitTransaction()
             End If
+            Return True
 
         Catch ex As Exception
             ' In a caller's transaction, nothing is rolled back here. The wrapped exception leaves
