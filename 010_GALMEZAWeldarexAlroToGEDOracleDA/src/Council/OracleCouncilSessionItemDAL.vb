@@ -107,6 +107,7 @@ Namespace Council
                 cmd.ExecuteNonQuery()
 
                 If isTransaction Then Session.CommitTransaction()
+                Return True
 
             Catch ex As Exception
                 ' The rollback happens only when this method opened the transaction. The error is
