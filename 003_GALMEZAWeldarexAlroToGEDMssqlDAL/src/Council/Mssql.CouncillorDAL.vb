@@ -108,6 +108,7 @@ Namespace Council
                 If commitInProgress Then
                     Session.CommitTransaction()
                 End If
+                Return True
             Catch ex As Exception
                 If commitInProgress Then
                     Session.RollbackTransaction()
