@@ -176,6 +176,7 @@ Namespace Council
                 cmd.ExecuteNonQuery()
 
                 If TransactionOpened Then Session.CommitTransaction()
+                Return True
             Catch ex As Exception
                 ' This rolls back only a transaction opened here. In a joined transaction the
                 ' exception is wrapped and the caller decides.
