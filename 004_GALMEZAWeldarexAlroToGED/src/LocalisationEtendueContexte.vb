@@ -64,8 +64,8 @@ Public Class LocalisationEtendueContexte : Implements IDisposable
 
     ''' <summary>
     ''' SortExpression is "Property" or "Property DESC". Only an exact second word "DESC" gives
-    ''' direction 0; anything else gives 1. For example, "Code DESC" calls SortList("Code", 0). An
-    ''' empty expression sorts on Code with the same direction value 0 as "DESC".
+    ''' direction 1; anything else gives 0. For example, "Code DESC" calls SortList("Code", 1). An
+    ''' empty expression sorts on Code with direction 0, ascending.
     ''' </summary>
     Public Function ObtenirListeLocalisationEtendue(ByVal SortExpression As String) As Commun.SortableBindingList(Of LocalisationEtendue)
         Dim ListObjet As Commun.SortableBindingList(Of LocalisationEtendue) = New Commun.SortableBindingList(Of LocalisationEtendue)
@@ -80,13 +80,13 @@ Public Class LocalisationEtendueContexte : Implements IDisposable
 
         If SortExpression <> "" Then
             ' The split is on one space, so "Code  DESC" yields {"Code", "", "DESC"}, and the
-            ' direction stays 1.
+            ' direction stays 0.
             Dim getSort() As String = SortExpression.Split(CType(" ", Char))
-            Dim oDirection As Integer = 1
+            Dim oDirection As Integer = 0
 
 
             If (getSort.Length > 1) Then
-                oDirection = CInt(IIf(getSort(1) = "DESC", 0, 1))
+                oDirection = CInt(IIf(getSort(1) = "DESC", 1, 0))
             End If
 
             ListObjet.SortList(getSort(0), oDirection)
@@ -114,11 +114,11 @@ Public Class LocalisationEtendueContexte : Implements IDisposable
 
         If SortExpression <> "" Then
             Dim getSort() As String = SortExpression.Split(CType(" ", Char))
-            Dim oDirection As Integer = 1
+            Dim oDirection As Integer = 0
 
 
             If (getSort.Length > 1) Then
-                oDirection = CInt(IIf(getSort(1) = "DESC", 0, 1))
+                oDirection = CInt(IIf(getSort(1) = "DESC", 1, 0))
             End If
 
             objListLocalisationEtendue.SortList(getSort(0), oDirection)
@@ -140,11 +140,11 @@ Public Class LocalisationEtendueContexte : Implements IDisposable
 
         If SortExpression <> "" Then
             Dim getSort() As String = SortExpression.Split(CType(" ", Char))
-            Dim oDirection As Integer = 1
+            Dim oDirection As Integer = 0
 
 
             If (getSort.Length > 1) Then
-                oDirection = CInt(IIf(getSort(1) = "DESC", 0, 1))
+                oDirection = CInt(IIf(getSort(1) = "DESC", 1, 0))
             End If
 
             objListLocalisationEtendue.SortList(getSort(0), oDirection)
@@ -166,11 +166,11 @@ Public Class LocalisationEtendueContexte : Implements IDisposable
 
         If SortExpression <> "" Then
             Dim getSort() As String = SortExpression.Split(CType(" ", Char))
-            Dim oDirection As Integer = 1
+            Dim oDirection As Integer = 0
 
 
             If (getSort.Length > 1) Then
-                oDirection = CInt(IIf(getSort(1) = "DESC", 0, 1))
+                oDirection = CInt(IIf(getSort(1) = "DESC", 1, 0))
             End If
 
             objListLocalisationEtendue.SortList(getSort(0), oDirection)
@@ -193,11 +193,11 @@ Public Class LocalisationEtendueContexte : Implements IDisposable
 
         If SortExpression <> "" Then
             Dim getSort() As String = SortExpression.Split(CType(" ", Char))
-            Dim oDirection As Integer = 1
+            Dim oDirection As Integer = 0
 
 
             If (getSort.Length > 1) Then
-                oDirection = CInt(IIf(getSort(1) = "DESC", 0, 1))
+                oDirection = CInt(IIf(getSort(1) = "DESC", 1, 0))
             End If
 
             objListLocalisationEtendue.SortList(getSort(0), oDirection)
