@@ -85,13 +85,13 @@ Public Class TypeDeContenantContexte
         Next
 
         ' SortExpression is "Field" or "Field DESC". Example: "Code DESC" sorts by Code with
-        ' direction 0, descending; "Code" or "Code ASC" uses 1, ascending. Only an exact,
+        ' direction 1, descending; "Code" or "Code ASC" uses 0, ascending. Only an exact,
         ' upper-case "DESC" gives descending; tokens after the second are ignored.
         If SortExpression <> "" Then
             Dim stokenized As String() = SortExpression.Split(" "c)
-            Dim n As Integer = 1
+            Dim n As Integer = 0
             If stokenized.Length > 1 Then
-                n = CInt(IIf(stokenized(1) = "DESC", 0, 1))
+                n = CInt(IIf(stokenized(1) = "DESC", 1, 0))
             End If
 
             listeResultat.SortList(stokenized(0), n)
