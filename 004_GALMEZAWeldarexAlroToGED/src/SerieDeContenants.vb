@@ -162,7 +162,7 @@ Public Class SerieDeContenantsContexte
 
 	''' <summary>
 	''' SortExpression is "Property" or "Property DESC". For example, "Code DESC" sorts on Code
-	''' with direction 0, and "Code" or "Code ASC" gives direction 1. An empty string keeps the
+	''' with direction 1, and "Code" or "Code ASC" gives direction 0. An empty string keeps the
 	''' order returned by the DAL.
 	''' </summary>
 	Public Function ObtenirSerieDeContenantListe(ByVal SortExpression As String) As Commun.SortableBindingList(Of SerieDeContenants)
@@ -176,8 +176,8 @@ Public Class SerieDeContenantsContexte
 			' The split is on a single space, so "Code  DESC" with two spaces puts an empty
 			' string in parties(1) and sorts ascending.
 			Dim parties() As String = SortExpression.Split(CChar(" "))
-			Dim SortDirection As Integer = 1
-			If (parties.Length > 1) Then SortDirection = CInt(IIf(parties(1) = "DESC", 0, 1))
+			Dim SortDirection As Integer = 0
+			If (parties.Length > 1) Then SortDirection = CInt(IIf(parties(1) = "DESC", 1, 0))
 			sbl.SortList(parties(0), SortDirection)
 		End If
 
