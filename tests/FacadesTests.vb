@@ -618,4 +618,31 @@ Public Class FacadesTests
         Return rule.ID
     End Function
 
+    <Fact>
+    Public Sub CouncilSessionItemFacade_AddCouncillorVote_keeps_the_votes_already_recorded_for_the_item()
+        Dim form As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim item As Long = NewCouncilItem(session, NewCouncil(session), form)
+            Dim members As New List(Of GALMEZA.Weldarex.AlroTo.GED.Council.Councillor)
+            For i As Integer = 1 To 2
+                Dim member As New GALMEZA.Weldarex.AlroTo.GED.Council.Councillor With {.ConventionId = ServiceSeed.ConventionId, .CouncillorName = ServiceSeed.NewKey("Elu"),
+                    .CouncillorNumber = CStr(i), .NumberOfVotes = 1, .CreerPar = ServiceSeed.UserName, .ModifiePar = ServiceSeed.UserName}
+                Call New CouncillorFacade().Save(member, session)
+                members.Add(member)
+            Next
+            Dim council As New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession With {.Councillors = New SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.Councillor) From {members(0)},
+                .Items = New SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_Item) From {New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_Item With {.Id = item, .ObjectId = form}}}
+            Dim facade As New CouncilSessionItemFacade()
+            facade.GenerateUnanimousVote(council, ServiceSeed.ConventionId, "Adopte", "Adopted", session)
+
+            ' The second member joins the session: the item's stored votes are read back and saved with the new one.
+            Dim votes As New CouncilSessionItemVoteFacade()
+            Dim items As New SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_Item) From {
+                New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_Item With {.Id = item, .ObjectId = form, .LstItemVote = votes.GetAllByCouncilItem(item, session)}}
+            facade.AddCouncillorVote(items, members(1), session, "Add")
+
+            Assert.Equal(members.Select(Function(m) m.Id).OrderBy(Function(id) id), votes.GetAllByCouncilItem(item, session).Select(Function(v) v.CouncillorID).OrderBy(Function(id) id))
+        End Using
+    End Sub
+
 End Class
