@@ -860,6 +860,21 @@ Public Class GedReportsAndLinksDbTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub DiffusionSynchro_SavingTheStoredLinksAgainKeepsThem()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Synchro")
+            Dim destination As New DiffusionDestination With {.Type = DiffusionDestination.TypeDest.Http, .Description = "Site public", .ValueDiffusion = "http://127.0.0.1/publics"}
+            destination.Save(session)
+            DiffusionSynchro.SaveAllDiffusionSynchro(session, New SortableBindingList(Of DiffusionSynchro) From {New DiffusionSynchro With {.IdSynchroDest = folder.ID}}, destination.Id, folder.IdConvention)
+
+            ' The links are saved again as they were read, as a settings screen saves its list unchanged.
+            DiffusionSynchro.SaveAllDiffusionSynchro(session, DiffusionSynchro.FetchListOfDiffusionSynchro(session, destination.Id, folder.IdConvention), destination.Id, folder.IdConvention)
+
+            Assert.Equal({folder.ID}, DiffusionSynchro.FetchListOfDiffusionSynchro(session, destination.Id, folder.IdConvention).Select(Function(link) link.IdSynchroDest).ToArray())
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>The generic object model, locks, subdivisions, media and locations, extraction settings, MFA logins.</summary>
