@@ -645,4 +645,27 @@ Public Class FacadesTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub CouncilSessionItemFacade_Save_keeps_each_personal_note_of_the_item()
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim council As Long = NewCouncil(session)
+            Dim item As Long = NewCouncilItem(session, council, 0)
+            Dim facade As New CouncilSessionItemFacade()
+            Dim itemWith = Function(list As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_ItemNote)) New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_Item With {
+                .Id = item, .CouncilSession = New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession With {.Id = council}, .NumberLine = "1", .ItemText = "Point", .OrderNumber = 1,
+                .LstNotes = list}
+            Dim note = Function(id As Long, text As String) New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_ItemNote With {.Id = id, .Note = text,
+                .NoteType = Enums.NoteTypeEnum.PersonalNote, .CreerPar = ServiceSeed.UserName, .ModifiePar = ServiceSeed.UserName}
+            facade.Save(itemWith(New SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_ItemNote) From {note(0, "Premiere")}), session)
+
+            ' The stored note is edited and a second note is written.
+            Dim stored As Long = ServiceSeed.Scalar(session, "SELECT MAX(ID) FROM CSP_COUNCILITEMNOTES WHERE COUNCILITEMID = :i", "i", item)
+            facade.Save(itemWith(New SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_ItemNote) From {note(stored, "Premiere revue"), note(0, "Seconde")}), session)
+
+            Dim notes = CType(GEDEntite.DALFactory.GetDAL(session, "CouncilSessionItemNote"), GALMEZA.Weldarex.AlroTo.GED.DAL.Council.ICouncilSessionItemNoteDAL).Get(
+                New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_Item With {.Id = item}, Enums.NoteTypeEnum.PersonalNote)
+            Assert.Equal({"Premiere revue", "Seconde"}, notes.Select(Function(n) n.Note).OrderBy(Function(t) t).ToArray())
+        End Using
+    End Sub
+
 End Class
