@@ -120,6 +120,7 @@ Namespace Form
                 If (startedTransaction) Then
                     Me.Session.CommitTransaction()
                 End If
+                Return True
 
             Catch ex As Exception
                 'ROLLBACKING TRANSACTION MANUALLY
@@ -166,6 +167,7 @@ Namespace Form
                 If (startedTransaction) Then
                     Me.Session.CommitTransaction()
                 End If
+                Return True
             Catch ex As Exception
                 If (startedTransaction) Then
                     Me.Session.RollbackTransaction()
