@@ -94,6 +94,7 @@ Public Class OracleDynamicFormDAL
 
             'Commit de la transaction
             If bTransStarted Then Me.Session.CommitTransaction()
+            Return True
 
         Catch SQLex As Exception
             ' Only a transaction started here is rolled back. Otherwise the caller must roll back
