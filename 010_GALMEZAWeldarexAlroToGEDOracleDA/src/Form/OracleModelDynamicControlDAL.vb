@@ -72,6 +72,7 @@ Public Class OracleModelDynamicControlDAL
             If bolIsLocalTransaction Then
                 Session.CommitTransaction()
             End If
+            Return True
 
         Catch ex As Exception
             If bolIsLocalTransaction Then
