@@ -73,6 +73,7 @@ Namespace Form
                 OracleCommon.AddParamToCommand(cmdToExecute, "Id", OracleDbType.Int64, id)
                 cmdToExecute.ExecuteNonQuery()
                 If performTransactionCommit Then Session.CommitTransaction()
+                Return True
             Catch ex As Exception
                 If performTransactionCommit Then
                     Session.RollbackTransaction()
@@ -372,22 +373,23 @@ Namespace Form
         Public Function Save(ByVal idObject As Long, ByVal idTrustModel As Long) As GALMEZA.Weldarex.AlroTo.GED.Form.FileObjectTrustModel Implements GALMEZA.Weldarex.AlroTo.GED.DAL.Form.IFileObjectTrustModelDAL.Save
             Dim cmdToExecute As OracleCommand = Nothing
             Dim performTransactionCommit As Boolean
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
+                performTransactionCommit = True
+                Session.BeginTransaction()
+            End If
             Try
                 ' The chain is cleared first, so a model id of zero or less, or a model with no
-                ' users, leaves the object with no approvers at all. DeleteAll is called before
-                ' this method checks the session, so it opens and commits its own transaction when
-                ' none is active.
+                ' users, leaves the object with no approvers at all. DeleteAll runs in the same
+                ' transaction as the inserts, so the old chain and the new one commit or roll
+                ' back together.
                 DeleteAll(idObject)
                 If idTrustModel > 0 Then
                     Dim objTrustModel As TrustModel = TrustModelDAL.[Get](idTrustModel)
                     If objTrustModel.Users IsNot Nothing AndAlso objTrustModel.Users.Count > 0 Then
-                        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-                            performTransactionCommit = True
-                            Session.BeginTransaction()
-                        End If
                         ' Each model user becomes one pending row, with NUMBERSORT taken from the
                         ' model. Approval date is NULL, and delegate and rank start at 0.
                         For Each objUser As TrustModelUser In objTrustModel.Users
+                            If cmdToExecute IsNot Nothing Then cmdToExecute.Dispose()
                             cmdToExecute = OracleCommon.CreateOracleTextCommand(SQL_INSERT, DataSourceConnection)
                             Session.BindToTransaction(cmdToExecute)
                             OracleCommon.AddParamToCommand(cmdToExecute, "idobject", OracleDbType.Int64, idObject)
@@ -399,8 +401,8 @@ Namespace Form
 
                         Next
                     End If
-                    If performTransactionCommit Then Session.CommitTransaction()
                 End If
+                If performTransactionCommit Then Session.CommitTransaction()
             Catch ex As Exception
                 If performTransactionCommit Then
                     Session.RollbackTransaction()
