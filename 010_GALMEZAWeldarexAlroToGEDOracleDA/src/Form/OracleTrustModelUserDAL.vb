@@ -209,13 +209,19 @@ Namespace Form
 
 
         ''' <summary>
-        ''' Delete-then-insert, so the stored list becomes exactly the given one. SaveAll opens no
-        ''' transaction itself; without one on the session, DeleteAll and each Save commit on their
-        ''' own, and a failure midway leaves only part of the list stored.
+        ''' Delete-then-insert, so the stored list becomes exactly the given one. Without a
+        ''' transaction on the session, SaveAll opens one, so the delete and the inserts commit or
+        ''' roll back together.
         ''' </summary>
         Public Function SaveAll(ByVal list As SortableBindingList(Of TrustModelUser), ByVal idModel As Long) As Boolean Implements ITrustModelUserDAL.SaveAll
 
             Dim result As Boolean = True
+            Dim autoCommitTransaction As Boolean
+
+            If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
+                autoCommitTransaction = True
+                Session.BeginTransaction()
+            End If
 
             Try
 
@@ -238,9 +244,15 @@ Namespace Form
 
                     End If
                 End If
+                If autoCommitTransaction Then
+                    Session.CommitTransaction()
+                End If
 
             Catch ex As Exception
                 result = False
+                If autoCommitTransaction Then
+                    Session.RollbackTransaction()
+                End If
                 Throw
 
             End Try
