@@ -77,10 +77,8 @@ Namespace Form
                     ' OracleCommon.SetBooleanFromChar. Save writes them back through
                     ' GetCharFromBoolean, so both sides must keep the same encoding.
                     If Not .IsDBNull(.GetOrdinal("GENERATERESOLUTION")) Then objEntity.GenerateNoResolution = OracleCommon.SetBooleanFromChar(EncodeString(.GetString(.GetOrdinal("GENERATERESOLUTION"))))
-                    ' If this lookup raises RecordInexistantException, the catch below returns the
-                    ' entity with only the columns read so far. RESOFOLDERIDGD and every column
-                    ' after it stay at their defaults. Reordering these reads changes which fields
-                    ' survive that case.
+                    ' If this lookup raises RecordInexistantException, the catch below wraps it in
+                    ' a DALException, so no partly filled entity is returned.
                     If Not .IsDBNull(.GetOrdinal("OBJECTID_TEMPLATE")) Then objEntity.DynamicFormTemplate = DynamicFormDAL.Get(.GetInt64(.GetOrdinal("OBJECTID_TEMPLATE")), True)
                     If Not .IsDBNull(.GetOrdinal("RESOFOLDERIDGD")) Then objEntity.ResoFolderIdGD = .GetInt64(.GetOrdinal("RESOFOLDERIDGD"))
                     If Not .IsDBNull(.GetOrdinal("TITLEITEM_2")) Then
@@ -105,6 +103,7 @@ Namespace Form
                         objEntity.TitreRTF2 = .GetString(.GetOrdinal("TITRERTF2"))
                     End If
                 Catch ex As RecordInexistantException
+                    Throw New DALException(String.Format(ERRORMESSAGE, "CreateDynamicFormLinkFromDataReader") & ex.Message, ex)
                 End Try
             End With
             Return objEntity
