@@ -480,7 +480,14 @@ Public Class OracleGroupeDAL : Inherits BaseDAL : Implements IGroupeDAL
         If ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = Nothing OrElse ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = "TRUE" Then
             'Insertion dans l'historique detaille
 
-            objProfileUserHistoUtils.CreationGroupeUsager(Me.Session, grp, verificationSecuriteEtat, verificationSecuriteTache)
+            Try
+                objProfileUserHistoUtils.CreationGroupeUsager(Me.Session, grp, verificationSecuriteEtat, verificationSecuriteTache)
+            Catch
+                If transacLocale Then
+                    Me.Session.RollbackTransaction()
+                End If
+                Throw
+            End Try
 
         End If
 
@@ -631,7 +638,14 @@ Public Class OracleGroupeDAL : Inherits BaseDAL : Implements IGroupeDAL
         If ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = Nothing OrElse ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = "TRUE" Then
 
             'Insertion dans l'historique detaille
-            objProfileUserHistoUtils.ValiderModificationsGroupeUsager(Me.Session, grp, verificationSecuriteEtat, verificationSecuriteTache)
+            Try
+                objProfileUserHistoUtils.ValiderModificationsGroupeUsager(Me.Session, grp, verificationSecuriteEtat, verificationSecuriteTache)
+            Catch
+                If transacLocale Then
+                    Me.Session.RollbackTransaction()
+                End If
+                Throw
+            End Try
 
         End If
 
