@@ -140,7 +140,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
       End If
 
       Cmd = OracleCommon.CreateOracleTextCommand("SELECT NBROBJSUPPR FROM PGDOC_PARAMETRES " + _
-              "WHERE IDCONVENTION = :dataid", ConnexionOracle)
+              "WHERE IDCONVENTION = :dataid FOR UPDATE", ConnexionOracle)
       'create datareader by retrieving results for command
       Me.Session.BindToTransaction(Cmd)
       OracleCommon.AddParamToCommand(Cmd, "dataid", OracleDbType.Int64, idConvention)
@@ -580,7 +580,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
       End If
 
       Dim Cmd As OracleCommand = OracleCommon.CreateOracleTextCommand("SELECT CREDITCERTIF_NEXT_NUMBER FROM PGDOC_PARAMETRES " + _
-                                          "WHERE IDCONVENTION = :dataid", ConnexionOracle)
+                                          "WHERE IDCONVENTION = :dataid FOR UPDATE", ConnexionOracle)
       Me.Session.BindToTransaction(Cmd)
       OracleCommon.AddParamToCommand(Cmd, "dataid", OracleDbType.Int64, idConvention)
 
@@ -598,6 +598,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
         oReader.Close()
         oReader.Dispose()
 
+        Cmd.Dispose()
         Cmd = OracleCommon.CreateOracleTextCommand("UPDATE PGDOC_PARAMETRES " + _
           "SET CREDITCERTIF_NEXT_NUMBER=:nextNumber WHERE IDCONVENTION = :dataid", ConnexionOracle)
         Me.Session.BindToTransaction(Cmd)
