@@ -1,4 +1,5 @@
 Imports System.Text
+Imports System.Text.RegularExpressions
 Imports Oracle.DataAccess.Client
 Imports GALMEZA.Weldarex.AlroTo.Commun
 Imports GALMEZA.Weldarex.AlroTo.Commun.DAL
@@ -185,10 +186,13 @@ Public Class OracleGrpUniciteInstanceDAL
 
             dataReader = cmd.ExecuteReader()
 
-            ' Every matching row is returned. When none match, the result is an empty list,
+            ' LIKE also matches the id inside longer ids (12 in 112), so only rows where the id
+            ' stands as a whole number are kept. When none match, the result is an empty list,
             ' not Nothing.
             While dataReader.Read()
-                objInstanceList.Add(CreateInstanceFromDataReader(dataReader))
+                If Not dataReader.IsDBNull(2) AndAlso Regex.IsMatch(dataReader.GetString(2), "(?<![0-9])" & Regex.Escape(idModele.ToString) & "(?![0-9])") Then
+                    objInstanceList.Add(CreateInstanceFromDataReader(dataReader))
+                End If
             End While
 
         Catch ex As DALException
