@@ -558,6 +558,8 @@ Public Class OracleRaccourciDAL
             m_logger.Error("Erreur à l'exécution de la fonction 'DeleteAllRaccourci'", exc)
             Throw New DALException(String.Format(ERRORMESSAGE, "DeleteAllRaccourci") & exc.Message, exc)
 
+        Finally
+            NewSession.Dispose()
         End Try
 
     End Sub
@@ -582,6 +584,8 @@ Public Class OracleRaccourciDAL
             m_logger.Error("Erreur à l'exécution de la fonction 'DeleteAllRaccourci'", exc)
             Throw New DALException(String.Format(ERRORMESSAGE, "DeleteAllRaccourci") & exc.Message, exc)
 
+        Finally
+            NewSession.Dispose()
         End Try
     End Sub
 
