@@ -484,7 +484,7 @@ Public MustInherit Class OracleCirculationDAL
     Protected Sub CreatePartialObject(item As IDataReader, circObj As Circulation)
 
         ' Fills the columns shared by every circulation, reading by COLS ordinal. A NULL column
-        ' leaves the property at its current value. ENHISTORIQUE is not read here.
+        ' leaves the property at its current value.
         With circObj
             .Id = item.GetInt64(COLS.IDCIRCULATION)
 
@@ -515,6 +515,10 @@ Public MustInherit Class OracleCirculationDAL
 
             If Not item.IsDBNull(COLS.RETOURPREVU) Then
                 .RetourPrevu = item.GetDateTime(COLS.RETOURPREVU)
+            End If
+
+            If Not item.IsDBNull(COLS.ENHISTORIQUE) Then
+                .EstHistorique = (item.GetString(COLS.ENHISTORIQUE) = "1")
             End If
 
             If Not item.IsDBNull(COLS.CREELE) Then
