@@ -281,8 +281,9 @@ Public Class OracleCirculationReportEntityDAL
             OracleCommon.AddParamToCommand(CommandeOracle, "de", OracleDbType.Varchar2, CodeDe)
             OracleCommon.AddParamToCommand(CommandeOracle, "a", OracleDbType.Varchar2, CodeA)
             ' The sequence range is added only inside a Num classification range, and when at
-            ' least one of its bounds is non-empty.
-            If seqDe <> "" Or seqA <> "" Then
+            ' least one of its bounds is non-empty, except for content summaries, whose query
+            ' has no CALENDRIER.
+            If (seqDe <> "" Or seqA <> "") And choixRapport <> "Contenu sommaire" Then
                 CommandeOracle.CommandText &= " and UPPER(CALENDRIER.NUMEROSEQUENCE) between UPPER(:seqde) and UPPER(:seqa)"
                 OracleCommon.AddParamToCommand(CommandeOracle, "seqde", OracleDbType.Varchar2, seqDe)
                 OracleCommon.AddParamToCommand(CommandeOracle, "seqa", OracleDbType.Varchar2, seqA)
@@ -332,7 +333,7 @@ Public Class OracleCirculationReportEntityDAL
                 Select Case choixRapport
                     Case "Dossier physique", "Document physique"
                         If i > 1 Then
-                            CommandeOracle.CommandText &= " OR CALENDRIER.ETAT = :etat" & i & ")"
+                            CommandeOracle.CommandText &= " OR CALENDRIER.ETAT = :etat" & i
                         Else
                             If UBound(etat) > 0 Then
                                 CommandeOracle.CommandText &= " AND (CALENDRIER.ETAT = :etat" & i
@@ -351,7 +352,7 @@ Public Class OracleCirculationReportEntityDAL
                     ' for Actif and 0 for Inactif, the reverse of the calendar branch above.
                     Case "Contenu sommaire"
                         If i > 1 Then
-                            CommandeOracle.CommandText &= " OR SYGID_CONTENANT.ETAT = :etat" & i & ")"
+                            CommandeOracle.CommandText &= " OR SYGID_CONTENANT.ETAT = :etat" & i
                         Else
                             If UBound(etat) > 0 Then
                                 CommandeOracle.CommandText &= " AND (SYGID_CONTENANT.ETAT = :etat" & i
@@ -369,6 +370,10 @@ Public Class OracleCirculationReportEntityDAL
                 End Select
             End If
         Next
+        ' The group opened by the first accepted state is closed after the last one.
+        If i > 0 AndAlso UBound(etat) > 0 Then
+            CommandeOracle.CommandText &= ")"
+        End If
         ' critere 1 applies no date filter. critere 2 keeps loans taken out before midnight
         ' nbrJours days ago; with "10", a loan from exactly ten days ago at any hour is
         ' excluded. CInt runs before the Try, so a non-numeric nbrJours throws
@@ -587,6 +592,8 @@ Public Class OracleCirculationReportEntityDAL
                 While dataReader.Read()
                     resultList.Add(CreateEmpruntFromDataReader(osession, dataReader, unTypeObjet))
                 End While
+                dataReader.Close()
+                commandeOracle.Dispose()
 
             Next
         Catch ex As Exception
@@ -811,6 +818,8 @@ Public Class OracleCirculationReportEntityDAL
                 While dataReader.Read()
                     resultList.Add(CreateBordereauEmpruntFromDataReader(osession, dataReader, typeobjet))
                 End While
+                dataReader.Close()
+                commandeOracle.Dispose()
 
             Next
         Catch ex As Exception
