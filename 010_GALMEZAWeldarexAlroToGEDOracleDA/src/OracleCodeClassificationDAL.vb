@@ -499,6 +499,7 @@ Public Class OracleCodeClassificationDAL
             ' writes no links.
             For Each rgl As RegleConservation In newCodeClassification.ListeRegleConservation
                 'Instanciation du manipulateur
+                If Not cmd Is Nothing Then cmd.Dispose()
                 cmd = OracleCommon.CreateOracleTextCommand(sqlCmdText, DataSourceConnection)
                 'Parametres
                 OracleCommon.AddParamToCommand(cmd, "IDCODE", OracleDbType.Int64, newCodeClassification.ID)
@@ -508,8 +509,10 @@ Public Class OracleCodeClassificationDAL
             If startTran Then Me.Session.CommitTransaction()
 
         Catch rie As RecordInexistantException
+            If startTran Then Me.Session.RollbackTransaction()
             Throw
         Catch validationException As CodeClassificationValidationCodeExistantException
+            If startTran Then Me.Session.RollbackTransaction()
             Throw New CodeClassificationValidationCodeExistantException(String.Format(ERRORMESSAGE, "InsertCodeClassification") & validationException.Message, validationException)
         Catch ex As Exception
             If startTran Then Me.Session.RollbackTransaction()
@@ -630,8 +633,10 @@ Public Class OracleCodeClassificationDAL
             Next
             If startTran Then Me.Session.CommitTransaction()
         Catch rie As RecordInexistantException
+            If startTran Then Me.Session.RollbackTransaction()
             Throw
         Catch validationException As CodeClassificationValidationCodeExistantException
+            If startTran Then Me.Session.RollbackTransaction()
             Throw New CodeClassificationValidationCodeExistantException(String.Format(ERRORMESSAGE, "InsertCodeClassification") & validationException.Message, validationException)
         Catch ex As Exception
             If startTran Then Me.Session.RollbackTransaction()
