@@ -279,10 +279,9 @@ Public Class OracleConfidentialityDAL
 
             objCmd.ExecuteNonQuery()
 
-            ' When this method opened the transaction, the new level is committed here, before
-            ' the OBJET rows are touched. A failure in the OBJET step then rolls back only
-            ' that second transaction.
-            If (blnUseTransaction) Then
+            ' When this method opened the transaction and the level is unchanged, the update is
+            ' committed here. A changed level is committed with the OBJET rows below.
+            If (blnUseTransaction) AndAlso ObjConfidentiality.Level = objOldObjConf.Level Then
                 Session.CommitTransaction()
             End If
 
@@ -290,14 +289,7 @@ Public Class OracleConfidentialityDAL
             ' Ne s'exécute uniquement si le niveau de confidentialité a été modifié
             If (ObjConfidentiality.Level <> objOldObjConf.Level) Then
 
-                ' Démarrage  d'une transaction
-                If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
-                    ' When the caller already had a transaction, both updates share it and
-                    ' neither is committed here. Otherwise a second transaction is started,
-                    ' because the first was committed just above.
-                    Session.BeginTransaction()
-                End If
-
+                objCmd.Dispose()
                 objCmd = New OracleCommand()
                 objCmd.CommandType = CommandType.Text
                 objCmd.Connection = DataSourceConnection
