@@ -437,6 +437,16 @@ Public Class GedRetentionDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ClassificationCode_UnderAMissingParentRefusedAndNoTransactionLeftOpen()
+        Using session As DALSession = Factory.OpenSession()
+            Dim code As New CodeClassification With {.Code = NewCode("200-"), .Titre = "Sous-classe", .IdConvention = NewConvention(session), .IdCodeClassificationParent = 987654321}
+            Assert.Throws(Of RecordInexistantException)(Sub() code.Save(session))
+            ' The transaction the refused insert began is over: later work of the session is committed.
+            Assert.Equal(DALSession.TransactionStates.NoTransaction, session.TransactionState)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Physical archives: deposits, locations, containers and their contents, physical folders and documents.</summary>
@@ -872,6 +882,28 @@ Public Class GedReportsAndLinksDbTests
             DiffusionSynchro.SaveAllDiffusionSynchro(session, DiffusionSynchro.FetchListOfDiffusionSynchro(session, destination.Id, folder.IdConvention), destination.Id, folder.IdConvention)
 
             Assert.Equal({folder.ID}, DiffusionSynchro.FetchListOfDiffusionSynchro(session, destination.Id, folder.IdConvention).Select(Function(link) link.IdSynchroDest).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CirculationReport_LoansOfPhysicalFoldersInAnyOfTheThreeStates()
+        Using session As DALSession = Factory.OpenSession()
+            Dim convention As Convention = Convention.GetConvention(NewConvention(session), session)
+            Dim unit As New UniteAdministrative With {.Code = NewCode("UA"), .Description = "Greffe", .Convention = convention}
+            unit.Save(session)
+            Dim physicalFolder As New DossierPhysique With {.Titre = "Dossier papier", .IdConvention = convention.ID, .IDParent = convention.DossierId, .IdUniteAdministrative = unit.Id,
+                .CalendrierConservation = NewCalendar(session, convention.ID), .DateOuverture = New Date(2023, 1, 1)}
+            physicalFolder.Save(session)
+            Using loans As New CirculationContexte()
+                loans.Init(CType(Factory.GetDAL(loans.DBSession, "DossierPhysiqueCirculation"), ICirculationDAL))
+                loans.CreerUneCirculation(New DossierPhysiqueCirculation With {.IdConvention = convention.ID, .IdDossierPhysique = physicalFolder.ID,
+                    .ReservationEmprunt = Circulation.ETATRESERVATION.EMPRUNTE, .Emprunteur = "Marie Tremblay", .Sortie = Date.Today})
+            End Using
+
+            ' Every state ticked: the report's state filter groups the three of them.
+            Dim rows As List(Of CirculationReportEntity) = CirculationReportEntity.GetCirculationReport(session, convention.ID, "Dossier physique", "Alpha", "TOUS", "TOUS", "", "",
+                {"Tous"}, {"Actif", "Semi-Actif", "Inactif"}, 1, "0", Date.Today, Date.Today, 1, New List(Of Long))
+            Assert.Equal("Marie Tremblay", rows.Single().Emprunteur)
         End Using
     End Sub
 
