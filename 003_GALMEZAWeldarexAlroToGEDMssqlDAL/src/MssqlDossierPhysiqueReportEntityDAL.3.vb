@@ -130,11 +130,13 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
                 mssqlCommun.AddParamToCommand(l_oSqlCmd, "a", SqlDbType.VarChar, Codea)
             Else
 
-                ' If just one sequence bound is given, the other takes part in BETWEEN as an
-                ' empty string.
-                If seqDe <> "" Or seqA <> "" Then
-                    l_oSqlCmd.CommandText &= " and CALENDRIER.NUMEROSEQUENCE BETWEEN @seqde and @seqa"
+                ' Each sequence bound is applied on its own; a missing bound adds no condition.
+                If seqDe <> "" Then
+                    l_oSqlCmd.CommandText &= " and CALENDRIER.NUMEROSEQUENCE >= @seqde"
                     mssqlCommun.AddParamToCommand(l_oSqlCmd, "seqde", SqlDbType.VarChar, seqDe)
+                End If
+                If seqA <> "" Then
+                    l_oSqlCmd.CommandText &= " and CALENDRIER.NUMEROSEQUENCE <= @seqa"
                     mssqlCommun.AddParamToCommand(l_oSqlCmd, "seqa", SqlDbType.VarChar, seqA)
                 End If
 
