@@ -190,11 +190,14 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
                         _cmd.CommandText += " AND CODECLASSIFICATION.CODE BETWEEN @deCode AND @aCode "
                         MssqlCommun.AddParamToCommand(_cmd, "deCode", SqlDbType.VarChar, deCodeClass)
                         MssqlCommun.AddParamToCommand(_cmd, "aCode", SqlDbType.VarChar, aCodeClass)
-                        ' The sequence range is only considered inside a code range. It is added
-                        ' as soon as either sequence bound is non-empty.
-                        If deSeq <> "" Or aSeq <> "" Then
-                            _cmd.CommandText += " AND CALENDRIER.NUMEROSEQUENCE BETWEEN @seqde AND @seqa "
+                        ' The sequence range is only considered inside a code range. Each non-empty
+                        ' sequence bound is applied on its own.
+                        If deSeq <> "" Then
+                            _cmd.CommandText += " AND CALENDRIER.NUMEROSEQUENCE >= @seqde "
                             MssqlCommun.AddParamToCommand(_cmd, "seqde", SqlDbType.VarChar, deSeq)
+                        End If
+                        If aSeq <> "" Then
+                            _cmd.CommandText += " AND CALENDRIER.NUMEROSEQUENCE <= @seqa "
                             MssqlCommun.AddParamToCommand(_cmd, "seqa", SqlDbType.VarChar, aSeq)
                         End If
                     End If
