@@ -89,12 +89,15 @@ Public Class MssqlDossierPhysiqueCirculationDAL
         param.Value = unite.Id
         param.ParameterName = "idcirculation"
         sqlcommand.Parameters.Add(param)
-        MyTableConfiguration.Handler(Of Integer)(AddressOf sqlcommand.ExecuteNonQuery, "SupprimerUneCirculation")
-        MyBase.SupprimerUneCirculation(unite)
-        If (sqlcommand IsNot Nothing) Then
-            sqlcommand.Dispose()
-            sqlcommand = Nothing
-        End If
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf sqlcommand.ExecuteNonQuery, "SupprimerUneCirculation")
+            MyBase.SupprimerUneCirculation(unite)
+        Finally
+            If (sqlcommand IsNot Nothing) Then
+                sqlcommand.Dispose()
+                sqlcommand = Nothing
+            End If
+        End Try
     End Sub
     Public Overrides Function ChercherListeActiveCirculationPar(ByVal idType As Long) As List(Of Circulation)
         Return GetListCirculationBy(idType, " WHERE CIRCULATIONADOSSIERPHYSIQUE.IDDOSSIERPHYSIQUE = @idType AND C.ENHISTORIQUE <> '1' ")
