@@ -108,6 +108,8 @@ Partial Public Class MssqlContenantReportEntityDAL
                      _sb2.Append("1")
                   Case "Détruit"
                      _sb2.Append("3")
+                  Case Else
+                     Continue For
                End Select
                _sb2.Append(",")
                _atLeastOne = True
