@@ -155,6 +155,8 @@ Partial Public Class MssqlContenantReportEntityDAL : Inherits MssqlObjetDAL : Im
                                 sbEtat.Append("1")
                             Case "Détruit"
                                 sbEtat.Append("3")
+                            Case Else
+                                Continue For
                         End Select
                         sbEtat.Append(",")
                         firstPassEtat = True
