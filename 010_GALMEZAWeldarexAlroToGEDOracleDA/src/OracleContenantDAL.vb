@@ -293,10 +293,13 @@ Public Class OracleContenantDAL
             aCommand.Parameters.Add(genericParam)
         Next
         aCommand.CommandText = String.Format(insertClause, insertColumns.ToString.TrimEnd(","c), insertValues.ToString.TrimEnd(","c))
-        MyTableConfiguration.Handler(Of Integer)(New Throwable(Of Integer)(AddressOf aCommand.ExecuteNonQuery), "CreerUneCirculation")
-        If aCommand IsNot Nothing Then
-            aCommand.Dispose()
-        End If
+        Try
+            MyTableConfiguration.Handler(Of Integer)(New Throwable(Of Integer)(AddressOf aCommand.ExecuteNonQuery), "CreerUneCirculation")
+        Finally
+            If aCommand IsNot Nothing Then
+                aCommand.Dispose()
+            End If
+        End Try
     End Sub
 
     ''' <summary>
@@ -474,6 +477,8 @@ Public Class OracleContenantDAL
                 Else
                     AddParamToCommand(command, "textSearch", OracleDbType.Varchar2, textSearch.ToLower)
                 End If
+            Else
+                command.CommandText = command.CommandText.Replace(" AND lower(D.Code) like :textSearch", "")
             End If
 
             AddParamToCommand(command, "IdConvention", OracleDbType.Int64, idConvention)
