@@ -130,6 +130,8 @@ Partial Public Class OracleContenantReportEntityDAL
                             strEtatQuery.Append("1")
                         Case "Détruit"
                             strEtatQuery.Append("3")
+                        Case Else
+                            Continue For
                     End Select
                     strEtatQuery.Append(",")
                     isEtatChecked = True
