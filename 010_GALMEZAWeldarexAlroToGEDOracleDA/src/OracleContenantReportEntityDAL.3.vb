@@ -138,6 +138,8 @@ Partial Public Class OracleContenantReportEntityDAL
                     sql.Append("1")
                 ElseIf sText = "Détruit" Then
                     sql.Append("3")
+                Else
+                    Continue For
                 End If
                 sql.Append(",")
                 sCritere = True
