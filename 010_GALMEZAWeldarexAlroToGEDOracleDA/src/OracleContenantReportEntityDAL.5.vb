@@ -143,6 +143,8 @@ Partial Public Class OracleContenantReportEntityDAL
                                 sbEtat.Append("1")
                             Case "Détruit"
                                 sbEtat.Append("3")
+                            Case Else
+                                Continue For
                         End Select
                         sbEtat.Append(",")
                         isApplyEtatFilter = True
@@ -350,9 +352,11 @@ Partial Public Class OracleContenantReportEntityDAL
 
                             ' A dropped row must not count toward the page size, so the increment
                             ' made on reading it is undone. The metadata lists are also reset so
-                            ' they do not carry over to the next row.
+                            ' they do not carry over to the next row, and the flag is cleared so
+                            ' the end of this group is still padded.
                             If (mybool) Then
                                 cptPrevioushead -= 1
+                                mybool = False
                                 cntLstTypeDocument = 0
                                 cntLstResponsable = 0
                                 lstTypeDocument = lstVide
@@ -381,11 +385,12 @@ Partial Public Class OracleContenantReportEntityDAL
 
                             If mybool = False Or (myContenantReportEntitys(myContenantReportEntitys.Count - 1).NoContenant = NoContenantAvant And (CType(myContenantReportEntitys(myContenantReportEntitys.Count - 1), GEDObjet).CodeUniteAdministrative = CodeUniteAdminAvant)) Then
                                 Dim pageNo As Integer = CInt(cptPrevioushead / nbrItemsByPage + 1)
-                                numberItemsPreviousPage = cptPrevioushead
+                                numberItemsPreviousPage = cptPrevioushead - 1
                                 ' This reduces the group's row count to the rows on its last page,
-                                ' never zero once the count is positive. With 10 rows per page, 23
-                                ' rows leave 3, so 7 blanks are added. 20 rows leave 10, so none
-                                ' are added.
+                                ' never zero once the count is positive. cptPrevioushead also counts
+                                ' the row that opened the new group, so that row is left out. With
+                                ' 10 rows per page, 24 counted rows leave 3, so 7 blanks are added.
+                                ' 21 leave 10, so none are added.
                                 While numberItemsPreviousPage > nbrItemsByPage
                                     numberItemsPreviousPage -= nbrItemsByPage
                                 End While
