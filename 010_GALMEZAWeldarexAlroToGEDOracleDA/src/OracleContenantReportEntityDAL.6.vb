@@ -291,16 +291,17 @@ Partial Public Class OracleContenantReportEntityDAL
         ' A Date left at Nothing is DateTime.MinValue, so this range filter applies only when
         ' both bounds were set by the caller.
         If deDateOuverture <> Nothing And aDateOuverture <> Nothing Then
-            cmd.CommandText &= " and sygid_contenusommaire.dateouverture between :deDateOuverture and :aDateOuverture "
+            cmd.CommandText &= " and sygid_contenusommaire.dateouverture >= :deDateOuverture and sygid_contenusommaire.dateouverture < :aDateOuverture "
             OracleCommon.AddParamToCommand(cmd, "deDateOuverture", OracleDbType.Date, deDateOuverture)
-            ' The upper date is pushed forward one day because BETWEEN compares full
+            ' The upper date is pushed forward one day because the comparison uses full
             ' timestamps. An upper bound at midnight of day D becomes midnight of D+1, so rows
-            ' stamped at any hour on D still match.
+            ' stamped at any hour on D still match. That bound is exclusive, so a row at
+            ' exactly midnight of D+1 is left out.
             OracleCommon.AddParamToCommand(cmd, "aDateOuverture", OracleDbType.Date, aDateOuverture.AddDays(1))
         End If
 
         If deDateFermeture <> Nothing And aDateFermeture <> Nothing Then
-            cmd.CommandText &= " and sygid_contenusommaire.datefermeture between :deDateFermeture and :aDateFermeture "
+            cmd.CommandText &= " and sygid_contenusommaire.datefermeture >= :deDateFermeture and sygid_contenusommaire.datefermeture < :aDateFermeture "
             OracleCommon.AddParamToCommand(cmd, "deDateFermeture", OracleDbType.Date, deDateFermeture)
             OracleCommon.AddParamToCommand(cmd, "aDateFermeture", OracleDbType.Date, aDateFermeture.AddDays(1))
         End If
