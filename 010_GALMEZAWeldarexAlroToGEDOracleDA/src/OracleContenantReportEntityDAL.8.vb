@@ -283,10 +283,10 @@ Partial Public Class OracleContenantReportEntityDAL
                         ' at least one such document. DateDe and DateA are not set in this
                         ' branch.
                         If reportType = "Detailed" Then
-                            oContenant.NbrDocumentsPhysiques = GetNbrDocumentsPhysiques(oContenant.ID)
+                            oContenant.NbrDocumentsPhysiques = GetNbrDocumentsPhysiques(oContenant.IdObjet)
                             If oContenant.NbrDocumentsPhysiques > 0 Then
-                                oContenant.DateOuverture = GetDateDocumentsPhysiques(oContenant.ID, "min")
-                                oContenant.DateFermeture = GetDateDocumentsPhysiques(oContenant.ID, "max")
+                                oContenant.DateOuverture = GetDateDocumentsPhysiques(oContenant.IdObjet, "min")
+                                oContenant.DateFermeture = GetDateDocumentsPhysiques(oContenant.IdObjet, "max")
                             End If
                         Else
                             ' Modes 1 and 2 use the opening date for both ends when there is
