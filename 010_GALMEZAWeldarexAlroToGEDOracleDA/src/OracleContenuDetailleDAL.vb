@@ -97,14 +97,16 @@ Public Class OracleContenuDetailleDAL
 
         acommand.Parameters.Add(aIdreturn)
 
-        MyTableConfiguration.Handler(Of Integer)(New Throwable(Of Integer)(AddressOf acommand.ExecuteNonQuery), "Creer")
-        ' The generated key is converted through its text. If the insert returns no id,
-        ' Long.Parse throws.
-        oContenu.IdContenuDetaille = Long.Parse(aIdreturn.Value.ToString)
-
-        If Not acommand Is Nothing Then
-            acommand.Dispose()
-        End If
+        Try
+            MyTableConfiguration.Handler(Of Integer)(New Throwable(Of Integer)(AddressOf acommand.ExecuteNonQuery), "Creer")
+            ' The generated key is converted through its text. If the insert returns no id,
+            ' Long.Parse throws.
+            oContenu.IdContenuDetaille = Long.Parse(aIdreturn.Value.ToString)
+        Finally
+            If Not acommand Is Nothing Then
+                acommand.Dispose()
+            End If
+        End Try
     End Sub
 
     Public Function ObtenirListeContenuDetailleParContenant(ByVal idContenant As Long) As System.Collections.Generic.List(Of ContenuDetaille) Implements IContenuDetailleDAL.ObtenirListeContenuDetailleParContenant
@@ -143,11 +145,13 @@ Public Class OracleContenuDetailleDAL
 
         acommand.Parameters.Add(param)
 
-        MyTableConfiguration.Handler(Of Integer)(New Throwable(Of Integer)(AddressOf acommand.ExecuteNonQuery), "Supprimer")
-
-        If Not acommand Is Nothing Then
-            acommand.Dispose()
-        End If
+        Try
+            MyTableConfiguration.Handler(Of Integer)(New Throwable(Of Integer)(AddressOf acommand.ExecuteNonQuery), "Supprimer")
+        Finally
+            If Not acommand Is Nothing Then
+                acommand.Dispose()
+            End If
+        End Try
     End Sub
 #End Region
 
@@ -281,11 +285,13 @@ Public Class OracleContenuDetailleDAL
         acommand.Parameters.Add(param)
         ' COUNT(*) always returns one row. Any value that does not parse as a Long is reported
         ' as 0.
-        If Not Long.TryParse(acommand.ExecuteScalar().ToString(), nombre) Then nombre = 0
-
-        If Not acommand Is Nothing Then
-            acommand.Dispose()
-        End If
+        Try
+            If Not Long.TryParse(acommand.ExecuteScalar().ToString(), nombre) Then nombre = 0
+        Finally
+            If Not acommand Is Nothing Then
+                acommand.Dispose()
+            End If
+        End Try
         Return nombre
     End Function
 
