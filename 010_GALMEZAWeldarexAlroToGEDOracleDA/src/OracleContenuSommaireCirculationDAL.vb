@@ -96,8 +96,14 @@ Public Class OracleContenuSommaireCirculationDAL
         param.Value = unite.IdType
         cmd.Parameters.Add(param)
 
-        MyTableConfiguration.Handler(Of Integer)(New Throwable(Of Integer)(AddressOf cmd.ExecuteNonQuery), _
-        "CreerUneCirculation")
+        Try
+            MyTableConfiguration.Handler(Of Integer)(New Throwable(Of Integer)(AddressOf cmd.ExecuteNonQuery), _
+            "CreerUneCirculation")
+        Finally
+            If Not cmd Is Nothing Then
+                cmd.Dispose()
+            End If
+        End Try
     End Sub
 
     Public Overrides Function ChercherListeCirculationPar(ByVal idType As Long) As System.Collections.Generic.List(Of GED.Circulation)
@@ -118,12 +124,14 @@ Public Class OracleContenuSommaireCirculationDAL
         param.ParameterName = "idcirculation"
         cmd.Parameters.Add(param)
 
-        MyTableConfiguration.Handler(Of Integer)(New Throwable(Of Integer)(AddressOf cmd.ExecuteNonQuery), "SupprimerUneCirculation")
-        MyBase.SupprimerUneCirculation(unite)
-
-        If Not cmd Is Nothing Then
-            cmd.Dispose()
-        End If
+        Try
+            MyTableConfiguration.Handler(Of Integer)(New Throwable(Of Integer)(AddressOf cmd.ExecuteNonQuery), "SupprimerUneCirculation")
+            MyBase.SupprimerUneCirculation(unite)
+        Finally
+            If Not cmd Is Nothing Then
+                cmd.Dispose()
+            End If
+        End Try
     End Sub
 
     Public Overrides Function ChercherListeActiveCirculationPar(ByVal idType As Long) As System.Collections.Generic.List(Of GED.Circulation)
@@ -209,7 +217,7 @@ Public Class OracleContenuSommaireCirculationDAL
             ' AND conditions.
             Dim listIds As StringBuilder = New StringBuilder()
             Dim first As Boolean = True
-            For Each Id As Integer In idList
+            For Each Id As Long In idList
 
                 If first = False Then
                     listIds.Append(" OR ")
