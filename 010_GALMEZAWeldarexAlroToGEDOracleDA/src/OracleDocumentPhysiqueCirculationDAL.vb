@@ -103,8 +103,14 @@ Public Class OracleDocumentPhysiqueCirculationDAL
         param.Value = unite.IdType
         cmd.Parameters.Add(param)
 
-        MyTableConfiguration.Handler(Of Integer)(New Throwable(Of Integer)(AddressOf cmd.ExecuteNonQuery), _
-        "CreerDocumentPhysiqueCirculation")
+        Try
+            MyTableConfiguration.Handler(Of Integer)(New Throwable(Of Integer)(AddressOf cmd.ExecuteNonQuery), _
+            "CreerDocumentPhysiqueCirculation")
+        Finally
+            If Not cmd Is Nothing Then
+                cmd.Dispose()
+            End If
+        End Try
     End Sub
 
     Public Overrides Function ChercherListeCirculationPar(ByVal idType As Long) As System.Collections.Generic.List(Of GED.Circulation)
@@ -124,12 +130,14 @@ Public Class OracleDocumentPhysiqueCirculationDAL
         param.ParameterName = "idcirculation"
         cmd.Parameters.Add(param)
 
-        MyTableConfiguration.Handler(Of Integer)(New Throwable(Of Integer)(AddressOf cmd.ExecuteNonQuery), "SupprimerUneCirculation")
-        MyBase.SupprimerUneCirculation(unite)
-
-        If Not cmd Is Nothing Then
-            cmd.Dispose()
-        End If
+        Try
+            MyTableConfiguration.Handler(Of Integer)(New Throwable(Of Integer)(AddressOf cmd.ExecuteNonQuery), "SupprimerUneCirculation")
+            MyBase.SupprimerUneCirculation(unite)
+        Finally
+            If Not cmd Is Nothing Then
+                cmd.Dispose()
+            End If
+        End Try
     End Sub
 
     Public Overrides Function ChercherListeActiveCirculationPar(ByVal idType As Long) As System.Collections.Generic.List(Of GED.Circulation)
@@ -210,7 +218,7 @@ Public Class OracleDocumentPhysiqueCirculationDAL
             ' conditions.
             Dim listIds As StringBuilder = New StringBuilder()
             Dim first As Boolean = True
-            For Each Id As Integer In idList
+            For Each Id As Long In idList
 
                 If first = False Then
                     listIds.Append(" OR ")
