@@ -111,7 +111,13 @@ Public Class OracleDossierPhysiqueCirculationDAL
         parm.Value = unite.IdType
         command.Parameters.Add(parm)
 
-        MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "CreerDossierPhysiqueCirculation")
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "CreerDossierPhysiqueCirculation")
+        Finally
+            If Not command Is Nothing Then
+                command.Dispose()
+            End If
+        End Try
 
     End Sub
 
@@ -142,13 +148,15 @@ Public Class OracleDossierPhysiqueCirculationDAL
         parm.ParameterName = "idcirculation"
         command.Parameters.Add(parm)
 
-        MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "SupprimerUneCirculation")
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "SupprimerUneCirculation")
 
-        MyBase.SupprimerUneCirculation(unite)
-
-        If Not command Is Nothing Then
-            command.Dispose()
-        End If
+            MyBase.SupprimerUneCirculation(unite)
+        Finally
+            If Not command Is Nothing Then
+                command.Dispose()
+            End If
+        End Try
 
     End Sub
 
@@ -234,7 +242,7 @@ Public Class OracleDossierPhysiqueCirculationDAL
 			Dim sb As New StringBuilder
 			Dim isFirst As Boolean = True
 			Dim index As Integer = 0
-			For Each id As Integer In idList
+			For Each id As Long In idList
 				If (Not isFirst) Then
 					sb.Append(" OR ")
 				End If
