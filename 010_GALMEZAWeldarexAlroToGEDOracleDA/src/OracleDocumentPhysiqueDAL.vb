@@ -268,11 +268,9 @@ Public Class OracleDocumentPhysiqueDAL
             'Supprimer toutes les circulations associees
             Dim contexteCirculation As New CirculationContexte
             Dim documentPhysiqueCirculationSession As DALSession
-            ' Circulations are handled through a session opened here, not through Me.Session.
-            ' The Using block disposes that session before the reference and object deletes
-            ' run.
-            documentPhysiqueCirculationSession = GEDEntite.DALFactory.OpenSession
-            Using documentPhysiqueCirculationSession
+            ' Circulations are handled through Me.Session, so they commit or roll back together
+            ' with the reference and object deletes.
+            documentPhysiqueCirculationSession = Me.Session
                 contexteCirculation.Init( _
                     CType(GEDEntite.DALFactory.GetDAL(documentPhysiqueCirculationSession, "DocumentPhysiqueCirculation"), ICirculationDAL))
 
@@ -283,7 +281,6 @@ Public Class OracleDocumentPhysiqueDAL
                 For Each uneCirculation As Circulation In circulations
                     contexteCirculation.SupprimerUneCirculationId(uneCirculation.Id)
                 Next
-            End Using
 
             Dim objrValide As ObjetRef
             ' The references are read through Me.Session, the same session as the transaction
@@ -358,7 +355,7 @@ Public Class OracleDocumentPhysiqueDAL
         objDocPhys.ID = objReader.GetInt64(0)
         ' Column positions depend on the table order returned by SELECT *: position 0 is
         ' IDDOCUMENTPHYSIQUE and position 1 is the document date.
-        objDocPhys.DateDuDocument = objReader.GetDateTime(1)
+        If Not objReader.IsDBNull(1) Then objDocPhys.DateDuDocument = objReader.GetDateTime(1)
 
         'Charger les infos generales si necessaire
         If loadAllInfos Then
