@@ -229,7 +229,7 @@ Public Class OracleDossierPhysiqueDAL
         Try
 
             Dim contexte = New CirculationContexte
-            Using dalSessionCirculation = GEDEntite.DALFactory.OpenSession
+            Dim dalSessionCirculation = Me.Session
 
                 contexte.Init(CType(GEDEntite.DALFactory.GetDAL(dalSessionCirculation, "DossierPhysiqueCirculation"), ICirculationDAL))
                 Dim listeCirculation = contexte.ObtenirListCirculationBy(obj.ID)
@@ -237,7 +237,6 @@ Public Class OracleDossierPhysiqueDAL
                 For Each uneCirculation In listeCirculation
                     contexte.SupprimerUneCirculationId(uneCirculation.Id)
                 Next
-            End Using
 
 
             Dim refFrom1 As ObjetRefList = ObjetRefList.GetObjetRefObjet1(Session, obj.ID)
