@@ -322,22 +322,19 @@ Public Class OracleContenuSommaireDAL
         Try
             ' Delete circulations
             Dim contexteCirculation As CirculationContexte = New CirculationContexte()
-            ' Circulations are read and deleted through a separate DALSession from the
-            ' factory, disposed by the Using block. Their work goes through that session
-            ' rather than through Session.
-            Dim circulationSession As DALSession = GEDEntite.DALFactory.OpenSession
-            Using circulationSession
+            ' Circulations are read and deleted through Session, so they share its
+            ' transaction.
+            Dim circulationSession As DALSession = Me.Session
                 contexteCirculation.Init(CType(GEDEntite.DALFactory.GetDAL(circulationSession, "ContenuSommaireCirculation"), GALMEZA.Weldarex.AlroTo.GED.DAL.ICirculationDAL))
                 Dim listeCirculation As List(Of Circulation) = contexteCirculation.ObtenirListCirculationBy(obj.Id)
                 For Each uneCirculation As Circulation In listeCirculation
                     contexteCirculation.SupprimerUneCirculationId(uneCirculation.Id)
                 Next
-            End Using
 
             ' Delete ObjetRef
             Dim objetRefs As ObjetRefList = ObjetRefList.GetObjetRefObjet1(Me.Session, obj.Id)
             ' Only the first ObjetRef in the list is deleted here.
-            If Not objetRefs Is Nothing And objetRefs.Count > 0 Then
+            If Not objetRefs Is Nothing AndAlso objetRefs.Count > 0 Then
                 Dim premierObjetRef As ObjetRef = objetRefs(0)
                 If Not premierObjetRef Is Nothing Then
                     premierObjetRef.Delete(Me.Session)
