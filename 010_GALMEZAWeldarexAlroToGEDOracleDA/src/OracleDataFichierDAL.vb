@@ -107,7 +107,7 @@ Public Class OracleDataFichierDAL
 
             OraCommon.AddParamToCommand(cmdUpdate, "id", OracleDbType.Int64, id)
 
-            cmdUpdate.ExecuteNonQuery()
+            Return cmdUpdate.ExecuteNonQuery() > 0
 
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'Delete'", ex)
