@@ -76,7 +76,11 @@ Public Class OracleDeclassementContenantDAL
             ' Removes the trailing comma, so "4,9," becomes "4,9".
             strInDispositionInactif = strInDispositionInactif.TrimEnd(CType(",", Char))
         End If
-        cmd.CommandText += " WHERE SYGID_CONTENANT.DISPOSITION in (" & strInDispositionInactif & ") "
+        If strInDispositionInactif = "" Then
+            cmd.CommandText += " WHERE 1 = 0 "
+        Else
+            cmd.CommandText += " WHERE SYGID_CONTENANT.DISPOSITION in (" & strInDispositionInactif & ") "
+        End If
 
         ' Restricts the result to the requested ids; for example, {12, 30} appends "AND
         ' SYGID_CONTENANT.IDCONTENANT IN (12,30)".
@@ -121,7 +125,7 @@ Public Class OracleDeclassementContenantDAL
     ''' <summary>
     ''' Counterpart of ObtenirIdContenantADetruire: same containers, but with DISPOSITION
     ''' outside the Final_Destruction periods. A row with a NULL DISPOSITION matches neither IN
-    ''' nor NOT IN, so neither method returns it.
+    ''' nor NOT IN, so neither method returns it while the convention has such periods.
     ''' </summary>
     Public Function ObtenirIdContenantADeclasser(ByVal alIdContenant As ArrayList, ByVal idConvention As Int64) As Commun.SortableBindingList(Of Contenant) Implements GED.DAL.IDeclassementContenantDAL.ObtenirIdContenantADeclasser
 
@@ -147,7 +151,11 @@ Public Class OracleDeclassementContenantDAL
             Next
             strInDispositionInactif = strInDispositionInactif.TrimEnd(CType(",", Char))
         End If
-        cmd.CommandText += " WHERE SYGID_CONTENANT.DISPOSITION not in (" & strInDispositionInactif & ") "
+        If strInDispositionInactif = "" Then
+            cmd.CommandText += " WHERE 1 = 1 "
+        Else
+            cmd.CommandText += " WHERE SYGID_CONTENANT.DISPOSITION not in (" & strInDispositionInactif & ") "
+        End If
 
 
         sql = "AND SYGID_CONTENANT.IDCONTENANT IN ("
