@@ -51,29 +51,28 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
             AddParamToCommand(oCmd, "a", OracleDbType.Varchar2, a)
 
             'Ajout du critère de recherche de No séquentiel s'il est valorisé
-            If seqDe <> "" Or seqA <> "" Then
-                oCmd.CommandText &= " and UPPER(CALENDRIER.NUMEROSEQUENCE) between UPPER(:seqde) and UPPER(:seqa)"
+            If seqDe <> "" Then
+                oCmd.CommandText &= " and UPPER(CALENDRIER.NUMEROSEQUENCE) >= UPPER(:seqde)"
                 AddParamToCommand(oCmd, "seqde", OracleDbType.Varchar2, seqDe)
+            End If
+            If seqA <> "" Then
+                oCmd.CommandText &= " and UPPER(CALENDRIER.NUMEROSEQUENCE) <= UPPER(:seqa)"
                 AddParamToCommand(oCmd, "seqa", OracleDbType.Varchar2, seqA)
             End If
 
         End If
 
         ' Empty, Nothing and "Tous" entries are skipped without advancing j, so placeholder
-        ' numbers stay consecutive. The first accepted state opens a parenthesis only when the
-        ' array has more than two elements, and each later one adds an OR term ending with a
-        ' closing parenthesis. etat must not be Nothing.
+        ' numbers stay consecutive. The first accepted state opens a parenthesis, each later one
+        ' adds an OR term, and the parenthesis is closed after the loop. etat must not be
+        ' Nothing.
         For Each etatString As String In etat
             If etatString <> "" And etatString <> Nothing And etatString <> "Tous" Then
                 j = j + 1
                 If j > 1 Then
-                    oCmd.CommandText &= " OR CALENDRIER.ETAT = :etat" & j & ")"
+                    oCmd.CommandText &= " OR CALENDRIER.ETAT = :etat" & j
                 Else
-                    If UBound(etat) > 1 Then
-                        oCmd.CommandText &= " AND (CALENDRIER.ETAT = :etat" & j
-                    Else
-                        oCmd.CommandText &= " AND CALENDRIER.ETAT = :etat" & j
-                    End If
+                    oCmd.CommandText &= " AND (CALENDRIER.ETAT = :etat" & j
                 End If
 
                 ' State names map to stored codes: Actif 0, Semi-Actif 1, Inactif 2.
@@ -88,6 +87,9 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
 
             End If
         Next
+        If j > 0 Then
+            oCmd.CommandText &= ")"
+        End If
         If exemplaire <> "TOUS" Then
             oCmd.CommandText &= " and Calendrier.Exemplaire = :exemplaire"
             ' "P" selects copy type 2; any other value except "TOUS" selects 1.
@@ -282,9 +284,14 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
             AddParamToCommand(oCmd, "de", OracleDbType.Varchar2, deCode)
             AddParamToCommand(oCmd, "a", OracleDbType.Varchar2, aCode)
         ElseIf seqDe <> "" Or seqA <> "" Then
-            oCmd.CommandText &= " and UPPER(CALENDRIER.NUMEROSEQUENCE) BETWEEN UPPER(:seqde) and UPPER(:seqa)"
-            AddParamToCommand(oCmd, "seqde", OracleDbType.Varchar2, seqDe)
-            AddParamToCommand(oCmd, "seqa", OracleDbType.Varchar2, seqA)
+            If seqDe <> "" Then
+                oCmd.CommandText &= " and UPPER(CALENDRIER.NUMEROSEQUENCE) >= UPPER(:seqde)"
+                AddParamToCommand(oCmd, "seqde", OracleDbType.Varchar2, seqDe)
+            End If
+            If seqA <> "" Then
+                oCmd.CommandText &= " and UPPER(CALENDRIER.NUMEROSEQUENCE) <= UPPER(:seqa)"
+                AddParamToCommand(oCmd, "seqa", OracleDbType.Varchar2, seqA)
+            End If
 
         End If
 
@@ -292,13 +299,9 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
             If etatString <> "" And etatString <> Nothing And etatString <> "Tous" Then
                 j = j + 1
                 If j > 1 Then
-                    oCmd.CommandText &= " OR CALENDRIER.ETAT = :etat" & j & ")"
+                    oCmd.CommandText &= " OR CALENDRIER.ETAT = :etat" & j
                 Else
-                    If UBound(etat) > 1 Then
-                        oCmd.CommandText &= " AND (CALENDRIER.ETAT = :etat" & j
-                    Else
-                        oCmd.CommandText &= " AND CALENDRIER.ETAT = :etat" & j
-                    End If
+                    oCmd.CommandText &= " AND (CALENDRIER.ETAT = :etat" & j
                 End If
 
                 If etatString = "Actif" Then
@@ -312,6 +315,9 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
 
             End If
         Next
+        If j > 0 Then
+            oCmd.CommandText &= ")"
+        End If
 
         'COMPLETE SQL STATEMENT
         If dateCreationDe <> Nothing And dateCreationA <> Nothing Then
