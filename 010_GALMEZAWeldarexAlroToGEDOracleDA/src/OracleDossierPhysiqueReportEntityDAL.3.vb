@@ -130,11 +130,15 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
                 OracleCommon.AddParamToCommand(tmpcomm, "de", OracleDbType.Varchar2, Codede)
                 OracleCommon.AddParamToCommand(tmpcomm, "a", OracleDbType.Varchar2, Codea)
             Else
-                ' The sequence range is used alone when the code range is disabled.
-                If (seqDe <> "") Or (seqA <> "") Then
+                ' The sequence range is used alone when the code range is disabled. Each
+                ' bound is applied on its own.
+                If (seqDe <> "") Then
 
-                    tmpcomm.CommandText &= " and UPPER(CALENDRIER.NUMEROSEQUENCE) BETWEEN UPPER(:seqde) and UPPER(:seqa)"
+                    tmpcomm.CommandText &= " and UPPER(CALENDRIER.NUMEROSEQUENCE) >= UPPER(:seqde)"
                     OracleCommon.AddParamToCommand(tmpcomm, "seqde", OracleDbType.Varchar2, seqDe)
+                End If
+                If (seqA <> "") Then
+                    tmpcomm.CommandText &= " and UPPER(CALENDRIER.NUMEROSEQUENCE) <= UPPER(:seqa)"
                     OracleCommon.AddParamToCommand(tmpcomm, "seqa", OracleDbType.Varchar2, seqA)
                 End If
             End If
@@ -146,13 +150,9 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
             If selectedEtat <> "" And selectedEtat <> Nothing And selectedEtat <> "Tous" Then
                 etatOK = etatOK + 1
                 If etatOK > 1 Then
-                    tmpcomm.CommandText &= " OR CALENDRIER.ETAT = :etat" & CStr(etatOK) & ")"
+                    tmpcomm.CommandText &= " OR CALENDRIER.ETAT = :etat" & CStr(etatOK)
                 Else
-                    If UBound(etat) > 1 Then
-                        tmpcomm.CommandText &= " AND (CALENDRIER.ETAT = :etat" & CStr(etatOK)
-                    Else
-                        tmpcomm.CommandText &= " AND CALENDRIER.ETAT = :etat" & CStr(etatOK)
-                    End If
+                    tmpcomm.CommandText &= " AND (CALENDRIER.ETAT = :etat" & CStr(etatOK)
                 End If
                 ' State labels map to stored CALENDRIER.ETAT codes: Actif 0, Semi-Actif 1,
                 ' Inactif 2.
@@ -167,6 +167,9 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
 
             End If
         Next
+        If etatOK > 0 Then
+            tmpcomm.CommandText &= ")"
+        End If
 
 
         ' An empty unit list adds no administrative-unit restriction.
