@@ -203,10 +203,13 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
                         OracleCommon.AddParamToCommand(cmd, "a", OracleDbType.Varchar2, aCodeClass)
 
                         ' The sequence range is considered only when a class code range is
-                        ' also set. It applies as soon as either sequence bound is non-empty.
-                        If deSeq <> "" Or aSeq <> "" Then
-                            cmd.CommandText += " AND UPPER(CALENDRIER.NUMEROSEQUENCE) BETWEEN UPPER(:seqde) AND UPPER(:seqa)"
+                        ' also set. Each non-empty sequence bound is applied on its own.
+                        If deSeq <> "" Then
+                            cmd.CommandText += " AND UPPER(CALENDRIER.NUMEROSEQUENCE) >= UPPER(:seqde)"
                             OracleCommon.AddParamToCommand(cmd, "seqde", OracleDbType.Varchar2, deSeq)
+                        End If
+                        If aSeq <> "" Then
+                            cmd.CommandText += " AND UPPER(CALENDRIER.NUMEROSEQUENCE) <= UPPER(:seqa)"
                             OracleCommon.AddParamToCommand(cmd, "seqa", OracleDbType.Varchar2, aSeq)
                         End If
                     End If
@@ -219,9 +222,9 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
                         If MyEtat <> "" And MyEtat <> Nothing And MyEtat <> "Tous" Then
                             i = i + 1
                             If i > 1 Then
-                                cmd.CommandText += " OR CALENDRIER.ETAT = :etat" & i & ")"
+                                cmd.CommandText += " OR CALENDRIER.ETAT = :etat" & i
                             Else
-                                If UBound(etat) > 1 Then
+                                If UBound(etat) > 0 Then
                                     cmd.CommandText += " AND (CALENDRIER.ETAT = :etat" & i
                                 Else
                                     cmd.CommandText += " AND CALENDRIER.ETAT = :etat" & i
@@ -239,6 +242,7 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
                             End If
                         End If
                     Next
+                    If i > 0 AndAlso UBound(etat) > 0 Then cmd.CommandText += ")"
 
                     If exemplaire <> "TOUS" Then
                         cmd.CommandText += " AND CALENDRIER.EXEMPLAIRE = :exemplaire"
