@@ -47,8 +47,8 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
                 indiceEtat += 1
 
                 If indiceEtat > 1 Then
-                    moCmd.CommandText += " OR CALENDRIER.ETAT = :etat" & indiceEtat & ")"
-                ElseIf UBound(etat) > 1 Then
+                    moCmd.CommandText += " OR CALENDRIER.ETAT = :etat" & indiceEtat
+                ElseIf UBound(etat) > 0 Then
                     moCmd.CommandText += " AND (CALENDRIER.ETAT = :etat" & indiceEtat
                 Else
                     moCmd.CommandText += " AND CALENDRIER.ETAT = :etat" & indiceEtat
@@ -64,6 +64,7 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
 
             End If
         Next
+        If indiceEtat > 0 AndAlso UBound(etat) > 0 Then moCmd.CommandText += ")"
 
         If idUniteAdm <> 0 Then
             moCmd.CommandText += " AND SYGID_UNITEADMINISTRATIVE.IDUNITEADMINISTRATIVE = :idUniteAdm "
@@ -147,8 +148,8 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
                 indiceEtat += 1
 
                 If indiceEtat > 1 Then
-                    moCmd.CommandText += " OR CALENDRIER.ETAT = :etat" & indiceEtat & ")"
-                ElseIf UBound(etat) > 1 Then
+                    moCmd.CommandText += " OR CALENDRIER.ETAT = :etat" & indiceEtat
+                ElseIf UBound(etat) > 0 Then
                     moCmd.CommandText += " AND (CALENDRIER.ETAT = :etat" & indiceEtat
                 Else
                     moCmd.CommandText += " AND CALENDRIER.ETAT = :etat" & indiceEtat
@@ -163,6 +164,7 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
                 End If
             End If
         Next
+        If indiceEtat > 0 AndAlso UBound(etat) > 0 Then moCmd.CommandText += ")"
 
         ' Grouping by box gives one row per box, each with its file count and its earliest opening
         ' and latest closing dates.
