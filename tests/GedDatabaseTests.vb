@@ -548,6 +548,80 @@ Public Class GedPhysicalArchivesDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ContainersByDeposit_ABlankSearchTextListsTheRepositorysContainers()
+        Using session As DALSession = Factory.OpenSession()
+            Dim convention As Convention = Convention.GetConvention(NewConvention(session), session)
+            Dim container As Contenant = NewContainer(session, convention, Contenant.ETAT.ACTIF)
+            Using containers As New ContenantContexte(session)
+                Dim found = containers.FindContainersByDeposit(session, "", convention.ID, "T", New List(Of Long), New List(Of Integer), New List(Of Long))
+                Assert.Contains(found, Function(c) c.ID = container.ID)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Downgrading_ContainersListedForARepositoryWithoutDestructionDelays()
+        Using session As DALSession = Factory.OpenSession()
+            Dim convention As Convention = Convention.GetConvention(NewConvention(session), session)
+            Dim container As Contenant = NewContainer(session, convention, Contenant.ETAT.SEMI_ACTIF)
+            Dim unit As New UniteAdministrative With {.Code = NewCode("UA"), .Description = "Archives", .Convention = convention}
+            unit.Save(session)
+            container.IdUniteAdministrative = unit.Id
+            container.Save(session)
+            Dim toDowngrade = New DeclassementContenant().ObtenirIdContenantADeclasser(New Collections.ArrayList From {container.ID}, convention.ID)
+            Assert.Contains(toDowngrade, Function(c) c.ID = container.ID)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PhysicalDocument_WithoutADocumentDateIsRead()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim physicalFolder As DossierPhysique = NewPhysicalFolder(session, Convention.GetConvention(idConvention, session), NewCalendar(session, idConvention))
+            Dim document As New DocumentPhysique With {.Titre = "Note sans date", .IdConvention = idConvention, .IDParent = physicalFolder.ID, .vk = "original"}
+            document.Save(session)
+            Assert.Equal("Note sans date", DocumentPhysique.ObtenirDocumentPhysique(document.ID, session).Titre)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PhysicalFolderList_ReportWithAllThreeStatesChosen()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim convention As Convention = Convention.GetConvention(idConvention, session)
+            Dim unit As New UniteAdministrative With {.Code = NewCode("UA"), .Description = "Archives", .Convention = convention}
+            unit.Save(session)
+            Dim physicalFolder As New DossierPhysique With {.Titre = "Dossier papier", .IdConvention = idConvention, .IDParent = convention.DossierId,
+                .CalendrierConservation = NewCalendar(session, idConvention), .IdUniteAdministrative = unit.Id}
+            physicalFolder.Save(session)
+            Dim report = DossierPhysiqueReportEntity.GetDossierPhysiqueListeRapport(session, idConvention, "Alpha", "TOUS", "TOUS", "", "", New String() {"Actif", "Semi-Actif", "Inactif"},
+                "TOUS", Nothing, Nothing, New List(Of Long), 1)
+            Assert.Contains(report, Function(r) r.ID = physicalFolder.ID)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TransferSlip_EachBoxIsPaddedToWholePages()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim convention As Convention = Convention.GetConvention(idConvention, session)
+            Dim plan As Calendrier = NewCalendar(session, idConvention)
+            For Each quantity As Integer In {2, 1}
+                Dim box As Contenant = NewContainer(session, convention, Contenant.ETAT.SEMI_ACTIF)
+                For n As Integer = 1 To quantity
+                    Call New ContenuSommaire With {.Titre = "Factures " & n, .IdConvention = idConvention, .IDParent = box.ID, .IdContenant = box.ID, .Quantite = 1,
+                        .IdRegle = plan.CalendrierRegleConservation.ID, .IdTypeDeContenant = box.IdTypeDeContenant,
+                        .IdCodeClassificationDebut = plan.CalendrierCodeClassification.ID, .IdCodeClassificationFin = plan.CalendrierCodeClassification.ID}.Save(session)
+                Next
+            Next
+
+            Dim slip = ContenantReportEntity.GetBordereauTransfert(session, "Detailed", idConvention, "TOUS", "TOUS", "TOUS", "TOUS", "TOUS", Nothing, Nothing, Nothing, Nothing,
+                New String() {}, New String() {}, New String() {}, New List(Of Long), 5, Parametres.GetParameters(session, idConvention))
+            Assert.Equal(10, slip.Count)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Security: administrative units and their rights, object ACLs, confidentiality; users, roles, profiles, logins.</summary>
