@@ -169,6 +169,7 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
         ' Grouping by box gives one row per box, each with its file count and its earliest opening
         ' and latest closing dates.
         moCmd.CommandText += " GROUP BY SYGID_LOCALISATIONDEBASE.BOITE"
+        If idUniteAdm = 0 Then moCmd.CommandText = moCmd.CommandText.Replace(" = :idUniteAdm", " = SYGID_UNITEADMINISTRATIVE.IDUNITEADMINISTRATIVE")
 
         Try
 
@@ -435,6 +436,8 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
                     ElseIf Niv1 = "1" Then
                         strTitrecomplet = strTitre & " ► " & strTitrecomplet
                     End If
+                Else
+                    idParent = 0
                 End If
             Catch ex As Exception
                 m_logger.Error("Erreur à l'exécution de la fonction 'GetTitresPlan'", ex)
