@@ -92,8 +92,9 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
             If Not dr.IsDBNull(9) Then objTmp.NumeroSequence = GALMEZA.Weldarex.AlroTo.Commun.DAL.BaseDAL.EncodeString(dr.GetString(9))
             If Not dr.IsDBNull(10) Then objTmp.UniteAdm_Description = GALMEZA.Weldarex.AlroTo.Commun.DAL.BaseDAL.EncodeString(dr.GetString(10))
             If Not dr.IsDBNull(11) Then objTmp.DateCreation = dr.GetDateTime(11)
-            ' m_nbrEtiquette is a class field, so a null column 12 leaves the count from the
-            ' previous row in place. Only a zero is turned into one below.
+            ' m_nbrEtiquette is a class field, so it is reset first: a null column 12 gives 0,
+            ' which is turned into one below.
+            m_nbrEtiquette = 0
             If Not dr.IsDBNull(12) Then m_nbrEtiquette = Convert.ToInt32(dr.GetDecimal(12))
 
             If m_nbrEtiquette = 0 Then
@@ -130,6 +131,9 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
             If Not dr.IsDBNull(31) Then objTmp.NoContenant = GALMEZA.Weldarex.AlroTo.Commun.DAL.BaseDAL.EncodeString(dr.GetString(31))
             If Not dr.IsDBNull(32) Then objTmp.DescriptionContenant = GALMEZA.Weldarex.AlroTo.Commun.DAL.BaseDAL.EncodeString(dr.GetString(32))
             If Not dr.IsDBNull(33) Then objTmp.DateFermeture = dr.GetDateTime(33)
+            If objTmp.DateFermeture.HasValue AndAlso Not dr.IsDBNull(29) AndAlso GALMEZA.Weldarex.AlroTo.Commun.DAL.BaseDAL.EncodeString(dr.GetString(29)) = "0" AndAlso AnneeDossierRepetitif > 0 Then
+                objTmp.DateFermeture = objTmp.DateFermeture.Value.AddYears(AnneeDossierRepetitif - objTmp.DateFermeture.Value.Year)
+            End If
             If Not dr.IsDBNull(34) Then objTmp.DescriptionLocalisation = GALMEZA.Weldarex.AlroTo.Commun.DAL.BaseDAL.EncodeString(dr.GetString(34))
 
             'Choix du volume
