@@ -202,6 +202,7 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
                 If Not .IsDBNull(.GetOrdinal("OBJET_CREELE")) Then
                     retour.DateCreation = .GetDateTime(.GetOrdinal("OBJET_CREELE"))
                 End If
+                m_nbrEtiquette = 0
                 If Not .IsDBNull(.GetOrdinal("DOSSIERPHYSIQUE_NBREETIQUETTE")) Then
                     m_nbrEtiquette = Convert.ToInt32(.GetDecimal(.GetOrdinal("DOSSIERPHYSIQUE_NBREETIQUETTE")))
                 End If
