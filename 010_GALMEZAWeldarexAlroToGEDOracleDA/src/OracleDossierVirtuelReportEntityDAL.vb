@@ -145,9 +145,14 @@ Public Class OracleDossierVirtuelReportEntityDAL
             AddParamToCommand(cmd, "de", OracleDbType.Varchar2, deCode)
             AddParamToCommand(cmd, "a", OracleDbType.Varchar2, aCode)
         ElseIf seqDe <> "" Or seqA <> "" Then
-            cmd.CommandText &= " and UPPER(CALENDRIER.NUMEROSEQUENCE) BETWEEN UPPER(:seqde) and UPPER(:seqa)"
-            AddParamToCommand(cmd, "seqde", OracleDbType.Varchar2, seqDe)
-            AddParamToCommand(cmd, "seqa", OracleDbType.Varchar2, seqA)
+            If seqDe <> "" Then
+                cmd.CommandText &= " and UPPER(CALENDRIER.NUMEROSEQUENCE) >= UPPER(:seqde)"
+                AddParamToCommand(cmd, "seqde", OracleDbType.Varchar2, seqDe)
+            End If
+            If seqA <> "" Then
+                cmd.CommandText &= " and UPPER(CALENDRIER.NUMEROSEQUENCE) <= UPPER(:seqa)"
+                AddParamToCommand(cmd, "seqa", OracleDbType.Varchar2, seqA)
+            End If
         End If
 
 
