@@ -87,11 +87,14 @@ Public Class OracleFichierReportEntityDAL
             Commun.Oracle.OracleCommon.AddParamToCommand(objCommand, "de", OracleDbType.Varchar2, de)
             Commun.Oracle.OracleCommon.AddParamToCommand(objCommand, "a", OracleDbType.Varchar2, a)
 
-            ' The sequence range is used only in "Num" mode. It is added as soon as either
-            ' bound is non-empty.
-            If (seqDe <> "") Or (seqA <> "") Then
-                objCommand.CommandText += " and UPPER(CALENDRIER.NUMEROSEQUENCE) between UPPER(:seqde) and UPPER(:seqa) "
+            ' The sequence range is used only in "Num" mode. Each bound is added only when it
+            ' is non-empty.
+            If (seqDe <> "") Then
+                objCommand.CommandText += " and UPPER(CALENDRIER.NUMEROSEQUENCE) >= UPPER(:seqde) "
                 Commun.Oracle.OracleCommon.AddParamToCommand(objCommand, "seqde", OracleDbType.Varchar2, seqDe)
+            End If
+            If (seqA <> "") Then
+                objCommand.CommandText += " and UPPER(CALENDRIER.NUMEROSEQUENCE) <= UPPER(:seqa) "
                 Commun.Oracle.OracleCommon.AddParamToCommand(objCommand, "seqa", OracleDbType.Varchar2, seqA)
             End If
         End If
@@ -120,6 +123,8 @@ Public Class OracleFichierReportEntityDAL
                     Commun.Oracle.OracleCommon.AddParamToCommand(objCommand, "etat" & cpt2, OracleDbType.Int16, 1)
                 ElseIf etatF = "Inactif" Then
                     Commun.Oracle.OracleCommon.AddParamToCommand(objCommand, "etat" & cpt2, OracleDbType.Int16, 2)
+                Else
+                    Commun.Oracle.OracleCommon.AddParamToCommand(objCommand, "etat" & cpt2, OracleDbType.Int16, DBNull.Value)
                 End If
             End If
         Next
@@ -190,6 +195,7 @@ Public Class OracleFichierReportEntityDAL
         Try
             For Each unitAdm As UniteAdministrative In lstAdminUnits
                 Dim fichierUnitAdm As New FichierReportEntity
+                If commandCount IsNot Nothing Then commandCount.Dispose()
                 commandCount = New OracleCommand()
                 commandCount.CommandType = CommandType.Text
                 commandCount.Connection = Me.Session.Connection
@@ -240,6 +246,7 @@ Public Class OracleFichierReportEntityDAL
                 ' the other.
                 If params.AffichageMiniatures Then
                     ' ajout de la taille des miniatures
+                    If commandCountImages IsNot Nothing Then commandCountImages.Dispose()
                     commandCountImages = New OracleCommand()
                     commandCountImages.CommandType = CommandType.Text
                     commandCountImages.Connection = Me.Session.Connection
