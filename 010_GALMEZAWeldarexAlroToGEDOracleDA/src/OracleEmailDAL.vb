@@ -467,16 +467,17 @@ Public Class OracleEmailDAL
                 'Insertion de l'email dans la base de donnée
                 .ExecuteNonQuery()
 
-                ' The email row is committed before the form text is written. When this method
-                ' owns the transaction, a failure while writing the form text does not undo
-                ' the email.
-                If raiseTransaction Then
-                    MyBase.Session.CommitTransaction()
-                End If
+                ' The email row is committed only after the form text is written. When this
+                ' method owns the transaction, a failure while writing the form text undoes
+                ' the email as well.
 
                 'Ecriture des informations de Formulaire avec traitement MCE
                 If Not newEmail.FormText Is Nothing Then
                     InsertFormText(New MCE_Form(newEmail.ID, newEmail.FormType, newEmail.FormText))
+                End If
+
+                If raiseTransaction Then
+                    MyBase.Session.CommitTransaction()
                 End If
 
             End With
@@ -907,9 +908,9 @@ Public Class OracleEmailDAL
                 .Connection = Me.ConnexionOracle
                 MyBase.Session.BindToTransaction(oraCmd)
 
-                ' All three keys must match. A row whose rawdataid is NULL never matches,
-                ' because NULL compared in SQL gives unknown.
-                .CommandText = "DELETE FROM ATTACHEDFILE WHERE attachedfileid=:attachedfileid AND objetid=:DataId AND rawdataid=:rawdataid"
+                ' All three keys must match. A NULL rawdataid is compared as 0, so an
+                ' attachment with no datafichier row is removed when rawDataID is 0.
+                .CommandText = "DELETE FROM ATTACHEDFILE WHERE attachedfileid=:attachedfileid AND objetid=:DataId AND NVL(rawdataid, 0)=:rawdataid"
                 OracleCommon.AddParamToCommand(oraCmd, "attachedfileid", OracleClient.OracleDbType.Int64, attachedFileID)
                 OracleCommon.AddParamToCommand(oraCmd, "dataId", OracleClient.OracleDbType.Int64, dataID)
                 OracleCommon.AddParamToCommand(oraCmd, "rawdataid", OracleClient.OracleDbType.Int64, rawDataID)
