@@ -219,10 +219,13 @@ Public Class OracleEmplacementDAL
         AssignValue(aCommand, "idunite", unite.Id, DbType.Int64)
         ' An unknown id updates no rows and raises nothing. The row count from ExecuteNonQuery
         ' is discarded.
-        MyTableConfiguration.Handler(Of Integer)(AddressOf aCommand.ExecuteNonQuery, "MettreAJourEmplacement")
-        If aCommand IsNot Nothing Then
-            aCommand.Dispose()
-        End If
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf aCommand.ExecuteNonQuery, "MettreAJourEmplacement")
+        Finally
+            If aCommand IsNot Nothing Then
+                aCommand.Dispose()
+            End If
+        End Try
     End Sub
 
     Public Function ObtenirUnEmplacement(ByVal id As Long) As Emplacement Implements IEmplacementDAL.ObtenirUnEmplacement
@@ -362,13 +365,16 @@ Public Class OracleEmplacementDAL
         oracleParam.ParameterName = "IDRETURN"
         oracleParam.Direction = ParameterDirection.Output
         aCommand.Parameters.Add(oracleParam)
-        MyTableConfiguration.Handler(Of Integer)(AddressOf aCommand.ExecuteNonQuery, "CreerUniteEmplacement")
-        ' Writes the key stored by the database back into the object by way of its text form,
-        ' for example 42 gives "42" gives 42.
-        unite.Id = Long.Parse(oracleParam.Value.ToString)
-        If aCommand IsNot Nothing Then
-            aCommand.Dispose()
-        End If
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf aCommand.ExecuteNonQuery, "CreerUniteEmplacement")
+            ' Writes the key stored by the database back into the object by way of its text form,
+            ' for example 42 gives "42" gives 42.
+            unite.Id = Long.Parse(oracleParam.Value.ToString)
+        Finally
+            If aCommand IsNot Nothing Then
+                aCommand.Dispose()
+            End If
+        End Try
 
     End Sub
 
@@ -379,10 +385,13 @@ Public Class OracleEmplacementDAL
         aCommand.CommandText = String.Format(" delete {0} where idEmplacement = :idunite ", tableName)
         AssignValue(aCommand, "idunite", unite.Id, DbType.Int64, True)
         ' An unknown id deletes nothing and raises nothing.
-        MyTableConfiguration.Handler(Of Integer)(AddressOf aCommand.ExecuteNonQuery, "SupprimerEmplacement")
-        If aCommand IsNot Nothing Then
-            aCommand.Dispose()
-        End If
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf aCommand.ExecuteNonQuery, "SupprimerEmplacement")
+        Finally
+            If aCommand IsNot Nothing Then
+                aCommand.Dispose()
+            End If
+        End Try
     End Sub
 
     Public Function GetListeEmplacements() As SortableBindingList(Of GED.Emplacement) Implements IEmplacementDAL.GetListeEmplacements
