@@ -44,6 +44,7 @@ Public Class OracleIndexationServiceMessagesDAL
                 'Si la tache n'existe pas, itnserer une nouvelle tache
                 If nbrExistingTasks = 0 Then
                     'nouveau record
+                    cmd.Dispose()
                     cmd = CreateOracleTextCommand("INSERT INTO tacheIndexation (idObjet, idAction, idConvention, timestamp) VALUES (:objectID, :taskID, :conventionID, :varTimestamp)", DataSourceConnection)
                     Session.BindToTransaction(cmd)
                     AddParamToCommand(cmd, "objectID", OracleDbType.Int64, .ObjectID)
@@ -338,12 +339,11 @@ Public Class OracleIndexationServiceMessagesDAL
             Session.BindToTransaction(cmd)
 
             AddParamToCommand(cmd, "idconvention", OracleDbType.Int64, idConvention)
-            ' Returns 0 when no row matches or when indexedcount is NULL. Any other failure of
-            ' the query is also swallowed here and yields 0, so only errors raised while
-            ' building the command reach the outer handler.
+            ' Returns 0 when no row matches or when indexedcount is NULL. Failures of the
+            ' query itself reach the outer handler.
             Try
                 pourcent = CLng(cmd.ExecuteScalar)
-            Catch ex As Exception
+            Catch ex As InvalidCastException
                 'Aucun enregistrement - on retounre zero
             End Try
 
@@ -403,9 +403,10 @@ Public Class OracleIndexationServiceMessagesDAL
 
             AddParamToCommand(cmd, "idconvention", OracleDbType.Int64, idConvention)
             Try
-                ' As in GetIndexedCount, an empty or NULL result, or a failed query, leaves 0.
+                ' As in GetIndexedCount, an empty or NULL result leaves 0, and a failed query
+                ' reaches the outer handler.
                 pourcent = CLng(cmd.ExecuteScalar)
-            Catch ex As Exception
+            Catch ex As InvalidCastException
                 'Aucun enregistrement - on retounre zero
             End Try
 
