@@ -98,6 +98,7 @@ Public Class OracleModelDocumentDAL : Inherits BaseDAL : Implements IModelDocume
             dataSourceCmd.ExecuteNonQuery()
 
             If inTransaction Then Session.CommitTransaction()
+            Delete = True
         Catch ex As Exception
             If inTransaction Then Session.RollbackTransaction()
 
