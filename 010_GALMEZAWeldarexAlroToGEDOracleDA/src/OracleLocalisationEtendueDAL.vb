@@ -613,6 +613,18 @@ Public Class OracleLocalisationEtendueDAL : Inherits BaseDAL : Implements ILocal
         Dim dataReader As OracleDataReader = Nothing
         Dim result As New SortableBindingList(Of LocalisationEtendue)
         Try
+            commandcount = New OracleCommand
+            commandcount.Connection = Me.DataSourceConnection
+            Session.BindToTransaction(commandcount)
+            commandcount.CommandType = CommandType.Text
+            If Etat = "0" Then
+                commandcount.CommandText = selectCountClause & " where L.IDCONVENTION = :IdConvention and (SELECT COUNT(*) FROM SYGID_CONTENANT C WHERE C.IDLOCALISATIONETENDUE = L.IDLOCALISATIONETENDUE)= 0"
+            Else
+                commandcount.CommandText = selectCountClause & " where L.IDCONVENTION = :IdConvention and (SELECT COUNT(*) FROM SYGID_CONTENANT C WHERE C.IDLOCALISATIONETENDUE = L.IDLOCALISATIONETENDUE)> 0"
+            End If
+            OracleCommon.AddParamToCommand(commandcount, "IdConvention", OracleDbType.Int64, idConvention)
+            totalRecords = CType(commandcount.ExecuteScalar(), Integer)
+
             command = New OracleCommand
             command.Connection = DataSourceConnection
             Session.BindToTransaction(command)
