@@ -326,7 +326,7 @@ Public Class OracleMembershipProviderDAL
             Me.Session.BindToTransaction(sqlCommCount)
             sqlCommCount.CommandType = CommandType.Text
             sqlCommCount.BindByName = True
-            sqlCommCount.CommandText = "select count(*) from PGDOC_Usager  where username like :userPattern"
+            sqlCommCount.CommandText = "select count(*) from PGDOC_Usager  where username like :userPattern and (HiddenUser is Null or HiddenUser = '0') "
             If username.IndexOfAny(New Char() {"%"c, "_"c}) = -1 Then
                 OracleCommon.AddParamToCommand(sqlCommCount, "userPattern", OracleDbType.Varchar2, username.ToLower + "%")
             Else
@@ -400,8 +400,8 @@ Public Class OracleMembershipProviderDAL
             sqlCommCount.Connection = Me.ConnexionOracle
             Me.Session.BindToTransaction(sqlCommCount)
             sqlCommCount.CommandType = CommandType.Text
-            sqlCommCount.CommandText = SQLCOUNTUSER
-            ' The count covers every row in the table.
+            sqlCommCount.CommandText = SQLCOUNTUSER & " where HiddenUser is Null or HiddenUser = '0' "
+            ' The count leaves out hidden users, as the fetch below does.
             totalRecords = CInt(sqlCommCount.ExecuteScalar())
 
             'Si aucun usager ne match, le mieux c'est de s'arreter ici
