@@ -507,6 +507,7 @@ Public Class OracleMetadataInstanceDAL
 
                 ' Insertion metadonnee
                 sqlInsert = " DECLARE IDRETURN NUMBER(16); BEGIN INSERT INTO  " & TABLE_METADATAINSTANCE_TASKMODEL & " (idObjetProprietaire, titre, type, valeure, idModeleMetadonnee) VALUES (:idObjetProprietaire, :titre, :type, :valeure, :idModeleMetadonnee) returning ID into :IDRETURN; END; "
+                objCommand.Dispose()
                 objCommand = OracleCommon.CreateOracleTextCommand(sqlInsert, DataSourceConnection)
 
                 OracleCommon.AddParamToCommand(objCommand, "idObjetProprietaire", OracleDbType.Int64, .IdObjetProprietaire)
@@ -1189,6 +1190,7 @@ Public Class OracleMetadataInstanceDAL
         Session.BindToTransaction(objCommand)
         OracleCommon.AddParamToCommand(objCommand, "IdObjetProprietaire", OracleDbType.Int64, IdObjetProprietaire)
         OracleCommon.AddParamToCommand(objCommand, "Titre", OracleDbType.Varchar2, Titre)
+        Try
         objReader = objCommand.ExecuteReader()
         While objReader.Read
             ' Same rule as the other loaders: an instance whose model row is absent raises, so the
@@ -1198,6 +1200,7 @@ Public Class OracleMetadataInstanceDAL
                 ListeInstanceMetadonnee.Add(instance)
             End If
         End While
+        Finally
         If (objReader IsNot Nothing) AndAlso (objReader.IsClosed = False) Then
             objReader.Close()
             objReader.Dispose()
@@ -1206,6 +1209,7 @@ Public Class OracleMetadataInstanceDAL
         If Not objCommand Is Nothing Then
             objCommand.Dispose()
         End If
+        End Try
 
         Return ListeInstanceMetadonnee
     End Function
