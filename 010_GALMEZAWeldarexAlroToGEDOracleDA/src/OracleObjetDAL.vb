@@ -659,10 +659,9 @@ Public Class OracleObjetDAL
             ' When no row matches, ExecuteScalar returns Nothing and CLng turns it into 0, so the
             ' result is 0 rather than an exception.
             conventionID = CLng(command.ExecuteScalar)
-        Catch ex As Exception
-            ' Reached only when the query throws or the value cannot be converted, for example a
-            ' NULL IDCONVENTION. objectID is then accepted when it is itself the ID of a
-            ' convention.
+        Catch ex As InvalidCastException
+            ' Reached only when the value cannot be converted, for example a NULL IDCONVENTION.
+            ' objectID is then accepted when it is itself the ID of a convention.
             command.CommandText = "SELECT COUNT(*) FROM convention WHERE id = :id"
             If CLng(command.ExecuteScalar) = 1 Then
                 conventionID = objectID
@@ -670,6 +669,9 @@ Public Class OracleObjetDAL
                 m_logger.Error("Erreur à l'exécution de la fonction 'GetConventionID'", ex)
                 Throw New DALException("No record matches ID #" & objectID.ToString, ex)
             End If
+        Catch ex As Exception
+            m_logger.Error("Erreur à l'exécution de la fonction 'GetConventionID'", ex)
+            Throw New DALException(String.Format(ERRORMESSAGE, "GetConventionID") & ex.Message, ex)
         Finally
             If command IsNot Nothing Then command.Dispose()
         End Try
@@ -908,16 +910,15 @@ Public Class OracleObjetDAL
         Try
 
             ' Objects in the recycle bin and the object itself (ID <> :objetID) are excluded, and
-            ' titles must match exactly. IDUNITEADMINISTRATIVE = :idUniteAdmin never matches NULL,
-            ' so objects saved without a unit (stored as NULL when the ID is 0) are never counted
-            ' as duplicates.
+            ' titles must match exactly. A unit ID of 0 matches objects saved without a unit
+            ' (stored as NULL).
             mycommand = OracleCommon.CreateOracleTextCommand("SELECT COUNT(*) AS NBR " &
                                                              "FROM    OBJET " &
                                                              "WHERE" & vbTab &
                                                              "TYPE = :typeObjet AND " &
                                                              "        SUPPRIME <> 'O' AND " &
                                                              "        TITRE = :titreObjet AND " &
-                                                             "         IDUNITEADMINISTRATIVE = :idUniteAdmin AND " &
+                                                             "         (IDUNITEADMINISTRATIVE = :idUniteAdmin OR (:idUniteAdmin = 0 AND IDUNITEADMINISTRATIVE IS NULL)) AND " &
                                                              "        ID <> :objetID", DataSourceConnection)
             Session.BindToTransaction(mycommand)
 
