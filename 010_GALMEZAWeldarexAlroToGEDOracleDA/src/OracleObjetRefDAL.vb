@@ -46,9 +46,8 @@ Public Class OracleObjetRefDAL
 			Session.BeginTransaction()
 		End If
 		Try
-			' This removes only the links where IdObjet is the first end. Rows that have it as
-			' ID_OBJET2 are left in place.
-			cmd = OracleCommon.CreateOracleTextCommand("DELETE OBJET_REF WHERE Id_Objet1 = :ID", ConnexionOracle)
+			' This removes the links where IdObjet is either end.
+			cmd = OracleCommon.CreateOracleTextCommand("DELETE OBJET_REF WHERE Id_Objet1 = :ID OR Id_Objet2 = :ID", ConnexionOracle)
 			Session.BindToTransaction(cmd)
 			OracleCommon.AddParamToCommand(cmd, "ID", OracleDbType.Int64, IdObjet)
 			cmd.ExecuteNonQuery()
