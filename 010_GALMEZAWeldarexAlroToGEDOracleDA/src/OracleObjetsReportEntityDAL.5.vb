@@ -82,6 +82,10 @@ Partial Public Class OracleObjetsReportEntityDAL
                                 "WHERE" & vbTab & "OBJET.IDCONVENTION = :IdConvention AND        " & _
                                 "OBJET.SUPPRIME <> 'O' " & csIdSelectionNoSeq.ToString()
 
+        Else
+            cmd.CommandText = SQLFETCHREFERENCES & " AND OBJET.ID = OBJET_REF.ID_OBJET1" & _
+                                " UNION " & SQLFETCHREFERENCES & _
+                                " AND OBJET.ID = OBJET_REF.ID_OBJET2"
         End If
 
         Try
