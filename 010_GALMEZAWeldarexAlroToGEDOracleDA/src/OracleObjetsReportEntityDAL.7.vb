@@ -179,6 +179,10 @@ Partial Public Class OracleObjetsReportEntityDAL
                 objNew.DateDocument = New Date?(.GetDateTime(24))
             End If
 
+            If Not .IsDBNull(34) Then
+                objNew.DateDocument = New Date?(.GetDateTime(34))
+            End If
+
             If Not .IsDBNull(25) Then
                 objNew.ObjTitre = BaseDAL.EncodeString(.GetString(25))
             End If
