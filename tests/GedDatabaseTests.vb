@@ -215,6 +215,21 @@ Public Class GedObjectsDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub CrossReference_RemovedWithAllReferencesOfTheObjectItPointsTo()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "References")
+            Dim a As URL = NewUrl(session, folder, "A", "https://example.org/a")
+            Dim b As URL = NewUrl(session, folder, "B", "https://example.org/b")
+            ObjetRef.InsertObjetRef(session, New ObjetRef(a.ID, b.ID, ObjetRefTypes.ManuallyObjectReference))
+
+            ' Deleting all references of B, which A points to.
+            Call New ObjetRef(b.ID, 0).Delete(session)
+
+            Assert.Empty(ObjetRef.GetObjetRefBiDirection(session, a.ID).Cast(Of ObjetRef)())
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Search indexing, settings and preferences.</summary>
@@ -622,6 +637,23 @@ Public Class GedPhysicalArchivesDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub PhysicalFolderCount_ForAllAdministrativeUnits()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim convention As Convention = Convention.GetConvention(idConvention, session)
+            Dim unit As New UniteAdministrative With {.Code = NewCode("UA"), .Description = "Service des archives", .Convention = convention}
+            unit.Save(session)
+            Dim physicalFolder As DossierPhysique = NewPhysicalFolder(session, convention, NewCalendar(session, idConvention))
+            physicalFolder.IdUniteAdministrative = unit.Id
+            physicalFolder.Save(session)
+
+            ' A unit id of 0 means all units.
+            Dim counts As List(Of DossierPhysiqueReportEntity) = DossierPhysiqueReportEntity.GetNbrDossiersPhysiques(session, idConvention, Nothing, {"Tous"}, 0)
+            Assert.Equal(1L, counts.Single().NbrDossiersPhysiques)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Security: administrative units and their rights, object ACLs, confidentiality; users, roles, profiles, logins.</summary>
@@ -978,6 +1010,22 @@ Public Class GedReportsAndLinksDbTests
             Dim rows As List(Of CirculationReportEntity) = CirculationReportEntity.GetCirculationReport(session, convention.ID, "Dossier physique", "Alpha", "TOUS", "TOUS", "", "",
                 {"Tous"}, {"Actif", "Semi-Actif", "Inactif"}, 1, "0", Date.Today, Date.Today, 1, New List(Of Long))
             Assert.Equal("Marie Tremblay", rows.Single().Emprunteur)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReportEntities_FileListFromAStartSequenceWithNoEnd()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Rapport")
+            Dim plan As Calendrier = NewCalendar(session, folder.IdConvention)
+            Dim calendar As Calendrier = plan.Clone()
+            calendar.NumeroSequence = "0007"
+            NewDocument(session, folder.IdConvention, folder.ID, "budget.txt", "budget 2024", calendar)
+            Dim code As String = plan.CalendrierCodeClassification.Code
+
+            ' Only the start of the sequence range is filled in; the end is left empty.
+            Dim rows As List(Of FichierReportEntity) = FichierReportEntity.GetFichierListeRapport(session, folder.IdConvention, "Num", code, code, "0005", "", {"Tous"}, "TOUS", New List(Of Long))
+            Assert.Equal("budget.txt", rows.Single().TitreFichier)
         End Using
     End Sub
 
