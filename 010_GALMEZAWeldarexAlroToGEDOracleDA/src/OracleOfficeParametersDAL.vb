@@ -35,11 +35,12 @@ Public Class OracleOfficeParametersDAL
         Try
             ' There is no WHERE clause, so every row is set to 0, including rows that are
             ' already disabled.
-            objCommand = OracleCommon.CreateOracleTextCommand("UPDATE pgdoc_Parametres_Office SET enabled=0", DataSourceConnection)
+            objCommand = OracleCommon.CreateOracleTextCommand("UPDATE pgdoc_Parametres_Office SET enabled=0, ModifieLe=:Modifiele", DataSourceConnection)
             Session.BindToTransaction(objCommand)
             OracleCommon.AddParamToCommand(objCommand, "Modifiele", OracleDbType.TimeStamp, Date.Now)
             If Not String.IsNullOrEmpty(Threading.Thread.CurrentPrincipal.Identity.Name) Then
                 OracleCommon.AddParamToCommand(objCommand, "ModifiePar", OracleDbType.Varchar2, Threading.Thread.CurrentPrincipal.Identity.Name)
+                objCommand.CommandText &= ", ModifiePar=:ModifiePar"
             End If
             objCommand.ExecuteNonQuery()
         Catch ex As Exception
@@ -240,6 +241,7 @@ Public Class OracleOfficeParametersDAL
             OracleCommon.AddParamToCommand(objCommand, "ID", OracleDbType.Int64, id)
 
             objCommand.ExecuteNonQuery()
+            Return True
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'Delete'", ex)
             Throw
