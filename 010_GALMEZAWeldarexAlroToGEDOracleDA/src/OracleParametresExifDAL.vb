@@ -138,7 +138,7 @@ Public Class OracleParametresExifDAL
 
       Try
          ' There is no WHERE clause, so every row is switched off, not only the active ones.
-         objdisablecommand = CreateOracleTextCommand("UPDATE pgdoc_Parametres_Exif SET enabled=0", DataSourceConnection)
+         objdisablecommand = CreateOracleTextCommand("UPDATE pgdoc_Parametres_Exif SET enabled=0, ModifieLe=:Modifiele", DataSourceConnection)
          MyBase.Session.BindToTransaction(objdisablecommand)
 
          AddParamToCommand(objdisablecommand, "Modifiele", OracleDbType.TimeStamp, Date.Now)
@@ -147,6 +147,7 @@ Public Class OracleParametresExifDAL
          ' ModifiePar is added only when the current thread has a non-empty identity name.
          If Not String.IsNullOrEmpty(System.Threading.Thread.CurrentPrincipal.Identity.Name) Then
             AddParamToCommand(objdisablecommand, "ModifiePar", OracleDbType.Varchar2, System.Threading.Thread.CurrentPrincipal.Identity.Name)
+            objdisablecommand.CommandText &= ", ModifiePar=:ModifiePar"
          End If
 
          objdisablecommand.ExecuteNonQuery()
