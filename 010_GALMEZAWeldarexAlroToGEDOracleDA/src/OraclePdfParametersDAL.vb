@@ -38,12 +38,13 @@ Public Class OraclePdfParametersDAL
     Public Sub DisableAllActivePdfMetadataParameters() Implements IParametresPdfDal.DisableAllActivePdfMetadataParameters
         Dim cmd As OracleCommand = Nothing
         Try
-            cmd = OracleCommon.CreateOracleTextCommand("UPDATE pgdoc_Parametres_Pdf SET enabled=0", DataSourceConnection)
+            cmd = OracleCommon.CreateOracleTextCommand("UPDATE pgdoc_Parametres_Pdf SET enabled=0, ModifieLe=:Modifiele", DataSourceConnection)
             Session.BindToTransaction(cmd)
 
             OracleCommon.AddParamToCommand(cmd, "Modifiele", OracleDbType.TimeStamp, DateTime.Now)
             If Not String.IsNullOrEmpty(System.Threading.Thread.CurrentPrincipal.Identity.Name) Then
                 OracleCommon.AddParamToCommand(cmd, "ModifiePar", OracleDbType.Varchar2, System.Threading.Thread.CurrentPrincipal.Identity.Name)
+                cmd.CommandText &= ", ModifiePar=:ModifiePar"
             End If
 
             cmd.ExecuteNonQuery()
@@ -251,6 +252,7 @@ Public Class OraclePdfParametersDAL
             OracleCommon.AddParamToCommand(cmd, "ID", OracleDbType.Int64, id)
 
             cmd.ExecuteNonQuery()
+            result = True
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'Delete'", ex)
             Throw
