@@ -123,10 +123,9 @@ Public Class OraclePlanCollectionRulersReportEntityDAL : Inherits BaseDAL : Impl
 			If Not .IsDBNull(0) Then
 				objReportEntity.RecueilID = .GetInt64(0)
 			End If
-			If Not .IsDBNull(1) Then
-				' Ordinal 1 is REC.NOM and ordinal 2 is REC.NoRecueil, so these two fields
-				' hold collection values. Column 4 (RG.TITRE) is not read here.
-				objReportEntity.RegleTitre = EncodeString(.GetString(1))
+			If Not .IsDBNull(4) Then
+				' Ordinal 4 is RG.TITRE, the rule title. It is left unset when the row has no rule.
+				objReportEntity.RegleTitre = EncodeString(.GetString(4))
 			End If
 			If Not .IsDBNull(2) Then
 				objReportEntity.RegleRecueil = EncodeString(.GetString(2))
