@@ -441,6 +441,7 @@ Public Class OracleProfileRechercheSimplifieeDAL
                 objCmd.Dispose()
             End If
         End Try
+        Return True
     End Function
 
     ''' <summary>
