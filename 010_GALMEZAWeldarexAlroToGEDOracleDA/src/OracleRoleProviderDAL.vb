@@ -649,7 +649,7 @@ Public Class OracleRoleProviderDAL
             End If
         End Try
 
-        Return False
+        Return True
     End Function
 
     ''' <summary>
@@ -1062,15 +1062,14 @@ Public Class OracleRoleProviderDAL
         Session.BindToTransaction(cmd)
 
         ' Counts join rows, so a user who gets the role through two profiles gives a count of
-        ' 2. Any count above 0 means True. The username is compared with LIKE, so % and _ in
-        ' it act as wildcards.
+        ' 2. Any count above 0 means True. The username is compared exactly, with no wildcards.
         cmd.CommandText = "SELECT Count(*) FROM PGDOC_USAGER " & "INNER JOIN PGDOC_USAGERPROFILESECURITE ON " &
                           "PGDOC_USAGER.ID = PGDOC_USAGERPROFILESECURITE.IDUSAGER " &
                           "INNER JOIN PGDOC_PROFILESECURITE ON PGDOC_USAGERPROFILESECURITE.IDPROFILESECURITE = " &
                           "PGDOC_PROFILESECURITE.ID " &
                           "INNER JOIN PGDOC_ROLEPROFILESECURITE ON PGDOC_PROFILESECURITE.ID = PGDOC_ROLEPROFILESECURITE.IDPROFILESECURITE " &
                           "INNER JOIN PGDOC_ROLE ON PGDOC_ROLEPROFILESECURITE.IDROLE = PGDOC_ROLE.ID " &
-                          "WHERE (PGDOC_ROLE.ROLENAME = :pRoleName " & "AND PGDOC_USAGER.USERNAME like :pUserName)"
+                          "WHERE (PGDOC_ROLE.ROLENAME = :pRoleName " & "AND PGDOC_USAGER.USERNAME = :pUserName)"
 
         OracleCommon.AddParamToCommand(cmd, "pRoleName", OracleDbType.Varchar2, roleName)
         OracleCommon.AddParamToCommand(cmd, "pUserName", OracleDbType.Varchar2, username)
