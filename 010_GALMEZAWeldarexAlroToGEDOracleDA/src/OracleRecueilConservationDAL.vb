@@ -210,7 +210,11 @@ Public Class OracleRecueilConservationDAL
             ' Rules are read through a session opened here instead of the current one. Listing
             ' N schedules therefore makes N further rule queries.
             Dim objSession As DALSession = DALFactory.GetInstance().OpenSession()
-            objRecueilConservation.ListeRegles = RecueilConservationRegles.FetchRecueilConservationReglesListByRecueilID(objSession, objRecueilConservation.Id)
+            Try
+                objRecueilConservation.ListeRegles = RecueilConservationRegles.FetchRecueilConservationReglesListByRecueilID(objSession, objRecueilConservation.Id)
+            Finally
+                objSession.Dispose()
+            End Try
 
         End With
         Return objRecueilConservation
