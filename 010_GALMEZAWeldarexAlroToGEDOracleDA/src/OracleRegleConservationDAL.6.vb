@@ -332,12 +332,10 @@ Partial Public Class OracleRegleConservationDAL
             ' strRequeteAjout refers to the alias R. SQLFETCHREGLE must therefore select from
             ' REGLECONSERVATION aliased R, with no WHERE of its own. Its columns must also
             ' match what CreateRegleConservationFromDataReader reads.
-            objCmd.CommandText = SQLFETCHREGLE & strRequeteAjout
+            objCmd.CommandText = SQLFETCHREGLE & strRequeteAjout & " ORDER BY R.CODE asc, R.ID asc"
             OracleCommon.AddParamToCommand(objCmd, "IdConvention", OracleDbType.Int64, idConvention)
             OracleCommon.AddParamToCommand(objCmd, "grpUniteAdm", OracleDbType.Varchar2, GrpUniteAdm.ToLower)
 
-            ' strRequeteAjout has no ORDER BY. Row order, and so page contents, depend on what
-            ' SQLFETCHREGLE provides.
             objReader = objCmd.ExecuteReader()
 
             Dim index As Integer = 0
