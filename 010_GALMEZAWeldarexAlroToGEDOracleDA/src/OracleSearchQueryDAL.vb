@@ -517,12 +517,11 @@ Public Class OracleSearchQueryDAL
     ''' Returns a description that no SearchQuery row already uses. A trailing "(...)" group is
     ''' dropped first, then " (n)" is appended with n counting up from 1 until the count query finds
     ''' no match. Example: "Factures (3)" is cut to "Factures"; if "Factures" and "Factures (1)"
-    ''' both exist, the result is "Factures (2)". The last character is read before the Try, so the
-    ''' description must not be empty.
+    ''' both exist, the result is "Factures (2)".
     ''' </summary>
     Private Function VerifyUniqueDescription(ByVal description As String) As String
         'ENLEVER ANCIEN NUMERO ENTRE ()
-        If CStr(description.Chars(description.Length - 1)) = ")" Then
+        If description.Length > 0 AndAlso CStr(description.Chars(description.Length - 1)) = ")" Then
             ' Scans back from the character before the final ")" to the nearest "(", so any
             ' parenthesised tail is removed, not only numbers: "Bilan (nord)" becomes "Bilan". If
             ' there is no "(", the text is kept whole.
@@ -545,6 +544,7 @@ Public Class OracleSearchQueryDAL
             ' query inside the session's transaction.
             While count > 0
 
+                If Not cmd Is Nothing Then cmd.Dispose()
                 cmd = OracleCommon.CreateOracleTextCommand("select count(*) as nbr from SearchQuery WHERE description = :description", Me.ConnexionOracle)
                 Me.Session.BindToTransaction(cmd)
                 OracleCommon.AddParamToCommand(cmd, "description", OracleDbType.Varchar2, verifyValue)
@@ -557,10 +557,8 @@ Public Class OracleSearchQueryDAL
             VerifyUniqueDescription = verifyValue
 
         Catch ex As Exception
-            ' On a database error this returns the last candidate it reached instead of throwing,
-            ' and the insert goes ahead with that name.
             m_logger.Error("Erreur à l'exécution de la fonction 'VerifiyUniqueDescription'", ex)
-            VerifyUniqueDescription = verifyValue
+            Throw New DALException(String.Format(ERRORMESSAGE, "VerifyUniqueDescription") & ex.Message, ex)
         Finally
             If Not cmd Is Nothing Then
                 cmd.Dispose()
