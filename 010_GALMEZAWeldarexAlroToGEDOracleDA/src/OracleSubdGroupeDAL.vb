@@ -248,10 +248,9 @@ Public Class OracleSubdGroupeDAL
             End If
         End If
 
-        ' This AND clause assumes a WHERE clause was added above, so it is only valid when
-        ' typeSearch is "Description" or "Type".
+        ' The convention filter extends the WHERE clause added above, or starts one.
         If idConvention <> 0 Then
-            commande.CommandText += " AND IDCONVENTION = :IdConvention"
+            commande.CommandText += If(typeSearch = "Description" OrElse typeSearch = "Type", " AND", " WHERE") & " IDCONVENTION = :IdConvention"
             OracleCommon.AddParamToCommand(commande, "IdConvention", OracleDbType.Int64, idConvention)
         End If
 
