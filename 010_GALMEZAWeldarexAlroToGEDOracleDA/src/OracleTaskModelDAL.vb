@@ -160,7 +160,7 @@ Public Class OracleTaskModelDAL
                     ' query carries IdParent at ordinal 4 and needs
                     ' CreateTaskModelFromDataReader. The plain query has no IdParent and needs
                     ' the SansParent mapper.
-                    If idParent <> -1 Then
+                    If idParent > 0 OrElse (idParent = 0 AndAlso readFirstLevel = True) Then
                         objTaskModelList.Add(CreateTaskModelFromDataReader(objReader))
                     Else
                         objTaskModelList.Add(CreateTaskModelFromDataReaderSansParent(objReader))
@@ -247,7 +247,7 @@ Public Class OracleTaskModelDAL
             Try
                 objReader = .ExecuteReader()
                 While objReader.Read
-                    If idParent <> -1 Then
+                    If idParent > 0 OrElse (idParent = 0 AndAlso readFirstLevel = True) Then
                         objTaskModelList.Add(CreateTaskModelFromDataReader(objReader))
                     Else
                         objTaskModelList.Add(CreateTaskModelFromDataReaderSansParent(objReader))
