@@ -379,7 +379,7 @@ Public Class OracleUniteAdmGroupeDAL
         ' The convention filter starts the WHERE clause when no search clause was added, and
         ' extends it with AND otherwise.
         If idConvention <> 0 Then
-            If typeSearch = "" Then
+            If typeSearch <> "Titre" AndAlso typeSearch <> "Description" Then
                 oraCmd.CommandText &= " WHERE IDCONVENTION = :IdConvention"
             Else
                 oraCmd.CommandText &= " AND IDCONVENTION = :IdConvention"
@@ -540,6 +540,7 @@ Public Class OracleUniteAdmGroupeDAL
     Public Sub MettreAdmGroupeListePour(ByVal idRegle As Long, ByVal listeGroupeAssocie As UniteAdmGroupeList) Implements IUniteAdmGroupeDAL.MettreAdmGroupeListePour
         Dim command As IDbCommand
         command = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "MettreAdmGroupeListePour")
+        Try
         Session.BindToTransaction(command)
         ' The delete must run before the inserts, or the old links would remain next to the
         ' new ones.
@@ -553,6 +554,7 @@ Public Class OracleUniteAdmGroupeDAL
                  "Unable to execute " & m_deleteGroupesRegle)
 
         For Each unAdmGroupe As UniteAdmGroupe In listeGroupeAssocie
+            command.Dispose()
             command = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "MettreAdmGroupeListePour")
             command.CommandText = m_InsertGroupesRegle
 
@@ -569,9 +571,11 @@ Public Class OracleUniteAdmGroupeDAL
             MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery,
                      "Unable to execute " & m_InsertGroupesRegle)
         Next
+        Finally
         If command IsNot Nothing Then
             command.Dispose()
         End If
+        End Try
     End Sub
 
     ''' <summary>
@@ -597,6 +601,7 @@ Public Class OracleUniteAdmGroupeDAL
                                        ByVal idadmunits As List(Of Long)) Implements IUniteAdmGroupeDAL.MettreAdmGroupeAAdmUnit
         Dim command As IDbCommand = Nothing
         Dim param As IDataParameter = Nothing
+        Try
         command = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "SelectAndRun")
         ' The delete must run before the inserts, or the old links would remain next to the
         ' new ones.
@@ -612,6 +617,7 @@ Public Class OracleUniteAdmGroupeDAL
                  "Unable to execute " & m_deleteuniteAdmAUniteAdmGroupe)
 
         For Each idadmunit As Long In idadmunits
+            command.Dispose()
             command = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "MettreAdmGroupeAAdmUnit")
             command.CommandText = m_insertuniteAdmAUniteAdmGroupe
             Session.BindToTransaction(command)
@@ -628,9 +634,11 @@ Public Class OracleUniteAdmGroupeDAL
             MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery,
                      "Unable to execute " & m_insertuniteAdmAUniteAdmGroupe)
         Next
+        Finally
         If command IsNot Nothing Then
             command.Dispose()
         End If
+        End Try
     End Sub
 
     ''' <summary>
