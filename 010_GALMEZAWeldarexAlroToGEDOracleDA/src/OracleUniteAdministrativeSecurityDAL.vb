@@ -200,12 +200,12 @@ Public Class OracleUniteAdministrativeSecurityDAL
        End Function
 
        ''' <summary>
-       ''' Updates the row keyed by username and unit. When the session has no transaction, this
-       ''' method opens one and commits or rolls back only that one. Otherwise the caller's
-       ''' transaction owns the outcome. Matching zero rows is not treated as an error.
+       ''' Updates the row keyed by username (for group rows, the group) and unit. When the session
+       ''' has no transaction, this method opens one and commits or rolls back only that one.
+       ''' Otherwise the caller's transaction owns the outcome. Matching zero rows is not treated as an error.
        ''' </summary>
        Private Sub UpdateUniteAdmSecurity(newObject As UniteAdministrativeSecurity) Implements IUniteAdministrativeSecurityDAL.UpdateUniteAdmSecurity
-           Dim sQuery As String = "UPDATE SYGID_UNITADMSECURITY SET GRANTREAD = :grantread, GRANTADD = :grantadd, GRANTMODIFY = :grantmodify, GRANTDELETE = :grantdelete, DEFAULT_ = :default_, IDCONFIDENTIALITY = :idconfidentiality, idgroup=:idgroup WHERE USERNAME = :username and IDUNITEADMINISTRATIVE = :iduniteadministrative"
+           Dim sQuery As String = "UPDATE SYGID_UNITADMSECURITY SET GRANTREAD = :grantread, GRANTADD = :grantadd, GRANTMODIFY = :grantmodify, GRANTDELETE = :grantdelete, DEFAULT_ = :default_, IDCONFIDENTIALITY = :idconfidentiality, idgroup=:idgroup WHERE (USERNAME = :username OR (USERNAME IS NULL AND :username IS NULL AND IDGROUP = :idgroup)) and IDUNITEADMINISTRATIVE = :iduniteadministrative"
            Dim cmdUpdate As OracleCommand = Nothing
            Dim bUsedTransaction As Boolean
 
@@ -239,10 +239,13 @@ Public Class OracleUniteAdministrativeSecurityDAL
                    End If
                    ' The key parameters are added last because :username and
                    ' :iduniteadministrative come after the SET list in the text. Keep this order
-                   ' in step with the SQL. The username is bound as given, with no NULL
-                   ' conversion. Oracle equality with NULL is never true, so rows saved with a
-                   ' NULL username are not matched by this WHERE.
-                   OracleCommon.AddParamToCommand(cmdUpdate, "username", OracleDbType.Varchar2, .UserName)
+                   ' in step with the SQL. As in the insert, an empty or Nothing username is
+                   ' bound as NULL.
+                   If String.IsNullOrEmpty(.UserName) Then
+                       OracleCommon.AddParamToCommand(cmdUpdate, "username", OracleDbType.Varchar2, DBNull.Value)
+                   Else
+                       OracleCommon.AddParamToCommand(cmdUpdate, "username", OracleDbType.Varchar2, .UserName)
+                   End If
                    OracleCommon.AddParamToCommand(cmdUpdate, "iduniteadministrative", OracleDbType.Int64, .Iduniteadministrative)
                    cmdUpdate.ExecuteNonQuery()
                    ' The commit is inside the Try, so a failed commit still reaches the catch and
