@@ -133,6 +133,7 @@ Namespace ReportsGenerator
 
                 AddParamToCommand(cmd, "id", OracleDbType.Int64, id)
                 cmd.ExecuteNonQuery()
+                Return True
             Catch ex As Exception
                 m_logger.Error("Erreur à l'exécution de la fonction 'Delete'", ex)
                 Throw New GALMEZA.Weldarex.AlroTo.Commun.DAL.DALException(String.Format(ERRORMESSAGE, "Delete") & ex.Message, ex)
