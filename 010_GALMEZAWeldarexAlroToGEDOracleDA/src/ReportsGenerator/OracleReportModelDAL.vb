@@ -150,6 +150,7 @@ Namespace ReportsGenerator
 				OracleCommon.AddParamToCommand(cmd, "id", OracleDbType.Int64, id)
 				' An id with no row deletes nothing and raises no error.
 				cmd.ExecuteNonQuery()
+				Return True
 			Catch ex As Exception
 				m_logger.Error("Erreur à l'exécution de la fonction 'Delete'", ex)
 				Throw New DALException(String.Format(ERRORMESSAGE, "Delete") + ex.Message, ex)
@@ -173,6 +174,7 @@ Namespace ReportsGenerator
 				cmd = OracleCommon.CreateOracleTextCommand(sqlText, DataSourceConnection)
 				MyBase.Session.BindToTransaction(cmd)
 				cmd.ExecuteNonQuery()
+				Return True
 			Catch ex As Exception
 				m_logger.Error("Erreur à l'exécution de la fonction 'DeleteAll'", ex)
 				Throw New DALException(String.Format(ERRORMESSAGE, "DeleteAll") + ex.Message, ex)
