@@ -775,6 +775,45 @@ Public Class GedSecurityDbTests
         Assert.Equal({prefix & "b"}, byEmail.Cast(Of Web.Security.MembershipUser)().Select(Function(u) u.UserName))
     End Sub
 
+    <Fact>
+    Public Sub Roles_AUserNameWithAnUnderscoreMatchesThatUserOnly()
+        Dim prefix As String = NewCode("r")
+        Dim membership As New InternalMembershipProvider()
+        membership.Initialize("AlroTo", New System.Collections.Specialized.NameValueCollection From {{"requiresQuestionAndAnswer", "false"}})
+        Dim status As Web.Security.MembershipCreateStatus
+        membership.CreateUser(prefix & "ax", "Secret#2024ab", prefix & "ax@example.org", "Ville natale?", "Quebec", True, Nothing, status)
+        Dim roles As New InternalRoleProvider()
+        roles.Initialize("AlroTo", New System.Collections.Specialized.NameValueCollection From {{"applicationName", "AlroTo"}})
+        Dim role As String = NewCode("SYT")
+        roles.CreateRole(role)
+        Using session As DALSession = Factory.OpenSession()
+            Dim profile As New ProfileSecurite With {.Titre = NewCode("Profil "), .Description = "Gestion"}
+            profile.Save(session)
+            ProfileSecurite.AddRolesToProfileSecurite(ProfileSecurite.GetRole(role).ID, profile.ID, session)
+            ProfileSecurite.AddProfileSecuriteToUser(CLng(membership.GetUser(prefix & "ax", False).ProviderUserKey), profile.ID, session)
+        End Using
+
+        Assert.True(roles.IsUserInRole(prefix & "ax", role))
+        Assert.False(roles.IsUserInRole(prefix & "_x", role))
+    End Sub
+
+    <Fact>
+    Public Sub AdministrativeUnit_AGroupsRightsUpdated()
+        Using session As DALSession = Factory.OpenSession()
+            Dim convention As Convention = Convention.GetConvention(NewConvention(session), session)
+            Dim unit As New UniteAdministrative With {.Code = NewCode("UA"), .Description = "Greffe", .Convention = convention}
+            unit.Save(session)
+            Dim group As New Groupe With {.Nom = NewCode("Greffiers "), .Description = "Greffiers"}
+            group.Save(session, New ProfileUserHistoUtils(), True, True)
+
+            Dim rights As New UniteAdministrativeSecurity(unit.Id, True, False, False, False, False, -1) With {.IdGroup = group.Id}
+            rights.Save(session)
+            rights.IsGrantModify = True
+            rights.Update(session)
+            Assert.True(UniteAdministrativeSecurity.GetAllUniteAdmSecurity(group.Id, session, convention.ID).Single(Function(s) s.Iduniteadministrative = unit.Id).IsGrantModify)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Work: tasks and their models, council sessions, dynamic forms.</summary>
@@ -859,6 +898,18 @@ Public Class GedWorkDbTests
             Dim stored As Form.DynamicForm = forms.Get(file.ID, True)
             Assert.Equal("Permis", stored.TitleItem)
             Assert.Equal("Nom du demandeur", stored.Controls.Single().Label)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TaskModel_ListedWithoutAParent()
+        Using session As DALSession = Factory.OpenSession()
+            Dim taskType As New TaskType With {.Titre = NewCode("Revision "), .Description = "Reviser un document", .LLevel = 1}
+            taskType.Save(session)
+            Dim model As New TaskModel With {.Titre = NewCode("Modele "), .Description = "Revision annuelle", .IdTaskType = TaskType.GetTaskTypeList(session).Single(Function(t) t.Titre = taskType.Titre).Id}
+            model.Save(session)
+
+            Assert.Contains(TaskModel.GetTaskModelList(session, 0), Function(m) m.IdTaskModel = model.IdTaskModel)
         End Using
     End Sub
 
@@ -1124,6 +1175,17 @@ Public Class GedObjectModelDbTests
         Assert.Contains(mfa.GetUserLogTimeListMFA().Cast(Of UserLogTimeMFA)(), Function(m) m.UserID = userId)
         mfa.DeleteUserLogTimeMFA(userId, guid)
         Assert.DoesNotContain(mfa.GetUserLogTimeListMFA().Cast(Of UserLogTimeMFA)(), Function(m) m.UserID = userId)
+    End Sub
+
+    <Fact>
+    Public Sub SubdivisionGroup_ListedForItsRepositoryWithoutASearch()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim group As New SubdGroup With {.IdConvention = idConvention, .Description = "Par service", .Type = TypeSubdivisionEtSubdGroupe.TypeDeSubdivision.Nominative}
+            Dim id As Long = New SubdGroupContexte(session).InsererUnSubdGroupe(group, New List(Of Long))
+
+            Assert.Equal({id}, SubdGroupContexte.ObtenirSubdGroupListBy("", "", idConvention, session).Select(Function(g) g.IdSubdGroup))
+        End Using
     End Sub
 
 End Class
