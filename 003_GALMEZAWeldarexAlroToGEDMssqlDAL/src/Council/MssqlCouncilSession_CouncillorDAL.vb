@@ -73,6 +73,7 @@ Public Class MssqlCouncilSession_CouncillorDAL
 
             ' commit or rollback
             If (blnIsLocalTransaction) Then MyBase.Session.CommitTransaction()
+            Return True
 
         Catch ex As Exception
             ' An outer transaction is not rolled back here. The caller gets the DALException and
