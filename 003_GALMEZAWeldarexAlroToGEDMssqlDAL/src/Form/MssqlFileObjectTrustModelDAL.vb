@@ -129,6 +129,7 @@ Namespace Form
                 If bCommit Then
                     Me.Session.CommitTransaction()
                 End If
+                Return True
             Catch ex As Exception
                 If bCommit Then
                     Me.Session.RollbackTransaction()
