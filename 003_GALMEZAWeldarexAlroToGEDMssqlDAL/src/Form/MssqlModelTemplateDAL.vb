@@ -60,6 +60,7 @@ Public Class MssqlModelTemplateDAL
             If withEnclosingTransaction Then
                 Me.Session.CommitTransaction()
             End If
+            Return True
         Catch ex As Exception
             If withEnclosingTransaction Then
                 Me.Session.RollbackTransaction()
