@@ -83,6 +83,7 @@ Namespace Form
                 If autoCommitTransaction Then
                     Session.CommitTransaction()
                 End If
+                Return True
             Catch ex As Exception
 
                 ' Rollback only ends a transaction this method began; a caller's transaction is
