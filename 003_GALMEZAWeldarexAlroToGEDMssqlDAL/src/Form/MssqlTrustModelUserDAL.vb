@@ -82,6 +82,7 @@ Namespace Form
                 If autoCommitTransaction Then
                     Session.CommitTransaction()
                 End If
+                Return True
             Catch ex As Exception
                 If autoCommitTransaction Then
                     Session.RollbackTransaction()
