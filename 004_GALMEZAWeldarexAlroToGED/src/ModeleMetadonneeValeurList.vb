@@ -62,6 +62,7 @@ Public Class ModeleMetadonneeValeurList
     Public Shared Function DeleteListModele(ByVal Session As Commun.DAL.DALSession, ByVal idModele As Long) As Boolean
 
         DirectCast(Commun.GEDEntite.DALFactory.GetDAL(Session, "metadataModeleValeur"), IMetadataModeleValeurDAL).DeleteAllMetadataModeleValeur(idModele)
+        Return True
     End Function
 
     Public Shared Function SaveAllModeleMetadonneeValeur(ByVal Session As Commun.DAL.DALSession, ByVal idModele As Long, ByVal valeursList As ModeleMetadonneeValeurList) As Boolean
