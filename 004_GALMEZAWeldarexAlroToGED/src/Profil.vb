@@ -706,7 +706,7 @@ Public Class ProfileSecurite
         Try
             ' The session overload does the delete. This wrapper only owns the session's
             ' lifetime.
-            DeleteProfileSecurite(profileID, objSession)
+            Return DeleteProfileSecurite(profileID, objSession)
         Finally
             objSession.Dispose()
         End Try
@@ -724,7 +724,7 @@ Public Class ProfileSecurite
         Try
             ' This is the same DAL delete that the instance Delete uses, reached here by ID
             ' without loading a ProfileSecurite first.
-            objProfileSecuriteDal.DeleteProfileSecurite(profileID)
+            Return objProfileSecuriteDal.DeleteProfileSecurite(profileID)
         Catch ex As Exception  ' Any database error.
             m_logger.Error("Erreur à l'exécution de la méthode 'DeleteProfileSecurite'", ex)
             Throw
