@@ -77,6 +77,7 @@ Namespace Council
                 If mustCommitChange Then
                     Me.Session.CommitTransaction()
                 End If
+                Return True
 
             Catch ex As Exception
                 ' The error is logged and rethrown as a DALException whose message starts with
