@@ -100,6 +100,7 @@ Namespace Form
                 OracleCommon.AddParamToCommand(cmdToExecute, "idobject", OracleDbType.Int64, idObject)
                 cmdToExecute.ExecuteNonQuery()
                 If performTransactionCommit Then Session.CommitTransaction()
+                Return True
             Catch ex As Exception
                 If performTransactionCommit Then
                     Session.RollbackTransaction()
