@@ -80,6 +80,7 @@ Public Class OracleModelTemplateDAL
             If (isTransactionStartedHere = True) Then
                 Session.CommitTransaction()
             End If
+            Return True
         Catch oException As Exception
             If (isTransactionStartedHere = True) Then
                 Session.RollbackTransaction()
