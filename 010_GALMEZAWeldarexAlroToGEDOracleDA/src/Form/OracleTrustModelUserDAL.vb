@@ -73,6 +73,7 @@ Namespace Form
                 objCmd.ExecuteNonQuery()
 
                 If commitTransaction Then Session.CommitTransaction()
+                Return True
 
             Catch ex As Exception
                 If commitTransaction Then Session.RollbackTransaction()
