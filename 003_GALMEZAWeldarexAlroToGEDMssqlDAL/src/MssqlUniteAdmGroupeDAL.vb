@@ -360,11 +360,10 @@ Public Class MssqlUniteAdmGroupeDAL
             cmd.CommandText += " WHERE lower(Description) like @textSearch "
         End If
 
-        ' textSearch must hold at least one character here, since its last character is read. A
-        ' trailing % is added unless one is present: "Abc" becomes "abc%", a prefix match. A
-        ' leading % supplied by the caller is kept.
+        ' A trailing % is added unless one is present: "Abc" becomes "abc%", a prefix match, and
+        ' an empty text becomes "%". A leading % supplied by the caller is kept.
         If typeSearch <> String.Empty Then
-            If textSearch(textSearch.Length - 1) <> "%"c Then
+            If textSearch.Length = 0 OrElse textSearch(textSearch.Length - 1) <> "%"c Then
                 MssqlCommun.AddParamToCommand(cmd, "textSearch", SqlDbType.NVarChar, textSearch.ToLower & "%")
             Else
                 MssqlCommun.AddParamToCommand(cmd, "textSearch", SqlDbType.NVarChar, textSearch.ToLower)
