@@ -363,13 +363,11 @@ Public Class OracleUniteAdmGroupeDAL
             oraCmd.CommandText &= " WHERE lower(Description) like :textSearch "
         End If
 
-        ' When typeSearch is set, textSearch must not be empty, because its last character is
-        ' read here.
         If typeSearch <> "" Then
             ' A trailing % is added when missing, so the search becomes a prefix match. For
-            ' example, "Abc" becomes "abc%". Any % or _ inside the text still works as a LIKE
-            ' wildcard.
-            If textSearch(textSearch.Length - 1) <> "%" Then
+            ' example, "Abc" becomes "abc%", and an empty text "%". Any % or _ inside the text
+            ' still works as a LIKE wildcard.
+            If textSearch.Length = 0 OrElse textSearch(textSearch.Length - 1) <> "%" Then
                 OracleCommon.AddParamToCommand(oraCmd, "textSearch", OracleDbType.Varchar2, textSearch.ToLower & "%")
             Else
                 OracleCommon.AddParamToCommand(oraCmd, "textSearch", OracleDbType.Varchar2, textSearch.ToLower)
