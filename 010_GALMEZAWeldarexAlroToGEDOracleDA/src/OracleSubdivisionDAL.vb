@@ -363,11 +363,10 @@ Public Class OracleSubdivisionDAL
 		End If
 
 		If typeSearch <> "" Then
-			' When typeSearch is not empty, textSearch must be non-empty, because its last
-			' character is read here. The text is lowercased to match lower(...) in the SQL,
-			' and '%' is appended unless it is already present. For example, "AB" becomes
-			' "ab%", which is a prefix match, while "a%b%" is kept as "a%b%".
-			If (textSearch(textSearch.Length - 1)) <> "%" Then
+			' The text is lowercased to match lower(...) in the SQL, and '%' is appended unless
+			' it is already present. For example, "AB" becomes "ab%", which is a prefix match,
+			' "a%b%" is kept as "a%b%", and an empty text becomes "%".
+			If textSearch.Length = 0 OrElse (textSearch(textSearch.Length - 1)) <> "%" Then
 				OracleCommon.AddParamToCommand(command, "textSearch", OracleDbType.Varchar2, textSearch.ToLower() & "%")
 			Else
 				OracleCommon.AddParamToCommand(command, "textSearch", OracleDbType.Varchar2, textSearch.ToLower())
