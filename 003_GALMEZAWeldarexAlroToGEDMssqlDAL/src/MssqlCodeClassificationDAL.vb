@@ -1120,10 +1120,9 @@ Public Class MssqlCodeClassificationDAL
                 cmd.CommandText = cmd.CommandText.Replace("lower(Code)", "lower(Inactif)")
             End If
 
-            ' textSearch must hold at least one character: an empty string fails on Chars(-1)
-            ' and surfaces as DALException. A % is appended unless the text already ends with
-            ' one, so "ab" becomes "ab%" and matches codes starting with ab.
-            If textSearch.Chars(textSearch.Length - 1) <> "%" Then
+            ' A % is appended unless the text already ends with one, so "ab" becomes "ab%" and
+            ' matches codes starting with ab, and an empty text becomes "%".
+            If textSearch.Length = 0 OrElse textSearch.Chars(textSearch.Length - 1) <> "%" Then
                 MssqlCommun.AddParamToCommand(cmd, "textSearch", SqlDbType.NVarChar, textSearch.ToLower() & "%")
             Else
                 MssqlCommun.AddParamToCommand(cmd, "textSearch", SqlDbType.NVarChar, textSearch.ToLower())
@@ -1234,9 +1233,8 @@ Public Class MssqlCodeClassificationDAL
                     cmd.CommandText += " WHERE LOWER(Code) LIKE @textSearch"
             End Select
 
-            ' textSearch must hold at least one character; an empty string fails on Chars(-1)
-            ' and surfaces as DALException.
-            If textSearch.Chars(textSearch.Length - 1) <> "%" Then
+            ' An empty text becomes "%%", which matches every code.
+            If textSearch.Length = 0 OrElse textSearch.Chars(textSearch.Length - 1) <> "%" Then
                 MssqlCommun.AddParamToCommand(cmd, "textSearch", SqlDbType.NVarChar, "%" & textSearch.ToLower() & "%")
             Else
                 MssqlCommun.AddParamToCommand(cmd, "textSearch", SqlDbType.NVarChar, textSearch.ToLower())
