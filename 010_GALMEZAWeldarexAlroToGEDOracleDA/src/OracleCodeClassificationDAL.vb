@@ -1185,9 +1185,8 @@ Public Class OracleCodeClassificationDAL
             End Select
             ' Text that does not end in % becomes a contains search, so "ab" turns into
             ' "%ab%". Text ending in % is used as given, so "ab%" is a prefix search. An empty
-            ' textSearch throws IndexOutOfRangeException here, which the Catch wraps in a
-            ' DALException.
-            If CStr(textSearch(textSearch.Length - 1)) <> "%" Then
+            ' textSearch becomes "%%", which matches every code.
+            If textSearch.Length = 0 OrElse CStr(textSearch(textSearch.Length - 1)) <> "%" Then
                 OracleCommon.AddParamToCommand(cmd, "textSearch", OracleDbType.NVarchar2, "%" & textSearch.ToLower & "%")
             Else
                 OracleCommon.AddParamToCommand(cmd, "textSearch", OracleDbType.NVarchar2, textSearch.ToLower)
