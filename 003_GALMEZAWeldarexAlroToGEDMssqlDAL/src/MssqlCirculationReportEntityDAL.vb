@@ -271,10 +271,11 @@ Public Class MssqlCirculationReportEntityDAL
 				MssqlCommun.AddParamToCommand(oCommand, "de", SqlDbType.VarChar, CodeDe)
 				MssqlCommun.AddParamToCommand(oCommand, "a", SqlDbType.VarChar, CodeA)
 
-				' The sequence range is added when either bound is filled in, and only on the
-				' "Num" path, except for summary contents, whose query has no CALENDRIER.
+				' Each sequence bound that is filled in is added, only on the "Num" path, except
+				' for summary contents, whose query has no CALENDRIER.
 				If (seqDe <> "" Or seqA <> "") And choixRapport <> "Contenu sommaire" Then
-					oCommand.CommandText += " and CALENDRIER.NUMEROSEQUENCE between @seqde and @seqa "
+					If seqDe <> "" Then oCommand.CommandText += " and CALENDRIER.NUMEROSEQUENCE >= @seqde "
+					If seqA <> "" Then oCommand.CommandText += " and CALENDRIER.NUMEROSEQUENCE <= @seqa "
 					MssqlCommun.AddParamToCommand(oCommand, "seqde", SqlDbType.VarChar, seqDe)
 					MssqlCommun.AddParamToCommand(oCommand, "seqa", SqlDbType.VarChar, seqA)
 				End If
