@@ -280,12 +280,14 @@ Public Class OracleCirculationReportEntityDAL
             CommandeOracle.CommandText &= " and UPPER(CODECLASSIFICATION.CODE) between UPPER(:de) and UPPER(:a)"
             OracleCommon.AddParamToCommand(CommandeOracle, "de", OracleDbType.Varchar2, CodeDe)
             OracleCommon.AddParamToCommand(CommandeOracle, "a", OracleDbType.Varchar2, CodeA)
-            ' The sequence range is added only inside a Num classification range, and when at
-            ' least one of its bounds is non-empty, except for content summaries, whose query
-            ' has no CALENDRIER.
-            If (seqDe <> "" Or seqA <> "") And choixRapport <> "Contenu sommaire" Then
-                CommandeOracle.CommandText &= " and UPPER(CALENDRIER.NUMEROSEQUENCE) between UPPER(:seqde) and UPPER(:seqa)"
+            ' Each non-empty sequence bound is added only inside a Num classification range,
+            ' except for content summaries, whose query has no CALENDRIER.
+            If seqDe <> "" And choixRapport <> "Contenu sommaire" Then
+                CommandeOracle.CommandText &= " and UPPER(CALENDRIER.NUMEROSEQUENCE) >= UPPER(:seqde)"
                 OracleCommon.AddParamToCommand(CommandeOracle, "seqde", OracleDbType.Varchar2, seqDe)
+            End If
+            If seqA <> "" And choixRapport <> "Contenu sommaire" Then
+                CommandeOracle.CommandText &= " and UPPER(CALENDRIER.NUMEROSEQUENCE) <= UPPER(:seqa)"
                 OracleCommon.AddParamToCommand(CommandeOracle, "seqa", OracleDbType.Varchar2, seqA)
             End If
         End If
