@@ -462,6 +462,15 @@ Public Class GedRetentionDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ClassificationCode_ListedByASearchTypeWithAnEmptyText()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim code As CodeClassification = NewCalendar(session, idConvention).CalendrierCodeClassification
+            Assert.Equal({code.ID}, CodeClassification.GetCodeClassListBy(session, "ByCodeTitre", "", idConvention).Cast(Of CodeClassification)().Select(Function(c) c.ID))
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Physical archives: deposits, locations, containers and their contents, physical folders and documents.</summary>
@@ -1185,6 +1194,19 @@ Public Class GedObjectModelDbTests
             Dim id As Long = New SubdGroupContexte(session).InsererUnSubdGroupe(group, New List(Of Long))
 
             Assert.Equal({id}, SubdGroupContexte.ObtenirSubdGroupListBy("", "", idConvention, session).Select(Function(g) g.IdSubdGroup))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Subdivision_ListedByASearchTypeWithAnEmptyText()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim group As New SubdGroup With {.IdConvention = idConvention, .Description = "Par service", .Type = TypeSubdivisionEtSubdGroupe.TypeDeSubdivision.Nominative}
+            Dim subdivision As New Subdivision With {.IdConvention = idConvention, .Code = NewCode("S"), .Titre = "Par employe", .Description = "Par employe", .Type = TypeSubdivisionEtSubdGroupe.TypeDeSubdivision.Nominative,
+                .IdSubdGroupe = New SubdGroupContexte(session).InsererUnSubdGroupe(group, New List(Of Long))}
+            Dim id As Long = New SubdivisionContexte(session).insererUneSubdivision(subdivision)
+
+            Assert.Equal({id}, SubdivisionContexte.ObtenirSubdvisionList("Code", "", idConvention, session).Select(Function(s) s.IdSubdivision))
         End Using
     End Sub
 
