@@ -459,17 +459,15 @@ Public Class MssqlContenuSommaireDAL
             Me.Session.BeginTransaction()
         End If
         Dim cc As CirculationContexte
-        Dim circulationSession As DALSession
         Try
             cc = New CirculationContexte
             ' Circulation records are removed first, through the current session, so they
             ' share its transaction.
-            circulationSession = Me.Session
-                cc.Init(CType(GEDEntite.DALFactory.GetDAL(circulationSession, "ContenuSommaireCirculation"), ICirculationDAL))
-                Dim circulationList As List(Of Circulation) = cc.ObtenirListCirculationBy(obj.ID)
-                For Each aCirculation As Circulation In circulationList
-                    cc.SupprimerUneCirculationId(aCirculation.Id)
-                Next
+            cc.Init(CType(GEDEntite.DALFactory.GetDAL(Me.Session, "ContenuSommaireCirculation"), ICirculationDAL))
+            Dim circulationList As List(Of Circulation) = cc.ObtenirListCirculationBy(obj.ID)
+            For Each aCirculation As Circulation In circulationList
+                cc.SupprimerUneCirculationId(aCirculation.Id)
+            Next
 
             ' Dependent circulation and reference records are removed before the object row
             ' itself.

@@ -190,12 +190,11 @@ Public Class MssqlDossierPhysiqueDAL : Inherits MssqlObjetDAL : Implements IDoss
         End If
         Try
             Dim contexteCirculation = New CirculationContexte()
-            Dim paramSession As DALSession = Me.Session
-                contexteCirculation.Init(DirectCast(GEDEntite.DALFactory.GetDAL(paramSession, "DossierPhysiqueCirculation"), ICirculationDAL))
-                Dim listCirculation As List(Of Circulation) = contexteCirculation.ObtenirListCirculationBy(obj.ID)
-                For Each uneCirculation As Circulation In listCirculation
-                    contexteCirculation.SupprimerUneCirculationId(uneCirculation.Id)
-                Next
+            contexteCirculation.Init(DirectCast(GEDEntite.DALFactory.GetDAL(Me.Session, "DossierPhysiqueCirculation"), ICirculationDAL))
+            Dim listCirculation As List(Of Circulation) = contexteCirculation.ObtenirListCirculationBy(obj.ID)
+            For Each uneCirculation As Circulation In listCirculation
+                contexteCirculation.SupprimerUneCirculationId(uneCirculation.Id)
+            Next
             Dim listeObjetRef As GED.ObjetRefList = GED.ObjetRefList.GetObjetRefObjet1(Me.Session, obj.ID)
 
             If listeObjetRef IsNot Nothing And listeObjetRef.Count > 0 Then

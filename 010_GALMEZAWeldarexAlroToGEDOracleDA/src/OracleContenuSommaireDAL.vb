@@ -324,12 +324,11 @@ Public Class OracleContenuSommaireDAL
             Dim contexteCirculation As CirculationContexte = New CirculationContexte()
             ' Circulations are read and deleted through Session, so they share its
             ' transaction.
-            Dim circulationSession As DALSession = Me.Session
-                contexteCirculation.Init(CType(GEDEntite.DALFactory.GetDAL(circulationSession, "ContenuSommaireCirculation"), GALMEZA.Weldarex.AlroTo.GED.DAL.ICirculationDAL))
-                Dim listeCirculation As List(Of Circulation) = contexteCirculation.ObtenirListCirculationBy(obj.Id)
-                For Each uneCirculation As Circulation In listeCirculation
-                    contexteCirculation.SupprimerUneCirculationId(uneCirculation.Id)
-                Next
+            contexteCirculation.Init(CType(GEDEntite.DALFactory.GetDAL(Me.Session, "ContenuSommaireCirculation"), GALMEZA.Weldarex.AlroTo.GED.DAL.ICirculationDAL))
+            Dim listeCirculation As List(Of Circulation) = contexteCirculation.ObtenirListCirculationBy(obj.Id)
+            For Each uneCirculation As Circulation In listeCirculation
+                contexteCirculation.SupprimerUneCirculationId(uneCirculation.Id)
+            Next
 
             ' Delete ObjetRef
             Dim objetRefs As ObjetRefList = ObjetRefList.GetObjetRefObjet1(Me.Session, obj.Id)

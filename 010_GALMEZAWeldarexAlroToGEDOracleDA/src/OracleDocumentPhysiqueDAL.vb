@@ -267,20 +267,18 @@ Public Class OracleDocumentPhysiqueDAL
         Try
             'Supprimer toutes les circulations associees
             Dim contexteCirculation As New CirculationContexte
-            Dim documentPhysiqueCirculationSession As DALSession
             ' Circulations are handled through Me.Session, so they commit or roll back together
             ' with the reference and object deletes.
-            documentPhysiqueCirculationSession = Me.Session
-                contexteCirculation.Init( _
-                    CType(GEDEntite.DALFactory.GetDAL(documentPhysiqueCirculationSession, "DocumentPhysiqueCirculation"), ICirculationDAL))
+            contexteCirculation.Init( _
+                CType(GEDEntite.DALFactory.GetDAL(Me.Session, "DocumentPhysiqueCirculation"), ICirculationDAL))
 
-                ' If there are no circulations the list is empty, the loop does nothing, and
-                ' the delete continues.
-                Dim circulations As List(Of Circulation) = contexteCirculation.ObtenirListCirculationBy(obj.ID)
+            ' If there are no circulations the list is empty, the loop does nothing, and
+            ' the delete continues.
+            Dim circulations As List(Of Circulation) = contexteCirculation.ObtenirListCirculationBy(obj.ID)
 
-                For Each uneCirculation As Circulation In circulations
-                    contexteCirculation.SupprimerUneCirculationId(uneCirculation.Id)
-                Next
+            For Each uneCirculation As Circulation In circulations
+                contexteCirculation.SupprimerUneCirculationId(uneCirculation.Id)
+            Next
 
             Dim objrValide As ObjetRef
             ' The references are read through Me.Session, the same session as the transaction

@@ -229,14 +229,13 @@ Public Class OracleDossierPhysiqueDAL
         Try
 
             Dim contexte = New CirculationContexte
-            Dim dalSessionCirculation = Me.Session
 
-                contexte.Init(CType(GEDEntite.DALFactory.GetDAL(dalSessionCirculation, "DossierPhysiqueCirculation"), ICirculationDAL))
-                Dim listeCirculation = contexte.ObtenirListCirculationBy(obj.ID)
+            contexte.Init(CType(GEDEntite.DALFactory.GetDAL(Me.Session, "DossierPhysiqueCirculation"), ICirculationDAL))
+            Dim listeCirculation = contexte.ObtenirListCirculationBy(obj.ID)
 
-                For Each uneCirculation In listeCirculation
-                    contexte.SupprimerUneCirculationId(uneCirculation.Id)
-                Next
+            For Each uneCirculation In listeCirculation
+                contexte.SupprimerUneCirculationId(uneCirculation.Id)
+            Next
 
 
             Dim refFrom1 As ObjetRefList = ObjetRefList.GetObjetRefObjet1(Session, obj.ID)
