@@ -27,7 +27,6 @@ Public Class PGExcelPropertiesExtractor
             Dim result As New List(Of OfficeProperty)
             Using fs As New System.IO.FileStream(filepath, IO.FileMode.Open, IO.FileAccess.Read)
                 result = Me.ExtractAllProperties(fs)
-                fs.Close()
             End Using
             Return result
 

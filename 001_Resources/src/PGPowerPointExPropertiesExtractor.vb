@@ -34,9 +34,7 @@ Public Class PGPowerPointExPropertiesExtractor
             Dim listPptProperties As New List(Of OfficeProperty)
             Using fs As New FileStream(filepath, FileMode.Open, FileAccess.Read)
                 Dim toReturn As List(Of OfficeProperty) = ExtractAllProperties(fs)
-                ' The stream overload never closes what it is given, so the file is closed here.
-                fs.Close()
-
+                ' The stream overload never closes what it is given, so the Using block closes the file.
                 Return toReturn
             End Using
 

@@ -33,9 +33,7 @@ Public Class PGPowerPointPropertiesExtractor
             Dim listPptProperties As New List(Of OfficeProperty)
             Using fs As New FileStream(filepath, FileMode.Open, FileAccess.Read)
                 Dim toReturn As List(Of OfficeProperty) = ExtractAllProperties(fs)
-                ' The stream overload does not close the stream, so it is closed here.
-                fs.Close()
-
+                ' The stream overload does not close the stream, so the Using block closes it.
                 Return toReturn
             End Using
 

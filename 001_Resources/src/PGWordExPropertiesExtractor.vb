@@ -32,8 +32,6 @@ Public Class PGWordExPropertiesExtractor
             Dim listOfficeProperties As New List(Of OfficeProperty)
             Using fs As New FileStream(filepath, FileMode.Open, FileAccess.Read)
                 Dim toReturn As List(Of OfficeProperty) = ExtractAllProperties(fs)
-                fs.Close()
-
                 Return toReturn
             End Using
 
