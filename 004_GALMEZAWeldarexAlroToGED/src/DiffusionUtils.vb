@@ -66,7 +66,7 @@ Public Class DiffusionUtils
                             reqFTP.Credentials = New NetworkCredential(destObj.UserLogin, CryptoUtils.DecryptTripleDES(destObj.UserPassword))
                             reqFTP.KeepAlive = False
                             reqFTP.Method = WebRequestMethods.Ftp.MakeDirectory
-                            reqFTP.GetResponse()
+                            reqFTP.GetResponse().Close()
                         End If
                     Catch ex As Exception
                         If Not ex.Message.Contains("550") Then
@@ -131,12 +131,12 @@ Public Class DiffusionUtils
     Public Shared Function FormatValidFileNameFromString(stringName As String) As String
         ' N'autoriser que des nom de fichier valides.
         Dim invalids As Char() = Path.GetInvalidFileNameChars()
+        'Décodage des Entité pour le nom de fichier physique.
+        stringName = HttpUtility.HtmlDecode(stringName)
+
         For Each strChar As Char In invalids
             stringName = stringName.Replace(strChar.ToString(), "")
         Next
-
-        'Décodage des Entité pour le nom de fichier physique.
-        stringName = HttpUtility.HtmlDecode(stringName)
 
         'Trim
         stringName = stringName.Trim()
@@ -275,6 +275,7 @@ Public Class DiffusionUtils
                     End If
                 End If
 
+                Try
                 Dim titre As String = String.Empty
                 If diffusionDest.UseFileTitle Then
                     titre = objFile.Titre
@@ -298,10 +299,12 @@ Public Class DiffusionUtils
                 End If
                 Dim dataStreamToSave As Stream = Nothing
 
+                Dim ownedStream As Stream = Nothing
                 If stream IsNot Nothing Then
                     dataStreamToSave = stream
                 Else
-                    dataStreamToSave = GetStream(objFile, objSession)
+                    ownedStream = GetStream(objFile, objSession)
+                    dataStreamToSave = ownedStream
                 End If
 
                 If objFile.VersionCourrante.IsPicture Then
@@ -314,6 +317,9 @@ Public Class DiffusionUtils
 
                 End If
                 WriteFileToDisk(dataStreamToSave, destinationFile)
+                If ownedStream IsNot Nothing Then
+                    ownedStream.Close()
+                End If
                 lastDiffusion = File.GetLastWriteTime(destinationFile)
 
                 'si on a selectionné: Diffuser XML
@@ -364,6 +370,7 @@ Public Class DiffusionUtils
                 End If
 
 
+                Finally
                 If bUseNetwork Then
                     ' Disconnect from the shared network drive.
                     Dim resultd As UInteger = WNetCancelConnection2(diffusionDest.ValueDiffusion, NO_ERROR, True)
@@ -371,6 +378,7 @@ Public Class DiffusionUtils
                         Throw New Exception(My.Resources.Diffusion.ErreurWNetCancelConnection2 & resultd.ToString)
                     End If
                 End If
+                End Try
             Next
         End If
 
@@ -461,7 +469,7 @@ Public Class DiffusionUtils
                         If item.DiffusionFormatPicObj = DiffusionObject.DiffusionFormatPic.Print Then
                             If stream1 Is Nothing Then
                                 If stream IsNot Nothing Then
-                                    stream1 = stream
+                                    stream1 = New MemoryStream(data)
                                 Else
                                     stream1 = GetStream(objFile, objSession)
                                 End If
@@ -480,7 +488,7 @@ Public Class DiffusionUtils
                         ElseIf item.DiffusionFormatPicObj = DiffusionObject.DiffusionFormatPic.Web Then
                             If stream1 Is Nothing Then
                                 If stream IsNot Nothing Then
-                                    stream1 = stream
+                                    stream1 = New MemoryStream(data)
                                 Else
                                     stream1 = GetStream(objFile, objSession)
                                 End If
@@ -565,7 +573,7 @@ Public Class DiffusionUtils
                         End If
                         encodedmessage = encodedmessage.Replace(vbCrLf, "<br/>")
                     Else
-                        message = fichierDest1 & vbCrLf & diffusionDest.ValueDiffusion
+                        message = tempPath & vbCrLf & diffusionDest.ValueDiffusion
                         encodedmessage = HtmlLink(tempPath)
                         encodedmessage += "<br/>"
                         If String.IsNullOrEmpty(diffusionDest.PortalPath) Then
@@ -632,7 +640,7 @@ Public Class DiffusionUtils
                 Dim fichierDest1 As String = String.Empty
                 Dim titre As String = String.Empty
 
-                If diffusionDest.UseFileTitle Then
+                If Not diffusionDest.UseFileTitle Then
                     DeleteHttpFile(FormatValidFileNameFromString(objFile.VersionCourrante.NomFichier), diffusionDest)
                     fichierDest1 = TruncatePath(diffusionDest.ValueDiffusion & "/" + objFile.VersionCourrante.NomFichier)
                 Else
@@ -670,7 +678,7 @@ Public Class DiffusionUtils
                         If item.DiffusionFormatPicObj = DiffusionObject.DiffusionFormatPic.Print Then
                             If stream1 Is Nothing Then
                                 If stream IsNot Nothing Then
-                                    stream1 = stream
+                                    stream1 = New MemoryStream(data)
                                 Else
                                     stream1 = GetStream(objFile, objSession)
                                 End If
@@ -688,7 +696,7 @@ Public Class DiffusionUtils
                         ElseIf item.DiffusionFormatPicObj = DiffusionObject.DiffusionFormatPic.Web Then
                             If stream1 Is Nothing Then
                                 If stream IsNot Nothing Then
-                                    stream1 = stream
+                                    stream1 = New MemoryStream(data)
                                 Else
                                     stream1 = GetStream(objFile, objSession)
                                 End If
@@ -796,7 +804,7 @@ Public Class DiffusionUtils
                         End If
                         encodedmessage = encodedmessage.Replace(vbCrLf, "<br/>")
                     Else
-                        message = fichierDest1 & vbCrLf & diffusionDest.ValueDiffusion
+                        message = tempPath & vbCrLf & diffusionDest.ValueDiffusion
                         encodedmessage = HtmlLink(tempPath)
                         encodedmessage += "<br/>"
                         If String.IsNullOrEmpty(diffusionDest.PortalPath) Then
@@ -949,7 +957,7 @@ Public Class DiffusionUtils
         'Utiliser un try car si on essaye, il lance une exception s'il ne le trouve pas
         Try
             request.Method = WebRequestMethods.Ftp.DeleteFile
-            request.GetResponse()
+            request.GetResponse().Close()
         Catch ex As Exception
             If Not ex.Message.Contains("550") Then
                 Throw
@@ -976,6 +984,7 @@ Public Class DiffusionUtils
         Try
             request.Method = "DELETE"
             Dim response As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
+            response.Close()
         Catch wex As WebException
             Dim Resultat As HttpWebResponse = CType(wex.Response, HttpWebResponse)
             If Resultat Is Nothing OrElse Resultat.StatusCode <> HttpStatusCode.NotFound Then
@@ -1183,7 +1192,7 @@ Public Class DiffusionUtils
             request.Credentials = New NetworkCredential(login, pw)
             request.KeepAlive = False
             request.Method = WebRequestMethods.Ftp.DeleteFile
-            request.GetResponse()
+            request.GetResponse().Close()
             File.Delete(tempBasePath)
         Catch ex As Exception
             m_logger.Error(My.Resources.Diffusion.ErreurSuppressionFichierTempFTP, ex)
@@ -1250,7 +1259,7 @@ Public Class DiffusionUtils
 
             Dim request2 As HttpWebRequest = CType(WebRequest.Create(tempPath), HttpWebRequest)
             request2.Method = WebRequestMethods.Http.Get
-            request2.Credentials = New NetworkCredential(diffusionDest.UserLogin, CryptoUtils.DecryptTripleDES(diffusionDest.UserPassword))
+            request2.Credentials = New NetworkCredential(login, pw)
             response = CType(request2.GetResponse(), HttpWebResponse)
 
         Catch ex As Exception
@@ -1271,6 +1280,7 @@ Public Class DiffusionUtils
             request.KeepAlive = False
             request.Method = "DELETE"
             response = CType(request.GetResponse(), HttpWebResponse)
+            response.Close()
             File.Delete(tempBasePath)
         Catch ex As Exception
             m_logger.Error(My.Resources.Diffusion.ErreurSuppressionFichierTempHttp, ex)
@@ -1443,6 +1453,8 @@ Public Class DiffusionUtils
         Dim thumb As New Bitmap(img, newWidth, newheight)
         Dim StreamResize As New IO.MemoryStream
         thumb.Save(StreamResize, Imaging.ImageFormat.Jpeg)
+        thumb.Dispose()
+        img.Dispose()
 
         StreamResize.Position = 0
         Return StreamResize
@@ -1469,6 +1481,8 @@ Public Class DiffusionUtils
         Dim thumb As New Bitmap(img, newWidth, newheight)
         Dim StreamResize As New IO.MemoryStream
         thumb.Save(StreamResize, Imaging.ImageFormat.Jpeg)
+        thumb.Dispose()
+        img.Dispose()
 
         StreamResize.Position = 0
         Return StreamResize
