@@ -223,6 +223,7 @@ Public Class DocumentPhysique
 
     Public Overloads Overrides Sub Delete(ByVal objSession As DALSession)
         Dim objCirculationContexte As New CirculationContexte()
+        Try
         objCirculationContexte.Init(
             DirectCast(DALFactory.GetDAL(objSession, "DocumentPhysiqueCirculation"), ICirculationDAL))
         ' The document cannot be deleted while it has an active circulation. Nothing is
@@ -231,7 +232,6 @@ Public Class DocumentPhysique
             Throw New CirculationFoundException(DALException.GetErrorMessage("CirculationFoundException"))
         End If
 
-        Try
             ' The removal request and the Supprimer event follow the database delete, so a
             ' failed delete sends neither.
             CreateDALDocumentPhysique(objSession).SupprimerDocumentPhysique(Me)
