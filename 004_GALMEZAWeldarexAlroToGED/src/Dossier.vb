@@ -502,7 +502,7 @@ Public Class Dossier
         Dim haveException As Boolean = False
         Try
             'delete les enfant d'abord
-            If obj.Type = GEDObjetTypes.Dossier OrElse obj.Type = GEDObjetTypes.DossierGID OrElse Me.Type = GEDObjetTypes.Dossier365 Then
+            If obj.Type = GEDObjetTypes.Dossier OrElse obj.Type = GEDObjetTypes.DossierGID OrElse obj.Type = GEDObjetTypes.Dossier365 Then
                 Dim listEnfant As ParentListe = ObjetSysteme.GetEnfantListe(obj.Id, objSession)
                 For Each objS As ObjetSysteme In listEnfant
                     objS.AlrotoPrincipal = obj.AlrotoPrincipal
@@ -511,7 +511,7 @@ Public Class Dossier
             End If
             'delete the current object if it is not in list of ID not delete
             If listIDNotDelete.IndexOf(obj.Id) = -1 Then
-                If obj.Type = GEDObjetTypes.Dossier OrElse obj.Type = GEDObjetTypes.DossierGID OrElse Me.Type = GEDObjetTypes.Dossier365 Then
+                If obj.Type = GEDObjetTypes.Dossier OrElse obj.Type = GEDObjetTypes.DossierGID OrElse obj.Type = GEDObjetTypes.Dossier365 Then
                     Dim dal As DAL.IDossierDAL = CreateDalDossier(objSession)
                     dal.DeleteDossier(obj)
                     Dim evtNewFolder = New Command.SendObjectRemovalCommand(obj.ID, obj.IdConvention, objSession)
@@ -772,7 +772,7 @@ Public Class Dossier
                     Throw New ApplicationException("parametre non supporte, calCalDate365ASA = " & CStr(calCalDate))
             End Select
         End If
-        MyBase.ObtenirBaseDateTransfert(params, False)
+        Return MyBase.ObtenirBaseDateTransfert(params, validAtoINA)
 
     End Function
 
@@ -900,8 +900,11 @@ Public Class Dossier
         ' own indexing request. Both are done below with the Deplacer event and the destination
         ' convention.
         Me.m_logEvenement = False
-        Me.Save(objSession)
-        Me.m_logEvenement = True
+        Try
+            Me.Save(objSession)
+        Finally
+            Me.m_logEvenement = True
+        End Try
         If ParentId <> 0 Then
             ' The former parent's content dates are refreshed only when the folder had a parent.
             objDAL.UpdateContentDatesOfParent(ParentId, Nothing, String.Empty, DateTime.Now, Threading.Thread.CurrentPrincipal.Identity.Name)
@@ -940,7 +943,6 @@ Public Class Dossier
             dMgr.UpdateACL(objSession, acl)
         End If
         'Autoindexation
-        GestionnaireEvenements.LoguerEvenement(TypeEvenement.Deplacer, Me.Id, GEDEntiteTypes.Dossier, Me.Titre, objSession)
         Dim evt = New Command.SendIndexingRequestCommand(Me.ID, objDosDestination.IdConvention, objSession)
         evt.Executer()
 
