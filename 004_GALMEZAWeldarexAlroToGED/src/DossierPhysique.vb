@@ -306,9 +306,10 @@ Public Class DossierPhysique
             listIDHaveExcept.Add(obj.ID)
 
         Catch ex As Exception
-            ' Any other exception is caught here. It still blocks the parent, but it adds nothing
-            ' to the lists, so Delete never reports it.
+            ' Any other exception is caught here. It adds nothing to the lists and is passed on
+            ' to the caller of Delete.
             flagHasException = True
+            Throw
 
         End Try
 
