@@ -435,7 +435,7 @@ Public Class DossierPhysiqueReportEntity
     ''' </summary>
     Public Property DateMinOuverture As Date?
         Set(ByVal value As Date?)
-            If value.HasValue OrElse value <> Me.m_DateMinOuverture.Value Then
+            If value.HasValue OrElse Me.m_DateMinOuverture.HasValue Then
                 Me.m_DateMinOuverture = value
                 MarkDirty(True)
             End If
@@ -451,7 +451,7 @@ Public Class DossierPhysiqueReportEntity
     ''' </summary>
     Public Property DateMaxFermeture As Date?
         Set(ByVal value As Date?)
-            If value.HasValue OrElse value <> Me.m_DateMaxFermeture.Value Then
+            If value.HasValue OrElse Me.m_DateMaxFermeture.HasValue Then
                 Me.m_DateMaxFermeture = value
                 MarkDirty(True)
             End If
