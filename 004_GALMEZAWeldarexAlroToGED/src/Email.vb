@@ -513,7 +513,7 @@ Public Class Email
             If bCommitTRX Then
                 objSession.CommitTransaction()
             End If
-        Catch ex As DALException
+        Catch ex As Exception
             If bCommitTRX Then
                 objSession.RollbackTransaction()
             End If
@@ -830,8 +830,11 @@ Public Class Email
         ' Logging is off for this Save, so it records no Modifier event, sends no index
         ' request and saves none of the history rows it prepares. The move is logged as
         ' Deplacer below, and indexing is sent at the end against the destination convention.
-        Me.Save(objSession)
-        Me.m_logEvenement = True
+        Try
+            Me.Save(objSession)
+        Finally
+            Me.m_logEvenement = True
+        End Try
 
         'Mise à jour du contenu de l'ancien parent
         If oldParent <> 0 Then
@@ -1137,6 +1140,7 @@ File.GetAttributes(path) = FileAttributes.ReadOnly Then
         Dim result As Integer = 1
 
         Using objSession As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim previousPrincipal As Security.Principal.IPrincipal = System.Threading.Thread.CurrentPrincipal
             Try
                 Dim sb As New StringBuilder()
                 sb.Append("GUID=" & guid & vbCrLf)
@@ -1163,8 +1167,7 @@ File.GetAttributes(path) = FileAttributes.ReadOnly Then
                 Dim customIdentity As Security.Principal.GenericIdentity
                 'On s'assure que l'utilisateur de thread courant est bien celui qui a créé le document sinon il ne pourra pas l'importer à nouveau (08-2017)
                 customIdentity = New Security.Principal.GenericIdentity(oEmail.CreerPar)
-                ' Replaces the thread principal for the rest of this thread, not just for this
-                ' call.
+                ' Replaces the thread principal until this method returns.
                 System.Threading.Thread.CurrentPrincipal = New Security.Principal.GenericPrincipal(customIdentity, Nothing)
 
                 oEmail.GuidExternal = guid
@@ -1187,6 +1190,8 @@ File.GetAttributes(path) = FileAttributes.ReadOnly Then
                 CleanupEmail(AlroToEmailID)
 
                 Exit Try
+            Finally
+                System.Threading.Thread.CurrentPrincipal = previousPrincipal
             End Try
         End Using
 
