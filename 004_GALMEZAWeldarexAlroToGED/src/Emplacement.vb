@@ -257,6 +257,7 @@ Public Class Emplacement
         ' create or the update runs after it begins.
         objSession.BeginTransaction()
 
+        Try
         Dim DAO As IEmplacementDAL = CType(GEDEntite.DALFactory.GetDAL(objSession, "Emplacement"), IEmplacementDAL)
         ' Creation ignores the dirty flag. An existing location with no changes skips the
         ' update, but an empty transaction is still opened and committed.
@@ -271,6 +272,10 @@ Public Class Emplacement
         ' If the create or update throws, this commit and the reset below are skipped, so the
         ' entity stays dirty and a later Save writes it again.
         objSession.CommitTransaction()
+        Catch
+            objSession.RollbackTransaction()
+            Throw
+        End Try
         ' Cleared only once the commit has returned, so a failed commit leaves the changes
         ' marked.
         Me.MarkDirty(False)
