@@ -300,8 +300,11 @@ Public Class Evenement
         Get
             Dim descript As String = String.Empty
             ' m_TypeObjet is a String compared against Integer cases, so each case converts it
-            ' to a number first: "03" matches Case 3. It must hold a numeric string before
-            ' this property is read.
+            ' to a number first: "03" matches Case 3. An empty string gets the undefined label;
+            ' any other value must be numeric before this property is read.
+            If Me.m_TypeObjet IsNot Nothing AndAlso Me.m_TypeObjet.Length = 0 Then
+                Return My.Resources.Evenement.ResourceManager.GetString("TypeObjetNonDefini")
+            End If
             Select Case Me.m_TypeObjet
                 Case 0
                     descript = My.Resources.Evenement.ResourceManager.GetString("TypeObjetAll")
@@ -400,22 +403,40 @@ Public Class Evenement
     ''' Deletes by IdEvenement only. No other field of this instance is used.
     ''' </summary>
     Public Overrides Sub Delete(ByVal Session As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession)
-        Dim objDal As IEvenementDAL = CreateDalEvenement(Session)
+        Dim objSessionLocale As DALSession = Nothing
+        If Session Is Nothing Then
+            objSessionLocale = GEDEntite.DALFactory.OpenSession
+            Session = objSessionLocale
+        End If
+        Try
+            Dim objDal As IEvenementDAL = CreateDalEvenement(Session)
 
-        'je ne suis pas certain comment cette méthode est utiliser.
-        objDal.DeleteEvenement(Me.IdEvenement)
+            'je ne suis pas certain comment cette méthode est utiliser.
+            objDal.DeleteEvenement(Me.IdEvenement)
+        Finally
+            If objSessionLocale IsNot Nothing Then objSessionLocale.Dispose()
+        End Try
     End Sub
 
     Public Overrides Sub Save(ByVal Session As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession)
-        Dim objDal As IEvenementDAL = CreateDalEvenement(Session)
-
-        ' Events are insert-only. An IdEvenement above zero means the event was already
-        ' stored, and Save refuses to change it rather than update it.
-        If Me.IdEvenement > 0 Then
-            Throw New NotImplementedException("Impossible de faire une modification d'un événement")
+        Dim objSessionLocale As DALSession = Nothing
+        If Session Is Nothing Then
+            objSessionLocale = GEDEntite.DALFactory.OpenSession
+            Session = objSessionLocale
         End If
+        Try
+            Dim objDal As IEvenementDAL = CreateDalEvenement(Session)
 
-        objDal.InsertEvenement(Me)
+            ' Events are insert-only. An IdEvenement above zero means the event was already
+            ' stored, and Save refuses to change it rather than update it.
+            If Me.IdEvenement > 0 Then
+                Throw New NotImplementedException("Impossible de faire une modification d'un événement")
+            End If
+
+            objDal.InsertEvenement(Me)
+        Finally
+            If objSessionLocale IsNot Nothing Then objSessionLocale.Dispose()
+        End Try
 
     End Sub
 
