@@ -199,7 +199,7 @@ Public Class FicheDescriptive
 
     Public Sub New()
 
-        Me.FicheDescriptiveType = CType(14, FicheDescriptiveTypes)
+        Me.FicheDescriptiveType = FicheDescriptiveTypes.Fichier
 
     End Sub
 
