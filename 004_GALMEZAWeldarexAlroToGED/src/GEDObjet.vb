@@ -852,7 +852,7 @@ Public MustInherit Class GEDObjet
     ''' as the "NA" resource text.
     ''' </summary>
     Public Shared Function ValiderModificationsObjet(objet As GEDObjet) As HistoryList
-        Dim objSession As Commun.DAL.DALSession = GEDEntite.DALFactory.OpenSession()
+        Using objSession As Commun.DAL.DALSession = GEDEntite.DALFactory.OpenSession()
         Dim list As New HistoryList
         Dim objetBase As GEDObjet = ObjetSysteme.GetObjet(objet.ID, objSession)
         Dim hist As History
@@ -1031,6 +1031,7 @@ Public MustInherit Class GEDObjet
         End If
         ' Empty when no field differs from the stored copy.
         Return list
+        End Using
     End Function
 
     ''' <summary>
@@ -1039,7 +1040,7 @@ Public MustInherit Class GEDObjet
     ''' unset.
     ''' </summary>
     Public Shared Function ConserverHistoriqueCreation(objet As GEDObjet) As HistoryList
-        Dim objSession As Commun.DAL.DALSession = GEDEntite.DALFactory.OpenSession()
+        Using objSession As Commun.DAL.DALSession = GEDEntite.DALFactory.OpenSession()
         Dim list As New HistoryList
 
         If Not String.IsNullOrEmpty(objet.Titre) Then
@@ -1186,6 +1187,7 @@ Public MustInherit Class GEDObjet
         End If
         ' Always contains at least description, confidentiality and administrative unit.
         Return list
+        End Using
     End Function
 
 
@@ -1214,13 +1216,14 @@ Public MustInherit Class GEDObjet
     ''' <param name="userName">Le nom d'usager.</param>
     ''' <returns>Une instance de la classe ObjetVerrou. Nothing si non verrouillé.</returns>
     Public Shared Function IsObjetVerrouille(ByVal idObjet As Long, ByVal userName As String) As ObjetVerrou
-        Dim objSession As Commun.DAL.DALSession = GEDEntite.DALFactory.OpenSession()
+        Using objSession As Commun.DAL.DALSession = GEDEntite.DALFactory.OpenSession()
         Dim verrouDal As DAL.IObjetVerrouDAL = CType(GEDEntite.DALFactory.GetDAL(objSession, "ObjetVerrou"), DAL.IObjetVerrouDAL)
         ' Queried with this object's ID only.
         Dim res As ObjetVerrou = verrouDal.IsObjetLocked(idObjet)
 
         ' Nothing means no lock exists on this object.
         Return res
+        End Using
 
     End Function
 
@@ -1232,13 +1235,14 @@ Public MustInherit Class GEDObjet
     ''' <param name="userName">La personne qui verrouille.</param>
     Public Shared Sub VerrouillerObjet(ByVal idObjet As Long, ByVal userName As String)
         ' The lock record is written immediately through the DAL.
-        Dim objSession As Commun.DAL.DALSession = GEDEntite.DALFactory.OpenSession()
+        Using objSession As Commun.DAL.DALSession = GEDEntite.DALFactory.OpenSession()
         Dim verrouDal As DAL.IObjetVerrouDAL = CType(GEDEntite.DALFactory.GetDAL(objSession, "ObjetVerrou"), DAL.IObjetVerrouDAL)
         ' The lock time is the server's local time.
         Dim objVerrou As New ObjetVerrou(idObjet, userName, Date.Now)
 
         ' Inserted through the DAL immediately.
         verrouDal.InsertObjetVerrou(objVerrou)
+        End Using
 
     End Sub
 
@@ -1249,11 +1253,12 @@ Public MustInherit Class GEDObjet
     ''' <param name="idObjet">Identifiant du verrou.</param>
     Public Shared Sub DeverouillerObjet(ByVal idObjet As Long)
         ' Removes the lock by object ID whoever holds it.
-        Dim objSession As Commun.DAL.DALSession = GEDEntite.DALFactory.OpenSession()
+        Using objSession As Commun.DAL.DALSession = GEDEntite.DALFactory.OpenSession()
         Dim verrouDal As DAL.IObjetVerrouDAL = CType(GEDEntite.DALFactory.GetDAL(objSession, "ObjetVerrou"), DAL.IObjetVerrouDAL)
 
         ' Deleted through the DAL immediately.
         verrouDal.DeleteObjetVerrou(idObjet)
+        End Using
     End Sub
 
     ''' <summary>
@@ -1278,9 +1283,10 @@ Public MustInherit Class GEDObjet
     Public Shared Function IsParentExist(ByVal idParent As Long) As Boolean
         ' ID 0 denotes the root, which is reported as existing without querying the database.
         If idParent = 0 Then Return True
-        Dim objSession As Commun.DAL.DALSession = GEDEntite.DALFactory.OpenSession()
+        Using objSession As Commun.DAL.DALSession = GEDEntite.DALFactory.OpenSession()
         ' Returns whether the given parent exists, as reported by the DAL.
         Return CType(GEDEntite.DALFactory.GetDAL(objSession, "Objet"), DAL.IObjetDAL).IsParentExist(idParent)
+        End Using
     End Function
 
     ''' <summary>
