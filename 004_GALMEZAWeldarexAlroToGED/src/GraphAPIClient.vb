@@ -52,8 +52,8 @@ Public Class GraphAPIClient
     Private ReadOnly Property GraphClient As GraphServiceClient
         Get
             If m_graphClient Is Nothing Then
-                ' Built once, on first use, from the access token held at that moment; a token
-                ' obtained later by RequestToken does not reach a client that already exists.
+                ' Built on first use from the access token held at that moment; RequestToken
+                ' clears it so that the next use picks up a newly obtained token.
                 Dim provider = New BaseBearerTokenAuthenticationProvider(New GraphTokenProvider(m_userToken.AccessToken))
                 Dim httpClient = GraphClientFactory.Create(provider)
                 m_graphClient = New GraphServiceClient(httpClient)
@@ -189,7 +189,7 @@ Public Class GraphAPIClient
                 ' grant.
                 sRequest = sRequest & "&grant_type=client_credentials&client_assertion_type=urn:ietf:params:oauth:client-assertion-type:jwt-bearer&client_assertion=" & GetSignedClientAssertion(m_clientID, certificate)
             Else
-                sRequest = sRequest & "&grant_type=authorization_code&client_secret=" + m_clientSecret
+                sRequest = sRequest & "&grant_type=authorization_code&client_secret=" + WebUtility.UrlEncode(m_clientSecret)
             End If
 
             responseStatus = RequestToken(sRequest)
@@ -369,9 +369,15 @@ Public Class GraphAPIClient
             ' other than 200 gets here as non-Ok, which maps to UknownStatus.
             SuccessStatus = GetResultFromStatus(CType(webresponse, HttpWebResponse).StatusCode)
         Catch ex As WebException
+            If ex.Response Is Nothing Then
+                Throw
+            End If
             Dim responseStream As Stream = ex.Response.GetResponseStream()
-            Dim readerError As StreamReader = New StreamReader(responseStream)
-            Dim errorjson As String = readerError.ReadToEnd()
+            Dim errorjson As String
+            Using readerError As StreamReader = New StreamReader(responseStream)
+                errorjson = readerError.ReadToEnd()
+            End Using
+            ex.Response.Close()
             dicMetadonnees = CType(js.DeserializeObject(errorjson.ToString()), Dictionary(Of String, Object))
             If rs IsNot Nothing Then
                 rs.Close()
@@ -413,6 +419,7 @@ Public Class GraphAPIClient
         Try
             dicMetadonnees = CType(js.DeserializeObject(jsonResponse), Dictionary(Of String, Object))
             m_userToken.AccessToken = Convert.ToString(dicMetadonnees("access_token"))
+            m_graphClient = Nothing
             If Not m_useCertificate Then
                 Try
                     ' A response without refresh_token keeps the previous RefreshToken.
