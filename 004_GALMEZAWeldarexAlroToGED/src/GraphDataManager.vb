@@ -161,7 +161,9 @@ Public Class GraphDataManager
         ' The download is copied into memory and rewound, so the caller gets a seekable stream
         ' starting at zero.
         Dim _streamResult As New System.IO.MemoryStream
-        Await _RawResult.CopyToAsync(_streamResult)
+        Using _RawResult
+            Await _RawResult.CopyToAsync(_streamResult)
+        End Using
         _streamResult.Position = 0
 
         Return _streamResult
