@@ -149,14 +149,16 @@ Public Class Groupe
         Dim session As DALSession = DALFactory.OpenSession
         Dim list As GroupeList = Nothing
 
-        Dim groupDAL As IGroupeDAL = CType(DALFactory.GetDAL(session, "Groupe"), IGroupeDAL)
         Try
+            Dim groupDAL As IGroupeDAL = CType(DALFactory.GetDAL(session, "Groupe"), IGroupeDAL)
             list = groupDAL.FetchGroupList()
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la méthode 'FetchGroupList'", ex)
             ' Throw without an argument rethrows the same exception with its stack trace,
             ' after logging it.
             Throw
+        Finally
+            session.Dispose()
         End Try
 
         Return list
