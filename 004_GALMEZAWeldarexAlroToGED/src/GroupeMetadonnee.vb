@@ -119,6 +119,8 @@ Public Class GroupeMetadonnee
         If Me.Id = 0 Then
             dalGroupeMeta.SaveGroupeMetadonnee(Me)
         Else
+            ' Loaded before the links are deleted, or a list not read yet would load empty.
+            Dim modelesAvantMaj As ModeleMetadonneeList = Me.ModelMetaList
             dalGroupeMeta.UpdateGroupeMetadonnee(Me)
             dalGroupeMeta.DeleteAllModelsToGroup(Me.Id)
         End If
