@@ -202,33 +202,38 @@ Public Class GroupeUniciteMetadonnee
     ''' "Metadonnée" and "Metadata" are not stripped, so their text reaches CLng and throws.
     ''' </summary>
     Public Function GetMetListIds() As List(Of ModeleMetadonnee)
+        If m_jsonValue Is Nothing Then
+            Return New List(Of ModeleMetadonnee)
+        End If
+
         ' Uses its own session, not one from the caller.
-        Dim session = DALFactory.OpenSession()
+        Using session = DALFactory.OpenSession()
 
-        Dim modelMetaList As New List(Of ModeleMetadonnee)
+            Dim modelMetaList As New List(Of ModeleMetadonnee)
 
-        ' extraction des Ids des métadonnees (optimisé)
-        Dim metadataIds = m_jsonValue.Substring(m_jsonValue.IndexOf("[{") + 1)
-        metadataIds = metadataIds.Replace("{", String.Empty)
-        metadataIds = metadataIds.Replace("""Metadonnée"":", String.Empty) ' 2019-07-02 OS.2845
-        metadataIds = metadataIds.Replace("""Metadata"":", String.Empty)
-        metadataIds = metadataIds.Replace("}", String.Empty)
+            ' extraction des Ids des métadonnees (optimisé)
+            Dim metadataIds = m_jsonValue.Substring(m_jsonValue.IndexOf("[{") + 1)
+            metadataIds = metadataIds.Replace("{", String.Empty)
+            metadataIds = metadataIds.Replace("""Metadonnée"":", String.Empty) ' 2019-07-02 OS.2845
+            metadataIds = metadataIds.Replace("""Metadata"":", String.Empty)
+            metadataIds = metadataIds.Replace("}", String.Empty)
 
-        ' Requires a "]" after the list. Without one, IndexOf gives -1 and Substring throws
-        ' ArgumentOutOfRangeException.
-        metadataIds = metadataIds.Substring(0, metadataIds.IndexOf("]"))
-        metadataIds = metadataIds.Replace("]", String.Empty)
-        metadataIds = metadataIds.Replace("""", String.Empty)
+            ' Requires a "]" after the list. Without one, IndexOf gives -1 and Substring throws
+            ' ArgumentOutOfRangeException.
+            metadataIds = metadataIds.Substring(0, metadataIds.IndexOf("]"))
+            metadataIds = metadataIds.Replace("]", String.Empty)
+            metadataIds = metadataIds.Replace("""", String.Empty)
 
-        ' Construction de la liste des Métadonnées
-        Dim metadataIdsArray = metadataIds.Split(",")
-        For Each metId In metadataIdsArray
+            ' Construction de la liste des Métadonnées
+            Dim metadataIdsArray = metadataIds.Split(",")
+            For Each metId In metadataIdsArray
 
-            ' One DAL fetch per id, and the list keeps JSON order and duplicates.
-            Dim modelMeta As ModeleMetadonnee = ModeleMetadonnee.GetModeleMetadonnee(session, CLng(metId))
-            modelMetaList.Add(modelMeta)
-        Next
-        Return modelMetaList
+                ' One DAL fetch per id, and the list keeps JSON order and duplicates.
+                Dim modelMeta As ModeleMetadonnee = ModeleMetadonnee.GetModeleMetadonnee(session, CLng(metId))
+                modelMetaList.Add(modelMeta)
+            Next
+            Return modelMetaList
+        End Using
     End Function
 
 #End Region
