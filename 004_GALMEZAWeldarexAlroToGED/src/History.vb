@@ -108,8 +108,8 @@ Public Class History
 
                 While True
                     ind = m_columnValue.IndexOf(vbNewLine, ind)
-                    ' A newline at index 0 counts as not found and ends the count.
-                    If (ind > 0) Then
+                    ' Only a newline that is not found ends the count.
+                    If (ind >= 0) Then
                         idx = idx + 1
                         ' Moving one position past the match starts the next search after this
                         ' line break.
@@ -155,20 +155,30 @@ Public Class History
 
 #Region "Spécifie la fonction de suppression d'historique"
     Public Overrides Sub Delete(ByVal Session As DALSession)
-        CreateDalHistory(Session).DeleteHistory(IdHistory)
+        Dim openSession As DALSession = If(Session, DALFactory.OpenSession)
+        Try
+            CreateDalHistory(openSession).DeleteHistory(IdHistory)
+        Finally
+            If Session Is Nothing Then openSession.Dispose()
+        End Try
     End Sub
 #End Region
 
 #Region "Spécifie la fonction d'insertion d'historique"
     Public Overrides Sub Save(ByVal Session As DALSession)
-        Dim dalHistory As IHistoryDAL = CreateDalHistory(Session)
-        ' Existing entries cannot be changed, so saving one whose IdHistory is above 0 throws
-        ' NotImplementedException.
-        If IdHistory > 0 Then
-            Throw New NotImplementedException("Impossible de faire une modification d'un historique")
-        Else
-            dalHistory.InsertHistory(Me)
-        End If
+        Dim openSession As DALSession = If(Session, DALFactory.OpenSession)
+        Try
+            Dim dalHistory As IHistoryDAL = CreateDalHistory(openSession)
+            ' Existing entries cannot be changed, so saving one whose IdHistory is above 0 throws
+            ' NotImplementedException.
+            If IdHistory > 0 Then
+                Throw New NotImplementedException("Impossible de faire une modification d'un historique")
+            Else
+                dalHistory.InsertHistory(Me)
+            End If
+        Finally
+            If Session Is Nothing Then openSession.Dispose()
+        End Try
 
     End Sub
 #End Region
