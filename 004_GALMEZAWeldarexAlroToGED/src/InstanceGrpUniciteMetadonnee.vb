@@ -88,13 +88,16 @@ Public Class InstanceGrpUniciteMetadonnee
             ' This session is opened here and disposed after the loop. A blank entry, as in "3,,7"
             ' or a trailing comma, makes CLng throw.
             Dim objSession As DALSession = DALFactory.OpenSession
-            For Each idGrp In tabids
-                Dim grp As GroupeUniciteMetadonnee = GroupeUniciteMetadonnee.GetGroupeMetadonnee(objSession, CLng(idGrp))
-                listGrp.Add(grp)
-            Next
-            If objSession IsNot Nothing Then
-                objSession.Dispose()
-            End If
+            Try
+                For Each idGrp In tabids
+                    Dim grp As GroupeUniciteMetadonnee = GroupeUniciteMetadonnee.GetGroupeMetadonnee(objSession, CLng(idGrp))
+                    listGrp.Add(grp)
+                Next
+            Finally
+                If objSession IsNot Nothing Then
+                    objSession.Dispose()
+                End If
+            End Try
         End If
         Return listGrp
     End Function
