@@ -74,6 +74,7 @@ Public Class InternalProfileProvider
             ' deletions stay done and later names are not attempted.
             For Each username As String In usernames
                 objProfilProviderDAL.DeleteProfile(username)
+                rowsAffected += 1
             Next
         Catch ex As Exception
             m_logger.Error("Erreur lors de la destruction d'un profile usager", ex)
@@ -92,6 +93,7 @@ Public Class InternalProfileProvider
         Try
             For Each [profile] As ProfileInfo In profiles
                 objProfilProviderDAL.DeleteProfile([profile].UserName)
+                rowsAffected += 1
             Next
         Catch ex As Exception
             m_logger.Error("Erreur lors de la destruction d'un profile usager", ex)
@@ -151,7 +153,12 @@ Public Class InternalProfileProvider
         Dim logonName As String = Username
 
         Dim objSession As DALSession = DALFactory.GetInstance().OpenSession()
-        Dim myProfile As ProfileData = GetProfile(Username, objSession)
+        Dim myProfile As ProfileData = Nothing
+        Try
+            myProfile = GetProfile(Username, objSession)
+        Finally
+            objSession.Dispose()
+        End Try
         Dim values As New SettingsPropertyValueCollection()
 
         Dim pv As SettingsPropertyValue
@@ -248,7 +255,12 @@ Public Class InternalProfileProvider
         Dim logonName As String = Username
 
         ' The stored profile is loaded first, so fields missing from ppc keep their saved values.
-        Dim myProfile As ProfileData = GetProfile(Username, objSession)
+        Dim myProfile As ProfileData = Nothing
+        Try
+            myProfile = GetProfile(Username, objSession)
+        Finally
+            objSession.Dispose()
+        End Try
 
         For Each pv As SettingsPropertyValue In ppc
             Select Case pv.Name.ToLower
@@ -315,8 +327,12 @@ Public Class InternalProfileProvider
         Dim objProfilDataList As New ProfileDataList
         Dim objProfilProviderDAL As GALMEZA.Weldarex.AlroTo.GED.DAL.IProfileProviderDAL = objDALFactory.GetDAL(Of IProfileProviderDAL)(objSession, "ProfileProvider")
         Try
-            objProfilProviderDAL.GetProfileInfo(usernameToMatch, userInactiveSinceDate, pageIndex, pageSize, totalRecords)
+            objProfilDataList = objProfilProviderDAL.GetProfileInfo(usernameToMatch, userInactiveSinceDate, pageIndex, pageSize, totalRecords)
         Catch ex As Exception
+            m_logger.Error("Erreur lors de la recherche des profils usager", ex)
+            Throw
+        Finally
+            objSession.Dispose()
         End Try
         Return objProfilDataList.ToProfileInfoCollection()
     End Function
