@@ -68,15 +68,16 @@ Public Class InternalRoleProvider
     Public Overrides Sub CreateRole(ByVal roleName As String)
 
         Dim daof As DALFactory = DALFactory.GetInstance
-        Dim session As DALSession = DALFactory.GetInstance.OpenSession
 
         ' Vérification
-        If roleName.IndexOf(",") > 0 Then
+        If roleName.IndexOf(",") >= 0 Then
             Throw New ArgumentException("Le nom du rôle ne peut pas contenir de virgule.")
         End If
         If Me.RoleExists(roleName) Then
             Throw New Provider.ProviderException("Le rôle existe déjà.")
         End If
+
+        Dim session As DALSession = DALFactory.GetInstance.OpenSession
 
         ' Instanciation du DAL
         Dim objDAL As IRoleProviderDAL = DirectCast(daof.GetDAL(session, "RoleProvider"), IRoleProviderDAL)
@@ -94,7 +95,6 @@ Public Class InternalRoleProvider
     Public Overrides Function DeleteRole(ByVal roleName As String, ByVal throwOnPopulatedRole As Boolean) As Boolean
 
         Dim daof As DALFactory = DALFactory.GetInstance
-        Dim session As DALSession = DALFactory.GetInstance.OpenSession
 
         ' Vérification
         If Not Me.RoleExists(roleName) Then
@@ -105,6 +105,8 @@ Public Class InternalRoleProvider
                 Throw New Provider.ProviderException("Vous ne pouvez détruire un rôle ayant des usagers associés.")
             End If
         End If
+
+        Dim session As DALSession = DALFactory.GetInstance.OpenSession
 
         ' Instanciation du DAL
         Dim objDAL As IRoleProviderDAL = DirectCast(daof.GetDAL(session, "RoleProvider"), IRoleProviderDAL)
