@@ -490,7 +490,9 @@ Public Class LocalisationDeBase
             If Me.IdDepot > 0 Then
                 Dim ctxDepot = New DepotContexte()
                 Dim depot As Depot = ctxDepot.ObtenirUnDepot(Me.IdDepot)
-                histo.ColumnValue = depot.Code
+                If Not depot Is Nothing Then
+                    histo.ColumnValue = depot.Code
+                End If
             Else
                 histo.ColumnValue = My.Resources.LocalisationDeBase.ResourceManager.GetString("NA")
             End If
