@@ -11,6 +11,7 @@ Public Class LocalisationDeBaseContexte
 #Region " Attributs "
 
     Private m_oSession As DALSession
+    Private m_oSessionOuverte As DALSession
     Private m_iLocalisationDeBase As GALMEZA.Weldarex.AlroTo.GED.DAL.ILocalisationDeBaseDAL
 
 #End Region
@@ -22,6 +23,7 @@ Public Class LocalisationDeBaseContexte
     Public Sub New()
         ' Opens a new session from the factory, so reads do not share the caller's session.
         Dim dSession As DALSession = DALFactory.GetInstance().OpenSession()
+        m_oSessionOuverte = dSession
         init(dSession, LocalisationDeBase.GetIDAL(dSession))
     End Sub
 
@@ -59,9 +61,13 @@ Public Class LocalisationDeBaseContexte
     ' IDisposable
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
+            If disposing Then
+                If m_oSessionOuverte IsNot Nothing Then m_oSessionOuverte.Dispose()
+                m_oSessionOuverte = Nothing
+            End If
         End If
-        ' Only records that Dispose ran; the session and DAL held by this context are left as
-        ' they are.
+        ' Releases the session opened by the constructor; a session passed through init is
+        ' left to its caller.
         Me.disposedValue = True
     End Sub
 
