@@ -278,8 +278,10 @@ Public Class ModeleMetadonnee
         Get
             If Me.IdConfidentiality > 0 Then
                 ' The description is fetched on every read and is not cached.
-                Dim oConfid = Confidentiality.GetConfidentiality(DALFactory.OpenSession(), Me.IdConfidentiality)
-                Return oConfid.Description
+                Using oSession As DALSession = DALFactory.OpenSession()
+                    Dim oConfid = Confidentiality.GetConfidentiality(oSession, Me.IdConfidentiality)
+                    Return oConfid.Description
+                End Using
             Else
                 Return String.Empty
             End If
@@ -366,11 +368,12 @@ Public Class ModeleMetadonnee
             oDAL.UpdateMetadataModele(Me)
             If Type = MetadataTypes.ListeValeurs Then
                 ' An update replaces the whole value list: the stored values are deleted, then the
-                ' current list is saved again. ValeurList is evaluated after the delete has run.
+                ' current list is saved again. ValeurList is evaluated before the delete runs.
                 ' If the list was never read, its getter loads it at that point through its own
                 ' session.
+                Dim oValeurs As ModeleMetadonneeValeurList = ValeurList
                 ModeleMetadonneeValeurList.DeleteListModele(Session, Id)
-                ModeleMetadonneeValeurList.SaveAllModeleMetadonneeValeur(Session, Id, ValeurList)
+                ModeleMetadonneeValeurList.SaveAllModeleMetadonneeValeur(Session, Id, oValeurs)
             End If
         End If
     End Sub
