@@ -397,6 +397,8 @@ Public Class ObjetSharePoint
 
             'Read the contents of the response into a buffer
             content = System.Text.Encoding.GetEncoding(28591).GetBytes(reader.ReadToEnd)
+            reader.Close()
+            response.Close()
 
             'Convert the output buffer into a stream
             outputStream = New MemoryStream(content)
@@ -465,6 +467,7 @@ Public Class ObjetSharePoint
 
             'Set the reponse for the request
             response = CType(request.GetResponse(), HttpWebResponse)
+            response.Close()
         Catch ex As Exception
             ' Only a "404" in the message maps to the not-found exception. Every other failure
             ' becomes DeleteFileSharePointFileException.
@@ -519,6 +522,7 @@ Public Class ObjetSharePoint
 
             'Set the reponse for the request
             response = CType(request.GetResponse(), HttpWebResponse)
+            response.Close()
         Catch ex As Exception
 
             ' The not-found case is recognized from the message text, the same way as in
@@ -986,6 +990,8 @@ Public Class ObjetSharePoint
             ' XmlResolver was cleared just above, so no DTD or external entity is fetched while
             ' the response loads.
             doXml.LoadXml(reader.ReadToEnd)
+            reader.Close()
+            response.Close()
 
         Catch ex As Exception
             ' "401" is tested before "400", and both are tested on the message text. A message
@@ -1071,6 +1077,8 @@ Public Class ObjetSharePoint
             Dim response = CType(request.GetResponse(), HttpWebResponse)
             Dim reader = New StreamReader(request.GetResponse().GetResponseStream)
             Dim readerResponse = reader.ReadToEnd()
+            reader.Close()
+            response.Close()
             ' The JSON is split on commas rather than parsed. Each piece is expected to hold one
             ' "key":"value" pair, and the token value must contain no comma.
             Dim tabResponse = readerResponse.Split(",")
