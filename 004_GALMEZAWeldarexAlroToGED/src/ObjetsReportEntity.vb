@@ -1552,35 +1552,31 @@ Public Class ObjetsReportEntity
                                 Case 2
                                     If objetTache.IdTacheAction > 0 Then
                                         tmpAction = Task.GetTask(objetTache.IdTacheAction, oSession)
+                                        objetTaskAction.AssignedToAction2 = tmpAction.AssignedToNames
+                                        objetTaskAction.AuthorAction2 = tmpAction.AuthorName
+                                        objetTaskAction.DateTransmissionAction2 = tmpAction.TransmittedDate
                                     End If
-
-                                    objetTaskAction.AssignedToAction2 = tmpAction.AssignedToNames
-                                    objetTaskAction.AuthorAction2 = tmpAction.AuthorName
-                                    objetTaskAction.DateTransmissionAction2 = tmpAction.TransmittedDate
                                 Case 3
                                     If objetTache.IdTacheAction > 0 Then
                                         tmpAction = Task.GetTask(objetTache.IdTacheAction, oSession)
+                                        objetTaskAction.AssignedToAction3 = tmpAction.AssignedToNames
+                                        objetTaskAction.AuthorAction3 = tmpAction.AuthorName
+                                        objetTaskAction.DateTransmissionAction3 = tmpAction.TransmittedDate
                                     End If
-
-                                    objetTaskAction.AssignedToAction3 = tmpAction.AssignedToNames
-                                    objetTaskAction.AuthorAction3 = tmpAction.AuthorName
-                                    objetTaskAction.DateTransmissionAction3 = tmpAction.TransmittedDate
                                 Case 4
                                     If objetTache.IdTacheAction > 0 Then
                                         tmpAction = Task.GetTask(objetTache.IdTacheAction, oSession)
+                                        objetTaskAction.AssignedToAction4 = tmpAction.AssignedToNames
+                                        objetTaskAction.AuthorAction4 = tmpAction.AuthorName
+                                        objetTaskAction.DateTransmissionAction4 = tmpAction.TransmittedDate
                                     End If
-
-                                    objetTaskAction.AssignedToAction4 = tmpAction.AssignedToNames
-                                    objetTaskAction.AuthorAction4 = tmpAction.AuthorName
-                                    objetTaskAction.DateTransmissionAction4 = tmpAction.TransmittedDate
                                 Case 5
                                     If objetTache.IdTacheAction > 0 Then
                                         tmpAction = Task.GetTask(objetTache.IdTacheAction, oSession)
+                                        objetTaskAction.AssignedToAction5 = tmpAction.AssignedToNames
+                                        objetTaskAction.AuthorAction5 = tmpAction.AuthorName
+                                        objetTaskAction.DateTransmissionAction5 = tmpAction.TransmittedDate
                                     End If
-
-                                    objetTaskAction.AssignedToAction5 = tmpAction.AssignedToNames
-                                    objetTaskAction.AuthorAction5 = tmpAction.AuthorName
-                                    objetTaskAction.DateTransmissionAction5 = tmpAction.TransmittedDate
                                 ' Actions past the fifth have no slot and are not shown. In
                                 ' FicheTransmission3 mode they are still fetched, so that the
                                 ' collapse step at flush time uses the latest one.
