@@ -635,11 +635,11 @@ Public Class PlanCollectionRulersReportEntity
             Else
                 ' la règle de conservation est associé à un recueil 
                 Dim bTrouver As Boolean = False
-                ' An existing entry is matched only by comparing its RegleID with the rule's
-                ' IdRegleRecueil. The first match wins, and the scan is linear over the entries
-                ' built so far.
+                ' An existing collection entry (RecueilID not 0) is matched by comparing its
+                ' RegleID with the rule's IdRegleRecueil. The first match wins, and the scan is
+                ' linear over the entries built so far.
                 For Each unCollection As PlanCollectionRulersReportEntity In lst
-                    If unCollection.RegleID = ruler.IdRegleRecueil Then
+                    If unCollection.RecueilID <> 0 AndAlso unCollection.RegleID = ruler.IdRegleRecueil Then
                         ' association avec un recueil
                         unCollection.LstRèglesConservations.Add(ruler)
                         bTrouver = True
