@@ -423,12 +423,14 @@ Public Class ProfileData
             Else
                 If Me.TypeOfUser = GALMEZA.Weldarex.AlroTo.Commun.Enums.UserType.Administrator Then
                     If Me.AdminAllRepository = False Then
-                        If ConventionSecurity.GetConventionSecurityAdmin(
-                            DALFactory.OpenSession(), idconvention, Me.UserName) < 1 Then
-                            Return False
-                        Else
-                            Return True
-                        End If
+                        Using objSession As Commun.DAL.DALSession = DALFactory.OpenSession()
+                            If ConventionSecurity.GetConventionSecurityAdmin(
+                                objSession, idconvention, Me.UserName) < 1 Then
+                                Return False
+                            Else
+                                Return True
+                            End If
+                        End Using
                     Else
                         Return True
                     End If
