@@ -976,9 +976,9 @@ Public Class ProfileUserHistoUtils
 
     ''' <summary>
     ''' Every permission row currently stored for the user or group is logged as removed, so
-    ''' this must run before the rows are deleted. CodeUnitAdm is used as is and must not be
-    ''' Nothing. Here ColumnValue holds the code and ColumnTitle holds the label, the reverse of
-    ''' VerificationModificationUnitAdm.
+    ''' this must run before the rows are deleted. When CodeUnitAdm is empty, the unit is looked
+    ''' up by id for its code. Here ColumnValue holds the code and ColumnTitle holds the label,
+    ''' the reverse of VerificationModificationUnitAdm.
     ''' </summary>
     Public Sub SuppressionUnitAdm(ByVal objSession As DALSession, ByVal userName As String, ByVal idConvention As Int64, ByVal idGroup As Int64)
 
@@ -996,7 +996,12 @@ Public Class ProfileUserHistoUtils
         For Each oldUnitAdmSecurity As UniteAdministrativeSecurity In oldUnitAdmList
             Dim objHisto As New History()
             objHisto.IdColumnName = History.HistoryColumnName.ModificationSecuriteUnitAdm
-            objHisto.ColumnValue = oldUnitAdmSecurity.CodeUnitAdm.ToString()
+            If String.IsNullOrEmpty(oldUnitAdmSecurity.CodeUnitAdm) Then
+                Dim oldUnitAdm As UniteAdministrative = UniteAdministrative.GetUniteAdministrative(objSession, oldUnitAdmSecurity.Iduniteadministrative)
+                objHisto.ColumnValue = oldUnitAdm.Code
+            Else
+                objHisto.ColumnValue = oldUnitAdmSecurity.CodeUnitAdm.ToString()
+            End If
             objHisto.ColumnTitle = My.Resources.ProfileUserHistoUtils.SuppressionUnitAdm
             historiqueList.Add(objHisto)
         Next
@@ -1726,6 +1731,7 @@ Public Class ProfileUserHistoUtils
             objHisto.ColumnValue = changeValue
             objHisto.ColumnTitle = My.Resources.ProfileUserHistoUtils.ListeUsagerEnlever
             historiqueList.Add(objHisto)
+            valueChange = True
         End If
 
         changeValue = String.Empty
@@ -1753,6 +1759,7 @@ Public Class ProfileUserHistoUtils
             objHisto.ColumnValue = changeValue
             objHisto.ColumnTitle = My.Resources.ProfileUserHistoUtils.ListeUsagerAjouter
             historiqueList.Add(objHisto)
+            valueChange = True
         End If
 
         Return valueChange
