@@ -345,10 +345,13 @@ Public Class Raccourci
         End If
 
         ' Logging is switched off so the save does not log a Modifier event or index; a Deplacer
-        ' event and indexing follow below. If Save throws, the flag stays off.
+        ' event and indexing follow below. The flag is switched back on even if Save throws.
         m_logEvenement = False
-        Me.Save(objSession)
-        m_logEvenement = True
+        Try
+            Me.Save(objSession)
+        Finally
+            m_logEvenement = True
+        End Try
         ' Skipped when the shortcut had no parent before the move.
         If anciendossierId <> 0 Then
             myDal.UpdateContentDatesOfParent(anciendossierId, System.DateTime.MinValue, String.Empty, System.DateTime.Now, Threading.Thread.CurrentPrincipal.Identity.Name)
