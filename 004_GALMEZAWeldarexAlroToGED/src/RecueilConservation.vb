@@ -16,7 +16,7 @@ Public Class RecueilConservation
 	Private m_noRecueil As String = String.Empty
 	''' <summary>
 	''' No list is created here. ListeRegles stays Nothing until it is assigned or loaded, and
-	''' Save needs it set.
+	''' Save then saves no rules.
 	''' </summary>
 	Private m_listeContenu As SortableBindingList(Of RecueilConservationRegles)
 #End Region
@@ -87,11 +87,13 @@ Public Class RecueilConservation
 		End If
 		' The rules are saved after the schedule so each one takes the Id the schedule holds
 		' at that point. For a new schedule, that needs the Id to be set by the insert. A
-		' ListeRegles of Nothing makes this loop throw a NullReferenceException.
-		For Each _agent As RecueilConservationRegles In Me.ListeRegles
-			_agent.IdRecueil = Me.Id
-			_agent.Save(session)
-		Next
+		' ListeRegles of Nothing means there are no rules to save.
+		If Me.ListeRegles IsNot Nothing Then
+			For Each _agent As RecueilConservationRegles In Me.ListeRegles
+				_agent.IdRecueil = Me.Id
+				_agent.Save(session)
+			Next
+		End If
 	End Sub
 
 	Private Shared Function GetGroupeDAL(ByVal session As DALSession) As IRecueilConservationDAL
