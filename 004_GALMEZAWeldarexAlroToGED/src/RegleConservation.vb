@@ -282,6 +282,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                         historique.Save(objSession)
                     Next
                 End If
+                m_historiqueModifications = New HistoryList()
             End If
         Else
 
@@ -1280,9 +1281,8 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                     historique.ColumnValue = ExemplaireSecondaire.RemarqueInactif
                     historique.ColumnTitle = My.Resources.RegleConservation.RemarqueInactifSecondaire
                     m_historiqueModifications.Add(historique)
-                    updatedCodeClassification = True
                 End If
-
+                updatedCodeClassification = True
             End If
 
             ' numerical copy 
@@ -1628,8 +1628,8 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                     historique.ColumnValue = ExemplaireNumeriqueSecondaire.RemarqueInactif
                     historique.ColumnTitle = My.Resources.RegleConservation.RemarqueInactifSecondaireNumerique
                     m_historiqueModifications.Add(historique)
-                    updatedCodeClassification = True
                 End If
+                updatedCodeClassification = True
             End If
 
 
