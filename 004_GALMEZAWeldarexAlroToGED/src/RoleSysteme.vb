@@ -436,7 +436,7 @@ Public Class RoleSysteme
         lstRoleSystem.Add(New RoleSysteme(8, Gestion_ModeleMetadonnees, ResourceManager.GetString(Gestion_ModeleMetadonnees), 1))
         lstRoleSystem.Add(New RoleSysteme(9, Gestion_Declassement, ResourceManager.GetString(Gestion_Declassement), 1))
         lstRoleSystem.Add(New RoleSysteme(10, Gestion_ImportationGALA, ResourceManager.GetString(Gestion_ImportationGALA), 1))
-        lstRoleSystem.Add(New RoleSysteme(3, Gestion_RecueilConservation, ResourceManager.GetString(Gestion_RecueilConservation), 1))
+        lstRoleSystem.Add(New RoleSysteme(11, Gestion_RecueilConservation, ResourceManager.GetString(Gestion_RecueilConservation), 1))
 
         'Ajout des rôles enfants de rapport
         lstRoleSystem.Add(New RoleSysteme(101, Reports_Rulers, ResourceManager.GetString(Reports_Rulers), PARENT_ID_RAPPORT))
@@ -543,7 +543,7 @@ Public Class RoleSysteme
         lstRoleSystem.Add(New RoleSysteme(1016, CSP_ModelTemplate, ResourceManager.GetString(CSP_ModelTemplate), PARENT_ID_CSP))
         lstRoleSystem.Add(New RoleSysteme(1017, CSP_GestionChampFusionLstValeurs, ResourceManager.GetString(CSP_GestionChampFusionLstValeurs), PARENT_ID_CSP))
         lstRoleSystem.Add(New RoleSysteme(1018, CSP_BoutonReactiverSeance, ResourceManager.GetString(CSP_BoutonReactiverSeance), PARENT_ID_CSP))
-        lstRoleSystem.Add(New RoleSysteme(1018, CSP_CustomTrustModel, ResourceManager.GetString(CSP_CustomTrustModel), PARENT_ID_CSP))
+        lstRoleSystem.Add(New RoleSysteme(1021, CSP_CustomTrustModel, ResourceManager.GetString(CSP_CustomTrustModel), PARENT_ID_CSP))
         lstRoleSystem.Add(New RoleSysteme(1019, CSP_MergerForm, ResourceManager.GetString(CSP_MergerForm), PARENT_ID_CSP))
         lstRoleSystem.Add(New RoleSysteme(1020, CSP_MergeFormApproval, ResourceManager.GetString(CSP_MergeFormApproval), PARENT_ID_CSP))
 
@@ -576,7 +576,7 @@ Public Class RoleSysteme
         lstRoleSystem.Add(New RoleSysteme(508, Reports_TasksWithNoChild, ResourceManager.GetString(Reports_TasksWithNoChild), PARENT_ID_TACHE))
         lstRoleSystem.Add(New RoleSysteme(509, Reports_SommaireCorrespondance, ResourceManager.GetString(Reports_SommaireCorrespondance), PARENT_ID_TACHE))
         lstRoleSystem.Add(New RoleSysteme(510, Reports_LateTasks, ResourceManager.GetString(Reports_LateTasks), PARENT_ID_TACHE))
-        lstRoleSystem.Add(New RoleSysteme(506, Task_Parametres, ResourceManager.GetString(Task_Parametres), PARENT_ID_TACHE))
+        lstRoleSystem.Add(New RoleSysteme(511, Task_Parametres, ResourceManager.GetString(Task_Parametres), PARENT_ID_TACHE))
 
         'ajout des rôles enfants de parametre
         lstRoleSystem.Add(New RoleSysteme(601, Parametres_Conventions, ResourceManager.GetString(Parametres_Conventions), PARENT_ID_PARAMETRE))
@@ -586,7 +586,7 @@ Public Class RoleSysteme
         lstRoleSystem.Add(New RoleSysteme(605, Parametres_Calendrier, ResourceManager.GetString(Parametres_Calendrier), PARENT_ID_PARAMETRE))
         lstRoleSystem.Add(New RoleSysteme(606, Parametres_EXIFMetadata, ResourceManager.GetString(Parametres_EXIFMetadata), PARENT_ID_PARAMETRE))
         lstRoleSystem.Add(New RoleSysteme(607, Parametres_OFFICEMetadata, ResourceManager.GetString(Parametres_OFFICEMetadata), PARENT_ID_PARAMETRE))
-        lstRoleSystem.Add(New RoleSysteme(607, Parametres_PDFMetadata, ResourceManager.GetString(Parametres_PDFMetadata), PARENT_ID_PARAMETRE))
+        lstRoleSystem.Add(New RoleSysteme(608, Parametres_PDFMetadata, ResourceManager.GetString(Parametres_PDFMetadata), PARENT_ID_PARAMETRE))
 
         'ajout des roles enfants de administration
         lstRoleSystem.Add(New RoleSysteme(701, Administration_GestionUsagers, ResourceManager.GetString(Gestion_Usagers), PARENT_ID_ADMINISTRATION))
