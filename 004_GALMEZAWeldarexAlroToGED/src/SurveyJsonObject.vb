@@ -98,16 +98,16 @@ Public Class SurveyJsonObject
 
             Case ControlTypeEnum.Image
                 type = "file"
-                If _defaultValue.Contains("<img") Then
-                    ' Needs "data" somewhere after "<img". Otherwise IndexOf gives -1 and Remove
-                    ' throws. Everything from the first "data" onward is kept, and the closing
+                If _defaultValue.Contains("<img") AndAlso _defaultValue.IndexOf("data") >= 0 Then
+                    ' Only applies when "data" appears. Otherwise the value is kept as given.
+                    ' Everything from the first "data" onward is kept, and the closing
                     ' quote and tag end are stripped below.
                     _defaultValue = _defaultValue.Remove(0, _defaultValue.IndexOf("data"))
                     _defaultValue = _defaultValue.Replace("""" & " />", String.Empty)
                     _defaultValue = _defaultValue.Replace("""" & "/>", String.Empty)
                     _defaultValue = _defaultValue.Replace("""" & ">", String.Empty)
                 End If
-                acceptedTypes = ".jpg, .jpeg, .jpe .jif, .jfif, .jfi, .png, .gif, .webp, .tiff, .tif, .bmp, .dib, .raw, .arw, .cr2, .nrw, .k25, .svg, .svgz"
+                acceptedTypes = ".jpg, .jpeg, .jpe, .jif, .jfif, .jfi, .png, .gif, .webp, .tiff, .tif, .bmp, .dib, .raw, .arw, .cr2, .nrw, .k25, .svg, .svgz"
             Case ControlTypeEnum.Tableau
                 type = "matrixdynamic"
                 cellType = "text"
