@@ -26,8 +26,9 @@ Public Class Synchroniser365
     ''' </summary>
     ''' <param name="iD">Représente l'identifiant du dossier</param>
     Public Sub Sync365Folder(iD As String)
+        Dim objSession As DALSession = Nothing
         Try
-            Dim objSession As DALSession = GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.OpenSession
+            objSession = GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.OpenSession
             Dim parentDataFolder As GALMEZA.Weldarex.AlroTo.GED.Dossier = GALMEZA.Weldarex.AlroTo.GED.Dossier.GetDossier(iD, objSession)
 
             ' Only folders whose retention calendar is ACTIF are synchronised. Others are left
@@ -66,6 +67,8 @@ Public Class Synchroniser365
 
         Catch ex As Exception
             'une erreur lors de la synchro ne doit pas faire planter l'application. Les données ne seront toutefois pas mise à jour.
+        Finally
+            If Not objSession Is Nothing Then objSession.Dispose()
         End Try
     End Sub
 
@@ -74,8 +77,9 @@ Public Class Synchroniser365
     ''' Synchronise tous les fichiers 365 ; utilisé pour le job planifié
     ''' </summary>
     Public Sub SyncFiles()
+        Dim objSession As DALSession = Nothing
         Try
-            Dim objSession As DALSession = GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.OpenSession
+            objSession = GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.OpenSession
             Dim listFolders As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Dossier) = GALMEZA.Weldarex.AlroTo.GED.Dossier.GetListOfFoldersBy(-1, "OBJECTTYPE", "15", String.Empty, -1, objSession)
 
             For Each folder As GALMEZA.Weldarex.AlroTo.GED.Dossier In listFolders
@@ -94,12 +98,15 @@ Public Class Synchroniser365
             Next
         Catch ex As Exception
             'une erreur lors de la synchro ne doit pas faire planter l'application
+        Finally
+            If Not objSession Is Nothing Then objSession.Dispose()
         End Try
     End Sub
 
 
     Private Sub CreateInstanceEmail(messageStream As IO.Stream, dossierParent As Dossier, instanceEmail As Email)
         Dim objSession As DALSession = GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.OpenSession
+        Try
         Dim outlookMessage As New OutlookStorage.Message(messageStream)
 
         Dim sentToList As String = String.Empty
@@ -167,7 +174,7 @@ Public Class Synchroniser365
                 Next
 
                 For intIndex = 0 To nomsFichiers.Count - 1
-                    Dim attachedFile As New AttachedFile(instanceEmail.ID, nomsFichiers(intIndex), "text/html")
+                    Dim attachedFile As New AttachedFile(instanceEmail.ID, nomsFichiers(intIndex), GALMEZA.Weldarex.AlroTo.Commun.MimeTypesUtil.GetContentType(nomsFichiers(intIndex), False))
                     Dim fs As IO.Stream = New IO.MemoryStream(contenusFichiers(intIndex))
                     Email.InsertAttachedFile(attachedFile, fs, objSession)
                 Next
@@ -180,10 +187,12 @@ Public Class Synchroniser365
             End Try
         End If
 
+        Finally
         ' CreateSygFile takes no session, so this session can be closed first.
         If Not objSession Is Nothing Then
             objSession.Dispose()
         End If
+        End Try
 
         'Permet de créer le document SyG si un document hebergé par GED Web est déplacé dans Outlook
         'par exemple, c'est le document SyG qui serai visible dans l'arbo GED Web.
@@ -413,6 +422,8 @@ Public Class Synchroniser365
                             Exit For
                         End If
                     Next
+                Else
+                    noLongerExists = False
                 End If
 
 
@@ -421,6 +432,7 @@ Public Class Synchroniser365
                     Try
                         ' objSession is ByRef, so the caller's variable now points at this new
                         ' session, and the caller later disposes the last session opened here.
+                        If Not objSession Is Nothing Then objSession.Dispose()
                         objSession = GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.OpenSession()
                         ' Only file deletion runs inside a transaction. Folder and email deletions
                         ' below do not, and every failure is swallowed, leaving the child in
@@ -454,6 +466,7 @@ Public Class Synchroniser365
                         If noLongerExists Then
                             'nouvelle session db requise parce qu'une commande s'est executée avant
                             Try
+                                If Not objSession Is Nothing Then objSession.Dispose()
                                 objSession = GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.OpenSession()
                                 dossierEnfant.Delete(objSession)
                             Catch ex As Exception
@@ -477,12 +490,15 @@ Public Class Synchroniser365
                             Exit For
                         End If
                     Next
+                Else
+                    noLongerExists = False
                 End If
 
 
                 If noLongerExists Then
                     'nouvelle session db requise parce qu'une commande s'est executée avant
                     Try
+                        If Not objSession Is Nothing Then objSession.Dispose()
                         objSession = GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.OpenSession()
                         mail.Delete(objSession)
                     Catch ex As Exception
@@ -1075,6 +1091,7 @@ Public Class Synchroniser365
 
         'Synchronisation des dossiers
         For Each item As Microsoft.Graph.Models.DriveItem In driveItemChilds.Value
+            Dim itemProcessed As Boolean = False
 
             Try
 
@@ -1238,6 +1255,7 @@ Public Class Synchroniser365
                                         Dim tempFileName As String = Nothing
                                         Dim commande As GALMEZA.Weldarex.AlroTo.GED.Command.AjouterDocumentCommand = New GALMEZA.Weldarex.AlroTo.GED.Command.AjouterDocumentCommand(sydFile, driveItem.Name, parentID, createdByUsername, objSession, GALMEZA.Weldarex.AlroTo.Commun.MimeTypesUtil.GetContentType(driveItem.Name, False))
                                         commande.SetInputStream(myStream)
+                                        Try
 
                                         'Metadonnées qui pourraient provenir d'office 
                                         If AlroToUtils.IsOfficeFile(driveItem.Name) AndAlso GetNbrActiveMetadataOfficeParameters(objSession) > 0 Then
@@ -1246,6 +1264,7 @@ Public Class Synchroniser365
                                             tempFileStream1 = CreateTempFile(tempFileName)
                                             templist.Add(tempFileName)
                                             AlroToUtils.CopyStream(streamTask.Result, tempFileStream1)
+                                            streamTask.Result.Seek(0, IO.SeekOrigin.Begin)
                                             tempFileStream1.Seek(0, IO.SeekOrigin.Begin)
 
                                             Dim instanceMetadonnees As New InstanceMetadonneeList
@@ -1272,6 +1291,7 @@ Public Class Synchroniser365
                                             temFileStream0 = CreateTempFile(tempFileName)
                                             templist.Add(tempFileName)
                                             AlroToUtils.CopyStream(streamTask.Result, temFileStream0)
+                                            streamTask.Result.Seek(0, IO.SeekOrigin.Begin)
 
                                             temFileStream0.Seek(0, IO.SeekOrigin.Begin)
                                             'Utilisation de ExtractEXifTags en lui passant le stream du gedobject
@@ -1311,15 +1331,16 @@ Public Class Synchroniser365
 
                                         ListeGEDObjet.Add(sydFile)
 
-                                        ' Reached only when Executer returns. An exception before
-                                        ' this point leaves the temporary file in FichiersTemp,
-                                        ' because the per-item Catch swallows it.
+                                        Finally
+                                        ' Runs whether or not the steps above succeed, so the
+                                        ' temporary file is not left in FichiersTemp.
                                         If Not tempFileStream1 Is Nothing Then tempFileStream1.Dispose()
                                         If Not temFileStream0 Is Nothing Then temFileStream0.Dispose()
 
                                         If IO.File.Exists(tempFileName) Then
                                             IO.File.Delete(tempFileName)
                                         End If
+                                        End Try
 
                                     End If
 
@@ -1381,6 +1402,7 @@ Public Class Synchroniser365
 
                 End If
 
+                itemProcessed = True
             Catch ex As Exception
 
 
@@ -1389,9 +1411,9 @@ Public Class Synchroniser365
 
             'DELETION OF OBJECTS BASED ON BOOLEAN DELETE365
             Try
-                ' Runs for every listed item, whether or not the processing above succeeded. It
+                ' Runs only for items whose processing above completed. It
                 ' has its own Try, and the Boolean result is not used.
-                If deleteAtSource Then
+                If deleteAtSource AndAlso itemProcessed Then
                     Dim bResult As Boolean = Await Me.m_GraphDataManager.DeleteDriveItem(graphClient, driveid, item.Id, folder.IsOneDriveFolder).ConfigureAwait(False)
                 End If
             Catch ex As Exception
