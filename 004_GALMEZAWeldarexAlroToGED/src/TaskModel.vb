@@ -194,7 +194,15 @@ Public Class TaskModel
     End Function
 
     Public Shared Function GetTaskModelList(ByVal oSession As Commun.DAL.DALSession, ByVal idParent As Long, ByVal readFirstLevel As Boolean, ByVal onlyActiveModel As Boolean) As SortableBindingList(Of TaskModel)
-        Return GetDAL(oSession).FetchTaskModelList(idParent, readFirstLevel)
+        Dim models As SortableBindingList(Of TaskModel) = GetDAL(oSession).FetchTaskModelList(idParent, readFirstLevel)
+        If onlyActiveModel AndAlso models IsNot Nothing Then
+            For k As Integer = models.Count - 1 To 0 Step -1
+                If Not models(k).IsActive() Then
+                    models.Remove(models(k))
+                End If
+            Next
+        End If
+        Return models
     End Function
 
     Public Shared Function GetTaskModelListByTitre(ByVal oSession As Commun.DAL.DALSession, ByVal titre As String, ByVal idParent As Long) As SortableBindingList(Of TaskModel)
@@ -260,15 +268,16 @@ Public Class TaskModel
             objTaskTemp.TaskModelParentToList = objTaskModelDAL.GetChildThisParent_TaskModelParent(Me.IdTaskModel)
 
             Dim result As Boolean
+            Dim kept As New System.Collections.Generic.List(Of TaskModelParent)
             Dim lastIndex As Integer = objTaskTemp.TaskModelParentToList.Count - 1
             For i As Integer = 0 To lastIndex
                 result = False
                 For j As Integer = 0 To TaskModelParentToList.Count - 1
                     ' Stored and in-memory children are matched by IdTaskModel only.
                     If objTaskTemp.TaskModelParentToList(i).IdTaskModel = Me.TaskModelParentToList(j).IdTaskModel Then
-                        ' A child present on both sides is kept as is. Removing it here leaves
-                        ' only new children for the insert loop below.
-                        Me.TaskModelParentToList.Remove(Me.TaskModelParentToList(j))
+                        ' A child present on both sides is kept as is. Recording it here lets
+                        ' the insert loop below handle only new children.
+                        kept.Add(Me.TaskModelParentToList(j))
                         result = True
                         Exit For
                     End If
@@ -294,9 +303,10 @@ Public Class TaskModel
                 End If
             Next
 
-            ' Whatever is left in m_taskModelParent is new. Each child loses its (child, 0)
+            ' Whatever in m_taskModelParent is not kept is new. Each child loses its (child, 0)
             ' top-level row and is linked under this model.
             For Each tp As TaskModelParent In m_taskModelParent
+                If kept.Contains(tp) Then Continue For
                 objTaskModelDAL.DeleteTaskModelParent(tp.IdTaskModel, 0)
                 tp.IdParent = Me.IdTaskModel
                 objTaskModelDAL.InsertTaskModelParent(tp)
