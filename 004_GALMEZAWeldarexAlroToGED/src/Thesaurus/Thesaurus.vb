@@ -38,9 +38,9 @@ Namespace Global.Thesaurus
             End Get
             Set(value As String)
                 Dim arr As String() = value.Split(""""c)
-                ' Splitting on quotes leaves blank separators; only fragments over two characters
-                ' after trimming survive, so one- or two-letter synonyms are lost.
-                arr = (From s In arr Where s.Trim.Length > 2 Select s.Replace("""", "").Trim()).ToArray
+                ' Splitting on quotes leaves blank separators; only fragments that are not blank
+                ' after trimming survive.
+                arr = (From s In arr Where s.Trim.Length > 0 Select s.Replace("""", "").Trim()).ToArray
                 ' Needs Word already set; the serializer handles Name before Synonyms because of
                 ' declaration order.
                 arr = arr.Where(Function(s) s <> Word).ToArray
@@ -99,7 +99,8 @@ Namespace Global.Thesaurus
             Dim isSuccess As Boolean = False
             ' Failures are logged and reported as False rather than thrown.
             Try
-                writer = New IO.StreamWriter(path)
+                Dim buffer As New IO.MemoryStream()
+                writer = New IO.StreamWriter(buffer)
                 Dim settings As XmlSerializerNamespaces
 
                 Dim datas As ThesaurusData = Me
@@ -111,6 +112,8 @@ Namespace Global.Thesaurus
                 ' An empty prefix and namespace keep the xsi and xsd declarations off the root.
                 settings.Add(String.Empty, String.Empty)
                 Serialiser.Serialize(writer, Me, settings)
+                writer.Flush()
+                IO.File.WriteAllBytes(path, buffer.ToArray())
 
                 isSuccess = True
 
