@@ -65,7 +65,7 @@ Namespace Global.Thesaurus
           Return FacadeStatus.InvalidData
         Else
           ' Renaming a headword must not collide with any entry; renaming a synonym must not
-          ' collide within source.
+          ' collide within source, nor with any entry when the synonym has its own entry.
           If source.Word.Equals(ancienMot) Then
             If thesaurus.Any(Function(e) e.Word.Equals(nouveauMot)) Then
               Return FacadeStatus.AlreadyExists
@@ -74,7 +74,7 @@ Namespace Global.Thesaurus
             ' Propagates the rename to every entry and synonym list, keeping links two-way.
             RenommerTout(ancienMot, nouveauMot, thesaurus)
           Else
-            If source.Synonyms.Any(Function(s) s.Equals(nouveauMot)) Then
+            If source.Word.Equals(nouveauMot) OrElse source.Synonyms.Any(Function(s) s.Equals(nouveauMot)) OrElse (thesaurus.Any(Function(e) e.Word.Equals(nouveauMot)) AndAlso thesaurus.Any(Function(e) e.Word.Equals(ancienMot))) Then
               Return FacadeStatus.AlreadyExists
             End If
             source.Synonyms = source.Synonyms.Select(Function(e) CStr(IIf(e.Equals(ancienMot), nouveauMot, e))).ToList()
@@ -99,7 +99,7 @@ Namespace Global.Thesaurus
     End Sub
 
     Public Function SupprimerMot(ByVal source As Element, ByVal mot As String, ByRef thesaurus As ThesaurusData) As FacadeStatus
-      Dim elementTrouve As Element = thesaurus.SearchElement(source)
+      Dim elementTrouve As Element = thesaurus.FirstOrDefault(Function(e) e.Word.Equals(source.Word))
       If IsNothing(elementTrouve) Then
         Return FacadeStatus.InvalidData
       Else
