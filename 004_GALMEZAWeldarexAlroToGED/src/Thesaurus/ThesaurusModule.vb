@@ -85,6 +85,7 @@ Namespace Global.Thesaurus
 
             ' List.ForEach takes an Action, so the returned e is discarded. All changes must be
             ' made on the element in place.
+            thesaurus.RemoveAll(Function(e As Element) IsNothing(e) OrElse String.IsNullOrWhiteSpace(e.Word))
             thesaurus.ForEach(Function(e As Element)
                                   e.Word = e.Word.ToLower
                                   ' Null synonyms survive the ?. call as Nothing and sort first.
@@ -130,7 +131,7 @@ Namespace Global.Thesaurus
                 Try
                     ' A failed delete is ignored, so an import that succeeded still reports
                     ' success.
-                    IO.File.Delete(file.FileName)
+                    IO.File.Delete(IO.Path.Combine(GetUploadFolder(), IO.Path.GetFileName(file.FileName)))
                 Catch e As Exception
                 End Try
                 ' An empty string means success. The helpers return "ERROR" after logging the
@@ -209,7 +210,9 @@ Namespace Global.Thesaurus
                                                End If
                                                Return e
                                            End Function)
-                dico_complementary.Sauver("")
+                If Not dico_complementary.Sauver("") Then
+                    Throw New Exception("Sauvegarde échouée")
+                End If
                 Return True
             Catch ex As Exception
                 LoggingManager.GetLogger.Error("Impossible de mettre à jour le Thésaurus (" + ex.Message + ")")
@@ -234,6 +237,9 @@ Namespace Global.Thesaurus
         Public Function GetSynonyms(word As String) As List(Of String)
 
             Dim thesaurus As ThesaurusData = Importer()
+            If IsNothing(thesaurus) Then
+                Return New List(Of String)
+            End If
             Dim search_results As New List(Of Element)
             If word.Contains("*") Or word.Contains("?") Then
                 'Ici on a une recherche avec un wildcard
@@ -260,6 +266,9 @@ Namespace Global.Thesaurus
         ''' <remarks>Un fichier XML ne peut pas être lu et sauvegardé simultanément,
         ''' DONC LE FICHIER EST LU ENTIEREMENT AVANT D'ETRE ECRIT</remarks>
         Public Function BidirectionFromSaved(Optional path As String = "") As ThesaurusData
+            If String.IsNullOrEmpty(path) Then
+                path = Nothing
+            End If
 
             Dim read_thesaurus As ThesaurusData = Importer(path)
             ' This is a second, separate load, so merging into it never changes read_thesaurus
