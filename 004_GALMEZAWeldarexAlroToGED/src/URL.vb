@@ -268,8 +268,11 @@ Public Class URL
         ' Save is run without its own event and history. A single Deplacer event is logged below
         ' instead.
         m_logEvenement = False
-        Me.Save(objSession)
-        m_logEvenement = True
+        Try
+            Me.Save(objSession)
+        Finally
+            m_logEvenement = True
+        End Try
 
         ' The old parent's content dates are stamped with the current time and the current
         ' thread's identity. This is skipped when there was no parent.
