@@ -60,10 +60,17 @@ Public Class UniteAdmGroupeContexte
     ''' <remarks></remarks>
     Public Sub InsererUneUniteAdmGroupe(ByVal NewUniteAdmGroupe As UniteAdmGroupe)
         ' The group is inserted before its unit links are written, and the links use
-        ' IdUniteAdmGroupe as it stands after the insert. No transaction is begun here, unlike
+        ' IdUniteAdmGroupe as it stands after the insert. Both steps run in one transaction, as in
         ' AssocierGroupeIdsARegle.
-        Me.m_iUniteAdmGroupe.InsererUneUniteAdmGroupe(NewUniteAdmGroupe)
-        Me.m_iUniteAdmGroupe.MettreAdmGroupeAAdmUnit(NewUniteAdmGroupe.IdUniteAdmGroupe, NewUniteAdmGroupe.AdmUnitIds)
+        Me.m_objSession.BeginTransaction()
+        Try
+            Me.m_iUniteAdmGroupe.InsererUneUniteAdmGroupe(NewUniteAdmGroupe)
+            Me.m_iUniteAdmGroupe.MettreAdmGroupeAAdmUnit(NewUniteAdmGroupe.IdUniteAdmGroupe, NewUniteAdmGroupe.AdmUnitIds)
+            Me.m_objSession.CommitTransaction()
+        Catch ex As Exception
+            Me.m_objSession.RollbackTransaction()
+            Throw
+        End Try
     End Sub
     ''' <summary>
     '''Obtenir un UniteAdmGroupe par son Id.
@@ -153,9 +160,16 @@ Public Class UniteAdmGroupeContexte
     ''' <remarks></remarks>
     Public Sub MettreAJourUneUniteAdmGroupe(ByVal oUniteAdmGroupe As UniteAdmGroupe)
         ' Same order as on insert: the row first, then the links rewritten from AdmUnitIds; again
-        ' no transaction is begun here.
-        Me.m_iUniteAdmGroupe.MettreAJourUneUniteAdmGroupe(oUniteAdmGroupe)
-        Me.m_iUniteAdmGroupe.MettreAdmGroupeAAdmUnit(oUniteAdmGroupe.IdUniteAdmGroupe, oUniteAdmGroupe.AdmUnitIds)
+        ' both steps run in one transaction.
+        Me.m_objSession.BeginTransaction()
+        Try
+            Me.m_iUniteAdmGroupe.MettreAJourUneUniteAdmGroupe(oUniteAdmGroupe)
+            Me.m_iUniteAdmGroupe.MettreAdmGroupeAAdmUnit(oUniteAdmGroupe.IdUniteAdmGroupe, oUniteAdmGroupe.AdmUnitIds)
+            Me.m_objSession.CommitTransaction()
+        Catch ex As Exception
+            Me.m_objSession.RollbackTransaction()
+            Throw
+        End Try
 
     End Sub
 
