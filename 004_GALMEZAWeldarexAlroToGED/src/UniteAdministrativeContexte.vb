@@ -138,6 +138,8 @@ Public Class UniteAdministrativeContexte
 
         Dim uniteAdmParentObj As UniteAdministrative = Nothing
 
+        Try
+
 
         If Not uniteAdmObj Is Nothing AndAlso uniteAdmObj.Id <> 0 Then
 
@@ -164,9 +166,11 @@ Public Class UniteAdministrativeContexte
 
 
         End If
+        Finally
         If uniteAdmObj IsNot Nothing Then
             uniteAdmObj.Dispose()
         End If
+        End Try
         If uniteAdmParentObj IsNot Nothing Then
             uniteAdmParentObj = Nothing
         End If
