@@ -102,7 +102,12 @@ Public Class UsagerFonctions
         Get
             ' Each read opens a session and loads the unit. TitreFonctionAdmUnit and
             ' TitreFonctionAdmUnitConv reach this on every access.
-            Return UniteAdministrative.GetUniteAdministrative(DALFactory.OpenSession(), IDUniteAdministrative).Code
+            Dim dalSession As Commun.DAL.DALSession = DALFactory.OpenSession()
+            Try
+                Return UniteAdministrative.GetUniteAdministrative(dalSession, IDUniteAdministrative).Code
+            Finally
+                dalSession.Dispose()
+            End Try
         End Get
     End Property
 
@@ -110,11 +115,15 @@ Public Class UsagerFonctions
         Get
             Dim dalSession As Commun.DAL.DALSession = DALFactory.OpenSession()
             ' An id <= 0, including the -1 default, returns an empty string without querying.
-            If IDUniteAdministrative > 0 Then
-                Return GED.UniteAdministrative.GetUniteAdministrative(dalSession, IDUniteAdministrative).Convention.description
-            Else
-                Return String.Empty
-            End If
+            Try
+                If IDUniteAdministrative > 0 Then
+                    Return GED.UniteAdministrative.GetUniteAdministrative(dalSession, IDUniteAdministrative).Convention.description
+                Else
+                    Return String.Empty
+                End If
+            Finally
+                dalSession.Dispose()
+            End Try
         End Get
     End Property
 
