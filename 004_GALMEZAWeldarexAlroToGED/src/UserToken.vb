@@ -82,6 +82,7 @@ Public Class UserToken
     Public Shared Sub SaveUserToken(ByVal objSession As Commun.DAL.DALSession, ByVal IdUsager As Long, ByVal userToken As UserToken)
         UserToken.DeleteUserToken(IdUsager, objSession)
         userToken.IdUsager = IdUsager
+        userToken.Id = 0
         userToken.Save(objSession)
     End Sub
 
