@@ -299,9 +299,11 @@ Public Class VersionFichier
         End If
 
         Dim newimg As System.Drawing.Bitmap = New System.Drawing.Bitmap(img, larg, haut)
+        img.Dispose()
 
         Dim ms As System.IO.MemoryStream = New System.IO.MemoryStream
         newimg.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
+        newimg.Dispose()
         ms.Position = 0
         Return ms
 
