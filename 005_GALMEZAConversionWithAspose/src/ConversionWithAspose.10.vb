@@ -108,6 +108,8 @@ Partial Public Class ConversionWithAspose
         ' Every path added here is deleted in Finally, whatever the outcome.
         Dim tmpDiskPdfList As New List(Of String)
         Dim bookmarkDetaillForm As Aspose.Pdf.Facades.Bookmark
+        Dim streamScheduleFile As System.IO.Stream = Nothing
+        Dim streamScheduleFileAtBeginning As System.IO.Stream = Nothing
 
         Try
             'si premiere fois, ajoute le document avant de commencer
@@ -136,7 +138,11 @@ Partial Public Class ConversionWithAspose
 
             ' The document opened here supplies the page size and orientation from its last
             ' section, and it is cloned for every form item.
-            docExampleDetailedForm = New Aspose.Words.Document(saveAsStreamTemplate)
+            If saveAsStreamTemplate Is Nothing Then
+                docExampleDetailedForm = New Aspose.Words.Document()
+            Else
+                docExampleDetailedForm = New Aspose.Words.Document(saveAsStreamTemplate)
+            End If
 
             'récupere les info de pages 
             widthPage = docExampleDetailedForm.LastSection.PageSetup.PageWidth
@@ -152,8 +158,6 @@ Partial Public Class ConversionWithAspose
             arrayStartPage.Add(1)
             Dim isThereScheduleFile As Boolean = False
             Dim isThereScheduleFileAtBegining As Boolean = False
-            Dim streamScheduleFile As System.IO.Stream = Nothing
-            Dim streamScheduleFileAtBeginning As System.IO.Stream = Nothing
 
 
             ' When the beginning document and the schedule are the same file, it is loaded
@@ -1294,7 +1298,7 @@ nextStep:
                     diaryTableOfMerge = pdfPageCounter
 
                     bookmarkDetaillCount += diaryTableOfMerge
-                    detailledFormLinkCounter += 1
+                    If diaryGenSucceed Then detailledFormLinkCounter += 1
 
                     ' Only merged files are stamped and released. The header uses the same
                     ' label as the bookmark.
@@ -1467,6 +1471,9 @@ nextStep:
             ' Working files are cleaned up on success and failure alike. Errors here are
             ' swallowed so they cannot replace the original exception.
             Try
+                If Not streamScheduleFile Is Nothing Then streamScheduleFile.Dispose()
+                If Not saveAsStreamTemplate Is Nothing Then saveAsStreamTemplate.Dispose()
+                If Not streamScheduleFileAtBeginning Is Nothing Then streamScheduleFileAtBeginning.Dispose()
                 If IO.File.Exists(directoryFolderWithIt) Then IO.File.Delete(directoryFolderWithIt)
                 If IO.File.Exists(mergeOutputFile) Then IO.File.Delete(mergeOutputFile)
                 If IO.File.Exists(resoTemplateText) Then IO.File.Delete(resoTemplateText)
