@@ -260,6 +260,8 @@ Partial Public Class ConversionWithAspose
                             ByRef noteBefore As String, ByRef noteAfter As String, notesDicBefore As Dictionary(Of String, GED.Council.CouncilSession_ItemNote), notesDicAfter As Dictionary(Of String, GED.Council.CouncilSession_ItemNote), language As String, ByRef params As GED.DAL.Parametres)
         If Not item.LstComments Is Nothing AndAlso item.LstComments.Count > 0 Then
 
+            Dim spreadBeforeAdded As Boolean = False
+            Dim spreadAfterAdded As Boolean = False
             For Each itmNote As GED.Council.CouncilSession_ItemNote In item.LstComments
                 Dim addedTothisItem As Boolean = False
                 Dim addedTothisItemAfter As Boolean = False
@@ -281,12 +283,13 @@ Partial Public Class ConversionWithAspose
                         noteBefore = noteForAllItemBefore
                         addedTothisItem = True
                     Else
-                        If Not String.IsNullOrEmpty(noteForAllItemBefore) Then noteBefore = noteForAllItemBefore
+                        If Not String.IsNullOrEmpty(noteForAllItemBefore) AndAlso String.IsNullOrEmpty(noteBefore) Then noteBefore = noteForAllItemBefore
                     End If
 
                     ' The order is fixed: the running ApplyTo 4 text comes first, then notes
                     ' spread from related items, then this item's own note.
-                    GetNoteForItem(noteBefore, notesDicBefore, item, language, params)
+                    If addedTothisItem OrElse Not spreadBeforeAdded Then GetNoteForItem(noteBefore, notesDicBefore, item, language, params)
+                    spreadBeforeAdded = True
                     ' An ApplyTo 4 note is already in the running text, so appending it again
                     ' would repeat it.
                     If addedTothisItem = False Then
@@ -307,10 +310,11 @@ Partial Public Class ConversionWithAspose
                         noteAfter = noteForAllItemAfter
                         addedTothisItemAfter = True
                     Else
-                        If Not String.IsNullOrEmpty(noteForAllItemAfter) Then noteAfter = noteForAllItemAfter
+                        If Not String.IsNullOrEmpty(noteForAllItemAfter) AndAlso String.IsNullOrEmpty(noteAfter) Then noteAfter = noteForAllItemAfter
                     End If
 
-                    GetNoteForItem(noteAfter, notesDicAfter, item, language, params)
+                    If addedTothisItemAfter OrElse Not spreadAfterAdded Then GetNoteForItem(noteAfter, notesDicAfter, item, language, params)
+                    spreadAfterAdded = True
                     If addedTothisItemAfter = False Then
                         If String.IsNullOrEmpty(noteAfter) Then
                             noteAfter = itemNote
