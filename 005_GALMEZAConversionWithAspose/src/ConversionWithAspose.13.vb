@@ -219,7 +219,7 @@ Partial Public Class ConversionWithAspose
     End Sub
 
     Private Function ConvertCsvToDataTable(fichiercsv As String) As DataTable
-        Dim rdSv As New IO.StreamReader(fichiercsv)            ' Lecture du fichier
+        Using rdSv As New IO.StreamReader(fichiercsv)            ' Lecture du fichier
         Dim ligneentete As String = rdSv.ReadLine      ' Lecture de la ligne d'entete
         Dim lst() As String = ligneentete.Split(";")    ' Creation d'un tableau contenant les champs
         Dim tb As New DataTable
@@ -245,6 +245,7 @@ Partial Public Class ConversionWithAspose
             tb.Rows.Add(row)  ' Ajout de la ligne dans la tables
         End While
         Return tb
+        End Using
     End Function
 
     Private Sub SearchForTblFields(ByRef lstFields As List(Of String), doc As Aspose.Words.Document)
@@ -303,9 +304,8 @@ Partial Public Class ConversionWithAspose
                 Dim usernameDelegate As String = UserData.GetUser(mySession, String.Empty, fileObjectTrustModel.iDDelegateuserApproving, 0, False).UserName
                 membershipUserData = dalMembershipProvider.GetUser(usernameDelegate)
             Else
-                ' The non-delegated user is read from list position rank - 1, so rank is taken as
-                ' 1-based here.
-                membershipUserData = dalMembershipProvider.GetUser(lstFileObjectTrustModel(rank - 1).Username)
+                ' The non-delegated user is the matched approver of record.
+                membershipUserData = dalMembershipProvider.GetUser(fileObjectTrustModel.Username)
             End If
 
 
@@ -323,6 +323,7 @@ Partial Public Class ConversionWithAspose
             End If
 
         End If
+        If Not mySession Is Nothing Then mySession.Dispose()
         Return Signature
     End Function
 
@@ -349,7 +350,7 @@ Partial Public Class ConversionWithAspose
                 Dim name1 As String = usernameDelegate.UserName
                 membershipUserData = dalMembershipProvider.GetUser(name1)
             Else
-                membershipUserData = dalMembershipProvider.GetUser(lstFileObjectTrustModel(rank - 1).Username)
+                membershipUserData = dalMembershipProvider.GetUser(fileObjectTrustModel.Username)
             End If
             If Not String.IsNullOrEmpty(membershipUserData.SignatureJson) Then
                 Dim jss = New JavaScriptSerializer()
@@ -381,6 +382,7 @@ Partial Public Class ConversionWithAspose
                 End If
             End If
         End If
+        If Not mySession Is Nothing Then mySession.Dispose()
         Return name
     End Function
 
@@ -402,6 +404,7 @@ Partial Public Class ConversionWithAspose
         Else
             result = String.Empty
         End If
+        If Not mySession Is Nothing Then mySession.Dispose()
 
 
         Return result
@@ -480,13 +483,13 @@ Partial Public Class ConversionWithAspose
     Private Function CreateTableFromList(lstFileObjectTrustModel As SortableBindingList(Of FileObjectTrustModel), startIndex As Integer, getDate As Boolean, getNameString As Boolean, dalMembershipProvider As IMembershipProviderDAL) As String
         Dim approverCount As Integer = 0
         Dim result As String = "<table style=""width:100%; border:none;"">"
-        Dim trustCount As Integer = lstFileObjectTrustModel.Count
         Dim lstMembershipUserData As New List(Of MembershipUserData)
         result &= "<tr>"
         Dim languageCode As String = String.Empty
         Dim dataSession As DALSession = GEDEntite.DALFactory.OpenSession
         ' At most three signatures go in one table row. The loop stops at the first approver rank
         ' that has no approval date, so only the unbroken run of approved ranks is shown.
+        Dim nextIndex As Integer = lstFileObjectTrustModel.Count
         For j = startIndex To (lstFileObjectTrustModel.Count - 1)  ' PARSE all user ranked
             If approverCount < 3 Then
 
@@ -518,11 +521,11 @@ Partial Public Class ConversionWithAspose
                     End If
                 Else
 
-                    trustCount = j - 1
                     If lstFileObjectTrustModel(j).RankLevelApprover Then Exit For
 
                 End If
             Else
+                nextIndex = j
                 Exit For
             End If
         Next
@@ -532,8 +535,9 @@ Partial Public Class ConversionWithAspose
         If getNameString Then
             approverCount = 0
             Dim i As Integer = startIndex
+            Dim userIndex As Integer = 0
             result &= "<tr>"
-            While i < lstFileObjectTrustModel.Count AndAlso approverCount < 3
+            While i < lstFileObjectTrustModel.Count AndAlso approverCount < 3 AndAlso userIndex < lstMembershipUserData.Count
 
                 If lstFileObjectTrustModel(i).ApprovalDateTime.HasValue AndAlso lstFileObjectTrustModel(i).RankLevelApprover Then
 
@@ -541,13 +545,14 @@ Partial Public Class ConversionWithAspose
                     ' Names are paired with users by approval order, so the n-th approved approver
                     ' here must be the n-th user added to lstMembershipUserData in the signature
                     ' loop.
-                    Dim membershipUserData As MembershipUserData = lstMembershipUserData(approverCount)
+                    Dim membershipUserData As MembershipUserData = lstMembershipUserData(userIndex)
+                    userIndex += 1
 
 
 
                     Dim jss = New JavaScriptSerializer()
-                    Dim result2 As Dictionary(Of Object, Object)
-                    result2 = jss.Deserialize(Of Dictionary(Of Object, Object))(membershipUserData.SignatureJson)
+                    Dim result2 As Dictionary(Of Object, Object) = Nothing
+                    If Not String.IsNullOrEmpty(membershipUserData.SignatureJson) Then result2 = jss.Deserialize(Of Dictionary(Of Object, Object))(membershipUserData.SignatureJson)
                     If result2 IsNot Nothing Then
 
                         If (lstFileObjectTrustModel(i).iDDelegateuserApproving > 0) Then
@@ -605,11 +610,11 @@ Partial Public Class ConversionWithAspose
 
         ' Each further block of three goes into its own table by recursion from the next index.
         ' With seven approved approver entries at the start of the list, this gives tables of 3, 3
-        ' and 1. The recursion ends when a pass adds no signature or startIndex reaches
-        ' trustCount.
+        ' and 1. The recursion ends when a pass adds no signature or no entry follows the third
+        ' signature of this pass.
         If approverCount > 0 Then
-            startIndex += approverCount
-            If startIndex < trustCount Then
+            startIndex = nextIndex
+            If startIndex < lstFileObjectTrustModel.Count Then
                 result &= CreateTableFromList(lstFileObjectTrustModel, startIndex, getDate, getNameString, dalMembershipProvider)
             End If
         End If
@@ -639,6 +644,7 @@ Partial Public Class ConversionWithAspose
                 dateString = dateString.Substring(0, dateString.LastIndexOf(":"))
             End If
         End If
+        If Not mySession Is Nothing Then mySession.Dispose()
         Return dateString
     End Function
 
