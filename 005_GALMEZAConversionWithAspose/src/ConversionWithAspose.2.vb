@@ -93,6 +93,8 @@ Partial Public Class ConversionWithAspose
                                                 End Using
                                                 Dim streamSignature As System.IO.MemoryStream = New System.IO.MemoryStream()
                                                 cropImage.Save(streamSignature, System.Drawing.Imaging.ImageFormat.Png)
+                                                cropImage.Dispose()
+                                                fullImage.Dispose()
                                                 streamSignature.Position = 0
                                                 imageSignature = streamSignature
                                             End If
@@ -176,6 +178,7 @@ Partial Public Class ConversionWithAspose
                             ' rethrows with the message "Invalid Password".
                             Throw New DAL.FileLockedByPassword(exPdf.Message)
                         End If
+                        Throw
                     End Try
                 Case "bmp", "dib"
                     tmpFolder = GetTemporaryFilesFolder()
@@ -228,6 +231,7 @@ Partial Public Class ConversionWithAspose
                     End If
                     myFile.Close()
                     myFile.Dispose()
+                    OrigImage.Dispose()
                 Case "jpg", "jpeg"
                     tmpFolder = GetTemporaryFilesFolder()
                     TmpFileList.Add(tmpFolder)
@@ -268,6 +272,7 @@ Partial Public Class ConversionWithAspose
                     End If
                     myFile.Close()
                     myFile.Dispose()
+                    OrigImage.Dispose()
                 Case "gif"
                     tmpFolder = GetTemporaryFilesFolder()
                     TmpFileList.Add(tmpFolder)
@@ -308,6 +313,7 @@ Partial Public Class ConversionWithAspose
                     End If
                     myFile.Close()
                     myFile.Dispose()
+                    OrigImage.Dispose()
                 Case "png"
                     tmpFolder = GetTemporaryFilesFolder()
                     TmpFileList.Add(tmpFolder)
@@ -348,6 +354,7 @@ Partial Public Class ConversionWithAspose
                     End If
                     myFile.Close()
                     myFile.Dispose()
+                    OrigImage.Dispose()
                 Case "tif", "tiff"
                     tmpFolder = GetTemporaryFilesFolder()
                     TmpFileList.Add(tmpFolder)
@@ -388,6 +395,7 @@ Partial Public Class ConversionWithAspose
                     End If
                     myFile.Close()
                     myFile.Dispose()
+                    OrigImage.Dispose()
                 Case "doc", "rtf", "dot", "docx", "html", "htm"
                     tmpFolder = GetTemporaryFilesFolder()
                     TmpFileList.Add(tmpFolder)
@@ -524,6 +532,7 @@ Partial Public Class ConversionWithAspose
                     Throw New DAL.InvalidFileException("Invalid Format")
             End Select
         Catch expCellAspose As Aspose.Cells.CellsException
+            If myFile IsNot Nothing Then myFile.Close()
             ' Every handler follows the same order: drop the path from the list, note the file
             ' name in tmpFileInError if a list was given, delete the partial file, then log
             ' and rethrow as a DAL exception.
@@ -551,6 +560,7 @@ Partial Public Class ConversionWithAspose
                 Throw New DAL.ErrorFileInMergeAspose(String.Empty)
             End If
         Catch expFileWordLockedByPassword As Aspose.Words.IncorrectPasswordException
+            If myFile IsNot Nothing Then myFile.Close()
             TmpFileList.Remove(tmpFolder)
             If tmpFileInError IsNot Nothing Then
                 tmpFileInError.Add(fileName)
@@ -566,6 +576,7 @@ Partial Public Class ConversionWithAspose
             log.Error("Error in sub MergeDiskFilePDF: Impossible de créer temporairement le fichier sur disque de ce document puisque celui est verrouillé par un mot passe. Pour le fichier : " & fileName, expFileWordLockedByPassword)
             Throw New DAL.FileLockedByPassword(String.Empty)
         Catch expFileSlidesLockedByPassword As Aspose.Slides.InvalidPasswordException
+            If myFile IsNot Nothing Then myFile.Close()
             TmpFileList.Remove(tmpFolder)
             If tmpFileInError IsNot Nothing Then
                 tmpFileInError.Add(fileName)
@@ -581,6 +592,7 @@ Partial Public Class ConversionWithAspose
             log.Error("Error in sub MergeDiskFilePDF: Impossible de créer temporairement le fichier sur disque de ce document puisque celui est verrouillé par un mot passe. Pour le fichier : " & fileName, expFileSlidesLockedByPassword)
             Throw New DAL.FileLockedByPassword(String.Empty)
         Catch expFileLockedByPassword As DAL.FileLockedByPassword
+            If myFile IsNot Nothing Then myFile.Close()
             TmpFileList.Remove(tmpFolder)
             If tmpFileInError IsNot Nothing Then
                 tmpFileInError.Add(fileName)
@@ -596,6 +608,7 @@ Partial Public Class ConversionWithAspose
             log.Error("Error in sub MergeDiskFilePDF: Impossible de créer temporairement le fichier sur disque de ce document puisque celui est verrouillé par un mot passe. Pour le fichier : " & fileName, expFileLockedByPassword)
             Throw New DAL.FileLockedByPassword("Invalid Password")
         Catch ex As DAL.InvalidFileException
+            If myFile IsNot Nothing Then myFile.Close()
             TmpFileList.Remove(tmpFolder)
             If tmpFileInError IsNot Nothing Then
                 tmpFileInError.Add(fileName)
@@ -611,6 +624,7 @@ Partial Public Class ConversionWithAspose
             log.Error("Error in sub MergeDiskFilePDF: Impossible de créer temporairement le fichier sur disque de ce document puisque celui a un format non supporté. Pour le fichier : " & fileName, ex)
             Throw New DAL.InvalidFileException(String.Empty)
         Catch ex As Exception
+            If myFile IsNot Nothing Then myFile.Close()
             TmpFileList.Remove(tmpFolder)
             If tmpFileInError IsNot Nothing Then
                 tmpFileInError.Add(fileName)
