@@ -174,9 +174,10 @@ Partial Public Class ConversionWithAspose
                 ' row, and row 0 supplies the column names.
                 If (firstElementIntable.Contains(firstElementFieldToMerge)) Then
 
-                    For Each tableRow As Row In wordTable.Rows
+                    For rowIndex As Integer = wordTable.Rows.Count - 1 To 2 Step -1
                         ' Only the template row (index 1) and the header row survive, so earlier
                         ' data rows are not duplicated.
+                        Dim tableRow As Row = wordTable.Rows(rowIndex)
                         If Not tableRow.IsFirstRow AndAlso wordTable.Rows.IndexOf(tableRow) > 1 Then
                             wordTable.Rows.Remove(tableRow)
                         End If
@@ -393,7 +394,7 @@ Partial Public Class ConversionWithAspose
 
             ' The check is case-insensitive. Any name without ".DOCX" is saved in the legacy .doc
             ' format.
-            If filename.ToUpper.Contains(".DOCX") Then
+            If filename IsNot Nothing AndAlso filename.ToUpper.Contains(".DOCX") Then
                 doc.Save(fileOutput, SaveFormat.Docx)
             Else
                 doc.Save(fileOutput, SaveFormat.Doc)
@@ -513,7 +514,7 @@ Partial Public Class ConversionWithAspose
             ' Collects the template's distinct merge fields that the caller did not supply.
             Dim lstChamps As List(Of String) = New List(Of String)
             For Each objChamp As String In doc.MailMerge.GetFieldNames
-                If lstChamps.IndexOf(objChamp) = -1 AndAlso fieldsToMergeList.IndexOf(objChamp) = -1 Then
+                If lstChamps.IndexOf(objChamp) = -1 AndAlso (fieldsToMergeList Is Nothing OrElse fieldsToMergeList.IndexOf(objChamp) = -1) Then
                     lstChamps.Add(objChamp)
                 End If
             Next
@@ -586,7 +587,7 @@ Partial Public Class ConversionWithAspose
     Public Function DocToPdf(ByVal fileStream As Stream) As Stream
 
         Dim filePath As String = GetTemporaryFilesFolder
-        Dim fileOutput As FileStream
+        Dim fileOutput As FileStream = Nothing
         Dim streamOutput As MemoryStream = Nothing
         Try
             Dim doc As New Aspose.Words.Document(fileStream)
@@ -597,6 +598,7 @@ Partial Public Class ConversionWithAspose
         Catch ex As Exception
             Throw
         Finally
+            If fileOutput IsNot Nothing Then fileOutput.Close()
             If File.Exists(filePath) Then File.Delete(filePath)
         End Try
         Return streamOutput
@@ -619,7 +621,8 @@ Partial Public Class ConversionWithAspose
         settings.SkipBlankPages = True
         settings.Depth = Aspose.Pdf.Devices.ColorDepth.Format4bpp
         Dim tiffStream As New MemoryStream()
-        pdfConverter.SaveAsTIFF(tiffStream)
+        pdfConverter.SaveAsTIFF(tiffStream, settings)
+        tiffStream.Position = 0
         Return tiffStream
     End Function
 
