@@ -189,7 +189,7 @@ Partial Public Class ConversionWithAspose
             documentBuilder.Write(" ")
         End If
 
-        docstream = New FileStream(filePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
+        docstream = New FileStream(filePath, FileMode.Create, FileAccess.ReadWrite)
         ' Any extension containing "docx" is saved as Docx, and everything else as Doc.
         If GetExtension(nomfichier).ToLower.Contains("docx") Then
             doc.Save(docstream, SaveFormat.Docx)
@@ -264,7 +264,7 @@ Partial Public Class ConversionWithAspose
             End If
         Next
 
-        docstream = New FileStream(filePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
+        docstream = New FileStream(filePath, FileMode.Create, FileAccess.ReadWrite)
         If GetExtension(nomFichier).ToLower.Contains("docx") Then
             doc.Save(docstream, SaveFormat.Docx)
         Else
@@ -378,6 +378,9 @@ Partial Public Class ConversionWithAspose
 
             'On recupère les champs à merger laissés à null
             'Ceux fusionnés explicitement ont déjà été créés valuer dans fieldsToMerge
+            If fieldsToMergeList Is Nothing Then
+                fieldsToMergeList = New List(Of String)() 'dans le cas où l'on aurait pas accès à la BDD
+            End If
             Dim otherFieldNames As List(Of String) = New List(Of String)()
             ' otherFieldNames collects each template field once, leaving out the fields the caller
             ' already supplied. Only these names go to the binders below.
@@ -443,9 +446,6 @@ Partial Public Class ConversionWithAspose
                         docBuilder.CurrentParagraph.Remove()
                     End If
                 End If
-            End If
-            If fieldsToMergeList Is Nothing Then
-                fieldsToMergeList = New List(Of String)() 'dans le cas où l'on aurait pas accès à la BDD
             End If
             If valuesToMergeList Is Nothing Then
                 valuesToMergeList = New List(Of String)() 'dans le cas où l'on aurait pas accès à la BDD
