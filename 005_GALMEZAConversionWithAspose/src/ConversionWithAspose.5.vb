@@ -106,11 +106,11 @@ Partial Public Class ConversionWithAspose
                         If Not pptCustomProperties("IdAlroto") Is Nothing Then
                             If Not CDbl(pptCustomProperties("IdAlroto")) = idAlroto Then
                                 pptCustomProperties.RemoveCustomProperty("IdAlroto")
-                                pptCustomProperties("IdAlroto") = Int32.Parse(idAlroto.ToString())
+                                pptCustomProperties("IdAlroto") = If(idAlroto > Int32.MaxValue OrElse idAlroto < Int32.MinValue, CObj(CDbl(idAlroto)), CObj(CInt(idAlroto)))
                             End If
                         End If
                     Catch ex As System.Exception
-                        pptCustomProperties("IdAlroto") = Int32.Parse(idAlroto.ToString())
+                        pptCustomProperties("IdAlroto") = If(idAlroto > Int32.MaxValue OrElse idAlroto < Int32.MinValue, CObj(CDbl(idAlroto)), CObj(CInt(idAlroto)))
                     End Try
                     Try
                         If Not pptCustomProperties("FileNameAlroto") Is Nothing Then
@@ -139,11 +139,11 @@ Partial Public Class ConversionWithAspose
                         If Not pptxCustomProperties("IdAlroto") Is Nothing Then
                             If Not CDbl(pptxCustomProperties("IdAlroto")) = idAlroto Then
                                 pptxCustomProperties.RemoveCustomProperty("IdAlroto")
-                                pptxCustomProperties("IdAlroto") = Int32.Parse(idAlroto.ToString())
+                                pptxCustomProperties("IdAlroto") = If(idAlroto > Int32.MaxValue OrElse idAlroto < Int32.MinValue, CObj(CDbl(idAlroto)), CObj(CInt(idAlroto)))
                             End If
                         End If
                     Catch ex As System.Exception
-                        pptxCustomProperties("IdAlroto") = Int32.Parse(idAlroto.ToString())
+                        pptxCustomProperties("IdAlroto") = If(idAlroto > Int32.MaxValue OrElse idAlroto < Int32.MinValue, CObj(CDbl(idAlroto)), CObj(CInt(idAlroto)))
                     End Try
                     Try
                         If Not pptxCustomProperties("FileNameAlroto") Is Nothing Then
@@ -176,9 +176,15 @@ Partial Public Class ConversionWithAspose
         Catch excAsposeExcel As Aspose.Cells.CellsException
             If excAsposeExcel.Message.ToString().ToUpper() = "INVALID PASSWORD." Then
                 objLogger.[Error]("Error in sub InsertDocumentProperty: Impossible de mettres les informations AlroTo du document puisque celui est verrouillé par un mot passe. Pour le fichier : " & fileName, excAsposeExcel)
+            Else
+                objLogger.[Error]("Error in sub InsertDocumentProperty: Impossible de mettre les informations AlroTo du document. Pour le fichier : " & fileName, excAsposeExcel)
             End If
         Catch ex As System.Exception
+            objLogger.[Error]("Error in sub InsertDocumentProperty: Impossible de mettre les informations AlroTo du document. Pour le fichier : " & fileName, ex)
         Finally
+            If Not fileStreamTemp Is Nothing Then
+                fileStreamTemp.Close()
+            End If
             If Not fstream Is Nothing Then
                 fstream.Position = 0
             End If
@@ -314,6 +320,9 @@ Partial Public Class ConversionWithAspose
             End If
         Catch ex As System.Exception
         Finally
+            If Not fileStreamTemp Is Nothing Then
+                fileStreamTemp.Close()
+            End If
             If File.Exists(filePathTemp) Then
                 File.Delete(filePathTemp)
             End If
