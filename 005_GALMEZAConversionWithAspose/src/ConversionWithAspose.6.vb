@@ -191,6 +191,10 @@ Partial Public Class ConversionWithAspose
                 fileStream.Position = 0
             End If
 
+            If outputStream IsNot Nothing Then
+                outputStream.Close()
+            End If
+
             If IO.File.Exists(tempfilePath) Then
                 IO.File.Delete(tempfilePath)
             End If
@@ -339,13 +343,13 @@ Partial Public Class ConversionWithAspose
         mailMessage.Subject = subject
 
         'Ajouter l'expéditeur
-        Dim EmailFrom As New Aspose.Email.MailAddress(objFrom, True)
+        Dim EmailFrom As Aspose.Email.MailAddress = Nothing
 
         'Ajouter destinataire      
-        Dim EmaiTo As New Aspose.Email.MailAddress(objTo, True)
+        Dim EmaiTo As Aspose.Email.MailAddress = Nothing
 
         'Ajouter destinataire en copie
-        Dim EmaiCC As New Aspose.Email.MailAddress(objCC, True)
+        Dim EmaiCC As Aspose.Email.MailAddress = Nothing
 
         Dim fromTexte As String = String.Empty
         Dim toTexte As String = String.Empty
@@ -355,6 +359,7 @@ Partial Public Class ConversionWithAspose
         ' written into the body instead so the address is not lost.
         Try
             If Not String.IsNullOrEmpty(objFrom) Then
+                EmailFrom = New Aspose.Email.MailAddress(objFrom, True)
                 mailMessage.From = EmailFrom
             End If
         Catch ex As Exception
@@ -363,6 +368,7 @@ Partial Public Class ConversionWithAspose
 
         Try
             If Not String.IsNullOrEmpty(objTo) Then
+                EmaiTo = New Aspose.Email.MailAddress(objTo, True)
                 mailMessage.To = EmaiTo
             End If
         Catch ex As Exception
@@ -371,6 +377,7 @@ Partial Public Class ConversionWithAspose
 
         Try
             If Not String.IsNullOrEmpty(objCC) Then
+                EmaiCC = New Aspose.Email.MailAddress(objCC, True)
                 mailMessage.CC = EmaiCC
             End If
         Catch ex As Exception
@@ -494,6 +501,7 @@ Partial Public Class ConversionWithAspose
 
         Dim tempfilePath As String = GetTemporaryFilesFolder()
         Dim outputStream As New FileStream(tempfilePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
+        Try
 
 
         ' Per-item rows are built only when the builder finds a merge field; otherwise the merge
@@ -571,6 +579,12 @@ Partial Public Class ConversionWithAspose
 
 
         Return retStream
+        Finally
+            outputStream.Close()
+            If IO.File.Exists(tempfilePath) Then
+                IO.File.Delete(tempfilePath)
+            End If
+        End Try
 
 
     End Function
