@@ -213,7 +213,7 @@ Partial Public Class ConversionWithAspose
 
         Try
             ' The stream is returned open, and the caller must close it.
-            returnStream = New IO.FileStream(extractFilePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
+            returnStream = New IO.FileStream(extractFilePath, FileMode.Create, FileAccess.ReadWrite)
 
             Dim extractedBody As Aspose.Words.Document = Nothing
 
@@ -256,6 +256,7 @@ Partial Public Class ConversionWithAspose
             End If
 
         Catch ex As Exception
+            If returnStream IsNot Nothing Then returnStream.Close()
             Throw
         End Try
 
@@ -271,6 +272,7 @@ Partial Public Class ConversionWithAspose
             ' Only the section node with its page setup is imported, without its child
             ' content.
             Dim importedSection As Section = CType(dstDoc.ImportNode(srcDoc.FirstSection, False, ImportFormatMode.KeepSourceFormatting), Section)
+            importedSection.AppendChild(New Body(dstDoc))
             dstDoc.AppendChild(importedSection)
         End If
 
@@ -553,6 +555,7 @@ Partial Public Class ConversionWithAspose
         Dim WordTempFile As String = GetTemporaryFilesFolder()
 
         fileStreamTemp = New IO.FileStream(WordTempFile, FileMode.OpenOrCreate, FileAccess.ReadWrite)
+        Try
         Dim hasIncrementalFields As Boolean = FindMergeField(docBuilder)
 
         If hasIncrementalFields Then
@@ -610,8 +613,9 @@ Partial Public Class ConversionWithAspose
                        fieldToFill.ToLower.Contains("titleinschedule") Then
                     If UseRtfTitle Then
                         Dim builder As DocumentBuilder = New DocumentBuilder(docClone)
-                        builder.MoveToMergeField(fieldToFill)
-                        builder.InsertHtml(valueToFill, False)
+                        If builder.MoveToMergeField(fieldToFill) Then
+                            builder.InsertHtml(valueToFill, False)
+                        End If
                     Else
                         ' Entities are decoded before tags are stripped, so encoded markup is
                         ' removed too. For example, "&lt;b&gt;Budget&lt;/b&gt;" becomes
@@ -746,6 +750,11 @@ Partial Public Class ConversionWithAspose
         numberOfPages = docClone.PageCount
 
         docClone.Save(fileStreamTemp, SaveFormat.Docx)
+        Catch
+            fileStreamTemp.Close()
+            IO.File.Delete(WordTempFile)
+            Throw
+        End Try
         fileStreamTemp.Close()
 
         ' The result is an in-memory copy at position 0, so the temporary file can be deleted
