@@ -39,7 +39,7 @@ Partial Public Class ConversionWithAspose
                 index = index + 1
                 Dim pathFileMerged As String = String.Empty
                 Dim pathFileConvert As String = String.Empty
-                Dim data As Stream
+                Dim data As Stream = Nothing
 
                 For Each fld As String In lstFieldsIncremental
                     ' Every "0" in the template name is removed, not only a trailing one, and
@@ -123,6 +123,9 @@ Partial Public Class ConversionWithAspose
                             Catch ex As Exception
                                 'en erreur
                             Finally
+                                If data IsNot Nothing Then
+                                    data.Dispose()
+                                End If
                                 ' This runs on success and on failure, so the temporary files
                                 ' from RemoveHeaderFooter and the section extraction are
                                 ' always deleted. File.Exists returns False for an empty path,
@@ -209,7 +212,7 @@ Partial Public Class ConversionWithAspose
                             value = value & "."
                         End If
                     End If
-                    Dim titleText = item.ItemText
+                    Dim titleText = If(item.ItemText, String.Empty)
                     If language = params.CSP_Language_2 AndAlso Not String.IsNullOrEmpty(item.ItemText2) Then
                         titleText = item.ItemText2
                     End If
