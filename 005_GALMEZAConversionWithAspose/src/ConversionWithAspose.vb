@@ -130,7 +130,7 @@ Partial Public Class ConversionWithAspose
         ' The patterns are non-greedy with Singleline, so each match stops at the first
         ' closing tag. A table nested in a cell ends its outer table early.
         Dim TABLE_PATTERN As String = "<table[^>]*>(.*?)</table>"
-        Dim TH_PATTERN As String = "<th[^>]*>(.*?)</th>"
+        Dim TH_PATTERN As String = "<th\b[^>]*>(.*?)</th>"
         Dim TR_PATTERN As String = "<tr[^>]*>(.*?)</tr>"
         Dim TD_PATTERN As String = "<td[^>]*>(.*?)</td>"
         Dim skipFirstRow As Boolean = False
@@ -146,7 +146,7 @@ Partial Public Class ConversionWithAspose
             dt = New DataTable()
             ' When the table has any <th>, the header cells give the column names and the
             ' first <tr> is treated as the header row.
-            If itableMatch.Value.Contains("<th") Then
+            If Regex.IsMatch(itableMatch.Value, TH_PATTERN, RegexOptions.IgnoreCase Or RegexOptions.Singleline Or RegexOptions.Multiline) Then
                 skipFirstRow = True
 
                 For Each iThRevValues As Match In Regex.Matches(itableMatch.Value, TH_PATTERN, RegexOptions.IgnoreCase Or RegexOptions.Singleline Or RegexOptions.Multiline)
@@ -177,7 +177,7 @@ Partial Public Class ConversionWithAspose
 
                     '*** row fields
                     For Each iTdValue As Match In tdCollection
-                        If tdCollection.Count > columnsCount Then
+                        If dt.Columns.Count > columnsCount Then
                             ' The cell value keeps any inner HTML markup. Only "&nbsp;" is
                             ' removed.
                             dr(columnsCount) = Convert.ToString(iTdValue.Groups(1)).Replace("&nbsp;", "")
