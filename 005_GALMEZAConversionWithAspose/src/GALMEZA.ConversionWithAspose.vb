@@ -234,9 +234,12 @@ Partial Public Class ConversionWithAspose
                                         ' example, "<b>Avis<br />de motion</b>" ends as
                                         ' "<b>Avis</b>" and "<b>de motion</b>".
                                         If Not String.IsNullOrEmpty(tmpDecisionText) Then
-                                            If Not isCloseBalise AndAlso Not tmpDecisionText.StartsWith("</b>") AndAlso Not tmpDecisionText.StartsWith("</u>") AndAlso Not tmpDecisionText.StartsWith("</i>") Then
+                                            If Not isCloseBalise AndAlso Not tmpDecisionText.StartsWith("</b>") AndAlso Not tmpDecisionText.StartsWith("</u>") AndAlso Not tmpDecisionText.StartsWith("</i>") AndAlso Not tmpDecisionText.StartsWith("</em>") Then
                                                 If tmpDecisionText.Contains("</i>") Then
                                                     tmpDecisionText = "<i>" & tmpDecisionText
+                                                End If
+                                                If tmpDecisionText.Contains("</em>") Then
+                                                    tmpDecisionText = "<em>" & tmpDecisionText
                                                 End If
                                                 If tmpDecisionText.Contains("</u>") Then
                                                     tmpDecisionText = "<u>" & tmpDecisionText
@@ -323,13 +326,13 @@ Partial Public Class ConversionWithAspose
     ''' </summary>
     Private Sub InsertCommentInTemplate(textComment As String, ByRef builder As DocumentBuilder)
         Dim _fontName As String = String.Empty
-        Dim _fontSize As Long = 0
+        Dim _fontSize As String = String.Empty
         Dim _fontStyle As String = ""
         Dim bodyMessage As String = String.Empty
 
         If String.IsNullOrEmpty(_fontName) Then
             _fontName = builder.Font.Name
-            _fontSize = Long.Parse(builder.Font.Size.ToString())
+            _fontSize = builder.Font.Size.ToString().Replace(",", ".")
 
             Dim resultText As New List(Of String)
             ' Comment lines separated by CRLF are split on "<br />" like item text.
@@ -383,6 +386,7 @@ Partial Public Class ConversionWithAspose
                 Exit Sub
             End If
             Dim sessionGed As Weldarex.AlroTo.Commun.DAL.DALSession = Weldarex.AlroTo.Commun.DAL.DALFactory.GetInstance().OpenSession()
+            Try
             Dim objConvId As Long
             ' This requires a current HTTP request. Without a convention in the session,
             ' objConvId stays 0 for the parameter lookup.
@@ -415,6 +419,9 @@ Partial Public Class ConversionWithAspose
                 End If
                 builder.InsertHtml("<span style=""font-size: " & _fontSize & "pt; font-family: " & _fontName & "; text-align: justify;"">" & textComment & "</span>")
             End If
+            Finally
+                sessionGed.Dispose()
+            End Try
         End If
     End Sub
 #End Region
