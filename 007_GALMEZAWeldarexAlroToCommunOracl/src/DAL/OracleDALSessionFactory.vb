@@ -139,6 +139,7 @@ Namespace DAL
             Dim ssn As DALSession = Me.ThreadSession
             If ssn IsNot Nothing Then
                 ssn.Dispose(True)
+                Me.ThreadSession = Nothing
             End If
         End Sub
 
