@@ -91,7 +91,7 @@ Public Module OracleCommon
                     Case OracleDbType.Blob
                         .Value = Value
                     Case OracleDbType.Byte
-                        .Value = CBool(Value)
+                        .Value = Convert.ToByte(Value)
                     Case Else
                         ' Any Oracle type not listed here is rejected, and the command gets no
                         ' parameter.
