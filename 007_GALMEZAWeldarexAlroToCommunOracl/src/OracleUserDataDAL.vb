@@ -334,7 +334,7 @@ Public Class OracleUserDataDAL
         '******************************************
         'Filtrer selon la recherche quick
         '******************************************
-        If Not String.IsNullOrEmpty(textSearch.Trim) Then
+        If Not String.IsNullOrEmpty(textSearch.Trim) AndAlso (typeSearch.ToLower = "infosformat" OrElse typeSearch.ToLower = "codeusager") Then
             If Not String.IsNullOrEmpty(m_where) Then
                 m_where &= " AND "
             End If
