@@ -220,6 +220,9 @@ Namespace Council
                     End If
                     strListCouncilItemID.Append("COUNCILITEMID = " & councilSessionItemID.ToString)
                 Next
+                If (strListCouncilItemID.Length = 0) Then
+                    Return returnCollection
+                End If
                 sSQL += " AND (" & strListCouncilItemID.ToString & ")"
 
                 oraCommand = OracleCommon.CreateOracleTextCommand(sSQL, DataSourceConnection)
@@ -490,12 +493,12 @@ Namespace Council
         End Function
 
         ''' <summary>
-        ''' Deletes rows from CSP_COUNCILITEM, the items themselves, when they belong to the council
-        ''' and have at least one note in CSP_COUNCILITEMNOTES. Items without notes are kept.
+        ''' Deletes rows from CSP_COUNCILITEMNOTES, the notes, of the items that belong to the council.
+        ''' The items themselves are kept.
         ''' </summary>
         Public Sub DeleteAllNotesOfCouncil(councilID As Long) Implements ICouncilSessionItemNoteDAL.DeleteAllNotesOfCouncil
             Dim oraCommand As OracleCommand = Nothing
-            Dim sSQL As String = "DELETE FROM CSP_COUNCILITEM WHERE ID IN (" &
+            Dim sSQL As String = "DELETE FROM CSP_COUNCILITEMNOTES WHERE COUNCILITEMID IN (" &
                 "SELECT ITEM.ID FROM CSP_COUNCILITEM ITEM WHERE ITEM.CSP_COUNCILID =:councilID AND ITEM.ID IN " &
                 "(SELECT NOTES.COUNCILITEMID FROM CSP_COUNCILITEMNOTES NOTES))"
 
