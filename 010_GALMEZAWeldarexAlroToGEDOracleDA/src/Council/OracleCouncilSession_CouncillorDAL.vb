@@ -182,10 +182,12 @@ Namespace Council
         ''' transaction on the session; begin one first to replace the list as a single unit.
         ''' </summary>
         Public Sub SaveAll(ByVal entities As Commun.SortableBindingList(Of GED.Council.Councillor), ByVal councilSessionId As Long, Optional ByVal keepInactive As Boolean = True) Implements ICouncilSession_CouncillorDAL.SaveAll
-            ' With keepInactive True, inactive rows survive this delete, so saving a councillor
-            ' already stored as inactive inserts a second row for them.
+            ' With keepInactive True, inactive rows survive this delete, so councillors that
+            ' still have a stored row are not inserted again.
             DeleteAll(councilSessionId, keepInactive)
+            Dim kept As Commun.SortableBindingList(Of GED.Council.Councillor) = If(keepInactive, GetAll(councilSessionId), Nothing)
             For Each entity In entities
+                If kept IsNot Nothing AndAlso kept.Any(Function(k) k.Id = entity.Id) Then Continue For
                 Me.Save(entity, councilSessionId)
             Next
         End Sub
