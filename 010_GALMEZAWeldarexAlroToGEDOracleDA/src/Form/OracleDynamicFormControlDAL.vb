@@ -436,7 +436,7 @@ Namespace Form
                             AddParamToCommand(Command, "nbcolumns", OracleDbType.Int64, .NbColumns)
                         End If
 
-                        If (String.IsNullOrEmpty(.NbColumns)) Then
+                        If (String.IsNullOrEmpty(.ColumnsTitles)) Then
                             AddParamToCommand(Command, "columnstitles", OracleDbType.Varchar2, DBNull.Value)
                         Else
                             AddParamToCommand(Command, "columnstitles", OracleDbType.Varchar2, .ColumnsTitles)
@@ -498,7 +498,7 @@ Namespace Form
                             AddParamToCommand(Command, "nbcolumns", OracleDbType.Int64, .NbColumns)
                         End If
 
-                        If (String.IsNullOrEmpty(.NbColumns)) Then
+                        If (String.IsNullOrEmpty(.ColumnsTitles)) Then
                             AddParamToCommand(Command, "columnstitles", OracleDbType.Varchar2, DBNull.Value)
                         Else
                             AddParamToCommand(Command, "columnstitles", OracleDbType.Varchar2, .ColumnsTitles)
@@ -550,11 +550,16 @@ Namespace Form
         ''' <summary>
         ''' Replaces every control of the object. The existing rows are deleted first, then each
         ''' item in the list is inserted as a new row. Without a transaction already open on the
-        ''' session, the delete and each Save commit on their own. An exception partway through then
-        ''' leaves whatever was committed before it.
+        ''' session, one is started here so the delete and all inserts commit together or not at
+        ''' all. Inside a caller's transaction, the caller decides the outcome.
         ''' </summary>
         Public Function SaveAll(ByVal list As SortableBindingList(Of DynamicFormControl), objectID As Long) As Boolean Implements IDynamicFormControlDAL.SaveAll
             Dim bResult As Boolean = True
+            Dim startedTransaction As Boolean
+            If ((Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction)) Then
+                startedTransaction = True
+                Me.Session.BeginTransaction()
+            End If
             Try
                 'delete all dynamicFormControl of object
                 DeletetAll(objectID)
@@ -572,8 +577,14 @@ Namespace Form
                         Save(formControl)
                     Next
                 End If
+                If (startedTransaction) Then
+                    Me.Session.CommitTransaction()
+                End If
             Catch ex As Exception
                 bResult = False
+                If (startedTransaction) Then
+                    Me.Session.RollbackTransaction()
+                End If
                 Throw
             End Try
 
