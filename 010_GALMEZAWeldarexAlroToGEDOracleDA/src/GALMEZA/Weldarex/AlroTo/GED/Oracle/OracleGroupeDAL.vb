@@ -786,7 +786,9 @@ Public Class OracleGroupeDAL : Inherits BaseDAL : Implements IGroupeDAL
             End If
             ' Only one parameter is bound here, so positional binding matches it even though
             ' BindByName is not set.
-            OracleCommon.AddParamToCommand(cmd, "textSearch", OracleDbType.Varchar2, textSearch.ToLower())
+            If Not String.IsNullOrEmpty(queryWhere) Then
+                OracleCommon.AddParamToCommand(cmd, "textSearch", OracleDbType.Varchar2, textSearch.ToLower())
+            End If
         End If
 
         If Not String.IsNullOrEmpty(queryWhere) Then
