@@ -498,7 +498,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
                     OracleCommon.AddParamToCommand(insertCommand, "delegationgrantpermissions", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.DelegationGrantPermissions))
                     OracleCommon.AddParamToCommand(insertCommand, "addattachmentsinmergepreview", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.AddAttachmentsInMergePreview))
                     OracleCommon.AddParamToCommand(insertCommand, "propagatepermissivesecurity", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.PropagatePermissiveSecurity))
-                    OracleCommon.AddParamToCommand(insertCommand, "blockeditforminapproval", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.PropagatePermissiveSecurity))
+                    OracleCommon.AddParamToCommand(insertCommand, "blockeditforminapproval", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.BlockEditFormInApproval))
 
 
                     ' The output parameter is added last, matching :IDRETURN as the final
