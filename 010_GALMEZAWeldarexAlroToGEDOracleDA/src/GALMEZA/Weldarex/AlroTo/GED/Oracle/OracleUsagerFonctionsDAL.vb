@@ -241,10 +241,9 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
         Public Sub CanDeleteUsagerFonction(ByVal Id As Long, ByRef canDelete As Boolean) Implements IUsagerFonctionsDAL.CanDeleteUsagerFonction
 
             canDelete = False
-            Dim sqlString As String = " SELECT Id, UserName, TitreFonction, Email, InactiveDate, CreeLe, CreePar, " &
-                                                     "ModifieLe, ModifiePar, IdUniteAdministrative, Cd_Individu " &
+            Dim sqlString As String = " SELECT COUNT(*) " &
                                                      " FROM PGDOC_USAGERFONCTIONS " &
-                                                     " WHERE Id = :Id "
+                                                     " WHERE UserName = (SELECT UserName FROM PGDOC_USAGERFONCTIONS WHERE Id = :Id) "
 
             Dim dbCommand As OracleCommand = Nothing
             Try
