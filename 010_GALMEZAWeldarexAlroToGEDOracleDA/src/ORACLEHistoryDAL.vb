@@ -219,7 +219,7 @@ Public Class ORACLEHistoryDAL
             ' must be added in the order their placeholders appear in the command text.
             Dim objParam As New OracleParameter()
             objParam.OracleDbType = OracleDbType.Int64
-            objParam.Value = CInt(newHistory.IdEvenement)
+            objParam.Value = newHistory.IdEvenement
             objParam.ParameterName = "IDEVENEMENT"
             objCmd.Parameters.Add(objParam)
 
