@@ -231,15 +231,17 @@ Public MustInherit Class OracleCirculationDAL
 		prmId.Direction = ParameterDirection.Output
 		command.Parameters.Add(prmId)
 
-		MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "CreerUneCirculation")
+		Try
+			MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "CreerUneCirculation")
 
-		' Valid only after ExecuteNonQuery has run. The value is parsed through its string form
-		' into a Long.
-		unite.Id = Long.Parse(prmId.Value.ToString())
-
-		If Not command Is Nothing Then
-			command.Dispose()
-		End If
+			' Valid only after ExecuteNonQuery has run. The value is parsed through its string form
+			' into a Long.
+			unite.Id = Long.Parse(prmId.Value.ToString())
+		Finally
+			If Not command Is Nothing Then
+				command.Dispose()
+			End If
+		End Try
 
 	End Sub
 
@@ -348,11 +350,13 @@ Public MustInherit Class OracleCirculationDAL
 		parm = CreateParameter(command, "idcirculation")
 		parm.Value = unite.Id
 
-        MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "MettreAjourUneCirculation")
-
-        If Not command Is Nothing Then
-            command.Dispose()
-        End If
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "MettreAjourUneCirculation")
+        Finally
+            If Not command Is Nothing Then
+                command.Dispose()
+            End If
+        End Try
 
     End Sub
 
@@ -424,11 +428,13 @@ Public MustInherit Class OracleCirculationDAL
 		parm.Value = unite.Id
 		command.Parameters.Add(parm)
 
-        MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "SupprimerUneCirculation")
-
-        If Not command Is Nothing Then
-            command.Dispose()
-        End If
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "SupprimerUneCirculation")
+        Finally
+            If Not command Is Nothing Then
+                command.Dispose()
+            End If
+        End Try
 
 	End Sub
 
