@@ -168,7 +168,7 @@ Partial Public Class OracleContenantReportEntityDAL
                 AddParamToCommand(cmd, "seriecontenant" & CStr(nombre), OracleDbType.Varchar2, strSerieContenant)
             End If
         Next
-        If nombre > 1 And UBound(serieContenant) > 0 Then
+        If nombre > 0 And UBound(serieContenant) > 0 Then
             cmd.CommandText &= ") "
         End If
 
@@ -191,7 +191,7 @@ Partial Public Class OracleContenantReportEntityDAL
                 AddParamToCommand(cmd, "disposition" & CStr(nombre), OracleDbType.Varchar2, delaisdispo)
             End If
         Next
-        If nombre > 1 And UBound(disposition) > 0 Then
+        If nombre > 0 And UBound(disposition) > 0 Then
             cmd.CommandText &= ") "
         End If
         ' unitAdmList must not be Nothing. An empty list adds no restriction. The restriction
