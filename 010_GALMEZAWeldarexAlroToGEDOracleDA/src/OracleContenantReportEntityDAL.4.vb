@@ -92,9 +92,9 @@ Partial Public Class OracleContenantReportEntityDAL
         ' A DateTime compared with Nothing is compared with its default value, so the date
         ' filter applies only when both bounds are set.
         If DateCreationDe <> Nothing And DateCreationA <> Nothing Then
-            cmd.CommandText &= " and OBJET.CREELE between :dateCreationDe and :dateCreationA"
+            cmd.CommandText &= " and OBJET.CREELE >= :dateCreationDe and OBJET.CREELE < :dateCreationA"
             OracleCommon.AddParamToCommand(cmd, "dateCreationDe", OracleDbType.Date, DateCreationDe)
-            ' Adding a day keeps the whole end day, since BETWEEN is inclusive at both ends. A
+            ' Adding a day keeps the whole end day, since the upper bound is exclusive. A
             ' record created at 15:30 on the end day falls before the next midnight, so it is
             ' kept.
             OracleCommon.AddParamToCommand(cmd, "dateCreationA", OracleDbType.Date, DateCreationA.AddDays(1))
@@ -174,7 +174,7 @@ Partial Public Class OracleContenantReportEntityDAL
         ' Unlike the box report, the date and unit filters here test OBJET, the summary, not
         ' the box.
         If DateCreationDe <> Nothing And DateCreationA <> Nothing Then
-            cmd.CommandText &= " and OBJET.CREELE between :dateCreationDe and :dateCreationA"
+            cmd.CommandText &= " and OBJET.CREELE >= :dateCreationDe and OBJET.CREELE < :dateCreationA"
             OracleCommon.AddParamToCommand(cmd, "dateCreationDe", OracleDbType.Date, DateCreationDe)
             OracleCommon.AddParamToCommand(cmd, "dateCreationA", OracleDbType.Date, DateCreationA.AddDays(1))
         End If
