@@ -89,6 +89,10 @@ Partial Public Class OracleContenantReportEntityDAL
                         ' The summary pass gets a new command because the detailed command's text
                         ' and parameters already hold that pass's filters and ORDER BY. Appending
                         ' to it again would duplicate them.
+                        If rdr IsNot Nothing Then
+                            rdr.Dispose()
+                        End If
+                        cmdToExecute.Dispose()
                         cmdToExecute = New OracleCommand()
                         rdr = Nothing
                         cmdToExecute.CommandType = CommandType.Text
@@ -114,17 +118,17 @@ Partial Public Class OracleContenantReportEntityDAL
                 End If
 
                 ' A Date left at Nothing is the default date and means no bound. Both ends must be
-                ' set for the filter to apply. The upper bound is moved one day later because the
-                ' column can hold a time of day. BETWEEN then keeps any value on the chosen last
-                ' day, and midnight of the following day also matches.
+                ' set for the filter to apply. The upper bound is moved one day later and excluded,
+                ' because the column can hold a time of day. Any value on the chosen last day is
+                ' kept, and midnight of the following day is not.
                 If ucDateTraitementPrevueDe <> Nothing And ucDateTraitementPrevueA <> Nothing Then
-                    cmdToExecute.CommandText &= " and SYGID_CONTENANT.DISPOSITIONPREVUE between :DateTraitementPrevueDe and :DateTraitementPrevueA"
+                    cmdToExecute.CommandText &= " and SYGID_CONTENANT.DISPOSITIONPREVUE >= :DateTraitementPrevueDe and SYGID_CONTENANT.DISPOSITIONPREVUE < :DateTraitementPrevueA"
                     OracleCommon.AddParamToCommand(cmdToExecute, "DateTraitementPrevueDe", OracleDbType.Date, ucDateTraitementPrevueDe)
                     OracleCommon.AddParamToCommand(cmdToExecute, "DateTraitementPrevueA", OracleDbType.Date, ucDateTraitementPrevueA.AddDays(1))
                 End If
 
                 If ucDateTraitementReelleDe <> Nothing And ucDateTraitementReelleA <> Nothing Then
-                    cmdToExecute.CommandText &= " and SYGID_CONTENANT.DATEREELLE between :DateTraitementReelleDe and :DateTraitementReelleA"
+                    cmdToExecute.CommandText &= " and SYGID_CONTENANT.DATEREELLE >= :DateTraitementReelleDe and SYGID_CONTENANT.DATEREELLE < :DateTraitementReelleA"
                     OracleCommon.AddParamToCommand(cmdToExecute, "DateTraitementReelleDe", OracleDbType.Date, ucDateTraitementReelleDe)
                     OracleCommon.AddParamToCommand(cmdToExecute, "DateTraitementReelleA", OracleDbType.Date, ucDateTraitementReelleA.AddDays(1))
                 End If
@@ -207,7 +211,7 @@ Partial Public Class OracleContenantReportEntityDAL
                     End If
                 Next
                 ' This closes the parenthesis opened for the OR group.
-                If i > 1 And UBound(disposition) > 0 Then
+                If i > 0 And UBound(disposition) > 0 Then
                     cmdToExecute.CommandText &= ") "
                 End If
 
