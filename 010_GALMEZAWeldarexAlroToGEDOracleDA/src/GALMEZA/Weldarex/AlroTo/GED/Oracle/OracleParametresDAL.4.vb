@@ -519,7 +519,7 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
                     OracleCommon.AddParamToCommand(daoCommand, "delegationgrantpermissions", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.DelegationGrantPermissions))
                     OracleCommon.AddParamToCommand(daoCommand, "addattachmentsinmergepreview", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.AddAttachmentsInMergePreview))
                     OracleCommon.AddParamToCommand(daoCommand, "propagatepermisivesecurity", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.PropagatePermissiveSecurity))
-                    OracleCommon.AddParamToCommand(daoCommand, "blockeditforminapproval", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.PropagatePermissiveSecurity))
+                    OracleCommon.AddParamToCommand(daoCommand, "blockeditforminapproval", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.BlockEditFormInApproval))
                     ' The WHERE clause is bound last and selects the one row by IdParametres. The
                     ' row count from ExecuteNonQuery is not checked, so an id that matches no row
                     ' changes nothing in the table and raises no error. The key/value settings
