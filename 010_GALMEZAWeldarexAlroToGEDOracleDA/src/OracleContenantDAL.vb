@@ -249,6 +249,7 @@ Public Class OracleContenantDAL
         ' ID 0 is rejected: IDCONTENANT is the join key to OBJET.
         If unite.ID = 0 Then
             m_logger.Error("Erreur à l'exécution de la fonction 'CreerUnContenant',Id Contenant ne devrait pas etre 0")
+            aCommand.Dispose()
             Throw New DALException("Id Contenant ne devrait pas etre 0")
         End If
 
@@ -462,12 +463,14 @@ Public Class OracleContenantDAL
             command.Connection = ConnextionOracle
             Session.BindToTransaction(command)
             command.CommandType = CommandType.Text
+            ' Each placeholder appears in both branches of the union, so parameters are bound by name.
+            command.BindByName = True
             command.CommandText = selectClauseForDeposit
 
             command.CommandText = command.CommandText.Replace("O.SUPPRIME <> 'O' ", "O.SUPPRIME <> 'O' ")
 
             If securUnitAdmGrantReadList.Count > 0 Then
-                command.CommandText &= FormatUnitAdmSecurityString(securUnitAdmList, confidentialityLevelList, securUnitAdmGrantReadList)
+                command.CommandText = command.CommandText.Replace("O.SUPPRIME <> 'O' ", "O.SUPPRIME <> 'O' " & FormatUnitAdmSecurityString(securUnitAdmList, confidentialityLevelList, securUnitAdmGrantReadList))
             End If
 
 
@@ -737,10 +740,13 @@ Public Class OracleContenantDAL
         aCommand.Parameters.Add(whereParam)
 
         aCommand.CommandText = String.Format(updateClause, setClause.ToString.TrimEnd(","c, " "c))
-        MyTableConfiguration.Handler(Of Integer)(New Throwable(Of Integer)(AddressOf aCommand.ExecuteNonQuery), "CreerUneCirculation")
-        If aCommand IsNot Nothing Then
-            aCommand.Dispose()
-        End If
+        Try
+            MyTableConfiguration.Handler(Of Integer)(New Throwable(Of Integer)(AddressOf aCommand.ExecuteNonQuery), "CreerUneCirculation")
+        Finally
+            If aCommand IsNot Nothing Then
+                aCommand.Dispose()
+            End If
+        End Try
     End Sub
 
 
