@@ -516,14 +516,16 @@ Public Class OracleContenuSommaireDAL
 
         ' COUNT(*) always yields one row. The TryParse fallback keeps the result at 0 if the
         ' value does not parse as a Long.
-        If Not Long.TryParse(aCommand.ExecuteScalar().ToString, resultCount) Then
-            resultCount = 0
-        End If
-
-        If aCommand IsNot Nothing Then
-            aCommand.Dispose()
-            aCommand = Nothing
-        End If
+        Try
+            If Not Long.TryParse(aCommand.ExecuteScalar().ToString, resultCount) Then
+                resultCount = 0
+            End If
+        Finally
+            If aCommand IsNot Nothing Then
+                aCommand.Dispose()
+                aCommand = Nothing
+            End If
+        End Try
 
         Return resultCount
     End Function
