@@ -82,12 +82,12 @@ Partial Public Class MssqlContenantReportEntityDAL
         ' Comparing a DateTime to Nothing compares it to DateTime.MinValue. The date filter
         ' applies only when both bounds are set.
         If (DateCreationDe <> Nothing And DateCreationA <> Nothing) Then
-            cmd.CommandText &= " and OBJET.CREELE between @dateCreationDe and @dateCreationA"
+            cmd.CommandText &= " and OBJET.CREELE >= @dateCreationDe and OBJET.CREELE < @dateCreationA"
 
             Dim deDate As DateTime = DateCreationDe
-            ' BETWEEN is inclusive, so moving the upper bound to midnight of the next day keeps
-            ' everything created during the last day. A row stamped exactly at that midnight is
-            ' also included.
+            ' The upper bound is exclusive, so moving it to midnight of the next day keeps
+            ' everything created during the last day, and a row stamped exactly at that midnight
+            ' is not included.
             Dim aDate As DateTime = DateCreationA.AddDays(1)
 
             Commun.Mssql.MssqlCommun.AddParamToCommand(cmd, "dateCreationDe", SqlDbType.DateTime, deDate)
@@ -203,7 +203,7 @@ Partial Public Class MssqlContenantReportEntityDAL
 
 
         If (DateCreationDe <> Nothing And DateCreationA <> Nothing) Then
-            cmd.CommandText &= " and OBJET.CREELE between @dateCreationDe and @dateCreationA"
+            cmd.CommandText &= " and OBJET.CREELE >= @dateCreationDe and OBJET.CREELE < @dateCreationA"
 
             Dim deDate As DateTime = DateCreationDe
             Dim aDate As DateTime = DateCreationA.AddDays(1)
