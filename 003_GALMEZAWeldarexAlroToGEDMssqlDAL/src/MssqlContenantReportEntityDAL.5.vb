@@ -99,6 +99,7 @@ Partial Public Class MssqlContenantReportEntityDAL : Inherits MssqlObjetDAL : Im
                         If Not oReader Is Nothing AndAlso Not oReader.IsClosed Then
                             oReader.Close()
                         End If
+                        oCommand.Dispose()
                         oCommand = New SqlClient.SqlCommand
                         oReader = Nothing
                         oCommand.CommandType = CommandType.Text
@@ -124,17 +125,17 @@ Partial Public Class MssqlContenantReportEntityDAL : Inherits MssqlObjetDAL : Im
 
                 'Gestion de la date de disposition
                 If ucDateTraitementPrevueDe <> Nothing And ucDateTraitementPrevueA <> Nothing Then
-                    oCommand.CommandText += " AND SYGID_CONTENANT.DISPOSITIONPREVUE BETWEEN @DateTraitementPrevueDe AND @DateTraitementPrevueA "
+                    oCommand.CommandText += " AND SYGID_CONTENANT.DISPOSITIONPREVUE >= @DateTraitementPrevueDe AND SYGID_CONTENANT.DISPOSITIONPREVUE < @DateTraitementPrevueA "
                     MssqlCommun.AddParamToCommand(oCommand, "DateTraitementPrevueDe", SqlDbType.DateTime, ucDateTraitementPrevueDe)
                     ' One day is added so rows stamped at any time on the last selected day
                     ' are included. An end date of March 31 becomes April 1 at midnight, which
-                    ' BETWEEN also includes.
+                    ' the upper bound excludes.
                     MssqlCommun.AddParamToCommand(oCommand, "DateTraitementPrevueA", SqlDbType.DateTime, CDate(ucDateTraitementPrevueA).AddDays(1))
                 End If
 
                 'Gestion de la date réelle
                 If ucDateTraitementReelleDe <> Nothing And ucDateTraitementReelleA <> Nothing Then
-                    oCommand.CommandText += " AND SYGID_CONTENANT.DATEREELLE BETWEEN @DateTraitementReelleDe AND @DateTraitementReelleA "
+                    oCommand.CommandText += " AND SYGID_CONTENANT.DATEREELLE >= @DateTraitementReelleDe AND SYGID_CONTENANT.DATEREELLE < @DateTraitementReelleA "
                     MssqlCommun.AddParamToCommand(oCommand, "DateTraitementReelleDe", SqlDbType.DateTime, ucDateTraitementReelleDe)
                     MssqlCommun.AddParamToCommand(oCommand, "DateTraitementReelleA", SqlDbType.DateTime, CDate(ucDateTraitementReelleA).AddDays(1))
                 End If
