@@ -224,6 +224,7 @@ Public Class MssqlContenantDAL
 		' and 0 would never match an OBJET row.
 		If unite.ID = 0 Then
 			m_logger.Error("Erreur à l'exécution de la fonction 'CreerUnContenant'")
+			creerUnContainerCommand.Dispose()
 			Throw New DALException("Id Contenant ne devrait pas etre 0")
 		End If
 		Me.Session.BindToTransaction(creerUnContainerCommand)
@@ -885,15 +886,17 @@ Public Class MssqlContenantDAL
 
 		End With
 
-		MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "MettreAJourUnContenant")
+		Try
+			MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "MettreAJourUnContenant")
 
-		If beginTransaction Then
-			Me.Session.CommitTransaction()
-		End If
-
-		If Not command Is Nothing Then
-			command.Dispose()
-		End If
+			If beginTransaction Then
+				Me.Session.CommitTransaction()
+			End If
+		Finally
+			If Not command Is Nothing Then
+				command.Dispose()
+			End If
+		End Try
 	End Sub
 
 	''' <summary>
