@@ -663,6 +663,35 @@ Public Class GedPhysicalArchivesDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub TransferSlip_BoxPlannedForTheDayAfterTheRangeIsLeftOut()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim plan As Calendrier = NewCalendar(session, idConvention)
+            Dim box As Contenant = NewContainer(session, Convention.GetConvention(idConvention, session), Contenant.ETAT.SEMI_ACTIF)
+            Call New ContenuSommaire With {.Titre = "Factures", .IdConvention = idConvention, .IDParent = box.ID, .IdContenant = box.ID, .Quantite = 1,
+                .IdRegle = plan.CalendrierRegleConservation.ID, .IdTypeDeContenant = box.IdTypeDeContenant,
+                .IdCodeClassificationDebut = plan.CalendrierCodeClassification.ID, .IdCodeClassificationFin = plan.CalendrierCodeClassification.ID}.Save(session)
+            box.DispositionPrevu = New Date(2031, 3, 1)
+            box.Save(session)
+
+            ' February 2031 chosen: a box planned for March 1st is outside it.
+            Dim slip = ContenantReportEntity.GetBordereauTransfert(session, "Detailed", idConvention, "TOUS", "TOUS", "TOUS", "TOUS", "TOUS", New Date(2031, 2, 1), New Date(2031, 2, 28), Nothing, Nothing,
+                New String() {}, New String() {}, New String() {}, New List(Of Long), 5, Parametres.GetParameters(session, idConvention))
+            Assert.Empty(slip)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TransferSlip_AllTickedBesideOneDisposition()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim slip = ContenantReportEntity.GetBordereauTransfert(session, "Detailed", idConvention, "TOUS", "TOUS", "TOUS", "TOUS", "TOUS", Nothing, Nothing, Nothing, Nothing,
+                New String() {}, New String() {}, New String() {"Tous", "Destruction"}, New List(Of Long), 5, Parametres.GetParameters(session, idConvention))
+            Assert.Empty(slip)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Security: administrative units and their rights, object ACLs, confidentiality; users, roles, profiles, logins.</summary>
