@@ -280,6 +280,22 @@ Public Class GedSettingsDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ConventionParameters_NewRepositoryKeepsBlockEditInApproval()
+        Using session As DALSession = Factory.OpenSession()
+            Assert.True(Parametres.GetParameters(session, NewConvention(session)).BlockEditFormInApproval)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ConventionParameters_SavedUnchangedKeepBlockEditInApproval()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Call New ParametresContexte(session).MettreAJourUnParametre(Parametres.GetParameters(session, idConvention))
+            Assert.True(Parametres.GetParameters(session, idConvention).BlockEditFormInApproval)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Folders moved and duplicated; metadata, uniqueness group and taxonomy given to a folder.</summary>
