@@ -868,6 +868,18 @@ Public Class GedSecurityDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub UserFunction_TheOnlyFunctionOfAUserCannotBeDeleted()
+        Using session As DALSession = Factory.OpenSession()
+            Dim userName As String = NewCode("agent")
+            Call New UsagerFonctions With {.UserName = userName, .TitreFonction = "Archiviste"}.Save(session)
+            Dim onlyFunction As UsagerFonctions = UsagerFonctions.FetchUsagerFonctionsList(userName, False, session).Single()
+            Dim canDelete As Boolean = True
+            onlyFunction.CanDeleteUsagerFonction(session, canDelete)
+            Assert.False(canDelete)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Work: tasks and their models, council sessions, dynamic forms.</summary>
