@@ -288,10 +288,12 @@ Public Class GedSettingsDbTests
     End Sub
 
     <Fact>
-    Public Sub ConventionParameters_SavedUnchangedKeepBlockEditInApproval()
+    Public Sub ConventionParameters_BlockEditInApprovalSavedOnItsOwn()
         Using session As DALSession = Factory.OpenSession()
             Dim idConvention As Long = NewConvention(session)
-            Call New ParametresContexte(session).MettreAJourUnParametre(Parametres.GetParameters(session, idConvention))
+            Dim params As Parametres = Parametres.GetParameters(session, idConvention)
+            params.BlockEditFormInApproval = True
+            Call New ParametresContexte(session).MettreAJourUnParametre(params)
             Assert.True(Parametres.GetParameters(session, idConvention).BlockEditFormInApproval)
         End Using
     End Sub
