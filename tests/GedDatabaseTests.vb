@@ -710,6 +710,24 @@ Public Class GedPhysicalArchivesDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ContainersByDeposit_AUserSeesOnlyTheUnitsHeMayRead()
+        Using session As DALSession = Factory.OpenSession()
+            Dim convention As Convention = Convention.GetConvention(NewConvention(session), session)
+            Dim readable As New UniteAdministrative With {.Code = NewCode("UA"), .Description = "Greffe", .Convention = convention}
+            readable.Save(session)
+            Dim other As New UniteAdministrative With {.Code = NewCode("UA"), .Description = "Finances", .Convention = convention}
+            other.Save(session)
+            Dim container As Contenant = NewContainer(session, convention, Contenant.ETAT.ACTIF)
+            container.IdUniteAdministrative = other.Id
+            container.Save(session)
+            Using containers As New ContenantContexte(session)
+                Dim found = containers.FindContainersByDeposit(session, "", convention.ID, "T", New List(Of Long) From {readable.Id}, New List(Of Integer), New List(Of Long))
+                Assert.DoesNotContain(found, Function(c) c.ID = container.ID)
+            End Using
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Security: administrative units and their rights, object ACLs, confidentiality; users, roles, profiles, logins.</summary>
