@@ -891,6 +891,7 @@ Public Class GedSecurityDbTests
     <Fact>
     Public Sub UserFunction_TheOnlyFunctionOfAUserCannotBeDeleted()
         Using session As DALSession = Factory.OpenSession()
+            Call New UsagerFonctions With {.UserName = NewCode("agent"), .TitreFonction = "Greffier"}.Save(session)
             Dim userName As String = NewCode("agent")
             Call New UsagerFonctions With {.UserName = userName, .TitreFonction = "Archiviste"}.Save(session)
             Dim onlyFunction As UsagerFonctions = UsagerFonctions.FetchUsagerFonctionsList(userName, False, session).Single()
