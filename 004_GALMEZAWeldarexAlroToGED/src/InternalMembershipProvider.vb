@@ -38,7 +38,7 @@ Public Class InternalMembershipProvider
         m_minRequiredNonAlphanumericCharacters = Convert.ToInt32(GetInitParam("minRequiredNonAlphanumericCharacters", "2", config))
         m_minRequiredPasswordLength = Convert.ToInt32(GetInitParam("minRequiredPasswordLength", "8", config))
         m_passwordAttemptWindow = Convert.ToInt32(GetInitParam("passwordAttemptWindow", "5", config))
-        m_passwordStrengthRegularExpression = "^(?=.*[a-z])(?=.*[A-Z])(?=.*\d)(?=.*[@$!%*?&#-+/])[A-Za-z\d@$!%*?&#-+/]{10,35}$"
+        m_passwordStrengthRegularExpression = "^(?=.*[a-z])(?=.*[A-Z])(?=.*\d)(?=.*[@$!%*?&#\-+/])[A-Za-z\d@$!%*?&#\-+/]{" & m_minRequiredPasswordLength.ToString() & ",35}$"
         m_requiresQuestionAndAnswer = Convert.ToBoolean(GetInitParam("requiresQuestionAndAnswer", "true", config))
         m_requiresUniqueEmail = Convert.ToBoolean(GetInitParam("requiresUniqueEmail", "false", config))
         m_newPasswordLength = Convert.ToInt32(GetInitParam("newPasswordLength", "10", config))
@@ -269,7 +269,7 @@ Public Class InternalMembershipProvider
             Dim user As IMembershipProviderDAL = GetDAL(ds)
             Dim userToModify As MembershipUserData = user.GetUser(username)
             userToModify.PasswordQuestion = newPasswordQuestion
-            userToModify.PasswordReponse = newPasswordAnswer
+            userToModify.PasswordReponse = EncodePassword(newPasswordAnswer)
             user.UpdateUser(userToModify)
             ds.CommitTransaction()
             Return True
@@ -343,7 +343,11 @@ Public Class InternalMembershipProvider
             dal.CreateUser(myNewUser)
             u = myNewUser.ToMembershipUser(Name)
             'MRU, memorization of the last used url
-            CreateOrUpdatePreferenceURL("~/Council/ManageCalendrierSeances.aspx", UserPreferenceKey.CouncilCalendarURL, myNewUser.Id)
+            Try
+                CreateOrUpdatePreferenceURL("~/Council/ManageCalendrierSeances.aspx", UserPreferenceKey.CouncilCalendarURL, myNewUser.Id)
+            Catch prefEx As Exception
+                m_logger.[Error](prefEx.Message, prefEx)
+            End Try
             status = MembershipCreateStatus.Success
         Catch ex As Exception
             m_logger.[Error](ex.Message, ex)
@@ -521,6 +525,9 @@ Public Class InternalMembershipProvider
             ds = OpenSession()
             Dim user As IMembershipProviderDAL = GetDAL(ds)
             myUser = user.GetUser(providerUserKey)
+            If myUser Is Nothing Then
+                Return Nothing
+            End If
             Dim u As MembershipUser = myUser.ToMembershipUser(Me.Name)
             If userIsOnline Then
                 myUser.DateDerniereActivite = Date.Now
@@ -733,6 +740,8 @@ Public Class InternalMembershipProvider
             End If
 
         Catch ex As Exception
+            m_logger.[Error](ex.Message, ex)
+            Throw New ProviderException(ex.Message, ex)
         Finally
             If ds IsNot Nothing Then
                 ds.Dispose()
@@ -760,22 +769,25 @@ Public Class InternalMembershipProvider
 
     Private Sub CreateOrUpdatePreferenceURL(url As String, preference As UserPreferenceKey, userId As Long)
         Dim ds As DALSession = GEDEntite.DALFactory.OpenSession()
+        Try
+            Dim userPreferenceDAL As IUserPreferenceDAL = CType(GEDEntite.DALFactory.GetDAL(ds, "UserPreference"), IUserPreferenceDAL)
+            Dim userPreference As GED.DAL.UserPreference = userPreferenceDAL.GetByUserGroupAndKey(userId, UserPreferenceGroup.Application, CInt(preference))
 
-        Dim userPreferenceDAL As IUserPreferenceDAL = CType(GEDEntite.DALFactory.GetDAL(ds, "UserPreference"), IUserPreferenceDAL)
-        Dim userPreference As GED.DAL.UserPreference = userPreferenceDAL.GetByUserGroupAndKey(userId, UserPreferenceGroup.Application, CInt(preference))
+            If userPreference IsNot Nothing Then
+                userPreference.Value = url
+            Else
+                userPreference = New GED.DAL.UserPreference
+                userPreference.ID = 0
+                userPreference.UserID = userId
+                userPreference.Group = UserPreferenceGroup.Application
+                userPreference.Key = CInt(preference)
+                userPreference.Value = url
+            End If
 
-        If userPreference IsNot Nothing Then
-            userPreference.Value = url
-        Else
-            userPreference = New GED.DAL.UserPreference
-            userPreference.ID = 0
-            userPreference.UserID = userId
-            userPreference.Group = UserPreferenceGroup.Application
-            userPreference.Key = CInt(preference)
-            userPreference.Value = url
-        End If
-
-        userPreference.Save(ds)
+            userPreference.Save(ds)
+        Finally
+            ds.Dispose()
+        End Try
     End Sub
 
 
