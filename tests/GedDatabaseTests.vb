@@ -377,6 +377,22 @@ Public Class GedFolderDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub MetadataGroup_SavedAgainKeepsItsModels()
+        Using session As DALSession = Factory.OpenSession()
+            Dim model As New ModeleMetadonnee(NewCode("Poste_"), MetadataTypes.Texte) With {.Taille = 20, .ApplyToFolder = True, .Obligatoire = "0"}
+            model.Save(session)
+            Dim group As New GroupeMetadonnee With {.Titre = NewCode("Fiche "), .Description = "Fiche"}
+            group.Save(session)
+            group.AssocierModele(model, session)
+
+            Dim stored As GroupeMetadonnee = GroupeMetadonnee.GetGroupeMetadonnee(session, group.Id)
+            stored.Description = "Fiche employe"
+            stored.Save(session)
+            Assert.Equal({model.Id}, GroupeMetadonnee.GetGroupeMetadonnee(session, group.Id).ModelMetaList.Select(Function(m) m.Id))
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Classification plan, retention rules, their calendar on an object, rule collections.</summary>
@@ -899,6 +915,44 @@ Public Class GedSecurityDbTests
             onlyFunction.CanDeleteUsagerFonction(session, canDelete)
             Assert.False(canDelete)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub Users_APasswordWhoseSpecialCharacterIsAHyphenIsAccepted()
+        Dim userName As String = NewCode("h")
+        Dim membership As New InternalMembershipProvider()
+        membership.Initialize("AlroTo", New System.Collections.Specialized.NameValueCollection From {{"requiresQuestionAndAnswer", "false"}})
+        Dim status As Web.Security.MembershipCreateStatus
+        membership.CreateUser(userName, "Secret-2024ab", userName & "@example.org", "Ville natale?", "Quebec", True, Nothing, status)
+        Assert.Equal(Web.Security.MembershipCreateStatus.Success, status)
+        Assert.True(membership.ValidateUser(userName, "Secret-2024ab"))
+    End Sub
+
+    <Fact>
+    Public Sub Users_PasswordResetWithTheAnswerChangedBefore()
+        Dim userName As String = NewCode("q")
+        Dim membership As New InternalMembershipProvider()
+        membership.Initialize("AlroTo", New System.Collections.Specialized.NameValueCollection From {{"EnablePasswordReset", "true"}})
+        Dim status As Web.Security.MembershipCreateStatus
+        membership.CreateUser(userName, "Secret#2024ab", userName & "@example.org", "Ville natale?", "Quebec", True, Nothing, status)
+        Assert.True(membership.ChangePasswordQuestionAndAnswer(userName, "Secret#2024ab", "Premier animal?", "Chat"))
+        Dim newPassword As String = membership.ResetPassword(userName, "Chat")
+        Assert.True(membership.ValidateUser(userName, newPassword))
+    End Sub
+
+    <Fact>
+    Public Sub Profiles_FoundByUserName()
+        Dim userName As String = NewCode("p")
+        Using session As DALSession = Factory.OpenSession()
+            Dim profileDal As IProfileProviderDAL = CType(Factory.GetDAL(session, "ProfileProvider"), IProfileProviderDAL)
+            profileDal.InsertProfileData(New ProfileData With {.UserName = userName, .Prenom = "Luc", .Nom = "Roy", .TypeOfUser = Enums.UserType.Standard}, New ProfileUserHistoUtils(), True, True)
+        End Using
+        Dim profiles As New InternalProfileProvider()
+        profiles.Initialize("AlroTo", New System.Collections.Specialized.NameValueCollection())
+        Dim total As Integer
+        ' The data layer counts pages from 1, as DeleteInactiveProfiles asks for its page.
+        Dim found As Web.Profile.ProfileInfoCollection = profiles.FindProfilesByUserName(Web.Profile.ProfileAuthenticationOption.All, userName, 1, 10, total)
+        Assert.Equal({userName}, found.Cast(Of Web.Profile.ProfileInfo)().Select(Function(p) p.UserName))
     End Sub
 
 End Class
