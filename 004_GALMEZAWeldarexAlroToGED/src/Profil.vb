@@ -311,7 +311,11 @@ Public Class ProfileRechercheSIS
         objSession = DALFactory.OpenSession
         ' The session opened here is passed to the session overload, which runs the read in
         ' it.
-        Return GetOptionsForProfileRecherche(IdProfileRecherche, objSession)
+        Try
+            Return GetOptionsForProfileRecherche(IdProfileRecherche, objSession)
+        Finally
+            objSession.Dispose()
+        End Try
     End Function
 
     ''' <summary>
@@ -749,6 +753,8 @@ Public Class ProfileSecurite
         Catch ex As Exception  ' Any database error.
             m_logger.Error("Erreur à l'exécution de la méthode 'GetAllProfileSecurite'", ex)
             Throw
+        Finally
+            objSession.Dispose()
         End Try
 
         Return objProfiles
@@ -778,6 +784,8 @@ Public Class ProfileSecurite
             ' absorbed.
             m_logger.Error("Erreur à l'exécution de la méthode 'GetProfileSecuriteForUser'", ex)
             Throw
+        Finally
+            objSession.Dispose()
         End Try
         Return objProfiles
 
@@ -794,7 +802,11 @@ Public Class ProfileSecurite
         objSession = DALFactory.OpenSession
         ' The newly opened session is passed to the session overload, which runs the read in
         ' it.
-        Return GetRolesForProfileSecurite(IdProfileSecurite, objSession)
+        Try
+            Return GetRolesForProfileSecurite(IdProfileSecurite, objSession)
+        Finally
+            objSession.Dispose()
+        End Try
     End Function
 
     ''' <summary>
