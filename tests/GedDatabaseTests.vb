@@ -393,6 +393,19 @@ Public Class GedFolderDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Metadata_ListModelSavedAgainWithoutReadingItsValuesKeepsThem()
+        Using session As DALSession = Factory.OpenSession()
+            Dim model As New ModeleMetadonnee(NewCode("Statut_"), MetadataTypes.ListeValeurs) With {.Taille = 20, .ApplyToFolder = True, .Obligatoire = "0"}
+            model.ValeurList = New ModeleMetadonneeValeurList From {New ModeleMetadonneeValeur("Ouvert"), New ModeleMetadonneeValeur("Ferme")}
+            model.Save(session)
+
+            Dim stored As ModeleMetadonnee = ModeleMetadonnee.GetModeleMetadonnee(session, model.Id)
+            stored.Save(session)
+            Assert.Equal({"Ferme", "Ouvert"}, ModeleMetadonneeValeurList.GetModeleMetadonneeValeurList(session, model.Id).Select(Function(v) v.Valeur).OrderBy(Function(v) v).ToArray())
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Classification plan, retention rules, their calendar on an object, rule collections.</summary>
