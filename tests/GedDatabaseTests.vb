@@ -518,6 +518,15 @@ Public Class GedRetentionDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub RuleCollection_SavedWithoutRules()
+        Using session As DALSession = Factory.OpenSession()
+            Dim collection As New RecueilConservation With {.Nom = NewCode("Recueil "), .NoRecueil = NewCode("N")}
+            collection.Save(session)
+            Assert.Equal(collection.Nom, RecueilConservation.FetchRecueilConservation(session, collection.Id).Nom)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Physical archives: deposits, locations, containers and their contents, physical folders and documents.</summary>
