@@ -527,6 +527,15 @@ Public Class GedRetentionDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub RetentionRule_ChangedInactiveRemarkOfTheSecondaryCopyDetected()
+        Using session As DALSession = Factory.OpenSession()
+            Dim rule As RegleConservation = RegleConservation.GetRegleConservation(NewCalendar(session, NewConvention(session)).CalendrierRegleConservation.ID, session)
+            rule.ExemplaireSecondaire.RemarqueInactif = "Verser aux archives"
+            Assert.True(rule.ValiderModificationsRegleConservation(False, session))
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Physical archives: deposits, locations, containers and their contents, physical folders and documents.</summary>
