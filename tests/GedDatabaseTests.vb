@@ -775,6 +775,26 @@ Public Class GedPhysicalArchivesDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Location_MovedToADepositSinceDeletedIsSaved()
+        Using session As DALSession = Factory.OpenSession(), locations As New LocalisationDeBaseContexte()
+            Dim convention As Convention = Convention.GetConvention(NewConvention(session), session)
+            Dim physicalFolder As DossierPhysique = NewPhysicalFolder(session, convention, NewCalendar(session, convention.ID))
+            Dim location As New LocalisationDeBase With {.IdConvention = convention.ID, .IdDossierPhysique = physicalFolder.ID, .Local = "B-12"}
+            location.Save(session)
+            Dim deposits As New DepotContexte(session) With {.ConventionCourante = convention}
+            Dim deposit As New Depot With {.Code = NewCode("D"), .DepotDescription = "Entrepot ferme"}
+            deposits.CreerNouveauDepot(deposit)
+            deposit = deposits.FindDepotByCodeExactly(deposit.Code, convention.ID)
+            deposits.DeleteDepotId(deposit)
+
+            location = locations.ObtenirUneLocalisationDeBaseSelonDosPhys(physicalFolder.ID)
+            location.IdDepot = deposit.DepotId
+            location.Save(session)
+            Assert.Equal(deposit.DepotId, locations.ObtenirUneLocalisationDeBaseSelonDosPhys(physicalFolder.ID).IdDepot)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Security: administrative units and their rights, object ACLs, confidentiality; users, roles, profiles, logins.</summary>
