@@ -536,6 +536,21 @@ Public Class GedRetentionDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub RetentionRule_ModifiedAndSavedTwiceRecordsEachChangeOnce()
+        Using session As DALSession = Factory.OpenSession()
+            Dim rule As RegleConservation = RegleConservation.GetRegleConservation(NewCalendar(session, NewConvention(session)).CalendrierRegleConservation.ID, session)
+            rule.Titre = "Premier titre"
+            rule.Save(session)
+            rule.Titre = "Second titre"
+            rule.Save(session)
+
+            Dim events As EvenementList = CType(Factory.GetDAL(session, "evenement"), IEvenementDAL).GetListeEvenement(rule.ID, GEDEntiteTypes.RegleConservation, 0, -1)
+            Dim lastChange As Long = events.Cast(Of Evenement)().Where(Function(e) e.TypeEvenement = TypeEvenement.Modifier).Max(Function(e) e.IdEvenement)
+            Assert.Equal({"Second titre"}, History.GetHistoryListByEvenement(lastChange, session).Cast(Of History)().Select(Function(h) h.ColumnValue).ToArray())
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Physical archives: deposits, locations, containers and their contents, physical folders and documents.</summary>
