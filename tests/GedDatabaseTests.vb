@@ -1021,6 +1021,22 @@ Public Class GedSecurityDbTests
         Assert.Equal({userName}, found.Cast(Of Web.Profile.ProfileInfo)().Select(Function(p) p.UserName))
     End Sub
 
+    <Fact>
+    Public Sub AdministrativeUnit_AUsersRightsRemovedWithTheirHistory()
+        Using session As DALSession = Factory.OpenSession()
+            Dim convention As Convention = Convention.GetConvention(NewConvention(session), session)
+            Dim unit As New UniteAdministrative With {.Code = NewCode("UA"), .Description = "Service des finances", .Convention = convention}
+            unit.Save(session)
+            Dim rights As New UniteAdministrativeSecurity(unit.Id, True, True, False, False, True, -1) With {.UserName = "tester"}
+            rights.Save(session)
+
+            Dim history As New ProfileUserHistoUtils()
+            UniteAdministrativeSecurity.DeleteAllUniteAdmSecurity("tester", session, convention.ID, history)
+            Assert.DoesNotContain(UniteAdministrativeSecurity.GetAllUniteAdmSecurity("tester", session, convention.ID), Function(s) s.Iduniteadministrative = unit.Id)
+            Assert.Contains(history.historiqueList.Cast(Of History)(), Function(h) h.ColumnValue = unit.Code)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Work: tasks and their models, council sessions, dynamic forms.</summary>
