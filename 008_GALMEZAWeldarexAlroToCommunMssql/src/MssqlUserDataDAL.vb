@@ -554,7 +554,7 @@ Public Class MssqlUserDataDAL
             filters += "EST_EXPEDITEUR_DESTINATAIRE = '1'"
         End If
 
-        If Not String.IsNullOrEmpty(textSearch.Trim()) Then
+        If Not String.IsNullOrEmpty(textSearch.Trim()) AndAlso (typeSearch.ToLower() = "infosformat" OrElse typeSearch.ToLower() = "codeusager") Then
             If Not String.IsNullOrEmpty(filters) Then
                 filters += " AND "
             End If
