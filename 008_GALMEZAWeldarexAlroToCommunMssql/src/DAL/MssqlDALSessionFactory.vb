@@ -143,6 +143,7 @@ Public Class MssqlDALSessionFactory
         Dim currentSession As DALSession = Me.ThreadSession
         If Not currentSession Is Nothing Then
             currentSession.Dispose(True)
+            Me.ThreadSession = Nothing
         End If
 
     End Sub
