@@ -1037,6 +1037,19 @@ Public Class GedSecurityDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub UserToken_ALoadedTokenSavedAgainIsKept()
+        Dim idUsager As Long = 900000000L + New Random().Next(1000000)
+        Using session As DALSession = Factory.OpenSession()
+            UserToken.SaveUserToken(session, idUsager, New UserToken(0, idUsager, "jeton-1"))
+            Dim token As UserToken = UserToken.GetUserToken(idUsager, session)
+            token.Token = "jeton-2"
+            UserToken.SaveUserToken(session, idUsager, token)
+
+            Assert.Equal("jeton-2", UserToken.GetUserToken(idUsager, session)?.Token)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Work: tasks and their models, council sessions, dynamic forms.</summary>
@@ -1133,6 +1146,39 @@ Public Class GedWorkDbTests
             model.Save(session)
 
             Assert.Contains(TaskModel.GetTaskModelList(session, 0), Function(m) m.IdTaskModel = model.IdTaskModel)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TaskModel_OnlyActiveModelsListedWhenAsked()
+        Using session As DALSession = Factory.OpenSession()
+            Dim taskType As New TaskType With {.Titre = NewCode("Classement "), .Description = "Classer un document", .LLevel = 1}
+            taskType.Save(session)
+            Dim model As New TaskModel With {.Titre = NewCode("Modele "), .Description = "Ancien classement", .InactiveDate = Date.Today.AddDays(-1),
+                .IdTaskType = TaskType.GetTaskTypeList(session).Single(Function(t) t.Titre = taskType.Titre).Id}
+            model.Save(session)
+
+            Assert.DoesNotContain(TaskModel.GetTaskModelList(session, -1, False, True), Function(m) m.IdTaskModel = model.IdTaskModel)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TaskModel_ChildKeptOverSeveralSaves()
+        Using session As DALSession = Factory.OpenSession()
+            Dim taskType As New TaskType With {.Titre = NewCode("Circuit "), .Description = "Faire circuler un document", .LLevel = 1}
+            taskType.Save(session)
+            Dim idType As Long = TaskType.GetTaskTypeList(session).Single(Function(t) t.Titre = taskType.Titre).Id
+            Dim parent As New TaskModel With {.Titre = NewCode("Parent "), .Description = "Circuit complet", .IdTaskType = idType}
+            parent.Save(session)
+            Dim child As New TaskModel With {.Titre = NewCode("Etape "), .Description = "Premiere etape", .IdTaskType = idType}
+            child.Save(session)
+
+            parent.TaskModelParentToList.Add(New TaskModelParent(child.IdTaskModel, 0))
+            parent.Save(session)
+            parent.Save(session)
+            parent.Save(session)
+
+            Assert.Equal({child.IdTaskModel}, TaskModel.GetTaskModelList(session, parent.IdTaskModel).Select(Function(m) m.IdTaskModel).ToArray())
         End Using
     End Sub
 
