@@ -218,4 +218,16 @@ Public Class OracleBackendTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub UserData_SendersListedWhenSearchedByAnotherType()
+        Dim username As String = NewKey("mgagnon").ToLowerInvariant()
+        Using session As DALSession = m_factory.OpenSession()
+            Execute(session, "INSERT INTO PGDOC_PROFILE (USERNAME, PRENOM, NOM, ISEXPDEST) VALUES (:u, 'Marie', 'Gagnon', '1')", "u", username)
+            Execute(session, "INSERT INTO PGDOC_USAGER (USERNAME, EMAIL, ESTAPPROUVE) VALUES (:u, :email, '1')", "u", username, "email", username & "@example.org")
+
+            Dim senders As UserDataList = UserData.FindUsersAndFunctionsBy(session, "nom", "Gagnon", 0, True, False, False)
+            Assert.Contains(senders, Function(u) u.UserName = username)
+        End Using
+    End Sub
+
 End Class
