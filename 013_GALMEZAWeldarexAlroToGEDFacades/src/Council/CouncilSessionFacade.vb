@@ -1167,6 +1167,8 @@ Namespace Council
             'application de commentaire aux item, il y a commentaire a tout item et commentaire par item
 
             If Not item.LstComments Is Nothing AndAlso item.LstComments.Count > 0 Then
+                Dim spreadBeforeAdded As Boolean = False
+                Dim spreadAfterAdded As Boolean = False
                 For Each note As CouncilSession_ItemNote In item.LstComments
                     Dim appliedTo As Boolean = False
                     Dim appliedAfter As Boolean = False
@@ -1193,7 +1195,7 @@ Namespace Council
                                 noteForAllItemBefore = noteToShow
                                 noteBefore = noteForAllItemBefore
                                 appliedTo = True
-                            ElseIf Not String.IsNullOrEmpty(noteForAllItemBefore) Then
+                            ElseIf Not String.IsNullOrEmpty(noteForAllItemBefore) AndAlso String.IsNullOrEmpty(noteBefore) Then
                                 noteBefore = noteForAllItemBefore
                             End If
 
@@ -1201,7 +1203,8 @@ Namespace Council
                             ' text, then notes pushed from siblings, then the item's own note. For
                             ' example, all-items "X", sibling note "Y" and own note "Z" give "X<br
                             ' />Y<br />Z".
-                            GetNoteForItem(noteBefore, notesDicBefore, item, language, params)
+                            If appliedTo OrElse Not spreadBeforeAdded Then GetNoteForItem(noteBefore, notesDicBefore, item, language, params)
+                            spreadBeforeAdded = True
 
                             ' Notes with ApplyTo 2 or 3 are shown on their own item here.
                             ' GenerateComment and ChargeNoteToItem copy them only to the siblings
@@ -1226,11 +1229,12 @@ Namespace Council
                                 noteForAllItemAfter = noteToShow
                                 noteAfter = noteForAllItemAfter
                                 appliedAfter = True
-                            ElseIf Not String.IsNullOrEmpty(noteForAllItemAfter) Then
+                            ElseIf Not String.IsNullOrEmpty(noteForAllItemAfter) AndAlso String.IsNullOrEmpty(noteAfter) Then
                                 noteAfter = noteForAllItemAfter
                             End If
 
-                            GetNoteForItem(noteAfter, notesDicAfter, item, language, params)
+                            If appliedAfter OrElse Not spreadAfterAdded Then GetNoteForItem(noteAfter, notesDicAfter, item, language, params)
+                            spreadAfterAdded = True
 
                             If appliedAfter = False Then
                                 If String.IsNullOrEmpty(noteAfter) Then
