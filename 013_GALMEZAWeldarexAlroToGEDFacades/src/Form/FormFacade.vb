@@ -886,9 +886,7 @@ Public Class FormFacade
                 Dim username As String = UserData.GetUser(objSession, String.Empty, MyTrust.iDDelegateuserApproving, 0, False).UserName
                 MyUser = dalMembershipProvider.GetUser(username)
             Else
-                ' Takes the user at position rank - 1 of the list, not MyTrust, so the list order
-                ' must match NumberSort (NumberSort 1 at index 0).
-                MyUser = dalMembershipProvider.GetUser(listTrust(rank - 1).Username)
+                MyUser = dalMembershipProvider.GetUser(MyTrust.Username)
             End If
             If Not String.IsNullOrEmpty(MyUser.SignatureJson) Then
                 ' Keeps everything from "data:image" to the end of the JSON, then strips braces,
@@ -903,6 +901,7 @@ Public Class FormFacade
                 result = "<img src=""" & base64Value & """ style=""height: 75px;width: 220px;"" /> "
             End If
         End If
+        objSession.Dispose()
         Return result
     End Function
 
@@ -938,7 +937,7 @@ Public Class FormFacade
                 UserName = MyUserData.UserName
                 MyUser = dalMembershipProvider.GetUser(UserName)
             Else
-                MyUser = dalMembershipProvider.GetUser(listTrust(rank - 1).Username)
+                MyUser = dalMembershipProvider.GetUser(MyTrust.Username)
             End If
             If Not String.IsNullOrEmpty(MyUser.SignatureJson) Then
                 Dim serializer As New JavaScriptSerializer()
@@ -962,6 +961,7 @@ Public Class FormFacade
                 End If
             End If
         End If
+        objSession.Dispose()
         Return result
     End Function
 
@@ -990,6 +990,7 @@ Public Class FormFacade
         Else
             signature = String.Empty
         End If
+        objSession.Dispose()
 
         Return signature
     End Function
@@ -1085,7 +1086,7 @@ Public Class FormFacade
     Private Function CreateTableFromList(ByVal lstFileObjectTrustModel As SortableBindingList(Of FileObjectTrustModel), ByVal startIndex As Integer, ByVal getDate As Boolean, ByVal getNameString As Boolean, ByVal dalMembershipProvider As IMembershipProviderDAL) As String
         Dim columnCount As Integer = 0
         Dim result As String = "<table style=""width:100%; border:none;"">"
-        Dim count As Integer = lstFileObjectTrustModel.Count
+        Dim nextIndex As Integer = lstFileObjectTrustModel.Count
         Dim membershipList As New List(Of Commun.MembershipUserData)
         Dim lang As String = String.Empty
 
@@ -1095,6 +1096,7 @@ Public Class FormFacade
             ' Each table row holds at most three approvers; the rest go into a further table built
             ' by the recursive call at the end.
             If columnCount >= 3 Then
+                nextIndex = index
                 Exit For
             End If
             ' The walk stops at the first approver-level entry without an approval date, so only
@@ -1122,9 +1124,6 @@ Public Class FormFacade
                     columnCount += 1
                 End If
             Else
-                ' Records where the approved run ends; the recursion continues only while the next
-                ' start index is below this value.
-                count = index - 1
                 If lstFileObjectTrustModel(index).RankLevelApprover Then
                     Exit For
                 End If
@@ -1135,19 +1134,21 @@ Public Class FormFacade
 
         If getNameString Then
             columnCount = 0
+            Dim userIndex As Integer = 0
             result = result & "<tr>"
             For index As Integer = startIndex To lstFileObjectTrustModel.Count - 1
-                If columnCount >= 3 Then
+                If columnCount >= 3 OrElse userIndex >= membershipList.Count Then
                     Exit For
                 End If
                 If lstFileObjectTrustModel(index).ApprovalDateTime.HasValue AndAlso lstFileObjectTrustModel(index).RankLevelApprover Then
-                    ' membershipList holds users in the order their signatures were rendered, so
-                    ' the names row must skip exactly the same entries as the signature row for
-                    ' this index to match.
-                    Dim userInfo As Commun.MembershipUserData = membershipList(columnCount)
+                    ' membershipList holds one user per approved entry of the signature row, in
+                    ' list order, so userIndex pairs each approved entry with its own user.
+                    Dim userInfo As Commun.MembershipUserData = membershipList(userIndex)
+                    userIndex += 1
                     'DESERIALIZE AND CAST TO Dictionary
                     Dim serializer As New JavaScriptSerializer()
-                    Dim shipInfo As Dictionary(Of Object, Object) = serializer.Deserialize(Of Dictionary(Of Object, Object))(userInfo.SignatureJson)
+                    Dim shipInfo As Dictionary(Of Object, Object) = Nothing
+                    If Not String.IsNullOrEmpty(userInfo.SignatureJson) Then shipInfo = serializer.Deserialize(Of Dictionary(Of Object, Object))(userInfo.SignatureJson)
                     If shipInfo IsNot Nothing Then
                         If lstFileObjectTrustModel(index).iDDelegateuserApproving > 0 Then
                             Dim strNameProxy As String = Nothing
@@ -1205,12 +1206,12 @@ Public Class FormFacade
         Else
             ' No column rendered in the last row stops the recursion here, so a run without any
             ' signature cannot recurse forever.
-            startIndex = startIndex + columnCount
+            startIndex = nextIndex
             ' Example: five approved approver entries and no stop: the first call renders indexes
-            ' 0 to 2, startIndex becomes 3, count stays 5, and the recursive call renders 3 and 4.
-            ' The columnCount read here is that of the last row built (dates, else names, else
-            ' signatures).
-            If startIndex < count Then
+            ' 0 to 2, startIndex becomes 3, the entry after the third signature, and the recursive
+            ' call renders 3 and 4. The columnCount read here is that of the last row built (dates,
+            ' else names, else signatures).
+            If startIndex < lstFileObjectTrustModel.Count Then
                 result = result & CreateTableFromList(lstFileObjectTrustModel, startIndex, getDate, getNameString, dalMembershipProvider)
             End If
         End If
@@ -1247,6 +1248,7 @@ Public Class FormFacade
                 result = dateValue
             End If
         End If
+        objSession.Dispose()
         Return result
     End Function
 #End Region
