@@ -324,7 +324,7 @@ Partial Public Class ConversionWithAspose
 
                 Dim tmpItemText As String
                 If language = currentConv.Params.CSP_Language_1 Then
-                    tmpItemText = item.ItemText
+                    tmpItemText = If(item.ItemText, String.Empty)
                 Else
                     tmpItemText = item.ItemText2
                 End If
