@@ -246,6 +246,8 @@ Public Class OracleCouncilSessionDAL
                 Me.Session.BindToTransaction(objRawDataCommand)
                 OracleCommon.AddParamToCommand(objRawDataCommand, "rawDataId", OracleDbType.Int64, obj.MinutesHeaderID)
                 objRawDataCommand.ExecuteNonQuery()
+                objRawDataCommand.Dispose()
+                objRawDataCommand = Nothing
             ElseIf Not String.IsNullOrEmpty(obj.MinutesHeaderNomUnique) Then
                 AlroToUtils.DeleteFileFromDisk(obj.MinutesHeaderNomUnique)
             End If
@@ -278,6 +280,7 @@ Public Class OracleCouncilSessionDAL
             Throw New GALMEZA.Weldarex.AlroTo.Commun.DAL.DALException(String.Format(ERRORMESSAGE, "Delete") & ex.Message, ex)
         Finally
             If objCommand IsNot Nothing Then objCommand.Dispose()
+            If objRawDataCommand IsNot Nothing Then objRawDataCommand.Dispose()
         End Try
     End Function
 
@@ -583,9 +586,9 @@ Public Class OracleCouncilSessionDAL
                         'Save file on file system
                         objCouncilSession.MinutesFooterNomUnique = GALMEZA.Weldarex.AlroTo.Commun.AlroToUtils.WriteFileToDisk(objCouncilSession.MinutesFooterInputStream)
 
-                        objCouncilSession.MinutesFooterInputStream.Close()
                     End If
 
+                    objCouncilSession.MinutesFooterInputStream.Close()
                 End If
 
                 ' AssemblyType must be set. If it is Nothing, the NullReferenceException rolls
