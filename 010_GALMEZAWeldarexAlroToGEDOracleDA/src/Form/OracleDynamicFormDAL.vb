@@ -314,9 +314,9 @@ Public Class OracleDynamicFormDAL
 
                 ' Title and code searches become prefix matches: "rapport" is sent as "RAPPORT%",
                 ' while "Rap%" keeps its own wildcard and becomes "RAP%". Id searches get no
-                ' wildcard, so LIKE compares the whole id text. Trim runs after the % is added, so
-                ' "abc " becomes "ABC %".
-                If Not typeSearch.ToLower = "id" AndAlso Not textSearch(textSearch.Length - 1) = "%" Then textSearch = textSearch & "%"
+                ' wildcard, so LIKE compares the whole id text. Trim runs before the % is added, so
+                ' "abc " becomes "ABC%".
+                If Not typeSearch.ToLower = "id" AndAlso Not textSearch.Trim.EndsWith("%") Then textSearch = textSearch.Trim & "%"
                 OracleCommon.AddParamToCommand(oCmd, "textSearch", OracleDbType.Varchar2, textSearch.Trim.ToUpper)
 
             End If
@@ -492,6 +492,7 @@ Public Class OracleDynamicFormDAL
 
             'Commit de la transaction
             If bTransStarted Then Me.Session.CommitTransaction()
+            DynamicForm.IdOriginal = DynamicForm.Id
 
         Catch SQLex As Exception
             ' Only a transaction started here is rolled back. Otherwise the caller must roll back
@@ -504,7 +505,7 @@ Public Class OracleDynamicFormDAL
             If Not (oCmd Is Nothing) Then oCmd.Dispose()
         End Try
 
-        ' The same instance is returned, with IdOriginal left as it was.
+        ' The same instance is returned, with IdOriginal set to Id once saved.
         Return DynamicForm
     End Function
 #End Region
