@@ -316,7 +316,7 @@ Namespace Form
                         Else
                             OracleCommon.AddParamToCommand(objCommand, "codeclassidcsp", OracleDbType.Int64, .CodeClassIdCSP)
                         End If
-                        OracleCommon.AddParamToCommand(objCommand, "objectid", OracleDbType.Int64, .Id)
+                        OracleCommon.AddParamToCommand(objCommand, "objectid", OracleDbType.Int64, .IdObjet)
                         OracleCommon.AddParamToCommand(objCommand, "titrertf", OracleDbType.Varchar2, .TitreRTF)
                         OracleCommon.AddParamToCommand(objCommand, "titrertf2", OracleDbType.Varchar2, .TitreRTF2)
                         objCommand.ExecuteNonQuery()
