@@ -261,11 +261,11 @@ Namespace Form
                     End If
 
                     'Permet de faire la recherche mais uniquement sur le debut des champs, IE grace au % des que le code/titre est hors modele il n'est pas recuperé.
-                    If ((Not typeSearch.ToLower = "id") AndAlso (Not CStr(textSearch(textSearch.Length - 1)) = "%")) Then
-                        textSearch = String.Concat(textSearch, "%")
+                    If ((Not typeSearch.ToLower = "id") AndAlso (Not textSearch.Trim.EndsWith("%"))) Then
+                        textSearch = String.Concat(textSearch.Trim, "%")
                     End If
                     ' Upper-cased to match TITREUPPER and the UPPER(...) expressions above. Trim
-                    ' runs after the % is appended.
+                    ' runs before the % is appended.
                     MssqlCommun.AddParamToCommand(local_command, "textSearch", SqlDbType.NVarChar, textSearch.Trim.ToUpper)
 
                 End If
@@ -438,6 +438,7 @@ Namespace Form
                 If (local_transaction) Then
                     Me.Session.CommitTransaction()
                 End If
+                DynamicForm.IdOriginal = DynamicForm.Id
             Catch local_exp As Exception
                 If (local_transaction) Then
                     Me.Session.RollbackTransaction()
