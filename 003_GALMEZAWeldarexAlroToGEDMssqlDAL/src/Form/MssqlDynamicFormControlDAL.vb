@@ -518,9 +518,7 @@ Namespace Form
                         ' whole number such as "3", or the command fails when it executes.
                         MssqlCommun.AddParamToCommand(cmd, "nbcolumns", SqlDbType.BigInt, objDynamicFormControl.NbColumns)
                     End If
-                    ' Whether ColumnsTitles is written depends on NbColumns, not on ColumnsTitles
-                    ' itself. Titles given without a column count are stored as NULL.
-                    If String.IsNullOrEmpty(objDynamicFormControl.NbColumns) Then
+                    If String.IsNullOrEmpty(objDynamicFormControl.ColumnsTitles) Then
                         MssqlCommun.AddParamToCommand(cmd, "columnstitles", SqlDbType.VarChar, DBNull.Value)
                     Else
                         MssqlCommun.AddParamToCommand(cmd, "columnstitles", SqlDbType.VarChar, objDynamicFormControl.ColumnsTitles)
@@ -582,7 +580,7 @@ Namespace Form
                     Else
                         MssqlCommun.AddParamToCommand(cmd, "nbcolumns", SqlDbType.BigInt, objDynamicFormControl.NbColumns)
                     End If
-                    If String.IsNullOrEmpty(objDynamicFormControl.NbColumns) Then
+                    If String.IsNullOrEmpty(objDynamicFormControl.ColumnsTitles) Then
                         MssqlCommun.AddParamToCommand(cmd, "columnstitles", SqlDbType.VarChar, DBNull.Value)
                     Else
                         MssqlCommun.AddParamToCommand(cmd, "columnstitles", SqlDbType.VarChar, objDynamicFormControl.ColumnsTitles)
@@ -640,12 +638,14 @@ Namespace Form
         Public Function SaveAll(ByVal list As SortableBindingList(Of DynamicFormControl), ByVal objectID As Long) As Boolean Implements IDynamicFormControlDAL.SaveAll
 
             Dim resultat As Boolean = True
+            ' Without a transaction already open, one is started here so the delete and all
+            ' inserts commit together or not at all.
+            Dim bIsAloneInTransaction As Boolean = (Session.TransactionState = DALSession.TransactionStates.NoTransaction)
+            If (bIsAloneInTransaction) Then
+                Session.BeginTransaction()
+            End If
             Try
 
-                ' DeletetAll and each Save join the session transaction only if one is already
-                ' open. Otherwise each call commits on its own, so a failing Save leaves the
-                ' earlier deletes and inserts committed. Callers that need all-or-nothing must
-                ' begin the transaction before calling SaveAll.
                 DeletetAll(objectID)
 
                 ' A Nothing or empty list still runs the delete above, which leaves the object
@@ -661,8 +661,14 @@ Namespace Form
                     Next
                 End If
 
+                If (bIsAloneInTransaction) Then
+                    Session.CommitTransaction()
+                End If
             Catch exp As Exception
                 resultat = False
+                If (bIsAloneInTransaction) Then
+                    Session.RollbackTransaction()
+                End If
                 Throw
             End Try
 
