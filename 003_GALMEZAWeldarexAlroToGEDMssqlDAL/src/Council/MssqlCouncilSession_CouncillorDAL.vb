@@ -186,7 +186,11 @@ Public Class MssqlCouncilSession_CouncillorDAL
     ''' </summary>
     Public Sub SaveAll(entities As Commun.SortableBindingList(Of GED.Council.Councillor), councilSessionId As Long, Optional keepInactive As Boolean = True) Implements ICouncilSession_CouncillorDAL.SaveAll
         DeleteAll(councilSessionId, keepInactive)
+        ' With keepInactive True, inactive rows survive the delete, so councillors that still
+        ' have a stored row are not inserted again.
+        Dim kept As Commun.SortableBindingList(Of GED.Council.Councillor) = If(keepInactive, GetAll(councilSessionId), Nothing)
         For Each entity In entities
+            If kept IsNot Nothing AndAlso kept.Any(Function(k) k.Id = entity.Id) Then Continue For
             Save(entity, councilSessionId)
         Next
     End Sub
