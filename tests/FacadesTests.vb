@@ -668,4 +668,70 @@ Public Class FacadesTests
         End Using
     End Sub
 
+
+    <Fact>
+    Public Sub CouncilSessionItemNoteFacade_DeleteAllNotesOfCouncil_removes_the_notes_and_keeps_the_items()
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim council As Long = NewCouncil(session)
+            Dim item As Long = NewCouncilItem(session, council, 0)
+            Dim facade As New CouncilSessionItemNoteFacade()
+            facade.Save(New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_ItemNote With {.CouncilSession_Item = New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_Item With {.Id = item},
+                        .Note = "A effacer", .NoteType = Enums.NoteTypeEnum.MemberNote, .CreerPar = ServiceSeed.UserName, .ModifiePar = ServiceSeed.UserName}, session)
+
+            facade.DeleteAllNotesOfCouncil(session, council)
+
+            Assert.Equal(0L, ServiceSeed.Scalar(session, "SELECT COUNT(*) FROM CSP_COUNCILITEMNOTES WHERE COUNCILITEMID = :i", "i", item))
+            Assert.Equal(1L, ServiceSeed.Scalar(session, "SELECT COUNT(*) FROM CSP_COUNCILITEM WHERE ID = :i", "i", item))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CouncilSessionItemNoteFacade_GetNotesForMember_of_no_item_is_empty()
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Assert.Empty(New CouncilSessionItemNoteFacade().GetNotesForMember(session, ServiceSeed.UserName, New List(Of Long)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DynamicFormDAL_Save_twice_keeps_one_form_row()
+        Dim form As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim dal = CType(GEDEntite.DALFactory.GetDAL(session, "DynamicForm"), GALMEZA.Weldarex.AlroTo.GED.DAL.Form.IDynamicFormDAL)
+            Dim entity As New GALMEZA.Weldarex.AlroTo.GED.Form.DynamicForm With {.Id = form, .TitleItem = "Formulaire"}
+            dal.Save(entity)
+            entity.TitleItem = "Formulaire revu"
+            dal.Save(entity)
+
+            Assert.Equal(1L, ServiceSeed.Scalar(session, "SELECT COUNT(*) FROM CSP_DYNAMICFORM WHERE OBJECTID = :id", "id", form))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DynamicFormDAL_Save_keeps_the_column_titles_of_a_control_without_column_count()
+        Dim form As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim control As New GALMEZA.Weldarex.AlroTo.GED.Form.DynamicFormControl With {.Code = "Tableau", .Label = "Tableau", .ColumnsTitles = "Nom;Adresse"}
+            CType(GEDEntite.DALFactory.GetDAL(session, "DynamicForm"), GALMEZA.Weldarex.AlroTo.GED.DAL.Form.IDynamicFormDAL).Save(New GALMEZA.Weldarex.AlroTo.GED.Form.DynamicForm With {.Id = form, .TitleItem = "Formulaire",
+                .Controls = New SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Form.DynamicFormControl) From {control}})
+
+            Assert.Equal(1L, ServiceSeed.Scalar(session, "SELECT COUNT(*) FROM CSP_DYNAMICFORMCONTROL WHERE OBJECTID = :id AND COLUMNSTITLES = 'Nom;Adresse'", "id", form))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DynamicFormLinkFacade_Save_of_a_new_link_object_updates_the_stored_link()
+        Dim folder As Long = ServiceSeed.NewFolder(m_service)
+        Dim template As Long = ServiceSeed.NewFile(m_service, folder)
+        Dim form As Long = ServiceSeed.NewFile(m_service, folder)
+        Dim reso As Long = ServiceSeed.NewFolder(m_service)
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            ServiceSeed.Execute(session, "INSERT INTO CSP_DYNAMICFORM (OBJECTID, TITLEITEM, CREELE, CREEPAR) VALUES (:id, 'Formulaire', SYSDATE, :usr)", "id", template, "usr", ServiceSeed.UserName)
+            Dim facade As New DynamicFormLinkFacade()
+            facade.Save(New GALMEZA.Weldarex.AlroTo.GED.Form.DynamicFormLink With {.IdObjet = form, .DynamicFormTemplate = New GALMEZA.Weldarex.AlroTo.GED.Form.DynamicForm With {.Id = template}, .ResoFolderIdGD = folder}, session)
+            facade.Save(New GALMEZA.Weldarex.AlroTo.GED.Form.DynamicFormLink With {.IdObjet = form, .DynamicFormTemplate = New GALMEZA.Weldarex.AlroTo.GED.Form.DynamicForm With {.Id = template}, .ResoFolderIdGD = reso}, session)
+
+            Assert.Equal(reso, ServiceSeed.Scalar(session, "SELECT RESOFOLDERIDGD FROM CSP_DYNAMICFORMLINK WHERE OBJECTID = :id", "id", form))
+        End Using
+    End Sub
+
 End Class
