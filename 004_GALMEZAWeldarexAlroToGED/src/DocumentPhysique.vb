@@ -285,8 +285,11 @@ Public Class DocumentPhysique
         m_logEvenement = False
         ' Saved with logging off, so no Modifier event and no indexing request are sent. A
         ' single Deplacer event is logged below instead.
-        Save(objSession)
-        m_logEvenement = True
+        Try
+            Save(objSession)
+        Finally
+            m_logEvenement = True
+        End Try
 
         'Mettre à jour les dates de modifications du parent original
         If origicalIdParent <> 0 Then
