@@ -837,9 +837,12 @@ Public Class DossierPhysique
         'Sauvegarder
         Me.m_logEvenement = False
         ' m_logEvenement is turned off around Save to suppress its event and indexing, and it is
-        ' turned back on right after.
-        Me.Save(objSession)
-        Me.m_logEvenement = True
+        ' turned back on right after, even if Save throws.
+        Try
+            Me.Save(objSession)
+        Finally
+            Me.m_logEvenement = True
+        End Try
 
         ' update des dates de contenu du parent origine
 
