@@ -1289,10 +1289,13 @@ Public Class Fichier
         ' Save is called with m_logEvenement turned off, so it skips its own indexing request,
         ' its Ajouter/Modifier event and the insertion of history rows. This method logs a
         ' Deplacer event below and indexes against the destination convention instead. The
-        ' flag is turned back on only when Save returns normally.
+        ' flag is turned back on even if Save throws.
         m_logEvenement = False
-        Save(objSession)
-        m_logEvenement = True
+        Try
+            Save(objSession)
+        Finally
+            m_logEvenement = True
+        End Try
 
         ' A parent id of 0 means there is no source folder whose content dates need updating.
         If idParentCopie <> 0 Then
