@@ -190,13 +190,14 @@ Public Class DossierPhysique
 
         'Cf. Spécif. pour règles de supp od.
         'throw exception si Circulations En Cours
-        Dim cdContext As New CirculationContexte
-        ' Deletion is refused while the folder has any active circulation, and this check runs
-        ' before anything is deleted.
-        cdContext.Init(DirectCast(GEDEntite.DALFactory.GetDAL(objSession, "DossierPhysiqueCirculation"), ICirculationDAL))
-        If cdContext.ObtenirListActiveCirculationBy(Me.ID).Count > 0 Then
-            Throw New CirculationFoundException(DALException.GetErrorMessage("CirculationFoundException"))
-        End If
+        Using cdContext As New CirculationContexte
+            ' Deletion is refused while the folder has any active circulation, and this check runs
+            ' before anything is deleted.
+            cdContext.Init(DirectCast(GEDEntite.DALFactory.GetDAL(objSession, "DossierPhysiqueCirculation"), ICirculationDAL))
+            If cdContext.ObtenirListActiveCirculationBy(Me.ID).Count > 0 Then
+                Throw New CirculationFoundException(DALException.GetErrorMessage("CirculationFoundException"))
+            End If
+        End Using
 
         'Supprimer les documents physiques et les dossiers actifs de ce dossier actif
         Dim doossIter As New List(Of DALException)
