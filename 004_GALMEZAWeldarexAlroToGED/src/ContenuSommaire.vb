@@ -302,8 +302,10 @@ Public Class ContenuSommaire
   Public Overrides Sub Delete(ByVal objSession As DALSession)
     Dim oCirculationContexte As New CirculationContexte()
     oCirculationContexte.Init(DirectCast(AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "ContenuSommaireCirculation"), ICirculationDAL))
+    Dim nbCirculationsActives As Integer = oCirculationContexte.ObtenirListActiveCirculationBy(Me.ID).Count
+    oCirculationContexte.Dispose()
     'Si il y a une circulation active, on empèche la suppression.
-    If oCirculationContexte.ObtenirListActiveCirculationBy(Me.ID).Count > 0 Then
+    If nbCirculationsActives > 0 Then
       Throw New CirculationFoundException(DALException.GetErrorMessage("CirculationFoundException"))
     Else
       Try
