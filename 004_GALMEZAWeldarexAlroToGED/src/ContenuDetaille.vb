@@ -200,15 +200,16 @@ Public Class ContenuDetaille
 	''' <remarks></remarks>
 	Public Overrides Sub Delete(ByVal objSession As DALSession)
 		' Deletion is refused while the container is in active circulation.
-		Dim objCirculationContexte As New CirculationContexte
-		objCirculationContexte.Init(CType(GEDEntite.DALFactory.GetDAL(objSession, "DossierPhysiqueCirculation"), ICirculationDAL))
-		' The container id comes from the stored record, not from this instance's IdContenant.
-		Dim contenuDetaille As ContenuDetaille = GetDAL(objSession).ObtenirUnContenuDetaille(Me.IdContenuDetaille)
-		Dim list As List(Of Circulation) = objCirculationContexte.ObtenirListActiveCirculationBy(contenuDetaille.IdContenant)
-		' Nothing has been removed yet when this throws.
-		If list.Count > 0 Then
-			Throw New CirculationFoundException(DALException.GetErrorMessage("CirculationFoundException"))
-		End If
+		Using objCirculationContexte As New CirculationContexte
+			objCirculationContexte.Init(CType(GEDEntite.DALFactory.GetDAL(objSession, "DossierPhysiqueCirculation"), ICirculationDAL))
+			' The container id comes from the stored record, not from this instance's IdContenant.
+			Dim contenuDetaille As ContenuDetaille = GetDAL(objSession).ObtenirUnContenuDetaille(Me.IdContenuDetaille)
+			Dim list As List(Of Circulation) = objCirculationContexte.ObtenirListActiveCirculationBy(contenuDetaille.IdContenant)
+			' Nothing has been removed yet when this throws.
+			If list.Count > 0 Then
+				Throw New CirculationFoundException(DALException.GetErrorMessage("CirculationFoundException"))
+			End If
+		End Using
 		GetDAL(objSession).Supprimer(Me)
 		' Indexing is requested with this instance's file and convention ids, after the row is
 		' removed.
