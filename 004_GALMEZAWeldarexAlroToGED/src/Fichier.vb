@@ -843,7 +843,7 @@ Public Class Fichier
             Dim isTransactionStarted As Boolean
             ' This method opens its own transaction only when TransactionState is 1, and only
             ' then does it commit or roll back. Otherwise the work joins whatever transaction
-            ' the caller holds. Only a DALException triggers the rollback here.
+            ' the caller holds. Any exception triggers the rollback here.
             If objSession.TransactionState = 1 Then
                 isTransactionStarted = True
                 objSession.BeginTransaction()
@@ -863,7 +863,7 @@ Public Class Fichier
                 End If
 
 
-            Catch dalEX As DALException
+            Catch dalEX As Exception
                 If isTransactionStarted = True Then
                     objSession.RollbackTransaction()
                 End If
