@@ -406,6 +406,22 @@ Public Class GedFolderDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Folder_MoveIsLoggedOnce()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim root As Long = Convention.GetConvention(idConvention, session).DossierId
+            Dim plan As Calendrier = NewCalendar(session, idConvention)
+            Dim destination As Dossier = NewFolder(session, idConvention, root, "Destination", plan.Clone())
+            Dim moved As Dossier = NewFolder(session, idConvention, root, "Deplace", plan.Clone())
+
+            Call New DéplacerDossierCommand(moved.ID, destination.ID, "tester", True, session).Executer()
+
+            Dim events As EvenementList = CType(Factory.GetDAL(session, "evenement"), IEvenementDAL).GetListeEvenement(moved.ID, GEDEntiteTypes.Dossier, 0, -1)
+            Assert.Single(events.Cast(Of Evenement)(), Function(e) e.TypeEvenement = TypeEvenement.Deplacer)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Classification plan, retention rules, their calendar on an object, rule collections.</summary>
@@ -1347,6 +1363,27 @@ Public Class GedReportsAndLinksDbTests
             Dim rows As List(Of FichierReportEntity) = FichierReportEntity.GetFichierListeRapport(session, folder.IdConvention, "Num", code, code, "0005", "", {"Tous"}, "TOUS", New List(Of Long))
             Assert.Equal("budget.txt", rows.Single().TitreFichier)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub PathDiffusion_TitleWithAnEncodedSlashStaysInTheTargetFolder()
+        Dim target As String = IO.Path.Combine(IO.Path.GetTempPath(), NewCode("diffusion"))
+        Try
+            Using session As DALSession = Factory.OpenSession()
+                Dim folder As Dossier = NewFolderInNewConvention(session, "Diffusion")
+                Dim bytes As Byte() = Text.Encoding.UTF8.GetBytes("budget")
+                Dim document As New Fichier With {.Titre = "Budget 2023&#47;2024", .IdConvention = folder.IdConvention}
+                Using stream As New IO.MemoryStream(bytes)
+                    Call New AjouterDocumentCommand(document, stream, bytes.Length, "text/plain", False, "budget.txt", folder.ID, "tester", Nothing, session).Executer()
+                End Using
+                Dim destination As New DiffusionDestination With {.Type = DiffusionDestination.TypeDest.Path, .Description = "Partage", .ValueDiffusion = target, .UseFileTitle = True}
+                destination.Save(session)
+                DiffusionUtils.DoDiffusion(New DiffusionObject(document.ID, document.Titre, GEDObjetTypes.Fichier, Date.Now), DiffusionUtils.GetDestination(destination.Id, session), session, Nothing, Nothing)
+            End Using
+            Assert.Equal("budget", IO.File.ReadAllText(IO.Path.Combine(target, "Budget 20232024.txt")))
+        Finally
+            If IO.Directory.Exists(target) Then IO.Directory.Delete(target, True)
+        End Try
     End Sub
 
 End Class
