@@ -300,10 +300,11 @@ Public Class ContenuSommaire
   ''' </summary>
   ''' <param name="objSession">Session de données</param>
   Public Overrides Sub Delete(ByVal objSession As DALSession)
-    Dim oCirculationContexte As New CirculationContexte()
-    oCirculationContexte.Init(DirectCast(AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "ContenuSommaireCirculation"), ICirculationDAL))
-    Dim nbCirculationsActives As Integer = oCirculationContexte.ObtenirListActiveCirculationBy(Me.ID).Count
-    oCirculationContexte.Dispose()
+    Dim nbCirculationsActives As Integer
+    Using oCirculationContexte As New CirculationContexte()
+      oCirculationContexte.Init(DirectCast(AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "ContenuSommaireCirculation"), ICirculationDAL))
+      nbCirculationsActives = oCirculationContexte.ObtenirListActiveCirculationBy(Me.ID).Count
+    End Using
     'Si il y a une circulation active, on empèche la suppression.
     If nbCirculationsActives > 0 Then
       Throw New CirculationFoundException(DALException.GetErrorMessage("CirculationFoundException"))
