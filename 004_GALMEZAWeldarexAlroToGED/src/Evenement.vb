@@ -403,29 +403,21 @@ Public Class Evenement
     ''' Deletes by IdEvenement only. No other field of this instance is used.
     ''' </summary>
     Public Overrides Sub Delete(ByVal Session As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession)
-        Dim objSessionLocale As DALSession = Nothing
-        If Session Is Nothing Then
-            objSessionLocale = GEDEntite.DALFactory.OpenSession
-            Session = objSessionLocale
-        End If
+        Dim openSession As DALSession = If(Session, GEDEntite.DALFactory.OpenSession)
         Try
-            Dim objDal As IEvenementDAL = CreateDalEvenement(Session)
+            Dim objDal As IEvenementDAL = CreateDalEvenement(openSession)
 
             'je ne suis pas certain comment cette méthode est utiliser.
             objDal.DeleteEvenement(Me.IdEvenement)
         Finally
-            If objSessionLocale IsNot Nothing Then objSessionLocale.Dispose()
+            If Session Is Nothing Then openSession.Dispose()
         End Try
     End Sub
 
     Public Overrides Sub Save(ByVal Session As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession)
-        Dim objSessionLocale As DALSession = Nothing
-        If Session Is Nothing Then
-            objSessionLocale = GEDEntite.DALFactory.OpenSession
-            Session = objSessionLocale
-        End If
+        Dim openSession As DALSession = If(Session, GEDEntite.DALFactory.OpenSession)
         Try
-            Dim objDal As IEvenementDAL = CreateDalEvenement(Session)
+            Dim objDal As IEvenementDAL = CreateDalEvenement(openSession)
 
             ' Events are insert-only. An IdEvenement above zero means the event was already
             ' stored, and Save refuses to change it rather than update it.
@@ -435,7 +427,7 @@ Public Class Evenement
 
             objDal.InsertEvenement(Me)
         Finally
-            If objSessionLocale IsNot Nothing Then objSessionLocale.Dispose()
+            If Session Is Nothing Then openSession.Dispose()
         End Try
 
     End Sub
@@ -450,21 +442,11 @@ Public Class Evenement
     Private Function CreateDalEvenement(ByVal session As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession) As IEvenementDAL
         Dim factory As DALFactory
         factory = GEDEntite.DALFactory
-        Dim Osession As DALSession = session
-        ' With no caller session, a new one is opened just to obtain the DAL and is disposed
-        ' in the Finally block before the caller receives the DAL.
-        If Osession Is Nothing Then Osession = factory.OpenSession
         Try
-            Return factory.GetDAL(Osession, "evenement")
+            Return factory.GetDAL(session, "evenement")
         Catch ex As Exception
             m_logger.Error("Impossible de creer le DAL evenement")
             Throw
-        Finally
-            ' Only a session opened here is disposed. A session passed in by the caller stays
-            ' open and remains the caller's to close.
-            If session Is Nothing AndAlso Osession IsNot Nothing Then
-                Osession.Dispose()
-            End If
         End Try
     End Function
 

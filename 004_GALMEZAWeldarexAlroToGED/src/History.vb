@@ -187,22 +187,12 @@ Public Class History
     Private Function CreateDalHistory(ByVal session As DALSession) As IHistoryDAL
         Dim oFactory As DALFactory = DALFactory
 
-        Dim openSession As DALSession = session
-        If openSession Is Nothing Then
-            openSession = oFactory.OpenSession
-        End If
         Try
-            Return CType(oFactory.GetDAL(openSession, "history"), IHistoryDAL)
+            Return CType(oFactory.GetDAL(session, "history"), IHistoryDAL)
         Catch ex As Exception
             ' Logs without the exception object, then rethrows the original exception.
             m_logger.Error("Impossible de creer le DAL evenement")
             Throw
-        Finally
-            ' Only a session opened here is disposed. A session passed in by the caller is
-            ' left open.
-            If session Is Nothing AndAlso openSession IsNot Nothing Then
-                openSession.Dispose()
-            End If
         End Try
     End Function
 #End Region
