@@ -268,7 +268,7 @@ Public Class TaskModel
             objTaskTemp.TaskModelParentToList = objTaskModelDAL.GetChildThisParent_TaskModelParent(Me.IdTaskModel)
 
             Dim result As Boolean
-            Dim kept As New System.Collections.Generic.List(Of TaskModelParent)
+            Dim kept As New List(Of TaskModelParent)
             Dim lastIndex As Integer = objTaskTemp.TaskModelParentToList.Count - 1
             For i As Integer = 0 To lastIndex
                 result = False

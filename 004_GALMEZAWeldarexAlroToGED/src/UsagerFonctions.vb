@@ -102,12 +102,9 @@ Public Class UsagerFonctions
         Get
             ' Each read opens a session and loads the unit. TitreFonctionAdmUnit and
             ' TitreFonctionAdmUnitConv reach this on every access.
-            Dim dalSession As Commun.DAL.DALSession = DALFactory.OpenSession()
-            Try
+            Using dalSession As Commun.DAL.DALSession = DALFactory.OpenSession()
                 Return UniteAdministrative.GetUniteAdministrative(dalSession, IDUniteAdministrative).Code
-            Finally
-                dalSession.Dispose()
-            End Try
+            End Using
         End Get
     End Property
 
