@@ -34,6 +34,8 @@ Partial Public Class ConversionWithAspose
         Dim objLogger As Logger = LoggingManager.GetLogger()
         Try
             Dim extension = GetExtension(fileName)
+            ' The PowerPoint property holds the id as an Integer where it fits, else as a Double.
+            Dim idAlrotoSlides As Object = If(idAlroto > Int32.MaxValue OrElse idAlroto < Int32.MinValue, CObj(CDbl(idAlroto)), CObj(CInt(idAlroto)))
             Select Case extension
                 Case "doc", "docx", "rtf"
                     Dim doc As New Aspose.Words.Document()
@@ -106,11 +108,11 @@ Partial Public Class ConversionWithAspose
                         If Not pptCustomProperties("IdAlroto") Is Nothing Then
                             If Not CDbl(pptCustomProperties("IdAlroto")) = idAlroto Then
                                 pptCustomProperties.RemoveCustomProperty("IdAlroto")
-                                pptCustomProperties("IdAlroto") = If(idAlroto > Int32.MaxValue OrElse idAlroto < Int32.MinValue, CObj(CDbl(idAlroto)), CObj(CInt(idAlroto)))
+                                pptCustomProperties("IdAlroto") = idAlrotoSlides
                             End If
                         End If
                     Catch ex As System.Exception
-                        pptCustomProperties("IdAlroto") = If(idAlroto > Int32.MaxValue OrElse idAlroto < Int32.MinValue, CObj(CDbl(idAlroto)), CObj(CInt(idAlroto)))
+                        pptCustomProperties("IdAlroto") = idAlrotoSlides
                     End Try
                     Try
                         If Not pptCustomProperties("FileNameAlroto") Is Nothing Then
@@ -139,11 +141,11 @@ Partial Public Class ConversionWithAspose
                         If Not pptxCustomProperties("IdAlroto") Is Nothing Then
                             If Not CDbl(pptxCustomProperties("IdAlroto")) = idAlroto Then
                                 pptxCustomProperties.RemoveCustomProperty("IdAlroto")
-                                pptxCustomProperties("IdAlroto") = If(idAlroto > Int32.MaxValue OrElse idAlroto < Int32.MinValue, CObj(CDbl(idAlroto)), CObj(CInt(idAlroto)))
+                                pptxCustomProperties("IdAlroto") = idAlrotoSlides
                             End If
                         End If
                     Catch ex As System.Exception
-                        pptxCustomProperties("IdAlroto") = If(idAlroto > Int32.MaxValue OrElse idAlroto < Int32.MinValue, CObj(CDbl(idAlroto)), CObj(CInt(idAlroto)))
+                        pptxCustomProperties("IdAlroto") = idAlrotoSlides
                     End Try
                     Try
                         If Not pptxCustomProperties("FileNameAlroto") Is Nothing Then
