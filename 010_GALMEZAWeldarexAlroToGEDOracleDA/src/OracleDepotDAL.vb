@@ -117,13 +117,15 @@ Public Class OracleDepotDAL
         returnParam.Direction = ParameterDirection.Output
         command.Parameters.Add(returnParam)
 
-        MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "CreerUnDepot")
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "CreerUnDepot")
 
-        ' The output value is only filled after execution. It is converted through its string
-        ' form and parsed, so any provider type holding the number converts to Long.
-        unite.DepotId = Long.Parse(returnParam.Value.ToString)
-
-        If command IsNot Nothing Then command.Dispose()
+            ' The output value is only filled after execution. It is converted through its string
+            ' form and parsed, so any provider type holding the number converts to Long.
+            unite.DepotId = Long.Parse(returnParam.Value.ToString)
+        Finally
+            If command IsNot Nothing Then command.Dispose()
+        End Try
 
     End Sub
 
@@ -250,8 +252,11 @@ Public Class OracleDepotDAL
         param.Value = unite.DepotId
         command.Parameters.Add(param)
 
-        MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "MettreAJourUnDepot")
-        If command IsNot Nothing Then command.Dispose()
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "MettreAJourUnDepot")
+        Finally
+            If command IsNot Nothing Then command.Dispose()
+        End Try
     End Sub
 
     Public Function ObtenirUnDepot(ByVal id As Long) As Depot Implements IDepotDAL.ObtenirUnDepot
@@ -301,7 +306,11 @@ Public Class OracleDepotDAL
         param.ParameterName = "iddepot"
         param.Value = unite.DepotId
         command.Parameters.Add(param)
-        MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "SupprimerUnDepot")
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf command.ExecuteNonQuery, "SupprimerUnDepot")
+        Finally
+            If command IsNot Nothing Then command.Dispose()
+        End Try
     End Sub
 
     Public Function GetListLocationByIdDepot(ByVal idDepot As Long, ByVal idConvention As Long) As SortableBindingList(Of Double) Implements IDepotDAL.GetListLocationByIdDepot
@@ -328,6 +337,7 @@ Public Class OracleDepotDAL
             Session.BindToTransaction(command)
 
             command.CommandText = sqlSelect
+            command.BindByName = True
 
             OracleCommon.AddParamToCommand(command, "idConvention", OracleDbType.Int64, idConvention)
             OracleCommon.AddParamToCommand(command, "idDepot", OracleDbType.Int64, idDepot)
