@@ -576,6 +576,7 @@ Public Class OracleDocumentDAL
             OracleCommon.AddParamToCommand(cmd, "conventionID", OracleDbType.Int64, conventionID)
             conventionVersions = CType(cmd.ExecuteScalar(), Integer)
 
+            cmd.Dispose()
             cmd = OracleCommon.CreateOracleTextCommand("SELECT CountVersion FROM fichier WHERE objetID = :documentID", DataSourceConnection)
             Session.BindToTransaction(cmd)
             OracleCommon.AddParamToCommand(cmd, "documentID", OracleDbType.Int64, documentID)
@@ -600,6 +601,7 @@ Public Class OracleDocumentDAL
 
             ' Counts locked versions whether or not they are deleted, since no supprime filter
             ' applies here.
+            cmd.Dispose()
             cmd = OracleCommon.CreateOracleTextCommand("SELECT COUNT(*) AS verrouillees FROM versionFichier WHERE fichierID = :documentID AND verrouille = '1'", DataSourceConnection)
             Session.BindToTransaction(cmd)
             OracleCommon.AddParamToCommand(cmd, "documentID", OracleDbType.Int64, documentID)
@@ -638,6 +640,7 @@ Public Class OracleDocumentDAL
             OracleCommon.AddParamToCommand(cmd, "conventionID", OracleDbType.Int64, conventionID)
             conventionVersions = CType(cmd.ExecuteScalar(), Integer)
 
+            cmd.Dispose()
             cmd = OracleCommon.CreateOracleTextCommand("SELECT CountVersion FROM fichier WHERE objetID = :documentID", DataSourceConnection)
             Session.BindToTransaction(cmd)
             OracleCommon.AddParamToCommand(cmd, "documentID", OracleDbType.Int64, documentID)
@@ -657,6 +660,7 @@ Public Class OracleDocumentDAL
 
             ' This counts every non-deleted version, locked or not, despite the alias. It is
             ' compared with the limit below to see how many versions exceed it.
+            cmd.Dispose()
             cmd = OracleCommon.CreateOracleTextCommand("SELECT COUNT(*) AS verrouillees FROM versionFichier, objet WHERE versionFichier.fichierID = :documentID and versionFichier.objetid = objet.id and objet.supprime = 'N'", DataSourceConnection)
 
             Session.BindToTransaction(cmd)
@@ -688,6 +692,7 @@ Public Class OracleDocumentDAL
                 ' ORDER BY is applied.
                 cmd = OracleCommon.CreateOracleTextCommand("SELECT id, idparent, modifiele, creele, objet.titre, description, creepar, modifiepar, type, fichierID, rawDataID, numeroVersion, typeContenu, tailleFichier, nomFichier, verrouille, nomfichierunique, checksum, miniatureID, nomminiatureunique, resolutiongenerated, urlmicrosoft365 FROM objet INNER JOIN versionFichier ON objet.id = versionFichier.objetid WHERE objetID IN (SELECT objetID FROM (SELECT ROWNUM, objetID FROM (SELECT objetID FROM versionFichier INNER JOIN objet on objetid = id WHERE supprime = 'N' and (fichierID =:documentId AND verrouille = '0') ORDER BY numeroVersion)) WHERE ROWNUM <=:toDelete)", DataSourceConnection)
 
+                Session.BindToTransaction(cmd)
                 OracleCommon.AddParamToCommand(cmd, "documentID", OracleDbType.Int64, documentID)
                 ' Example: a limit of 5 and 7 non-deleted versions give 2, so the two
                 ' lowest-numbered unlocked versions are deleted. If fewer unlocked versions
@@ -1138,7 +1143,9 @@ Public Class OracleDocumentDAL
 
             ' 1) - deleting RawData
             If versionFichier.IdRawData <> 0 Then
+                cmd.Dispose()
                 cmd = OracleCommon.CreateOracleTextCommand("DELETE FROM dataFichier WHERE id = :rawDataId", DataSourceConnection)
+                Session.BindToTransaction(cmd)
                 OracleCommon.AddParamToCommand(cmd, "rawDataId", OracleDbType.Int64, versionFichier.IdRawData)
                 cmd.ExecuteNonQuery()
             Else
@@ -1159,6 +1166,7 @@ Public Class OracleDocumentDAL
 
             '2) - deleting Miniature
             If versionFichier.IdMiniature <> 0 Then
+                cmd.Dispose()
                 cmd = OracleCommon.CreateOracleTextCommand("DELETE FROM dataFichier WHERE id = :IdMiniature", DataSourceConnection)
                 Session.BindToTransaction(cmd)
                 OracleCommon.AddParamToCommand(cmd, "IdMiniature", OracleDbType.Int64, versionFichier.IdMiniature)
@@ -1180,6 +1188,7 @@ Public Class OracleDocumentDAL
                 Session.RollbackTransaction()
             End If
             m_logger.Error("Erreur à l'exécution de la fonction 'DeleteVersionFichierPermanently'", DALEx)
+            Throw
         Catch ex As Exception
             If shouldCommitTx Then
                 Session.RollbackTransaction()
@@ -1579,11 +1588,15 @@ Public Class OracleDocumentDAL
             ' Strips the leading "OR " of the first term. For example, the setting "gif,png"
             ' leaves "nomfichier LIKE '%.jpeg' OR nomfichier LIKE '%.jpg' OR ..." with the
             ' remaining seven extensions.
-            strToAdd.Remove(0, 3)
+            If strToAdd.Length = 0 Then
+                strSQL += " AND 1 = 0"
+            Else
+                strToAdd.Remove(0, 3)
 
-            Dim strConcat As String = " AND (" & strToAdd.ToString & ")"
+                Dim strConcat As String = " AND (" & strToAdd.ToString & ")"
 
-            strSQL += strConcat
+                strSQL += strConcat
+            End If
         Else
             strSQL += " AND (nomfichier LIKE '%.jpg' OR nomfichier LIKE '%.jpeg' OR nomfichier LIKE '%.gif' OR nomfichier LIKE '%.bmp'OR nomfichier LIKE '%.png' OR nomfichier LIKE '%.pcx' OR nomfichier LIKE '%.dib' OR nomfichier LIKE '%.tif' OR nomfichier LIKE '%.tiff') AND Supprime <> 'O' AND MINIATUREID IS NULL AND NOMMINIATUREUNIQUE IS NULL"
         End If
@@ -2042,11 +2055,11 @@ Public Class OracleDocumentDAL
 
             reader = cmd.ExecuteReader()
 
-            If reader.Read Then
+            While reader.Read
 
                 oFichierList.Add(CreateDocumentObjectFromDataReader(reader, True))
 
-            End If
+            End While
 
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'GetFichiers365Supprimes'", ex)
