@@ -673,7 +673,7 @@ Public Class OracleDossierDAL
             End If
 
             ' Jumelle la condition du where à la requête puis la trie.
-            cmd.CommandText &= whereParameter & " and rownum = 1 " & " ORDER BY ID ASC"
+            cmd.CommandText = "SELECT id FROM (" & cmd.CommandText & whereParameter & " ORDER BY ID ASC) WHERE rownum = 1"
             dataReader = cmd.ExecuteReader(CommandBehavior.SingleRow)
             If dataReader.Read Then
                 folderId = dataReader.GetInt64(dataReader.GetOrdinal("id"))
@@ -894,10 +894,10 @@ Public Class OracleDossierDAL
             cmd.CommandTimeout = Parametres.CommandTimeOutSelect
             Me.Session.BindToTransaction(cmd)
             OracleCommon.AddParamToCommand(cmd, "idconv", OracleDbType.Int64, idConvention)
-            ' The search value is turned into a sort key, wrapped in % wildcards and compared
-            ' with LIKE against the sort key of the upper-cased title. Results are limited to
+            ' The search value and the upper-cased title are both converted to US7ASCII to drop
+            ' accents, and the value is wrapped in % wildcards for LIKE. Results are limited to
             ' types 13 and 3, unlike GetListOfFoldersBy, which also returns type 15.
-            whereParameter &= " AND NLSSORT(UPPER(OBJET.TITRE),'nls_sort = generic_m_ai') LIKE '%' || (NLSSORT(:title, 'nls_sort = generic_m_ai')) || '%'"
+            whereParameter &= " AND CONVERT(UPPER(OBJET.TITRE), 'US7ASCII') LIKE '%' || CONVERT(:title, 'US7ASCII') || '%'"
             OracleCommon.AddParamToCommand(cmd, "title", OracleDbType.Varchar2, valueToSearch.ToUpper)
 
             ' Jumelle au fromFolderId 
@@ -943,11 +943,12 @@ Public Class OracleDossierDAL
             cmd.Connection = Me.DataSourceConnection
             Me.Session.BindToTransaction(cmd)
             ' Unlike the other searches, neither the title, the description nor searchCriteria
-            ' is upper-cased here. The :searchCriteria placeholder appears twice but only one
-            ' parameter is added.
+            ' is upper-cased here. The :searchCriteria placeholder appears twice, so its value
+            ' is added once for each.
             cmd.CommandText = "SELECT id FROM objet WHERE objet.idconvention = :IdConvention AND (objet.type = 3 OR objet.type = 13 OR objet.type = 15) AND objet.supprime <> 'O' AND (NLSSORT(OBJET.TITRE,'nls_sort = generic_m_ai') LIKE '%' || (NLSSORT(:searchCriteria, 'nls_sort = generic_m_ai')) || '%' Or NLSSORT(OBJET.DESCRIPTION,'nls_sort = generic_m_ai') LIKE '%' || (NLSSORT(:searchCriteria, 'nls_sort = generic_m_ai')) || '%')"
 
             OracleCommon.AddParamToCommand(cmd, "idConvention", OracleDbType.Int64, idConvention)
+            OracleCommon.AddParamToCommand(cmd, "searchCriteria", OracleDbType.Varchar2, searchCriteria)
             OracleCommon.AddParamToCommand(cmd, "searchCriteria", OracleDbType.Varchar2, searchCriteria)
 
 

@@ -9,7 +9,9 @@
 '   - SELECT ... FROM t [WHERE w] START WITH c CONNECT BY child = PRIOR parent becomes a recursive
 '     common table expression (WITH RECURSIVE), the WHERE filter applied after the walk, as on Oracle;
 '   - :name bind markers (also written ": name") become MySqlConnector @ parameters;
-'   - the column name REQUIRE, reserved in MariaDB, is quoted.
+'   - the column name REQUIRE, reserved in MariaDB, is quoted;
+'   - CONVERT(text, 'charset') becomes the text: the connection's collation already compares without
+'     accents, which is what converting to US7ASCII is for.
 ' Functions that Oracle has and MariaDB lacks (TO_DATE, NLSSORT) are created by setup.sql.
 
 Imports System.Text
@@ -38,6 +40,8 @@ Namespace Client
 
         Private ReadOnly s_deleteWithoutFrom As New Regex("(^|;|\bBEGIN\b)(\s*)DELETE\s+(?!FROM\b)([\w$#.""]+)(?=\s+WHERE\b|\s*;|\s*$)", Opts)
 
+        Private ReadOnly s_convertCharset As New Regex("\bCONVERT\s*\(((?>[^(),']+|,|'(?:[^']|'')*'|\((?<d>)|\)(?<-d>))*?)(?(d)(?!))\s*,\s*'\w+'\s*\)", Opts)
+
         Private ReadOnly s_startWith As New Regex("\bSTART\s+WITH\b", Opts)
         Private ReadOnly s_connectBy As New Regex("^\s*SELECT\s+(?<cols>.+?)\s+FROM\s+(?<tab>[\w$#.""]+)(?:\s+WHERE\s+(?<w>.+?))?\s+START\s+WITH\s+(?<start>.+?)\s+CONNECT\s+BY\s+(?:NOCYCLE\s+)?(?<child>[\w$#""]+)\s*=\s*PRIOR\s+(?<parent>[\w$#""]+)(?:\s+CONNECT\s+BY\s+(?:NOCYCLE\s+)?[\w$#""]+\s*=\s*PRIOR\s+[\w$#""]+)*\s*$", Opts)
 
@@ -63,6 +67,7 @@ Namespace Client
             End If
 
             result.Text = s_deleteWithoutFrom.Replace(result.Text, "$1$2DELETE FROM $3")
+            result.Text = s_convertCharset.Replace(result.Text, "($1)")
             result.Text = RewriteConnectBy(result.Text)
             Return result
         End Function
