@@ -48,10 +48,10 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
             If Not dr.IsDBNull(3) Then objTmp.DateOuverture = dr.GetDateTime(3)
 
             'Correction for repetitif
-            If Not dr.IsDBNull(29) AndAlso GALMEZA.Weldarex.AlroTo.Commun.DAL.BaseDAL.EncodeString(dr.GetString(29)) = "0" AndAlso AnneeDossierRepetitif > 0 Then
+            If Not dr.IsDBNull(29) AndAlso GALMEZA.Weldarex.AlroTo.Commun.DAL.BaseDAL.EncodeString(dr.GetString(29)) = "0" AndAlso AnneeDossierRepetitif > 0 AndAlso objTmp.DateOuverture.HasValue Then
                 ' Moves the opening date into the repetitive year and keeps the month and day.
                 ' A file opened in year 10 with AnneeDossierRepetitif 12 gets AddYears(2).
-                ' This needs DateOuverture to have been set from column 3. A Feb 29 date lands
+                ' A row with no opening date (column 3 null) is left as is. A Feb 29 date lands
                 ' on Feb 28 when the target year is not a leap year.
                 objTmp.DateOuverture = objTmp.DateOuverture.Value.AddYears(AnneeDossierRepetitif - objTmp.DateOuverture.Value.Year)
             End If
