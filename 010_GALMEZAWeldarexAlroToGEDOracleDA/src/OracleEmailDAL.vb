@@ -155,6 +155,7 @@ Public Class OracleEmailDAL
                         MyBase.Session.BeginTransaction()
                     End If
 
+                    If Not oraCmd Is Nothing Then oraCmd.Dispose()
                     oraCmd = New OracleClient.OracleCommand
                     With oraCmd
                         .CommandType = System.Data.CommandType.Text
@@ -925,6 +926,7 @@ Public Class OracleEmailDAL
                         MyBase.Session.BeginTransaction()
                     End If
 
+                    If Not oraCmd Is Nothing Then oraCmd.Dispose()
                     oraCmd = New OracleClient.OracleCommand
                     With oraCmd
                         .CommandType = System.Data.CommandType.Text
@@ -1070,7 +1072,7 @@ Public Class OracleEmailDAL
         Dim strSqlrecurse As String = "SELECT id " &
             "FROM (SELECT id " &
             "FROM (SELECT id, idParent, type, supprime FROM objet " &
-            "    START WITH idconvention = :idconvention and id = :idFolder CONNECT BY idParent = PRIOR id " &
+            "    START WITH idconvention = :idconvention and id = :idFolder " &
             "      CONNECT BY idParent = PRIOR id) WHERE type IN (11, 3, 13) and supprime <> 'O') " &
             "INNER JOIN EMAIL ON id = EMAIL.OBJETID "
 
@@ -1253,7 +1255,8 @@ Public Class OracleEmailDAL
             ' Only the first matching row is used, so the result names at most one email. For
             ' example, subject "Report" and id 42 give "Report(#42) ", with a trailing space.
             If oraReader.Read Then
-                resultat &= BaseDAL.EncodeString(oraReader.GetString(15)) & "(#" & oraReader.GetInt64(0) & ") "
+                If Not oraReader.IsDBNull(15) Then resultat &= BaseDAL.EncodeString(oraReader.GetString(15))
+                resultat &= "(#" & oraReader.GetInt64(0) & ") "
             End If
 
         Catch ex As Exception
