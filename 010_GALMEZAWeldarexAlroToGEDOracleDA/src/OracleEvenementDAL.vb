@@ -472,7 +472,7 @@ Public Class OracleEvenementDAL
         End If
 
         ' Gestion de la date de modification
-        If dateModifDe <> Nothing And dateModifA <> Nothing Then
+        If dateModifDe <> Nothing Or dateModifA <> Nothing Then
             If dateModifDe = Nothing Then
                 dateModifDe = New Date(1753, 1, 1)
             End If
