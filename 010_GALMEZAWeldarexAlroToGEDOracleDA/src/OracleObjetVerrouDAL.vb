@@ -54,6 +54,8 @@ Public Class OracleObjetVerrouDAL : Inherits OracleObjetDAL
             OracleCommon.AddParamToCommand(objCmd, "ObjetID", OracleDbType.Int64, idObjet)
 
             Dim objReader As OracleDataReader = objCmd.ExecuteReader(CommandBehavior.SingleRow)
+            objReader.Close()
+            objReader.Dispose()
 
             If (isOwnerOftransaction) Then
                 Me.Session.CommitTransaction()
