@@ -112,7 +112,7 @@ Partial Public Class OracleObjetsReportEntityDAL
                       "LEFT OUTER JOIN OBJET ACTION_O ON COMMANDE_O.ID = ACTION_O.IDPARENT " & _
                       "LEFT OUTER JOIN WOFL_TASK ACTION ON ACTION_O.ID = ACTION.IDTASK " & _
                       "WHERE DOCUMENTPHYS_O.IDCONVENTION = :IdConvention " & _
-                      "AND DOCUMENTPHYS_O.SUPPRIME <> 'O' AND COMMANDE_O.SUPPRIME <> 'O' AND ACTION_O.SUPPRIME <> 'O' " & _
+                      "AND DOCUMENTPHYS_O.SUPPRIME <> 'O' AND SUIVI_O.SUPPRIME <> 'O' AND COMMANDE_O.SUPPRIME <> 'O' " & _
                       "AND (ACTION_O.SUPPRIME IS NULL OR ACTION_O.SUPPRIME <> 'O') " & _
                       "AND SUIVI_O.IDPARENT = 0 AND DOCUMENTPHYS_O.TYPE = 7 " & _
                       "AND SUIVI.STATUS <> 4 AND COMMANDE.STATUS <> 4 AND (ACTION.STATUS IS NULL OR ACTION.STATUS <> 4) "
@@ -341,6 +341,8 @@ Partial Public Class OracleObjetsReportEntityDAL
                 If (oCommand IsNot Nothing) Then oCommand.Dispose()
                 If (oReader IsNot Nothing) AndAlso (Not oReader.IsClosed) Then oReader.Close()
             End Try
+        Else
+            oCommand.Dispose()
         End If
 
         Return oListe
