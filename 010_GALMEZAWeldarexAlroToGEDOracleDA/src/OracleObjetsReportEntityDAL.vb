@@ -354,7 +354,7 @@ Partial Public Class OracleObjetsReportEntityDAL
                    "WHERE DOCUMENTPHYS_O.IDCONVENTION = :IdConvention AND " & _
                    "DOCUMENTPHYS_O.SUPPRIME <> 'O' AND " & _
                    "COMMANDE_O.SUPPRIME <> 'O' AND " & _
-                   "ACTION_O.SUPPRIME <> 'O' AND " & _
+                   "SUIVI_O.SUPPRIME <> 'O' AND " & _
                    "(ACTION_O.SUPPRIME IS NULL OR ACTION_O.SUPPRIME <> 'O') AND " & _
                    "SUIVI_O.IDPARENT = 0 AND DOCUMENTPHYS_O.TYPE = 7 AND " & _
                    "SUIVI.STATUS <> 4 AND COMMANDE.STATUS <> 4 AND " & _
