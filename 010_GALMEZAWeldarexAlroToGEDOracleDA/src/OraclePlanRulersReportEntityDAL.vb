@@ -693,6 +693,7 @@ Public Class OraclePlanRulersReportEntityDAL
 						remarqueIndexSecondaireActif = remarqueIndexActif
 						result.RefRemSecondaireActif = "R" & remarqueIndexActif
 					Else
+						remarqueIndexSecondaireActif = remarqueIndexPrincipalActif
 						result.RefRemSecondaireActif = "R" & remarqueIndexPrincipalActif
 					End If
 				End If
@@ -705,6 +706,7 @@ Public Class OraclePlanRulersReportEntityDAL
 						remarqueIndexSecondaireSemiActif = remarqueIndexActif
 						result.RefRemSecondaireSemiActif = "R" & remarqueIndexActif
 					Else
+						remarqueIndexSecondaireSemiActif = remarqueIndexPrincipalSemiActif
 						result.RefRemSecondaireSemiActif = "R" & remarqueIndexPrincipalSemiActif
 					End If
 				End If
@@ -716,6 +718,7 @@ Public Class OraclePlanRulersReportEntityDAL
 						remarqueIndexSecondaireInactif = remarqueIndexActif
 						result.RefRemSecondaireInactif = "R" & remarqueIndexActif
 					Else
+						remarqueIndexSecondaireInactif = remarqueIndexPrincipalInactif
 						result.RefRemSecondaireInactif = "R" & remarqueIndexPrincipalInactif
 					End If
 				End If
@@ -951,7 +954,7 @@ Public Class OraclePlanRulersReportEntityDAL
                              "               FROM   REGLECONSERVATION, CODEREGLE, CODECLASSIFICATION " &
                              "               WHERE  REGLECONSERVATION.ID = CODEREGLE.IDREGLECONSERVATION AND " &
                              "                      CODEREGLE.IDCODECLASSIFICATION = CODECLASSIFICATION.ID  AND " &
-                             "                      LOWER(REGLECONSERVATION.Code) like :RegleCode  AND " &
+                             "                      LOWER(REGLECONSERVATION.Code) like LOWER(:RegleCode)  AND " &
                              "                      REGLECONSERVATION.IDCONVENTION = :IdConvention AND " &
                              "                      REGLECONSERVATION.SPECIFIQUE = '0' ) " &
 					  "ORDER BY CODECLASSIFICATION.CODE "
