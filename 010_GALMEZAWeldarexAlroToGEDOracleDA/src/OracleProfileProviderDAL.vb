@@ -40,8 +40,15 @@ Public Class OracleProfileProviderDAL : Inherits BaseDAL : Implements IProfilePr
         If ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = Nothing OrElse
             ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = "TRUE" Then
 
-            Dim verificationSecuriteEtatProfileBLL As IProfileProviderDAL = CType(Me.Factory.GetDAL(Me.Session, "ProfileProvider"), IProfileProviderDAL)
-            objProfileUserHistoUtils.ValiderModificationsProfile(Me.Session, verificationSecuriteEtatProfileBLL, objProfile, verificationSecuriteEtat, verificationSecuriteTache)
+            Try
+                Dim verificationSecuriteEtatProfileBLL As IProfileProviderDAL = CType(Me.Factory.GetDAL(Me.Session, "ProfileProvider"), IProfileProviderDAL)
+                objProfileUserHistoUtils.ValiderModificationsProfile(Me.Session, verificationSecuriteEtatProfileBLL, objProfile, verificationSecuriteEtat, verificationSecuriteTache)
+            Catch
+                If bLocalTransactionStarted Then
+                    Me.Session.RollbackTransaction()
+                End If
+                Throw
+            End Try
 
         End If
 
@@ -218,7 +225,14 @@ Public Class OracleProfileProviderDAL : Inherits BaseDAL : Implements IProfilePr
         If ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = Nothing OrElse
             ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = "TRUE" Then
 
-            objProfileUserHistoUtils.CreationProfilUsager(Me.Session, newProfile, verificationSecuriteEtat, verificationSecuriteTache)
+            Try
+                objProfileUserHistoUtils.CreationProfilUsager(Me.Session, newProfile, verificationSecuriteEtat, verificationSecuriteTache)
+            Catch
+                If bLocalTransactionStarted Then
+                    Me.Session.RollbackTransaction()
+                End If
+                Throw
+            End Try
         End If
 
         Dim command As OracleCommand = Nothing
@@ -410,13 +424,9 @@ Public Class OracleProfileProviderDAL : Inherits BaseDAL : Implements IProfilePr
             Dim ending As Integer = beginning + pageSize - 1
 
             While reader.Read()
-                If nbRecords >= beginning Then
+                If nbRecords >= beginning AndAlso nbRecords <= ending Then
                     Dim objProfile As ProfileData = CreateProfileFromDataReader(reader)
                     obj.Add(objProfile)
-                End If
-
-                If nbRecords >= ending Then
-                    command.Cancel()
                 End If
 
                 nbRecords += 1
