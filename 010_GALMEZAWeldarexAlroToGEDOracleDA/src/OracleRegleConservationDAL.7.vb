@@ -221,11 +221,10 @@ Partial Public Class OracleRegleConservationDAL
         ' returned. A list that is Nothing throws here.
         If idConvList.Count > 0 Then
             Dim sb As New System.Text.StringBuilder
-            Dim i As Integer
+            Dim i As Int64
             For Each IdConv As Int64 In idConvList
-                ' Assigning the Int64 id to an Integer throws OverflowException for any id
-                ' above 2,147,483,647. This happens before the Try, so it is neither logged
-                ' nor wrapped in a DALException.
+                ' The id is kept as an Int64, so ids above 2,147,483,647 are written out
+                ' in full.
                 i = IdConv
                 sb.Append("," + i.ToString)
             Next
