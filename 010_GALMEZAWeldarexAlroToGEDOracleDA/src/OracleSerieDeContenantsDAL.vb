@@ -115,13 +115,15 @@ Public Class OracleSerieDeContenantsDAL
         IdReturnParam.Direction = ParameterDirection.Output
         selectCommand.Parameters.Add(IdReturnParam)
 
-        MyTableConfiguration.Handler(Of Integer)(AddressOf selectCommand.ExecuteNonQuery, "CreerUneSerieDeContenants")
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf selectCommand.ExecuteNonQuery, "CreerUneSerieDeContenants")
 
-        ' The generated key is read through its string form; objet.Id is set only after the
-        ' insert has succeeded.
-        objet.Id = Long.Parse(IdReturnParam.Value.ToString)
-
-        If selectCommand IsNot Nothing Then selectCommand.Dispose()
+            ' The generated key is read through its string form; objet.Id is set only after the
+            ' insert has succeeded.
+            objet.Id = Long.Parse(IdReturnParam.Value.ToString)
+        Finally
+            If selectCommand IsNot Nothing Then selectCommand.Dispose()
+        End Try
 
     End Sub
 
@@ -170,9 +172,11 @@ Public Class OracleSerieDeContenantsDAL
         paramLogin.Value = objet.Id
         selectCommand.Parameters.Add(paramLogin)
 
-        MyTableConfiguration.Handler(Of Integer)(AddressOf selectCommand.ExecuteNonQuery, "MettreAJourUneSerieDeContenantst")
-
-        If selectCommand IsNot Nothing Then selectCommand.Dispose()
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf selectCommand.ExecuteNonQuery, "MettreAJourUneSerieDeContenantst")
+        Finally
+            If selectCommand IsNot Nothing Then selectCommand.Dispose()
+        End Try
 
     End Sub
 
@@ -288,9 +292,11 @@ Public Class OracleSerieDeContenantsDAL
         paramIds.Value = id
         selectCommand.Parameters.Add(paramIds)
 
-        MyTableConfiguration.Handler(Of Integer)(AddressOf selectCommand.ExecuteNonQuery, "SupprimerUneSerieDeContenants")
-
-        If selectCommand IsNot Nothing Then selectCommand.Dispose()
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf selectCommand.ExecuteNonQuery, "SupprimerUneSerieDeContenants")
+        Finally
+            If selectCommand IsNot Nothing Then selectCommand.Dispose()
+        End Try
 
     End Sub
 
@@ -330,7 +336,7 @@ Public Class OracleSerieDeContenantsDAL
             Session.BindToTransaction(OraCmd)
 
             Dim criteriaParameter As New OracleParameter
-            criteriaParameter.OracleDbType = OracleDbType.Long
+            criteriaParameter.OracleDbType = OracleDbType.Int64
             criteriaParameter.Value = IDSerieDeContenants
             ' This name differs from the placeholder in deleteClause; the value lines up
             ' because it is the only parameter.
