@@ -165,13 +165,14 @@ Public Class OracleSerieDeDossierDAL
         Dim objBuilder As New SerieDeDossiersContexte
         Dim oAncienSerieDeDos As SerieDeDossiers
         ajoute = True
-        ' The current row is loaded first, so its stored code can be compared with the
-        ' incoming one.
+        ' The current row is loaded first, so its stored code and convention can be compared
+        ' with the incoming ones.
         oAncienSerieDeDos = objBuilder.ObtenirUneSerieDeDossiers(oSerieDeDossiers.IdSerieDeDossiers)
         'si l'ancien clef est differ que le nouvelle clef
-        If (oSerieDeDossiers.Code <> oAncienSerieDeDos.Code) Then
-            ' The lookup uses the incoming convention and code. Any row found there, other
-            ' than a row whose code is unchanged, blocks the update.
+        If (oSerieDeDossiers.Code <> oAncienSerieDeDos.Code) OrElse _
+           (oSerieDeDossiers.IdConvention <> oAncienSerieDeDos.IdConvention) Then
+            ' The lookup uses the incoming convention and code. Any row found there blocks
+            ' the update; it is skipped when neither the code nor the convention changed.
             oAncienSerieDeDos = objBuilder.ObtenirUneSerieDeDossiersCode( _
                                     oSerieDeDossiers.IdConvention, _
                                     oSerieDeDossiers.Code)
