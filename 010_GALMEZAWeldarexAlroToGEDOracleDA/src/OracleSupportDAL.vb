@@ -395,14 +395,15 @@ Public Class OracleSupportDAL
                 .CommandText += " WHERE TYPE = :textSearch"
             End If
 
-            ' textSearch is used here, outside the Try. A Nothing value with a non-empty
+            ' textSearch is used here, outside the Try. A Nothing value with a recognised
             ' typeSearch therefore throws before any logging or wrapping.
-            If typeSearch <> "" Then
-                ' The search is a case-insensitive prefix match. "Abc" is sent as "abc%" and
+            If typeSearch = "CODE" OrElse typeSearch = "DESCRIPTION" OrElse typeSearch = "TYPE" Then
+                ' For CODE and DESCRIPTION the search is a case-insensitive prefix match; TYPE
+                ' is compared as given. "Abc" is sent as "abc%" and
                 ' compared with lower(CODE) or lower(DESCRIPTION). A text that already ends in
                 ' "%" is only lowercased. A "%" or "_" inside the text still acts as a
                 ' wildcard.
-                If Not textSearch.EndsWith("%") Then
+                If Not textSearch.EndsWith("%") AndAlso typeSearch <> "TYPE" Then
                     OracleCommon.AddParamToCommand(CmdFetchSupport, "textSearch", OracleDbType.Varchar2, textSearch.ToLower + "%")
                 Else
                     OracleCommon.AddParamToCommand(CmdFetchSupport, "textSearch", OracleDbType.Varchar2, textSearch.ToLower)
