@@ -343,7 +343,11 @@ Public Class OracleTaskDAL
                 ' Stored as the single character produced by GetCharFromBoolean, and read back
                 ' with SetBooleanFromChar.
                 OracleCommon.AddParamToCommand(command, "postponementasked", OracleDbType.Char, OracleCommon.GetCharFromBoolean(.PostponementAsked))
-                OracleCommon.AddParamToCommand(command, "postponementaskedby", OracleDbType.Int64, .PostponementAskedBy)
+                If .PostponementAskedBy = 0 Then
+                    OracleCommon.AddParamToCommand(command, "postponementaskedby", OracleDbType.Int64, DBNull.Value)
+                Else
+                    OracleCommon.AddParamToCommand(command, "postponementaskedby", OracleDbType.Int64, .PostponementAskedBy)
+                End If
 
             End With
 
