@@ -57,6 +57,7 @@ Public Class OracleTaskTypeDAL
         'Cette var servira lors du contrôle de suppression du dernier record d'un Level
         Dim LLevel As Integer = -1
 
+        Try
         objCmd = New Global.Oracle.DataAccess.Client.OracleCommand
         objCmd.CommandType = CommandType.Text
         objCmd.Connection = DataSourceConnection
@@ -68,6 +69,10 @@ Public Class OracleTaskTypeDAL
         If objReader.Read() AndAlso Not objReader.IsDBNull(0) Then
             LLevel = objReader.GetInt32(0)
         End If
+        Catch ex As Exception
+            m_logger.Error("Erreur à l'exécution de la fonction 'DeleteTaskType'", ex)
+            Throw New DALException(String.Format(ERRORMESSAGE, "DeleteTaskType") + ex.Message, ex)
+        Finally
         If Not objReader Is Nothing AndAlso Not objReader.IsClosed Then
             objReader.Close()
             objReader.Dispose()
@@ -75,6 +80,7 @@ Public Class OracleTaskTypeDAL
         If Not objCmd Is Nothing Then
             objCmd.Dispose()
         End If
+        End Try
 
         ' Only levels below 3 are checked. -1 means no row matched or LLEVEL was NULL. In that
         ' case an unknown id skips the check, and the DELETE below removes nothing without
@@ -468,6 +474,7 @@ Public Class OracleTaskTypeDAL
         Dim objCmd As Global.Oracle.DataAccess.Client.OracleCommand = Nothing
 
         If canDelete Then
+            Try
             objCmd = New Global.Oracle.DataAccess.Client.OracleCommand
             objCmd.CommandType = CommandType.Text
             objCmd.Connection = DataSourceConnection
@@ -480,7 +487,11 @@ Public Class OracleTaskTypeDAL
             If CInt(objCmd.ExecuteScalar) > 0 Then
                 canDelete = False
             End If
-            objCmd.Dispose()
+            Finally
+                If Not objCmd Is Nothing Then
+                    objCmd.Dispose()
+                End If
+            End Try
         End If
 
         If Not canDelete Then
