@@ -90,13 +90,16 @@ Public Class OracleTypeDeContenantDAL
         IdReturn.Direction = ParameterDirection.Output
 
         oCmd.Parameters.Add(IdReturn)
-        MyTableConfiguration.Handler(AddressOf oCmd.ExecuteNonQuery, "creerUnTypeDeContenant")
-        ' The output value can only be read after execution. If no id comes back, Long.Parse
-        ' throws.
-        aTypeDeContenant.Id = Long.Parse(IdReturn.Value.ToString())
-        If Not oCmd Is Nothing Then
-            oCmd.Dispose()
-        End If
+        Try
+            MyTableConfiguration.Handler(AddressOf oCmd.ExecuteNonQuery, "creerUnTypeDeContenant")
+            ' The output value can only be read after execution. If no id comes back, Long.Parse
+            ' throws.
+            aTypeDeContenant.Id = Long.Parse(IdReturn.Value.ToString())
+        Finally
+            If Not oCmd Is Nothing Then
+                oCmd.Dispose()
+            End If
+        End Try
     End Sub
 
     ''' <summary>
@@ -215,7 +218,7 @@ Public Class OracleTypeDeContenantDAL
             End While
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'RunSelectCommand'", ex)
-            MyTableConfiguration.GetDALException("RunSelectCommand", ex)
+            Throw MyTableConfiguration.GetDALException("RunSelectCommand", ex)
         Finally
             ' The reader is closed only if it is still open.
             If oReader IsNot Nothing AndAlso Not oReader.IsClosed Then
