@@ -126,10 +126,6 @@ Namespace ACL
             Catch ex As DALException
                 m_logger.Error("impossible de detruire l'acl " & sid, ex)
                 Throw
-            Finally
-                If session IsNot Nothing Then
-                    session.Dispose()
-                End If
             End Try
 
         End Sub
