@@ -94,15 +94,19 @@ Public Class AlroToUtils
         Dim myKey As RegistryKey = Registry.ClassesRoot
         Dim myFI As New FileInfo(filepath)
         Dim Extension As String = LCase(myFI.Extension)
-        For Each mimetype As String In myKey.OpenSubKey("MIME\Database\Content Type").GetSubKeyNames()
-            ' FileInfo.Extension keeps the dot and is compared case-insensitively with each
-            ' registered Extension value. A content type with no Extension value compares as
-            ' empty, so a file without an extension matches the first such key.
-            If LCase(CType(myKey.OpenSubKey("MIME\Database\Content Type\" & mimetype).GetValue("Extension"), String)) = Extension Then
-                mime = mimetype
-                Exit For
-            End If
-        Next
+        Using contentTypeKey As RegistryKey = myKey.OpenSubKey("MIME\Database\Content Type")
+            For Each mimetype As String In contentTypeKey.GetSubKeyNames()
+                ' FileInfo.Extension keeps the dot and is compared case-insensitively with each
+                ' registered Extension value. A content type with no Extension value compares as
+                ' empty, so a file without an extension matches the first such key.
+                Using mimeKey As RegistryKey = myKey.OpenSubKey("MIME\Database\Content Type\" & mimetype)
+                    If LCase(CType(mimeKey.GetValue("Extension"), String)) = Extension Then
+                        mime = mimetype
+                        Exit For
+                    End If
+                End Using
+            Next
+        End Using
         ' When no registered content type matches, the bare word "application" is returned rather
         ' than a full MIME type.
         If mime = String.Empty Then
@@ -189,7 +193,7 @@ Public Class AlroToUtils
         Dim b(maxByteArraySize) As Byte
         Dim l As Integer = 0
 
-        Dim fs As New FileStream(filePath, FileMode.Create)
+        Using fs As New FileStream(filePath, FileMode.Create)
 
         ' The loop copies inputStream.Length bytes from the stream's current position. The stream
         ' must therefore report its length and be positioned at its start.
@@ -207,7 +211,7 @@ Public Class AlroToUtils
             fileLength = fileLength - nIndex
         End While
 
-        fs.Close()
+        End Using
         ' Closing the reader also closes inputStream, so the caller cannot use it afterwards.
         br.Close()
 
