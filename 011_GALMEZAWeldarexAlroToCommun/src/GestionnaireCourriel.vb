@@ -55,9 +55,9 @@ Public Class GestionnaireCourriel
 
         m_fileCourriels = New List(Of InfosCourriel)
         m_rwLock = New ReaderWriterLock
-        ' IsBackground is not set, so this is a foreground thread. Its endless loop keeps the
-        ' process running.
+        ' IsBackground is set, so this endless loop does not keep the process running on exit.
         m_threadMailing = New Thread(AddressOf Me.TraiterFileCourriels)
+        m_threadMailing.IsBackground = True
         m_threadMailing.Name = "EnvoiCourriel"
         m_threadMailing.Start()
 
@@ -168,6 +168,10 @@ Public Class GestionnaireCourriel
         Catch ex As Exception
             ' Rethrown unchanged so that the loop can choose between retrying and dropping by
             ' exception type.
+            If TypeOf ex Is SmtpException AndAlso Not TypeOf ex Is SmtpFailedRecipientException Then
+                ' The message stays queued for a retry, so its attachments must not be disposed.
+                msg.Attachments.Clear()
+            End If
             Throw
 
         Finally
