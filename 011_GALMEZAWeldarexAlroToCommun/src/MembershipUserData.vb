@@ -36,12 +36,14 @@ Public Class MembershipUserData
     Dim m_whenChangedAD As DateTime
     Dim m_signatureJson As String = String.Empty
     Dim m_isAzureADUser As Boolean = False
+    Dim m_providerUserKey As Object = Nothing
+    Dim m_dateCreation As DateTime = DateTime.MinValue
 
 
     ''' <summary>
     ''' Copies only what MembershipUser exposes. Password, answer, failure counters, Id and
-    ''' Application keep their defaults. CreerLe keeps the construction time rather than
-    ''' user.CreationDate.
+    ''' Application keep their defaults. user.CreationDate and user.ProviderUserKey are kept for
+    ''' ToMembershipUser.
     ''' </summary>
     Public Sub New(ByVal user As MembershipUser)
 
@@ -56,6 +58,8 @@ Public Class MembershipUserData
         m_estEnLigne = user.IsOnline
         m_estBarre = user.IsLockedOut
         m_dateBarre = user.LastLockoutDate
+        m_providerUserKey = user.ProviderUserKey
+        m_dateCreation = user.CreationDate
 
     End Sub
 
@@ -66,11 +70,11 @@ Public Class MembershipUserData
     ''' <summary>
     ''' m_id is passed as the provider key and CreerLe as the creation date. providerName must name
     ''' a configured membership provider, which the MembershipUser constructor checks. A record
-    ''' built from a MembershipUser and converted back therefore carries its construction time as
-    ''' the creation date.
+    ''' built from a MembershipUser and converted back carries that user's provider key and
+    ''' creation date instead.
     ''' </summary>
     Public Function ToMembershipUser(ByVal providerName As String) As MembershipUser
-        Return New MembershipUser(providerName, m_username, m_id, m_email, m_passwordQuestion, m_commentaire, m_estApprouve, m_estBarre, CreerLe, m_dateDernierLogin, m_dateDerniereActivite, m_datePassword, m_dateBarre)
+        Return New MembershipUser(providerName, m_username, If(m_providerUserKey, m_id), m_email, m_passwordQuestion, m_commentaire, m_estApprouve, m_estBarre, If(m_dateCreation = DateTime.MinValue, CreerLe, m_dateCreation), m_dateDernierLogin, m_dateDerniereActivite, m_datePassword, m_dateBarre)
     End Function
 
     Public Property Id() As Long
