@@ -61,10 +61,9 @@ Namespace NewClass
             End Get
             Set(ByVal Value As String)
                 ' The check runs before trimming, so assigning " bob" over "bob" stores "bob" but
-                ' still marks the entity dirty. Value must not be Nothing when it differs, since
-                ' Trim is called on it.
+                ' still marks the entity dirty. VB Trim turns Nothing into "".
                 If Value <> m_creerPar Then
-                    m_creerPar = Value.Trim
+                    m_creerPar = Trim(Value)
                     MarkDirty(True)
                 End If
             End Set
@@ -165,7 +164,7 @@ Namespace NewClass
             Set(ByVal Value As String)
                 ' Same rule as CreerPar: compared untrimmed, stored trimmed.
                 If Value <> m_modifiePar Then
-                    m_modifiePar = Value.Trim
+                    m_modifiePar = Trim(Value)
                     MarkDirty(True)
                 End If
             End Set
