@@ -44,6 +44,9 @@ Public NotInheritable Class ObjectFactory
             ' An empty Type array selects the public parameterless constructor, which
             ' Invoke(Nothing) below calls.
             internalConstructor = internalType.GetConstructor(paramTypes)
+            If internalConstructor Is Nothing Then
+                Throw New ArgumentException("Can't instantiate type " & typeName)
+            End If
 
             'Adds it to our hashtable
             m_internalCache(typeName) = internalConstructor
