@@ -90,6 +90,7 @@ Public Class PGTemplate
     Public Sub RemplaceAttribut(ByVal nomAttribut As String, ByVal valeurAttribut As String)
         ' Applies to the currently loaded template. Loading another one with
         ' ChargeTemplateInterne starts from a fresh instance without these values.
+        m_template.RemoveAttribute(nomAttribut)
         m_template.SetAttribute(nomAttribut, valeurAttribut)
     End Sub
     ''' <summary>

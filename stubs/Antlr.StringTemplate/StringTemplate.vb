@@ -1,7 +1,7 @@
 ' Stand-in for the StringTemplate 3 library (Antlr.StringTemplate), which no registry serves.
 ' It has only the members PGTemplate calls: a group of template files in a directory, GetInstanceOf,
-' SetAttribute and ToString. The template text keeps StringTemplate 3's $...$ delimiters and is
-' rendered by the served StringTemplate 4 package (Antlr4.StringTemplate).
+' SetAttribute, RemoveAttribute and ToString. The template text keeps StringTemplate 3's $...$
+' delimiters and is rendered by the served StringTemplate 4 package (Antlr4.StringTemplate).
 Imports System.IO
 
 ''' <summary>
@@ -57,6 +57,13 @@ Public Class StringTemplate
 
     Public Sub SetAttribute(ByVal name As String, ByVal value As Object)
         m_template.Add(name, value)
+    End Sub
+
+    ''' <summary>
+    ''' Drops every value of the attribute; an attribute never set is left as it is.
+    ''' </summary>
+    Public Sub RemoveAttribute(ByVal name As String)
+        If m_template.GetAttribute(name) IsNot Nothing Then m_template.Remove(name)
     End Sub
 
     Public Overrides Function ToString() As String
