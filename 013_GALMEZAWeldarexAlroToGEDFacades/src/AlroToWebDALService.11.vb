@@ -231,6 +231,8 @@ Partial Public Class AlroToWebDALService
         Catch globalException As System.Exception
             m_logger.Error("Fonction AddTacheSynchroAurora, l'erreur suivante est survenu : " & globalException.Message.ToString)
             intReturnValue = -1
+        Finally
+            If Not objSession Is Nothing Then objSession.Dispose()
         End Try
 
         Return intReturnValue
@@ -258,6 +260,8 @@ Partial Public Class AlroToWebDALService
         Catch ex As Exception
             m_logger.Error("Fonction GetNoLienGedFromFileID , l'erreur suivante est survenu : " & ex.Message.ToString)
             intReturnValue = -1
+        Finally
+            If Not objSession Is Nothing Then objSession.Dispose()
         End Try
 
         Return intReturnValue
@@ -330,10 +334,12 @@ Partial Public Class AlroToWebDALService
     Public Function GetEventHistory(ByVal idConvention As Long, ByVal TypesObjet As List(Of Integer), ByVal TypesEven As List(Of Integer), ByVal Usagers As String, ByVal dateModifDe As Date, dateModifA As Date, maxResults As Long, idList As List(Of Long), ByRef eventResult As String) As Integer
         Dim intReturnValue As Integer
         intReturnValue = -1
+        Dim objSession As DALSession = Nothing
 
         Try
 
-            Dim eventHistory As SortableBindingList(Of Evenement) = Evenement.GetHistoriqueEvenements(GEDEntite.DALFactory.OpenSession(), idConvention, TypesObjet, TypesEven, Usagers, dateModifDe, dateModifA, maxResults, idList)
+            objSession = GEDEntite.DALFactory.OpenSession()
+            Dim eventHistory As SortableBindingList(Of Evenement) = Evenement.GetHistoriqueEvenements(objSession, idConvention, TypesObjet, TypesEven, Usagers, dateModifDe, dateModifA, maxResults, idList)
 
             eventResult = Newtonsoft.Json.JsonConvert.SerializeObject(eventHistory, Newtonsoft.Json.Formatting.Indented)
             intReturnValue = 1
@@ -343,6 +349,8 @@ Partial Public Class AlroToWebDALService
             m_logger.Error("Fonction GetEventHistory , l'erreur suivante est survenu : " & ex.Message.ToString)
             intReturnValue = -1
 
+        Finally
+            If Not objSession Is Nothing Then objSession.Dispose()
         End Try
 
         Return intReturnValue
