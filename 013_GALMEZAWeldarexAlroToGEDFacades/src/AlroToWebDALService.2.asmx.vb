@@ -92,7 +92,8 @@ Partial Public Class AlroToWebDALService
                                 End If
                             End If
                         Catch ex As Exception
-
+                            ret = -1
+                            Exit For
                         End Try
                     Next
                 End If
@@ -194,12 +195,13 @@ Partial Public Class AlroToWebDALService
                     puConvention = GALMEZA.Weldarex.AlroTo.GED.Convention.GetConvention(conventionID, objsession)
                     isActivationGeneratorActive = puConvention.Params.IsActivationNoSeqFichier
                 Catch ex As Exception
-
+                    If ret >= 0 Then ret = -1
                 End Try
 
                 Dim AlrotoUserName As String = String.Empty
                 'Renvoie le nom de l'utilisateur Alroto à partir de son userID
                 AlrotoUserName = GetAlrotoUserName(userID, False, objsession)
+                If ret >= 0 AndAlso String.IsNullOrEmpty(AlrotoUserName) Then ret = -1
                 If ret >= 0 Then
 
                     'Récupérer le dossier cible par rapport à la règle de classification
@@ -244,6 +246,11 @@ Partial Public Class AlroToWebDALService
                                 puGEDObject = GALMEZA.Weldarex.AlroTo.GED.ObjetSysteme.GetObjet(idPuObject, objsession)
 
                                 If puGEDObject.Supprime <> "O" Then
+
+                                    If Not GetAlrotoPrincipal(AlrotoUserName, GALMEZA.Weldarex.AlroTo.GED.Convention.GetConvention(puGEDObject.IdConvention, objsession), objsession).HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.MODIFICATION, puGEDObject, True) Then
+                                        ret = -1
+                                        Exit For
+                                    End If
 
                                     If puGEDObject.IDParent <> folderToMove Then
                                         objList.Add(puGEDObject)
@@ -463,6 +470,7 @@ Partial Public Class AlroToWebDALService
                         If Not IsDate(ojMetaData.ValeurMetadonnee) Then
                             titleMetadataError = ojMetaData.TitreMetadonnee
                             ret = -5
+                            Exit For
                         End If
                     ElseIf ojMetaData.TypeMetadonnee = "Texte" OrElse ojMetaData.TypeMetadonnee = "Entier" Then
 
@@ -470,6 +478,7 @@ Partial Public Class AlroToWebDALService
                             If ojMetaData.ValeurMetadonnee.Length > ojMetaData.TailleMetadonnee Then
                                 titleMetadataError = ojMetaData.TitreMetadonnee
                                 ret = -6
+                                Exit For
                             End If
 
                         End If
