@@ -482,6 +482,7 @@ Partial Public Class AlroToWebDALService
                     m_logger.Debug("Fonction SearchFolderId : Avant GetConvention")
                     objConvention = Convention.GetConvention(conventionID, over)
                 Catch ex As Exception
+                    m_logger.Error("Fonction SearchFolderId, erreur lors de GetConvention : " & ex.ToString)
                 End Try
 
                 If objConvention Is Nothing Then
