@@ -104,7 +104,7 @@ Partial Public Class AlroToWebDALService
                         If RulerID > 0 Then
                             .CalendrierRegleConservation = objRuler
                         Else
-                            If RulerID = 0 AndAlso rulerCode.ToUpper = "AUCUNE" Then
+                            If RulerID = 0 AndAlso rulerCode IsNot Nothing AndAlso rulerCode.ToUpper = "AUCUNE" Then
                                 .CalendrierRegleConservation = New RegleConservation
                             End If
                         End If
@@ -204,7 +204,7 @@ Partial Public Class AlroToWebDALService
                                     If objRegleConservation IsNot Nothing AndAlso objRegleConservation.ApplyParamRulerCalDates Then
                                         If (.CalendrierConservation.Etat = EtatsCalendrier.Actif AndAlso objRegleConservation.CalCalDatPhyASA = parametresdateValidationDossierPhysique.AnneFinanciere) OrElse _
                                         (.CalendrierConservation.Etat <> EtatsCalendrier.Actif AndAlso objRegleConservation.CalCalDatPhySAI = parametresdateValidationDossierPhysique.AnneFinanciere) Then
-                                            .AnneeFinanciere = .DateOuverture.Year.ToString + "-" + .DateOuverture.Year.ToString
+                                            .AnneeFinanciere = .DateOuverture.Year.ToString + "-" + (.DateOuverture.Year + 1).ToString
                                             m_logger.Debug("Fonction AddNewFolderWithSecurity, Année financière par calcule sur la règle et objFolder.AnneeFinanciere : " + .AnneeFinanciere.ToString)
                                         End If
                                     End If
