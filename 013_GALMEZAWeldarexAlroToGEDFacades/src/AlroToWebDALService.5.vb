@@ -522,7 +522,11 @@ Partial Public Class AlroToWebDALService
                                     If indexmetaValue <= metaUpdateList.Count Then
                                         index = metaUpdateList.IndexOf(metadataname, indexmetaValue)
                                     End If
+                                    If index = -1 Then
+                                        index = metaUpdateList.IndexOf(metadataname)
+                                    End If
                                     If index > -1 Then
+                                        metaUpdateList(index) = Nothing
                                         InstanceMetadonneeL(index).Valeur = AntiXSSProtectionService.EncodeHTML(metaValueList(indexmetaValue))
                                     Else
                                         metaNameL.Add(AntiXSSProtectionService.EncodeHTML(metadataname))
@@ -584,6 +588,12 @@ Partial Public Class AlroToWebDALService
                 Dim alrotoUserName As String = Me.GetAlrotoUserName(userID, False, session)
                 If String.IsNullOrEmpty(alrotoUserName) Then
                     Return -6
+                End If
+
+                Dim objetDroits As GEDObjet = ObjetSysteme.GetObjetSimple(objectID, session)
+                Dim alroToPrincipal As AlrotoPrincipal = Me.GetAlrotoPrincipal(alrotoUserName, Convention.GetConvention(objetDroits.IdConvention, session), session)
+                If alroToPrincipal.HasPermissions(2, objetDroits, True) = False Then
+                    Return -8
                 End If
 
                 Dim modeleMeta As ModeleMetadonnee = ModeleMetadonnee.FetchModeleMetadonneeTitle(session, metaName)
