@@ -31,6 +31,11 @@ Partial Public Class AlroToWebDALService
                 ' Si l'objet ne doit pas être authentifié à un objet, on s'assure que l'objet existe bien
                 Dim obj As GEDObjet = ObjetSysteme.GetObjetSimple(objectID, ss)
 
+                Dim objConvention As Ged.Convention = Convention.GetConvention(obj.IdConvention, ss)
+                If Not Me.GetAlrotoPrincipal(alrotoUserName, objConvention, ss).HasPermissions(PermissionType.MODIFICATION, obj, True) Then
+                    Return -8
+                End If
+
                 Dim aclMngr As DACLManager = DACLManager.GetInstance()
                 Dim ace As ACE = aclMngr.GetACE(ss, obj.GetSID(), addSecurityFor)
                 If ace IsNot Nothing Then
@@ -120,7 +125,8 @@ Partial Public Class AlroToWebDALService
             Dim listTitles As New List(Of String)
             Dim listDescriptions As New List(Of String)
 
-            If String.IsNullOrEmpty(GetAlrotoUserName(userID, False, ss)) Then
+            Dim alrotoUserName As String = GetAlrotoUserName(userID, False, ss)
+            If String.IsNullOrEmpty(alrotoUserName) Then
                 ' L'utiliser ne s'est pas authentifié (ou le backoffice ne le représente pas), on retourne une erreur
                 Return -6
             End If
@@ -131,6 +137,9 @@ Partial Public Class AlroToWebDALService
                     obj = ObjetSysteme.GetObjetSimple(objId, ss)
                     If obj.Supprime = "O" Then
                         Throw New System.Exception("Object deleted")
+                    End If
+                    If Not Me.GetAlrotoPrincipal(alrotoUserName, Convention.GetConvention(obj.IdConvention, ss), ss).HasPermissions(PermissionType.LECTURE, obj, True) Then
+                        Throw New System.Exception("Object not readable")
                     End If
                     listTitles.Add(obj.Titre)
                     listDescriptions.Add(obj.description)
@@ -599,7 +608,7 @@ Partial Public Class AlroToWebDALService
         m_logger.Debug("Début de la fonction IsExcludeExtenion (AlroToWebDALService)")
         Dim retVal As Boolean = False
         For Each fileExtension In excludeExtensionsList
-            If filename.Contains(fileExtension) Then
+            If filename.EndsWith(fileExtension) Then
                 retVal = True
                 Exit For
             End If
