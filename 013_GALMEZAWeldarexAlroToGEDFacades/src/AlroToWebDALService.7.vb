@@ -21,13 +21,17 @@ Partial Public Class AlroToWebDALService
     Public Function IsFileLocked2(ByVal idFichier As Long, ByVal userID As String) As Integer
         m_logger.Debug("Début de la fonction IsFileLocked (AlroToWebDALService)")
         Dim returnCode As Integer
-        Dim session As DALSession = GEDEntite.DALFactory.OpenSession
-        'Get file by Idfichier renvoi false même si c'est false
-        If GED.Fichier.GetFichier(idFichier, session).EstVerrouille Then
-            returnCode = 1
-        Else
-            returnCode = -1
-        End If
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession
+            'Get file by Idfichier renvoi false même si c'est false
+            Dim fichierVerif As GED.Fichier = GED.Fichier.GetFichier(idFichier, session)
+            If IsNothing(fichierVerif) Then
+                returnCode = -4
+            ElseIf fichierVerif.EstVerrouille Then
+                returnCode = 1
+            Else
+                returnCode = -1
+            End If
+        End Using
 
         Return returnCode
     End Function
@@ -233,6 +237,7 @@ theEnd:
                                     End If
 
 
+                                    Try
                                     If Not OpenEdit Then
                                         'On convertie un document seulement si cela est permis
                                         'il Est à noter qu'un document ZIP ou CONTAINER ne doit pas être convertie
@@ -241,8 +246,12 @@ theEnd:
                                         stram = asposeConvert.InsertDocumentProperty(stramDoc, filename, fich.ID, String.Empty, Nothing)
                                         fileByte = AlroToUtils.BuildByteArray(stram)
                                     End If
-                                    stramDoc.Dispose()
-                                    stramDoc.Close()
+                                    Finally
+                                        If stramDoc IsNot Nothing Then
+                                            stramDoc.Dispose()
+                                            stramDoc.Close()
+                                        End If
+                                    End Try
                                 End If
                             End If
                         End If
@@ -501,7 +510,9 @@ theEnd:
                             Dim indiceDeb As Integer = 0
                             For Each metaName As String In metaNameList
                                 If Not String.IsNullOrEmpty(metaName) Then
-                                    insIndex = listFolderMetaName.IndexOf(metaName, indiceDeb)
+                                    insIndex = -1
+                                    If indiceDeb < listFolderMetaName.Count Then insIndex = listFolderMetaName.IndexOf(metaName, indiceDeb)
+                                    If insIndex = -1 Then insIndex = listFolderMetaName.IndexOf(metaName)
                                     If insIndex > -1 Then
                                         metadataList(insIndex).Valeur = AntiXSSProtection.AntiXSSProtectionService.EncodeHTML(metaValueList(indiceDeb))
                                     Else
@@ -563,11 +574,11 @@ theEnd:
                 Dim objet As String = "L’utilitaire de Gestion du Conseil a créé la convention " & convCode & " chez un client."
                 Dim contenu As String = "Utilisateur: " & userID & Environment.NewLine & "Hote: " & hostname & Environment.NewLine & "Adresse IP: " & IPAdresss & Environment.NewLine & convDescription
 
-                Dim Message As MailMessage = New MailMessage(nomService, adresseDest, objet, contenu)
+                Using Message As MailMessage = New MailMessage(nomService, adresseDest, objet, contenu)
                 If ServicePointManager.SecurityProtocol <> SecurityProtocolType.SystemDefault Then
                     ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
                 End If
-                Dim Client As SmtpClient = New SmtpClient(System.Configuration.ConfigurationManager.AppSettings("ServeurSMTP"))
+                Using Client As SmtpClient = New SmtpClient(System.Configuration.ConfigurationManager.AppSettings("ServeurSMTP"))
                 If System.Configuration.ConfigurationManager.AppSettings("PortSMTP") <> "" Then
                     Client.Port = CInt(System.Configuration.ConfigurationManager.AppSettings("PortSMTP"))
                 End If
@@ -581,6 +592,8 @@ theEnd:
                 End If
 
                 Client.Send(Message)
+                End Using
+                End Using
             End If
         Catch ex As Exception
             returnCode = -1
