@@ -176,6 +176,7 @@ Partial Public Class AlroToWebDALService
         Dim duplicate As Integer = 0
 
         objSession = GEDEntite.DALFactory.OpenSession()
+        Try
         ' Any non-empty sequence number means a file with this checksum exists. The result is 1,
         ' otherwise 0.
         Dim _Numseq As String = DirectCast(GEDEntite.DALFactory.GetDAL(objSession, "document"), IDocumentDAL).GetDuplicateFileSequence(checksum, 0)
@@ -185,10 +186,12 @@ Partial Public Class AlroToWebDALService
             duplicate = 0
         End If
 
+        Finally
         If objSession IsNot Nothing Then
             objSession.Dispose()
             objSession = Nothing
         End If
+        End Try
         Return duplicate
     End Function
 
@@ -196,6 +199,7 @@ Partial Public Class AlroToWebDALService
         Dim objSession As DALSession = Nothing
         Dim duplicate As Integer = 0
         objSession = GEDEntite.DALFactory.OpenSession()
+        Try
         Dim _Numseq As String = DirectCast(GEDEntite.DALFactory.GetDAL(objSession, "email"), IEmailDAL).GetDuplicateEmailSequence(checksum)
         If Not String.IsNullOrEmpty(_Numseq) Then
             duplicate = 1
@@ -203,10 +207,12 @@ Partial Public Class AlroToWebDALService
             duplicate = 0
         End If
 
+        Finally
         If objSession IsNot Nothing Then
             objSession.Dispose()
             objSession = Nothing
         End If
+        End Try
 
         Return duplicate
     End Function
@@ -229,8 +235,9 @@ Partial Public Class AlroToWebDALService
         Dim dossiersParentList As DossierList
         Dim path As String = String.Empty
         Dim titreParent As String
-        Dim objSession As DALSession = GEDEntite.DALFactory.OpenSession()
-        dossiersParentList = GetDossierParentList(idParent, objSession)
+        Using objSession As DALSession = GEDEntite.DALFactory.OpenSession()
+            dossiersParentList = GetDossierParentList(idParent, objSession)
+        End Using
         If dossiersParentList.Count > 0 Then
             path = dossiersParentList(0).Titre & "  (No seq :" & idParent.ToString & ")       "
         End If
@@ -410,6 +417,8 @@ Partial Public Class AlroToWebDALService
         Catch ex As Exception
             databaseResult = -1
 
+        Finally
+            objSession.Dispose()
         End Try
         Return databaseResult
     End Function
@@ -465,6 +474,7 @@ Partial Public Class AlroToWebDALService
         Dim databaseResult As Long
         Dim objSession As DALSession
         objSession = GEDEntite.DALFactory.OpenSession()
+        Try
         Dim currentFolder As Dossier
         currentFolder = Dossier.GetDossier(folderID, objSession)
         Dim folderConvention As Convention = Convention.GetConvention(currentFolder.IdConvention, objSession)
@@ -475,6 +485,9 @@ Partial Public Class AlroToWebDALService
         Else
             databaseResult = 1
         End If
+        Finally
+            objSession.Dispose()
+        End Try
         Return databaseResult
     End Function
 #End Region
@@ -601,8 +614,9 @@ Partial Public Class AlroToWebDALService
     ''' </summary>
     Public Function DeactivateUser(ByVal userName As String) As Long
         Dim databaseResult As Long = 0
+        Dim objSession As DALSession = Nothing
         Try
-            Dim objSession As DALSession = GEDEntite.DALFactory.OpenSession()
+            objSession = GEDEntite.DALFactory.OpenSession()
             Dim mpUser As MembershipUser
             Dim profile As ProfileData = Nothing
             Dim mpAncientUser As MembershipUser = Nothing
@@ -642,6 +656,10 @@ Partial Public Class AlroToWebDALService
         Catch ex As Exception
             m_logger.Error("Fonction DeactivateUser, l'erreur suivante est survenu : " & ex.Message.ToString())
             databaseResult = -1
+        Finally
+            If objSession IsNot Nothing Then
+                objSession.Dispose()
+            End If
         End Try
         Return databaseResult
     End Function
