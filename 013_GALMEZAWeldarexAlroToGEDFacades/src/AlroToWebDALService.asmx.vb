@@ -30,6 +30,7 @@ Partial Public Class AlroToWebDALService
                 AbstractCommand.DALFactory = dal
             End If
         Catch ex As Exception
+            m_logger.Error("Erreur lors de l'initialisation de la DALFactory", ex)
         End Try
 
         Dim nomGroupeAdmin As String = ConfigurationManager.AppSettings("NomGroupeAdmin")
@@ -428,7 +429,7 @@ Partial Public Class AlroToWebDALService
         foldersTitle = Nothing
         foldersIcon = Nothing
 
-        Dim favoriteFolders As List(Of Long) = GetFavoriteFoldersList(conventionID, userID)
+        Dim favoriteFolders As List(Of Long) = Nothing
 
         Dim listeDossiers As New DossierList
         Dim listeID As New Generic.List(Of Long)
@@ -447,6 +448,10 @@ Partial Public Class AlroToWebDALService
                 ' CORRECTION 1319 - Nouveau code
                 Dim strLogin As String = GetAlrotoUserName(userID, True, dal)
 
+                Dim principal As AlrotoPrincipal = GetAlrotoPrincipal(strLogin, conv, dal)
+
+                favoriteFolders = GetFavoriteFoldersList(conventionID, strLogin)
+
                 For Each idFavorite As Long In favoriteFolders
                     Try
                         listeDossiers.Add(Dossier.GetDossier(idFavorite, dal))
@@ -455,9 +460,11 @@ Partial Public Class AlroToWebDALService
                 Next
 
                 For Each fdr In listeDossiers
-                    listeID.Add(fdr.ID)
-                    listeTitle.Add(fdr.Titre)
-                    listeFoldersIcon.Add(fdr.NumeroIcone)
+                    If principal.HasPermissions(1L, fdr, True) Then
+                        listeID.Add(fdr.ID)
+                        listeTitle.Add(fdr.Titre)
+                        listeFoldersIcon.Add(fdr.NumeroIcone)
+                    End If
                 Next
 
                 If listeID.Count > 0 Then
@@ -501,14 +508,16 @@ Partial Public Class AlroToWebDALService
         Dim membershipData As MembershipUserData = Nothing
         Dim dal As DALSession = GEDEntite.DALFactory.OpenSession
         Dim membershipDAL As IMembershipProviderDAL = CType(GEDEntite.DALFactory.GetDAL(dal, "MembershipProvider"), IMembershipProviderDAL)
-        membershipData = membershipDAL.GetUser(userName)
-        If membershipData IsNot Nothing Then
-            Dim preferenceDAL As IUserPreferenceDAL = CType(GEDEntite.DALFactory.GetDAL(dal, "UserPreference"), IUserPreferenceDAL)
-            Dim pref As UserPreference = preferenceDAL.GetByUserGroupAndKey(membershipData.Id, 1, 2)
-            If pref IsNot Nothing Then
-                Return pref
+        Using dal
+            membershipData = membershipDAL.GetUser(userName)
+            If membershipData IsNot Nothing Then
+                Dim preferenceDAL As IUserPreferenceDAL = CType(GEDEntite.DALFactory.GetDAL(dal, "UserPreference"), IUserPreferenceDAL)
+                Dim pref As UserPreference = preferenceDAL.GetByUserGroupAndKey(membershipData.Id, 1, 2)
+                If pref IsNot Nothing Then
+                    Return pref
+                End If
             End If
-        End If
+        End Using
 
         Return Nothing
     End Function
