@@ -75,6 +75,8 @@ Partial Public Class AlroToWebDALService
         m_logger.Debug("Début de la fonction CheckFolderIsDeleted (AlroToWebDALService)")
         Dim session As DALSession = GEDEntite.DALFactory.OpenSession()
 
+        Using session
+
         Try
             Dim folderObj As GEDObjet = ObjetSysteme.GetObjet(FolderID, session)
 
@@ -90,6 +92,7 @@ Partial Public Class AlroToWebDALService
         Catch ex As Exception
             Return False
         End Try
+        End Using
 
     End Function
 
@@ -218,6 +221,8 @@ Partial Public Class AlroToWebDALService
         m_logger.Debug("Début de la fonction GetMetadataIsRequiered (AlroToWebDALService)")
         Dim _session As DALSession = GEDEntite.DALFactory.OpenSession()
 
+        Using _session
+
         Dim me_type As GEDObjetTypes
         If type = 2 Then
             me_type = GEDObjetTypes.Dossier
@@ -235,6 +240,7 @@ Partial Public Class AlroToWebDALService
             End If
         Next
         Return listInstanceMetadonnee
+        End Using
     End Function
 
     Public Function CheckMetadataValueExist(ByVal idModele As String, ByVal valeur As String) As Boolean
