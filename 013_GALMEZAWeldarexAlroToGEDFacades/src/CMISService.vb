@@ -256,13 +256,15 @@ Public Class CMISService
                     returnVal = -7
                 End If
 
-                If returnVal = 1 AndAlso String.IsNullOrEmpty(GetAlrotoUserName(userID, False, ds)) Then
+                Dim userName As String = Nothing
+                If returnVal = 1 Then userName = GetAlrotoUserName(userID, False, ds)
+                If returnVal = 1 AndAlso String.IsNullOrEmpty(userName) Then
                     returnVal = -6
                 End If
 
                 If returnVal = 1 Then
 
-                    Dim principal As AlrotoPrincipal = GetAlrotoPrincipal(userID, convention, ds)
+                    Dim principal As AlrotoPrincipal = GetAlrotoPrincipal(userName, convention, ds)
                     Dim fichier As Fichier = Nothing
                     Dim miniatureStream As IO.Stream = Nothing
                     Try
@@ -284,7 +286,9 @@ Public Class CMISService
                                     Else
                                         'in my file storage
                                         miniatureStream = AlroToUtils.ReadFileFromDisk(currentVers.NomMiniatureUnique)
-                                        fileByte = AlroToUtils.BuildByteArray(miniatureStream)
+                                        Using miniatureStream
+                                            fileByte = AlroToUtils.BuildByteArray(miniatureStream)
+                                        End Using
                                     End If
                                 End If
                             End If
@@ -294,13 +298,17 @@ Public Class CMISService
                                 If currentVers.IdRawData <> 0 Then
                                     data = data.Get(ds, currentVers.IdRawData)
                                     miniatureStream = asposeConversion.InsertDocumentProperty(data.Data, filename, fichier.ID, String.Empty, Nothing)
-                                    fileByte = AlroToUtils.BuildByteArray(miniatureStream)
+                                    Using miniatureStream
+                                        fileByte = AlroToUtils.BuildByteArray(miniatureStream)
+                                    End Using
                                 Else
                                     Dim rawStream As IO.Stream = AlroToUtils.ReadFileFromDisk(currentVers.NomFichierUnique)
-                                    miniatureStream = asposeConversion.InsertDocumentProperty(rawStream, filename, fichier.ID, String.Empty, Nothing)
-                                    fileByte = AlroToUtils.BuildByteArray(miniatureStream)
-                                    rawStream.Dispose()
-                                    rawStream.Close()
+                                    Using rawStream
+                                        miniatureStream = asposeConversion.InsertDocumentProperty(rawStream, filename, fichier.ID, String.Empty, Nothing)
+                                        Using miniatureStream
+                                            fileByte = AlroToUtils.BuildByteArray(miniatureStream)
+                                        End Using
+                                    End Using
                                 End If
                             End If
                             currentVers = Nothing
@@ -473,6 +481,8 @@ Public Class CMISService
                             If folderEnfant IsNot Nothing Then
                                 pp = "/" & folderEnfant.Titre & pp
                                 parentId = folderEnfant.IDParent
+                            Else
+                                Exit While
                             End If
                         End While
 
@@ -601,7 +611,7 @@ Public Class CMISService
                     If rulerID > 0 Then
                         calen.CalendrierRegleConservation = ruler
                     ElseIf rulerID = 0 Then
-                        If rulerCode.ToUpper = "AUCUNE" Then
+                        If rulerCode IsNot Nothing AndAlso rulerCode.ToUpper = "AUCUNE" Then
                             calen.CalendrierRegleConservation = New RegleConservation()
                         End If
                     End If
@@ -1067,7 +1077,7 @@ Public Class CMISService
                     If rulerID > 0 Then
                         calen.CalendrierRegleConservation = ruler
                     ElseIf rulerID = 0 Then
-                        If rulerCode.ToUpper = "AUCUNE" Then
+                        If rulerCode IsNot Nothing AndAlso rulerCode.ToUpper = "AUCUNE" Then
                             calen.CalendrierRegleConservation = New RegleConservation()
                         End If
                     End If
@@ -1250,6 +1260,7 @@ Public Class CMISService
 
     Public Shared Sub AddMetadataToObject(ByVal userID As String, ByVal objectID As Int64, ByVal metaName As String, ByVal metaValue As String)
         Dim ds As DALSession = GEDEntite.DALFactory.OpenSession()
+        Using (ds)
         Dim i As New InstanceMetadonnee
         Dim md As New ModeleMetadonnee
         i.IdObjetProprietaire = objectID
@@ -1279,6 +1290,7 @@ Public Class CMISService
         i.Save(ds)
         i.Dispose()
         md.Dispose()
+        End Using
     End Sub
 
     Public Shared Function GetFichier(id As Int64) As Fichier
