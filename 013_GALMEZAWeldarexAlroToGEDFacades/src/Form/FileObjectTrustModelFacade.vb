@@ -726,7 +726,7 @@ SautCourriel:
 
                     Dim senderMail As String = CStr(System.Configuration.ConfigurationManager.AppSettings("AdresseEnvoyeur"))
                     Dim courriel As Net.Mail.MailMessage = New Net.Mail.MailMessage(senderMail, userToSendEmail, subject, template.ToString())
-                    If allDelegatesAbsent Then
+                    If allDelegatesAbsent AndAlso objUserData IsNot Nothing Then
                         courriel.CC.Add(objUserData.Email)
                     End If
 
@@ -759,9 +759,14 @@ SautCourriel:
 
                     ' With doSendEmail False, everything above is built only to record the history
                     ' below.
-                    If doSendEmail Then
-                        smtp.Send(courriel)
-                    End If
+                    Try
+                        If doSendEmail Then
+                            smtp.Send(courriel)
+                        End If
+                    Finally
+                        smtp.Dispose()
+                        courriel.Dispose()
+                    End Try
 
 
                     ' Later members of a parallel level skip the history, so one approval step is
@@ -981,7 +986,12 @@ SautCourriel:
                     smtp.EnableSsl = True
                 End If
 
-                smtp.Send(courriel)
+                Try
+                    smtp.Send(courriel)
+                Finally
+                    smtp.Dispose()
+                    courriel.Dispose()
+                End Try
 
                 Dim objectBuilder As New System.Text.StringBuilder()
                 If connectedProfileData.Langage.Contains("Fr") Then
