@@ -235,8 +235,8 @@ Public Class DeclassementFacade
                         Dim m_GraphDataManager As New GraphDataManager()
                         Dim graphClient As GraphAPIClient = m_GraphDataManager.GetUserGraphClient(user)
                         Dim parentObj As Dossier = Dossier.GetDossier(fichierObj.IDParent, objSession)
-                        ' CreerVersionFichier swallows its own errors, so the Microsoft 365 item
-                        ' is still deleted below even when no local version was made. The new
+                        ' CreerVersionFichier rethrows its errors, so the Microsoft 365 item
+                        ' is not deleted below when no local version was made. The new
                         ' version is built from the item's stream, so it must run before the
                         ' delete.
                         CreerVersionFichier(fichierObj, parentObj, m_GraphDataManager, graphClient, user, objSession, descrDownGrade)
@@ -273,7 +273,7 @@ Public Class DeclassementFacade
     ''' <summary>
     ''' Copies the Microsoft 365 file content into a new locked local version that keeps the current
     ''' version's title, number, names and icon, with descrDownGrade as description. Any failure is
-    ''' swallowed and no version is created.
+    ''' rethrown and no version is created.
     ''' </summary>
     Private Sub CreerVersionFichier(objFichier As Fichier, objParent As Dossier, m_GraphDataManager As GraphDataManager, graphClient As GraphAPIClient, user As String, objSession As DALSession, descrDownGrade As String)
         Try
@@ -282,7 +282,7 @@ Public Class DeclassementFacade
             ' synchronization context, so the blocking .Result on the next line does not wait on a
             ' context it holds itself.
             Dim tskGetDocumentStream As Task(Of Stream) = System.Threading.Tasks.Task.Run(Async Function() Await GetStream365Async(m_GraphDataManager, graphClient, objParent.IdDrive, objFichier.Microsoft365ID, objParent.IsOneDriveFolder).ConfigureAwait(False))
-            Dim docContent As Stream = tskGetDocumentStream.Result
+            Using docContent As Stream = tskGetDocumentStream.Result
             objVersionFichier.Titre = objFichier.VersionCourrante.Titre
             objVersionFichier.description = descrDownGrade
             objVersionFichier.IDParent = objFichier.ID
@@ -301,12 +301,14 @@ Public Class DeclassementFacade
 
             Dim ajouterDocVersCmd As AjouterVersionDocumentCommand
             ' CInt throws OverflowException for a stream longer than Int32.MaxValue bytes; the
-            ' catch below then skips the version without telling the caller.
+            ' catch below then skips the version and rethrows to the caller.
             ajouterDocVersCmd = New AjouterVersionDocumentCommand(objVersionFichier, docContent, CInt(docContent.Length), objFichier.ID, user, objSession, "", 0)
             ajouterDocVersCmd.Executer()
+            End Using
 
         Catch ex As Exception
             'don't create new version
+            Throw
         End Try
     End Sub
 
