@@ -222,7 +222,7 @@ Namespace Objects
             objFiche.NumeroIcone = "fichedescriptive"
             objFiche.DateDuDocument = objFichier.DateDuDocument
             Dim objInstanceMetadonneeList As InstanceMetadonneeList = objFichier.GetMetadataInstanceList
-            Me.Save(objFiche, objInstanceMetadonneeList, objSession)
+            objFiche = Me.Save(objFiche, objInstanceMetadonneeList, objSession)
 
         End Sub
 
@@ -258,7 +258,7 @@ Namespace Objects
             objFiche.NumeroIcone = "fichedescriptive"
             objFiche.DateDuDocument = objEmail.DateDuDocument
             Dim objInstanceMetadonneeList As InstanceMetadonneeList = objEmail.GetMetadataInstanceList
-            Me.Save(objFiche, objInstanceMetadonneeList, objSession)
+            objFiche = Me.Save(objFiche, objInstanceMetadonneeList, objSession)
 
         End Sub
 
