@@ -33,8 +33,8 @@ Namespace Parameters
         ''' <param name="fileName">Name of file</param>
         Public Function GetPdfMetadataInstances(objSession As Weldarex.AlroTo.Commun.DAL.DALSession, file As IO.Stream, fileName As String) As InstanceMetadonneeList
             Dim metadataList As InstanceMetadonneeList
-            ' Any exception from the DAL, the conversion or a model save returns an empty list and
-            ' is not logged.
+            ' Any exception from the DAL, the conversion or a model save is logged and returns an
+            ' empty list, so the file is still stored, without these metadata.
             Try
                 metadataList = New InstanceMetadonneeList
 
@@ -68,7 +68,7 @@ Namespace Parameters
                 Next
                 Return metadataList
             Catch ex As Exception
-
+                m_logger.Error("Erreur à la lecture des métadonnées PDF du fichier " & fileName, ex)
                 Return New InstanceMetadonneeList
             End Try
         End Function
