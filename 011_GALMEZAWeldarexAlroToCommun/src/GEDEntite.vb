@@ -67,7 +67,7 @@ Public MustInherit Class GEDEntite
             ' The comparison is made before trimming. Assigning " bob " over "bob" still marks the
             ' entity dirty and stores "bob".
             If Value <> m_creerPar Then
-                m_creerPar = Value.Trim
+                m_creerPar = Trim(Value)
                 MarkDirty(True)
             End If
         End Set
@@ -91,7 +91,7 @@ Public MustInherit Class GEDEntite
         End Get
         Set(ByVal Value As String)
             If Value <> m_modifiePar Then
-                m_modifiePar = Value.Trim
+                m_modifiePar = Trim(Value)
                 MarkDirty(True)
             End If
         End Set
