@@ -279,6 +279,15 @@ Public Class PGTemplateTests
         Assert.NotNull(ex.InnerException)
     End Sub
 
+    <Fact>
+    Public Sub RemplaceAttribut_Twice_KeepsOnlyTheLastValue()
+        Dim template As New PGTemplate("Fr-CA\CourrielFichierDesapprouve")
+        template.RemplaceAttribut("destinataire", "Marie")
+        template.RemplaceAttribut("destinataire", "Paul")
+
+        Assert.Equal("Bonjour Paul, le fichier «  » a été désapprouvé par .", template.ToString())
+    End Sub
+
 End Class
 
 Public Class SHAEncoderTests
@@ -495,6 +504,16 @@ Public Class AlroToUtilsTests
     <Fact>
     Public Sub ValidateKey_RefusesAKeyThatCannotBeDecrypted()
         Assert.False(AlroToUtils.ValidateKey("pas une clé"))
+    End Sub
+
+    <Fact>
+    Public Sub JsonDataStringBuilder_StoreDataLists_CutsANestedTableAsOneBlock()
+        Dim content As String = "{Titre=Budget}{Tableau=[{""a"":[{""b"":1}]},{""c"":2}]}"
+
+        Dim blocks = JsonDataStringBuilder.StoreDataLists(content)
+
+        Assert.Equal({"[{""a"":[{""b"":1}]},{""c"":2}]"}, blocks.ToArray())
+        Assert.Equal("{Titre=Budget}{Tableau=""" & JsonDataStringBuilder.CONST_DATA_STRING & """}", content)
     End Sub
 
 End Class
