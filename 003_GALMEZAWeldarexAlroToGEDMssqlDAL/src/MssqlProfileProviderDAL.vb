@@ -123,6 +123,7 @@ Public Class MssqlProfileProviderDAL
 
         If System.Configuration.ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = Nothing _
                     OrElse System.Configuration.ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = "TRUE" Then
+            Try
             Dim objProfileProviderDal As IProfileProviderDAL = CType(Factory.GetDAL(session:=Session, dalType:="ProfileProvider"), IProfileProviderDAL)
             'Pas besoin de AutoCorrection car c'est seulement une alerte. Si l'usager acquiert tout de même la tache lors de la modif, il 
             'l,obtient ailleurs dans la structure qu'il doit acquerir; donc, le IMessagerie sert seulement a valider snr l,usager donné a 
@@ -131,6 +132,12 @@ Public Class MssqlProfileProviderDAL
                 objProfile,
                 verificationSecuriteEtat,
                 verificationSecuriteTache)
+            Catch
+                If mustCleanupTransaction Then
+                    Session.RollbackTransaction()
+                End If
+                Throw
+            End Try
         End If
 
         ' Valider Les Modifications
@@ -277,7 +284,14 @@ Public Class MssqlProfileProviderDAL
             'ajout historique 
             'Pas besoin de AutoCorrection car seulement une alerte. Si l,usager est réeelemnt habilite, l,objet qui correspond aux droits d,usagers
             'Va le permettre ou non.
-            objProfileUserHistoUtils.CreationProfilUsager(Session, newProfile, verificationSecuriteEtat, verificationSecuriteTache)
+            Try
+                objProfileUserHistoUtils.CreationProfilUsager(Session, newProfile, verificationSecuriteEtat, verificationSecuriteTache)
+            Catch
+                If mustCleanupTransaction Then
+                    Session.RollbackTransaction()
+                End If
+                Throw
+            End Try
         End If
 
         Dim cmd As SqlCommand = Nothing
@@ -474,15 +488,11 @@ Public Class MssqlProfileProviderDAL
             Dim minRecordNbr As Integer = maxRecordNbr + pageSize - 1 'last record number to fetch
 
             While dbReader.Read
-                If recordCounter >= maxRecordNbr Then
+                If recordCounter >= maxRecordNbr AndAlso recordCounter <= minRecordNbr Then
                     Dim profile As ProfileData
                     profile = CreateProfileFromDataReader(dbReader)
                     returnValue.Add(profile)
 
-                End If
-
-                If recordCounter >= minRecordNbr Then
-                    objCommand.Cancel()
                 End If
 
                 recordCounter += 1
