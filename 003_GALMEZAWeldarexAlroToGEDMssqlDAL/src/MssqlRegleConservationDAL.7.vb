@@ -237,11 +237,10 @@ Partial Public Class MssqlRegleConservationDAL
     ' list itself must not be Nothing.
     If (idConvList.Count > 0) Then
       Dim iByIds As New StringBuilder
-      Dim i As Integer
+      Dim i As Long
       For Each idConv As Long In idConvList
-        ' Ids are narrowed to Integer; an id outside that range throws OverflowException here,
-        ' outside the Try, so it is not wrapped in a DALException.
-        i = CInt(idConv)
+        ' Ids stay Long, so an id above the Integer range is written out in full.
+        i = idConv
         iByIds.Append("," + i.ToString)
       Next
       ' Drops the leading comma; this is reached only with at least one id. For ids 3 and 7 the
