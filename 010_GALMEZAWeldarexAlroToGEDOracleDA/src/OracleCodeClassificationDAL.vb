@@ -935,13 +935,12 @@ Public Class OracleCodeClassificationDAL
         OracleCommon.AddParamToCommand(cmd, "toCode", OracleDbType.NVarchar2, toCode)
         ' An empty list applies no convention filter, and idConvList must not be Nothing. The
         ' IDs are written into the SQL as literals, so {3, 7} becomes " and idConvention in
-        ' (3,7)". CInt throws OverflowException for an ID above Int32.MaxValue. This runs
-        ' before the Try, so that exception is not wrapped in a DALException.
+        ' (3,7)".
         If idConvList.Count > 0 Then
             Dim idListString As StringBuilder = New StringBuilder()
-            Dim iDCon As Integer
+            Dim iDCon As Long
             For Each idConvValue As Long In idConvList
-                iDCon = CInt(idConvValue)
+                iDCon = idConvValue
                 idListString.Append("," & iDCon.ToString())
             Next
             ' Drops the comma added before the first ID.
