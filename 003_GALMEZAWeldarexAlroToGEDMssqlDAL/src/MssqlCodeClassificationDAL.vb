@@ -1015,7 +1015,7 @@ Public Class MssqlCodeClassificationDAL
         ' first character leaves "4,17".
         If idConvList.Count > 0 Then
             Dim sb As New StringBuilder
-            For Each idConv As Integer In idConvList
+            For Each idConv As Long In idConvList
                 sb.Append("," + idConv.ToString())
             Next
             sb.Remove(0, 1)
