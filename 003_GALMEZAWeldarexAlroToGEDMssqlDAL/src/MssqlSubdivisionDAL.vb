@@ -660,7 +660,7 @@ Public Class MssqlSubdivisionDAL
         ' returned.
         If idConvList.Count > 0 Then
             Dim sqlIdConv As StringBuilder = New StringBuilder()
-            For Each idConv As Integer In idConvList
+            For Each idConv As Long In idConvList
                 sqlIdConv.Append("," & idConv.ToString())
             Next
             ' This drops the leading comma left by the loop. For example ids 3 and 7 build
