@@ -567,6 +567,16 @@ Public Class GedRetentionDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub RetentionRule_CodesOfARangeListedForARepositoryIdAboveTheIntegerRange()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim rule As RegleConservation = NewCalendar(session, idConvention).CalendrierRegleConservation
+            ' Repository ids are NUMBER(19): an id past the Integer range stands beside the rule's own.
+            Assert.Equal({rule.Code}, RegleConservation.GetIntervalRulerCode(session, rule.Code, rule.Code, New List(Of Long) From {idConvention, 3000000000L}))
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Physical archives: deposits, locations, containers and their contents, physical folders and documents.</summary>
