@@ -1076,6 +1076,23 @@ Public Class GedSecurityDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Profiles_APageHoldsOnlyItsRowsAndTheTotalCountsEveryMatch()
+        Dim prefix As String = NewCode("pg")
+        Using session As DALSession = Factory.OpenSession()
+            Dim profileDal As IProfileProviderDAL = CType(Factory.GetDAL(session, "ProfileProvider"), IProfileProviderDAL)
+            For Each suffix As String In {"a", "b", "c"}
+                profileDal.InsertProfileData(New ProfileData With {.UserName = prefix & suffix, .Prenom = "Luc", .Nom = "Roy", .TypeOfUser = Enums.UserType.Standard}, New ProfileUserHistoUtils(), True, True)
+            Next
+        End Using
+        Dim profiles As New InternalProfileProvider()
+        profiles.Initialize("AlroTo", New System.Collections.Specialized.NameValueCollection())
+        Dim total As Integer
+        Dim found As Web.Profile.ProfileInfoCollection = profiles.FindProfilesByUserName(Web.Profile.ProfileAuthenticationOption.All, prefix & "%", 1, 2, total)
+        Assert.Equal(2, found.Count)
+        Assert.Equal(3, total)
+    End Sub
+
 End Class
 
 ''' <summary>Work: tasks and their models, council sessions, dynamic forms.</summary>
