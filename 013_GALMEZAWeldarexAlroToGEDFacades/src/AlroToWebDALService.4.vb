@@ -44,6 +44,7 @@ Partial Public Class AlroToWebDALService
                     m_logger.Debug("Fonction AddNewFolderWithSecurity : Avant currentConvention.Params.IsActivationNoSeqFichier")
                     squenceByConvention = currentConvention.Params.IsActivationNoSeqDossierGid
                 Catch ex As Exception
+                    m_logger.Error("Fonction AddNewFolderWithSecurity, erreur lors de GetConvention : " & ex.ToString)
                 End Try
 
 
