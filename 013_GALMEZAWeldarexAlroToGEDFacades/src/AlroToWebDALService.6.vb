@@ -183,6 +183,7 @@ Partial Public Class AlroToWebDALService
                 Try
                     convention = Convention.GetConvention(conventionID, ss)
                 Catch ex As Exception
+                    m_logger.Error("Fonction GetListOfFilesFromFolder, erreur lors de GetConvention : " & ex.ToString)
                 End Try
                 If convention Is Nothing Then
                     retVal = -7
@@ -287,6 +288,7 @@ Partial Public Class AlroToWebDALService
                 Try
                     convention = Convention.GetConvention(conventionID, ss)
                 Catch ex As Exception
+                    m_logger.Error("Fonction GetListOfFilesFromFolder2, erreur lors de GetConvention : " & ex.ToString)
                 End Try
                 If convention Is Nothing Then
                     retVal = -7
@@ -401,6 +403,7 @@ Partial Public Class AlroToWebDALService
                 Try
                     convention = Convention.GetConvention(conventionID, ss)
                 Catch ex As Exception
+                    m_logger.Error("Fonction GetListOfFilesFromFolder3, erreur lors de GetConvention : " & ex.ToString)
                 End Try
                 If convention Is Nothing Then
                     retVal = -7
@@ -521,6 +524,7 @@ Partial Public Class AlroToWebDALService
                 Try
                     convention = Convention.GetConvention(conventionID, ss)
                 Catch ex As Exception
+                    m_logger.Error("Fonction GetListOfFilesBy, erreur lors de GetConvention : " & ex.ToString)
                 End Try
                 If convention Is Nothing Then
                     retVal = -7
@@ -630,6 +634,7 @@ Partial Public Class AlroToWebDALService
                 Try
                     convention = Convention.GetConvention(conventionID, ss)
                 Catch ex As Exception
+                    m_logger.Error("Fonction IsExistsFile, erreur lors de GetConvention : " & ex.ToString)
                 End Try
                 If convention Is Nothing Then
                     retVal = -7
