@@ -523,7 +523,8 @@ Partial Public Class AlroToWebDALService
             Try
                 Try
                     puConvention = Convention.GetConvention(conventionID, objsession)
-                Catch
+                Catch ex As Exception
+                    m_logger.Error("Fonction GetListOfOperatingUnits, erreur lors de GetConvention : " & ex.ToString)
                 End Try
                 If puConvention Is Nothing Then ret = -7
 
