@@ -458,6 +458,7 @@ Partial Public Class AlroToWebDALService
                             End If
                         Next
                     End If
+                    If ret <> 0 Then Exit For
                 Next
             End If
 
