@@ -144,7 +144,7 @@ Partial Public Class AlroToWebDALService
                     With initDate
                         If ruleId > 0 Then
                             .CalendrierRegleConservation = ruleConser
-                        ElseIf ruleId = 0 AndAlso rulerCode.ToUpper() = "AUCUNE" Then
+                        ElseIf ruleId = 0 AndAlso rulerCode IsNot Nothing AndAlso rulerCode.ToUpper() = "AUCUNE" Then
                             .CalendrierRegleConservation = New RegleConservation()
                         End If
 
