@@ -509,4 +509,70 @@ Public Class WebServiceInProcessTests
         Assert.Equal("valeur lue", m_service.GetConfigByGroupKey("Tests H013", key))
     End Sub
 
+    <Fact>
+    Public Sub AddNewFolderWithSecurity_creates_a_folder_sent_with_no_ruler_code()
+        Dim id As Long = m_service.AddNewFolderWithSecurity(ServiceSeed.UserName, ServiceSeed.ConventionId, ServiceSeed.RootFolderId, "3", ServiceSeed.NewKey("Dossier"), "sans regle",
+                                                            String.Empty, Nothing, String.Empty, String.Empty, String.Empty, String.Empty, "A", "P", False, False)
+
+        Assert.True(id > 0)
+        Assert.Equal(ServiceSeed.RootFolderId, ServiceSeed.ParentOf(id))
+    End Sub
+
+    <Fact>
+    Public Sub AddNewFolderWithSecurity_gives_the_financial_year_of_a_rule_a_span_to_the_next_year()
+        Dim code As String = ServiceSeed.NewKey("RF")
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim rule As New RegleConservation With {.Code = code, .Titre = "Par annee financiere", .IdConvention = ServiceSeed.ConventionId,
+                                                    .ApplyParamRulerCalDates = True, .CalCalDatPhyASA = parametresdateValidationDossierPhysique.AnneFinanciere,
+                                                    .CalCalDatPhySAI = parametresdateValidationDossierPhysique.AnneFinanciere}
+            rule.Save(session)
+        End Using
+
+        Dim id As Long = m_service.AddNewFolderWithSecurity(ServiceSeed.UserName, ServiceSeed.ConventionId, ServiceSeed.RootFolderId, "3", ServiceSeed.NewKey("Dossier"), "annee financiere",
+                                                            String.Empty, code, String.Empty, "2024-05-15", String.Empty, String.Empty, "A", "P", False, False)
+
+        Assert.True(id > 0)
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Assert.Equal("2024-2025", Dossier.GetDossier(id, session).AnneeFinanciere)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UpdateFilePropertiesAndMetadataFileTitle2_updates_metadata_sent_in_another_order()
+        Dim file As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+        Dim names As New List(Of String)
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            For Each prefix As String In {"Auteur", "Service"}
+                Dim model As New ModeleMetadonnee(ServiceSeed.NewKey(prefix), MetadataTypes.Texte) With {.Taille = 50, .ApplyToFile = True, .Obligatoire = "0"}
+                model.Save(session)
+                names.Add(model.Nom)
+            Next
+        End Using
+        Assert.Equal(1, m_service.AddMetadataToObject(ServiceSeed.UserName, file, names(0), "Marie"))
+        Assert.Equal(1, m_service.AddMetadataToObject(ServiceSeed.UserName, file, names(1), "Archives"))
+
+        Assert.Equal(1, m_service.UpdateFilePropertiesAndMetadataFileTitle2(file, ServiceSeed.UserName, String.Empty, "description", String.Empty, String.Empty, String.Empty, String.Empty, False,
+                                                                            {names(1), names(0)}, {"Greffe", "Louise"}, "titre"))
+
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim stored As InstanceMetadonnee() = InstanceMetadonneeList.GetInstanceMetadonneeList(session, file).Cast(Of InstanceMetadonnee)().Where(Function(m) names.Contains(m.Nom)).ToArray()
+            Assert.Equal({"Louise"}, stored.Where(Function(m) m.Nom = names(0)).Select(Function(m) m.Valeur).ToArray())
+            Assert.Equal({"Greffe"}, stored.Where(Function(m) m.Nom = names(1)).Select(Function(m) m.Valeur).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GetListOfFilesFromFolder_excludes_only_the_files_ending_with_the_extension()
+        Dim folder As Long = ServiceSeed.NewFolder(m_service)
+        Dim data As Byte() = Text.Encoding.UTF8.GetBytes("compte rendu")
+        Dim file As Long = m_service.CreateNewFileWithMetadataValue(ServiceSeed.UserName, CInt(ServiceSeed.ConventionId), CInt(folder), "rapport.doc.txt", "text/plain", data, New List(Of String()), Date.Today)
+        Assert.True(file > 0)
+        Dim ids As Long() = Nothing
+        Dim filenames As String() = Nothing
+        Dim sizes As Integer() = Nothing
+
+        Assert.Equal(1, m_service.GetListOfFilesFromFolder(ServiceSeed.UserName, ServiceSeed.ConventionId, folder, False, "doc", False, ids, filenames, sizes))
+        Assert.Equal({file}, ids)
+    End Sub
+
 End Class
