@@ -1157,6 +1157,7 @@ Public Class MssqlPlanRulersReportEntityDAL
                         IdRemSA = NumRem
                         objReportItem.RefRemSecondaireActif = "R" & NumRem
                     Else
+                        IdRemSA = IdRemPA
                         objReportItem.RefRemSecondaireActif = "R" & IdRemPA
                     End If
                 End If
@@ -1173,6 +1174,7 @@ Public Class MssqlPlanRulersReportEntityDAL
                         IdRemSSA = NumRem
                         objReportItem.RefRemSecondaireSemiActif = "R" & NumRem
                     Else
+                        IdRemSSA = IdRemPSA
                         objReportItem.RefRemSecondaireSemiActif = "R" & IdRemPSA
                     End If
                 End If
@@ -1189,6 +1191,7 @@ Public Class MssqlPlanRulersReportEntityDAL
                         IdRemSI = NumRem
                         objReportItem.RefRemSecondaireInactif = "R" & NumRem
                     Else
+                        IdRemSI = IdRemPI
                         objReportItem.RefRemSecondaireInactif = "R" & IdRemPI
                     End If
                 End If
