@@ -105,15 +105,14 @@ Public Class OracleFichierReportEntityDAL
             If (etatF <> "") And (etatF <> Nothing) And (etatF <> "Tous") Then
                 cpt2 += 1
                 If cpt2 > 1 Then
-                    ' The first accepted state opens a parenthesised group only when
-                    ' UBound(etat) > 1, that is when the array has three or more entries. Each
-                    ' later state appends an OR term followed by a closing parenthesis.
-                    objCommand.CommandText += " OR CALENDRIER.ETAT = :etat" & cpt2 & ")"
+                    ' The first accepted state opens a parenthesised group. Each later state
+                    ' appends an OR term, and the group is closed after the loop.
+                    objCommand.CommandText += " OR CALENDRIER.ETAT = :etat" & cpt2
 
                 ElseIf UBound(etat) > 1 Then
                     objCommand.CommandText += " AND (CALENDRIER.ETAT = :etat" & cpt2
                 Else
-                    objCommand.CommandText += " AND CALENDRIER.ETAT = :etat" & cpt2
+                    objCommand.CommandText += " AND (CALENDRIER.ETAT = :etat" & cpt2
                 End If
                 ' These codes match the reading side in CreateFichierFromDataReader: 0 Actif,
                 ' 1 Semi-Actif, 2 Inactif.
@@ -128,6 +127,9 @@ Public Class OracleFichierReportEntityDAL
                 End If
             End If
         Next
+        If cpt2 > 0 Then
+            objCommand.CommandText += ")"
+        End If
 
 
         If exemplaire <> "TOUS" Then
