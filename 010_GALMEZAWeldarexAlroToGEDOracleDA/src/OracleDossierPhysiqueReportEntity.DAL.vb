@@ -286,6 +286,7 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
         End If
 
         Try
+            If String.IsNullOrEmpty(moCmd.CommandText) Then Return strIdsObjets
             m_logger.Debug("OracleDossierPhysiqueReportEntityDAL.vb : Function GetIds avant cmd.ExecuteReader()")
             moReader = moCmd.ExecuteReader
             m_logger.Debug("OracleDossierPhysiqueReportEntityDAL.vb : Function GetIds après cmd.ExecuteReader()")
