@@ -226,8 +226,8 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
         oSqlCommand.Connection = DirectCast(Session.Connection, SqlConnection)
         Session.BindToTransaction(oSqlCommand)
 
-        ' IdsTaches must hold at least one id; otherwise the command has no text and the call ends
-        ' in a DALException.
+        ' With no id in IdsTaches the command has no text, nothing is queried and String.Empty is
+        ' returned.
         If IdsTaches.Count > 0 Then
 
             Dim oBuilder As New StringBuilder
@@ -271,6 +271,7 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
         End If
 
         Try
+            If String.IsNullOrEmpty(oSqlCommand.CommandText) Then Return sIds
             oDataReader = oSqlCommand.ExecuteReader()
 
             While oDataReader.Read
