@@ -211,6 +211,9 @@ Partial Public Class OracleObjetsReportEntityDAL
                 End If
             Next
         End If
+        If idsTachesValides.Count = 0 Then
+            idsTachesValides.Add("NULL")
+        End If
         ' Only the digits of parsed Long values or the word NULL reach the concatenated SQL
         ' below.
         Dim listeIdsTaches As String = String.Join(",", idsTachesValides)
