@@ -1413,6 +1413,43 @@ Public Class GedReportsAndLinksDbTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ReportEntities_FileListWithTwoStatesChosen()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Rapport")
+            NewDocument(session, folder.IdConvention, folder.ID, "budget.txt", "budget 2024", NewCalendar(session, folder.IdConvention))
+
+            Dim rows As List(Of FichierReportEntity) = FichierReportEntity.GetFichierListeRapport(session, folder.IdConvention, "Alpha", "TOUS", "TOUS", "", "", {"Actif", "Inactif"}, "TOUS", New List(Of Long))
+            Assert.Equal("budget.txt", rows.Single().TitreFichier)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CorrespondenceReport_FromTaskManagementWithNoTaskChosen()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim rows As List(Of DossierPhysiqueReportEntity) = DossierPhysiqueReportEntity.GetCorrespondances(session, True, New List(Of Long), idConvention, "TOUS", "TOUS", "TOUS", "TOUS", "", "",
+                {"Tous"}, "TOUS", New List(Of Long), 1, False)
+            Assert.Empty(rows)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RulersReport_NumericSecondaryRemarkSameAsTheSecondaryOneTakesItsNumber()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim rule As New RegleConservation With {.Code = NewCode("R"), .Titre = "Contrats", .IdConvention = idConvention}
+            rule.ExemplairePrimaire.RemarqueActif = "Original au service"
+            rule.ExemplaireSecondaire.RemarqueActif = "Original au service"
+            rule.ExemplaireNumeriqueSecondaire.RemarqueActif = "Original au service"
+            rule.Save(session)
+
+            Dim row As PlanRulersReportEntity = PlanRulersReportEntity.GetDataRulersReport(idConvention, session, "N"c, "TOUS", "TOUS", True, False, New List(Of Integer) From {CInt(rule.ID)}, "", False).Single()
+            Assert.Equal("R1", row.RefRemSecondaireActif)
+            Assert.Equal("R1", row.RefRemSecondaireNumActif)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>The generic object model, locks, subdivisions, media and locations, extraction settings, MFA logins.</summary>
