@@ -827,6 +827,7 @@ Public Class Synchroniser365
 
             Return instanceMetadonnees
         Catch ex As Exception
+            Commun.LoggingManager.GetLogger().Error("Erreur à la lecture des métadonnées PDF du fichier " & fileName, ex)
             Return New InstanceMetadonneeList
         End Try
     End Function
