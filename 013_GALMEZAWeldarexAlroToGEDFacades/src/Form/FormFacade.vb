@@ -206,6 +206,7 @@ Public Class FormFacade
                         fileObjectTrustModelFacadeInstance.CheckSendEmail(0, IdApprover, True, AbsoluteUrl, objSession, False, False, 0)
                     End If
                 End If
+                fileStream.Dispose()
             End Using
             Return Long.Parse(id)
         Catch ex As Exception
@@ -386,6 +387,7 @@ Public Class FormFacade
                     End If
 
                 End If    'approuverFormulaire = True
+                fileStream.Dispose()
             End Using
         Catch ex As Exception
             Throw
@@ -769,6 +771,9 @@ Public Class FormFacade
             begin = fieldToSplit0.IndexOf("{", index1)
             begin += 1
             [end] = fieldToSplit0.IndexOf("}", index1)
+            If [end] < 0 Then
+                Exit Do
+            End If
             If [end] - begin > -1 Then
                 myString = fieldToSplit0.Substring(begin, [end] - begin)
                 ' Find the index of each portion.
