@@ -208,15 +208,18 @@ Partial Public Class ConversionWithAspose
             jsonList = JsonDataStringBuilder.StoreDataLists(newContent)
 
             ' Reads each "{name=value}" pair from the submitted content. The loop always runs at
-            ' least once, and it ends when the position after the last "}" reaches the final
-            ' character.
+            ' least once, and it ends when no "}" is left or the position after the last "}"
+            ' reaches the final character.
             Do
                 controlStartIndex = newContent.IndexOf("{", aIndex)
                 controlStartIndex += 1
                 controlEndIndex = newContent.IndexOf("}", aIndex)
+                If controlEndIndex < 0 Then
+                    Exit Do
+                End If
                 Dim lenghtData As Integer = controlEndIndex - controlStartIndex
-                ' When no "{" or "}" is left, both IndexOf calls return -1 and the length comes
-                ' out negative, so the pair is skipped.
+                ' When the next "{" comes after the "}", the length comes out negative, so the
+                ' pair is skipped.
                 If lenghtData > -1 Then
                     controlToInsert = newContent.Substring(controlStartIndex, lenghtData)
                     ' The split is on the first "=" only, so "{Note=a=b}" gives the name "Note"
