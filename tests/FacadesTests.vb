@@ -734,4 +734,14 @@ Public Class FacadesTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub FormFacade_FillValuesFields_reads_a_stored_string_that_ends_in_a_line_break()
+        Dim controls As List(Of String) = Nothing, values As List(Of String) = Nothing, credit As String = Nothing
+        Dim fill As Threading.Tasks.Task = Threading.Tasks.Task.Run(Sub() Call New FormFacade().FillValuesFields(Nothing, "{Titre=Budget}{Montant=10}" & vbCrLf, False, "", "", "", "", controls, values,
+                                                                                                               "", "", "", "", "", False, "", credit, 0, New GALMEZA.Weldarex.AlroTo.GED.DAL.Parametres()))
+        Assert.True(fill.Wait(TimeSpan.FromSeconds(30)), "FillValuesFields did not return.")
+        Assert.Equal({"Titre", "Montant"}, controls.ToArray())
+        Assert.Equal({"Budget", "10"}, values.ToArray())
+    End Sub
+
 End Class
