@@ -744,4 +744,18 @@ Public Class FacadesTests
         Assert.Equal({"Budget", "10"}, values.ToArray())
     End Sub
 
+    <Fact>
+    Public Sub DeclassementFacade_DeclasserActive_keeps_the_Microsoft_365_link_of_a_file_it_could_not_copy()
+        Dim file As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            ServiceSeed.Execute(session, "UPDATE CALENDRIER SET IDREGLE = :r, ETAT = 0, EXEMPLAIRE = 2 WHERE IDOBJET = :id", "r", NewRule(session), "id", file)
+            ' The user has no Microsoft 365 token, so the content cannot be copied into a local version.
+            ServiceSeed.Execute(session, "UPDATE FICHIER SET MICROSOFT365FILE = '1', MICROSOFT365ID = 'item-1' WHERE OBJETID = :id", "id", file)
+
+            Call New DeclassementFacade().DeclasserActive(file, GEDObjetTypes.Fichier, Date.Today, session, Nothing, String.Empty, ServiceSeed.UserName, 0, String.Empty, String.Empty)
+
+            Assert.Equal("item-1", Fichier.GetFichier(file, session).Microsoft365ID)
+        End Using
+    End Sub
+
 End Class
