@@ -1295,6 +1295,7 @@ Public Class CMISService
 
     Public Shared Function GetFichier(id As Int64) As Fichier
         Dim Ds As DALSession = GEDEntite.DALFactory.OpenSession()
+        Using (Ds)
         Dim fichier As Fichier
         fichier = Fichier.GetFichier(id, Ds)
         If Not (fichier Is Nothing) Then
@@ -1302,6 +1303,7 @@ Public Class CMISService
         Else
             Return Nothing
         End If
+        End Using
     End Function
 
 
