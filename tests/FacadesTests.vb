@@ -54,6 +54,15 @@ Public Class CMISServiceTests
         Assert.Null(CMISService.GetObject(ServiceSeed.UserName, ServiceSeed.ConventionId, folder))
     End Sub
 
+    <Fact>
+    Public Sub AddNewFolder_creates_a_folder_sent_with_no_ruler_code()
+        Dim id As Long = CLng(CMISService.AddNewFolder(ServiceSeed.UserName, ServiceSeed.ConventionId, ServiceSeed.RootFolderId, "3", ServiceSeed.NewKey("Cmis"), "sans regle",
+                                                       String.Empty, Nothing, String.Empty, String.Empty, String.Empty, String.Empty, "A", "P"))
+
+        Assert.True(id > 0)
+        Assert.Equal(ServiceSeed.RootFolderId, ServiceSeed.ParentOf(id))
+    End Sub
+
 End Class
 
 ''' <summary>

@@ -575,4 +575,30 @@ Public Class WebServiceInProcessTests
         Assert.Equal({file}, ids)
     End Sub
 
+    <Fact>
+    Public Sub UpdateFolderPropertiesAndMetadata2_updates_metadata_sent_in_another_order()
+        Dim folder As Long = ServiceSeed.NewFolder(m_service)
+        Dim created As New List(Of String)
+        Dim names As String()
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            For Each prefix As String In {"Dossier", "Secteur"}
+                Dim model As New ModeleMetadonnee(ServiceSeed.NewKey(prefix), MetadataTypes.Texte) With {.Taille = 50, .ApplyToFolder = True, .Obligatoire = "0"}
+                model.Save(session)
+                created.Add(model.Nom)
+                Assert.Equal(1, m_service.AddMetadataToObject(ServiceSeed.UserName, folder, model.Nom, "avant"))
+            Next
+            ' The names in the reverse of the folder's own order.
+            names = InstanceMetadonneeList.GetInstanceMetadonneeList(session, folder).Cast(Of InstanceMetadonnee)().Select(Function(m) m.Nom).Where(Function(n) created.Contains(n)).Reverse().ToArray()
+        End Using
+
+        Assert.Equal(1, m_service.UpdateFolderPropertiesAndMetadata2(ServiceSeed.UserName, folder, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty,
+                                                                     String.Empty, String.Empty, names, {"premier", "second"}))
+
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim stored As InstanceMetadonnee() = InstanceMetadonneeList.GetInstanceMetadonneeList(session, folder).Cast(Of InstanceMetadonnee)().ToArray()
+            Assert.Equal({"premier"}, stored.Where(Function(m) m.Nom = names(0)).Select(Function(m) m.Valeur).ToArray())
+            Assert.Equal({"second"}, stored.Where(Function(m) m.Nom = names(1)).Select(Function(m) m.Valeur).ToArray())
+        End Using
+    End Sub
+
 End Class
