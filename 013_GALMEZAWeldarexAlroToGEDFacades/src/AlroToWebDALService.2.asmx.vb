@@ -644,7 +644,7 @@ Partial Public Class AlroToWebDALService
     ''' </summary>
     ''' <param name="idFichier">Identifiant du fichier</param> 
     ''' <param name="userID">Code Utilisateur</param>
-    ''' <returns>1 si vérouillé, -1 si dévérouillé, -6 utilisateur invalide</returns>
+    ''' <returns>1 si vérouillé, -1 si dévérouillé, -4 fichier introuvable, -6 utilisateur invalide</returns>
     <WebMethod()>
     Public Function IsFileLocked(ByVal idFichier As Long, ByVal userID As String) As Integer
         m_logger.Debug("Début de la fonction IsFileLocked (AlroToWebDALService)")
@@ -663,7 +663,9 @@ Partial Public Class AlroToWebDALService
                 Dim puFichier As Fichier = Fichier.GetFichier(idFichier, objsession)
 
 
-                If puFichier.EstVerrouille Then
+                If IsNothing(puFichier) Then
+                    ret = -4
+                ElseIf puFichier.EstVerrouille Then
                     ret = 1
                 Else
                     ret = -1
