@@ -362,7 +362,7 @@ Public Class OracleSubdivisionDAL
 
 		End If
 
-		If typeSearch <> "" Then
+		If typeSearch = "Code" OrElse typeSearch = "Titre" OrElse typeSearch = "SubdGroupeDesc" Then
 			' The text is lowercased to match lower(...) in the SQL, and '%' is appended unless
 			' it is already present. For example, "AB" becomes "ab%", which is a prefix match,
 			' "a%b%" is kept as "a%b%", and an empty text becomes "%".
