@@ -554,6 +554,7 @@ Public Class OracleUniteAdmGroupeDAL
         For Each unAdmGroupe As UniteAdmGroupe In listeGroupeAssocie
             command.Dispose()
             command = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "MettreAdmGroupeListePour")
+            Session.BindToTransaction(command)
             command.CommandText = m_InsertGroupesRegle
 
 
