@@ -460,21 +460,23 @@ Public Class OracleUniteAdministrativeDAL : Inherits BaseDAL : Implements IUnite
         ' this name.
         param.ParameterName = "IdRegle"
         command.Parameters.Add(param)
-        dataReader = command.ExecuteReader()
+        Try
+            dataReader = command.ExecuteReader()
 
-        While dataReader.Read()
-            uniteAdmin = CreateUniteAdminisGroupFromDataReader(dataReader)
-            uniteAdmins.Add(uniteAdmin)
-        End While
+            While dataReader.Read()
+                uniteAdmin = CreateUniteAdminisGroupFromDataReader(dataReader)
+                uniteAdmins.Add(uniteAdmin)
+            End While
+        Finally
+            If dataReader IsNot Nothing AndAlso Not dataReader.IsClosed Then
+                dataReader.Close()
+                dataReader.Dispose()
+            End If
 
-        If dataReader IsNot Nothing AndAlso Not dataReader.IsClosed Then
-            dataReader.Close()
-            dataReader.Dispose()
-        End If
-
-        If command IsNot Nothing Then
-            command.Dispose()
-        End If
+            If command IsNot Nothing Then
+                command.Dispose()
+            End If
+        End Try
 
         Return uniteAdmins
     End Function
