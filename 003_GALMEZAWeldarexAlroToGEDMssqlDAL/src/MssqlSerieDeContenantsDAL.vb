@@ -115,11 +115,14 @@ Public Class MssqlSerieDeContenantsDAL
         }
         aCommand.Parameters.Add(aParam)
 
-        MyTableConfiguration.Handler(Of Integer)(AddressOf aCommand.ExecuteNonQuery, "CreerUneSerieDeContenants")
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf aCommand.ExecuteNonQuery, "CreerUneSerieDeContenants")
 
-        ' If no identity came back, the value is DBNull and the CType to Long throws.
-        objet.Id = CType(aParam.Value, Long)
-        If aCommand IsNot Nothing Then aCommand.Dispose()
+            ' If no identity came back, the value is DBNull and the CType to Long throws.
+            objet.Id = CType(aParam.Value, Long)
+        Finally
+            If aCommand IsNot Nothing Then aCommand.Dispose()
+        End Try
     End Sub
 
     ''' <summary>
@@ -175,8 +178,11 @@ Public Class MssqlSerieDeContenantsDAL
         aParam.Value = objet.Id
         aCommand.Parameters.Add(aParam)
 
-        MyTableConfiguration.Handler(Of Integer)(AddressOf aCommand.ExecuteNonQuery, "MettreAJourUneSerieDeContenantst")
-        If aCommand IsNot Nothing Then aCommand.Dispose()
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf aCommand.ExecuteNonQuery, "MettreAJourUneSerieDeContenantst")
+        Finally
+            If aCommand IsNot Nothing Then aCommand.Dispose()
+        End Try
     End Sub
 
     ''' <summary>
@@ -319,8 +325,11 @@ Public Class MssqlSerieDeContenantsDAL
         aParam.Value = id
         aCommand.Parameters.Add(aParam)
 
-        MyTableConfiguration.Handler(Of Integer)(AddressOf aCommand.ExecuteNonQuery, "SupprimerUneSerieDeContenants")
-        If aCommand IsNot Nothing Then aCommand.Dispose()
+        Try
+            MyTableConfiguration.Handler(Of Integer)(AddressOf aCommand.ExecuteNonQuery, "SupprimerUneSerieDeContenants")
+        Finally
+            If aCommand IsNot Nothing Then aCommand.Dispose()
+        End Try
     End Sub
 
     ''' <summary>
