@@ -82,8 +82,8 @@ Public Class MssqlSerieDeDossierDAL
     End Sub
 
     ''' <summary>
-    ''' Rejects a change of code when another series in the same convention already uses the new
-    ''' code. In that case the method returns without writing anything and without raising.
+    ''' Rejects a change of code or convention when another series in the target convention
+    ''' already uses the code. In that case the method returns without writing anything and without raising.
     ''' </summary>
     Public Sub MettreAJourUneSerieDeDossiers(ByVal oSerieDeDossiers As SerieDeDossiers) Implements ISerieDeDossiersDAL.MettreAJourUneSerieDeDossiers
         Dim lCommand As SqlClient.SqlCommand = Nothing
@@ -91,10 +91,11 @@ Public Class MssqlSerieDeDossierDAL
         Dim oSerieDeDossiersTemp As SerieDeDossiers
         Dim Result As Boolean = True
 
-        ' The stored row is loaded first, and the duplicate lookup runs only when the code
-        ' differs, so saving an unchanged code never conflicts with itself.
+        ' The stored row is loaded first, and the duplicate lookup runs only when the code or
+        ' the convention differs, so saving an unchanged series never conflicts with itself.
         oSerieDeDossiersTemp = oSerieDeDossiersContexte.ObtenirUneSerieDeDossiers(oSerieDeDossiers.IdSerieDeDossiers)
-        If oSerieDeDossiers.Code <> oSerieDeDossiersTemp.Code Then
+        If oSerieDeDossiers.Code <> oSerieDeDossiersTemp.Code OrElse
+           oSerieDeDossiers.IdConvention <> oSerieDeDossiersTemp.IdConvention Then
             ' The lookup uses the incoming IdConvention. For example, renaming a series from
             ' "A" to "B" while moving it to convention 2 is blocked only if convention 2
             ' already has a "B".
