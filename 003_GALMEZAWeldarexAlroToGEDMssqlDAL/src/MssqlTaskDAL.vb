@@ -1004,9 +1004,12 @@ Public Class MssqlTaskDAL
                     MssqlCommun.AddParamToCommand(command, "idrefprincipal", SqlDbType.BigInt, .IdRefPrincipal)
                 End If
 
-                ' PostponementAskedBy is stored as given here, so 0 becomes 0 rather than NULL.
                 MssqlCommun.AddParamToCommand(command, "postponementasked", SqlDbType.Char, MssqlCommun.GetCharFromBoolean(.PostponementAsked))
-                MssqlCommun.AddParamToCommand(command, "postponementaskedby", SqlDbType.BigInt, .PostponementAskedBy)
+                If .PostponementAskedBy = 0 Then
+                    MssqlCommun.AddParamToCommand(command, "postponementaskedby", SqlDbType.BigInt, DBNull.Value)
+                Else
+                    MssqlCommun.AddParamToCommand(command, "postponementaskedby", SqlDbType.BigInt, .PostponementAskedBy)
+                End If
             End With
 
             ' execution de la commande
@@ -1159,7 +1162,7 @@ Public Class MssqlTaskDAL
 
                 MssqlCommun.AddParamToCommand(command, "postponementasked", SqlDbType.Char, MssqlCommun.GetCharFromBoolean(.PostponementAsked))
 
-                ' Unlike InsertTask, a zero PostponementAskedBy is stored as NULL here.
+                ' As in InsertTask, a zero PostponementAskedBy is stored as NULL.
                 If .PostponementAskedBy = 0 Then
                     MssqlCommun.AddParamToCommand(command, "postponementaskedby", SqlDbType.BigInt, DBNull.Value)
                 Else
