@@ -32,6 +32,7 @@ Public Class MssqlTaskTypeDAL
         Dim dr As SqlDataReader = Nothing
         Dim ILLevel As Integer = -1
 
+        Try
         cmd.CommandType = System.Data.CommandType.Text
         cmd.Connection = DataSourceConnection
         Session.BindToTransaction(cmd)
@@ -45,11 +46,15 @@ Public Class MssqlTaskTypeDAL
                 ILLevel = CInt(dr.GetDecimal(0))
             End If
         End If
-
+        Catch ex As Exception
+            m_logger.Error("Erreur à l'exécution de la fonction 'DeleteTaskType'", ex)
+            Throw New DALException(String.Format(ERRORMESSAGE, "DeleteTaskType") & ex.Message, ex)
+        Finally
         If Not cmd Is Nothing Then cmd.Dispose()
         ' The reader must be closed before the DELETE command runs, because without MARS an
         ' open reader blocks any other command on the same connection.
         If Not dr Is Nothing AndAlso Not dr.IsClosed Then dr.Close()
+        End Try
 
         ' The level check runs only when a row was found and its level is below 3. An unknown
         ' id leaves ILLevel at -1, skips the check, and the DELETE then removes zero rows
@@ -394,14 +399,19 @@ Public Class MssqlTaskTypeDAL
         Dim cmd As SqlCommand = Nothing
 
         If IsOk Then
+            Try
             'check if childs
             cmd = MssqlCommun.CreateMssqlTextCommand("select count(*) as nbr from WOFL_TASKTYPE where LLevel = @LLevel", DataSourceConnection)
             Session.BindToTransaction(cmd)
             MssqlCommun.AddParamToCommand(cmd, "LLevel", SqlDbType.Int, LLevel + 1)
-            ' This first count runs outside the Try, so a failure here reaches the caller
-            ' unwrapped rather than as a DALException.
+            ' This first count has no Catch, so a failure here reaches the caller unwrapped
+            ' rather than as a DALException.
             If CInt(cmd.ExecuteScalar()) > 0 Then IsOk = False
-            cmd.Dispose()
+            Finally
+                If Not cmd Is Nothing Then
+                    cmd.Dispose()
+                End If
+            End Try
         End If
 
         If IsOk = False Then
