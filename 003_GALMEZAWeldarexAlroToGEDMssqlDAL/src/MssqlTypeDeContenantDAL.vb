@@ -83,16 +83,18 @@ Public Class MssqlTypeDeContenantDAL
         param.Direction = ParameterDirection.Output
         cmd.Parameters.Add(param)
 
-        MyTableConfiguration.Handler(AddressOf cmd.ExecuteNonQuery, "creerUnTypeDeContenant")
+        Try
+            MyTableConfiguration.Handler(AddressOf cmd.ExecuteNonQuery, "creerUnTypeDeContenant")
 
-        ' The output parameter is only filled once ExecuteNonQuery has run, so Id must be read
-        ' after execution and never before.
-        aTypeDeContenant.Id = CType(param.Value, Long)
-
-        If Not cmd Is Nothing Then
-            cmd.Dispose()
-            cmd = Nothing
-        End If
+            ' The output parameter is only filled once ExecuteNonQuery has run, so Id must be read
+            ' after execution and never before.
+            aTypeDeContenant.Id = CType(param.Value, Long)
+        Finally
+            If Not cmd Is Nothing Then
+                cmd.Dispose()
+                cmd = Nothing
+            End If
+        End Try
 
     End Sub
 
@@ -219,7 +221,7 @@ Public Class MssqlTypeDeContenantDAL
         Catch ex As Exception
 
             m_logger.Error("Erreur à l'exécution de la fonction 'RunSelectCommand'", ex)
-            MyTableConfiguration.GetDALException("RunSelectCommand", ex)
+            Throw MyTableConfiguration.GetDALException("RunSelectCommand", ex)
 
         Finally
             If Not aCommand Is Nothing Then
