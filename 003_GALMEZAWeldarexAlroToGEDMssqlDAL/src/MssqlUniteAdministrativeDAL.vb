@@ -450,21 +450,23 @@ Public Class MssqlUniteAdministrativeDAL
         parameter.ParameterName = "IdEmplacement"
         command.Parameters.Add(parameter)
 
-        reader = command.ExecuteReader()
+        Try
+            reader = command.ExecuteReader()
 
-        While (reader.Read)
-            Dim unite As UniteAdministrative = CreateUniteAdminisGroupFromDataReader(reader)
-            liste.Add(unite)
-        End While
+            While (reader.Read)
+                Dim unite As UniteAdministrative = CreateUniteAdminisGroupFromDataReader(reader)
+                liste.Add(unite)
+            End While
+        Finally
+            If reader IsNot Nothing AndAlso Not reader.IsClosed Then
+                reader.Close()
+                reader.Dispose()
+            End If
 
-        If reader IsNot Nothing AndAlso Not reader.IsClosed Then
-            reader.Close()
-            reader.Dispose()
-        End If
-
-        If command IsNot Nothing Then
-            command.Dispose()
-        End If
+            If command IsNot Nothing Then
+                command.Dispose()
+            End If
+        End Try
 
         Return liste
 
