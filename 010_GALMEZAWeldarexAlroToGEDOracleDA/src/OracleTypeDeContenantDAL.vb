@@ -147,10 +147,13 @@ Public Class OracleTypeDeContenantDAL
 
         ' The affected row count is not checked, so an id with no row changes nothing and
         ' raises no error here.
-        MyTableConfiguration.Handler(AddressOf oCmd.ExecuteNonQuery, "MettreAJourUnTypeDeContenant")
-        If Not oCmd Is Nothing Then
-            oCmd.Dispose()
-        End If
+        Try
+            MyTableConfiguration.Handler(AddressOf oCmd.ExecuteNonQuery, "MettreAJourUnTypeDeContenant")
+        Finally
+            If Not oCmd Is Nothing Then
+                oCmd.Dispose()
+            End If
+        End Try
     End Sub
 
     Public Function ObtenirListeTypeDeContenant() As System.Collections.Generic.List(Of TypeDeContenant) Implements ITypeDeContenantDAL.ObtenirListeTypeDeContenant
@@ -243,10 +246,13 @@ Public Class OracleTypeDeContenantDAL
         oCmd.Parameters.Add(idtypedecontenant)
 
         ' As with the update, deleting an id with no row is a silent no-op.
-        MyTableConfiguration.Handler(AddressOf oCmd.ExecuteNonQuery, "SupprimerUnTypeDeContenant")
-        If Not oCmd Is Nothing Then
-            oCmd.Dispose()
-        End If
+        Try
+            MyTableConfiguration.Handler(AddressOf oCmd.ExecuteNonQuery, "SupprimerUnTypeDeContenant")
+        Finally
+            If Not oCmd Is Nothing Then
+                oCmd.Dispose()
+            End If
+        End Try
     End Sub
 
     ''' <summary>
