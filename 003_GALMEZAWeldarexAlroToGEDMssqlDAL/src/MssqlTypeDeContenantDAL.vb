@@ -141,12 +141,14 @@ Public Class MssqlTypeDeContenantDAL
 
         ' The affected-row count is not checked, so updating an id that does not exist changes
         ' nothing and raises no error here.
-        MyTableConfiguration.Handler(AddressOf cmd.ExecuteNonQuery, "MettreAJourUnTypeDeContenant")
-
-        If Not cmd Is Nothing Then
-            cmd.Dispose()
-            cmd = Nothing
-        End If
+        Try
+            MyTableConfiguration.Handler(AddressOf cmd.ExecuteNonQuery, "MettreAJourUnTypeDeContenant")
+        Finally
+            If Not cmd Is Nothing Then
+                cmd.Dispose()
+                cmd = Nothing
+            End If
+        End Try
 
     End Sub
 
@@ -249,12 +251,14 @@ Public Class MssqlTypeDeContenantDAL
 
         ' The affected-row count is ignored, so deleting an id that does not exist completes
         ' silently.
-        MyTableConfiguration.Handler(AddressOf cmd.ExecuteNonQuery, "SupprimerUnTypeDeContenant")
-
-        If Not cmd Is Nothing Then
-            cmd.Dispose()
-            cmd = Nothing
-        End If
+        Try
+            MyTableConfiguration.Handler(AddressOf cmd.ExecuteNonQuery, "SupprimerUnTypeDeContenant")
+        Finally
+            If Not cmd Is Nothing Then
+                cmd.Dispose()
+                cmd = Nothing
+            End If
+        End Try
 
     End Sub
 
