@@ -836,6 +836,22 @@ Public Class GedPhysicalArchivesDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub FolderSeries_NotMovedToARepositoryWhereItsCodeIsTaken()
+        Using session As DALSession = Factory.OpenSession()
+            Dim code As String = NewCode("S")
+            Dim first As Long = NewConvention(session)
+            Dim second As Long = NewConvention(session)
+            Dim moved As New SerieDeDossiers With {.Code = code, .Description = "Serie", .IdConvention = first}
+            moved.Save(session)
+            Call New SerieDeDossiers With {.Code = code, .Description = "Serie", .IdConvention = second}.Save(session)
+
+            moved.IdConvention = second
+            moved.Save(session)
+            Assert.Equal(first, SerieDeDossiers.GetIDAL(session).ObtenirUneSerieDeDossiers(moved.IdSerieDeDossiers).IdConvention)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Security: administrative units and their rights, object ACLs, confidentiality; users, roles, profiles, logins.</summary>
@@ -1222,6 +1238,29 @@ Public Class GedWorkDbTests
             parent.Save(session)
 
             Assert.Equal({child.IdTaskModel}, TaskModel.GetTaskModelList(session, parent.IdTaskModel).Select(Function(m) m.IdTaskModel).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Task_CreatedWithoutAPostponementRequesterStoresNone()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Taches")
+            Dim taskType As New TaskType With {.Titre = NewCode("Revue "), .Description = "Revoir un document", .LLevel = 1}
+            taskType.Save(session)
+            Dim idType As Long = TaskType.GetTaskTypeList(session).Single(Function(t) t.Titre = taskType.Titre).Id
+            Dim task As New Task(folder.IdConvention, "Revue", "Revoir le budget", 0, 1, idType, 0, Task.StatusType.InProgress,
+                                 Date.Today, Date.Today.AddDays(7), Date.MinValue, "", Date.MinValue, 0)
+            task.Save(session)
+
+            Using command As IDbCommand = session.Connection.CreateCommand()
+                session.BindToTransaction(command)
+                command.CommandText = "SELECT COUNT(*) FROM WOFL_TASK WHERE IDTASK = :idtask AND POSTPONEMENTASKEDBY IS NULL"
+                Dim param As IDataParameter = command.CreateParameter()
+                param.ParameterName = "idtask"
+                param.Value = task.ID
+                command.Parameters.Add(param)
+                Assert.Equal(1L, Convert.ToInt64(command.ExecuteScalar()))
+            End Using
         End Using
     End Sub
 
