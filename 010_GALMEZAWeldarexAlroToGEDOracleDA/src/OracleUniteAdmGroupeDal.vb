@@ -363,7 +363,7 @@ Public Class OracleUniteAdmGroupeDAL
             oraCmd.CommandText &= " WHERE lower(Description) like :textSearch "
         End If
 
-        If typeSearch <> "" Then
+        If typeSearch = "Titre" OrElse typeSearch = "Description" Then
             ' A trailing % is added when missing, so the search becomes a prefix match. For
             ' example, "Abc" becomes "abc%", and an empty text "%". Any % or _ inside the text
             ' still works as a LIKE wildcard.
