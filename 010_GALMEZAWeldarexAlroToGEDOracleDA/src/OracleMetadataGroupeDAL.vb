@@ -118,7 +118,7 @@ Public Class OracleMetadataGroupeDAL
 
            objCmd.CommandText = SQLFETCHMETADATAGROUPE
 
-           ' Only "Titre" and "Description" add a WHERE clause. An empty typeSearch returns every
+           ' Only "Titre" and "Description" add a WHERE clause. Any other typeSearch returns every
            ' group with no parameter bound.
            If typeSearch = "Titre" Then
                objCmd.CommandText += " WHERE lower(Titre) like :textSearch "
@@ -126,11 +126,11 @@ Public Class OracleMetadataGroupeDAL
                objCmd.CommandText += " WHERE lower(Description) like :textSearch "
            End If
 
-           If typeSearch <> "" Then
+           If typeSearch = "Titre" OrElse typeSearch = "Description" Then
                ' The search is a case-insensitive prefix match. Both sides are lower-cased, and a
                ' trailing % is appended unless the caller already supplied one. For example,
                ' "Fact" binds "fact%", while "fact%" is bound as is. textSearch must not be
-               ' Nothing when typeSearch is non-empty.
+               ' Nothing when typeSearch is one of these two.
                If textSearch.Length = 0 OrElse textSearch(textSearch.Length - 1) <> "%" Then
                    AddParamToCommand(objCmd, "textSearch", OracleDbType.Varchar2, textSearch.ToLower + "%")
                Else
