@@ -942,10 +942,10 @@ Public Class OracleDossierDAL
             cmd.CommandType = Data.CommandType.Text
             cmd.Connection = Me.DataSourceConnection
             Me.Session.BindToTransaction(cmd)
-            ' Unlike the other searches, neither the title, the description nor searchCriteria
-            ' is upper-cased here. The :searchCriteria placeholder appears twice, so its value
-            ' is added once for each.
-            cmd.CommandText = "SELECT id FROM objet WHERE objet.idconvention = :IdConvention AND (objet.type = 3 OR objet.type = 13 OR objet.type = 15) AND objet.supprime <> 'O' AND (NLSSORT(OBJET.TITRE,'nls_sort = generic_m_ai') LIKE '%' || (NLSSORT(:searchCriteria, 'nls_sort = generic_m_ai')) || '%' Or NLSSORT(OBJET.DESCRIPTION,'nls_sort = generic_m_ai') LIKE '%' || (NLSSORT(:searchCriteria, 'nls_sort = generic_m_ai')) || '%')"
+            ' The title, the description and searchCriteria are upper-cased and converted to
+            ' US7ASCII in SQL, so the contains match ignores case and accents. The
+            ' :searchCriteria placeholder appears twice, so its value is added once for each.
+            cmd.CommandText = "SELECT id FROM objet WHERE objet.idconvention = :IdConvention AND (objet.type = 3 OR objet.type = 13 OR objet.type = 15) AND objet.supprime <> 'O' AND (CONVERT(UPPER(OBJET.TITRE), 'US7ASCII') LIKE '%' || CONVERT(UPPER(:searchCriteria), 'US7ASCII') || '%' Or CONVERT(UPPER(OBJET.DESCRIPTION), 'US7ASCII') LIKE '%' || CONVERT(UPPER(:searchCriteria), 'US7ASCII') || '%')"
 
             OracleCommon.AddParamToCommand(cmd, "idConvention", OracleDbType.Int64, idConvention)
             OracleCommon.AddParamToCommand(cmd, "searchCriteria", OracleDbType.Varchar2, searchCriteria)
