@@ -205,10 +205,9 @@ Public Class OracleObjetSystemeDAL : Inherits OracleObjetDAL : Implements IObjet
 
         'filtre sur titre
         If Not String.IsNullOrEmpty(TitleFilter) Then
-            ' Title and filter are both uppercased and compared through NLSSORT keys under an
-            ' accent-insensitive collation, as a contains match. The filter is bound, not
-            ' inlined.
-            query1 &= " AND NLSSORT(upper(objet.titre),'nls_sort = generic_m_ai') LIKE '%' || (NLSSORT(:titleFilter, 'nls_sort = generic_m_ai')) || '%'"
+            ' Title and filter are both uppercased and converted to US7ASCII to drop accents,
+            ' as a contains match. The filter is bound, not inlined.
+            query1 &= " AND CONVERT(upper(objet.titre), 'US7ASCII') LIKE '%' || CONVERT(:titleFilter, 'US7ASCII') || '%'"
         End If
 
         ' Ajout des droits d'accès si nécessaire
@@ -1323,7 +1322,7 @@ Public Class OracleObjetSystemeDAL : Inherits OracleObjetDAL : Implements IObjet
 
         'filtre sur titre
         If Not String.IsNullOrEmpty(TitleFilter) Then
-            query1 &= " AND NLSSORT(upper(objet.titre),'nls_sort = generic_m_ai') LIKE '%' || (NLSSORT(:titleFilter, 'nls_sort = generic_m_ai')) || '%'"
+            query1 &= " AND CONVERT(upper(objet.titre), 'US7ASCII') LIKE '%' || CONVERT(:titleFilter, 'US7ASCII') || '%'"
         End If
 
         ' Ajout des droits d'accès si nécessaire
