@@ -466,7 +466,7 @@ Public Class OracleEmplacementDAL
         Dim dataParameter1 As IDataParameter = aCommand.CreateParameter
 
         ' Both the column and the text are lowered, so the prefix search ignores case. Only
-        ' these four column names add a WHERE clause.
+        ' these four column names add a WHERE clause; any other type counts as no search.
         If typeSearch = "Titre" Then
             aCommand.CommandText &= " WHERE lower(Titre) like :textSearch "
         ElseIf typeSearch = "Description" Then
@@ -475,6 +475,8 @@ Public Class OracleEmplacementDAL
             aCommand.CommandText &= " WHERE lower(Ville) like :textSearch "
         ElseIf typeSearch = "RessourceNom" Then
             aCommand.CommandText &= " WHERE lower(RessourceNom) like :textSearch "
+        Else
+            typeSearch = ""
         End If
 
         ' Added before the agreement parameter because :textSearch comes before :idConvention
