@@ -491,6 +491,8 @@ Public Class MssqlEmplacementDAL
             aCommand.CommandText = aCommand.CommandText & " WHERE lower(Ville) like @textSearch "
         ElseIf typeSearch = "RessourceNom" Then
             aCommand.CommandText = aCommand.CommandText & " WHERE lower(RessourceNom) like @textSearch "
+        Else
+            typeSearch = ""
         End If
 
         ' In VB, comparing Nothing with "" is True, so a Nothing typeSearch behaves like an empty
