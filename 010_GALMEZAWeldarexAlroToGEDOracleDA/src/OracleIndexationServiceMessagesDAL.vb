@@ -306,10 +306,10 @@ Public Class OracleIndexationServiceMessagesDAL
                 Session.BeginTransaction()
             End If
 
-            ' Stores the count on a single task-4 row for the convention, since rownum=1
+            ' Stores the count on the earliest task-4 row for the convention, since rownum=1
             ' limits the update to one row. When no such row exists, nothing changes and no
             ' error is raised.
-            cmd = CreateOracleTextCommand("Update tacheIndexation set indexedCount=:indexedCount where id in (select id from tacheindexation where idconvention=:idconvention and idaction=4 and rownum=1) ", DataSourceConnection)
+            cmd = CreateOracleTextCommand("Update tacheIndexation set indexedCount=:indexedCount where id in (select id from (select id from tacheindexation where idconvention=:idconvention and idaction=4 order by timestamp asc) where rownum=1) ", DataSourceConnection)
             Session.BindToTransaction(cmd)
 
             AddParamToCommand(cmd, "indexedCount", OracleDbType.Int64, indexedCount)
@@ -335,7 +335,7 @@ Public Class OracleIndexationServiceMessagesDAL
         Dim pourcent As Long
 
         Try
-            cmd = CreateOracleTextCommand("select indexedcount from tacheindexation where idconvention=:idconvention and idaction=4 and rownum=1 order by timestamp asc", DataSourceConnection)
+            cmd = CreateOracleTextCommand("select indexedcount from (select indexedcount from tacheindexation where idconvention=:idconvention and idaction=4 order by timestamp asc) where rownum=1", DataSourceConnection)
             Session.BindToTransaction(cmd)
 
             AddParamToCommand(cmd, "idconvention", OracleDbType.Int64, idConvention)
@@ -371,7 +371,7 @@ Public Class OracleIndexationServiceMessagesDAL
 
             ' Works like UpdateIndexedCount but on task-6 rows. The OCR figure is stored in
             ' the same indexedCount column.
-            cmd = CreateOracleTextCommand("Update tacheIndexation set indexedCount=:indexedCount where id in (select id from tacheindexation where idconvention=:idconvention and idaction=6 and rownum=1) ", DataSourceConnection)
+            cmd = CreateOracleTextCommand("Update tacheIndexation set indexedCount=:indexedCount where id in (select id from (select id from tacheindexation where idconvention=:idconvention and idaction=6 order by timestamp asc) where rownum=1) ", DataSourceConnection)
             Session.BindToTransaction(cmd)
 
             AddParamToCommand(cmd, "indexedCount", OracleDbType.Int64, pourcent)
@@ -398,7 +398,7 @@ Public Class OracleIndexationServiceMessagesDAL
 
         Try
 
-            cmd = CreateOracleTextCommand("select indexedcount from tacheindexation where idconvention=:idconvention and idaction=6 and rownum=1 order by timestamp asc", DataSourceConnection)
+            cmd = CreateOracleTextCommand("select indexedcount from (select indexedcount from tacheindexation where idconvention=:idconvention and idaction=6 order by timestamp asc) where rownum=1", DataSourceConnection)
             Session.BindToTransaction(cmd)
 
             AddParamToCommand(cmd, "idconvention", OracleDbType.Int64, idConvention)
