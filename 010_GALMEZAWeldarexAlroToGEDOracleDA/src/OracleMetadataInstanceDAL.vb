@@ -372,6 +372,7 @@ Public Class OracleMetadataInstanceDAL
                 sqlInsert = " DECLARE IDRETURN NUMBER(16); BEGIN INSERT INTO " & TABLE_METADATAINSTANCE & " (idObjetProprietaire, titre, type, valeure, idModeleMetadonnee) VALUES (:idObjetProprietaire, :titre, :type, :valeure, :idModeleMetadonnee) returning ID into :IDRETURN; END; "
                 ' The anonymous block's RETURNING clause writes the new id into the :IDRETURN
                 ' output bind.
+                objCommand.Dispose()
                 objCommand = OracleCommon.CreateOracleTextCommand(sqlInsert, DataSourceConnection)
 
                 OracleCommon.AddParamToCommand(objCommand, "idObjetProprietaire", OracleDbType.Int64, .IdObjetProprietaire)
