@@ -110,4 +110,63 @@ Public Class OracleGedJobsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Document_EveryDeletedMicrosoft365FileListed()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim folder As Dossier = NewFolder(session, idConvention, Convention.GetConvention(idConvention, session).DossierId, "Microsoft 365")
+            Dim ids As New List(Of Long)
+            For Each name As String In {"a.docx", "b.docx"}
+                Dim document As Fichier = Fichier.GetFichier(NewDocument(session, idConvention, folder.ID, name, name).ID, session)
+                document.Microsoft365File = True
+                document.Save(session)
+                document.Delete(session)
+                ids.Add(document.ID)
+            Next
+
+            Dim listed As List(Of Long) = Fichier.GetFichiers365Supprimes(session).Select(Function(f) f.ID).ToList()
+            Assert.Contains(ids(0), listed)
+            Assert.Contains(ids(1), listed)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Email_DuplicateOfAnEmailWithoutSubjectNamed()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Courriels")
+            Dim mail As New Email(Email.EMAILTYPE.OUTLOOK, folder.IdConvention, folder.ID, Nothing, "Bonjour")
+            mail.Titre = "Sans objet"
+            mail.Subject = ""
+            mail.Checksum = NewCode("empreinte")
+            mail.Save(session)
+
+            Dim emails = CType(Factory.GetDAL(session, "Email"), GALMEZA.Weldarex.AlroTo.GED.DAL.IEmailDAL)
+            Assert.Equal("(#" & mail.ID & ") ", emails.GetDuplicateEmailSequence(mail.Checksum))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EventHistory_AStartDateAloneLeavesOutEarlierEvents()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Historique")
+            NewUrl(session, folder, "Lien", "https://example.org/h")
+            Dim none As New List(Of Integer)
+            Assert.NotEmpty(Evenement.GetHistoriqueEvenements(session, folder.IdConvention, none, none, "", Date.Today, Nothing, 0, New List(Of Long)))
+            Assert.Empty(Evenement.GetHistoriqueEvenements(session, folder.IdConvention, none, none, "", Date.Today.AddDays(1), Nothing, 0, New List(Of Long)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UniquenessInstance_ListedForAGroupOnlyWhereItsIdStandsAlone()
+        Using session As DALSession = Factory.OpenSession()
+            Dim dal = CType(Factory.GetDAL(session, "GrpUniciteInstance"), GALMEZA.Weldarex.AlroTo.GED.DAL.IGrpUniciteInstanceDAL)
+            Dim groupId As Long = 700000 + New Random().Next(100000)
+            Dim owner As Long = 900000000 + New Random().Next(1000000)
+            dal.SaveInstanceGrpUnicite(New InstanceGrpUniciteMetadonnee With {.IdProprietaire = owner, .ListIdsModeles = "1" & groupId & ",5"})
+            dal.SaveInstanceGrpUnicite(New InstanceGrpUniciteMetadonnee With {.IdProprietaire = owner + 1, .ListIdsModeles = "5," & groupId})
+
+            Assert.Equal({owner + 1}, dal.FetchInstancecGrpUniciteListByModel(groupId).Select(Function(i) i.IdProprietaire).ToArray())
+        End Using
+    End Sub
+
 End Class
