@@ -1649,7 +1649,7 @@ Public Class OracleDocumentDAL
 
         Dim sqlCmdText As String = "SELECT id FROM (" & _
                               "SELECT id FROM (SELECT id, idParent, type, supprime FROM objet " & _
-                              "    START WITH id = :idFolder CONNECT BY idParent = PRIOR id " & _
+                              "    START WITH id = :idFolder " & _
                               "      CONNECT BY idParent = PRIOR id) WHERE type IN (2, 3, 13) and supprime <> 'O') INNER JOIN FICHIER ON id = FICHIER.OBJETID " & _
                               " where DYNAMICFORM = '1' "
 
@@ -1782,7 +1782,7 @@ Public Class OracleDocumentDAL
         Dim simpleSearchSql As String = "SELECT id, type, idparent FROM objet INNER JOIN FICHIER ON id = FICHIER.OBJETID WHERE idconvention = :idconvention and idparent = :idfolder AND type = 2 and supprime <> 'O' "
 
         Dim subFolderSearchSql As String = "SELECT id FROM (SELECT id FROM (SELECT id, idParent, type, supprime FROM objet " & _
-                                            "    START WITH idconvention = :idconvention and id = :idFolder CONNECT BY idParent = PRIOR id " & _
+                                            "    START WITH idconvention = :idconvention and id = :idFolder " & _
                                             "      CONNECT BY idParent = PRIOR id) WHERE type IN (2, 3, 13) and supprime <> 'O') INNER JOIN FICHIER ON id = FICHIER.OBJETID "
 
         ' The recursive form walks the tree below idFolder and also accepts types 3 and 13.
