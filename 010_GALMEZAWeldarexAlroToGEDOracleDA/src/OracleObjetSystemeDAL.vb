@@ -1054,7 +1054,6 @@ Public Class OracleObjetSystemeDAL : Inherits OracleObjetDAL : Implements IObjet
                                        "FROM (SELECT id, idParent, type, supprime" & _
                                              " FROM objet " & _
                                              "    START WITH idconvention = :idconvention and id = :idFolder " & _
-                                             "CONNECT BY idParent = PRIOR id " & _
                                               "      CONNECT BY idParent = PRIOR id) " & _
                                        "WHERE supprime <> 'O') " & _
                                  "INNER JOIN CALENDRIER ON id = CALENDRIER.IDOBJET  "
@@ -1171,7 +1170,7 @@ Public Class OracleObjetSystemeDAL : Inherits OracleObjetDAL : Implements IObjet
         Dim objObjList As New List(Of Long)
         ' There is no deleted filter, so folders in the recycle bin and the folders under them
         ' are returned. The start folder is included when its type is 3 or 13.
-        Dim query As String = "SELECT id FROM (SELECT id, idParent, type FROM objet START WITH idconvention = :idconvention and id = :idFolder CONNECT BY idParent = PRIOR id CONNECT BY idParent = PRIOR id) WHERE type IN (3, 13) "
+        Dim query As String = "SELECT id FROM (SELECT id, idParent, type FROM objet START WITH idconvention = :idconvention and id = :idFolder CONNECT BY idParent = PRIOR id) WHERE type IN (3, 13) "
 
         Try
 
