@@ -605,12 +605,12 @@ Public Class OracleUniteAdministrativeDAL : Inherits BaseDAL : Implements IUnite
             ' "%abc" becomes like '%' || abc || '%', while "abc" becomes like abc || '%'. The
             ' % itself is stripped before binding.
             If textSearch.StartsWith("%") Then
-                ' Both sides go through lower() and NLSSORT with generic_m_ai, so the
-                ' comparison does not depend on the case the user typed.
-                command.CommandText = Me.sqlSelect & " where NLSSORT(lower(u.Code),'nls_sort = generic_m_ai') like '%' || (NLSSORT(:textSearch, 'nls_sort = generic_m_ai')) || '%'"
+                ' Both sides go through lower() and are converted to US7ASCII to drop accents,
+                ' so the comparison does not depend on the case or accents the user typed.
+                command.CommandText = Me.sqlSelect & " where CONVERT(lower(u.Code), 'US7ASCII') like '%' || CONVERT(lower(:textSearch), 'US7ASCII') || '%'"
                 textSearch = textSearch.Substring(1, textSearch.Length - 1)
             Else
-                command.CommandText = Me.sqlSelect & " where NLSSORT(lower(u.Code),'nls_sort = generic_m_ai') like (NLSSORT(:textSearch, 'nls_sort = generic_m_ai')) || '%'"
+                command.CommandText = Me.sqlSelect & " where CONVERT(lower(u.Code), 'US7ASCII') like CONVERT(lower(:textSearch), 'US7ASCII') || '%'"
             End If
             ' A trailing % is dropped because both patterns already end with '%'. For example,
             ' "abc%" is bound as "abc".
