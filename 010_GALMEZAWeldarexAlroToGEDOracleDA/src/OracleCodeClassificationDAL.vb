@@ -1039,10 +1039,10 @@ Public Class OracleCodeClassificationDAL
             ' match at the start. Example: "%12" finds codes containing "12", while "12" finds
             ' codes starting with "12".
             If textSearch.StartsWith("%") Then
-                cmd.CommandText = "SELECT ID, IDPARENT, IDCONVENTION, CODE, TITRE, REMARQUE, DESCRIPTEUR, SPECIFIQUE, CREELE,CREEPAR,MODIFIELE,MODIFIEPAR,INACTIVEDATE,APPROUVELE,TITRE_2,REMARQUE_2, TYPE_INTERVENTION FROM CODECLASSIFICATION where NLSSORT(lower(Code),'nls_sort = generic_m_ai') like '%' || (NLSSORT(:textSearch, 'nls_sort = generic_m_ai')) || '%'"
+                cmd.CommandText = "SELECT ID, IDPARENT, IDCONVENTION, CODE, TITRE, REMARQUE, DESCRIPTEUR, SPECIFIQUE, CREELE,CREEPAR,MODIFIELE,MODIFIEPAR,INACTIVEDATE,APPROUVELE,TITRE_2,REMARQUE_2, TYPE_INTERVENTION FROM CODECLASSIFICATION where CONVERT(lower(Code), 'US7ASCII') like '%' || CONVERT(:textSearch, 'US7ASCII') || '%'"
                 textSearch = textSearch.Substring(1, textSearch.Length - 1)
             Else
-                cmd.CommandText = "SELECT ID, IDPARENT, IDCONVENTION, CODE, TITRE, REMARQUE, DESCRIPTEUR, SPECIFIQUE, CREELE,CREEPAR,MODIFIELE,MODIFIEPAR,INACTIVEDATE,APPROUVELE,TITRE_2,REMARQUE_2, TYPE_INTERVENTION FROM CODECLASSIFICATION where NLSSORT(lower(Code),'nls_sort = generic_m_ai') like (NLSSORT(:textSearch, 'nls_sort = generic_m_ai')) || '%'"
+                cmd.CommandText = "SELECT ID, IDPARENT, IDCONVENTION, CODE, TITRE, REMARQUE, DESCRIPTEUR, SPECIFIQUE, CREELE,CREEPAR,MODIFIELE,MODIFIEPAR,INACTIVEDATE,APPROUVELE,TITRE_2,REMARQUE_2, TYPE_INTERVENTION FROM CODECLASSIFICATION where CONVERT(lower(Code), 'US7ASCII') like CONVERT(:textSearch, 'US7ASCII') || '%'"
             End If
             ' The SQL already appends '%', so one trailing % from the caller is removed. Only
             ' the last one is removed.
@@ -1060,8 +1060,8 @@ Public Class OracleCodeClassificationDAL
             ElseIf typeSearch = "Inactif" Then
                 cmd.CommandText = cmd.CommandText.Replace("lower(Code)", "lower(Inactif)")
             End If
-            ' The lowered text pairs with lower() on the column. Both sides go through NLSSORT
-            ' with generic_m_ai, an accent-insensitive linguistic sort.
+            ' The lowered text pairs with lower() on the column. Both sides are converted to
+            ' US7ASCII, which drops accents.
             OracleCommon.AddParamToCommand(cmd, "textSearch", OracleDbType.NVarchar2, textSearch.ToLower)
 
             ' An idConvention of 0 searches every convention.
