@@ -1789,10 +1789,10 @@ Public Class OracleTaskDAL
                     If andConditionString.Length > 0 Then
                         andConditionString.Append(" AND ")
                     End If
-                    ' Only the first 800 characters of the field are compared. NLSSORT with
-                    ' generic_m_ai ignores accents and case, and the surrounding '%' lets the
-                    ' word appear anywhere.
-                    andConditionString.Append("NLSSORT(lower(SUBSTR(" & fieldname & ",1,800)),'nls_sort = generic_m_ai') like '%' || (NLSSORT('" & keyword.ToLower & "', 'nls_sort = generic_m_ai')) || '%'")
+                    ' Only the first 800 characters of the field are compared. lower() and the
+                    ' conversion to US7ASCII ignore case and accents, and the surrounding '%' lets
+                    ' the word appear anywhere.
+                    andConditionString.Append("CONVERT(lower(SUBSTR(" & fieldname & ",1,800)), 'US7ASCII') like '%' || CONVERT('" & keyword.ToLower & "', 'US7ASCII') || '%'")
                 End If
             Next
 
@@ -2734,9 +2734,9 @@ Public Class OracleTaskDAL
             ' the database clock (SYSDATE).
             command.CommandText &= " AND WOFL_TASK.DUEDATE IS NOT NULL AND WOFL_TASK.TRANSMITTEDDATE >= ADD_MONTHS(SYSDATE, -6)"
         Else
-            ' The range is applied only when both bounds are set, and the To date is pushed to
-            ' the last second of its day as in the search.
-            If dateModifDe <> Nothing And dateModifA <> Nothing Then
+            ' The range is applied when either bound is set, a missing one opened wide, and the
+            ' To date is pushed to the last second of its day as in the search.
+            If dateModifDe <> Nothing Or dateModifA <> Nothing Then
 
                 If dateModifDe = Nothing Then dateModifDe = (New Date(1753, 1, 1))
                 If dateModifA = Nothing Then dateModifA = (New Date(3000, 12, 31))
