@@ -3073,10 +3073,9 @@ Public Class MssqlTaskDAL
             ' last six months count, measured against the database server's clock.
             command.CommandText += " AND WOFL_TASK.DUEDATE IS NOT NULL AND WOFL_TASK.TRANSMITTEDDATE >= DATEADD(month, -6, GETDATE())"
         Else
-            ' With loadAllTask, the date range applies only when both bounds are set; with one
-            ' bound missing, no date filter is used. The upper bound is extended to the last
-            ' second of its day.
-            If dateModifDe <> Date.MinValue AndAlso dateModifA <> Date.MinValue Then
+            ' With loadAllTask, the date range applies when either bound is set; a missing bound
+            ' is opened wide. The upper bound is extended to the last second of its day.
+            If dateModifDe <> Date.MinValue OrElse dateModifA <> Date.MinValue Then
                 If dateModifDe = Date.MinValue Then dateModifDe = New Date(1753, 1, 1)
                 If dateModifA = Date.MinValue Then dateModifA = New Date(3000, 12, 31)
 
