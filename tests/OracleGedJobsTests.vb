@@ -169,4 +169,18 @@ Public Class OracleGedJobsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Folder_FoundByAPartOfItsTitleOrDescription()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim root As Long = Convention.GetConvention(idConvention, session).DossierId
+            Dim first As Dossier = NewFolder(session, idConvention, root, "École du Nord")
+            Dim second As Dossier = NewFolder(session, idConvention, root, "École du Nord")
+            NewFolder(session, idConvention, root, "Archives")
+            Assert.Equal({first.ID, second.ID}, Dossier.GetListOfFoldersByTitle(idConvention, "ecole du", 0, session).Select(Function(d) d.ID).ToArray())
+            Assert.Equal({first.ID, second.ID}, Dossier.GetIdDossiersList(idConvention, "cole DU", session).ToArray())
+            Assert.Equal(first.ID, Dossier.GetFolderIdToSearch(idConvention, "TITLE", "école du nord", "", 0, session))
+        End Using
+    End Sub
+
 End Class
