@@ -696,7 +696,7 @@ Public Class OracleUniteAdministrativeDAL : Inherits BaseDAL : Implements IUnite
         If (idConvList.Count > 0) Then
             Dim convList As New StringBuilder
 
-            For Each id As Integer In idConvList
+            For Each id As Long In idConvList
                 convList.Append("," & id.ToString)
             Next
             ' Drops the leading comma. For example, ids 3 and 7 give ",3,7", which becomes
