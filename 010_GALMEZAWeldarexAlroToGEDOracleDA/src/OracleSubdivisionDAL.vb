@@ -922,7 +922,7 @@ Public Class OracleSubdivisionDAL
 		If idConvList.Count > 0 Then
 			Dim idStringB As New System.Text.StringBuilder
 
-			For Each id As Integer In idConvList
+			For Each id As Long In idConvList
 				'Ajoute la virgule devant
 				idStringB.Append("," & id.ToString)
 			Next
