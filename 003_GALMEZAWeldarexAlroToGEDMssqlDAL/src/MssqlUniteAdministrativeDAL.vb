@@ -631,7 +631,7 @@ Public Class MssqlUniteAdministrativeDAL
         'Classe(s)Dossier(s)
         If idConvList.Count > 0 Then
             Dim strNumConv As New Text.StringBuilder()
-            For Each NumConv As Integer In idConvList
+            For Each NumConv As Long In idConvList
                 strNumConv.Append("," & NumConv.ToString)
             Next
             strNumConv.Remove(0, 1)
