@@ -241,13 +241,17 @@ Partial Public Class AlroToWebDALService
 
                     'Récupération des objets à déplacer
                     If ret >= 0 Then
+                        Dim puAlrotoPrincipal As AlrotoPrincipal = Nothing
                         For Each idPuObject In objectIDList
                             Try
                                 puGEDObject = GALMEZA.Weldarex.AlroTo.GED.ObjetSysteme.GetObjet(idPuObject, objsession)
 
                                 If puGEDObject.Supprime <> "O" Then
 
-                                    If Not GetAlrotoPrincipal(AlrotoUserName, GALMEZA.Weldarex.AlroTo.GED.Convention.GetConvention(puGEDObject.IdConvention, objsession), objsession).HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.MODIFICATION, puGEDObject, True) Then
+                                    If puAlrotoPrincipal Is Nothing OrElse puAlrotoPrincipal.CurrentConvention.ID <> puGEDObject.IdConvention Then
+                                        puAlrotoPrincipal = GetAlrotoPrincipal(AlrotoUserName, GALMEZA.Weldarex.AlroTo.GED.Convention.GetConvention(puGEDObject.IdConvention, objsession), objsession)
+                                    End If
+                                    If Not puAlrotoPrincipal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.MODIFICATION, puGEDObject, True) Then
                                         ret = -1
                                         Exit For
                                     End If

@@ -132,13 +132,17 @@ Partial Public Class AlroToWebDALService
             End If
 
             Dim obj As GEDObjet = Nothing
+            Dim principal As AlrotoPrincipal = Nothing
             For Each objId As Long In objectsID
                 Try
                     obj = ObjetSysteme.GetObjetSimple(objId, ss)
                     If obj.Supprime = "O" Then
                         Throw New System.Exception("Object deleted")
                     End If
-                    If Not Me.GetAlrotoPrincipal(alrotoUserName, Convention.GetConvention(obj.IdConvention, ss), ss).HasPermissions(PermissionType.LECTURE, obj, True) Then
+                    If principal Is Nothing OrElse principal.CurrentConvention.ID <> obj.IdConvention Then
+                        principal = Me.GetAlrotoPrincipal(alrotoUserName, Convention.GetConvention(obj.IdConvention, ss), ss)
+                    End If
+                    If Not principal.HasPermissions(PermissionType.LECTURE, obj, True) Then
                         Throw New System.Exception("Object not readable")
                     End If
                     listTitles.Add(obj.Titre)
