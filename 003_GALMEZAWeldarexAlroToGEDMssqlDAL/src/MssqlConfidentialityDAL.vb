@@ -265,10 +265,6 @@ Public Class MssqlConfidentialityDAL
 
             mCommand.ExecuteNonQuery()
 
-            If ok AndAlso objConfidentiality.Level = oldConf.Level Then
-                Session.CommitTransaction()
-            End If
-
             ' Document rows are rewritten only when the level really changes. A change to the
             ' description alone leaves OBJET untouched.
             If (objConfidentiality.Level <> oldConf.Level) Then
@@ -284,10 +280,10 @@ Public Class MssqlConfidentialityDAL
                 MssqlCommun.AddParamToCommand(mCommand, "Idconfidentiality", SqlDbType.BigInt, objConfidentiality.IDConfidentiality)
 
                 mCommand.ExecuteNonQuery()
+            End If
 
-                If ok Then
-                    Session.CommitTransaction()
-                End If
+            If ok Then
+                Session.CommitTransaction()
             End If
 
         Catch Ex As Exception

@@ -279,12 +279,6 @@ Public Class OracleConfidentialityDAL
 
             objCmd.ExecuteNonQuery()
 
-            ' When this method opened the transaction and the level is unchanged, the update is
-            ' committed here. A changed level is committed with the OBJET rows below.
-            If (blnUseTransaction) AndAlso ObjConfidentiality.Level = objOldObjConf.Level Then
-                Session.CommitTransaction()
-            End If
-
             ' Mise à jour de l'attribut "niveau de confidentialité" sur les objets indexés à ce celui-ci
             ' Ne s'exécute uniquement si le niveau de confidentialité a été modifié
             If (ObjConfidentiality.Level <> objOldObjConf.Level) Then
@@ -301,9 +295,12 @@ Public Class OracleConfidentialityDAL
                 OracleCommon.AddParamToCommand(objCmd, "Idconfidentiality", OracleDbType.Int64, ObjConfidentiality.IDConfidentiality)
 
                 objCmd.ExecuteNonQuery()
-                If (blnUseTransaction) Then
-                    Session.CommitTransaction()
-                End If
+            End If
+
+            ' When this method opened the transaction, the level and the OBJET rows are
+            ' committed together.
+            If (blnUseTransaction) Then
+                Session.CommitTransaction()
             End If
 
         Catch ex As Exception
