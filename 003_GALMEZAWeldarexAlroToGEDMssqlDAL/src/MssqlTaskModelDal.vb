@@ -185,7 +185,7 @@ Public Class MssqlTaskModelDAL
         If idParent <> -1 Then
             If idParent > 0 OrElse idParent = 0 AndAlso readFirstLevel Then
                 ' This replaces the whole command text, dropping the title clause added above. The
-                ' clause therefore has to be appended again below for the filter to still apply.
+                ' clause is appended again below; the @titre parameter bound above still serves it.
                 objCmd.CommandText = "SELECT WOFL_TASKMODEL.IdTaskModel, WOFL_TASKMODEL.Title, WOFL_TASKMODEL.Description, " & _
                     "WOFL_TASKMODEL.IdTaskType, WOFL_TASKMODELPARENT.IdParent, WOFL_TASKMODEL.CreeLe, WOFL_TASKMODEL.CreePar, WOFL_TASKMODEL.ModifieLe, " & _
                     "WOFL_TASKMODEL.ModifiePar, WOFL_TASKMODEL.InactiveDate , WOFL_TASKMODEL.COURRIELMANDATAIRE " & _
@@ -193,12 +193,6 @@ Public Class MssqlTaskModelDAL
                     "where WOFL_TASKMODELPARENT.idtaskmodel = WOFL_TASKMODEL.IdTaskModel And WOFL_TASKMODELPARENT.idparent = " & idParent.ToString
 
                 objCmd.CommandText += " and lower(WOFL_TASKMODEL.Title) like @titre"
-                objCmd.Parameters.Clear()
-                If titre.IndexOfAny(New Char() {"%"c, "_"c}) = -1 Then
-                    Commun.Mssql.MssqlCommun.AddParamToCommand(objCmd, "titre", SqlDbType.NVarChar, titre.ToLower() + "%")
-                Else
-                    Commun.Mssql.MssqlCommun.AddParamToCommand(objCmd, "titre", SqlDbType.NVarChar, titre.ToLower())
-                End If
             End If
         End If
 
