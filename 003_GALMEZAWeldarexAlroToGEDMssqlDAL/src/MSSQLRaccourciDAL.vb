@@ -450,10 +450,7 @@ Public Class MssqlRaccourciDAL
     ''' failure partway keeps the earlier deletions.
     ''' </summary>
     Public Sub DeleteAllRaccourciPermanently(ByVal IDCible As Long) Implements IRaccourciDAL.DeleteAllRaccourciPermanently
-        Dim objSession As DALSession
         Dim lstRaccourci As New RaccourcisList
-
-        objSession = Commun.GEDEntite.DALFactory.OpenSession
 
         Try
             lstRaccourci = Me.FetchRaccourciListByIdCibleSupprime(IDCible)
@@ -464,8 +461,6 @@ Public Class MssqlRaccourciDAL
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'DeleteAllRaccourci'", ex)
             Throw New DALException(String.Format(ERRORMESSAGE, "DeleteAllRaccourci") & ex.Message, ex)
-        Finally
-            objSession.Dispose()
         End Try
     End Sub
 

@@ -566,8 +566,6 @@ Public Class OracleRaccourciDAL
 
     Public Sub DeleteAllRaccourciPermanently(ByVal IDCible As Long) Implements IRaccourciDAL.DeleteAllRaccourciPermanently
         'Récupèrer tous les raccourcis SUPPRIMES
-        Dim NewSession As DALSession = GEDEntite.DALFactory.OpenSession
-
         Try
             Dim raccListe As New RaccourcisList
             raccListe = Me.FetchRaccourciListByIdCibleSupprime(IDCible)
@@ -584,8 +582,6 @@ Public Class OracleRaccourciDAL
             m_logger.Error("Erreur à l'exécution de la fonction 'DeleteAllRaccourci'", exc)
             Throw New DALException(String.Format(ERRORMESSAGE, "DeleteAllRaccourci") & exc.Message, exc)
 
-        Finally
-            NewSession.Dispose()
         End Try
     End Sub
 
