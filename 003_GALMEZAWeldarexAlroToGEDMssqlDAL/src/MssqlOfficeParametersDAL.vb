@@ -28,10 +28,11 @@ Public Class MssqlOfficeParametersDAL
 
             ' There is no WHERE clause, so every row is set to disabled, including rows that
             ' were already disabled.
-            cmd = CreateMssqlTextCommand("UPDATE pgdoc_Parametres_Office SET enabled=0, ModifieLe=@Modifiele" & If(String.IsNullOrEmpty(System.Threading.Thread.CurrentPrincipal.Identity.Name), "", ", ModifiePar=@ModifiePar"), DataSourceConnection)
+            cmd = CreateMssqlTextCommand("UPDATE pgdoc_Parametres_Office SET enabled=0, ModifieLe=@Modifiele", DataSourceConnection)
             Me.Session.BindToTransaction(cmd)
             AddParamToCommand(cmd, "Modifiele", SqlDbType.DateTime, Date.Now)
             If Not String.IsNullOrEmpty(System.Threading.Thread.CurrentPrincipal.Identity.Name) Then
+                cmd.CommandText &= ", ModifiePar=@ModifiePar"
                 AddParamToCommand(cmd, "ModifiePar", SqlDbType.VarChar, System.Threading.Thread.CurrentPrincipal.Identity.Name)
             End If
             cmd.ExecuteNonQuery()
