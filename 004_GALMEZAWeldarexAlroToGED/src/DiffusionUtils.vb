@@ -467,13 +467,7 @@ Public Class DiffusionUtils
 
                     If objFile.VersionCourrante.IsPicture Then
                         If item.DiffusionFormatPicObj = DiffusionObject.DiffusionFormatPic.Print Then
-                            If stream1 Is Nothing Then
-                                If stream IsNot Nothing Then
-                                    stream1 = New MemoryStream(data)
-                                Else
-                                    stream1 = GetStream(objFile, objSession)
-                                End If
-                            End If
+                            stream1 = New MemoryStream(data)
                             Dim streamResize As MemoryStream = ChangeFormatPicPrint(stream1)
 
                             Dim dataPic As Byte() = AlroToUtils.BuildByteArray(streamResize)
@@ -486,13 +480,7 @@ Public Class DiffusionUtils
                             End If
                             stream2.Write(dataPic, 0, dataPic.Length)
                         ElseIf item.DiffusionFormatPicObj = DiffusionObject.DiffusionFormatPic.Web Then
-                            If stream1 Is Nothing Then
-                                If stream IsNot Nothing Then
-                                    stream1 = New MemoryStream(data)
-                                Else
-                                    stream1 = GetStream(objFile, objSession)
-                                End If
-                            End If
+                            stream1 = New MemoryStream(data)
 
                             Dim streamResize As MemoryStream = ChangeFormatPicWeb(stream1)
 
@@ -676,13 +664,7 @@ Public Class DiffusionUtils
 
                     If objFile.VersionCourrante.IsPicture Then
                         If item.DiffusionFormatPicObj = DiffusionObject.DiffusionFormatPic.Print Then
-                            If stream1 Is Nothing Then
-                                If stream IsNot Nothing Then
-                                    stream1 = New MemoryStream(data)
-                                Else
-                                    stream1 = GetStream(objFile, objSession)
-                                End If
-                            End If
+                            stream1 = New MemoryStream(data)
                             Dim streamResize As MemoryStream = ChangeFormatPicPrint(stream1)
                             Dim dataPic As Byte() = AlroToUtils.BuildByteArray(streamResize)
                             streamResize.Close()
@@ -694,13 +676,7 @@ Public Class DiffusionUtils
                             End If
                             stream2.Write(dataPic, 0, dataPic.Length)
                         ElseIf item.DiffusionFormatPicObj = DiffusionObject.DiffusionFormatPic.Web Then
-                            If stream1 Is Nothing Then
-                                If stream IsNot Nothing Then
-                                    stream1 = New MemoryStream(data)
-                                Else
-                                    stream1 = GetStream(objFile, objSession)
-                                End If
-                            End If
+                            stream1 = New MemoryStream(data)
 
                             Dim streamResize As MemoryStream = ChangeFormatPicWeb(stream1)
                             Dim dataPic As Byte() = AlroToUtils.BuildByteArray(streamResize)
