@@ -305,13 +305,8 @@ Public Class DossierPhysique
             ' The exception and the id are added together so the two lists stay aligned by index.
             listOfExcept.Add(DALex)
             listIDHaveExcept.Add(obj.ID)
-
-        Catch ex As Exception
-            ' Any other exception is caught here. It adds nothing to the lists and is passed on
-            ' to the caller of Delete.
-            flagHasException = True
-            Throw
-
+            ' Any other exception adds nothing to the lists and is passed on to the caller of
+            ' Delete.
         End Try
 
         ' The parent is added only once, and only when it exists (IDParent > 0).
