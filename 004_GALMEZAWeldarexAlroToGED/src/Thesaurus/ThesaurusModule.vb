@@ -25,7 +25,7 @@ Namespace Global.Thesaurus
         ''' </summary>
         ''' <param name="file_path">Chemin d'accès du fichier</param>
         Public Function Importer(Optional ByVal file_path As String = Nothing) As ThesaurusData
-            If (IsNothing(file_path)) Then
+            If String.IsNullOrEmpty(file_path) Then
                 file_path = GetThesaurusFilePath()
             End If
             Dim xSerializer As XmlSerializer = New XmlSerializer(GetType(ThesaurusData))
@@ -266,9 +266,6 @@ Namespace Global.Thesaurus
         ''' <remarks>Un fichier XML ne peut pas être lu et sauvegardé simultanément,
         ''' DONC LE FICHIER EST LU ENTIEREMENT AVANT D'ETRE ECRIT</remarks>
         Public Function BidirectionFromSaved(Optional path As String = "") As ThesaurusData
-            If String.IsNullOrEmpty(path) Then
-                path = Nothing
-            End If
 
             Dim read_thesaurus As ThesaurusData = Importer(path)
             ' This is a second, separate load, so merging into it never changes read_thesaurus
