@@ -262,13 +262,10 @@ Public Class DelaisConservation
     Function ValidateCode() As String
         If TypeDelais = DelaisType.ANNEES OrElse TypeDelais = DelaisType.JOURS OrElse TypeDelais = DelaisType.MOIS Then
             Try
-                Dim tmp As String
-                If IsNumeric(Code) Then
-                    tmp = Code
-                Else
+                If Not IsNumeric(Code) Then
                     Return My.Resources.DelaisConservation.ResourceManager.GetString("CodeInvalideNumerique")
                 End If
-                Dim valeur As Decimal = Decimal.Parse(tmp, System.Globalization.NumberStyles.Integer)
+                Dim valeur As Decimal = Decimal.Parse(Code, System.Globalization.NumberStyles.Integer)
                 If valeur < 0 Then
                     Return My.Resources.DelaisConservation.ResourceManager.GetString("CodeInvalideNumerique")
                 End If
