@@ -82,7 +82,7 @@ Public Class CouncilSession_Item
     ''' </summary>
     Public Property HasProposedBy As Boolean
         Get
-            If m_hasProposedBySet Then Return m_hasProposedBy
+            If m_hasProposedBy.HasValue Then Return m_hasProposedBy.Value
             Dim result = False
             Try
                 If Not ObjectForm Is Nothing Then
@@ -102,11 +102,9 @@ Public Class CouncilSession_Item
         End Get
         Set(value As Boolean)
             m_hasProposedBy = value
-            m_hasProposedBySet = True
         End Set
     End Property
-    Private m_hasProposedBy As Boolean
-    Private m_hasProposedBySet As Boolean
+    Private m_hasProposedBy As Boolean?
 
     ''' <summary>
     ''' Each read queries the "AppuyePar" form link unless a value has been assigned. It returns
@@ -114,7 +112,7 @@ Public Class CouncilSession_Item
     ''' </summary>
     Public Property HasSupportedBy As Boolean
         Get
-            If m_hasSupportedBySet Then Return m_hasSupportedBy
+            If m_hasSupportedBy.HasValue Then Return m_hasSupportedBy.Value
             Dim result = False
             Try
                 If Not ObjectForm Is Nothing Then
@@ -134,11 +132,9 @@ Public Class CouncilSession_Item
         End Get
         Set(value As Boolean)
             m_hasSupportedBy = value
-            m_hasSupportedBySet = True
         End Set
     End Property
-    Private m_hasSupportedBy As Boolean
-    Private m_hasSupportedBySet As Boolean
+    Private m_hasSupportedBy As Boolean?
     Public Property CommentBefore As String
     Public Property CommentBefore2 As String
     Public Property CommentAfter As String
