@@ -181,8 +181,6 @@ Public Class MssqlCouncilSessionDAL
 
         Dim internalTransactionOpened As Boolean
         Dim cmd As SqlCommand = Nothing
-        Dim cmd1 As SqlCommand = Nothing
-        Dim cmd2 As SqlCommand = Nothing
         ' Opens and commits its own transaction only when none is open. Otherwise the caller owns
         ' commit and rollback.
         If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
@@ -200,28 +198,8 @@ Public Class MssqlCouncilSessionDAL
             cmd.ExecuteNonQuery()
             ' Files are touched only after the row DELETE succeeded. A failing DELETE leaves them
             ' in place.
-            If (oCouncilSession.MinutesHeaderID <> 0) Then
-                cmd2 = MssqlCommun.CreateMssqlTextCommand("DELETE FROM dataFichier WHERE id = @rawDataId", DataSourceConnection)
-                Session.BindToTransaction(cmd2)
-                MssqlCommun.AddParamToCommand(cmd2, "rawDataId", SqlDbType.BigInt, oCouncilSession.MinutesHeaderID)
-                cmd2.ExecuteNonQuery()
-            Else
-                If Not String.IsNullOrEmpty(oCouncilSession.MinutesHeaderNomUnique) Then
-                    AlroToUtils.DeleteFileFromDisk(oCouncilSession.MinutesHeaderNomUnique)
-                End If
-            End If
-            ' A footer with a non-zero id has its dataFichier row deleted within this transaction.
-            ' Otherwise the disk copy is removed, if one is named.
-            If (oCouncilSession.MinutesFooterID <> 0) Then
-                cmd1 = MssqlCommun.CreateMssqlTextCommand("DELETE FROM dataFichier WHERE id = @rawDataId", DataSourceConnection)
-                Session.BindToTransaction(cmd1)
-                MssqlCommun.AddParamToCommand(cmd1, "rawDataId", SqlDbType.BigInt, oCouncilSession.MinutesFooterID)
-                cmd1.ExecuteNonQuery()
-            Else
-                If Not String.IsNullOrEmpty(oCouncilSession.MinutesFooterNomUnique) Then
-                    AlroToUtils.DeleteFileFromDisk(oCouncilSession.MinutesFooterNomUnique)
-                End If
-            End If
+            DeleteMinutesContent(oCouncilSession.MinutesHeaderID, oCouncilSession.MinutesHeaderNomUnique)
+            DeleteMinutesContent(oCouncilSession.MinutesFooterID, oCouncilSession.MinutesFooterNomUnique)
             If internalTransactionOpened Then Session.CommitTransaction()
             Return True
         Catch ex As Exception
@@ -230,10 +208,24 @@ Public Class MssqlCouncilSessionDAL
             Throw New DALException(String.Format(ERRORMESSAGE, "Delete") & ex.Message, ex)
         Finally
             If (cmd IsNot Nothing) Then cmd.Dispose()
-            If (cmd1 IsNot Nothing) Then cmd1.Dispose()
-            If (cmd2 IsNot Nothing) Then cmd2.Dispose()
         End Try
     End Function
+
+    ''' <summary>
+    ''' A header or footer with a non-zero id has its dataFichier row deleted within the session's
+    ''' transaction. Otherwise the disk copy is removed, if one is named.
+    ''' </summary>
+    Private Sub DeleteMinutesContent(ByVal rawDataId As Long, ByVal nomUnique As String)
+        If rawDataId <> 0 Then
+            Using cmd As SqlCommand = MssqlCommun.CreateMssqlTextCommand("DELETE FROM dataFichier WHERE id = @rawDataId", DataSourceConnection)
+                Session.BindToTransaction(cmd)
+                MssqlCommun.AddParamToCommand(cmd, "rawDataId", SqlDbType.BigInt, rawDataId)
+                cmd.ExecuteNonQuery()
+            End Using
+        ElseIf Not String.IsNullOrEmpty(nomUnique) Then
+            AlroToUtils.DeleteFileFromDisk(nomUnique)
+        End If
+    End Sub
 
     ''' <summary>
     ''' Also loads councillors and items. Use Get(id, False) for the session row alone.

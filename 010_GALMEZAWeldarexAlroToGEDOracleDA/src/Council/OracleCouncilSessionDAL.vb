@@ -219,7 +219,6 @@ Public Class OracleCouncilSessionDAL
     Public Function Delete(ByVal id As Long) As Boolean Implements GALMEZA.Weldarex.AlroTo.GED.DAL.Council.ICouncilSessionDAL.Delete
         Dim ownTransaction As Boolean
         Dim objCommand As OracleCommand = Nothing
-        Dim objRawDataCommand As OracleCommand = Nothing
         Dim obj As CouncilSession
 
         ' Joins the caller's transaction if one is open. Otherwise it opens its own, which it
@@ -241,30 +240,10 @@ Public Class OracleCouncilSessionDAL
             objCommand.ExecuteNonQuery()
 
             'Supprimer le contenu du header
-            If obj.MinutesHeaderID <> 0 Then
-                objRawDataCommand = OracleCommon.CreateOracleTextCommand("DELETE FROM dataFichier WHERE id = :rawDataId", Me.DataSourceConnection)
-                Me.Session.BindToTransaction(objRawDataCommand)
-                OracleCommon.AddParamToCommand(objRawDataCommand, "rawDataId", OracleDbType.Int64, obj.MinutesHeaderID)
-                objRawDataCommand.ExecuteNonQuery()
-                objRawDataCommand.Dispose()
-                objRawDataCommand = Nothing
-            ElseIf Not String.IsNullOrEmpty(obj.MinutesHeaderNomUnique) Then
-                AlroToUtils.DeleteFileFromDisk(obj.MinutesHeaderNomUnique)
-            End If
+            DeleteMinutesContent(obj.MinutesHeaderID, obj.MinutesHeaderNomUnique)
 
             'Supprimer le contenu du footer
-            If obj.MinutesFooterID <> 0 Then
-                objRawDataCommand = OracleCommon.CreateOracleTextCommand("DELETE FROM dataFichier WHERE id = :rawDataId", Me.DataSourceConnection)
-                Me.Session.BindToTransaction(objRawDataCommand)
-                OracleCommon.AddParamToCommand(objRawDataCommand, "rawDataId", OracleDbType.Int64, obj.MinutesFooterID)
-                objRawDataCommand.ExecuteNonQuery()
-            Else
-                'Le footer des Minutes est sur le file system
-                If Not String.IsNullOrEmpty(obj.MinutesFooterNomUnique) Then
-                    'Le footer est stocké sur le file-system
-                    AlroToUtils.DeleteFileFromDisk(obj.MinutesFooterNomUnique)
-                End If
-            End If
+            DeleteMinutesContent(obj.MinutesFooterID, obj.MinutesFooterNomUnique)
 
             If ownTransaction Then
                 Me.Session.CommitTransaction()
@@ -280,9 +259,24 @@ Public Class OracleCouncilSessionDAL
             Throw New GALMEZA.Weldarex.AlroTo.Commun.DAL.DALException(String.Format(ERRORMESSAGE, "Delete") & ex.Message, ex)
         Finally
             If objCommand IsNot Nothing Then objCommand.Dispose()
-            If objRawDataCommand IsNot Nothing Then objRawDataCommand.Dispose()
         End Try
     End Function
+
+    ''' <summary>
+    ''' Minutes content with a raw-data id has its dataFichier row deleted in the session's
+    ''' transaction; otherwise its copy on the file system, if one is named, is removed.
+    ''' </summary>
+    Private Sub DeleteMinutesContent(ByVal rawDataId As Long, ByVal nomUnique As String)
+        If rawDataId <> 0 Then
+            Using objRawDataCommand As OracleCommand = OracleCommon.CreateOracleTextCommand("DELETE FROM dataFichier WHERE id = :rawDataId", Me.DataSourceConnection)
+                Me.Session.BindToTransaction(objRawDataCommand)
+                OracleCommon.AddParamToCommand(objRawDataCommand, "rawDataId", OracleDbType.Int64, rawDataId)
+                objRawDataCommand.ExecuteNonQuery()
+            End Using
+        ElseIf Not String.IsNullOrEmpty(nomUnique) Then
+            AlroToUtils.DeleteFileFromDisk(nomUnique)
+        End If
+    End Sub
 
     Public Function [Get](ByVal id As Long) As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession Implements GALMEZA.Weldarex.AlroTo.GED.DAL.Council.ICouncilSessionDAL.Get
         Return [Get](id, True)
