@@ -35,10 +35,9 @@ Partial Public Class OracleObjetsReportEntityDAL
 
         cmd.CommandTimeout = Parametres.CommandTimeOutSelect
 
-        cmd.CommandText = SQLFETCHREFERENCES
-
-        ' The same :IdConvention name appears again in the second SELECT of the UNION when a
-        ' selection is given.
+        ' The same :IdConvention name appears again in the second SELECT of the UNION, so the
+        ' one parameter is bound by name.
+        cmd.BindByName = True
         OracleCommon.AddParamToCommand(cmd, "IdConvention", OracleDbType.Int64, idConvention)
 
         'Ajout d'une sélection éventuelle des documents physiques.
