@@ -53,9 +53,7 @@ Public Class OracleObjetVerrouDAL : Inherits OracleObjetDAL
 
             OracleCommon.AddParamToCommand(objCmd, "ObjetID", OracleDbType.Int64, idObjet)
 
-            Dim objReader As OracleDataReader = objCmd.ExecuteReader(CommandBehavior.SingleRow)
-            objReader.Close()
-            objReader.Dispose()
+            objCmd.ExecuteNonQuery()
 
             If (isOwnerOftransaction) Then
                 Me.Session.CommitTransaction()
