@@ -109,8 +109,6 @@ Public Class OracleFichierReportEntityDAL
                     ' appends an OR term, and the group is closed after the loop.
                     objCommand.CommandText += " OR CALENDRIER.ETAT = :etat" & cpt2
 
-                ElseIf UBound(etat) > 1 Then
-                    objCommand.CommandText += " AND (CALENDRIER.ETAT = :etat" & cpt2
                 Else
                     objCommand.CommandText += " AND (CALENDRIER.ETAT = :etat" & cpt2
                 End If
