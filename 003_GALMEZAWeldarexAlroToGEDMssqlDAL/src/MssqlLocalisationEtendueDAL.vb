@@ -578,6 +578,9 @@ Public Class MssqlLocalisationEtendueDAL
         Dim selectCountCommand As SqlCommand = Nothing
         Dim readerEventuelClient As SqlDataReader = Nothing
         Dim liste As New SortableBindingList(Of LocalisationEtendue)
+        ' "0" selects locations with no container. Any other value selects locations
+        ' holding at least one.
+        Dim whereEtat As String = " where L.IDCONVENTION = @IdConvention and (SELECT COUNT(*) FROM SYGID_CONTENANT C WHERE C.IDLOCALISATIONETENDUE = L.IDLOCALISATIONETENDUE)" & If(Etat = "0", "= 0", "> 0")
 
         Try
             ''obtenir d'abord le nb total
@@ -585,11 +588,7 @@ Public Class MssqlLocalisationEtendueDAL
             selectCountCommand.Connection = DataSourceConnection
             selectCountCommand.CommandType = CommandType.Text
             Me.Session.BindToTransaction(selectCountCommand)
-            If Etat = "0" Then
-                selectCountCommand.CommandText = selectCountClause & " where L.IDCONVENTION = @IdConvention and (SELECT COUNT(*) FROM SYGID_CONTENANT C WHERE C.IDLOCALISATIONETENDUE = L.IDLOCALISATIONETENDUE)= 0"
-            Else
-                selectCountCommand.CommandText = selectCountClause & " where L.IDCONVENTION = @IdConvention and (SELECT COUNT(*) FROM SYGID_CONTENANT C WHERE C.IDLOCALISATIONETENDUE = L.IDLOCALISATIONETENDUE)> 0"
-            End If
+            selectCountCommand.CommandText = selectCountClause & whereEtat
             MssqlCommun.AddParamToCommand(selectCountCommand, "IdConvention", SqlDbType.BigInt, idConvention)
             totalRecords = CType(selectCountCommand.ExecuteScalar(), Integer)
 
@@ -597,13 +596,7 @@ Public Class MssqlLocalisationEtendueDAL
             selectCommand.Connection = DataSourceConnection
             selectCommand.CommandType = CommandType.Text
             Me.Session.BindToTransaction(selectCommand)
-            ' "0" selects locations with no container. Any other value selects locations
-            ' holding at least one.
-            If Etat = "0" Then
-                selectCommand.CommandText = selectClause & " where L.IDCONVENTION = @IdConvention and (SELECT COUNT(*) FROM SYGID_CONTENANT C WHERE C.IDLOCALISATIONETENDUE = L.IDLOCALISATIONETENDUE)= 0 order by L.Code asc"
-            Else
-                selectCommand.CommandText = selectClause & " where L.IDCONVENTION = @IdConvention and (SELECT COUNT(*) FROM SYGID_CONTENANT C WHERE C.IDLOCALISATIONETENDUE = L.IDLOCALISATIONETENDUE)> 0 order by L.Code asc"
-            End If
+            selectCommand.CommandText = selectClause & whereEtat & " order by L.Code asc"
             MssqlCommun.AddParamToCommand(selectCommand, "IdConvention", SqlDbType.BigInt, idConvention)
             readerEventuelClient = selectCommand.ExecuteReader()
             Dim j As Integer = 0

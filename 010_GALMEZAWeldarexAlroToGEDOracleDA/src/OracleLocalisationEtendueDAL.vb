@@ -605,23 +605,22 @@ Public Class OracleLocalisationEtendueDAL : Inherits BaseDAL : Implements ILocal
     End Function
 
     ''' <summary>
-    ''' No count query runs for this search. totalRecords is not assigned and commandcount stays
-    ''' Nothing, which the checks in the Finally block allow for.
+    ''' totalRecords counts every location the filter selects; the page is read from the same
+    ''' filter.
     ''' </summary>
     Public Function FindLocalisationEtendueByEtat(ByVal Etat As String, ByVal pageSize As Integer, ByVal pageIndex As Integer, ByRef totalRecords As Integer, idConvention As Long) As SortableBindingList(Of LocalisationEtendue) Implements ILocalisationEtendueDAL.FindLocalisationEtendueByEtat
         Dim command As OracleCommand = Nothing, commandcount As OracleCommand = Nothing
         Dim dataReader As OracleDataReader = Nothing
         Dim result As New SortableBindingList(Of LocalisationEtendue)
+        ' Etat "0" selects locations with no container. Any other value, including
+        ' Nothing, selects those with at least one.
+        Dim whereEtat As String = " where L.IDCONVENTION = :IdConvention and (SELECT COUNT(*) FROM SYGID_CONTENANT C WHERE C.IDLOCALISATIONETENDUE = L.IDLOCALISATIONETENDUE)" & If(Etat = "0", "= 0", "> 0")
         Try
             commandcount = New OracleCommand
             commandcount.Connection = Me.DataSourceConnection
             Session.BindToTransaction(commandcount)
             commandcount.CommandType = CommandType.Text
-            If Etat = "0" Then
-                commandcount.CommandText = selectCountClause & " where L.IDCONVENTION = :IdConvention and (SELECT COUNT(*) FROM SYGID_CONTENANT C WHERE C.IDLOCALISATIONETENDUE = L.IDLOCALISATIONETENDUE)= 0"
-            Else
-                commandcount.CommandText = selectCountClause & " where L.IDCONVENTION = :IdConvention and (SELECT COUNT(*) FROM SYGID_CONTENANT C WHERE C.IDLOCALISATIONETENDUE = L.IDLOCALISATIONETENDUE)> 0"
-            End If
+            commandcount.CommandText = selectCountClause & whereEtat
             OracleCommon.AddParamToCommand(commandcount, "IdConvention", OracleDbType.Int64, idConvention)
             totalRecords = CType(commandcount.ExecuteScalar(), Integer)
 
@@ -630,14 +629,7 @@ Public Class OracleLocalisationEtendueDAL : Inherits BaseDAL : Implements ILocal
             Session.BindToTransaction(command)
             command.CommandType = CommandType.Text
             command.BindByName = True
-
-            ' Etat "0" selects locations with no container. Any other value, including
-            ' Nothing, selects those with at least one.
-            If Etat = "0" Then
-                command.CommandText = selectClause & " where L.IDCONVENTION = :IdConvention and (SELECT COUNT(*) FROM SYGID_CONTENANT C WHERE C.IDLOCALISATIONETENDUE = L.IDLOCALISATIONETENDUE)= 0 order by L.Code asc"
-            Else
-                command.CommandText = selectClause & " where L.IDCONVENTION = :IdConvention and (SELECT COUNT(*) FROM SYGID_CONTENANT C WHERE C.IDLOCALISATIONETENDUE = L.IDLOCALISATIONETENDUE)> 0 order by L.Code asc"
-            End If
+            command.CommandText = selectClause & whereEtat & " order by L.Code asc"
 
             'ajoute les param
             OracleCommon.AddParamToCommand(command, "IdConvention", OracleDbType.Int64, idConvention)
