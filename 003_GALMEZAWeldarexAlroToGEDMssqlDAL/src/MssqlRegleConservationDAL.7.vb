@@ -237,11 +237,9 @@ Partial Public Class MssqlRegleConservationDAL
     ' list itself must not be Nothing.
     If (idConvList.Count > 0) Then
       Dim iByIds As New StringBuilder
-      Dim i As Long
       For Each idConv As Long In idConvList
         ' Ids stay Long, so an id above the Integer range is written out in full.
-        i = idConv
-        iByIds.Append("," + i.ToString)
+        iByIds.Append("," + idConv.ToString)
       Next
       ' Drops the leading comma; this is reached only with at least one id. For ids 3 and 7 the
       ' builder holds ",3,7", becomes "3,7", and the query gets " and idConvention in (3,7)".

@@ -938,10 +938,8 @@ Public Class OracleCodeClassificationDAL
         ' (3,7)".
         If idConvList.Count > 0 Then
             Dim idListString As StringBuilder = New StringBuilder()
-            Dim iDCon As Long
             For Each idConvValue As Long In idConvList
-                iDCon = idConvValue
-                idListString.Append("," & iDCon.ToString())
+                idListString.Append("," & idConvValue.ToString())
             Next
             ' Drops the comma added before the first ID.
             idListString.Remove(0, 1)

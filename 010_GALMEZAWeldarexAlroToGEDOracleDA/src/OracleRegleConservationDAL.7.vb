@@ -221,12 +221,10 @@ Partial Public Class OracleRegleConservationDAL
         ' returned. A list that is Nothing throws here.
         If idConvList.Count > 0 Then
             Dim sb As New System.Text.StringBuilder
-            Dim i As Int64
             For Each IdConv As Int64 In idConvList
                 ' The id is kept as an Int64, so ids above 2,147,483,647 are written out
                 ' in full.
-                i = IdConv
-                sb.Append("," + i.ToString)
+                sb.Append("," + IdConv.ToString)
             Next
             ' The leading comma is dropped. For example, ids {3, 7} build ",3,7", which
             ' becomes "3,7".
