@@ -124,13 +124,15 @@ Public Class OracleMetadataGroupeDAL
                objCmd.CommandText += " WHERE lower(Titre) like :textSearch "
            ElseIf typeSearch = "Description" Then
                objCmd.CommandText += " WHERE lower(Description) like :textSearch "
+           Else
+               typeSearch = ""
            End If
 
-           If typeSearch = "Titre" OrElse typeSearch = "Description" Then
+           If typeSearch <> "" Then
                ' The search is a case-insensitive prefix match. Both sides are lower-cased, and a
                ' trailing % is appended unless the caller already supplied one. For example,
                ' "Fact" binds "fact%", while "fact%" is bound as is. textSearch must not be
-               ' Nothing when typeSearch is one of these two.
+               ' Nothing when typeSearch is non-empty.
                If textSearch.Length = 0 OrElse textSearch(textSearch.Length - 1) <> "%" Then
                    AddParamToCommand(objCmd, "textSearch", OracleDbType.Varchar2, textSearch.ToLower + "%")
                Else

@@ -360,9 +360,11 @@ Public Class OracleSubdivisionDAL
 		ElseIf typeSearch = "SubdGroupeDesc" Then
 			command.CommandText &= " AND lower(G.Description) like :textSearch "
 
+		Else
+			typeSearch = ""
 		End If
 
-		If typeSearch = "Code" OrElse typeSearch = "Titre" OrElse typeSearch = "SubdGroupeDesc" Then
+		If typeSearch <> "" Then
 			' The text is lowercased to match lower(...) in the SQL, and '%' is appended unless
 			' it is already present. For example, "AB" becomes "ab%", which is a prefix match,
 			' "a%b%" is kept as "a%b%", and an empty text becomes "%".

@@ -361,9 +361,11 @@ Public Class OracleUniteAdmGroupeDAL
             oraCmd.CommandText &= " WHERE lower(Titre) like :textSearch "
         ElseIf typeSearch = "Description" Then
             oraCmd.CommandText &= " WHERE lower(Description) like :textSearch "
+        Else
+            typeSearch = ""
         End If
 
-        If typeSearch = "Titre" OrElse typeSearch = "Description" Then
+        If typeSearch <> "" Then
             ' A trailing % is added when missing, so the search becomes a prefix match. For
             ' example, "Abc" becomes "abc%", and an empty text "%". Any % or _ inside the text
             ' still works as a LIKE wildcard.
@@ -377,7 +379,7 @@ Public Class OracleUniteAdmGroupeDAL
         ' The convention filter starts the WHERE clause when no search clause was added, and
         ' extends it with AND otherwise.
         If idConvention <> 0 Then
-            If typeSearch <> "Titre" AndAlso typeSearch <> "Description" Then
+            If typeSearch = "" Then
                 oraCmd.CommandText &= " WHERE IDCONVENTION = :IdConvention"
             Else
                 oraCmd.CommandText &= " AND IDCONVENTION = :IdConvention"
