@@ -177,10 +177,7 @@ Partial Public Class ConversionWithAspose
                     For rowIndex As Integer = wordTable.Rows.Count - 1 To 2 Step -1
                         ' Only the template row (index 1) and the header row survive, so earlier
                         ' data rows are not duplicated.
-                        Dim tableRow As Row = wordTable.Rows(rowIndex)
-                        If Not tableRow.IsFirstRow AndAlso wordTable.Rows.IndexOf(tableRow) > 1 Then
-                            wordTable.Rows.Remove(tableRow)
-                        End If
+                        wordTable.Rows.Remove(wordTable.Rows(rowIndex))
                     Next
 
                     Dim valuesCount As New List(Of String)
