@@ -1444,20 +1444,6 @@ nextStep:
                 tableOfContent.Dispose()
                 tableOfContent.Close()
 
-
-                If Not streamScheduleFile Is Nothing Then
-                    streamScheduleFile.Dispose()
-                    streamScheduleFile.Close()
-                End If
-                If Not saveAsStreamTemplate Is Nothing Then
-                    saveAsStreamTemplate.Dispose()
-                    saveAsStreamTemplate.Close()
-                End If
-                If Not streamScheduleFileAtBeginning Is Nothing Then
-                    streamScheduleFileAtBeginning.Dispose()
-                    streamScheduleFileAtBeginning.Close()
-                End If
-
             End If
 
             Return attachmentFolder

@@ -575,7 +575,6 @@ Partial Public Class ConversionWithAspose
         ' Read back into memory before the temp file is deleted; the new MemoryStream starts at
         ' position 0.
         Dim retStream As New IO.MemoryStream(System.IO.File.ReadAllBytes(tempfilePath))
-        System.IO.File.Delete(tempfilePath)
 
 
         Return retStream

@@ -118,8 +118,6 @@ Partial Public Class ConversionWithAspose
                                 If Not builder.CurrentParagraph.HasChildNodes Then
                                     builder.CurrentParagraph.Remove()
                                 End If
-                                data.Close()
-                                data.Dispose()
                             Catch ex As Exception
                                 'en erreur
                             Finally
