@@ -457,12 +457,10 @@ Partial Public Class AlroToWebDALService
                         For Each ojMetaData In dictMetadonnees
                             If puMetaData.TitreMetadonnee = ojMetaData.TitreMetadonnee AndAlso String.IsNullOrEmpty(ojMetaData.ValeurMetadonnee) Then
                                 titleMetadataError = puMetaData.TitreMetadonnee
-                                ret = -4
-                                Exit For
+                                Return -4
                             End If
                         Next
                     End If
-                    If ret <> 0 Then Exit For
                 Next
             End If
 
