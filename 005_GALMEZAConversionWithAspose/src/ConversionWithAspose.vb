@@ -146,10 +146,11 @@ Partial Public Class ConversionWithAspose
             dt = New DataTable()
             ' When the table has any <th>, the header cells give the column names and the
             ' first <tr> is treated as the header row.
-            If Regex.IsMatch(itableMatch.Value, TH_PATTERN, RegexOptions.IgnoreCase Or RegexOptions.Singleline Or RegexOptions.Multiline) Then
+            Dim thMatches As MatchCollection = Regex.Matches(itableMatch.Value, TH_PATTERN, RegexOptions.IgnoreCase Or RegexOptions.Singleline Or RegexOptions.Multiline)
+            If thMatches.Count > 0 Then
                 skipFirstRow = True
 
-                For Each iThRevValues As Match In Regex.Matches(itableMatch.Value, TH_PATTERN, RegexOptions.IgnoreCase Or RegexOptions.Singleline Or RegexOptions.Multiline)
+                For Each iThRevValues As Match In thMatches
                     If Not dt.Columns.Contains(iThRevValues.Groups(1).ToString) Then
                         dt.Columns.Add(iThRevValues.Groups(1).ToString.Replace("&nbsp;", ""))
                     End If
