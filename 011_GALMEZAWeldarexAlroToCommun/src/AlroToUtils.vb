@@ -99,7 +99,7 @@ Public Class AlroToUtils
                 ' FileInfo.Extension keeps the dot and is compared case-insensitively with each
                 ' registered Extension value. A content type with no Extension value compares as
                 ' empty, so a file without an extension matches the first such key.
-                Using mimeKey As RegistryKey = myKey.OpenSubKey("MIME\Database\Content Type\" & mimetype)
+                Using mimeKey As RegistryKey = contentTypeKey.OpenSubKey(mimetype)
                     If LCase(CType(mimeKey.GetValue("Extension"), String)) = Extension Then
                         mime = mimetype
                         Exit For
