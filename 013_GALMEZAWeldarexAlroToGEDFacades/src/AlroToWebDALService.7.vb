@@ -514,6 +514,7 @@ theEnd:
                                     If indiceDeb < listFolderMetaName.Count Then insIndex = listFolderMetaName.IndexOf(metaName, indiceDeb)
                                     If insIndex = -1 Then insIndex = listFolderMetaName.IndexOf(metaName)
                                     If insIndex > -1 Then
+                                        listFolderMetaName(insIndex) = Nothing
                                         metadataList(insIndex).Valeur = AntiXSSProtection.AntiXSSProtectionService.EncodeHTML(metaValueList(indiceDeb))
                                     Else
                                         metaDataToAddNameList.Add(AntiXSSProtection.AntiXSSProtectionService.EncodeHTML(metaName))
