@@ -72,7 +72,7 @@ Partial Public Class OracleContenantReportEntityDAL
                         If Not (.IsDBNull(22)) Then oContenant.CodeUniteAdministrative = BaseDAL.EncodeString(.GetString(22))
                         If Not (.IsDBNull(23)) Then oContenant.DescriptionUniteAdministrative = BaseDAL.EncodeString(.GetString(23))
                         If Not (.IsDBNull(24)) Then oContenant.Depot = BaseDAL.EncodeString(.GetString(24))
-                    Case "L" '- correction 10.3.1.0 
+                    Case "L"
                         If Not (.IsDBNull(20)) Then oContenant.Disposition = BaseDAL.EncodeString(.GetString(20))
                         If Not (.IsDBNull(22)) Then oContenant.IdDepot = .GetInt64(22)
                         If Not (.IsDBNull(23)) Then oContenant.DateTransfert = .GetDateTime(23)
@@ -335,7 +335,7 @@ Partial Public Class OracleContenantReportEntityDAL
                         ' Columns 15 and, for "D", 21 are not read. The column layout skips
                         ' them.
                         If Not .IsDBNull(16) Then
-                            oContenant.DelaiConservationDescr = BaseDAL.EncodeString(.GetString(16)) 'correction 10.3
+                            oContenant.DelaiConservationDescr = BaseDAL.EncodeString(.GetString(16))
                             oContenant.Disposition = oContenant.DelaiConservationDescr
                         End If
                         If Not .IsDBNull(17) Then oContenant.DateDisposition = .GetDateTime(17)
@@ -354,7 +354,7 @@ Partial Public Class OracleContenantReportEntityDAL
                         If Not .IsDBNull(22) Then oContenant.DateTransfert = .GetDateTime(22)
 
                         If Not .IsDBNull(23) Then oContenant.Idcontenant = .GetInt64(23)
-                        If Not .IsDBNull(24) Then oContenant.Regle = .GetInt64(24) 'correction 10.3
+                        If Not .IsDBNull(24) Then oContenant.Regle = .GetInt64(24)
                         If Not .IsDBNull(25) Then
                             oContenant.AnneeFinanciere = BaseDAL.EncodeString(.GetString(25))
                         End If

@@ -47,7 +47,6 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
 
             If Not dr.IsDBNull(3) Then objTmp.DateOuverture = dr.GetDateTime(3)
 
-            'Correction for repetitif
             If Not dr.IsDBNull(29) AndAlso GALMEZA.Weldarex.AlroTo.Commun.DAL.BaseDAL.EncodeString(dr.GetString(29)) = "0" AndAlso AnneeDossierRepetitif > 0 AndAlso objTmp.DateOuverture.HasValue Then
                 ' Moves the opening date into the repetitive year and keeps the month and day.
                 ' A file opened in year 10 with AnneeDossierRepetitif 12 gets AddYears(2).

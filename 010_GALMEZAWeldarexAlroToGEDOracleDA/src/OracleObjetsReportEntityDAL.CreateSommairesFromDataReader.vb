@@ -57,7 +57,6 @@ Partial Public Class OracleObjetsReportEntityDAL
                 objNew.IdTacheParent = .GetInt64(4)
             End If
 
-            'pour corriger l'anomalie #4546
             Dim oTache_suivi As Task
             ' An id of 0 means column 1 was null or zero, so no task is fetched and the row is
             ' kept. One task lookup runs per row that has a follow-up, and one more for a
@@ -158,14 +157,9 @@ Partial Public Class OracleObjetsReportEntityDAL
                 objNew.PrenomA = BaseDAL.EncodeString(.GetString(20))
             End If
 
-            '====
-            ' >> Anomalie #3274
             If Not .IsDBNull(21) Then
                 objNew.FonctionA = BaseDAL.EncodeString(.GetString(21))
             End If
-            ' << Anomalie #3274
-            'fin Anomalie #3274
-            '====
 
             If Not .IsDBNull(22) Then
                 objNew.ObjId = .GetInt64(22)
@@ -204,10 +198,6 @@ Partial Public Class OracleObjetsReportEntityDAL
 
             'Titre de la UA du document
             '---------------------------
-
-            ' << Anomalie #3382
-            'La condition doit etre comme avant pour plus de simplicité
-            ' >>
 
             Select Case objNew.ObjType
                 ' Classification and administrative unit are filled only for these object
@@ -384,7 +374,6 @@ Partial Public Class OracleObjetsReportEntityDAL
                 objNew.DateTransmission = New Date?(.GetDateTime(8))
             End If
 
-            'pour anomalie 1240
             If Not .IsDBNull(21) Then
                 ' Column 21 takes precedence; column 9 is used only when 21 is null.
                 objNew.DueDate = New Date?(.GetDateTime(21))
@@ -397,7 +386,7 @@ Partial Public Class OracleObjetsReportEntityDAL
             End If
 
 
-            'pour corriger problemes de numero de tache si pas de groupement
+            'numéro de tâche affiché quand la tâche n'a pas de tâche parent
             If Not .IsDBNull(11) Then
                 numTache = .GetInt64(11)
             End If
@@ -425,7 +414,6 @@ Partial Public Class OracleObjetsReportEntityDAL
                 End If
             End If
 
-            'pour anomalie 1240
             If Not .IsDBNull(22) AndAlso DateTime.Compare(.GetDateTime(22), Date.MinValue) > 0 Then
                 objNew.DueDate = New Date?(.GetDateTime(22))
             ElseIf Not .IsDBNull(17) AndAlso DateTime.Compare(.GetDateTime(17), Date.MinValue) > 0 Then
@@ -518,7 +506,6 @@ Partial Public Class OracleObjetsReportEntityDAL
                 objNew.DateTransmission = New Date?(.GetDateTime(8))
             End If
 
-            'pour anomalie 1240
             If Not .IsDBNull(21) Then
                 objNew.DueDate = New Date?(.GetDateTime(21))
             ElseIf Not .IsDBNull(9) Then
@@ -530,7 +517,7 @@ Partial Public Class OracleObjetsReportEntityDAL
             End If
 
 
-            'pour corriger problemes de numero de tache si pas de groupement
+            'numéro de tâche affiché quand la tâche n'a pas de tâche parent
             If Not .IsDBNull(11) Then
                 numTache = .GetInt64(11)
             End If
@@ -558,7 +545,6 @@ Partial Public Class OracleObjetsReportEntityDAL
                 End If
             End If
 
-            'pour anomalie 1240
             If Not .IsDBNull(22) AndAlso DateTime.Compare(.GetDateTime(22), Date.MinValue) > 0 Then
                 objNew.DueDate = New Date?(.GetDateTime(22))
             ElseIf Not .IsDBNull(17) AndAlso DateTime.Compare(.GetDateTime(17), Date.MinValue) > 0 Then

@@ -18,12 +18,12 @@ Partial Public Class OracleObjetsReportEntityDAL
        Implements IObjetsReportEntityDAL
 
 
-       'Début - traitement pour Impression par répondant #2183
+       'Début - traitement pour Impression par répondant
        Private m_nbreEtiquette As Integer
-       'Fin - traitement pour Impression par répondant #2183
+       'Fin - traitement pour Impression par répondant
 
-       'Le lundi 24 juin 2013[2664] - Dans les bordereaux on ne montre aucun objet qui est supprimé 
-       'Le mercredi 30 juillet 2014[2649] - Ajouter assemblages et fichiers dans les bordereaux 
+       'Dans les bordereaux on ne montre aucun objet qui est supprimé 
+       'Les bordereaux comprennent aussi les assemblages et les fichiers 
 
 
        '****************************************************************************
