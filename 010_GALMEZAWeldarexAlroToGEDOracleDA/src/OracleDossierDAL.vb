@@ -87,8 +87,8 @@ Public Class OracleDossierDAL
             Throw New DALException(String.Format(ERRORMESSAGE, "GetDossier") & ex.Message, ex)
         Finally
             If ((Not dataReader Is Nothing) AndAlso (Not dataReader.IsClosed)) Then
-                CType(dataReader, OracleDataReader).Close()
-                CType(dataReader, OracleDataReader).Dispose()
+                dataReader.Close()
+                dataReader.Dispose()
             End If
             If ((Not cmd Is Nothing)) Then cmd.Dispose()
         End Try
@@ -128,7 +128,7 @@ Public Class OracleDossierDAL
             Throw New DALException(String.Format(ERRORMESSAGE, "GetDossier365") & ex.Message, ex)
         Finally
             If ((Not cmd Is Nothing)) Then cmd.Dispose()
-            If ((Not dataReader Is Nothing) AndAlso (Not dataReader.IsClosed)) Then CType(dataReader, OracleDataReader).Close()
+            If ((Not dataReader Is Nothing) AndAlso (Not dataReader.IsClosed)) Then dataReader.Close()
         End Try
         Return dossierInstance
     End Function
@@ -160,7 +160,7 @@ Public Class OracleDossierDAL
             Throw New DALException(String.Format(ERRORMESSAGE, "GetDossier365Supprimes") & ex.Message, ex)
         Finally
             If (Not cmd Is Nothing) Then cmd.Dispose()
-            If ((Not dataReader Is Nothing) AndAlso (Not dataReader.IsClosed)) Then CType(dataReader, OracleDataReader).Close()
+            If ((Not dataReader Is Nothing) AndAlso (Not dataReader.IsClosed)) Then dataReader.Close()
         End Try
         Return dossierListInstance
     End Function
@@ -201,8 +201,8 @@ Public Class OracleDossierDAL
             Throw New DALException(String.Format(ERRORMESSAGE, "GetDossierSimple") & ex.Message, ex)
         Finally
             If ((Not dataReader Is Nothing) AndAlso (Not dataReader.IsClosed)) Then
-                CType(dataReader, OracleDataReader).Close()
-                CType(dataReader, OracleDataReader).Dispose()
+                dataReader.Close()
+                dataReader.Dispose()
             End If
             If ((Not cmd Is Nothing)) Then cmd.Dispose()
         End Try
@@ -236,8 +236,8 @@ Public Class OracleDossierDAL
             Throw New DALException(String.Format(ERRORMESSAGE, "GetObjetEnfantList") & ex.Message, ex)
         Finally
             If ((Not dataReader Is Nothing) AndAlso (Not dataReader.IsClosed)) Then
-                CType(dataReader, OracleDataReader).Close()
-                CType(dataReader, OracleDataReader).Dispose()
+                dataReader.Close()
+                dataReader.Dispose()
             End If
             If ((Not cmd Is Nothing)) Then cmd.Dispose()
         End Try
@@ -265,8 +265,8 @@ Public Class OracleDossierDAL
             Throw New DALException(String.Format(ERRORMESSAGE, "GetDossierEnfantList") & ex.Message, ex)
         Finally
             If ((Not dataReader Is Nothing) AndAlso (Not dataReader.IsClosed)) Then
-                CType(dataReader, OracleDataReader).Close()
-                CType(dataReader, OracleDataReader).Dispose()
+                dataReader.Close()
+                dataReader.Dispose()
             End If
             If ((Not cmd Is Nothing)) Then cmd.Dispose()
         End Try
@@ -304,8 +304,8 @@ Public Class OracleDossierDAL
             Throw New DALException(String.Format(ERRORMESSAGE, "GetDossierListByConvention") & ex.Message, ex)
         Finally
             If ((Not dataReader Is Nothing) AndAlso (Not dataReader.IsClosed)) Then
-                CType(dataReader, OracleDataReader).Close()
-                CType(dataReader, OracleDataReader).Dispose()
+                dataReader.Close()
+                dataReader.Dispose()
             End If
             If (Not cmd Is Nothing) Then cmd.Dispose()
         End Try
@@ -339,8 +339,8 @@ Public Class OracleDossierDAL
             Throw New DALException(String.Format(ERRORMESSAGE, "GetDossierListByConventionSimple") & ex.Message, ex)
         Finally
             If ((Not dataReader Is Nothing) AndAlso (Not dataReader.IsClosed)) Then
-                CType(dataReader, OracleDataReader).Close()
-                CType(dataReader, OracleDataReader).Dispose()
+                dataReader.Close()
+                dataReader.Dispose()
             End If
             If (Not cmd Is Nothing) Then cmd.Dispose()
         End Try
@@ -524,7 +524,7 @@ Public Class OracleDossierDAL
             Throw New DALException(String.Format(ERRORMESSAGE, "UpdateDossier") & ex.Message, ex)
         Finally
             If (Not cmd Is Nothing) Then
-                CType(cmd, OracleCommand).Dispose()
+                cmd.Dispose()
             End If
         End Try
     End Sub
