@@ -249,7 +249,7 @@ Public Class OracleContenuSommaireDAL
 
     Public Function ObtenirUnContenuSommaire(ByVal id As Long, ByVal loadAllInfos As Boolean) As ContenuSommaire Implements GED.DAL.IContenuSommaireDAL.ObtenirUnContenuSommaire
         Dim obj As ContenuSommaire = Nothing
-        Dim aCommand As System.Data.IDbCommand = CType(MyTableConfiguration.Handler(Of System.Data.IDbCommand)(AddressOf Session.Connection.CreateCommand, "ObtenirUnContenuSommaire"), Global.System.Data.IDbCommand)
+        Dim aCommand As System.Data.IDbCommand = MyTableConfiguration.Handler(Of System.Data.IDbCommand)(AddressOf Session.Connection.CreateCommand, "ObtenirUnContenuSommaire")
         Session.BindToTransaction(aCommand)
         ' Objects whose Supprime is NULL are also excluded, since NULL <> 'O' is not true in
         ' SQL.
@@ -276,7 +276,7 @@ Public Class OracleContenuSommaireDAL
 
     Public Function ObtenirUnContenuSommaireSupprime(ByVal id As Long) As ContenuSommaire Implements GED.DAL.IContenuSommaireDAL.ObtenirUnContenuSommaireSupprime
         Dim obj As ContenuSommaire = Nothing
-        Dim aCommand As System.Data.IDbCommand = CType(MyTableConfiguration.Handler(Of System.Data.IDbCommand)(AddressOf Session.Connection.CreateCommand, "ObtenirUnContenuSommaireSupprime"), Global.System.Data.IDbCommand)
+        Dim aCommand As System.Data.IDbCommand = MyTableConfiguration.Handler(Of System.Data.IDbCommand)(AddressOf Session.Connection.CreateCommand, "ObtenirUnContenuSommaireSupprime")
         Session.BindToTransaction(aCommand)
         aCommand.CommandText = Me.selectClause + ", objet WHERE idcontenusommaire = objet.id AND Supprime = 'O' AND IDCONTENUSOMMAIRE = :idcontenusommaire "
 
@@ -543,7 +543,7 @@ Public Class OracleContenuSommaireDAL
         Try
             ' Uses the Oracle-specific command on the session connection, so this method only
             ' works when Session.Connection is an OracleConnection.
-            aCommand = CType(OracleCommon.CreateOracleTextCommand("SELECT IDCONTENUSOMMAIRE AS idobj FROM SYGID_CONTENUSOMMAIRE WHERE CLASSIFICATIONDEBUT = :idCode OR CLASSIFICATIONFIN = :idCode AND ROWNUM = 1", DataSourceConnection), OracleCommand)
+            aCommand = OracleCommon.CreateOracleTextCommand("SELECT IDCONTENUSOMMAIRE AS idobj FROM SYGID_CONTENUSOMMAIRE WHERE CLASSIFICATIONDEBUT = :idCode OR CLASSIFICATIONFIN = :idCode AND ROWNUM = 1", DataSourceConnection)
             Session.BindToTransaction(aCommand)
             OracleCommon.AddParamToCommand(aCommand, "idCode", OracleDbType.Int64, idCode)
             ' With no matching row ExecuteScalar returns Nothing, which CType turns into 0, so
