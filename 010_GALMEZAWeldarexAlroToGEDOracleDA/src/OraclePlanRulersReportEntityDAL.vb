@@ -426,7 +426,7 @@ Public Class OraclePlanRulersReportEntityDAL
 			End If
 
 			If Not .IsDBNull(4) Then result.RegleCode = EncodeString(.GetString(4))
-			If Not .IsDBNull(5) Then result.RegleDateApprobation = CType(.GetDateTime(5), DateTime)
+			If Not .IsDBNull(5) Then result.RegleDateApprobation = .GetDateTime(5)
 			' ESSENTIEL "1" prints "oui"; any other value, including null, prints nothing.
 			If Not .IsDBNull(6) AndAlso EncodeString(.GetString(6)) = "1" Then
 				result.RegleIsEssentiel = "oui"
@@ -559,7 +559,7 @@ Public Class OraclePlanRulersReportEntityDAL
 				If Not .IsDBNull(3) Then result.RegleDescripteur = EncodeString(.GetString(3))
 			End If
 
-			If Not .IsDBNull(4) Then result.RegleDateApprobation = CType(.GetDateTime(4), DateTime)
+			If Not .IsDBNull(4) Then result.RegleDateApprobation = .GetDateTime(4)
 
 			If Not .IsDBNull(5) AndAlso EncodeString(.GetString(5)) = "1" Then
 				result.RegleIsEssentiel = "oui"
