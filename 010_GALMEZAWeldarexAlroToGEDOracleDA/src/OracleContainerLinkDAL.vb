@@ -62,7 +62,7 @@ Public Class OracleContainerLinkDAL
             If (objReader.Read()) Then
                 ' A NULL ContainerName makes GetString throw, which reaches the caller as
                 ' DALException.
-                containerLinkName = BaseDAL.EncodeString(CType(objReader.GetString(0), String))
+                containerLinkName = BaseDAL.EncodeString(objReader.GetString(0))
             End If
 
         Catch ex As Exception

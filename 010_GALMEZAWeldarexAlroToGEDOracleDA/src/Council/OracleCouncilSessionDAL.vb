@@ -1129,7 +1129,7 @@ Public Class OracleCouncilSessionDAL
             ' Only the first matching session id is returned, with no ORDER BY, so it is arbitrary
             ' when several folders match. The result is 0 when none match.
             If objReader.Read() Then
-                result = CLng(objReader.GetInt64(0))
+                result = objReader.GetInt64(0)
             End If
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'GetIDCouncilSessionForObjectIds'", ex)
