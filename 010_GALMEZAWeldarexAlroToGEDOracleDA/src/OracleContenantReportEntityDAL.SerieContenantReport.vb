@@ -379,7 +379,7 @@ Partial Public Class OracleContenantReportEntityDAL
             ' ExecuteScalar returns the first column of the first row. With no rows it gives
             ' Nothing and the result stays empty. With several matching rows, only one is
             ' used, in no guaranteed order.
-            objValue = CType(cmd.ExecuteScalar(), Object)
+            objValue = cmd.ExecuteScalar()
             If objValue IsNot Nothing Then res = objValue.ToString()
 
         Catch ex As Exception

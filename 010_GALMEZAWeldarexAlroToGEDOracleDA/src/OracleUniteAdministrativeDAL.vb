@@ -170,7 +170,7 @@ Public Class OracleUniteAdministrativeDAL : Inherits BaseDAL : Implements IUnite
         MyTableConfiguration.Handler(Function() command.ExecuteNonQuery(), "CreerUniteAdmininistrative")
 
         'Recuperer la cle autoincrement
-        unite.Id = Long.Parse(CType(param.Value, Object).ToString())
+        unite.Id = Long.Parse(param.Value.ToString())
 
         If command IsNot Nothing Then
             command.Dispose()
