@@ -265,8 +265,7 @@ Public Class OracleContenuDetailleDAL
         ' and transaction binding.
         dal.Session = MyBase.Session
         dal.Factory = MyBase.Factory
-        Dim list As DossierPhysiqueList = dal.GetListeDossiers(wc)
-        Return list
+        Return dal.GetListeDossiers(wc)
     End Function
 
     Public Function ObtenirNbrContenuDetailleParContenant(ByVal idContenant As Long) As Long Implements IContenuDetailleDAL.ObtenirNbrContenuDetailleParContenant
