@@ -656,7 +656,7 @@ Public Class OracleCirculationReportEntityDAL
         Dim resultList As New List(Of CirculationReportEntity)
         Dim commandeOracle As OracleCommand = New OracleCommand
         Dim dataReader As OracleDataReader = Nothing
-        Dim tableOfTypeObjet() As Integer = {8, 7, 10}
+        Dim tableOfTypeObjet() As Integer = {GEDObjetTypes.DossierPhysique, GEDObjetTypes.DocumentPhysique, GEDObjetTypes.ContenuSommaire}
 
         Try
             For Each typeobjet As Integer In tableOfTypeObjet
@@ -667,11 +667,11 @@ Public Class OracleCirculationReportEntityDAL
                 Session.BindToTransaction(commandeOracle)
 
                 Select Case typeobjet
-                    Case 8
+                    Case GEDObjetTypes.DossierPhysique
                         commandeOracle.CommandText = SQLFETCHBEDossierPhysique
-                    Case 7
+                    Case GEDObjetTypes.DocumentPhysique
                         commandeOracle.CommandText = SQLFETCHBEDocumentPhysique
-                    Case 10
+                    Case GEDObjetTypes.ContenuSommaire
                         commandeOracle.CommandText = SQLFETCHBEContenuSommaire
                 End Select
                 ' In circulation mode the only filter is the selected circulation IDs.
@@ -718,9 +718,9 @@ Public Class OracleCirculationReportEntityDAL
                         ' are matched against OBJET2.ID, because OBJET is the container there.
                         ' The same ID list is applied to all three queries.
                         Select Case typeobjet
-                            Case 7, 8
+                            Case GEDObjetTypes.DocumentPhysique, GEDObjetTypes.DossierPhysique
                                 commandSelect.Append(" AND (OBJET.ID in (")
-                            Case 10
+                            Case GEDObjetTypes.ContenuSommaire
                                 commandSelect.Append(" AND (OBJET2.ID in (")
                         End Select
 
@@ -776,7 +776,7 @@ Public Class OracleCirculationReportEntityDAL
                     ' Actif/Semi-Actif/Inactif, and container 2/1/0. The clause is added only
                     ' when at least one entry survives the filter.
                     Select Case typeobjet
-                        Case 7, 8
+                        Case GEDObjetTypes.DocumentPhysique, GEDObjetTypes.DossierPhysique
                             cmdEtat.Append(" AND CALENDRIER.ETAT in (")
                             For Each etattype As String In etat
                                 If etattype <> "" And etattype <> Nothing And etattype <> "Tous" Then
@@ -792,7 +792,7 @@ Public Class OracleCirculationReportEntityDAL
                                     critereSelected = True
                                 End If
                             Next
-                        Case 10
+                        Case GEDObjetTypes.ContenuSommaire
                             cmdEtat.Append(" AND SYGID_CONTENANT.ETAT in (")
                             For Each etattype As String In etat
                                 If etattype <> "" And etattype <> Nothing And etattype <> "Tous" Then
@@ -1194,7 +1194,7 @@ Public Class OracleCirculationReportEntityDAL
             End If
 
             Select Case TypeObjet
-                Case 8
+                Case GEDObjetTypes.DossierPhysique
                     If Not .IsDBNull(3) Then
                         ' The state is kept as text and decoded only after all columns are
                         ' read.
@@ -1265,7 +1265,7 @@ Public Class OracleCirculationReportEntityDAL
                             BEmprunt.Etat = "Versé"
                     End Select
 
-                Case 7
+                Case GEDObjetTypes.DocumentPhysique
                     ' Column 3 is the parent file's title, and the document's own ID and title
                     ' are at columns 4 and 5. The entity ID, and therefore the classification
                     ' lookup, refers to the parent file.
@@ -1344,7 +1344,7 @@ Public Class OracleCirculationReportEntityDAL
                     End Select
 
 
-                Case 10
+                Case GEDObjetTypes.ContenuSommaire
 
                     ' Here the entity ID is the container's. The content summary's ID is at
                     ' column 12 and its title at column 13.
