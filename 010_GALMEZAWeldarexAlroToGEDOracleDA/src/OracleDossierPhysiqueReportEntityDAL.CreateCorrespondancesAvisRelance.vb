@@ -91,7 +91,7 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
         ' no IdDossierPhysique or Titre column, so each query's column order must match its
         ' branch exactly. Any other type never sets isAnnule, so its rows are never dropped.
         Select Case typeObjet
-            Case 8
+            Case GEDObjetTypes.DossierPhysique
                 'On récupère les champs qui sont spécifiques au rapport 190 avec rattachemnt M-E-Q
                 If Not myReader.IsDBNull(10) Then
                     ' The decimal is turned into text and parsed back as a Long. A whole value
@@ -264,7 +264,7 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
                     isAnnule = OracleCommon.SetBooleanFromChar(BaseDAL.EncodeString(myReader.GetString(54)))
                 End If
 
-            Case 2, 11
+            Case GEDObjetTypes.Fichier, GEDObjetTypes.Email
                 If Not myReader.IsDBNull(10) Then
                     entity.TitreObjet = BaseDAL.EncodeString(myReader.GetString(10))
                 End If

@@ -70,7 +70,7 @@ Partial Public Class OracleObjetsReportEntityDAL
             ' its parent for types 7 and 11. Only type 2 also fills the parent's code and
             ' title. Other types get no code. Titles are in column 10 for the object and 12
             ' for the parent.
-            If objObjetsReport.ObjType = 2 Then
+            If objObjetsReport.ObjType = GEDObjetTypes.Fichier Then
                 ' The null test is on column 1, but the lookup uses ObjId, which was set from
                 ' that column above. When it is null, no lookup is made.
                 If Not .IsDBNull(1) Then
@@ -91,7 +91,7 @@ Partial Public Class OracleObjetsReportEntityDAL
                 End If
             Else
                 Select Case objObjetsReport.ObjType
-                    Case 7
+                    Case GEDObjetTypes.DocumentPhysique
                         If Not .IsDBNull(5) Then
                             'code classification id parent
                             objObjetsReport.ObjCodeClass = Calendrier.GetCalendrierCodeClassComplet(objObjetsReport.ObjIdParent)
@@ -101,7 +101,7 @@ Partial Public Class OracleObjetsReportEntityDAL
                             objObjetsReport.ObjCodeClassTitre = EncodeString(.GetString(12))
                         End If
 
-                    Case 8
+                    Case GEDObjetTypes.DossierPhysique
                         If Not .IsDBNull(1) Then
                             'code classification id
                             objObjetsReport.ObjCodeClass = Calendrier.GetCalendrierCodeClassComplet(objObjetsReport.ObjId)
@@ -111,7 +111,7 @@ Partial Public Class OracleObjetsReportEntityDAL
                             objObjetsReport.ObjCodeClassTitre = EncodeString(.GetString(10))
                         End If
 
-                    Case 11
+                    Case GEDObjetTypes.Email
                         If Not .IsDBNull(5) Then
                             'code classification id parent
                             objObjetsReport.ObjCodeClass = Calendrier.GetCalendrierCodeClassComplet(objObjetsReport.ObjIdParent)
@@ -126,7 +126,7 @@ Partial Public Class OracleObjetsReportEntityDAL
             ' Type 7 reads its administrative unit from columns 18 and 19, which the
             ' type-specific block below uses only for types 2, 8 and 11. Every other type
             ' reads it from 13 and 14.
-            If objObjetsReport.ObjType = 7 Then
+            If objObjetsReport.ObjType = GEDObjetTypes.DocumentPhysique Then
                 If Not .IsDBNull(18) Then
                     'UA 
                     objObjetsReport.ObjUA = EncodeString(.GetString(18))
@@ -166,7 +166,7 @@ Partial Public Class OracleObjetsReportEntityDAL
                 ' Type 2 has the state and document date, type 8 the state, copy type, opening
                 ' and closing dates and storage location, and type 11 the sender, message and
                 ' e-mail dates. The query must keep these positions for each type.
-                Case 2
+                Case GEDObjetTypes.Fichier
                     'Etat du dossier
                     Dim tt As Decimal
                     ' Column 18 is read with no null check, so for types 2 and 8 the query
@@ -190,7 +190,7 @@ Partial Public Class OracleObjetsReportEntityDAL
                         objObjetsReport.DateDocument = .GetDateTime(19)
                     End If
 
-                Case 8
+                Case GEDObjetTypes.DossierPhysique
                     'Etat du dossier
                     Dim tt As Decimal
                     ' Same state codes and labels as type 2, and column 18 must be non-null
@@ -272,7 +272,7 @@ Partial Public Class OracleObjetsReportEntityDAL
                         objObjetsReport.DescriptionContenant = EncodeString(.GetString(35))
                     End If
 
-                Case 11
+                Case GEDObjetTypes.Email
                     If Not .IsDBNull(18) Then
                         objObjetsReport.From_ = EncodeString(.GetString(18))
                     End If
@@ -294,14 +294,14 @@ Partial Public Class OracleObjetsReportEntityDAL
             End Select
 
             'on récupére le volume dans le dossier physique
-            If objObjetsReport.ObjType = 8 Then
+            If objObjetsReport.ObjType = GEDObjetTypes.DossierPhysique Then
 
                 ' The volume comes from the physical folder, the object's own for type 8 and
                 ' its parent's for type 7, with one lookup per row. Other types get 0 here,
                 ' while GetFicheTransmissionFromDataReader gives them Long.MinValue.
                 objObjetsReport.Volume = DossierPhysique.ObtenirDossierPhysiqueSimple(objObjetsReport.ObjId, oSession).Volume
 
-            ElseIf objObjetsReport.ObjType = 7 Then
+            ElseIf objObjetsReport.ObjType = GEDObjetTypes.DocumentPhysique Then
                 objObjetsReport.Volume = DossierPhysique.ObtenirDossierPhysiqueSimple(objObjetsReport.ObjIdParent, oSession).Volume
             Else
                 objObjetsReport.Volume = 0
@@ -491,7 +491,7 @@ Partial Public Class OracleObjetsReportEntityDAL
             ' from the object's own id. In CreateObjetFromDataReader, type 7 uses its parent
             ' instead. Type 2 reads title and unit from columns 9, 12 and 13, and type 7 from
             ' 11, 14 and 15.
-            If objObjetsReport.ObjType = 2 Then
+            If objObjetsReport.ObjType = GEDObjetTypes.Fichier Then
                 If Not .IsDBNull(1) Then
                     'code classification id
                     objObjetsReport.ObjCodeClass = Calendrier.GetCalendrierCodeClassComplet(objObjetsReport.ObjId)
@@ -508,7 +508,7 @@ Partial Public Class OracleObjetsReportEntityDAL
                     objObjetsReport.ObjUATitre = EncodeString(.GetString(13))
                 End If
 
-            ElseIf objObjetsReport.ObjType = 7 Then
+            ElseIf objObjetsReport.ObjType = GEDObjetTypes.DocumentPhysique Then
 
                 If Not .IsDBNull(1) Then
                     'code classification id
@@ -577,11 +577,11 @@ Partial Public Class OracleObjetsReportEntityDAL
             objObjetsReport.TaskNumberActivate = taskNumberActivate
 
             'on récupére le volume dans le dossier physique
-            If objObjetsReport.ObjType = 8 Then
+            If objObjetsReport.ObjType = GEDObjetTypes.DossierPhysique Then
 
                 objObjetsReport.Volume = DossierPhysique.ObtenirDossierPhysiqueSimple(objObjetsReport.ObjId, oSession).Volume
 
-            ElseIf objObjetsReport.ObjType = 7 Then
+            ElseIf objObjetsReport.ObjType = GEDObjetTypes.DocumentPhysique Then
                 ' Type 7 takes the volume of the parent's physical folder, using the parent id
                 ' read from column 19 above. That read must stay before this step.
                 objObjetsReport.Volume = DossierPhysique.ObtenirDossierPhysiqueSimple(DirectCast(objObjetsReport, GEDObjet).IDParent, oSession).Volume

@@ -204,7 +204,7 @@ Partial Public Class OracleObjetsReportEntityDAL
                 ' types and for type 7. For any other type, ObjUA, ObjUATitre, ObjCodeClass
                 ' and ObjCodeClassTitre keep their defaults. This relies on ObjType having
                 ' been read from column 27 above.
-                Case 2, 3, 5, 8, 11, 13
+                Case GEDObjetTypes.Fichier, GEDObjetTypes.Dossier, GEDObjetTypes.URL, GEDObjetTypes.DossierPhysique, GEDObjetTypes.Email, GEDObjetTypes.DossierGID
                     If Not .IsDBNull(28) Then
                         objNew.ObjUA = BaseDAL.EncodeString(.GetString(28))
                     End If
@@ -225,7 +225,7 @@ Partial Public Class OracleObjetsReportEntityDAL
                 ' Type 7 takes its unit from columns 35 and 36 rather than 28 and 29. Its code
                 ' class comes from CALENDRIER using ObjId rather than from a column, so that
                 ' call needs column 22 to have been read first.
-                Case 7
+                Case GEDObjetTypes.DocumentPhysique
                     'si c'est une annexe
                     If Not .IsDBNull(35) Then
                         objNew.ObjUA = BaseDAL.EncodeString(.GetString(35))
