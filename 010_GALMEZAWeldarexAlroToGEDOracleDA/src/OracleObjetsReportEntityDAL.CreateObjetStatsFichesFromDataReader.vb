@@ -36,12 +36,12 @@ Partial Public Class OracleObjetsReportEntityDAL
             End If
             If Not .IsDBNull(4) Then
                 'type objet
-                Dim ttt As Decimal
+                Dim typeCode As Decimal
                 ' The type is read as Decimal and converted through its text form, so it must
                 ' be an integer with no stored decimals. A value such as 2.5 makes Long.Parse
                 ' throw.
-                ttt = .GetDecimal(4)
-                objObjetsReport.ObjType = Long.Parse(ttt.ToString)
+                typeCode = .GetDecimal(4)
+                objObjetsReport.ObjType = Long.Parse(typeCode.ToString)
             End If
 
 
@@ -61,9 +61,9 @@ Partial Public Class OracleObjetsReportEntityDAL
 
             If Not .IsDBNull(8) Then
                 'type objet
-                Dim ttt As Decimal
-                ttt = .GetDecimal(8)
-                objObjetsReport.ObjTypeParent = Long.Parse(ttt.ToString)
+                Dim typeParentCode As Decimal
+                typeParentCode = .GetDecimal(8)
+                objObjetsReport.ObjTypeParent = Long.Parse(typeParentCode.ToString)
             End If
 
             ' The classification code comes from the object itself for types 2 and 8 and from
@@ -168,20 +168,20 @@ Partial Public Class OracleObjetsReportEntityDAL
                 ' e-mail dates. The query must keep these positions for each type.
                 Case GEDObjetTypes.Fichier
                     'Etat du dossier
-                    Dim tt As Decimal
+                    Dim etatCode As Decimal
                     ' Column 18 is read with no null check, so for types 2 and 8 the query
                     ' must return a non-null state, since GetDecimal throws on DBNull. Values
                     ' 0 to 4 map to the labels below, and any other value leaves Etat unset.
-                    tt = .GetDecimal(18)
-                    If tt = 0 Then
+                    etatCode = .GetDecimal(18)
+                    If etatCode = 0 Then
                         objObjetsReport.Etat = "Actif"
-                    ElseIf tt = 1 Then
+                    ElseIf etatCode = 1 Then
                         objObjetsReport.Etat = "Semi-Actif"
-                    ElseIf tt = 2 Then
+                    ElseIf etatCode = 2 Then
                         objObjetsReport.Etat = "Inactif"
-                    ElseIf tt = 3 Then
+                    ElseIf etatCode = 3 Then
                         objObjetsReport.Etat = "Détruit"
-                    ElseIf tt = 4 Then
+                    ElseIf etatCode = 4 Then
                         objObjetsReport.Etat = "Versé"
                     End If
 
@@ -192,19 +192,19 @@ Partial Public Class OracleObjetsReportEntityDAL
 
                 Case GEDObjetTypes.DossierPhysique
                     'Etat du dossier
-                    Dim tt As Decimal
+                    Dim etatCode As Decimal
                     ' Same state codes and labels as type 2, and column 18 must be non-null
                     ' here too.
-                    tt = .GetDecimal(18)
-                    If tt = 0 Then
+                    etatCode = .GetDecimal(18)
+                    If etatCode = 0 Then
                         objObjetsReport.Etat = "Actif"
-                    ElseIf tt = 1 Then
+                    ElseIf etatCode = 1 Then
                         objObjetsReport.Etat = "Semi-Actif"
-                    ElseIf tt = 2 Then
+                    ElseIf etatCode = 2 Then
                         objObjetsReport.Etat = "Inactif"
-                    ElseIf tt = 3 Then
+                    ElseIf etatCode = 3 Then
                         objObjetsReport.Etat = "Détruit"
-                    ElseIf tt = 4 Then
+                    ElseIf etatCode = 4 Then
                         objObjetsReport.Etat = "Versé"
                     End If
                     ' Copy type 1 is secondary and 2 is principal. A null column gives an
@@ -459,21 +459,21 @@ Partial Public Class OracleObjetsReportEntityDAL
 
             If Not .IsDBNull(5) Then
                 'type objet
-                Dim ttt As Decimal
-                ttt = .GetDecimal(5)
-                objObjetsReport.ObjType = Long.Parse(ttt.ToString)
+                Dim typeCode As Decimal
+                typeCode = .GetDecimal(5)
+                objObjetsReport.ObjType = Long.Parse(typeCode.ToString)
             End If
 
             If Not .IsDBNull(6) Then
-                Dim ttt As Decimal
-                ttt = .GetDecimal(6)
+                Dim exemplaireCode As Decimal
+                exemplaireCode = .GetDecimal(6)
                 ' Same copy-type codes as in CreateObjetFromDataReader, but stored as the
                 ' letters S and P. Null gives an empty string, and other values leave the
                 ' field unset.
-                If ttt = 1 Then
+                If exemplaireCode = 1 Then
                     'secondaire = 1
                     objObjetsReport.ObjTypeExemplaire = "S"
-                ElseIf ttt = 2 Then
+                ElseIf exemplaireCode = 2 Then
                     'principal = 2
                     objObjetsReport.ObjTypeExemplaire = "P"
                 End If
@@ -646,14 +646,14 @@ Partial Public Class OracleObjetsReportEntityDAL
             End If
 
             If Not .IsDBNull(6) Then
-                Dim ttt As Decimal
-                ttt = .GetDecimal(6)
+                Dim exemplaireCode As Decimal
+                exemplaireCode = .GetDecimal(6)
                 ' Same copy-type mapping as GetFicheTransmissionFromDataReader: S, P, empty on
                 ' null, unset for other values.
-                If ttt = 1 Then
+                If exemplaireCode = 1 Then
                     'secondaire = 1
                     objObjetsReport.ObjTypeExemplaire = "S"
-                ElseIf ttt = 2 Then
+                ElseIf exemplaireCode = 2 Then
                     'principal = 2
                     objObjetsReport.ObjTypeExemplaire = "P"
                 End If
