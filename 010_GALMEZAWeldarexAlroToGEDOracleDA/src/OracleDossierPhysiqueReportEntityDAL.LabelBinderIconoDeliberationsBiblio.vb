@@ -49,66 +49,66 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
             Case "No Sequentiel"
                 If selectionMult.Count > 0 Then
 
-                    Dim combineUAQuery As New StringBuilder
+                    Dim selectionFilter As New StringBuilder
                     Dim idxSel As Integer = 0
 
                     ' Each id gets its own numbered bind parameter. Two entries give " AND
                     ' (OBJET.ID in (:selId1,:selId2)) ".
-                    combineUAQuery.Append(" AND (OBJET.ID in (")
-                    For Each tmptmp As String In selectionMult
+                    selectionFilter.Append(" AND (OBJET.ID in (")
+                    For Each selectedId As String In selectionMult
                         idxSel += 1
-                        combineUAQuery.Append(":selId" & CStr(idxSel) & ",")
-                        OracleCommon.AddParamToCommand(tmpcomm, "selId" & CStr(idxSel), OracleDbType.Varchar2, tmptmp.ToString)
+                        selectionFilter.Append(":selId" & CStr(idxSel) & ",")
+                        OracleCommon.AddParamToCommand(tmpcomm, "selId" & CStr(idxSel), OracleDbType.Varchar2, selectedId.ToString)
                     Next
                     ' Drops the comma left after the last placeholder.
-                    combineUAQuery.Remove(combineUAQuery.Length - 1, 1)
-                    combineUAQuery.Append(")) ")
+                    selectionFilter.Remove(selectionFilter.Length - 1, 1)
+                    selectionFilter.Append(")) ")
 
 
-                    tmpcomm.CommandText &= combineUAQuery.ToString
+                    tmpcomm.CommandText &= selectionFilter.ToString
 
                 End If
             Case "Code Classification"
                 If selectionMult.Count > 0 Then
 
-                    Dim combineUAQuerya As New StringBuilder
+                    Dim codeClassFilter As New StringBuilder
                     Dim idxCode As Integer = 0
 
-                    combineUAQuerya.Append(" AND (")
-                    For Each tmptmp2 As String In selectionMult
+                    codeClassFilter.Append(" AND (")
+                    For Each codeSequence As String In selectionMult
                         Dim noSeqAvec As Integer
                         ' The entry is split at its first space: the text before it is the
                         ' classification code, the text after it is the sequence. "A12 3"
                         ' matches code A12 with sequence 3. "A12 " matches code A12 with a
                         ' null sequence.
-                        noSeqAvec = tmptmp2.IndexOf(" ")
+                        noSeqAvec = codeSequence.IndexOf(" ")
                         Dim tabCode As String
                         Dim tabSeq As String
-                        tabCode = Trim(tmptmp2.Substring(0, noSeqAvec))
-                        tabSeq = Trim(tmptmp2.Substring(noSeqAvec + 1))
+                        tabCode = Trim(codeSequence.Substring(0, noSeqAvec))
+                        tabSeq = Trim(codeSequence.Substring(noSeqAvec + 1))
                         idxCode += 1
-                        combineUAQuerya.Append(" (CODECLASSIFICATION.CODE = ")
-                        combineUAQuerya.Append(":codeCl" & CStr(idxCode))
+                        codeClassFilter.Append(" (CODECLASSIFICATION.CODE = ")
+                        codeClassFilter.Append(":codeCl" & CStr(idxCode))
                         OracleCommon.AddParamToCommand(tmpcomm, "codeCl" & CStr(idxCode), OracleDbType.Varchar2, tabCode)
 
                         ' The sequence test is added only when the space is past the first
                         ' character. Otherwise the entry filters on the code alone.
                         If noSeqAvec > 0 Then
                             If tabSeq = "" Then
-                                combineUAQuerya.Append(" AND CALENDRIER.NUMEROSEQUENCE IS Null ")
+                                codeClassFilter.Append(" AND CALENDRIER.NUMEROSEQUENCE IS Null ")
                             Else
-                                combineUAQuerya.Append(" AND CALENDRIER.NUMEROSEQUENCE = :seqCl" & CStr(idxCode))
+                                codeClassFilter.Append(" AND CALENDRIER.NUMEROSEQUENCE = :seqCl" & CStr(idxCode))
                                 OracleCommon.AddParamToCommand(tmpcomm, "seqCl" & CStr(idxCode), OracleDbType.Varchar2, tabSeq)
                             End If
                         End If
-                        combineUAQuerya.Append(") OR ")
+                        codeClassFilter.Append(") OR ")
                     Next
                     ' Removes the trailing " OR " (4 characters) before closing the group of
                     ' alternatives.
-                    combineUAQuerya.Remove(combineUAQuerya.Length - 4, 4)
-                    combineUAQuerya.Append(")")
+                    codeClassFilter.Remove(codeClassFilter.Length - 4, 4)
+                    codeClassFilter.Append(")")
 
-                    tmpcomm.CommandText &= combineUAQuerya.ToString
+                    tmpcomm.CommandText &= codeClassFilter.ToString
 
                 End If
         End Select
