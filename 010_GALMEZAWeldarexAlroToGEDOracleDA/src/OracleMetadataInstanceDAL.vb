@@ -796,21 +796,21 @@ Public Class OracleMetadataInstanceDAL
             Throw New GALMEZA.Weldarex.AlroTo.Commun.DAL.DALException(errMsgInexistantFolderUnderRoot)
         End Try
 
-        Dim objInstanceYY As InstanceMetadonnee = Nothing
+        Dim propagatedInstance As InstanceMetadonnee = Nothing
 
         ' The instance is re-read by ID, so it must already be stored. That fresh copy is what
         ' gets written to the targets. The value, model id, principal and PropagationSupp still
         ' come from the object passed in.
-        objInstanceYY = FetchInstanceMetadonnee(objInstanceMetadonnée.ID)
+        propagatedInstance = FetchInstanceMetadonnee(objInstanceMetadonnée.ID)
 
-        If objInstanceYY Is Nothing Then
+        If propagatedInstance Is Nothing Then
             ' L'objet instance metadonnee original doit exister
             m_logger.Error(errMsgInvalidInstanceMetadataID)
             Throw New GALMEZA.Weldarex.AlroTo.Commun.DAL.DALException(errMsgInvalidInstanceMetadataID)
         End If
 
         'Determiner s'il faut propager cette information
-        If objInstanceYY.ModelMetadata.IsActive Then
+        If propagatedInstance.ModelMetadata.IsActive Then
 
             Dim objTempObj As GEDObjet
             Dim objTempObjEvent As Evenement
@@ -858,40 +858,40 @@ Public Class OracleMetadataInstanceDAL
                 'il serait plus performant de faire un objet bulkinsert)
                 While objReader.Read
 
-                    ' The same objInstanceYY object is reused for every target row. Each field
+                    ' The same propagatedInstance object is reused for every target row. Each field
                     ' that must differ per target (owner, event, ID, model) is set again before
                     ' each Save.
-                    objInstanceYY.IdObjetProprietaire = objReader.GetInt64(0)
+                    propagatedInstance.IdObjetProprietaire = objReader.GetInt64(0)
                     Dim ObjTypeOfObjTreated As GEDObjetTypes = CType(Convert.ToInt32(objReader.GetDecimal(1)), GEDObjetTypes)
                     'loguer seulement les types (3, 8, 13)
-                    If Me.typeValidation(objInstanceYY, ObjTypeOfObjTreated) Then
+                    If Me.typeValidation(propagatedInstance, ObjTypeOfObjTreated) Then
                         'seulement si la metadonnee n'est pas appliquee sur le dossier racine
-                        If objInstanceYY.IdObjetProprietaire <> rootFolderID Then
-                            objTempObj = ObjetSysteme.GetObjet(objInstanceYY.IdObjetProprietaire, Session)
+                        If propagatedInstance.IdObjetProprietaire <> rootFolderID Then
+                            objTempObj = ObjetSysteme.GetObjet(propagatedInstance.IdObjetProprietaire, Session)
                             'si le user a le droit de modification su sous-dossier
                             If Not objTempObj Is Nothing AndAlso objInstanceMetadonnée.InstAlrotoPrincipal.HasPermissions(2, objTempObj) Then
                                 ' With no same-title instance on the target, a copy is inserted.
                                 ' With one already there, it is overwritten only when
                                 ' PropagationSupp is set. Otherwise the existing value is left
                                 ' untouched.
-                                If Not Me.FindDoublonMeta(objInstanceYY.IdObjetProprietaire, objInstanceYY.Nom) Then
+                                If Not Me.FindDoublonMeta(propagatedInstance.IdObjetProprietaire, propagatedInstance.Nom) Then
                                     ' The event is logged first so its id can be stored on the
                                     ' copy. If the Save then fails, the event is rolled back only
                                     ' when this method owns the transaction.
-                                    objTempObjEvent = GestionnaireEvenements.LoguerEvenement(TypeEvenement.PropagationMetadata, objInstanceYY.IdObjetProprietaire, GEDEntiteTypes.GEDObjet, objInstanceYY.Nom, Session)
+                                    objTempObjEvent = GestionnaireEvenements.LoguerEvenement(TypeEvenement.PropagationMetadata, propagatedInstance.IdObjetProprietaire, GEDEntiteTypes.GEDObjet, propagatedInstance.Nom, Session)
 
-                                    objInstanceYY.IdCreatedEvent = objTempObjEvent.IdEvenement
+                                    propagatedInstance.IdCreatedEvent = objTempObjEvent.IdEvenement
 
                                     ' ID is cleared because the previous iteration's Save may have
                                     ' filled it.
-                                    objInstanceYY.ID = 0
-                                    objInstanceYY.IDModeleMetadonnee = objInstanceMetadonnée.IDModeleMetadonnee
-                                    objInstanceYY.UpdateObjProperties = True
-                                    objInstanceYY.Save(Session)
+                                    propagatedInstance.ID = 0
+                                    propagatedInstance.IDModeleMetadonnee = objInstanceMetadonnée.IDModeleMetadonnee
+                                    propagatedInstance.UpdateObjProperties = True
+                                    propagatedInstance.Save(Session)
                                 ElseIf objInstanceMetadonnée.PropagationSupp Then
                                     ' Every instance on the target with the same title gets the
                                     ' source value and model, not just the first one.
-                                    For Each InsMeta1 As InstanceMetadonnee In Me.FindDoublonMetaList(objInstanceYY.IdObjetProprietaire, objInstanceYY.Nom)
+                                    For Each InsMeta1 As InstanceMetadonnee In Me.FindDoublonMetaList(propagatedInstance.IdObjetProprietaire, propagatedInstance.Nom)
                                         objTempObjEvent = GestionnaireEvenements.LoguerEvenement(TypeEvenement.PropagationMetadata, InsMeta1.IdObjetProprietaire, GEDEntiteTypes.GEDObjet, InsMeta1.Nom, Session)
                                         InsMeta1.IdCreatedEvent = objTempObjEvent.IdEvenement
                                         InsMeta1.Valeur = objInstanceMetadonnée.Valeur
