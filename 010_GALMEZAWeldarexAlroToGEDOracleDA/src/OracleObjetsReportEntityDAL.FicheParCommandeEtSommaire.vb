@@ -398,15 +398,15 @@ Partial Public Class OracleObjetsReportEntityDAL
 
         Try
 
-            Dim orM As ObjetsReportEntity = Nothing
+            Dim reportRow As ObjetsReportEntity = Nothing
 
             oReader = oCommand.ExecuteReader()
 
             While oReader.Read()
-                orM = CreateSommaireCorrespondanceFromDataReader(oSession, oReader, taskNumberActivate)
+                reportRow = CreateSommaireCorrespondanceFromDataReader(oSession, oReader, taskNumberActivate)
                 ' The row builder may return Nothing; such rows are dropped rather than added as
                 ' empty entries.
-                If orM IsNot Nothing Then oListe.Add(orM)
+                If reportRow IsNot Nothing Then oListe.Add(reportRow)
             End While
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'GetSommaireCorrespondance'", ex)
