@@ -142,24 +142,20 @@ Namespace Council
 
 
             Try
-                Dim entitie = entity
-
                 objCommand = OracleCommon.CreateOracleTextCommand(SQL_INSERT, Me.DataSourceConnection)
                 Me.Session.BindToTransaction(CType(objCommand, Data.IDbCommand))
 
                 ' Add parameters in the same order as the placeholders in SQL_INSERT.
                 OracleCommon.AddParamToCommand(objCommand, "CSP_COUNCILID", OracleDbType.Int64, councilSessionId)
-                OracleCommon.AddParamToCommand(objCommand, "CSP_COUNCILLORID", OracleDbType.Int64, entitie.Id)
+                OracleCommon.AddParamToCommand(objCommand, "CSP_COUNCILLORID", OracleDbType.Int64, entity.Id)
                 ' Both Nothing and DateTime.MinValue are stored as NULL, which GetAll treats as
                 ' still active.
-                If entitie.CouncilInactiveDate Is Nothing OrElse entitie.CouncilInactiveDate = DateTime.MinValue Then
+                If entity.CouncilInactiveDate Is Nothing OrElse entity.CouncilInactiveDate = DateTime.MinValue Then
                     OracleCommon.AddParamToCommand(objCommand, "councillor_inactivedate", OracleDbType.TimeStamp, DBNull.Value)
                 Else
-                    OracleCommon.AddParamToCommand(objCommand, "councillor_inactivedate", OracleDbType.TimeStamp, entitie.CouncilInactiveDate)
+                    OracleCommon.AddParamToCommand(objCommand, "councillor_inactivedate", OracleDbType.TimeStamp, entity.CouncilInactiveDate)
                 End If
                 objCommand.ExecuteNonQuery()
-                ' Clears only the local alias; the entity passed in is still returned.
-                entitie = Nothing
                 If mustCommitChange Then
                     Me.Session.CommitTransaction()
                 End If
