@@ -318,7 +318,7 @@ Public Class OracleFichierExtraitDAL
         ' the order of SQLFETCHFichierExtrait: ID, OBJETID, IDUSER.
         Dim fichierExtrait As New FichierExtrait
         Dim objFichier As Fichier
-        Dim founded As Boolean = False
+        Dim found As Boolean = False
         With objReader
             fichierExtrait.ID = .GetInt64(0)
             fichierExtrait.ObjetID = .GetInt64(1)
@@ -338,7 +338,7 @@ Public Class OracleFichierExtraitDAL
                         ' file name. With duplicate names, the first entry wins. For example,
                         ' "a.doc" at index 2 gives NavigateUrl = filePathList(2).
                         If fileList(i).ToString = objFichier.VersionCourrante.NomFichier Then
-                            founded = True
+                            found = True
                             fichierExtrait.NavigateUrl = filePathList(i).ToString
                             Exit For
                         End If
@@ -357,7 +357,7 @@ Public Class OracleFichierExtraitDAL
             End If
             ' FileExists is False whenever getAllInfos is False or the Fichier is not found,
             ' even if the file is present locally.
-            fichierExtrait.FileExists = founded
+            fichierExtrait.FileExists = found
         End With
         Return fichierExtrait
     End Function
