@@ -15,9 +15,6 @@ Public Class OracleObjetRefDAL
 	Inherits OracleObjetDAL
 	Implements IObjetRefDAL
 
-	'Numéro CR      | JJ/MM/AAAA | Remarque
-	'DOX-980        | 29/10/2012 | Modif signature fonction (retrait Code langue pour recup. correspondances en fonction de la langue associée au TypeRef)
-
 	Private Const ERRORMESSAGE As String = "The following exception has been thrown while attempting to execute the '{0}' command on the Mssql data source: "
 
 	''' <summary>
@@ -274,8 +271,6 @@ Public Class OracleObjetRefDAL
 		Return bResult
 	End Function
 
-	' Numéro CR      | JJ/MM/AAAA | Remarque
-	' DOX-999        | 30/10/2012 | Update des réfences bidirectionnelles
 	Public Sub UpdateObjetRef(ByVal idObjet1 As Long, ByVal idObjet2 As Long, ByVal isIncludeInDiary As Boolean, ByVal rank As Integer) Implements IObjetRefDAL.UpdateObjetRef
 		Dim cmdUpdate As OracleCommand = Nothing
 		Dim cmdUpdateRef As OracleCommand = Nothing
@@ -341,8 +336,6 @@ Public Class OracleObjetRefDAL
 			obj.IdObjet2 = .GetInt64(1)
 			obj.TypeRef = .GetInt32(2)
 			obj.IsIncludeInDiary = OracleCommon.SetBooleanFromChar(BaseDAL.EncodeString(.GetString(3)))
-			' Numéro CR      | JJ/MM/AAAA | Remarque
-			' DOX-2214       | 20/07/2015 | Gestion de l'ordre des objets via le RANK
 			If (Not .IsDBNull(4)) Then
 				' Oracle returns RANK as a NUMBER, so it is read as Decimal and narrowed to
 				' Int32.
