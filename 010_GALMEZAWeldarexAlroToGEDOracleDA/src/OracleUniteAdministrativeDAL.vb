@@ -494,20 +494,19 @@ Public Class OracleUniteAdministrativeDAL : Inherits BaseDAL : Implements IUnite
     Private Function CreateUniteAdminisGroupFromDataReader(ByVal reader As IDataReader) As UniteAdministrative
         Dim uniteAdmin As UniteAdministrative = New UniteAdministrative()
 
-        Dim dR As IDataReader = reader
-        uniteAdmin.Id = dR.GetInt64(0)
+        uniteAdmin.Id = reader.GetInt64(0)
 
         If Not reader.IsDBNull(1) Then
             uniteAdmin.Convention = New Convention()
             CType(uniteAdmin.Convention, GEDObjet).ID = reader.GetInt64(1)
         End If
 
-        If Not dR.IsDBNull(2) Then
-            uniteAdmin.Code = BaseDAL.EncodeString(dR.GetString(2))
+        If Not reader.IsDBNull(2) Then
+            uniteAdmin.Code = BaseDAL.EncodeString(reader.GetString(2))
         End If
 
-        If Not dR.IsDBNull(3) Then
-            uniteAdmin.Description = BaseDAL.EncodeString(dR.GetString(3))
+        If Not reader.IsDBNull(3) Then
+            uniteAdmin.Description = BaseDAL.EncodeString(reader.GetString(3))
         End If
 
         If Not reader.IsDBNull(4) Then
@@ -527,28 +526,27 @@ Public Class OracleUniteAdministrativeDAL : Inherits BaseDAL : Implements IUnite
     Private Function CreateUniteAdminisFromDataReader(ByVal reader As IDataReader) As UniteAdministrative
         Dim uniteAdmin As UniteAdministrative = New UniteAdministrative()
 
-        Dim dR As IDataReader = reader
-        uniteAdmin.Id = dR.GetInt64(0)
-        If Not dR.IsDBNull(1) Then
-            uniteAdmin.Code = BaseDAL.EncodeString(dR.GetString(1))
+        uniteAdmin.Id = reader.GetInt64(0)
+        If Not reader.IsDBNull(1) Then
+            uniteAdmin.Code = BaseDAL.EncodeString(reader.GetString(1))
         End If
-        If Not dR.IsDBNull(2) Then
-            uniteAdmin.Description = BaseDAL.EncodeString(dR.GetString(2))
+        If Not reader.IsDBNull(2) Then
+            uniteAdmin.Description = BaseDAL.EncodeString(reader.GetString(2))
         End If
-        If Not dR.IsDBNull(3) Then
-            uniteAdmin.CreerLe = dR.GetDateTime(3)
+        If Not reader.IsDBNull(3) Then
+            uniteAdmin.CreerLe = reader.GetDateTime(3)
         End If
-        If Not dR.IsDBNull(4) Then
-            uniteAdmin.CreerPar = BaseDAL.EncodeString(dR.GetString(4))
+        If Not reader.IsDBNull(4) Then
+            uniteAdmin.CreerPar = BaseDAL.EncodeString(reader.GetString(4))
         End If
-        If Not dR.IsDBNull(5) Then
-            uniteAdmin.ModifieLe = dR.GetDateTime(5)
+        If Not reader.IsDBNull(5) Then
+            uniteAdmin.ModifieLe = reader.GetDateTime(5)
         End If
-        If Not dR.IsDBNull(6) Then
-            uniteAdmin.ModifiePar = BaseDAL.EncodeString(dR.GetString(6))
+        If Not reader.IsDBNull(6) Then
+            uniteAdmin.ModifiePar = BaseDAL.EncodeString(reader.GetString(6))
         End If
-        If Not dR.IsDBNull(7) Then
-            uniteAdmin.InactiveDate = dR.GetDateTime(7)
+        If Not reader.IsDBNull(7) Then
+            uniteAdmin.InactiveDate = reader.GetDateTime(7)
         End If
 
         If Not reader.IsDBNull(8) Then
@@ -567,20 +565,20 @@ Public Class OracleUniteAdministrativeDAL : Inherits BaseDAL : Implements IUnite
             uniteAdmin.EmplacementDescr = BaseDAL.EncodeString(reader.GetString(10))
         End If
 
-        If Not dR.IsDBNull(11) Then
-            uniteAdmin.Remarque = BaseDAL.EncodeString(dR.GetString(11))
+        If Not reader.IsDBNull(11) Then
+            uniteAdmin.Remarque = BaseDAL.EncodeString(reader.GetString(11))
         End If
-        If Not dR.IsDBNull(12) Then
-            uniteAdmin.AncienNom = BaseDAL.EncodeString(dR.GetString(12))
+        If Not reader.IsDBNull(12) Then
+            uniteAdmin.AncienNom = BaseDAL.EncodeString(reader.GetString(12))
         End If
-        If Not dR.IsDBNull(13) Then
-            uniteAdmin.Description2 = BaseDAL.EncodeString(dR.GetString(13))
+        If Not reader.IsDBNull(13) Then
+            uniteAdmin.Description2 = BaseDAL.EncodeString(reader.GetString(13))
         End If
         ' C.CODE can only be non-NULL when the join on U.IDCONVENTION matched, and that
         ' requires column 8 to be non-NULL. Convention has therefore already been created
         ' above when this line runs.
-        If Not dR.IsDBNull(14) Then
-            CType(uniteAdmin.Convention, GEDObjet).description = BaseDAL.EncodeString(dR.GetString(14))
+        If Not reader.IsDBNull(14) Then
+            CType(uniteAdmin.Convention, GEDObjet).description = BaseDAL.EncodeString(reader.GetString(14))
         End If
         Return uniteAdmin
     End Function
