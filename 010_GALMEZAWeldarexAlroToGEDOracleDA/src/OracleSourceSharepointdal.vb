@@ -69,10 +69,10 @@ Public Class OracleSourceSharePointDAL
         Dim Cmd As OracleCommand = Nothing
         Dim bHasStartedNewTransaction As Boolean
 
-        ' Only when TransactionState is 1 does this method open its own transaction, and only
-        ' then does it commit or roll back. Otherwise the caller's transaction stays open and
-        ' the caller decides its outcome.
-        If Session.TransactionState = 1 Then
+        ' Only when TransactionState is NoTransaction does this method open its own
+        ' transaction, and only then does it commit or roll back. Otherwise the caller's
+        ' transaction stays open and the caller decides its outcome.
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             bHasStartedNewTransaction = True
             Session.BeginTransaction()
         End If
@@ -189,7 +189,7 @@ Public Class OracleSourceSharePointDAL
     Sub AssignUserToSource(username As String, sourceid As Long) Implements ISourceSharePointDAL.AssignUserToSource
         Dim bHasStartedNewTransaction As Boolean
 
-        If Session.TransactionState = 1 Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             bHasStartedNewTransaction = True
             Session.BeginTransaction()
         End If
@@ -229,7 +229,7 @@ Public Class OracleSourceSharePointDAL
     Sub RemoveUserFromSource(username As String, sourceid As Long) Implements ISourceSharePointDAL.RemoveUserFromSource
         Dim bHasStartedNewTransaction As Boolean
 
-        If Session.TransactionState = 1 Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             bHasStartedNewTransaction = True
             Session.BeginTransaction()
         End If
@@ -270,7 +270,7 @@ Public Class OracleSourceSharePointDAL
 
         Dim bHasStartedNewTransaction As Boolean
 
-        If Session.TransactionState = 1 Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             bHasStartedNewTransaction = True
             Session.BeginTransaction()
         End If
@@ -339,7 +339,7 @@ Public Class OracleSourceSharePointDAL
 
         Dim bHasStartedNewTransaction As Boolean
 
-        If Session.TransactionState = 1 Then
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             bHasStartedNewTransaction = True
             Session.BeginTransaction()
         End If
