@@ -59,15 +59,15 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
                 Dim dCodeEtat As Decimal = dr.GetDecimal(4)
 
                 ' Only codes 0 to 4 have a label, and any other value leaves Etat unset.
-                If dCodeEtat = 0 Then
+                If dCodeEtat = EtatsCalendrier.ACTIF Then
                     objTmp.Etat = "Actif"
-                ElseIf dCodeEtat = 1 Then
+                ElseIf dCodeEtat = EtatsCalendrier.SEMI_ACTIF Then
                     objTmp.Etat = "Semi-Actif"
-                ElseIf dCodeEtat = 2 Then
+                ElseIf dCodeEtat = EtatsCalendrier.INACTIF Then
                     objTmp.Etat = "Inactif"
-                ElseIf dCodeEtat = 3 Then
+                ElseIf dCodeEtat = EtatsCalendrier.DETRUIT Then
                     objTmp.Etat = "Détruit"
-                ElseIf dCodeEtat = 4 Then
+                ElseIf dCodeEtat = EtatsCalendrier.VERSE Then
                     objTmp.Etat = "Versé"
                 End If
 
@@ -77,9 +77,9 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
                 Dim dCodeTypeExemplaire As Decimal = dr.GetDecimal(5)
                 ' Copy type 1 prints "S" and 2 prints "P". Any other code leaves
                 ' TypeExemplaire unset.
-                If dCodeTypeExemplaire = 1 Then
+                If dCodeTypeExemplaire = ExemplaireTypes.SECONDAIRE Then
                     objTmp.TypeExemplaire = "S"
-                ElseIf dCodeTypeExemplaire = 2 Then
+                ElseIf dCodeTypeExemplaire = ExemplaireTypes.PRIMAIRE Then
                     objTmp.TypeExemplaire = "P"
                 End If
 

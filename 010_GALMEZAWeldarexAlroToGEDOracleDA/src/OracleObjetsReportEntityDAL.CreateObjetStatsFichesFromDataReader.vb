@@ -173,15 +173,15 @@ Partial Public Class OracleObjetsReportEntityDAL
                     ' must return a non-null state, since GetDecimal throws on DBNull. Values
                     ' 0 to 4 map to the labels below, and any other value leaves Etat unset.
                     etatCode = .GetDecimal(18)
-                    If etatCode = 0 Then
+                    If etatCode = Commun.EtatsCalendrier.ACTIF Then
                         objObjetsReport.Etat = "Actif"
-                    ElseIf etatCode = 1 Then
+                    ElseIf etatCode = Commun.EtatsCalendrier.SEMI_ACTIF Then
                         objObjetsReport.Etat = "Semi-Actif"
-                    ElseIf etatCode = 2 Then
+                    ElseIf etatCode = Commun.EtatsCalendrier.INACTIF Then
                         objObjetsReport.Etat = "Inactif"
-                    ElseIf etatCode = 3 Then
+                    ElseIf etatCode = Commun.EtatsCalendrier.DETRUIT Then
                         objObjetsReport.Etat = "Détruit"
-                    ElseIf etatCode = 4 Then
+                    ElseIf etatCode = Commun.EtatsCalendrier.VERSE Then
                         objObjetsReport.Etat = "Versé"
                     End If
 
@@ -196,15 +196,15 @@ Partial Public Class OracleObjetsReportEntityDAL
                     ' Same state codes and labels as type 2, and column 18 must be non-null
                     ' here too.
                     etatCode = .GetDecimal(18)
-                    If etatCode = 0 Then
+                    If etatCode = Commun.EtatsCalendrier.ACTIF Then
                         objObjetsReport.Etat = "Actif"
-                    ElseIf etatCode = 1 Then
+                    ElseIf etatCode = Commun.EtatsCalendrier.SEMI_ACTIF Then
                         objObjetsReport.Etat = "Semi-Actif"
-                    ElseIf etatCode = 2 Then
+                    ElseIf etatCode = Commun.EtatsCalendrier.INACTIF Then
                         objObjetsReport.Etat = "Inactif"
-                    ElseIf etatCode = 3 Then
+                    ElseIf etatCode = Commun.EtatsCalendrier.DETRUIT Then
                         objObjetsReport.Etat = "Détruit"
-                    ElseIf etatCode = 4 Then
+                    ElseIf etatCode = Commun.EtatsCalendrier.VERSE Then
                         objObjetsReport.Etat = "Versé"
                     End If
                     ' Copy type 1 is secondary and 2 is principal. A null column gives an
@@ -212,10 +212,10 @@ Partial Public Class OracleObjetsReportEntityDAL
                     If Not .IsDBNull(19) Then
                         Dim typeExemplaire As Decimal
                         typeExemplaire = .GetDecimal(19)
-                        If typeExemplaire = 1 Then
+                        If typeExemplaire = Commun.ExemplaireTypes.SECONDAIRE Then
                             'secondaire = 1
                             objObjetsReport.Exemplaire = "Secondaire"
-                        ElseIf typeExemplaire = 2 Then
+                        ElseIf typeExemplaire = Commun.ExemplaireTypes.PRIMAIRE Then
                             'principal = 2
                             objObjetsReport.Exemplaire = "Principal"
                         End If
@@ -470,10 +470,10 @@ Partial Public Class OracleObjetsReportEntityDAL
                 ' Same copy-type codes as in CreateObjetFromDataReader, but stored as the
                 ' letters S and P. Null gives an empty string, and other values leave the
                 ' field unset.
-                If exemplaireCode = 1 Then
+                If exemplaireCode = Commun.ExemplaireTypes.SECONDAIRE Then
                     'secondaire = 1
                     objObjetsReport.ObjTypeExemplaire = "S"
-                ElseIf exemplaireCode = 2 Then
+                ElseIf exemplaireCode = Commun.ExemplaireTypes.PRIMAIRE Then
                     'principal = 2
                     objObjetsReport.ObjTypeExemplaire = "P"
                 End If
@@ -650,10 +650,10 @@ Partial Public Class OracleObjetsReportEntityDAL
                 exemplaireCode = .GetDecimal(6)
                 ' Same copy-type mapping as GetFicheTransmissionFromDataReader: S, P, empty on
                 ' null, unset for other values.
-                If exemplaireCode = 1 Then
+                If exemplaireCode = Commun.ExemplaireTypes.SECONDAIRE Then
                     'secondaire = 1
                     objObjetsReport.ObjTypeExemplaire = "S"
-                ElseIf exemplaireCode = 2 Then
+                ElseIf exemplaireCode = Commun.ExemplaireTypes.PRIMAIRE Then
                     'principal = 2
                     objObjetsReport.ObjTypeExemplaire = "P"
                 End If
