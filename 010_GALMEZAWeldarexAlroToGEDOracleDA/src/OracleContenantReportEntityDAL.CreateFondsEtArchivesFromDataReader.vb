@@ -14,13 +14,13 @@ Partial Public Class OracleContenantReportEntityDAL
     ''' </summary>
     ''' <param name="objReader">objReader</param>
     ''' <returns>ContenantReportEntity</returns>
-    Private Function CreateDescriptionDocumentFondsFromDataReader([oSession] As DALSession, ByRef objReader As Global.Oracle.DataAccess.Client.OracleDataReader) As ContenantReportEntity
+    Private Function CreateDescriptionDocumentFondsFromDataReader(oSession As DALSession, ByRef objReader As Global.Oracle.DataAccess.Client.OracleDataReader) As ContenantReportEntity
         ' Column positions are fixed: the query feeding this reader must return these 19
         ' columns in exactly this order. A NULL column leaves the property at its default, and
         ' every text column goes through BaseDAL.EncodeString.
         Dim item As New ContenantReportEntity
         With objReader
-            item.OSession = [oSession]
+            item.OSession = oSession
             If (Not .IsDBNull(0)) Then item.Convention = BaseDAL.EncodeString(.GetString(0))
             If (Not .IsDBNull(1)) Then item.NoContenant = BaseDAL.EncodeString(.GetString(1))
             ' The identifier is read with GetInt64, so this column must hold a whole number
@@ -52,12 +52,12 @@ Partial Public Class OracleContenantReportEntityDAL
     ''' </summary>
     ''' <param name="objReader">objReader</param>
     ''' <returns>ContenantReportEntity</returns>
-    Private Function CreateArchivesImprimeesFromDataReader([oSession] As DALSession, ByRef objReader As Global.Oracle.DataAccess.Client.OracleDataReader, ByVal typeRapport As String) As ContenantReportEntity
+    Private Function CreateArchivesImprimeesFromDataReader(oSession As DALSession, ByRef objReader As Global.Oracle.DataAccess.Client.OracleDataReader, ByVal typeRapport As String) As ContenantReportEntity
         ' The first ten columns are common to every report type. Only "Sujet" reads five more
         ' (10 to 14). "UA", "Cote" and any other value read nothing beyond column 9.
         Dim item As New ContenantReportEntity
         With objReader
-            item.OSession = [oSession]
+            item.OSession = oSession
             If (Not .IsDBNull(0)) Then item.Convention = BaseDAL.EncodeString(.GetString(0))
             If (Not .IsDBNull(1)) Then item.NoContenant = BaseDAL.EncodeString(.GetString(1))
             If (Not .IsDBNull(2)) Then item.IdContenuSommaire = .GetInt64(2)
