@@ -1129,7 +1129,6 @@ Public Class MssqlCirculationReportEntityDAL
 					Case 2
 						objCirculationReport.TypeExemplaire = "P"
 				End Select
-				''''##Modif Begin #58574
 
 				If Not objDataReader.IsDBNull(5) Then
 					objCirculationReport.Support = objDataReader.GetInt64(5)
@@ -1155,7 +1154,6 @@ Public Class MssqlCirculationReportEntityDAL
 				End If
 
 
-				''''##Modif End #58574
 
 				If Not objDataReader.IsDBNull(6) Then
 					objCirculationReport.ReservationEmprunt = BaseDAL.EncodeString(objDataReader.GetString(6))
