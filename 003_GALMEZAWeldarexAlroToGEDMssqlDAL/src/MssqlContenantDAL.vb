@@ -374,7 +374,6 @@ Public Class MssqlContenantDAL
 				' Guards against ObtenirUnDepot returning Nothing; CodeDepot then keeps its
 				' default value.
 				If (TypeOf depot Is Depot) Then
-					'fix du bug 412
 					newContainer.CodeDepot = depot.Code
 				End If
 
