@@ -1266,7 +1266,6 @@ Public Class MssqlObjetsReportEntityDAL
                     idTacheCommande = objectReport.IdTacheCommande
                 End If
 
-                'FeedBack Bug 86 : Ajout du USERTEXT (DescriptionOrganismePublic)
                 'Vérifier si le champs de texte (Parametres.USERTEXT) existe et ajouter les données datans chaque objet
                 If (lgUaParam.DescriptionOrganismePublic <> Nothing And lgUaParam.DescriptionOrganismePublic <> "") Then
                     objectReport.DescriptionOrganismePublic = lgUaParam.DescriptionOrganismePublic
