@@ -517,56 +517,56 @@ Public Class MssqlFichierReportEntityDAL
       ' 16 may be NULL because of the outer joins, and are skipped when they are.
       With objReader
          objFichier.OSession = oSession
-         If Not .IsDBNull(0) Then objFichier.Convention = BaseDAL.EncodeString(CStr(.GetString(0)))
-         If Not .IsDBNull(1) Then objFichier.TitreFichier = BaseDAL.EncodeString(CStr(.GetString(1)))
-         If Not .IsDBNull(2) Then objFichier.DateCreation = CDate(.GetDateTime(2))
-         If Not .IsDBNull(3) Then objFichier.DateModification = CDate(.GetDateTime(3))
-         If Not .IsDBNull(4) Then objFichier.NomFichier = BaseDAL.EncodeString(CStr(.GetString(4)))
-         If Not .IsDBNull(5) Then objFichier.CodeUnitAdmin = BaseDAL.EncodeString(CStr(.GetString(5)))
+         If Not .IsDBNull(0) Then objFichier.Convention = BaseDAL.EncodeString(.GetString(0))
+         If Not .IsDBNull(1) Then objFichier.TitreFichier = BaseDAL.EncodeString(.GetString(1))
+         If Not .IsDBNull(2) Then objFichier.DateCreation = .GetDateTime(2)
+         If Not .IsDBNull(3) Then objFichier.DateModification = .GetDateTime(3)
+         If Not .IsDBNull(4) Then objFichier.NomFichier = BaseDAL.EncodeString(.GetString(4))
+         If Not .IsDBNull(5) Then objFichier.CodeUnitAdmin = BaseDAL.EncodeString(.GetString(5))
          ' The fr-CA culture gets French state labels and "P" for the principal copy. Every
          ' other culture gets English labels and "M".
          If strCulture = "fr-CA" Then
             ' ETAT and EXEMPLAIRE are read without an IsDBNull check, so they must never be
             ' NULL. A value outside the listed cases leaves Etat or TypeExemplaire unset.
             Select Case .GetDecimal(6)
-               Case 0D : objFichier.Etat = CStr("Actif")
-               Case 1D : objFichier.Etat = CStr("S-Actif")
-               Case 2D : objFichier.Etat = CStr("Inactif")
-               Case 3D : objFichier.Etat = CStr("Détruit")
-               Case 4D : objFichier.Etat = CStr("Versé")
+               Case 0D : objFichier.Etat = "Actif"
+               Case 1D : objFichier.Etat = "S-Actif"
+               Case 2D : objFichier.Etat = "Inactif"
+               Case 3D : objFichier.Etat = "Détruit"
+               Case 4D : objFichier.Etat = "Versé"
             End Select
 
             Select Case .GetDecimal(7)
-               Case 1D : objFichier.TypeExemplaire = CStr("S")
-               Case 2D : objFichier.TypeExemplaire = CStr("P")
+               Case 1D : objFichier.TypeExemplaire = "S"
+               Case 2D : objFichier.TypeExemplaire = "P"
             End Select
          Else
             Select Case .GetDecimal(6)
-               Case 0D : objFichier.Etat = CStr("Active")
-               Case 1D : objFichier.Etat = CStr("S-Active")
-               Case 2D : objFichier.Etat = CStr("Inactive")
-               Case 3D : objFichier.Etat = CStr("Destroyed")
-               Case 4D : objFichier.Etat = CStr("Transferred")
+               Case 0D : objFichier.Etat = "Active"
+               Case 1D : objFichier.Etat = "S-Active"
+               Case 2D : objFichier.Etat = "Inactive"
+               Case 3D : objFichier.Etat = "Destroyed"
+               Case 4D : objFichier.Etat = "Transferred"
             End Select
 
             Select Case .GetDecimal(7)
-               Case 1D : objFichier.TypeExemplaire = CStr("S")
-               Case 2D : objFichier.TypeExemplaire = CStr("M")
+               Case 1D : objFichier.TypeExemplaire = "S"
+               Case 2D : objFichier.TypeExemplaire = "M"
             End Select
          End If
 
-         If Not .IsDBNull(8) Then objFichier.DateTransfert = CDate(.GetDateTime(8))
-         If Not .IsDBNull(9) Then objFichier.CodeRegle = BaseDAL.EncodeString(CStr(.GetString(9)))
-         If Not .IsDBNull(10) Then objFichier.CodeClass = BaseDAL.EncodeString(CStr(.GetString(10)))
+         If Not .IsDBNull(8) Then objFichier.DateTransfert = .GetDateTime(8)
+         If Not .IsDBNull(9) Then objFichier.CodeRegle = BaseDAL.EncodeString(.GetString(9))
+         If Not .IsDBNull(10) Then objFichier.CodeClass = BaseDAL.EncodeString(.GetString(10))
          ' The sequence number is stored with a leading space before it is passed on to build
          ' the full classification code.
-         If Not .IsDBNull(11) Then objFichier.NumeroSequence = " " & BaseDAL.EncodeString(CStr(.GetString(11)))
+         If Not .IsDBNull(11) Then objFichier.NumeroSequence = " " & BaseDAL.EncodeString(.GetString(11))
          ' A NULL subdivision id leaves 0 in the matching variable.
          Dim idSub1, idSub2, idSub3, idSub4 As Long
-         If Not .IsDBNull(12) Then idSub1 = CLng(.GetInt64(12))
-         If Not .IsDBNull(13) Then idSub2 = CLng(.GetInt64(13))
-         If Not .IsDBNull(14) Then idSub3 = CLng(.GetInt64(14))
-         If Not .IsDBNull(15) Then idSub4 = CLng(.GetInt64(15))
+         If Not .IsDBNull(12) Then idSub1 = .GetInt64(12)
+         If Not .IsDBNull(13) Then idSub2 = .GetInt64(13)
+         If Not .IsDBNull(14) Then idSub3 = .GetInt64(14)
+         If Not .IsDBNull(15) Then idSub4 = .GetInt64(15)
          objFichier.CalendrierCodeClassComplet = Calendrier.FormaterCodeClassComplet(objFichier.CodeClass, idSub1, idSub2, idSub3, idSub4, objFichier.NumeroSequence, Session)
          If Not .IsDBNull(16) Then objFichier.ID = .GetInt64(16)
       End With
@@ -587,52 +587,52 @@ Public Class MssqlFichierReportEntityDAL
       ' CreateFichierFromDataReader.
       With objReader
          objFichier.OSession = oSession
-         If Not .IsDBNull(0) Then objFichier.Convention = BaseDAL.EncodeString(CStr(.GetString(0)))
-         If Not .IsDBNull(1) Then objFichier.TitreFichier = BaseDAL.EncodeString(CStr(.GetString(1)))
-         If Not .IsDBNull(2) Then objFichier.DateCreation = CDate(.GetDateTime(2))
-         If Not .IsDBNull(3) Then objFichier.DateModification = CDate(.GetDateTime(3))
-         If Not .IsDBNull(4) Then objFichier.NomFichier = BaseDAL.EncodeString(CStr(.GetString(4)))
-         If Not .IsDBNull(5) Then objFichier.CodeUnitAdmin = BaseDAL.EncodeString(CStr(.GetString(5)))
+         If Not .IsDBNull(0) Then objFichier.Convention = BaseDAL.EncodeString(.GetString(0))
+         If Not .IsDBNull(1) Then objFichier.TitreFichier = BaseDAL.EncodeString(.GetString(1))
+         If Not .IsDBNull(2) Then objFichier.DateCreation = .GetDateTime(2)
+         If Not .IsDBNull(3) Then objFichier.DateModification = .GetDateTime(3)
+         If Not .IsDBNull(4) Then objFichier.NomFichier = BaseDAL.EncodeString(.GetString(4))
+         If Not .IsDBNull(5) Then objFichier.CodeUnitAdmin = BaseDAL.EncodeString(.GetString(5))
          If strCulture = "fr-CA" Then
             Select Case .GetDecimal(6)
-               Case 0D : objFichier.Etat = CStr("Actif")
-               Case 1D : objFichier.Etat = CStr("S-Actif")
-               Case 2D : objFichier.Etat = CStr("Inactif")
-               Case 3D : objFichier.Etat = CStr("Détruit")
-               Case 4D : objFichier.Etat = CStr("Versé")
+               Case 0D : objFichier.Etat = "Actif"
+               Case 1D : objFichier.Etat = "S-Actif"
+               Case 2D : objFichier.Etat = "Inactif"
+               Case 3D : objFichier.Etat = "Détruit"
+               Case 4D : objFichier.Etat = "Versé"
             End Select
 
             Select Case .GetDecimal(7)
-               Case 1D : objFichier.TypeExemplaire = CStr("S")
-               Case 2D : objFichier.TypeExemplaire = CStr("P")
+               Case 1D : objFichier.TypeExemplaire = "S"
+               Case 2D : objFichier.TypeExemplaire = "P"
             End Select
          Else
             Select Case .GetDecimal(6)
-               Case 0D : objFichier.Etat = CStr("Active")
-               Case 1D : objFichier.Etat = CStr("S-Active")
-               Case 2D : objFichier.Etat = CStr("Inactive")
-               Case 3D : objFichier.Etat = CStr("Destroyed")
-               Case 4D : objFichier.Etat = CStr("Transferred")
+               Case 0D : objFichier.Etat = "Active"
+               Case 1D : objFichier.Etat = "S-Active"
+               Case 2D : objFichier.Etat = "Inactive"
+               Case 3D : objFichier.Etat = "Destroyed"
+               Case 4D : objFichier.Etat = "Transferred"
             End Select
 
             Select Case .GetDecimal(7)
-               Case 1D : objFichier.TypeExemplaire = CStr("S")
-               Case 2D : objFichier.TypeExemplaire = CStr("M")
+               Case 1D : objFichier.TypeExemplaire = "S"
+               Case 2D : objFichier.TypeExemplaire = "M"
             End Select
          End If
 
-         If Not .IsDBNull(8) Then objFichier.DateTransfert = CDate(.GetDateTime(8))
-         If Not .IsDBNull(9) Then objFichier.CodeRegle = BaseDAL.EncodeString(CStr(.GetString(9)))
-         If Not .IsDBNull(10) Then objFichier.CodeClass = BaseDAL.EncodeString(CStr(.GetString(10)))
-         If Not .IsDBNull(11) Then objFichier.NumeroSequence = " " & BaseDAL.EncodeString(CStr(.GetString(11)))
+         If Not .IsDBNull(8) Then objFichier.DateTransfert = .GetDateTime(8)
+         If Not .IsDBNull(9) Then objFichier.CodeRegle = BaseDAL.EncodeString(.GetString(9))
+         If Not .IsDBNull(10) Then objFichier.CodeClass = BaseDAL.EncodeString(.GetString(10))
+         If Not .IsDBNull(11) Then objFichier.NumeroSequence = " " & BaseDAL.EncodeString(.GetString(11))
          Dim idSub1, idSub2, idSub3, idSub4 As Long
-         If Not .IsDBNull(12) Then idSub1 = CLng(.GetInt64(12))
-         If Not .IsDBNull(13) Then idSub2 = CLng(.GetInt64(13))
-         If Not .IsDBNull(14) Then idSub3 = CLng(.GetInt64(14))
-         If Not .IsDBNull(15) Then idSub4 = CLng(.GetInt64(15))
+         If Not .IsDBNull(12) Then idSub1 = .GetInt64(12)
+         If Not .IsDBNull(13) Then idSub2 = .GetInt64(13)
+         If Not .IsDBNull(14) Then idSub3 = .GetInt64(14)
+         If Not .IsDBNull(15) Then idSub4 = .GetInt64(15)
          objFichier.CalendrierCodeClassComplet = Calendrier.FormaterCodeClassComplet(objFichier.CodeClass, idSub1, idSub2, idSub3, idSub4, objFichier.NumeroSequence, Session)
          If Not .IsDBNull(16) Then objFichier.ID = .GetInt64(16)
-         If Not .IsDBNull(17) Then objFichier.Checksum = BaseDAL.EncodeString(CStr(.GetString(17)))
+         If Not .IsDBNull(17) Then objFichier.Checksum = BaseDAL.EncodeString(.GetString(17))
          If Not .IsDBNull(18) Then objFichier.IdVersion = .GetInt64(18)
 
          Dim versionDefaut As VersionFichier
