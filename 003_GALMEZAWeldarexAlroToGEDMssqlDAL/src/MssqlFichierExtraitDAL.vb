@@ -227,11 +227,11 @@ Public Class MssqlFichierExtraitDAL
 
         Dim objResult As New FichierExtrait
         With objReader
-            objResult.ID = CLng(.GetInt64(0))
-            objResult.ObjetID = CLng(.GetInt64(1))
+            objResult.ID = .GetInt64(0)
+            objResult.ObjetID = .GetInt64(1)
             ' IDUSER may be NULL, in which case IdUser keeps its default value.
             If Not .IsDBNull(2) Then
-                objResult.IdUser = CLng(.GetInt64(2))
+                objResult.IdUser = .GetInt64(2)
             End If
         End With
         ' There is one extra lookup per row read, done while the reader is still open.
