@@ -669,7 +669,7 @@ Public Class MssqlProfileProviderDAL
 
         Dim record As New ProfileData()
         With objReader
-            record.ID = CLng(.GetInt64(0))
+            record.ID = .GetInt64(0)
             record.UserName = BaseDAL.EncodeString(.GetString(1))
             record.Prenom = BaseDAL.EncodeString(.GetString(2))
             record.Nom = BaseDAL.EncodeString(.GetString(3))
@@ -678,16 +678,16 @@ Public Class MssqlProfileProviderDAL
                 record.Telephone = BaseDAL.EncodeString(.GetString(5))
             End If
             If Not .IsDBNull(6) Then
-                record.DateDerniereActivite = CDate(.GetDateTime(6))
+                record.DateDerniereActivite = .GetDateTime(6)
             End If
             If Not .IsDBNull(7) Then
-                record.CreerLe = CDate(.GetDateTime(7))
+                record.CreerLe = .GetDateTime(7)
             End If
             If Not .IsDBNull(8) Then
                 record.CreerPar = BaseDAL.EncodeString(.GetString(8))
             End If
             If Not .IsDBNull(9) Then
-                record.ModifieLe = CDate(.GetDateTime(9))
+                record.ModifieLe = .GetDateTime(9)
             End If
             If Not .IsDBNull(10) Then
                 record.ModifiePar = BaseDAL.EncodeString(.GetString(10))
