@@ -258,20 +258,20 @@ Public Class MssqlAuroraAlroToMetadonneeeDAL
     Private Function CreateAuroraSyGEDMEtadonneeFromDataReader(ByRef objReader As SqlDataReader) As AuroraAlroToMetadonnee
         Dim auroraAlroTo As New AuroraAlroToMetadonnee
         With objReader
-            auroraAlroTo.Id = CLng(.GetInt64(0))
+            auroraAlroTo.Id = .GetInt64(0)
             If Not .IsDBNull(1) Then
                 auroraAlroTo.NoLien = CStr(.GetDecimal(1))
             End If
             If Not .IsDBNull(2) Then
-                auroraAlroTo.IdModeleMetadonnee = CLng(.GetInt64(2))
+                auroraAlroTo.IdModeleMetadonnee = .GetInt64(2)
             End If
 
             If Not .IsDBNull(3) Then
-                auroraAlroTo.Obligatoire = MssqlCommun.SetBooleanFromChar(EncodeString(CStr(.GetString(3))))
+                auroraAlroTo.Obligatoire = MssqlCommun.SetBooleanFromChar(EncodeString(.GetString(3)))
             End If
 
             If Not .IsDBNull(4) Then
-                auroraAlroTo.IdLien = CLng(.GetInt64(4))
+                auroraAlroTo.IdLien = .GetInt64(4)
             End If
         End With
 
