@@ -157,10 +157,10 @@ Public Class MssqlUnsavedDynamicFormDAL
     Private Shared Function CreateUnsavedDynamicFormFromDataReader(ByRef objReader As SqlDataReader) As UnsavedDynamicForm
         Dim result As New UnsavedDynamicForm
         With objReader
-            result.UserId = CLng(.GetInt64(0))
-            result.FormID = CLng(.GetInt64(1))
+            result.UserId = .GetInt64(0)
+            result.FormID = .GetInt64(1)
             If Not .IsDBNull(2) Then
-                result.JsonValue = CStr(.GetString(2))
+                result.JsonValue = .GetString(2)
             End If
         End With
         Return result
