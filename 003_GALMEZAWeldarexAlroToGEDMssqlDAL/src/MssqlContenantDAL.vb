@@ -236,43 +236,43 @@ Public Class MssqlContenantDAL
 		' paired by position only.
 		For i As Integer = 1 To propertyNames.Length - 1
 			Dim newParameter As IDataParameter = creerUnContainerCommand.CreateParameter()
-			Dim property1 As System.Reflection.PropertyInfo = unite.GetType().GetProperty(propertyNames(i))
+			Dim containerProperty As System.Reflection.PropertyInfo = unite.GetType().GetProperty(propertyNames(i))
 
 			sbInsertColumnClause.Append(nomColumns(i) + ",")
-			sbInsertParamClause.Append("@" + property1.Name + ",")
-			newParameter.ParameterName = property1.Name
+			sbInsertParamClause.Append("@" + containerProperty.Name + ",")
+			newParameter.ParameterName = containerProperty.Name
 			' faible performance, c-à-d que to string est  appelé à chaque iteration, mais
 			' après plusieures recherches, je ne vois pas d'autres façon facile de faire cela
 			' (donc sur les 4000 caractères,il prend 8 sec pour 20 mille itérations)
-			Select Case property1.PropertyType.ToString
+			Select Case containerProperty.PropertyType.ToString
 				Case GetType(String).ToString
-					newParameter.Value = property1.GetValue(unite, Nothing)
+					newParameter.Value = containerProperty.GetValue(unite, Nothing)
 				Case GetType(Long).ToString
-					If (property1.Name = "Capacite") Then
-						newParameter.Value = DirectCast(property1.GetValue(unite, Nothing), Long)
+					If (containerProperty.Name = "Capacite") Then
+						newParameter.Value = DirectCast(containerProperty.GetValue(unite, Nothing), Long)
 					Else
 						' A Long of 0 is stored as NULL, except Capacite, which keeps 0.
-						newParameter.Value = IIf(DirectCast(property1.GetValue(unite, Nothing), Long) = 0, DBNull.Value, property1.GetValue(unite, Nothing))
+						newParameter.Value = IIf(DirectCast(containerProperty.GetValue(unite, Nothing), Long) = 0, DBNull.Value, containerProperty.GetValue(unite, Nothing))
 					End If
 				Case GetType(Boolean).ToString
 					' Booleans are stored as the strings "1"/"0", matching the CBool reads in
 					' CreateContainerFromDataReader.
-					newParameter.Value = IIf(DirectCast(property1.GetValue(unite, Nothing), Boolean), "1", "0")
+					newParameter.Value = IIf(DirectCast(containerProperty.GetValue(unite, Nothing), Boolean), "1", "0")
 				Case GetType(DateTime).ToString
 					' DateTime default value (Nothing) is stored as NULL.
-					If DirectCast(property1.GetValue(unite, Nothing), DateTime) = Nothing Then
+					If DirectCast(containerProperty.GetValue(unite, Nothing), DateTime) = Nothing Then
 						newParameter.Value = DBNull.Value
 					Else
-						newParameter.Value = DirectCast(property1.GetValue(unite, Nothing), DateTime)
+						newParameter.Value = DirectCast(containerProperty.GetValue(unite, Nothing), DateTime)
 					End If
 				Case GetType(Contenant.ETAT).ToString
 					' Enums are stored as their numeric value in text form, e.g. a member with
 					' value 2 becomes "2". The reader converts them back with CInt.
-					newParameter.Value = DirectCast(property1.GetValue(unite, Nothing), Contenant.ETAT).ToString("d")
+					newParameter.Value = DirectCast(containerProperty.GetValue(unite, Nothing), Contenant.ETAT).ToString("d")
 				Case GetType(Contenant.STATUT).ToString
-					newParameter.Value = DirectCast(property1.GetValue(unite, Nothing), Contenant.STATUT).ToString("d")
+					newParameter.Value = DirectCast(containerProperty.GetValue(unite, Nothing), Contenant.STATUT).ToString("d")
 				Case GetType(Contenant.TYPECONTENU).ToString
-					newParameter.Value = DirectCast(property1.GetValue(unite, Nothing), Contenant.TYPECONTENU).ToString("d")
+					newParameter.Value = DirectCast(containerProperty.GetValue(unite, Nothing), Contenant.TYPECONTENU).ToString("d")
 			End Select
 
 			creerUnContainerCommand.Parameters.Add(newParameter)
