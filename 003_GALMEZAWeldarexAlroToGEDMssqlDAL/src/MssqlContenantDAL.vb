@@ -818,19 +818,19 @@ Public Class MssqlContenantDAL
 			MssqlCommun.AddParamToCommand(command, "DispositionCourant", SqlDbType.BigInt, .DispositionCourant)
 
 			' A default date (Nothing) is written as NULL.
-			If CDate(.DispositionPrevu) = Nothing Then
+			If .DispositionPrevu = Nothing Then
 				MssqlCommun.AddParamToCommand(command, "DispositionPrevu", SqlDbType.DateTime, DBNull.Value)
 			Else
 				MssqlCommun.AddParamToCommand(command, "DispositionPrevu", SqlDbType.DateTime, .DispositionPrevu)
 			End If
 
-			If CDate(.DateTransfert) = Nothing Then
+			If .DateTransfert = Nothing Then
 				MssqlCommun.AddParamToCommand(command, "DateTransfert", SqlDbType.DateTime, DBNull.Value)
 			Else
 				MssqlCommun.AddParamToCommand(command, "DateTransfert", SqlDbType.DateTime, .DateTransfert)
 			End If
 
-			If CDate(.DateReelle) = Nothing Then
+			If .DateReelle = Nothing Then
 				MssqlCommun.AddParamToCommand(command, "DateReelle", SqlDbType.DateTime, DBNull.Value)
 			Else
 				MssqlCommun.AddParamToCommand(command, "DateReelle", SqlDbType.DateTime, .DateReelle)
