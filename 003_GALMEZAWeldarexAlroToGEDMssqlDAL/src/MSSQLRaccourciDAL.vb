@@ -260,9 +260,9 @@ Public Class MssqlRaccourciDAL
         Dim lstRacc As New RaccourcisList
         Dim drRacc As SqlClient.SqlDataReader = Nothing
         Dim cmdToExecute As SqlClient.SqlCommand = Nothing
-        Dim strToto As String
+        Dim strSQL As String
 
-        strToto = "SELECT " & _
+        strSQL = "SELECT " & _
                 "raccourci.objetID, " & _
                 "raccourci.cibleID, " & _
                 "raccourci.CibleType " & _
@@ -271,7 +271,7 @@ Public Class MssqlRaccourciDAL
 
         Try
             'réinitialisation commande
-            cmdToExecute = MssqlCommun.CreateMssqlTextCommand(strToto, Me.ConnexionMssql)
+            cmdToExecute = MssqlCommun.CreateMssqlTextCommand(strSQL, Me.ConnexionMssql)
             Me.Session.BindToTransaction(cmdToExecute)
 
 
@@ -305,9 +305,9 @@ Public Class MssqlRaccourciDAL
         Dim lstRacc As New RaccourcisList
         Dim drRacc As SqlClient.SqlDataReader = Nothing
         Dim cmdToExecute As SqlClient.SqlCommand = Nothing
-        Dim strToto As String
+        Dim strSQL As String
 
-        strToto = "SELECT " & _
+        strSQL = "SELECT " & _
                 "raccourci.objetID, " & _
                 "raccourci.cibleID, " & _
                 "raccourci.CibleType " & _
@@ -316,7 +316,7 @@ Public Class MssqlRaccourciDAL
 
         Try
             'réinitialisation commande
-            cmdToExecute = MssqlCommun.CreateMssqlTextCommand(strToto, Me.ConnexionMssql)
+            cmdToExecute = MssqlCommun.CreateMssqlTextCommand(strSQL, Me.ConnexionMssql)
             Me.Session.BindToTransaction(cmdToExecute)
 
 
