@@ -216,8 +216,7 @@ Public Class MssqlContenuDetailleDAL
         ' The folder DAL gets this DAL's session and factory so its query runs on the same
         ' connection and transaction.
         Dim dalDosp As MssqlDossierPhysiqueDAL = New MssqlDossierPhysiqueDAL With {.Session = Me.Session, .Factory = Me.Factory}
-        Dim list As DossierPhysiqueList = dalDosp.GetListeDossiers(whereClause)
-        Return list
+        Return dalDosp.GetListeDossiers(whereClause)
     End Function
     Public Function ObtenirNbrContenuDetailleParContenant(ByVal idContenant As Long) As Long Implements IContenuDetailleDAL.ObtenirNbrContenuDetailleParContenant
         Dim command As IDbCommand = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "ObtenirListeLocalisationEtenduePar")
