@@ -1021,7 +1021,7 @@ Public Class MssqlDocumentDAL
     ''' </summary>
     Private Shared Sub AddVersionParams(ByVal cmd As SqlCommand, ByVal version As VersionFichier)
         With version
-            MssqlCommun.AddParamToCommand(cmd, "ID", SqlDbType.BigInt, CType(version, GEDObjet).ID)
+            MssqlCommun.AddParamToCommand(cmd, "ID", SqlDbType.BigInt, .ID)
             MssqlCommun.AddParamToCommand(cmd, "nomfichier", SqlDbType.VarChar, .NomFichier)
             MssqlCommun.AddParamToCommand(cmd, "verrouille", SqlDbType.Char, MssqlCommun.GetCharFromBoolean(.Verrouille))
             MssqlCommun.AddParamToCommand(cmd, "MiniatureID", SqlDbType.BigInt, If(.IdMiniature = 0, DBNull.Value, CObj(.IdMiniature)))
