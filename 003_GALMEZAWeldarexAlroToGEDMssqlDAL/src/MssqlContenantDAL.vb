@@ -910,7 +910,7 @@ Public Class MssqlContenantDAL
 
 		' Returns Nothing when no row matches.
 		If results.Count > 0 Then
-			Return CType(results.Item(0), Contenant)
+			Return results.Item(0)
 		Else
 			Return Nothing
 		End If
@@ -921,7 +921,7 @@ Public Class MssqlContenantDAL
 		Dim results As SortableBindingList(Of Contenant) = GenererEtExecuterSelectClause(AddressOf query.ObtenirUnEntitySupprime, True)
 
 		If results.Count > 0 Then
-			Return CType(results.Item(0), Contenant)
+			Return results.Item(0)
 		Else
 			Return Nothing
 		End If
