@@ -440,7 +440,7 @@ Public Class MssqlIndexationServiceMessagesDAL
             Dim cledoc As String
             ' Walking backwards keeps the remaining indexes valid after RemoveAt.
             For m As Integer = messageList.Count - 1 To 0 Step -1
-                message = CType(messageList.Item(m), IndexationServiceMessage)
+                message = messageList.Item(m)
                 If (message.Task = IndexationServiceMessage.IndexationTasks.OCRDataSourceDocumentsWithImages) Or (message.Task = IndexationServiceMessage.IndexationTasks.OCRDataSourceDocuments) Then
                     ' Example: object 120 in convention 8 gives the key "120_8".
                     cledoc = message.ObjectID.ToString & "_" & message.ConventionID.ToString
