@@ -994,7 +994,7 @@ Public Class MssqlEVDAVEL_VuesDAL
             End If
 
 
-            'EDMS-219 / date creation par  la modif si date création NULL et la modif renseigné
+            'date creation par  la modif si date création NULL et la modif renseigné
             ' méthode d'optimisation pour updateindividus.
             ' date modif permet de n'avoir une clé date modif, différente clé date creation.
             ' évite la double mise à jour en cas de modification individu, ou individu fonction.
@@ -1008,7 +1008,7 @@ Public Class MssqlEVDAVEL_VuesDAL
             End If
 
 
-            'EDMS-686 / Usager création doit etre renseigné si usager modifcation renseigné, car process possede update.
+            'Usager création doit etre renseigné si usager modifcation renseigné, car process possede update.
             If String.IsNullOrEmpty(obj.Usager_Creation) Then
                 ' IsNullOrEmpty treats an empty creator the same as a missing one, so an empty
                 ' Usager_Creation is replaced too. When both fields are empty, nothing
