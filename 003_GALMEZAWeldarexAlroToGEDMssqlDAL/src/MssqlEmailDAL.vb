@@ -1133,7 +1133,6 @@ Public Class MssqlEmailDAL
         Dim reader As SqlDataReader = Nothing
         Dim emailsList As New SortableBindingList(Of Email)
 
-        ' CSC-140702 supprimer la recursivite
         Dim sql As String = "SELECT id, type, idparent FROM objet INNER JOIN EMAIL ON id = EMAIL.OBJETID " _
         & "LEFT OUTER JOIN CALENDRIER ON CALENDRIER.IDOBJET = OBJET.ID " _
         & "WHERE idconvention = @idconvention and idparent = @idfolder AND type = 11 and supprime <> 'O' "
