@@ -410,7 +410,7 @@ Public Class MssqlEvenementDAL
             If Not .IsDBNull(6) Then oEvenement.TitreEntite = EncodeString(.GetString(6))
             ' hasHistory comes from a TOP 1 subquery, so it only shows that at least one
             ' HISTORY row exists. The value 1 is a flag, not a count.
-            If Not .IsDBNull(7) Then oEvenement.NumberHistoryItem = 1 'CONF-7924
+            If Not .IsDBNull(7) Then oEvenement.NumberHistoryItem = 1
 
         End With
 
@@ -606,7 +606,7 @@ Public Class MssqlEvenementDAL
             If Not .IsDBNull(21) Then oEvenement.IdContenuSommaire = .GetInt64(21)
             If Not .IsDBNull(23) Then oEvenement.DateEmail = .GetDateTime(23)
             If Not .IsDBNull(24) Then oEvenement.DateTransmissionTache = .GetDateTime(24)
-            If Not .IsDBNull(25) Then oEvenement.NumberHistoryItem = 1 'CONF-7924
+            If Not .IsDBNull(25) Then oEvenement.NumberHistoryItem = 1
 
             'Affectation de la date de reference DateAff
             Select Case oEvenement.TypeObjet
@@ -626,7 +626,6 @@ Public Class MssqlEvenementDAL
                     oEvenement.DateAff = oEvenement.DateTransmissionTache
             End Select
 
-            'CONF-12062
             If oEvenement.TypeObjet = CStr(10) Then
                 ' For type 10, the container number from column 22 replaces the classification
                 ' code read from column 4.
