@@ -167,7 +167,6 @@ Public Class MssqlContenuSommaireDAL
             If unite.DateOuverture = Nothing Then
                 ptr.Value = DBNull.Value
             Else
-                'ticket 1068
                 'manage min date value
                 If (unite.DateOuverture.Year < 1753) Then
                     ptr.Value = unite.DateOuverture.AddYears(7000)
@@ -183,7 +182,6 @@ Public Class MssqlContenuSommaireDAL
             If unite.DateFermeture = Nothing Then
                 ptr.Value = DBNull.Value
             Else
-                'ticket 1068
                 'manage min date value
                 If (unite.DateFermeture.Year < 1753) Then
                     ptr.Value = unite.DateFermeture.AddYears(7000)
@@ -299,7 +297,6 @@ Public Class MssqlContenuSommaireDAL
             If unite.DateOuverture = Nothing Then
                 ptr.Value = DBNull.Value
             Else
-                'ticket 1068
                 'manage min date value
                 If (unite.DateOuverture.Year < 1753) Then
                     ptr.Value = unite.DateOuverture.AddYears(7000)
@@ -315,7 +312,6 @@ Public Class MssqlContenuSommaireDAL
             If unite.DateFermeture = Nothing Then
                 ptr.Value = DBNull.Value
             Else
-                'ticket 1068
                 'manage min date value
                 If (unite.DateFermeture.Year < 1753) Then
                     ptr.Value = unite.DateFermeture.AddYears(7000)
@@ -557,7 +553,6 @@ Public Class MssqlContenuSommaireDAL
                     If Not .IsDBNull(10) Then unContenuSommaire.DateFermeture = .GetDateTime(10)
 
 
-                    'Ticket 1068
                     'manage min date value
                     If (unContenuSommaire.DateOuverture.Year > 7000) Then
                         unContenuSommaire.DateOuverture = unContenuSommaire.DateOuverture.AddYears(-7000)
