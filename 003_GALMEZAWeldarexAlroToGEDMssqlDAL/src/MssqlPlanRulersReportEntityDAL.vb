@@ -9,7 +9,6 @@ Imports System.Data.SqlClient
 Imports GALMEZA.Weldarex.AlroTo.GED.Mssql.DAL.Report
 Imports GALMEZA.Weldarex.AlroTo.GED.Facades
 
-    'JIRA:P13000-588
 Public Class MssqlPlanRulersReportEntityDAL
     Inherits BaseDAL
     Implements IPlanRulersReportEntity
@@ -236,7 +235,6 @@ Public Class MssqlPlanRulersReportEntityDAL
 
         Return objReport
 
-        'JIRA:P13000-588
     End Function
     ''' <summary>
     ''' Rule listing for a convention: optionally narrowed by a code or title range and by selected
@@ -1073,8 +1071,7 @@ Public Class MssqlPlanRulersReportEntityDAL
                 objReportItem.DelaisTypeSecondaireNumInactif = Convert.ToInt32(.GetDecimal(74))
             End If
 
-            '55029 - Début
-            '55029 - Ajout de variables de comptage du nombre de remarques
+            ' Variables de comptage du nombre de remarques
             Dim NumRem As Long
             Dim IdRemPA As Long
             Dim IdRemPSA As Long
@@ -1097,7 +1094,7 @@ Public Class MssqlPlanRulersReportEntityDAL
             If includeRemarks Then
 
 
-                '55029 - Initialisations des variables de comptage du nombre de remarques
+                ' Initialisations des variables de comptage du nombre de remarques
                 NumRem = 0
                 IdRemPA = 0
                 IdRemPSA = 0
@@ -1114,7 +1111,6 @@ Public Class MssqlPlanRulersReportEntityDAL
                     objReportItem.RegleRemarquePrincipalActif = EncodeString(.GetString(38))
                 End If
 
-                '55029
                 If Not String.IsNullOrEmpty(objReportItem.RegleRemarquePrincipalActif) Then
                     NumRem = NumRem + 1
                     IdRemPA = NumRem
@@ -1125,7 +1121,6 @@ Public Class MssqlPlanRulersReportEntityDAL
                     objReportItem.RegleRemarquePrincipalSemiActif = EncodeString(.GetString(39))
                 End If
 
-                '55029
                 If Not String.IsNullOrEmpty(objReportItem.RegleRemarquePrincipalSemiActif) Then
                     NumRem = NumRem + 1
                     IdRemPSA = NumRem
@@ -1136,7 +1131,6 @@ Public Class MssqlPlanRulersReportEntityDAL
                     objReportItem.RegleRemarquePrincipalInactif = EncodeString(.GetString(40))
                 End If
 
-                '55029
                 If Not String.IsNullOrEmpty(objReportItem.RegleRemarquePrincipalInactif) Then
                     NumRem = NumRem + 1
                     IdRemPI = NumRem
@@ -1147,7 +1141,6 @@ Public Class MssqlPlanRulersReportEntityDAL
                     objReportItem.RegleRemarqueSecondaireActif = EncodeString(.GetString(41))
                 End If
 
-                '55029
                 If Not String.IsNullOrEmpty(objReportItem.RegleRemarqueSecondaireActif) Then
                     ' A secondary remark identical to the primary of the same stage points to the
                     ' primary's number and does not advance the count. Comparing exact text only
@@ -1167,7 +1160,6 @@ Public Class MssqlPlanRulersReportEntityDAL
                     objReportItem.RegleRemarqueSecondaireSemiActif = EncodeString(.GetString(42))
                 End If
 
-                '55029
                 If Not String.IsNullOrEmpty(objReportItem.RegleRemarqueSecondaireSemiActif) Then
                     If objReportItem.RegleRemarqueSecondaireSemiActif <> objReportItem.RegleRemarquePrincipalSemiActif Then
                         NumRem = NumRem + 1
@@ -1184,7 +1176,6 @@ Public Class MssqlPlanRulersReportEntityDAL
                     objReportItem.RegleRemarqueSecondaireInactif = EncodeString(.GetString(43))
                 End If
 
-                '55029
                 If Not String.IsNullOrEmpty(objReportItem.RegleRemarqueSecondaireInactif) Then
                     If objReportItem.RegleRemarqueSecondaireInactif <> objReportItem.RegleRemarquePrincipalInactif Then
                         NumRem = NumRem + 1
@@ -1201,7 +1192,6 @@ Public Class MssqlPlanRulersReportEntityDAL
                     objReportItem.RegleRemarquePrincipalNumActif = EncodeString(.GetString(75))
                 End If
 
-                '55029
                 If Not String.IsNullOrEmpty(objReportItem.RegleRemarquePrincipalNumActif) Then
                     ' A numeric primary remark is compared with the non-numeric primary of the
                     ' same stage. IdRemPNA is recorded in both branches so that the numeric
@@ -1220,7 +1210,6 @@ Public Class MssqlPlanRulersReportEntityDAL
                     objReportItem.RegleRemarquePrincipalNumSemiActif = EncodeString(.GetString(76))
                 End If
 
-                '55029
                 If Not String.IsNullOrEmpty(objReportItem.RegleRemarquePrincipalNumSemiActif) Then
                     If objReportItem.RegleRemarquePrincipalNumSemiActif <> objReportItem.RegleRemarquePrincipalSemiActif Then
                         NumRem = NumRem + 1
@@ -1236,7 +1225,6 @@ Public Class MssqlPlanRulersReportEntityDAL
                     objReportItem.RegleRemarquePrincipalNumInactif = EncodeString(.GetString(77))
                 End If
 
-                '55029
                 If Not String.IsNullOrEmpty(objReportItem.RegleRemarquePrincipalNumInactif) Then
                     If objReportItem.RegleRemarquePrincipalNumInactif <> objReportItem.RegleRemarquePrincipalInactif Then
                         NumRem = NumRem + 1
@@ -1252,7 +1240,6 @@ Public Class MssqlPlanRulersReportEntityDAL
                     objReportItem.RegleRemarqueSecondaireNumActif = EncodeString(.GetString(78))
                 End If
 
-                '55029
                 If Not String.IsNullOrEmpty(objReportItem.RegleRemarqueSecondaireNumActif) Then
                     ' A numeric secondary remark is first compared with the numeric primary of the
                     ' same stage. It falls back to the non-numeric secondary only when that
@@ -1280,7 +1267,6 @@ Public Class MssqlPlanRulersReportEntityDAL
                     objReportItem.RegleRemarqueSecondaireNumSemiActif = EncodeString(.GetString(79))
                 End If
 
-                '55029
                 If Not String.IsNullOrEmpty(objReportItem.RegleRemarqueSecondaireNumSemiActif) Then
                     If Not String.IsNullOrEmpty(objReportItem.RegleRemarquePrincipalNumSemiActif) Then
                         If objReportItem.RegleRemarqueSecondaireNumSemiActif <> objReportItem.RegleRemarquePrincipalNumSemiActif Then
@@ -1303,7 +1289,6 @@ Public Class MssqlPlanRulersReportEntityDAL
                     objReportItem.RegleRemarqueSecondaireNumInactif = EncodeString(.GetString(80))
                 End If
 
-                '55029
                 If Not String.IsNullOrEmpty(objReportItem.RegleRemarqueSecondaireNumInactif) Then
                     If Not String.IsNullOrEmpty(objReportItem.RegleRemarquePrincipalNumInactif) Then
                         If objReportItem.RegleRemarqueSecondaireNumInactif <> objReportItem.RegleRemarquePrincipalNumInactif Then
@@ -1327,7 +1312,6 @@ Public Class MssqlPlanRulersReportEntityDAL
                 End If
 
             End If
-            '55029 - Fin
 
 
             If includeCalender Then
