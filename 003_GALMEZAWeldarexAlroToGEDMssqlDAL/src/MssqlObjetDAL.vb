@@ -396,8 +396,8 @@ Public Class MssqlObjetDAL
                    objParent.ContenuModifiePar = contenuModifiePar
                End If
 
-               '#2782 WARNING! -> DO NOT CHANGE THE OTHER DATES PROPERTIES!!!
-               UpdateObjet(objParent, False, False) '2849
+               ' WARNING! -> DO NOT CHANGE THE OTHER DATES PROPERTIES!!!
+               UpdateObjet(objParent, False, False)
            End If
 
        End Sub
@@ -412,7 +412,7 @@ Public Class MssqlObjetDAL
            ' user.
            objObjet.ConsulteLe = viewedAt
            objObjet.ConsultePar = viewedBy
-           '#2782 WARNING! -> DO NOT CHANGE THE OTHER DATES PROPERTIES!!!
+           ' WARNING! -> DO NOT CHANGE THE OTHER DATES PROPERTIES!!!
            UpdateObjet(objObjet, False, False)
            If objObjet.IDParent > 0 Then
                UpdateContentDatesOfParent(objObjet.IDParent, viewedAt, viewedBy, DateTime.MinValue, String.Empty)
