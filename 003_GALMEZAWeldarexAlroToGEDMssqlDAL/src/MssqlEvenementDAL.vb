@@ -612,21 +612,21 @@ Public Class MssqlEvenementDAL
             Select Case oEvenement.TypeObjet
                 ' DateAff takes the date column that matches the object type. Types 3 and 13
                 ' share the folder opening date. Any other type leaves DateAff unset.
-                Case 2
+                Case GEDObjetTypes.Fichier
                     oEvenement.DateAff = oEvenement.DateDocumentFichier
-                Case 3, 13
+                Case GEDObjetTypes.Dossier, GEDObjetTypes.DossierGID
                     oEvenement.DateAff = oEvenement.DateOuvertureDossier
-                Case 7
+                Case GEDObjetTypes.DocumentPhysique
                     oEvenement.DateAff = oEvenement.DateDocumentDocPhysique
-                Case 8
+                Case GEDObjetTypes.DossierPhysique
                     oEvenement.DateAff = oEvenement.DateOuvertureDossPhysique
-                Case 11
+                Case GEDObjetTypes.Email
                     oEvenement.DateAff = oEvenement.DateEmail
-                Case 12
+                Case GEDObjetTypes.Task
                     oEvenement.DateAff = oEvenement.DateTransmissionTache
             End Select
 
-            If oEvenement.TypeObjet = CStr(10) Then
+            If oEvenement.TypeObjet = CStr(GEDObjetTypes.ContenuSommaire) Then
                 ' For type 10, the container number from column 22 replaces the classification
                 ' code read from column 4.
                 If Not .IsDBNull(22) Then oEvenement.CodeClassification = EncodeString(.GetString(22))
