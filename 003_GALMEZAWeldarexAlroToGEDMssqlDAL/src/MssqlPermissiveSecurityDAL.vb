@@ -289,13 +289,13 @@ Public Class MssqlPermissiveSecurityDAL
             End If
             ' Any permission other than 1, 2 or 4 adds no grant filter. Then any row for the
             ' user or one of the groups counts as a permission.
-            If permission = 1 Then
+            If permission = ACL.PermissionType.LECTURE Then
                 'Read
                 sqlFetchPermission &= " AND GRANTREAD = '1'"
-            ElseIf permission = 2 Then
+            ElseIf permission = ACL.PermissionType.MODIFICATION Then
                 'Write
                 sqlFetchPermission &= " AND GRANTWRITE = '1'"
-            ElseIf permission = 4 Then
+            ElseIf permission = ACL.PermissionType.DESTRUCTION Then
                 'Delete
                 sqlFetchPermission &= " AND GRANTDELETE = '1'"
             End If
