@@ -1463,7 +1463,7 @@ Public Class MssqlTaskDAL
                 hasCompletedStatus = True
             Else
                 For Each status As Integer In statusList
-                    If status = 2 Then
+                    If status = Task.StatusType.Completed Then
                         hasCompletedStatus = True
                         Exit For
                     End If
@@ -1589,7 +1589,7 @@ Public Class MssqlTaskDAL
                 hasCompletedStatus = True
             Else
                 For Each status As Integer In statusList
-                    If status = 2 Then
+                    If status = Task.StatusType.Completed Then
                         hasCompletedStatus = True
                         Exit For
                     End If
