@@ -176,7 +176,6 @@ Public Class MssqlOfficeParametersDAL
     End Function
 
     Public Sub UpdateMetadataOffice(ByVal objOfficeMetadataParameter As OfficePropertiesParameter) Implements IParametresOfficeDal.UpdateMetadataOffice
-        Dim tobjOfficeMetadataParameter As OfficePropertiesParameter = CType(objOfficeMetadataParameter, OfficePropertiesParameter)
         Dim cmd As SqlCommand = Nothing
         Try
             ' Name and the creation columns are never changed by an update. An id that matches
@@ -184,20 +183,20 @@ Public Class MssqlOfficeParametersDAL
             cmd = CreateMssqlTextCommand("UPDATE pgdoc_Parametres_Office SET enabled=@enabled, ModifieLe=@ModifieLe, ModifiePar=@ModifiePar, id_modal=@idModal" & _
                                                                                  " WHERE id = @id", DataSourceConnection)
             Me.Session.BindToTransaction(cmd)
-            AddParamToCommand(cmd, "enabled", SqlDbType.NVarChar, tobjOfficeMetadataParameter.Enabled)
+            AddParamToCommand(cmd, "enabled", SqlDbType.NVarChar, objOfficeMetadataParameter.Enabled)
             ' This must run before ModifieLe and ModifiePar are read below.
-            tobjOfficeMetadataParameter.ModifyDateModifUserProperties()
-            AddParamToCommand(cmd, "Modifiele", SqlDbType.DateTime, tobjOfficeMetadataParameter.ModifieLe)
-            AddParamToCommand(cmd, "ModifiePar", SqlDbType.VarChar, tobjOfficeMetadataParameter.ModifiePar)
-            AddParamToCommand(cmd, "ID", SqlDbType.BigInt, tobjOfficeMetadataParameter.Id)
+            objOfficeMetadataParameter.ModifyDateModifUserProperties()
+            AddParamToCommand(cmd, "Modifiele", SqlDbType.DateTime, objOfficeMetadataParameter.ModifieLe)
+            AddParamToCommand(cmd, "ModifiePar", SqlDbType.VarChar, objOfficeMetadataParameter.ModifiePar)
+            AddParamToCommand(cmd, "ID", SqlDbType.BigInt, objOfficeMetadataParameter.Id)
             ' 0 is written as NULL, the same rule as on insert.
-            If tobjOfficeMetadataParameter.Id_Modal = 0 Then
+            If objOfficeMetadataParameter.Id_Modal = 0 Then
                 AddParamToCommand(cmd, "idModal", SqlDbType.Int, DBNull.Value)
             Else
-                AddParamToCommand(cmd, "idModal", SqlDbType.Int, tobjOfficeMetadataParameter.Id_Modal)
+                AddParamToCommand(cmd, "idModal", SqlDbType.Int, objOfficeMetadataParameter.Id_Modal)
             End If
             cmd.ExecuteNonQuery()
-            tobjOfficeMetadataParameter = Nothing
+            objOfficeMetadataParameter = Nothing
         Catch ex As System.Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'UpdateMetadataOffice'", ex)
             Throw
