@@ -2888,11 +2888,11 @@ Public Class MssqlTaskDAL
         Dim command As New SqlCommand()
 
         ' vérifie si transaction commencée
-        Dim tansaStarted As Boolean = True
-        ' tansaStarted is True when the caller already had a transaction, so commit and rollback
+        Dim callerHasTransaction As Boolean = True
+        ' callerHasTransaction is True when the caller already had a transaction, so commit and rollback
         ' below run only when it is False.
         If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-            tansaStarted = False
+            callerHasTransaction = False
             Session.BeginTransaction()
         End If
 
@@ -2909,12 +2909,12 @@ Public Class MssqlTaskDAL
             command.ExecuteNonQuery()
 
             ' si transaction commencée ici, on la commit
-            If tansaStarted = False Then Session.CommitTransaction()
+            If callerHasTransaction = False Then Session.CommitTransaction()
 
         Catch ex As Exception
 
             ' si transaction commencée ici, on la rollback
-            If Not tansaStarted Then Session.RollbackTransaction()
+            If Not callerHasTransaction Then Session.RollbackTransaction()
 
 
             m_logger.Error("Erreur à l'exécution de la fonction 'DeleteAllListAssignedTo'", ex)
