@@ -50,10 +50,10 @@ Public Class MssqlURLDAL
     ''' back is left to the caller.
     ''' </summary>
     Public Sub DeleteURLPermanently(obj As GEDObjet) Implements IURLDAL.DeleteURLPermanently
-        Dim transactionSartedHere As Boolean
+        Dim transactionStartedHere As Boolean
 
         If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-            transactionSartedHere = True
+            transactionStartedHere = True
             Session.BeginTransaction()
         End If
 
@@ -72,11 +72,11 @@ Public Class MssqlURLDAL
             ' transaction.
             DeleteObjetPermanently(obj)
 
-            If transactionSartedHere Then
+            If transactionStartedHere Then
                 Session.CommitTransaction()
             End If
         Catch ex As Exception
-            If transactionSartedHere Then
+            If transactionStartedHere Then
                 Session.RollbackTransaction()
             End If
 
@@ -143,10 +143,10 @@ Public Class MssqlURLDAL
     ''' </summary>
     Public Function InsertURL(ByVal newURL As URL) As URL Implements IURLDAL.InsertURL
         Dim cmdInsertURL As SqlCommand = Nothing
-        Dim transactionSartedHere As Boolean
+        Dim transactionStartedHere As Boolean
 
         If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-            transactionSartedHere = True
+            transactionStartedHere = True
             Session.BeginTransaction()
         End If
 
@@ -166,11 +166,11 @@ Public Class MssqlURLDAL
 
             cmdInsertURL.ExecuteNonQuery()
 
-            If transactionSartedHere Then
+            If transactionStartedHere Then
                 Session.CommitTransaction()
             End If
         Catch ex As Exception
-            If transactionSartedHere Then
+            If transactionStartedHere Then
                 Session.RollbackTransaction()
             End If
 
@@ -191,10 +191,10 @@ Public Class MssqlURLDAL
     ''' </summary>
     Public Sub UpdateURL(ByVal objURL As URL) Implements IURLDAL.UpdateURL
         Dim cmdUpdateURL As SqlCommand = Nothing
-        Dim transactionSartedHere As Boolean
+        Dim transactionStartedHere As Boolean
 
         If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-            transactionSartedHere = True
+            transactionStartedHere = True
             Session.BeginTransaction()
         End If
 
@@ -212,11 +212,11 @@ Public Class MssqlURLDAL
 
             cmdUpdateURL.ExecuteNonQuery()
 
-            If transactionSartedHere Then
+            If transactionStartedHere Then
                 Session.CommitTransaction()
             End If
         Catch ex As Exception
-            If transactionSartedHere Then
+            If transactionStartedHere Then
                 Session.RollbackTransaction()
             End If
 
