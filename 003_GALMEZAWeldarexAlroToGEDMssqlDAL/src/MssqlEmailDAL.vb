@@ -151,8 +151,8 @@ Public Class MssqlEmailDAL
                 ' Each value was appended with a trailing space. The last one is dropped so
                 ' the split yields no empty entry, which CLng would reject.
                 sb.Remove(sb.Length - 1, 1)
-                Dim daraIds As String = sb.ToString()
-                Dim Ids = daraIds.Split(" "c)
+                Dim dataIds As String = sb.ToString()
+                Dim Ids = dataIds.Split(" "c)
                 For Each id In Ids
                     ' Each data row gets its own transaction only when this method started the
                     ' first one. Inside a caller's transaction, the deletes join it.
