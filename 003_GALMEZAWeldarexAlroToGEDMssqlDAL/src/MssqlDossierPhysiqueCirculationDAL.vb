@@ -122,9 +122,9 @@ Public Class MssqlDossierPhysiqueCirculationDAL
     ''' value, so rows with no planned return come last.
     ''' </summary>
     Public Overrides Function GetDernierEmprunt(ByVal idtype As Long) As Circulation
-        Dim rtemp As String = "SELECT " + selectCirculationBase2 + ", IDDOSSIERPHYSIQUE " +
+        Dim query As String = "SELECT " + selectCirculationBase2 + ", IDDOSSIERPHYSIQUE " +
            "FROM (SELECT Row_Number() Over(ORDER BY C.RETOURPREVU DESC) as RowNum, " & selectCirculationBase & ", " & "CIRCULATIONADOSSIERPHYSIQUE.IDDOSSIERPHYSIQUE " & fromCirculationBase & "INNER JOIN SYGID_CIRCULATIONADOSSIERPHYS CIRCULATIONADOSSIERPHYSIQUE ON C.IDCIRCULATION = CIRCULATIONADOSSIERPHYSIQUE.IDCIRCULATION WHERE CIRCULATIONADOSSIERPHYSIQUE.IDDOSSIERPHYSIQUE = @idType AND C.RESERVATIONEMPRUNT = 'L') as ObjetInfo WHERE(RowNum = 1)"
-        Dim l As List(Of Circulation) = GetListCirculationSelect(idtype, rtemp)
+        Dim l As List(Of Circulation) = GetListCirculationSelect(idtype, query)
         If l.Count > 0 Then
             Return l(0)
         End If
