@@ -128,7 +128,7 @@ Public Class MssqlOfficeParametersDAL
     End Function
 
     Public Function SaveMetadataOffice(ByVal newOfficeMetadataParameter As OfficePropertiesParameter) As OfficePropertiesParameter Implements IParametresOfficeDal.SaveMetadataOffice
-        Dim objOfficeMetadataParameter As OfficePropertiesParameter = CType(newOfficeMetadataParameter, OfficePropertiesParameter)
+        Dim objOfficeMetadataParameter As OfficePropertiesParameter = newOfficeMetadataParameter
         Dim cmd As SqlCommand = Nothing
         Try
             cmd = CreateMssqlTextCommand("INSERT INTO pgdoc_Parametres_Office ( ENABLED, NAME, CREELE, CREEPAR, MODIFIELE, MODIFIEPAR, ID_MODAL) " & _
