@@ -39,7 +39,7 @@ Public Class AjouterCodeClassificationCommand
         Dim tr As Boolean
         Try
             'Gestion des transactions
-            If m_ObjSession.TransactionState = 1 Then 'Not Started
+            If m_ObjSession.TransactionState = DALSession.TransactionStates.NoTransaction Then 'Not Started
                 tr = True
                 m_ObjSession.BeginTransaction()
             End If

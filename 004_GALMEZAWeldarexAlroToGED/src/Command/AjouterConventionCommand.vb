@@ -115,7 +115,7 @@ Public Class AjouterConventionCommand
         Try
 
             'Gestion des transactions
-            If mObjSession.TransactionState = 1 Then 'Not Started
+            If mObjSession.TransactionState = DALSession.TransactionStates.NoTransaction Then 'Not Started
                 tr = True
                 mObjSession.BeginTransaction()
             End If
@@ -230,7 +230,7 @@ Public Class AjouterConventionCommand
                 mObjSession.CommitTransaction()
             End If
         Catch ex As Exception
-            If tr = True And mObjSession.TransactionState = 0 Then
+            If tr = True And mObjSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                 mObjSession.RollbackTransaction()
             End If
             Throw New CommandException("L'erreur suivante s'est produite à l'exécution de la commande 'AjouterDossier': " & ex.Message, ex)

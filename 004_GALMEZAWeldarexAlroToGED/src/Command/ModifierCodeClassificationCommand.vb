@@ -33,7 +33,7 @@ Public Class ModifierCodeClassificationCommand
         Dim tr As Boolean
         Try
             'Gestion des transactions
-            If m_ObjSession.TransactionState = 1 Then 'Not Started
+            If m_ObjSession.TransactionState = DALSession.TransactionStates.NoTransaction Then 'Not Started
                 tr = True
                 m_ObjSession.BeginTransaction()
             End If

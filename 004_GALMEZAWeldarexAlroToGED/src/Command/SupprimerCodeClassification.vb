@@ -42,9 +42,8 @@ Public Class SupprimerCodeClassification
     ''' <remarks></remarks>
     Public Overrides Sub Executer()
         Dim tr As Boolean
-        ' State 1 means no transaction has started. Only then does this command open one and end
-        ' it.
-        If m_ObjSession.TransactionState = 1 Then 'Not Started
+        ' Only when no transaction has started does this command open one and end it.
+        If m_ObjSession.TransactionState = Commun.DAL.DALSession.TransactionStates.NoTransaction Then 'Not Started
             tr = True
             m_ObjSession.BeginTransaction()
         End If

@@ -45,7 +45,7 @@ Public Class SupprimerConventionCommand
 #End Region
 
         Catch ex As Exception
-            If tr And mObjSession.TransactionState = 0 Then
+            If tr And mObjSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                 mObjSession.RollbackTransaction()
             End If
             Throw New CommandException("L'erreur suivante s'est produite à l'exécution de la commande 'SupprimerConvention': " & ex.Message, ex)
