@@ -111,13 +111,13 @@ Namespace Command
             Catch ex As DossierGIDUnitAdmException
                 ' Rolls back only a transaction this command opened and that is not already rolled
                 ' back. The exception is then logged and rethrown as is.
-                If localTransactionStarted And mObjSession.TransactionState = DALSession.TransactionStates.NoTransaction = 0 Then
+                If localTransactionStarted And mObjSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                     mObjSession.RollbackTransaction()
                 End If
                 m_logger.Error(ex.Message, ex)
                 Throw
             Catch ex As ErreurValidationMetadonneeException
-                If localTransactionStarted And mObjSession.TransactionState = DALSession.TransactionStates.NoTransaction = 0 Then
+                If localTransactionStarted And mObjSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                     mObjSession.RollbackTransaction()
                 End If
                 m_logger.Error(ex.Message, ex)
@@ -125,7 +125,7 @@ Namespace Command
             Catch ex As Exception
                 ' Any other error gets the same rollback rule, is logged, and is then wrapped in a
                 ' CommandException that names the command.
-                If localTransactionStarted And mObjSession.TransactionState = DALSession.TransactionStates.NoTransaction = 0 Then
+                If localTransactionStarted And mObjSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                     mObjSession.RollbackTransaction()
                 End If
                 m_logger.Error("L'erreur suivante s'est produite à l'exécution de la commande 'AjouterDossier'", ex)
@@ -227,7 +227,7 @@ Namespace Command
                     mObjSession.CommitTransaction()
                 End If
             Catch ex As DossierGIDUnitAdmException
-                If localTransactionStarted And mObjSession.TransactionState = DALSession.TransactionStates.NoTransaction = 0 Then
+                If localTransactionStarted And mObjSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                     mObjSession.RollbackTransaction()
                 End If
                 m_logger.Error(ex.Message, ex)
@@ -235,13 +235,13 @@ Namespace Command
                 ' no inner exception.
                 Throw New DossierGIDUnitAdmException(ex.Message)
             Catch ex As ErreurValidationMetadonneeException
-                If localTransactionStarted And mObjSession.TransactionState = DALSession.TransactionStates.NoTransaction = 0 Then
+                If localTransactionStarted And mObjSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                     mObjSession.RollbackTransaction()
                 End If
                 m_logger.Error(ex.Message, ex)
                 Throw
             Catch ex As Exception
-                If localTransactionStarted And mObjSession.TransactionState = DALSession.TransactionStates.NoTransaction = 0 Then
+                If localTransactionStarted And mObjSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                     mObjSession.RollbackTransaction()
                 End If
                 m_logger.Error("L'erreur suivante s'est produite à l'exécution de la commande 'ModifierDossier'", ex)
