@@ -216,11 +216,7 @@ Public Class AjouterConventionCommand
             ' transaction as the folder and the convention.
             objParamContexteDAL.InsererUnNouveauParametre(objParam)
 
-            ' BUG ALROTO-300
-            ' Ajout des parametres de courriel pour les tâches automatiques
-            ' Dans le cas d'une nouvelle convention
-
-            ' Information supplementaire pour la cloture automatique de dossier
+            ' Demande la création de l'index de recherche de la nouvelle convention
             Dim objSendClotureMsgCommand As SendConventionCreationMessageCommand = New SendConventionCreationMessageCommand(objConvention.ID, mObjSession)
             ' The notice uses the same session and runs before the commit, so an error there
             ' reaches the Catch before anything is committed.

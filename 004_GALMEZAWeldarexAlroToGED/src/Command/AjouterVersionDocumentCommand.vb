@@ -190,7 +190,6 @@ Namespace Command
                     .IDParent = mDocumentID
                     .TailleOctet = mStreamLength
 
-                    'La ligne ci-dessous a été ajoutée pour régler le bug 2408 qui avait été entraîné par l'implémentation finale de la fonctionnalité 1167 (1395)
                     'Étant donné que la version courrante sera obsolète lors de la sauvegarde de cette nouvelle version, il faut copier l'état des résolutions sur cette version
                     If GED.DAL.Parametres.GetParamIsCspConv(mObjSession, mObjVersionFichier.IdConvention) AndAlso Not .ResolutionGenerated Then
                         Try

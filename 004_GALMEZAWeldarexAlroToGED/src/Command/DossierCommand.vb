@@ -41,7 +41,7 @@ Namespace Command
 #Region "Methodes"
         ''' <summary>
         ''' Opens its own transaction only when the session has none pending, that is, when the
-        ''' state is Committed. Otherwise every step joins the caller's transaction, and the caller
+        ''' state is NoTransaction. Otherwise every step joins the caller's transaction, and the caller
         ''' decides whether to commit or roll back.
         ''' </summary>
         Public Overrides Sub Executer()

@@ -36,10 +36,9 @@ Public Class SupprimerConventionCommand
             Dim lngDossierId As Long = objConvention.DossierId
             objConvention.Delete(mObjSession) 'Éffacer la convention
 
-#Region "BUG ALROTO-301"
+#Region "Message de suppression de la convention pour l'indexation"
 
-            'Cloture automatique de dossier
-            'Configuration à l'initalisation
+            'Demande la suppression de l'index de recherche de la convention
             Dim objSendClotureMsgCommand As SendConventionDeletionMessageCommand = New SendConventionDeletionMessageCommand(mID, mObjSession)
             objSendClotureMsgCommand.Executer()
 #End Region
