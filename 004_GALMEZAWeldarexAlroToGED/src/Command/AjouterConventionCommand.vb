@@ -217,10 +217,10 @@ Public Class AjouterConventionCommand
             objParamContexteDAL.InsererUnNouveauParametre(objParam)
 
             ' Demande la création de l'index de recherche de la nouvelle convention
-            Dim objSendClotureMsgCommand As SendConventionCreationMessageCommand = New SendConventionCreationMessageCommand(objConvention.ID, mObjSession)
+            Dim objSendCreationMsgCommand As SendConventionCreationMessageCommand = New SendConventionCreationMessageCommand(objConvention.ID, mObjSession)
             ' The notice uses the same session and runs before the commit, so an error there
             ' reaches the Catch before anything is committed.
-            objSendClotureMsgCommand.Executer()
+            objSendCreationMsgCommand.Executer()
 
             If tr Then
                 mObjSession.CommitTransaction()

@@ -351,12 +351,12 @@ Namespace Command
 
                 ' The Indexation setting is not checked here. Messages are added one at a time, so
                 ' those before a failing AddMessage have already been handed to the DAL.
-                For Each mObjectID As Long In mdocList
+                For Each objectID As Long In mdocList
 
                     Dim message As IndexationServiceMessage
 
                     'Créer le message d'envoi
-                    message = New IndexationServiceMessage(mObjectID, IndexationServiceMessage.IndexationTasks.BuildIndexWithCriteria, mConventionID)
+                    message = New IndexationServiceMessage(objectID, IndexationServiceMessage.IndexationTasks.BuildIndexWithCriteria, mConventionID)
 
                     'Envoyer le message
                     dal.AddMessage(message)

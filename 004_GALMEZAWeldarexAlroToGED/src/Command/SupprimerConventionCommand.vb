@@ -39,8 +39,8 @@ Public Class SupprimerConventionCommand
 #Region "Message de suppression de la convention pour l'indexation"
 
             'Demande la suppression de l'index de recherche de la convention
-            Dim objSendClotureMsgCommand As SendConventionDeletionMessageCommand = New SendConventionDeletionMessageCommand(mID, mObjSession)
-            objSendClotureMsgCommand.Executer()
+            Dim objSendDeletionMsgCommand As SendConventionDeletionMessageCommand = New SendConventionDeletionMessageCommand(mID, mObjSession)
+            objSendDeletionMsgCommand.Executer()
 #End Region
 
         Catch ex As Exception

@@ -53,7 +53,7 @@ Namespace Command
             Dim lVersionFichier As VersionFichier = Nothing
             Dim lDocumentID As Long
             Dim lConventionID As Long
-            Dim lVersionFichierCourante As Long
+            Dim lVersionFichierCouranteID As Long
             Try
                 If mObjSession.TransactionState = DALSession.TransactionStates.NoTransaction Then
                     lNewTransaction = True
@@ -67,7 +67,7 @@ Namespace Command
                 lVersionFichier = lDALDocument.FetchVersionFichier(mVersionFichierID, True)
                 lDocumentID = lVersionFichier.IdFichier
                 lConventionID = lVersionFichier.IdConvention
-                lVersionFichierCourante = lDALDocument.FetchVersionFichierCourrante(lDocumentID, True, False).ID
+                lVersionFichierCouranteID = lDALDocument.FetchVersionFichierCourrante(lDocumentID, True, False).ID
 
                 ' Both checks run before DeleteVersionFichier, so a refused deletion changes
                 ' nothing.
@@ -81,7 +81,7 @@ Namespace Command
 
                 lDALDocument.DeleteVersionFichier(lVersionFichier)
                 ' An indexing request is sent only when the deleted version was the current one.
-                If lVersionFichierCourante = mVersionFichierID Then
+                If lVersionFichierCouranteID = mVersionFichierID Then
                     Dim sendIndexingRequestCommand As New SendIndexingRequestCommand(lDocumentID, lConventionID, mObjSession)
                     sendIndexingRequestCommand.Executer()
                 End If
@@ -112,10 +112,10 @@ Namespace Command
         ''' <summary>
         ''' Same rule as the add command: "plan.v2.DWG" gives "DWG", a name without a dot gives "".
         ''' </summary>
-        Private Function GetExtension(ByVal mFileName As String) As String
+        Private Function GetExtension(ByVal fileName As String) As String
             Dim stringExtension As String = ""
-            If Not String.IsNullOrEmpty(mFileName) AndAlso mFileName.Contains(".") Then
-                stringExtension = mFileName.Substring(mFileName.LastIndexOf(".") + 1, mFileName.Length - (mFileName.LastIndexOf(".") + 1))
+            If Not String.IsNullOrEmpty(fileName) AndAlso fileName.Contains(".") Then
+                stringExtension = fileName.Substring(fileName.LastIndexOf(".") + 1, fileName.Length - (fileName.LastIndexOf(".") + 1))
             End If
             Return stringExtension
         End Function
