@@ -17,13 +17,13 @@ Namespace Command
     ''' --------------------------------------------------------------------------
     Public Class AjouterVersionDocumentCommand
         Inherits AbstractCommand
+        Private mDocumentID As Long
+        Private mObjVersionFichier As VersionFichier
+        Private mInputStream As IO.Stream
         ''' <summary>
         ''' The caller supplies this length and it is stored as TailleOctet; it is never measured
         ''' from the stream, and as an Integer it cannot exceed Integer.MaxValue.
         ''' </summary>
-        Private mDocumentID As Long
-        Private mObjVersionFichier As VersionFichier
-        Private mInputStream As IO.Stream
         Private mStreamLength As Integer
         Private mUser As String
         Private mObjSession As DALSession

@@ -16,10 +16,10 @@ Namespace Command
         Inherits AbstractCommand
 
 
+        Private mObjSession As DALSession
         ''' <summary>
         ''' Only the ID is kept; the version is reloaded inside the transaction when Executer runs.
         ''' </summary>
-        Private mObjSession As DALSession
         Private mVersionFichierID As Long
 
 
