@@ -287,7 +287,6 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.GenSecurOnWorkflow
             listHistoryParams.Add(paramH)
 
-            'Evolution #7867, #7866 et #8034
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
 
@@ -354,7 +353,6 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.ExpirationMFA
             listHistoryParams.Add(paramH)
 
-            'Evolution #6487
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.AzureADAlrotoAccountLogin = True Then
@@ -376,7 +374,6 @@ Namespace DAL
 
             paramH.ColumnTitle = My.Resources.Parametres.HideDeniedObjects
             listHistoryParams.Add(paramH)
-            'fiche 9514 
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
 
@@ -427,7 +424,7 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.ValidateGIDUnitAdm
             listHistoryParams.Add(paramH)
 
-            'Fiche #14584 - Ajout de l'option "Verrou d'édition"
+            'Ajout de l'option "Verrou d'édition"
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
 
@@ -439,7 +436,7 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.VerrouEdition
             listHistoryParams.Add(paramH)
 
-            'Fiche #14581 - Ajout de l'option "Verrouillage automatique"
+            'Ajout de l'option "Verrouillage automatique"
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
 
@@ -491,7 +488,7 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.UpdateDateDocument
             listHistoryParams.Add(paramH)
 
-            'Evolution #7112 Ajout de deux parametres dans le bordereau d'archivage physique - Ajout des parametres dans HISTORY
+            'Ajout de deux parametres dans le bordereau d'archivage physique - Ajout des parametres dans HISTORY
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             ' Text settings are assigned as they stand, with no empty-string substitution for
@@ -523,7 +520,7 @@ Namespace DAL
             paramH.ColumnValue = unParametre.EnvoieCourrielPredefini
             paramH.ColumnTitle = My.Resources.Parametres.EnvoieCourrielPredefini
             listHistoryParams.Add(paramH)
-            'Fin évolution #7112
+            'Fin des deux parametres du bordereau d'archivage physique
 
             'ajout FS
             paramH = New History()
@@ -547,7 +544,7 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.FolderBookmark
             listHistoryParams.Add(paramH)
 
-            ' Evolution 8709 - Ordre de fonction des copies physiques
+            ' Ordre de fonction des copies physiques
             ' Ajout de ManageNumericCopy
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
@@ -559,14 +556,13 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.ManageNumericCopy
             listHistoryParams.Add(paramH)
 
-            'Fiche 7620 - Ajout d'un parametre dans Maximiser la longueur des titres du dossier physique 
+            'Ajout d'un parametre dans Maximiser la longueur des titres du dossier physique
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             paramH.ColumnValue = unParametre.MaxLengthTitleDocPhysique.ToString
             paramH.ColumnTitle = My.Resources.Parametres.MaxLengthTitleDocPhysique
             listHistoryParams.Add(paramH)
 
-            'End Fiche 7620
 
             Try
                 ' The whole row sits in a Try. If any id fails to convert or any lookup throws,
@@ -574,7 +570,7 @@ Namespace DAL
                 ' rows are still saved.
                 paramH = New History
                 paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
-                'Evolution #7867, #7866 - Correction - split avec un separateur propre à chaque parametre lors de la sauvegarde des parametres
+                'Split avec un separateur propre à chaque parametre lors de la sauvegarde des parametres
                 'Les ids sont donc separés par une virgule et ont êtes inseré dans la table IDsHiddenInFolderMangtView
                 If Not String.IsNullOrEmpty(unParametre.HideIMDFolderGM) Then
                     ' HideIMDFolderGM holds object ids separated by commas. Each id is replaced by
@@ -639,7 +635,7 @@ Namespace DAL
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
 
-            '11369 - Parametre generé automatiquement lors de la creation de la convention/ possibilité désactivé dans la recherche avancé - besoin masqué le code de classification pour la securité 
+            'Parametre generé automatiquement lors de la creation de la convention/ possibilité désactivé dans la recherche avancé - besoin masqué le code de classification pour la securité
             paramH.ColumnValue = unParametre.ClasMasqueCodeClassification.ToString
             paramH.ColumnTitle = My.Resources.Parametres.MasqueCodeClass
 
@@ -694,7 +690,7 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.ActivationNoSeqFichier
             listHistoryParams.Add(paramH)
 
-            'Fiche 7353 - Validation du ClasCodeAvecPlan - Ajout d'un parametre dans la creation de la convention- Activer le controle du code par rapport au plan de classification
+            'Validation du ClasCodeAvecPlan - Ajout d'un parametre dans la creation de la convention- Activer le controle du code par rapport au plan de classification
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.IsClasValidCodeAvecPlan = True Then
@@ -705,7 +701,6 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.ValidationCodePlanClass
             listHistoryParams.Add(paramH)
 
-            'Fiche 8618
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.IsClasModifPeriodesConservation = True Then
@@ -716,7 +711,7 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.ModifPeriodesCons
             listHistoryParams.Add(paramH)
 
-            'Début - Fiche 7474 - Validation de la durée avec calendrier - charger paramètre dans Parametres - on charge le paramètre dans parametres ModuleManagement.vb
+            'Début - Validation de la durée avec calendrier - charger paramètre dans Parametres - on charge le paramètre dans parametres ModuleManagement.vb
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.IsClasValidDureeAvecCalendrier = True Then
@@ -726,9 +721,9 @@ Namespace DAL
             End If
             paramH.ColumnTitle = My.Resources.Parametres.ValidationDureeCal
             listHistoryParams.Add(paramH)
-            'Fin - Fiche 7474 - Validation de la durée avec calendrier
+            'Fin - Validation de la durée avec calendrier
 
-            ' [GLPI 9133] Ajouter paramètres pour generer titre automatique pour le plan de classif
+            ' Paramètres pour generer titre automatique pour le plan de classif
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
 
@@ -827,7 +822,7 @@ Namespace DAL
             listHistoryParams.Add(paramH)
             'Fin annnee tampon
 
-            'Ajout de ManualRuleOnObject dans l'historique des paramètres (suite à Evolution 8115)
+            'Ajout de ManualRuleOnObject dans l'historique des paramètres
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
 
@@ -886,7 +881,6 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.MustHaveOpenCloseDate
             listHistoryParams.Add(paramH)
 
-            'Fiche 12575 - Ajout du parametre
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.ValidateClosingDateOpenPeriod = True Then
@@ -1033,7 +1027,7 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.DeclasConfidentSAINA_ELEC
             listHistoryParams.Add(paramH)
 
-            ' Evolution 8707 - Ajout de ManageContainer
+            ' Ajout de ManageContainer
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.IsManageContainer = True Then
@@ -1044,14 +1038,14 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.ManageContainer
             listHistoryParams.Add(paramH)
 
-            ' Evolution 8706 - Ajout de DepDelaiEmprunt
+            ' Ajout de DepDelaiEmprunt
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             paramH.ColumnValue = unParametre.DepDelaiEmprunt.ToString
             paramH.ColumnTitle = My.Resources.Parametres.DepDelaiEmprunt
             listHistoryParams.Add(paramH)
 
-            ' Evolution 8706 - Ajout de DepValiderLocalisation
+            ' Ajout de DepValiderLocalisation
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.IsDepValiderLocalisation = True Then
@@ -1062,14 +1056,14 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.DepValiderLocalisation
             listHistoryParams.Add(paramH)
 
-            ' Evolution 8706 - Ajout de DepNbreSegments
+            ' Ajout de DepNbreSegments
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             paramH.ColumnValue = unParametre.DepNbreSegments.ToString
             paramH.ColumnTitle = My.Resources.Parametres.DepNbreSegments
             listHistoryParams.Add(paramH)
 
-            ' Evolution 8706 - Ajout de InformationsParDepot
+            ' Ajout de InformationsParDepot
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.IsInformationsParDepot = True Then
@@ -1080,21 +1074,21 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.InformationsParDepot
             listHistoryParams.Add(paramH)
 
-            ' Evolution 8706 - Ajout de DepMasqueLocalisation
+            ' Ajout de DepMasqueLocalisation
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             paramH.ColumnValue = unParametre.DepMasquelocalisation
             paramH.ColumnTitle = My.Resources.Parametres.DepMasqueLocalisation
             listHistoryParams.Add(paramH)
 
-            ' Evolution 8706 - Ajout de DepMasqueNoContenant
+            ' Ajout de DepMasqueNoContenant
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             paramH.ColumnValue = unParametre.DepMasqueNoContenant
             paramH.ColumnTitle = My.Resources.Parametres.DepMasqueNoContenant
             listHistoryParams.Add(paramH)
 
-            ' Evolution 8706 - Ajout de DepGenererNoContenant
+            ' Ajout de DepGenererNoContenant
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.IsDepGenererNoContenant = True Then
@@ -1105,7 +1099,7 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.DepGenererNoContenant
             listHistoryParams.Add(paramH)
 
-            'Evolution #7730 - Ajout de ModelTask (V_4.1.3.0)
+            'Ajout de ModelTask
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.IsModelTask = True Then
@@ -1116,9 +1110,8 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.ModelTask
 
             listHistoryParams.Add(paramH)
-            'Fin Evolution #7730
 
-            '#ID9179 - Bloquer l'ajout manuel de tache sur un objet
+            'Bloquer l'ajout manuel de tache sur un objet
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.CantAddTaskOnObjet = True Then
@@ -1130,7 +1123,7 @@ Namespace DAL
 
             listHistoryParams.Add(paramH)
 
-            'Evol 5604 - Ajouter la possibilité du verrouillage de la tache
+            'Possibilité du verrouillage de la tache
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.IsAutoLockTask = True Then
@@ -1141,9 +1134,8 @@ Namespace DAL
 
             paramH.ColumnTitle = My.Resources.Parametres.AutoLockTask
             listHistoryParams.Add(paramH)
-            'Fin modif 
 
-            'Evolution #7680 (Fiche d'évolution) - Valider que le document principal est présent avant de completer une tache
+            'Valider que le document principal est présent avant de completer une tache
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.IsValidMainDocTask = True Then
@@ -1156,9 +1148,8 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.ValidMainDocTask
 
             listHistoryParams.Add(paramH)
-            'Fin Evolution #7680
 
-            'Evolution #7752 (Fiche d'évolution) DEV - Ajouter la capacité du système à créer un courriel lorsque l'on demande une signature électronique (ajout du nouveau paramétre)
+            'Capacité du système à créer un courriel lorsque l'on demande une signature électronique
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.IsAutoBuildSendEmail = True Then
@@ -1171,9 +1162,8 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.AutoBuildSendEmail
 
             listHistoryParams.Add(paramH)
-            'Fin Evolution #7752
 
-            'Evolution #7990 - Ajouter un champs "Numéro de la tâche" dans la tâche (V_4.1.6.0)
+            'Champ "Numéro de la tâche" dans la tâche
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.TaskNumberActivate = True Then
@@ -1186,18 +1176,16 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.TaskNumberActivate
 
             listHistoryParams.Add(paramH)
-            'Fin Evolution #7990
 
-            'Evolution #7998 Ajouter la possibilité aux administrateurs d'édite le label "Tache" (V_4.1.6.0)
+            'Possibilité aux administrateurs d'éditer le label "Tache"
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             paramH.ColumnValue = unParametre.LabelForFirstLevelTask
             paramH.ColumnTitle = My.Resources.Parametres.LabelForFirstLevelTask
 
             listHistoryParams.Add(paramH)
-            'Evolution #7998 FIn
 
-            'Evolution #7156 - Ajouter la sécurisation sur une action d'une tache
+            'Sécurisation sur une action d'une tache
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.SecurityOnTaskDates = True Then
@@ -1210,7 +1198,7 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.SecurityOnTaskDates
 
             listHistoryParams.Add(paramH)
-            'Evolution #7999 - Permettre le regroupement des taches et surtout de permettre une sous-tache après la date d'échéance
+            'Permettre le regroupement des taches et surtout de permettre une sous-tache après la date d'échéance
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.AddChildTaskAfterDueDate = True Then
@@ -1223,8 +1211,7 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.AddChildTaskAfterDueDate
 
             listHistoryParams.Add(paramH)
-            'End Evolution 
-            'Evolution #8015 - Permettre de completer une tache parent meme si toutes ses sous taches ne sont pas complétés
+            'Permettre de completer une tache parent meme si toutes ses sous taches ne sont pas complétés
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.CloseTaskAnytime = True Then
@@ -1237,9 +1224,8 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.CloseTaskAnytime
 
             listHistoryParams.Add(paramH)
-            'End Evolution 
             'CSP INBOX ID
-            ' Ajout du parametre pour voir si la piece jointe dupliquer de la tache doit être recopier dans un dossier des formulaire cspfolder - 3.08.10.DEV
+            ' Ajout du parametre pour voir si la piece jointe dupliquer de la tache doit être recopier dans un dossier des formulaire cspfolder
             Try
                 ' The folder id is recorded as a readable path, not a number. A failure in the
                 ' path lookup drops only this row, through the empty Catch.
@@ -1268,7 +1254,7 @@ Namespace DAL
             'END CSP INBOX ID
 
             'CSP FORMS ID
-            ' Ajout du parametre pour voir si la piece jointe dupliquer de la tache doit être recopier dans un dossier des formulaire cspfolder - 3.08.10.DEV
+            ' Ajout du parametre pour voir si la piece jointe dupliquer de la tache doit être recopier dans un dossier des formulaire cspfolder
             Try
                 ' Same handling as CspInboxID: a path for ids above 0, empty otherwise, and the
                 ' row is dropped if the lookup throws.
@@ -1291,7 +1277,7 @@ Namespace DAL
             End Try
             'END CSP FORMS ID
 
-            ' Ajout du parametre pour voir si la piece jointe dupliquer de la tache doit être recopier dans un dossier des formulaire cspfolder - 3.08.10.DEV
+            ' Ajout du parametre pour voir si la piece jointe dupliquer de la tache doit être recopier dans un dossier des formulaire cspfolder
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.CspInboxAfterNewFomSave = True Then
@@ -1306,7 +1292,6 @@ Namespace DAL
 
             'fin pièce jointe tache
 
-            'Fiche #7856
             Try
                 ' The template is recorded by its title. Ids of 0 or below give an empty value. A
                 ' lookup that throws drops only this row.
@@ -1328,7 +1313,6 @@ Namespace DAL
             End Try
 
 
-            'Fiche #7856
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.StyleSectionBold = True Then
@@ -1340,7 +1324,6 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.StyleSectionBold
             listHistoryParams.Add(paramH)
 
-            'Fiche #7856
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.StyleSectionUnderline = True Then
@@ -1352,7 +1335,6 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.StyleSectionUnderline
             listHistoryParams.Add(paramH)
 
-            'Fiche #7856
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.StyleSectionItalic = True Then
@@ -1494,7 +1476,6 @@ Namespace DAL
 
             listHistoryParams.Add(paramH)
 
-            'Fiche: 8139
             Try
                 Dim templateGid As GEDObjet
                 Dim templateResolutionTitle As String
@@ -1527,7 +1508,6 @@ Namespace DAL
 
             listHistoryParams.Add(paramH)
 
-            'Fiche: 9453
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             paramH.ColumnValue = unParametre.NextNumPageMinutes.ToString
@@ -1575,7 +1555,6 @@ Namespace DAL
 
             listHistoryParams.Add(paramH)
 
-            'Fiche: 9453
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             paramH.ColumnValue = unParametre.ResolutionWordingMinutes
@@ -1583,7 +1562,7 @@ Namespace DAL
 
             listHistoryParams.Add(paramH)
 
-            'Heure de debut des reunions - Fiche #7856
+            'Heure de debut des reunions
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.StartTimeAndDuration = True Then
@@ -1607,7 +1586,6 @@ Namespace DAL
 
             listHistoryParams.Add(paramH)
 
-            'Evolution 7456C
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.ExtractContentForm = True Then
@@ -1620,9 +1598,8 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.ExtractContentForm
 
             listHistoryParams.Add(paramH)
-            'Evolution 7456C
 
-            'Evolution #7773 - Ajout d'un parametre a l'interface AdminGED
+            'Ajout d'un parametre a l'interface AdminGED
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.GenerateSubSectionBookmark = True Then
@@ -1634,7 +1611,7 @@ Namespace DAL
 
             listHistoryParams.Add(paramH)
 
-            'Evolution #8009 - Ajout d'un parametre de tache Agenda a l'interface AdminGED
+            'Ajout d'un parametre de tache Agenda a l'interface AdminGED
             Try
                 paramH = New History()
                 paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
@@ -1655,42 +1632,36 @@ Namespace DAL
             Catch ex As Exception
             End Try
 
-            'Fiche #7822
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             paramH.ColumnValue = unParametre.TitleModelMetaCSP
             paramH.ColumnTitle = My.Resources.Parametres.TitleModelMetaCSP
             listHistoryParams.Add(paramH)
 
-            'Fiche #7822
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             paramH.ColumnValue = unParametre.ScheduleMetaValue
             paramH.ColumnTitle = My.Resources.Parametres.ScheduleMetaValue
             listHistoryParams.Add(paramH)
 
-            'Fiche #7822
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             paramH.ColumnValue = unParametre.DiaryMetaValue
             paramH.ColumnTitle = My.Resources.Parametres.DiaryMetaValue
             listHistoryParams.Add(paramH)
 
-            'Fiche #7822
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             paramH.ColumnValue = unParametre.ResoMetaValue
             paramH.ColumnTitle = My.Resources.Parametres.ResoMetaValue
             listHistoryParams.Add(paramH)
 
-            'Fiche #7822
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             paramH.ColumnValue = unParametre.PVMetaValue
             paramH.ColumnTitle = My.Resources.Parametres.PVMetaValue
             listHistoryParams.Add(paramH)
 
-            'Fiche #7822
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.LineReturnCommentReso = True Then
@@ -1701,7 +1672,7 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.LineReturnCommentReso
             listHistoryParams.Add(paramH)
 
-            'Ajout du parametre de securité - Transfer de document a l'extérieur de la convention par le CSP - 3.09.02.dev
+            'Ajout du parametre de securité - Transfer de document a l'extérieur de la convention par le CSP
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             Dim transferDocConvention As Convention
@@ -1773,7 +1744,6 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.ShowFormPreview
             listHistoryParams.Add(paramH)
 
-            'Dev - Secondaire - #9543
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If (unParametre.GeneratePrincipalPoints = True) Then
@@ -1785,7 +1755,7 @@ Namespace DAL
             listHistoryParams.Add(paramH)
 
 
-            ' Evolution #9664 - Gid Contenant Parametre Visionneuse
+            ' Gid Contenant Parametre Visionneuse
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If (unParametre.ActivateFileViewerGC = True) Then
@@ -1796,7 +1766,7 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.ActivateFileViewerGC
             listHistoryParams.Add(paramH)
 
-            'Ajout du parametre activer/desactiver dans CSP-3.13.03
+            'Ajout du parametre activer/desactiver dans CSP
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If (unParametre.ActivateTaskModelMetadata = True) Then
@@ -1807,7 +1777,7 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.ActivateTaskModelMetadata
             listHistoryParams.Add(paramH)
 
-            'Evolution #8010 (Fiche d'évolution) - Ajouter deux fonctionnalites de Delegation
+            'Deux fonctionnalites de Delegation
             'Ajout des paramétres de regle sur la delegation
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
@@ -1858,7 +1828,7 @@ Namespace DAL
             End If
             paramH.ColumnTitle = My.Resources.Parametres.DelegationGrantPermissions
             listHistoryParams.Add(paramH)
-            'Fin Evolution #8010
+            'Fin des paramétres de regle sur la delegation
 
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
@@ -1870,7 +1840,7 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.AddAttachmentsInMergePreview
             listHistoryParams.Add(paramH)
 
-            'Evolution: Ajout du paramètre pour l'option de nb par séquence et nb global -Bug #1856 et Bug #1857 (3.16.05)
+            'Ajout du paramètre pour l'option de nb par séquence et nb global
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.OpNoSequenceClassification = True Then
@@ -1906,7 +1876,7 @@ Namespace DAL
             listHistoryParams.Add(paramH)
 
 
-            '*** V_1.5.0.0 27/09/2012 Évolution #6641 Signature automatique **********
+            '*** Signature automatique **********
 
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
@@ -1960,7 +1930,7 @@ Namespace DAL
             listHistoryParams.Add(paramH)
             '********************
 
-            '*** Ajout de la fermeture des sous taches lors de la complétion d'une tache' 29-Mars-2013 ***
+            '*** Ajout de la fermeture des sous taches lors de la complétion d'une tache ***
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.CloseSubTasksOnComplete = True Then
@@ -1972,7 +1942,7 @@ Namespace DAL
             listHistoryParams.Add(paramH)
             '********************
 
-            '[10573] Ajout du paramètre BlockEditFormInApproval pour verrouiller le formulaire lors de la circulation - Jira 10573
+            'Ajout du paramètre BlockEditFormInApproval pour verrouiller le formulaire lors de la circulation
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             If unParametre.BlockEditFormInApproval = True Then
@@ -1983,7 +1953,7 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.BlockEditFormInApproval
             listHistoryParams.Add(paramH)
 
-            '[10662] Ajout du paramètre CalCalDatObj365ASA Date de référence pour Obj365 lors de la création (DateCreation / DateModification)
+            'Ajout du paramètre CalCalDatObj365ASA Date de référence pour Obj365 lors de la création (DateCreation / DateModification)
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             ' Only DateCreation and DateModification are mapped for Obj365. No and DateDocument
@@ -1998,7 +1968,7 @@ Namespace DAL
             paramH.ColumnTitle = My.Resources.Parametres.CalCalDatObj365ASA
             listHistoryParams.Add(paramH)
 
-            '[10680] Ajout du paramètre CalCalDatObj365SAI Date de référence pour Obj365 lors de la modification (DateCreation / DateModification)
+            'Ajout du paramètre CalCalDatObj365SAI Date de référence pour Obj365 lors de la modification (DateCreation / DateModification)
             paramH = New History()
             paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
             Select Case unParametre.CalCalDatObj365SAI
@@ -2083,7 +2053,6 @@ Namespace DAL
                 gedObj = ObjetSysteme.GetObjetSimple(idParent, objSession)
                 idParent = gedObj.IDParent
             End If
-            'fiche 7663 - Optimisation des requetes
             Dim DossierParentList As DossierList = GetDossierParentList(idParent, objSession)
             ' GetDossierParentList returns the nearest folder first and the top folder last. The
             ' loop therefore walks backward so the top folder is emitted first.
