@@ -1298,11 +1298,11 @@ Namespace DAL
                 paramH = New History()
                 paramH.IdColumnName = History.HistoryColumnName.ModificationParametres
                 Dim templateScheduleId As Long = unParametre.TemplateScheduleId
-                Dim templateScheduleTile As String
+                Dim templateScheduleTitle As String
                 If templateScheduleId > 0 Then
-                    Dim templateSche As GEDObjet = ObjetSysteme.GetObjetSimple(templateScheduleId, m_oSession)
-                    templateScheduleTile = templateSche.Titre
-                    paramH.ColumnValue = templateScheduleTile
+                    Dim templateSchedule As GEDObjet = ObjetSysteme.GetObjetSimple(templateScheduleId, m_oSession)
+                    templateScheduleTitle = templateSchedule.Titre
+                    paramH.ColumnValue = templateScheduleTitle
                 Else
                     paramH.ColumnValue = String.Empty
                 End If
@@ -1477,7 +1477,7 @@ Namespace DAL
             listHistoryParams.Add(paramH)
 
             Try
-                Dim templateGid As GEDObjet
+                Dim templateResolution As GEDObjet
                 Dim templateResolutionTitle As String
 
                 paramH = New History()
@@ -1486,8 +1486,8 @@ Namespace DAL
                 ' Same rule as the schedule template: the title when the id is above 0, empty
                 ' otherwise, and the row is dropped on an exception.
                 If templateResolutionID > 0 Then
-                    templateGid = ObjetSysteme.GetObjetSimple(templateResolutionID, m_oSession)
-                    templateResolutionTitle = templateGid.Titre
+                    templateResolution = ObjetSysteme.GetObjetSimple(templateResolutionID, m_oSession)
+                    templateResolutionTitle = templateResolution.Titre
                     paramH.ColumnValue = templateResolutionTitle
                 Else
                     paramH.ColumnValue = String.Empty
