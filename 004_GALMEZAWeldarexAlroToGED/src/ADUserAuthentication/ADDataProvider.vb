@@ -218,9 +218,8 @@ Public Class ADDataProvider
 
 
         ' limiter le temps pour chercher
-        Dim i1 As New TimeSpan(0, 0, 25)
         ' The server stops after 25 seconds, and the next line caps results at 1500 entries.
-        searcher.ServerTimeLimit = i1
+        searcher.ServerTimeLimit = New TimeSpan(0, 0, 25)
 
         'Définition de la limite de resultat 
         searcher.SizeLimit = 1500
