@@ -370,7 +370,7 @@ Namespace ADUserAuthentication
 
 
             Dim currentGroup As ExternalGroup = Nothing
-            Dim strGroupParentname As ExternalGroup = Nothing
+            Dim parentGroup As ExternalGroup = Nothing
             Dim bNameAdded As Boolean = False
 
             Try
@@ -449,9 +449,9 @@ Namespace ADUserAuthentication
                                 ' lookup, so the returned group carries its ancestors level by
                                 ' level. A parent that no longer matches the filter comes back as
                                 ' Nothing and is left out.
-                                strGroupParentname = GetGroupByNameAndParents(tempCN)
-                                If (strGroupParentname IsNot Nothing) Then
-                                    lstgroupsparent.Add(strGroupParentname)
+                                parentGroup = GetGroupByNameAndParents(tempCN)
+                                If (parentGroup IsNot Nothing) Then
+                                    lstgroupsparent.Add(parentGroup)
                                 End If
                             Next
                         End If

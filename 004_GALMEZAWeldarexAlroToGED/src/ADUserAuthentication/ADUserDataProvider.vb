@@ -426,9 +426,9 @@ Public Class ADUserDataProvider
             Dim filter As String = UpdateFilterParameter(filterType, newFilter)
 
             ' Load All users.
-            Dim _filter As String = String.Format(filter, ADUserDataProvider.LastNameProperty, ADUserDataProvider.FirstNameProperty)
+            Dim usersFilter As String = String.Format(filter, ADUserDataProvider.LastNameProperty, ADUserDataProvider.FirstNameProperty)
 
-            Using myDirectorySearcher As DirectorySearcher = GetDirectorySearcher(_filter)
+            Using myDirectorySearcher As DirectorySearcher = GetDirectorySearcher(usersFilter)
 
             GetPropertiesToLoad(myDirectorySearcher)
 
@@ -480,9 +480,9 @@ Public Class ADUserDataProvider
         Try
             ' The user name is escaped before formatting, so filter characters in it are matched
             ' literally.
-            Dim _filterAccount As String = String.Format(GetByUserNameFilter, LastNameProperty, FirstNameProperty, UserNameProperty, EscapeLdapFilterValue(_username))
+            Dim accountFilter As String = String.Format(GetByUserNameFilter, LastNameProperty, FirstNameProperty, UserNameProperty, EscapeLdapFilterValue(_username))
 
-            Using myDirectorySearcher As DirectorySearcher = GetDirectorySearcher(_filterAccount)
+            Using myDirectorySearcher As DirectorySearcher = GetDirectorySearcher(accountFilter)
 
             GetPropertiesToLoad(myDirectorySearcher)
 
@@ -539,9 +539,9 @@ Public Class ADUserDataProvider
 
 
             'Recherche et récupération des resultats
-            Dim _filterAccount As String = String.Format(GetByUserNameFilter, LastNameProperty, FirstNameProperty, ADDataProvider.CNProperty, EscapeLdapFilterValue(_username))
-            logger.Debug("ADUserDataProvider.aspx.vb : Function GetUserByCN, Filtre de l'usager : " & _filterAccount)
-            Dim myDirectorySearcher As DirectorySearcher = GetDirectorySearcher(_filterAccount)
+            Dim accountFilter As String = String.Format(GetByUserNameFilter, LastNameProperty, FirstNameProperty, ADDataProvider.CNProperty, EscapeLdapFilterValue(_username))
+            logger.Debug("ADUserDataProvider.aspx.vb : Function GetUserByCN, Filtre de l'usager : " & accountFilter)
+            Dim myDirectorySearcher As DirectorySearcher = GetDirectorySearcher(accountFilter)
 
             GetPropertiesToLoad(myDirectorySearcher, logger)
 
@@ -588,9 +588,9 @@ Public Class ADUserDataProvider
         Dim groups As ExternalGroupList = Nothing
 
         Try
-            Dim _filterAccount As String = String.Format(GetByUserNameFilter, LastNameProperty, FirstNameProperty, UserNameProperty, EscapeLdapFilterValue(m_username))
+            Dim accountFilter As String = String.Format(GetByUserNameFilter, LastNameProperty, FirstNameProperty, UserNameProperty, EscapeLdapFilterValue(m_username))
 
-            Dim myDirectorySearcher As DirectorySearcher = GetDirectorySearcher(_filterAccount)
+            Dim myDirectorySearcher As DirectorySearcher = GetDirectorySearcher(accountFilter)
             ' Only memberof is requested here; the properties from GetPropertiesToLoad are not
             ' loaded.
             myDirectorySearcher.PropertiesToLoad.Add(ADUserDataProvider.MemberOfProperty)
