@@ -31,17 +31,17 @@ Namespace Global.Thesaurus
             Dim xSerializer As XmlSerializer = New XmlSerializer(GetType(ThesaurusData))
             Dim reader As StreamReader = Nothing
             Try
-                Dim saver As ThesaurusData
+                Dim thesaurus As ThesaurusData
                 ' A missing file gives an empty thesaurus, not Nothing. Only a read or
                 ' deserialization error returns Nothing, and callers must check for it.
                 If Not File.Exists(file_path) Then
-                    saver = New ThesaurusData
+                    thesaurus = New ThesaurusData
                 Else
                     reader = New StreamReader(file_path)
-                    saver = xSerializer.Deserialize(reader)
+                    thesaurus = xSerializer.Deserialize(reader)
                 End If
 
-                Return saver
+                Return thesaurus
             Catch ex As Exception
                 Return Nothing
             Finally
@@ -57,14 +57,14 @@ Namespace Global.Thesaurus
         ''' <param name="file_stream">Flux du fichier</param>
         Public Function ImporterFileStream(file_stream As Stream) As ThesaurusData
             Dim xSerializer As XmlSerializer = New XmlSerializer(GetType(ThesaurusData))
-            Dim saver As ThesaurusData
+            Dim thesaurus As ThesaurusData
             Dim reader As StreamReader = Nothing
             Try
                 ' Closing this reader in Finally also closes the stream passed in, so the caller
                 ' cannot read it again.
                 reader = New StreamReader(file_stream)
-                saver = xSerializer.Deserialize(reader)
-                Return saver
+                thesaurus = xSerializer.Deserialize(reader)
+                Return thesaurus
             Catch ex As Exception
                 Return Nothing
             Finally
