@@ -2147,21 +2147,21 @@ Namespace DAL
         ''' With "" and "En-CA" the list is empty, and with "Fr-CA" and "Fr-CA" it has one.
         ''' </summary>
         Public Function GetLanguageCSPList() As LangueList
-            Dim descList As New LangueList
+            Dim languageList As New LangueList
 
             If Not String.IsNullOrEmpty(CSP_Language_1) Then
                 Dim cspLang1 As New Langue(Langue.GetLangage(CSP_Language_1), CSP_Language_1)
-                descList.Add(cspLang1)
+                languageList.Add(cspLang1)
             End If
 
             ' The second language is added only alongside a first one and only when the two
             ' differ, so it never appears alone or twice.
             If Not String.IsNullOrEmpty(CSP_Language_2) AndAlso Not String.IsNullOrEmpty(CSP_Language_1) AndAlso CSP_Language_1 <> CSP_Language_2 Then
                 Dim cspLang2 As New Langue(Langue.GetLangage(CSP_Language_2), CSP_Language_2)
-                descList.Add(cspLang2)
+                languageList.Add(cspLang2)
             End If
 
-            Return descList
+            Return languageList
         End Function
 
         Public Shared Function GetCreateFactSheet(ByVal objSession As DALSession, ByVal idConvention As Long) As Boolean
