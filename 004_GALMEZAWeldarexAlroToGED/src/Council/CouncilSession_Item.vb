@@ -30,9 +30,9 @@ Public Class CouncilSession_Item
             Try
                 If Not ObjectForm Is Nothing Then
                     Using dalSession = DALFactory.OpenSession()
-                        Dim dbIdynamicFormLink = CType(DALFactory.GetDAL(dalSession, "DynamicFormLink"), IDynamicFormLinkDAL)
+                        Dim dynamicFormLinkDAL = CType(DALFactory.GetDAL(dalSession, "DynamicFormLink"), IDynamicFormLinkDAL)
 
-                        result = dbIdynamicFormLink.IsGenerateResolutionForm(ObjectForm.ID)
+                        result = dynamicFormLinkDAL.IsGenerateResolutionForm(ObjectForm.ID)
                     End Using
 
                 End If
@@ -87,9 +87,9 @@ Public Class CouncilSession_Item
             Try
                 If Not ObjectForm Is Nothing Then
                     Using dalSession = DALFactory.OpenSession()
-                        Dim dbIdynamicFormLink = CType(DALFactory.GetDAL(dalSession, "DynamicFormLink"), IDynamicFormLinkDAL)
+                        Dim dynamicFormLinkDAL = CType(DALFactory.GetDAL(dalSession, "DynamicFormLink"), IDynamicFormLinkDAL)
 
-                        result = dbIdynamicFormLink.IsDynamicFormLinkPresent("ProposePar", ObjectForm.ID)
+                        result = dynamicFormLinkDAL.IsDynamicFormLinkPresent("ProposePar", ObjectForm.ID)
 
                     End Using
 
@@ -117,9 +117,9 @@ Public Class CouncilSession_Item
             Try
                 If Not ObjectForm Is Nothing Then
                     Using dalSession = DALFactory.OpenSession()
-                        Dim dbIdynamicFormLink = CType(DALFactory.GetDAL(dalSession, "DynamicFormLink"), IDynamicFormLinkDAL)
+                        Dim dynamicFormLinkDAL = CType(DALFactory.GetDAL(dalSession, "DynamicFormLink"), IDynamicFormLinkDAL)
 
-                        result = dbIdynamicFormLink.IsDynamicFormLinkPresent("AppuyePar", ObjectForm.ID)
+                        result = dynamicFormLinkDAL.IsDynamicFormLinkPresent("AppuyePar", ObjectForm.ID)
 
                     End Using
 
