@@ -144,10 +144,10 @@ Public Class AjouterConventionCommand
                 mConventionId = .ID
             End With
 
-            Dim objDAL_obj As IObjetDAL = DirectCast(DALFactory.GetDAL(mObjSession, "Objet"), IObjetDAL)
+            Dim objObjetDAL As IObjetDAL = DirectCast(DALFactory.GetDAL(mObjSession, "Objet"), IObjetDAL)
             ' The root folder was saved before the convention existed, so its convention ID can
             ' only be filled in here.
-            objDAL_obj.UpdateIdConvention(mConventionId, objDossier.ID) 'On met à jour l'idConvention pour le dossier 'root'
+            objObjetDAL.UpdateIdConvention(mConventionId, objDossier.ID) 'On met à jour l'idConvention pour le dossier 'root'
 
             ' Ajouter les paramètres par défaut sur une nouvelle convention 
             Dim objParam As New Parametres()

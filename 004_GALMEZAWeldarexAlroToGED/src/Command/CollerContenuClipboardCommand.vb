@@ -51,7 +51,7 @@ Namespace Command
             End If
 
             'Déterminer s'il s'agit d'une opération de copie ou déplacement...
-            Dim bCopySession = mObjClipboard.ModeCollage = PressePapier.ModesCollage.Copier
+            Dim isCopy = mObjClipboard.ModeCollage = PressePapier.ModesCollage.Copier
 
             ' Copy or move is decided once for the whole clipboard, not per item. The session
             ' opened below belongs to this command and is handed to every sub-command, so one
@@ -77,7 +77,7 @@ Namespace Command
                         Case GEDObjetTypes.DossierPhysique  'Déplacement d'un dossier physique
 
                             'Décider s'il s'agit d'une opération de copie ou déplacement...
-                            If bCopySession Then
+                            If isCopy Then
                                 ' Every sub-command gets the same destination, user,
                                 ' classification flag and session.
                                 objCommand = New DupliquerDossierPhysiqueCommand(objItem.ID, mDossierDestinationID, mUsager, mConserverClassification, objSession)
@@ -89,7 +89,7 @@ Namespace Command
                         Case GEDObjetTypes.Fichier  'Déplacement d'un document
 
                             'Décider s'il s'agit d'une opération de copie ou déplacement...
-                            If bCopySession Then
+                            If isCopy Then
                                 objCommand = New DupliquerDocumentCommand(objItem.ID, mDossierDestinationID, mUsager, mConserverClassification, objSession)
                             Else
                                 objCommand = New DéplacerDocumentCommand(objItem.ID, mDossierDestinationID, mUsager, mConserverClassification, objSession)
@@ -99,7 +99,7 @@ Namespace Command
                         Case GEDObjetTypes.Dossier, GEDObjetTypes.DossierGID, GEDObjetTypes.Dossier365 'Déplacement d'un dossier
 
                             'Décider s'il s'agit d'une opération de copie ou déplacement...
-                            If bCopySession AndAlso objItem.Type <> GEDObjetTypes.Dossier365 Then
+                            If isCopy AndAlso objItem.Type <> GEDObjetTypes.Dossier365 Then
                                 objCommand = New DupliquerDossierCommand(objItem.ID, mDossierDestinationID, mUsager, mConserverClassification, objSession)
                             Else
                                 objCommand = New DéplacerDossierCommand(objItem.ID, mDossierDestinationID, mUsager, mConserverClassification, objSession)
@@ -109,7 +109,7 @@ Namespace Command
                         Case GEDObjetTypes.Email   'Déplacement d'un courriel
 
                             'Décider s'il s'agit d'une opération de copie ou déplacement...
-                            If bCopySession Then
+                            If isCopy Then
                                 objCommand = New DupliquerEmailCommand(objItem.ID, mDossierDestinationID, mUsager, mConserverClassification, objSession)
                             Else
                                 objCommand = New DéplacerEmailCommand(objItem.ID, mDossierDestinationID, mUsager, mConserverClassification, objSession)
@@ -119,7 +119,7 @@ Namespace Command
                         Case GEDObjetTypes.URL  'Déplacement d'une URL
 
                             'Décider s'il s'agit d'une opération de copie ou déplacement...
-                            If bCopySession Then
+                            If isCopy Then
                                 objCommand = New DupliquerURLCommand(objItem.ID, mDossierDestinationID, mUsager, mConserverClassification, objSession)
                             Else
                                 objCommand = New DéplacerURLCommand(objItem.ID, mDossierDestinationID, mUsager, mConserverClassification, objSession)
@@ -129,7 +129,7 @@ Namespace Command
                         Case GEDObjetTypes.Raccourci    'Déplacement d'un raccourci
 
                             'Décider s'il s'agit d'une opération de copie ou déplacement...
-                            If bCopySession Then
+                            If isCopy Then
                                 objCommand = New DupliquerRaccourciCommand(objItem.ID, mDossierDestinationID, mUsager, mConserverClassification, objSession)
                             Else
                                 objCommand = New DéplacerRaccourciCommand(objItem.ID, mDossierDestinationID, mUsager, mConserverClassification, objSession)
@@ -141,7 +141,7 @@ Namespace Command
                             'La destination doit être un dossier physique
                             If ObjetSysteme.GetObjetSimple(mDossierDestinationID, objSession).Type = GEDObjetTypes.DossierPhysique Then
                                 'Décider s'il s'agit d'une opération de copie ou déplacement...
-                                If bCopySession Then
+                                If isCopy Then
                                     objCommand = New DocumentPhysiqueCommand.DupliquerDocumentPhysiqueCommand(objItem.ID, mDossierDestinationID, mUsager, mConserverClassification, objSession, False, Nothing)
                                 Else
                                     objCommand = New DocumentPhysiqueCommand.DeplacerDocumentPhysiqueCommand(objItem.ID, mDossierDestinationID, mUsager, mConserverClassification, objSession)
