@@ -190,36 +190,36 @@ Namespace Command
                     End If
                     mObjInstanceMetadonneeList.SaveListAsMetadataSet(mObjSession, mObjDossier.ID, mObjDossier.IdCreatedEvent)
                 End If
-                Dim InstanceGrpUniciteMetadonnee As InstanceGrpUniciteMetadonnee
+                Dim storedInstanceGrpUnicite As InstanceGrpUniciteMetadonnee
                 ' Acts as an upsert. A passed instance reuses the stored instance's ID if one
                 ' exists, or gets ID 0 if none does. Passing Nothing deletes the stored instance.
-                InstanceGrpUniciteMetadonnee = InstanceGrpUniciteMetadonnee.GetUnicityInstance(mObjDossier.ID, mObjSession)
+                storedInstanceGrpUnicite = InstanceGrpUniciteMetadonnee.GetUnicityInstance(mObjDossier.ID, mObjSession)
                 If Not mObjInstanceGrpUniciteMetadonnee Is Nothing Then
                     mObjInstanceGrpUniciteMetadonnee.IdProprietaire = mObjDossier.ID
-                    If Not InstanceGrpUniciteMetadonnee Is Nothing Then
-                        mObjInstanceGrpUniciteMetadonnee.ID = InstanceGrpUniciteMetadonnee.ID
+                    If Not storedInstanceGrpUnicite Is Nothing Then
+                        mObjInstanceGrpUniciteMetadonnee.ID = storedInstanceGrpUnicite.ID
                     Else
                         mObjInstanceGrpUniciteMetadonnee.ID = 0
                     End If
                     mObjInstanceGrpUniciteMetadonnee.Save(mObjSession)
-                Else : If Not InstanceGrpUniciteMetadonnee Is Nothing Then
-                        InstanceGrpUniciteMetadonnee.Delete(mObjSession)
+                Else : If Not storedInstanceGrpUnicite Is Nothing Then
+                        storedInstanceGrpUnicite.Delete(mObjSession)
                     End If
                 End If
-                Dim instancetaxonomyDoc As InstanceTaxonomy
+                Dim storedInstanceTaxonomy As InstanceTaxonomy
                 ' Follows the same upsert-or-delete rule as the uniqueness group.
-                instancetaxonomyDoc = InstanceTaxonomy.GetTaxonomyInstance(mObjDossier.ID, mObjSession)
+                storedInstanceTaxonomy = InstanceTaxonomy.GetTaxonomyInstance(mObjDossier.ID, mObjSession)
                 If Not mObjInstanceTaxonomy Is Nothing Then
                     mObjInstanceTaxonomy.IdProprietaire = mObjDossier.ID
-                    If Not instancetaxonomyDoc Is Nothing Then
-                        mObjInstanceTaxonomy.ID = instancetaxonomyDoc.ID
+                    If Not storedInstanceTaxonomy Is Nothing Then
+                        mObjInstanceTaxonomy.ID = storedInstanceTaxonomy.ID
                     Else
                         mObjInstanceTaxonomy.ID = 0
                     End If
                     mObjInstanceTaxonomy.Save(mObjSession)
                 Else
-                    If Not instancetaxonomyDoc Is Nothing Then
-                        instancetaxonomyDoc.Delete(mObjSession)
+                    If Not storedInstanceTaxonomy Is Nothing Then
+                        storedInstanceTaxonomy.Delete(mObjSession)
                     End If
                 End If
 
