@@ -263,10 +263,10 @@ Public Class Circulation
     Public Function EstRetourPrevuValide() As Boolean
         ' An unset expected return (the Date default) is accepted. Otherwise it may not come
         ' before Sortie, which may itself be the derived default.
-        If (CDate(Me.RetourPrevu) = CDate("01-01-0001")) Then
+        If (Me.RetourPrevu = CDate("01-01-0001")) Then
             Return True
         Else
-            Return CDate(Me.RetourPrevu) >= Me.Sortie
+            Return Me.RetourPrevu >= Me.Sortie
         End If
     End Function
 
