@@ -228,7 +228,7 @@ Public Class DossierPhysiqueReportEntity
         Get
             ' Returns the text built by the last set that ran with a session, or String.Empty
             ' if none has.
-            Return CStr(Me.m_support)
+            Return Me.m_support
         End Get
     End Property
 
