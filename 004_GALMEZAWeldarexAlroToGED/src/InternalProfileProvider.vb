@@ -303,8 +303,7 @@ Public Class InternalProfileProvider
     Public Function CountUserAdmin(ByVal objSession As DALSession) As Integer
         Dim objDALFactory As DALFactory = DALFactory.GetInstance()
         Dim objProfilProviderDAL As GALMEZA.Weldarex.AlroTo.GED.DAL.IProfileProviderDAL = objDALFactory.GetDAL(Of IProfileProviderDAL)(objSession, "ProfileProvider")
-        Dim value As Integer = CInt(objProfilProviderDAL.CountUserAdmin())
-        Return value
+        Return objProfilProviderDAL.CountUserAdmin()
     End Function
 #Region "Utilitaires"
 
