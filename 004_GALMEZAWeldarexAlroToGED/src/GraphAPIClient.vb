@@ -233,7 +233,7 @@ Public Class GraphAPIClient
 
         Dim header As Byte() = JsonSerializer.SerializeToUtf8Bytes(jwtHeader)
         Dim payload As Byte() = JsonSerializer.SerializeToUtf8Bytes(jwtPayload)
-        Dim unsignedJWTData As String = Base64UrlEncode(header) & "." & Base64UrlEncode(CType(payload, Byte()))
+        Dim unsignedJWTData As String = Base64UrlEncode(header) & "." & Base64UrlEncode(payload)
 
 
         ' RS256 means SHA-256 with PKCS#1 v1.5 padding, so this must stay in step with the alg
@@ -637,7 +637,7 @@ Public Class GraphAPIClient
                                                                                             End Sub)
 
 
-            Return DirectCast(searchResults, SiteCollectionResponse)
+            Return searchResults
 
         Catch ex As Exception
             Throw New Exception(ex.Message)
