@@ -391,7 +391,7 @@ Public Class Synchroniser365
 
                 'déplacement du dossier si son parent n'est pas celui de 365
 
-                Dim commandeDeplacerDossier As New DéplacerDossierCommand(CType(dossierSupprime.ID, Long), CType(idDossierDestination, Long), createdByUsername, True, objSession)
+                Dim commandeDeplacerDossier As New DéplacerDossierCommand(dossierSupprime.ID, CType(idDossierDestination, Long), createdByUsername, True, objSession)
                 ' Set the same way as when moving a folder found elsewhere during sync.
                 commandeDeplacerDossier.AllowMoving365 = True
                 commandeDeplacerDossier.ParentMicrosoft365IDDrive = driveid
