@@ -150,12 +150,10 @@ Public Class Subdivision
   End Function
 
   ''' <summary>
-  ''' Filters on the subdivision code, the agreement and the type together. The variable named
-  ''' bool holds the resulting list.
+  ''' Filters on the subdivision code, the agreement and the type together.
   ''' </summary>
   Public Shared Function ObtenirSubdivisionListByCode(ByVal codeSubdivision As String, ByVal idConvention As Long, ByVal type As GED.TypeSubdivisionEtSubdGroupe.TypeDeSubdivision, ByVal session As Commun.DAL.DALSession) As SubdivisionList
-    Dim bool As SubdivisionList = GetIDAL(session).ObtenirSubdivisionListByCode(codeSubdivision, idConvention, type)
-    Return bool
+    Return GetIDAL(session).ObtenirSubdivisionListByCode(codeSubdivision, idConvention, type)
   End Function
 
   ''' <summary>
