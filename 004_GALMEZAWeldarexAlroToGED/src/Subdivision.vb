@@ -145,8 +145,7 @@ Public Class Subdivision
   ''' Reads one subdivision by id through the given session.
   ''' </summary>
   Public Shared Function GetSubdivision(ByVal id As Long, ByVal objSession As Commun.DAL.DALSession) As Subdivision
-    Dim bo As Subdivision = GetIDAL(objSession).ObtenirUneSubdivision(id)
-    Return bo
+    Return GetIDAL(objSession).ObtenirUneSubdivision(id)
   End Function
 
   ''' <summary>
