@@ -290,15 +290,13 @@ Public Class Emplacement
     Public Shared Function ChercherEmplacement(objSession As DALSession, id As Long) As Emplacement
         ' Returns the DAL result as is; reads open no transaction here.
         Dim dalObj As IEmplacementDAL = CType(GEDEntite.DALFactory.GetDAL(objSession, "Emplacement"), IEmplacementDAL)
-        Dim ent As Emplacement = dalObj.ObtenirUnEmplacement(id)
-        Return ent
+        Return dalObj.ObtenirUnEmplacement(id)
     End Function
 
     ' Chercher un emplacement par sa convention et son titre
     Public Shared Function ChercherEmplacementBy(objSession As DALSession, idConvention As Long, titre As String) As Emplacement
         Dim dalObj As IEmplacementDAL = CType(GEDEntite.DALFactory.GetDAL(objSession, "Emplacement"), IEmplacementDAL)
-        Dim ent As Emplacement = dalObj.ObtenirUnEmplacementBy(idConvention, titre)
-        Return ent
+        Return dalObj.ObtenirUnEmplacementBy(idConvention, titre)
     End Function
 
     ' Chercher la liste de tous les emplacements
