@@ -116,8 +116,7 @@ Public Class Groupe
     ''' <remarks>Modifié pour MGED.SIMPLIFIÉ 2019-06-21</remarks>
     Public Shared Function GetGroupSimple(ByVal NomGroupe As String, ByVal objSession As DALSession) As Groupe
         ' The argument goes to Fetch unchanged, and the member list is not loaded.
-        Dim group As Groupe = GetIDAL(objSession).Fetch(NomGroupe)
-        Return group
+        Return GetIDAL(objSession).Fetch(NomGroupe)
     End Function
 
     ''' <summary>
