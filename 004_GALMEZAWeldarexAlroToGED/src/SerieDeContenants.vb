@@ -111,8 +111,7 @@ Public Class SerieDeContenants
 	Public Shared Function ChercherSerieDeContenants(ByVal objSession As DALSession, ByVal id As Long) As SerieDeContenants
 		Dim dalFactory As DALFactory = DALFactory.GetInstance
 		Dim serieDeContenantsDAL As GED.DAL.ISerieDeContenantsDAL = CType(dalFactory.GetDAL(objSession, "SerieDeContenants"), GED.DAL.ISerieDeContenantsDAL)
-		Dim serieDeContenantsBO As SerieDeContenants = serieDeContenantsDAL.ObtenirSerieDeContenants(id)
-		Return serieDeContenantsBO
+		Return serieDeContenantsDAL.ObtenirSerieDeContenants(id)
 	End Function
 #End Region
 
