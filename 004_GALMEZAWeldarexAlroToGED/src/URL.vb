@@ -323,15 +323,13 @@ Public Class URL
         'Création de l'objet URL
         Dim objDal As IURLDAL = URL.CreateDALURL(objSession)
         ' GetURL and GetURLSimple differ only in the flag passed to FetchURL.
-        Dim obj As URL = objDal.FetchURL(id, True)
-        Return obj
+        Return objDal.FetchURL(id, True)
     End Function
 
     Public Shared Function GetURLSimple(ByVal id As Long, ByVal objSession As Commun.DAL.DALSession) As URL
         'Création de l'objet URL
         Dim objDal As IURLDAL = URL.CreateDALURL(objSession)
-        Dim obj As URL = objDal.FetchURL(id, False)
-        Return obj
+        Return objDal.FetchURL(id, False)
     End Function
 
 #End Region
