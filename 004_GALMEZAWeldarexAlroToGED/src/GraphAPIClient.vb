@@ -486,8 +486,7 @@ Public Class GraphAPIClient
     End Function
     Public Async Function GetGroupByID(id As String) As Task(Of Group)
         Try
-            Dim groupColl As Group = Await GraphClient.Groups(id).GetAsync
-            Return groupColl
+            Return Await GraphClient.Groups(id).GetAsync
         Catch ae As AggregateException
             Throw New Exception(ae.Message)
         End Try
@@ -602,8 +601,7 @@ Public Class GraphAPIClient
     Public Async Function DisplayDriveDocuments(driveId As String) As Task(Of DriveItemCollectionResponse)
         Try
             ' "root" addresses the drive's root folder, so only its direct children are listed.
-            Dim driveItemsCollection As DriveItemCollectionResponse = Await GraphClient.Drives(driveId).Items("root").Children.GetAsync().ConfigureAwait(False)
-            Return driveItemsCollection
+            Return Await GraphClient.Drives(driveId).Items("root").Children.GetAsync().ConfigureAwait(False)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
