@@ -529,9 +529,7 @@ Public Class GraphAPIClient
     Public Async Function GetItemStream(driveId As String, itemID As String) As Task(Of Stream)
         Try
             ' The caller owns the returned stream and must dispose of it.
-            Dim fileContentStream = Await GraphClient.Drives(driveId).Items(itemID).Content.GetAsync()
-
-            Return fileContentStream
+            Return Await GraphClient.Drives(driveId).Items(itemID).Content.GetAsync()
         Catch ae As AggregateException
             Throw New Exception(ae.Message)
         End Try
@@ -540,9 +538,7 @@ Public Class GraphAPIClient
         Try
             Dim meGraph As Models.Drive = Await GraphClient.Me.Drive.GetAsync()
 
-            Dim fileContentStream = Await GraphClient.Drives(meGraph.Id).Items(itemID).Content.GetAsync()
-
-            Return fileContentStream
+            Return Await GraphClient.Drives(meGraph.Id).Items(itemID).Content.GetAsync()
         Catch ae As AggregateException
             Throw New Exception(ae.Message)
         End Try
@@ -579,9 +575,7 @@ Public Class GraphAPIClient
     End Function
     Public Async Function DisplayFolderChildrens(driveId As String, folderId As String) As Task(Of DriveItemCollectionResponse)
         Try
-            Dim driveItemsCollection As DriveItemCollectionResponse = Await GraphClient.Drives(driveId).Items(folderId).Children.GetAsync().ConfigureAwait(False)
-
-            Return driveItemsCollection
+            Return Await GraphClient.Drives(driveId).Items(folderId).Children.GetAsync().ConfigureAwait(False)
 
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -590,9 +584,7 @@ Public Class GraphAPIClient
     Public Async Function DisplayDriveFolderChilds(itemId As String) As Task(Of DriveItemCollectionResponse)
         Try
             Dim meGraph As Microsoft.Graph.Models.Drive = Await GraphClient.Me.Drive.GetAsync()
-            Dim driveItemsCollection As DriveItemCollectionResponse = Await GraphClient.Drives(meGraph.Id).Items(itemId).Children.GetAsync().ConfigureAwait(False)
-
-            Return driveItemsCollection
+            Return Await GraphClient.Drives(meGraph.Id).Items(itemId).Children.GetAsync().ConfigureAwait(False)
 
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -609,9 +601,7 @@ Public Class GraphAPIClient
     End Function
     Public Async Function LoadDriveItemsByDriveID(driveId As String) As Task(Of DriveItemCollectionResponse)
         Try
-            Dim driveItemsCollection As DriveItemCollectionResponse = Await GraphClient.Drives(driveId).Items.GetAsync()
-
-            Return driveItemsCollection
+            Return Await GraphClient.Drives(driveId).Items.GetAsync()
 
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -620,9 +610,7 @@ Public Class GraphAPIClient
     Public Async Function LoadDriveItemsBySiteID(siteID As String) As Task(Of DriveCollectionResponse)
 
         Try
-            Dim kDrives As DriveCollectionResponse = Await GraphClient.Sites(siteID).Drives.GetAsync()
-
-            Return kDrives
+            Return Await GraphClient.Sites(siteID).Drives.GetAsync()
 
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -647,9 +635,7 @@ Public Class GraphAPIClient
 
             Dim meGraph As Models.Drive = Await GraphClient.Me.Drive.GetAsync()
             ' The search starts at the root of the signed-in user's own drive, not a shared drive.
-            Dim searchResults As Drives.Item.Items.Item.SearchWithQ.SearchWithQGetResponse = Await GraphClient.Drives(meGraph.Id).Items("root").SearchWithQ(key).GetAsSearchWithQGetResponseAsync()
-
-            Return searchResults
+            Return Await GraphClient.Drives(meGraph.Id).Items("root").SearchWithQ(key).GetAsSearchWithQGetResponseAsync()
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
