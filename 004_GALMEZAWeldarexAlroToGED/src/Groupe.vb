@@ -128,9 +128,7 @@ Public Class Groupe
     ''' <remarks>Ajouté pour MGED.SIMPLIFIÉ 2019-07-06</remarks>
     Public Shared Function GetGroupeSimple(ByVal idGroupe As Long, ByVal objSession As DALSession) As Groupe
         ' Uses the Long overload of Fetch, and the member list is not loaded.
-        Dim groupe As Groupe = GetIDAL(objSession).Fetch(idGroupe)
-
-        Return groupe
+        Return GetIDAL(objSession).Fetch(idGroupe)
     End Function
 
     ' --------------------------------- 
