@@ -193,22 +193,16 @@ Public Class Circulation
     ''' its own type-specific interface.
     ''' </summary>
     Public Shared Function GetDossierPhysiqueObjetGedList(ByVal idConvention As Long, ByVal idList As Generic.List(Of Long), ByVal objsession As DALSession) As ArrayList
-        Dim lDossier As ArrayList
-        lDossier = CType(DALFactory.GetDAL(objsession, "DossierPhysiqueCirculation"), DAL.IDossierPhysiqueCirculation).GetDossierPhysiqueObjetGedList(idConvention, idList)
-        Return lDossier
+        Return CType(DALFactory.GetDAL(objsession, "DossierPhysiqueCirculation"), DAL.IDossierPhysiqueCirculation).GetDossierPhysiqueObjetGedList(idConvention, idList)
     End Function
 
     Public Shared Function GetContenuSommaireObjetGedList(ByVal idConvention As Long, idList As Generic.List(Of Long), ByVal objsession As DALSession) As ArrayList
-        Dim lcontenuSommaire As ArrayList
-        lcontenuSommaire = CType(DALFactory.GetDAL(objsession, "ContenuSommaireCirculation"), DAL.IContenuSommaireCirculation).GetContenuSommaireObjetGedList(idConvention, idList)
-        Return lcontenuSommaire
+        Return CType(DALFactory.GetDAL(objsession, "ContenuSommaireCirculation"), DAL.IContenuSommaireCirculation).GetContenuSommaireObjetGedList(idConvention, idList)
     End Function
 
 
     Public Shared Function GetDocumentPhysiqueObjetGedList(ByVal idConvention As Long, idList As Generic.List(Of Long), ByVal objsession As DALSession) As ArrayList
-        Dim lDocument As ArrayList
-        lDocument = CType(DALFactory.GetDAL(objsession, "DocumentPhysiqueCirculation"), DAL.IDocumentPhysiqueCirculation).GetDocumentPhysiqueObjetGedList(idConvention, idList)
-        Return lDocument
+        Return CType(DALFactory.GetDAL(objsession, "DocumentPhysiqueCirculation"), DAL.IDocumentPhysiqueCirculation).GetDocumentPhysiqueObjetGedList(idConvention, idList)
     End Function
 
 #End Region
