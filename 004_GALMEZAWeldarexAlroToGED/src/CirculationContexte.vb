@@ -110,9 +110,7 @@ Public Class CirculationContexte
     End Sub
 
     Function ChercherDerniereReservation(ByVal typeId As Long) As Circulation
-        Dim ret As Circulation
-        ret = m_icirculation.GetDerniereActiveCirculation(typeId)
-        Return ret
+        Return m_icirculation.GetDerniereActiveCirculation(typeId)
     End Function
 
     Function ChercherListeHistoriqueCirculationPar(ByVal idType As Long) As SortableBindingList(Of Circulation)
