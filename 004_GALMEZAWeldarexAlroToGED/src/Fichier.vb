@@ -224,9 +224,7 @@ Public Class Fichier
     End Sub
 
     Public Shared Function GetFichierByFileName(ByVal fileName As String, ByVal idParent As Long, ByVal idConvention As Long, ByVal objSession As DALSession) As Fichier
-        Dim f As Fichier
-        f = DirectCast(DALFactory.GetDAL(objSession, "document"), IDocumentDAL).FetchDocumentByFileName(fileName, idParent, idConvention)
-        Return f
+        Return DirectCast(DALFactory.GetDAL(objSession, "document"), IDocumentDAL).FetchDocumentByFileName(fileName, idParent, idConvention)
     End Function
 
     Public Shared Function GetFilesListFromFolder(ByVal idConvention As Long, ByVal idFolder As Long, ByVal recursiveInSubFolders As Boolean, ByVal excludeDynamicForms As Boolean, ByVal objSession As DALSession) As SortableBindingList(Of Fichier)
