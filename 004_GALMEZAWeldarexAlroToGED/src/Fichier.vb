@@ -839,10 +839,10 @@ Public Class Fichier
             Throw New FormUsedInModelTemplateException(DALException.GetErrorMessage("FormUsedInModelTemplateException"))
         Else
             Dim isTransactionStarted As Boolean
-            ' This method opens its own transaction only when TransactionState is 1, and only
-            ' then does it commit or roll back. Otherwise the work joins whatever transaction
-            ' the caller holds. Any exception triggers the rollback here.
-            If objSession.TransactionState = 1 Then
+            ' This method opens its own transaction only when TransactionState is NoTransaction,
+            ' and only then does it commit or roll back. Otherwise the work joins whatever
+            ' transaction the caller holds. Any exception triggers the rollback here.
+            If objSession.TransactionState = DALSession.TransactionStates.NoTransaction Then
                 isTransactionStarted = True
                 objSession.BeginTransaction()
             End If
