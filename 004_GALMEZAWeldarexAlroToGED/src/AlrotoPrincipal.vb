@@ -822,7 +822,7 @@ Public Class AlrotoPrincipal
                     If result Then result = IsValidSecurityUnitAdmin(ressource.IdUniteAdministrative, permissionMask)
                 End If
             End If
-            '----- securité par ACL - si actif pour l'objet ged et type permission (  modifier pour mantis #540 (ou 541, si problème)
+            '----- securité par ACL - si actif pour l'objet ged et type permission
             If result AndAlso currentConventionParams.IsGenSecurOnObject AndAlso ressource.Type <> GED.GEDObjetTypes.Contenant AndAlso ressource.Type <> GED.GEDObjetTypes.ContenuSommaire AndAlso ressource.Type <> GED.GEDObjetTypes.Task Then
                 ' m_groupList is loaded at construction whenever IsGenSecurOnObject is on, so
                 ' it is set here. The ACL result only decides when the unit checks left result

@@ -185,7 +185,7 @@ Public Class CirculationReportEntity
             ' previous codes, not with the previous id. In VB a Nothing string and "" compare
             ' equal here, so assigning "" to a fresh entity skips the lookup.
             If value <> Me.m_support Then
-                'PGU-1647 les bordereaux doivent afficher la colonne Supports lorsque semi-Actifs(Dispositions) pour usagers  
+                'les bordereaux doivent afficher la colonne Supports lorsque semi-Actifs(Dispositions) pour usagers  
                 'n ramène plus le support du niveau actif ( cela crée un doublon des supports dans le bordereaux ) 
                 'en tenant compte du niveau conservation et l'exemplaire le support sera choisit ( actif, semi actif, inactif )
                 'si exemplaire = primaire et etat = actif (row.item("SUPPORT") & "," & row.item("SUPPORTSEMIACTIF")) 

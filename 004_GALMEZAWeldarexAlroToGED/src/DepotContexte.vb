@@ -174,9 +174,7 @@ Public Class DepotContexte
         Return sortableBindingList
     End Function
 
-    ' GED-812 : Création des méthodes associées 
     '-----------------------------------------------------------------------------
-    ' GED-781
     ' Gestion Multi Site : Dans l'administration des dépots, afficher la convention dans la liste déroulante
     '-----------------------------------------------------------------------------
     Public Function ObtenirListDepot() As SortableBindingList(Of Depot)

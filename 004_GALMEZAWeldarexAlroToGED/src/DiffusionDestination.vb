@@ -39,7 +39,6 @@ Public Class DiffusionDestination
     Dim m_PortalPath As String
 
     ''' <summary>
-    ''' GED-318
     ''' Gestion des titres liés pour la diffusion
     ''' </summary>
     Dim m_UseFileTitle As Boolean = False
@@ -245,7 +244,6 @@ Public Class DiffusionDestination
 #End Region
 
     ''' <summary>
-    ''' GED-318
     ''' Gestion des titres liés pour la diffusion
     ''' </summary>
     Public Property UseFileTitle() As Boolean

@@ -117,7 +117,7 @@ Public Class DiffusionUtils
             item.LastDiffusion = lastDiffusion
             item.Save(objSession)
 
-            'notification pour une diffusion de dossier/association#2761 - Defects|#2806 - Diffusion des dossiers
+            'notification pour une diffusion de dossier/association
             If item.TypeObj = GEDObjetTypes.Dossier OrElse item.TypeObj = GEDObjetTypes.DossierGID Then
                 Dim folder As GEDObjet = ObjetSysteme.GetObjetSimple(item.IdObject, objSession)
                 GEDObjet.UpdateViewingDate(objSession, folder)
@@ -1271,7 +1271,7 @@ Public Class DiffusionUtils
     ''' <param name="fileName">Paramètre utilisé pour indiquer le titre du fichier correspondant
     ''' lorsque la diffusion est effectué à partir d'un dossier ou d'une sélection de fichiers.</param>
     Private Shared Function WriteXMLFile(ByRef objFile As Fichier, ByRef objSession As DALSession, fileName As String) As XmlDocument
-        ' #582 XML  - Ecrire les données XML
+        ' Ecrire les données XML
         Dim prefix As String = String.Empty
         Dim [nameSpace] As String = String.Empty
         Dim charVal As String
@@ -1284,7 +1284,6 @@ Public Class DiffusionUtils
         'on crée l'element XMLRELEASE
         Dim xmlELE As XmlElement = xmlDoc.CreateElement("alroto", "XMLRELEASE", "http://www.docsolutions.example")
         xmlDoc.AppendChild(xmlELE)
-        '#1596 - XML
         charVal = "INFOSGENERALES"
         val = "NULL"
         xslELE = Add_XmlElement(prefix, xmlDoc, xmlELE, charVal, val, [nameSpace])

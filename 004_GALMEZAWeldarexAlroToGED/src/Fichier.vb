@@ -1647,7 +1647,6 @@ Public Class Fichier
 
     Public Overrides Function ObtenirBaseDateTransfert(ByVal params As GALMEZA.Weldarex.AlroTo.GED.DAL.Parametres, ByVal validAtoINA As Boolean) As Date
 
-        'CORRECTION TICKET 8648
         Dim DateBase As Date, ParaAcal As ParametresDateValidationTypes
 
         ' Files from Microsoft 365 use their own date parameter, and that parameter cannot be
@@ -1698,7 +1697,6 @@ Public Class Fichier
 
             End Select
         End If
-        'FIN DE LA CORRECTION TICKET 8648
 
         Return DateBase
     End Function
