@@ -244,7 +244,7 @@ Public Class Convention
     ''' </summary>
     ''' <param name="convList">La liste à filtrer</param>
     Public Shared Function FilterHiddenRepositories(convList As ConventionsList) As ConventionsList
-        Dim hiddenRepositories As ConventionsList = New ConventionsList()
+        Dim visibleRepositories As ConventionsList = New ConventionsList()
         ' Entries are lowercased and split on commas, so a setting of "ABC, def" hides the
         ' codes ABC and DEF whatever their case. Surrounding spaces are removed below.
         Dim hiddenRepositoriesValues() As String = Parametres.HiddenRepositories.ToLower().Split(","c)
@@ -258,17 +258,17 @@ Public Class Convention
             End If
         Next
 
-        ' The result holds the conventions that are not hidden, despite the variable name. The
-        ' input list is left unchanged, and both lists share the same Convention objects.
+        ' The result holds the conventions that are not hidden. The input list is left
+        ' unchanged, and both lists share the same Convention objects.
         For Each conv As Convention In convList
 
             ' Copier de la liste originale seulement les conventions non cachées
             If hiddenRepoList.IndexOf(conv.Code.ToLower) = -1 Then
-                hiddenRepositories.Add(conv)
+                visibleRepositories.Add(conv)
             End If
         Next
 
-        Return hiddenRepositories
+        Return visibleRepositories
     End Function
 
 #End Region
