@@ -733,21 +733,20 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
             End If
 
 
-            ' Despite its name, this variable receives the description of the new delay. It stays
-            ' empty when the new delay ID is zero or negative, so removing a delay is recorded as
-            ' an empty value rather than NA.
-            Dim initialDelai As String = String.Empty
+            ' Receives the description of the new delay. It stays empty when the new delay ID is
+            ' zero or negative, so removing a delay is recorded as an empty value rather than NA.
+            Dim newDelai As String = String.Empty
 
             If ExemplairePrimaire.IDDelaisActif <> initialRegle.ExemplairePrimaire.IDDelaisActif Then
                 If addHistory Then
                     If ExemplairePrimaire.IDDelaisActif > 0 Then
                         ' The returned DelaisConservation has its Description read directly, so
                         ' the new delay ID must exist in the store.
-                        initialDelai = DelaisConservation.GetDelaisConservation(objSession, ExemplairePrimaire.IDDelaisActif).Description
+                        newDelai = DelaisConservation.GetDelaisConservation(objSession, ExemplairePrimaire.IDDelaisActif).Description
                     End If
                     historique = New History()
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-                    historique.ColumnValue = initialDelai
+                    historique.ColumnValue = newDelai
                     historique.ColumnTitle = My.Resources.RegleConservation.DelaiActifPrimaire
                     m_historiqueModifications.Add(historique)
                 End If
@@ -837,16 +836,16 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
 
             ' Reset before each phase so a description from the previous phase never carries over
             ' into the next entry.
-            initialDelai = String.Empty
+            newDelai = String.Empty
 
             If ExemplairePrimaire.IDDelaisSemiActif <> initialRegle.ExemplairePrimaire.IDDelaisSemiActif Then
                 If addHistory Then
                     If ExemplairePrimaire.IDDelaisSemiActif > 0 Then
-                        initialDelai = DelaisConservation.GetDelaisConservation(objSession, ExemplairePrimaire.IDDelaisSemiActif).Description
+                        newDelai = DelaisConservation.GetDelaisConservation(objSession, ExemplairePrimaire.IDDelaisSemiActif).Description
                     End If
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-                    historique.ColumnValue = initialDelai
+                    historique.ColumnValue = newDelai
                     historique.ColumnTitle = My.Resources.RegleConservation.DelaiSemiActifPrimaire
                     m_historiqueModifications.Add(historique)
                 End If
@@ -927,16 +926,16 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                 updatedCodeClassification = True
             End If
 
-            initialDelai = String.Empty
+            newDelai = String.Empty
 
             If ExemplairePrimaire.IDDelaisInactif <> initialRegle.ExemplairePrimaire.IDDelaisInactif Then
                 If addHistory Then
                     If ExemplairePrimaire.IDDelaisInactif > 0 Then
-                        initialDelai = DelaisConservation.GetDelaisConservation(objSession, ExemplairePrimaire.IDDelaisInactif).Description
+                        newDelai = DelaisConservation.GetDelaisConservation(objSession, ExemplairePrimaire.IDDelaisInactif).Description
                     End If
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-                    historique.ColumnValue = initialDelai
+                    historique.ColumnValue = newDelai
                     historique.ColumnTitle = My.Resources.RegleConservation.DelaiInactifPrimaire
                     m_historiqueModifications.Add(historique)
                 End If
@@ -1019,16 +1018,16 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
             ' The secondary copy follows the same pattern as the primary: one entry per changed
             ' delay, one combined entry for the three supports, then the remark. Each phase starts
             ' from empty strings.
-            initialDelai = String.Empty
+            newDelai = String.Empty
 
             If ExemplaireSecondaire.IDDelaisActif <> initialRegle.ExemplaireSecondaire.IDDelaisActif Then
                 If addHistory Then
                     If ExemplaireSecondaire.IDDelaisActif > 0 Then
-                        initialDelai = DelaisConservation.GetDelaisConservation(objSession, ExemplaireSecondaire.IDDelaisActif).Description
+                        newDelai = DelaisConservation.GetDelaisConservation(objSession, ExemplaireSecondaire.IDDelaisActif).Description
                     End If
                     historique = New History()
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-                    historique.ColumnValue = initialDelai
+                    historique.ColumnValue = newDelai
                     historique.ColumnTitle = My.Resources.RegleConservation.DelaiActifSecondaire
                     m_historiqueModifications.Add(historique)
                 End If
@@ -1109,16 +1108,16 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                 updatedCodeClassification = True
             End If
 
-            initialDelai = String.Empty
+            newDelai = String.Empty
 
             If ExemplaireSecondaire.IDDelaisSemiActif <> initialRegle.ExemplaireSecondaire.IDDelaisSemiActif Then
                 If addHistory Then
                     If ExemplaireSecondaire.IDDelaisSemiActif > 0 Then
-                        initialDelai = DelaisConservation.GetDelaisConservation(objSession, ExemplaireSecondaire.IDDelaisSemiActif).Description
+                        newDelai = DelaisConservation.GetDelaisConservation(objSession, ExemplaireSecondaire.IDDelaisSemiActif).Description
                     End If
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-                    historique.ColumnValue = initialDelai
+                    historique.ColumnValue = newDelai
                     historique.ColumnTitle = My.Resources.RegleConservation.DelaiSemiActifSecondaire
                     m_historiqueModifications.Add(historique)
                 End If
@@ -1197,16 +1196,16 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                 updatedCodeClassification = True
             End If
 
-            initialDelai = String.Empty
+            newDelai = String.Empty
 
             If ExemplaireSecondaire.IDDelaisInactif <> initialRegle.ExemplaireSecondaire.IDDelaisInactif Then
                 If addHistory Then
                     If ExemplaireSecondaire.IDDelaisInactif > 0 Then
-                        initialDelai = DelaisConservation.GetDelaisConservation(objSession, ExemplaireSecondaire.IDDelaisInactif).Description
+                        newDelai = DelaisConservation.GetDelaisConservation(objSession, ExemplaireSecondaire.IDDelaisInactif).Description
                     End If
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-                    historique.ColumnValue = initialDelai
+                    historique.ColumnValue = newDelai
                     historique.ColumnTitle = My.Resources.RegleConservation.DelaiInactifSecondaire
                     m_historiqueModifications.Add(historique)
                 End If
@@ -1286,18 +1285,18 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
             End If
 
             ' numerical copy 
-            initialDelai = String.Empty
+            newDelai = String.Empty
             ' The digital copies use the same delay and remark pattern, but only support slot 1 of
             ' each phase is compared. Changes to slots 2 and 3 of a digital copy do not make the
             ' method return True.
             If ExemplaireNumeriquePrimaire.IDDelaisActif <> initialRegle.ExemplaireNumeriquePrimaire.IDDelaisActif Then
                 If addHistory Then
                     If ExemplaireNumeriquePrimaire.IDDelaisActif > 0 Then
-                        initialDelai = DelaisConservation.GetDelaisConservation(objSession, ExemplaireNumeriquePrimaire.IDDelaisActif).Description
+                        newDelai = DelaisConservation.GetDelaisConservation(objSession, ExemplaireNumeriquePrimaire.IDDelaisActif).Description
                     End If
                     historique = New History()
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-                    historique.ColumnValue = initialDelai
+                    historique.ColumnValue = newDelai
                     historique.ColumnTitle = My.Resources.RegleConservation.DelaiActifPrimaireNumerique
                     m_historiqueModifications.Add(historique)
                 End If
@@ -1346,16 +1345,16 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                 updatedCodeClassification = True
             End If
 
-            initialDelai = String.Empty
+            newDelai = String.Empty
 
             If ExemplaireNumeriquePrimaire.IDDelaisSemiActif <> initialRegle.ExemplaireNumeriquePrimaire.IDDelaisSemiActif Then
                 If addHistory Then
                     If ExemplaireNumeriquePrimaire.IDDelaisSemiActif > 0 Then
-                        initialDelai = DelaisConservation.GetDelaisConservation(objSession, ExemplaireNumeriquePrimaire.IDDelaisSemiActif).Description
+                        newDelai = DelaisConservation.GetDelaisConservation(objSession, ExemplaireNumeriquePrimaire.IDDelaisSemiActif).Description
                     End If
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-                    historique.ColumnValue = initialDelai
+                    historique.ColumnValue = newDelai
                     historique.ColumnTitle = My.Resources.RegleConservation.DelaiSemiActifPrimaireNumerique
                     m_historiqueModifications.Add(historique)
                 End If
@@ -1402,16 +1401,16 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                 updatedCodeClassification = True
             End If
 
-            initialDelai = String.Empty
+            newDelai = String.Empty
 
             If ExemplaireNumeriquePrimaire.IDDelaisInactif <> initialRegle.ExemplaireNumeriquePrimaire.IDDelaisInactif Then
                 If addHistory Then
                     If ExemplaireNumeriquePrimaire.IDDelaisInactif > 0 Then
-                        initialDelai = DelaisConservation.GetDelaisConservation(objSession, ExemplaireNumeriquePrimaire.IDDelaisInactif).Description
+                        newDelai = DelaisConservation.GetDelaisConservation(objSession, ExemplaireNumeriquePrimaire.IDDelaisInactif).Description
                     End If
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-                    historique.ColumnValue = initialDelai
+                    historique.ColumnValue = newDelai
                     historique.ColumnTitle = My.Resources.RegleConservation.DelaiInactifPrimaireNumerique
                     m_historiqueModifications.Add(historique)
                 End If
@@ -1458,16 +1457,16 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                 updatedCodeClassification = True
             End If
 
-            initialDelai = String.Empty
+            newDelai = String.Empty
 
             If ExemplaireNumeriqueSecondaire.IDDelaisActif <> initialRegle.ExemplaireNumeriqueSecondaire.IDDelaisActif Then
                 If addHistory Then
                     If ExemplaireNumeriqueSecondaire.IDDelaisActif > 0 Then
-                        initialDelai = DelaisConservation.GetDelaisConservation(objSession, ExemplaireNumeriqueSecondaire.IDDelaisActif).Description
+                        newDelai = DelaisConservation.GetDelaisConservation(objSession, ExemplaireNumeriqueSecondaire.IDDelaisActif).Description
                     End If
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-                    historique.ColumnValue = initialDelai
+                    historique.ColumnValue = newDelai
                     historique.ColumnTitle = My.Resources.RegleConservation.DelaiActifSecondaireNumerique
                     m_historiqueModifications.Add(historique)
                 End If
@@ -1514,16 +1513,16 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                 updatedCodeClassification = True
             End If
 
-            initialDelai = String.Empty
+            newDelai = String.Empty
 
             If ExemplaireNumeriqueSecondaire.IDDelaisSemiActif <> initialRegle.ExemplaireNumeriqueSecondaire.IDDelaisSemiActif Then
                 If addHistory Then
                     If ExemplaireNumeriqueSecondaire.IDDelaisSemiActif > 0 Then
-                        initialDelai = DelaisConservation.GetDelaisConservation(objSession, ExemplaireNumeriqueSecondaire.IDDelaisSemiActif).Description
+                        newDelai = DelaisConservation.GetDelaisConservation(objSession, ExemplaireNumeriqueSecondaire.IDDelaisSemiActif).Description
                     End If
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-                    historique.ColumnValue = initialDelai
+                    historique.ColumnValue = newDelai
                     historique.ColumnTitle = My.Resources.RegleConservation.DelaiSemiActifSecondaireNumerique
                     m_historiqueModifications.Add(historique)
                 End If
@@ -1570,17 +1569,17 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                 updatedCodeClassification = True
             End If
 
-            initialDelai = String.Empty
+            newDelai = String.Empty
 
 
             If ExemplaireNumeriqueSecondaire.IDDelaisInactif <> initialRegle.ExemplaireNumeriqueSecondaire.IDDelaisInactif Then
                 If addHistory Then
                     If ExemplaireNumeriqueSecondaire.IDDelaisInactif > 0 Then
-                        initialDelai = DelaisConservation.GetDelaisConservation(objSession, ExemplaireNumeriqueSecondaire.IDDelaisInactif).Description
+                        newDelai = DelaisConservation.GetDelaisConservation(objSession, ExemplaireNumeriqueSecondaire.IDDelaisInactif).Description
                     End If
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-                    historique.ColumnValue = initialDelai
+                    historique.ColumnValue = newDelai
                     historique.ColumnTitle = My.Resources.RegleConservation.DelaiInactifSecondaireNumerique
                     m_historiqueModifications.Add(historique)
                 End If
