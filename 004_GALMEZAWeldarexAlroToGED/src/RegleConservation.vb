@@ -758,19 +758,19 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
             ' cleared or the support is not found. Unchanged slots add nothing. For example, if
             ' slot 1 changes to an unknown ID, slot 2 is unchanged and slot 3 changes to an
             ' existing support, the text is "NA", vbCrLf, that support's description, vbCrLf.
-            Dim initialSupports As String = String.Empty
+            Dim newSupports As String = String.Empty
 
             If ExemplairePrimaire.IDSupportActif1 <> initialRegle.ExemplairePrimaire.IDSupportActif1 Then
                 If addHistory Then
                     If ExemplairePrimaire.IDSupportActif1 > 0 Then
                         Dim actualSupport As Support = Support.GetSupport(objSession, ExemplairePrimaire.IDSupportActif1)
                         If Not actualSupport Is Nothing Then
-                            initialSupports = initialSupports + actualSupport.Description + vbCrLf
+                            newSupports = newSupports + actualSupport.Description + vbCrLf
                         Else
-                            initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                            newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                         End If
                     Else
-                        initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                        newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                     End If
                 End If
                 updatedCodeClassification = True
@@ -781,12 +781,12 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                     If ExemplairePrimaire.IDSupportActif2 > 0 Then
                         Dim actualSupport As Support = Support.GetSupport(objSession, ExemplairePrimaire.IDSupportActif2)
                         If Not actualSupport Is Nothing Then
-                            initialSupports = initialSupports + actualSupport.Description + vbCrLf
+                            newSupports = newSupports + actualSupport.Description + vbCrLf
                         Else
-                            initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                            newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                         End If
                     Else
-                        initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                        newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                     End If
                 End If
                 updatedCodeClassification = True
@@ -797,12 +797,12 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                     If ExemplairePrimaire.IDSupportActif3 > 0 Then
                         Dim actualSupport As Support = Support.GetSupport(objSession, ExemplairePrimaire.IDSupportActif3)
                         If Not actualSupport Is Nothing Then
-                            initialSupports = initialSupports + actualSupport.Description + vbCrLf
+                            newSupports = newSupports + actualSupport.Description + vbCrLf
                         Else
-                            initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                            newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                         End If
                     Else
-                        initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                        newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                     End If
                 End If
                 updatedCodeClassification = True
@@ -810,11 +810,11 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
 
             ' The text is non-empty only if at least one slot of the phase changed, so a single
             ' entry covers all slot changes of that phase.
-            If initialSupports <> String.Empty Then
+            If newSupports <> String.Empty Then
                 If addHistory Then
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-                    historique.ColumnValue = initialSupports
+                    historique.ColumnValue = newSupports
                     historique.ColumnTitle = My.Resources.RegleConservation.SupportActifPrimaire
                     m_historiqueModifications.Add(historique)
                 End If
@@ -854,19 +854,19 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
 
             ' Reset so the lines gathered for the active phase do not appear in the semi-active
             ' entry.
-            initialSupports = String.Empty
+            newSupports = String.Empty
 
             If ExemplairePrimaire.IDSupportSemiActif1 <> initialRegle.ExemplairePrimaire.IDSupportSemiActif1 Then
                 If addHistory Then
                     If ExemplairePrimaire.IDSupportSemiActif1 > 0 Then
                         Dim actualSupport As Support = Support.GetSupport(objSession, ExemplairePrimaire.IDSupportSemiActif1)
                         If Not actualSupport Is Nothing Then
-                            initialSupports = initialSupports + actualSupport.Description + vbCrLf
+                            newSupports = newSupports + actualSupport.Description + vbCrLf
                         Else
-                            initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                            newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                         End If
                     Else
-                        initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                        newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                     End If
                 End If
                 updatedCodeClassification = True
@@ -877,12 +877,12 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                     If ExemplairePrimaire.IDSupportSemiActif2 > 0 Then
                         Dim actualSupport As Support = Support.GetSupport(objSession, ExemplairePrimaire.IDSupportSemiActif2)
                         If Not actualSupport Is Nothing Then
-                            initialSupports = initialSupports + actualSupport.Description + vbCrLf
+                            newSupports = newSupports + actualSupport.Description + vbCrLf
                         Else
-                            initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                            newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                         End If
                     Else
-                        initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                        newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                     End If
                 End If
                 updatedCodeClassification = True
@@ -893,22 +893,22 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                     If ExemplairePrimaire.IDSupportSemiActif3 > 0 Then
                         Dim actualSupport As Support = Support.GetSupport(objSession, ExemplairePrimaire.IDSupportSemiActif3)
                         If Not actualSupport Is Nothing Then
-                            initialSupports = initialSupports + actualSupport.Description + vbCrLf
+                            newSupports = newSupports + actualSupport.Description + vbCrLf
                         Else
-                            initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                            newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                         End If
                     Else
-                        initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                        newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                     End If
                 End If
                 updatedCodeClassification = True
             End If
 
-            If initialSupports <> String.Empty Then
+            If newSupports <> String.Empty Then
                 If addHistory Then
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-                    historique.ColumnValue = initialSupports
+                    historique.ColumnValue = newSupports
                     historique.ColumnTitle = My.Resources.RegleConservation.SupportSemiActifPrimaire
                     m_historiqueModifications.Add(historique)
                 End If
@@ -943,19 +943,19 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
             End If
 
             ' Reset before the inactive phase for the same reason.
-            initialSupports = String.Empty
+            newSupports = String.Empty
 
             If ExemplairePrimaire.IDSupportInactif1 <> initialRegle.ExemplairePrimaire.IDSupportInactif1 Then
                 If addHistory Then
                     If ExemplairePrimaire.IDSupportInactif1 > 0 Then
                         Dim actualSupport As Support = Support.GetSupport(objSession, ExemplairePrimaire.IDSupportInactif1)
                         If Not actualSupport Is Nothing Then
-                            initialSupports = initialSupports + actualSupport.Description + vbCrLf
+                            newSupports = newSupports + actualSupport.Description + vbCrLf
                         Else
-                            initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                            newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                         End If
                     Else
-                        initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                        newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                     End If
                 End If
                 updatedCodeClassification = True
@@ -966,12 +966,12 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                     If ExemplairePrimaire.IDSupportInactif2 > 0 Then
                         Dim actualSupport As Support = Support.GetSupport(objSession, ExemplairePrimaire.IDSupportInactif2)
                         If Not actualSupport Is Nothing Then
-                            initialSupports = initialSupports + actualSupport.Description + vbCrLf
+                            newSupports = newSupports + actualSupport.Description + vbCrLf
                         Else
-                            initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                            newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                         End If
                     Else
-                        initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                        newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                     End If
                 End If
                 updatedCodeClassification = True
@@ -982,22 +982,22 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                     If ExemplairePrimaire.IDSupportInactif3 > 0 Then
                         Dim actualSupport As Support = Support.GetSupport(objSession, ExemplairePrimaire.IDSupportInactif3)
                         If Not actualSupport Is Nothing Then
-                            initialSupports = initialSupports + actualSupport.Description + vbCrLf
+                            newSupports = newSupports + actualSupport.Description + vbCrLf
                         Else
-                            initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                            newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                         End If
                     Else
-                        initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                        newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                     End If
                 End If
                 updatedCodeClassification = True
             End If
 
-            If initialSupports <> String.Empty Then
+            If newSupports <> String.Empty Then
                 If addHistory Then
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-                    historique.ColumnValue = initialSupports
+                    historique.ColumnValue = newSupports
                     historique.ColumnTitle = My.Resources.RegleConservation.SupportInactifPrimaire
                     m_historiqueModifications.Add(historique)
                 End If
@@ -1036,19 +1036,19 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
 
             ' Cleared here so the inactive supports of the primary copy do not leak into the
             ' active supports of the secondary.
-            initialSupports = String.Empty
+            newSupports = String.Empty
 
             If ExemplaireSecondaire.IDSupportActif1 <> initialRegle.ExemplaireSecondaire.IDSupportActif1 Then
                 If addHistory Then
                     If ExemplaireSecondaire.IDSupportActif1 > 0 Then
                         Dim actualSupport As Support = Support.GetSupport(objSession, ExemplaireSecondaire.IDSupportActif1)
                         If Not actualSupport Is Nothing Then
-                            initialSupports = initialSupports + actualSupport.Description + vbCrLf
+                            newSupports = newSupports + actualSupport.Description + vbCrLf
                         Else
-                            initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                            newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                         End If
                     Else
-                        initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                        newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                     End If
                 End If
                 updatedCodeClassification = True
@@ -1059,12 +1059,12 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                     If ExemplaireSecondaire.IDSupportActif2 > 0 Then
                         Dim actualSupport As Support = Support.GetSupport(objSession, ExemplaireSecondaire.IDSupportActif2)
                         If Not actualSupport Is Nothing Then
-                            initialSupports = initialSupports + actualSupport.Description + vbCrLf
+                            newSupports = newSupports + actualSupport.Description + vbCrLf
                         Else
-                            initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                            newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                         End If
                     Else
-                        initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                        newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                     End If
                 End If
                 updatedCodeClassification = True
@@ -1075,22 +1075,22 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                     If ExemplaireSecondaire.IDSupportActif3 > 0 Then
                         Dim actualSupport As Support = Support.GetSupport(objSession, ExemplaireSecondaire.IDSupportActif3)
                         If Not actualSupport Is Nothing Then
-                            initialSupports = initialSupports + actualSupport.Description + vbCrLf
+                            newSupports = newSupports + actualSupport.Description + vbCrLf
                         Else
-                            initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                            newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                         End If
                     Else
-                        initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                        newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                     End If
                 End If
                 updatedCodeClassification = True
             End If
 
-            If initialSupports <> String.Empty Then
+            If newSupports <> String.Empty Then
                 If addHistory Then
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-                    historique.ColumnValue = initialSupports
+                    historique.ColumnValue = newSupports
                     historique.ColumnTitle = My.Resources.RegleConservation.SupportActifSecondaire
                     m_historiqueModifications.Add(historique)
                 End If
@@ -1124,19 +1124,19 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                 updatedCodeClassification = True
             End If
 
-            initialSupports = String.Empty
+            newSupports = String.Empty
 
             If ExemplaireSecondaire.IDSupportSemiActif1 <> initialRegle.ExemplaireSecondaire.IDSupportSemiActif1 Then
                 If addHistory Then
                     If ExemplaireSecondaire.IDSupportSemiActif1 > 0 Then
                         Dim actualSupport As Support = Support.GetSupport(objSession, ExemplaireSecondaire.IDSupportSemiActif1)
                         If Not actualSupport Is Nothing Then
-                            initialSupports = initialSupports + actualSupport.Description + vbCrLf
+                            newSupports = newSupports + actualSupport.Description + vbCrLf
                         Else
-                            initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                            newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                         End If
                     Else
-                        initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                        newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                     End If
                 End If
                 updatedCodeClassification = True
@@ -1147,12 +1147,12 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                     If ExemplaireSecondaire.IDSupportSemiActif2 > 0 Then
                         Dim actualSupport As Support = Support.GetSupport(objSession, ExemplaireSecondaire.IDSupportSemiActif2)
                         If Not actualSupport Is Nothing Then
-                            initialSupports = initialSupports + actualSupport.Description + vbCrLf
+                            newSupports = newSupports + actualSupport.Description + vbCrLf
                         Else
-                            initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                            newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                         End If
                     Else
-                        initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                        newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                     End If
                 End If
                 updatedCodeClassification = True
@@ -1163,22 +1163,22 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                     If ExemplaireSecondaire.IDSupportSemiActif3 > 0 Then
                         Dim actualSupport As Support = Support.GetSupport(objSession, ExemplaireSecondaire.IDSupportSemiActif3)
                         If Not actualSupport Is Nothing Then
-                            initialSupports = initialSupports + actualSupport.Description + vbCrLf
+                            newSupports = newSupports + actualSupport.Description + vbCrLf
                         Else
-                            initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                            newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                         End If
                     Else
-                        initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                        newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                     End If
                 End If
                 updatedCodeClassification = True
             End If
 
-            If initialSupports <> String.Empty Then
+            If newSupports <> String.Empty Then
                 If addHistory Then
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-                    historique.ColumnValue = initialSupports
+                    historique.ColumnValue = newSupports
                     historique.ColumnTitle = My.Resources.RegleConservation.SupportSemiActifSecondaire
                     m_historiqueModifications.Add(historique)
                 End If
@@ -1212,19 +1212,19 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                 updatedCodeClassification = True
             End If
 
-            initialSupports = String.Empty
+            newSupports = String.Empty
 
             If ExemplaireSecondaire.IDSupportInactif1 <> initialRegle.ExemplaireSecondaire.IDSupportInactif1 Then
                 If addHistory Then
                     If ExemplaireSecondaire.IDSupportInactif1 > 0 Then
                         Dim actualSupport As Support = Support.GetSupport(objSession, ExemplaireSecondaire.IDSupportInactif1)
                         If Not actualSupport Is Nothing Then
-                            initialSupports = initialSupports + actualSupport.Description + vbCrLf
+                            newSupports = newSupports + actualSupport.Description + vbCrLf
                         Else
-                            initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                            newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                         End If
                     Else
-                        initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                        newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                     End If
                 End If
                 updatedCodeClassification = True
@@ -1235,12 +1235,12 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                     If ExemplaireSecondaire.IDSupportInactif2 > 0 Then
                         Dim actualSupport As Support = Support.GetSupport(objSession, ExemplaireSecondaire.IDSupportInactif2)
                         If Not actualSupport Is Nothing Then
-                            initialSupports = initialSupports + actualSupport.Description + vbCrLf
+                            newSupports = newSupports + actualSupport.Description + vbCrLf
                         Else
-                            initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                            newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                         End If
                     Else
-                        initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                        newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                     End If
                 End If
                 updatedCodeClassification = True
@@ -1251,22 +1251,22 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                     If ExemplaireSecondaire.IDSupportInactif3 > 0 Then
                         Dim actualSupport As Support = Support.GetSupport(objSession, ExemplaireSecondaire.IDSupportInactif3)
                         If Not actualSupport Is Nothing Then
-                            initialSupports = initialSupports + actualSupport.Description + vbCrLf
+                            newSupports = newSupports + actualSupport.Description + vbCrLf
                         Else
-                            initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                            newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                         End If
                     Else
-                        initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                        newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                     End If
                 End If
                 updatedCodeClassification = True
             End If
 
-            If initialSupports <> String.Empty Then
+            If newSupports <> String.Empty Then
                 If addHistory Then
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-                    historique.ColumnValue = initialSupports
+                    historique.ColumnValue = newSupports
                     historique.ColumnTitle = My.Resources.RegleConservation.SupportInactifSecondaire
                     m_historiqueModifications.Add(historique)
                 End If
@@ -1305,29 +1305,29 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
 
             ' With a single slot, the combined text has at most one line: the new description or
             ' NA.
-            initialSupports = String.Empty
+            newSupports = String.Empty
 
             If ExemplaireNumeriquePrimaire.IDSupportActif1 <> initialRegle.ExemplaireNumeriquePrimaire.IDSupportActif1 Then
                 If addHistory Then
                     If ExemplaireNumeriquePrimaire.IDSupportActif1 > 0 Then
                         Dim actualSupport As Support = Support.GetSupport(objSession, ExemplaireNumeriquePrimaire.IDSupportActif1)
                         If Not actualSupport Is Nothing Then
-                            initialSupports = initialSupports + actualSupport.Description + vbCrLf
+                            newSupports = newSupports + actualSupport.Description + vbCrLf
                         Else
-                            initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                            newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                         End If
                     Else
-                        initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                        newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                     End If
                 End If
                 updatedCodeClassification = True
             End If
 
-            If initialSupports <> String.Empty Then
+            If newSupports <> String.Empty Then
                 If addHistory Then
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-                    historique.ColumnValue = initialSupports
+                    historique.ColumnValue = newSupports
                     historique.ColumnTitle = My.Resources.RegleConservation.SupportActifPrimaireNumerique
                     m_historiqueModifications.Add(historique)
                 End If
@@ -1361,29 +1361,29 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                 updatedCodeClassification = True
             End If
 
-            initialSupports = String.Empty
+            newSupports = String.Empty
 
             If ExemplaireNumeriquePrimaire.IDSupportSemiActif1 <> initialRegle.ExemplaireNumeriquePrimaire.IDSupportSemiActif1 Then
                 If addHistory Then
                     If ExemplaireNumeriquePrimaire.IDSupportSemiActif1 > 0 Then
                         Dim actualSupport As Support = Support.GetSupport(objSession, ExemplaireNumeriquePrimaire.IDSupportSemiActif1)
                         If Not actualSupport Is Nothing Then
-                            initialSupports = initialSupports + actualSupport.Description + vbCrLf
+                            newSupports = newSupports + actualSupport.Description + vbCrLf
                         Else
-                            initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                            newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                         End If
                     Else
-                        initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                        newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                     End If
                 End If
                 updatedCodeClassification = True
             End If
 
-            If initialSupports <> String.Empty Then
+            If newSupports <> String.Empty Then
                 If addHistory Then
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-                    historique.ColumnValue = initialSupports
+                    historique.ColumnValue = newSupports
                     historique.ColumnTitle = My.Resources.RegleConservation.SupportSemiActifPrimaireNumerique
                     m_historiqueModifications.Add(historique)
                 End If
@@ -1417,29 +1417,29 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                 updatedCodeClassification = True
             End If
 
-            initialSupports = String.Empty
+            newSupports = String.Empty
 
             If ExemplaireNumeriquePrimaire.IDSupportInactif1 <> initialRegle.ExemplaireNumeriquePrimaire.IDSupportInactif1 Then
                 If addHistory Then
                     If ExemplaireNumeriquePrimaire.IDSupportInactif1 > 0 Then
                         Dim actualSupport As Support = Support.GetSupport(objSession, ExemplaireNumeriquePrimaire.IDSupportInactif1)
                         If Not actualSupport Is Nothing Then
-                            initialSupports = initialSupports + actualSupport.Description + vbCrLf
+                            newSupports = newSupports + actualSupport.Description + vbCrLf
                         Else
-                            initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                            newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                         End If
                     Else
-                        initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                        newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                     End If
                 End If
                 updatedCodeClassification = True
             End If
 
-            If initialSupports <> String.Empty Then
+            If newSupports <> String.Empty Then
                 If addHistory Then
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-                    historique.ColumnValue = initialSupports
+                    historique.ColumnValue = newSupports
                     historique.ColumnTitle = My.Resources.RegleConservation.SupportInactifPrimaireNumerique
                     m_historiqueModifications.Add(historique)
                 End If
@@ -1473,29 +1473,29 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                 updatedCodeClassification = True
             End If
 
-            initialSupports = String.Empty
+            newSupports = String.Empty
 
             If ExemplaireNumeriqueSecondaire.IDSupportActif1 <> initialRegle.ExemplaireNumeriqueSecondaire.IDSupportActif1 Then
                 If addHistory Then
                     If ExemplaireNumeriqueSecondaire.IDSupportActif1 > 0 Then
                         Dim actualSupport As Support = Support.GetSupport(objSession, ExemplaireNumeriqueSecondaire.IDSupportActif1)
                         If Not actualSupport Is Nothing Then
-                            initialSupports = initialSupports + actualSupport.Description + vbCrLf
+                            newSupports = newSupports + actualSupport.Description + vbCrLf
                         Else
-                            initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                            newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                         End If
                     Else
-                        initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                        newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                     End If
                 End If
                 updatedCodeClassification = True
             End If
 
-            If initialSupports <> String.Empty Then
+            If newSupports <> String.Empty Then
                 If addHistory Then
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-                    historique.ColumnValue = initialSupports
+                    historique.ColumnValue = newSupports
                     historique.ColumnTitle = My.Resources.RegleConservation.SupportActifSecondaireNumerique
                     m_historiqueModifications.Add(historique)
                 End If
@@ -1529,29 +1529,29 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                 updatedCodeClassification = True
             End If
 
-            initialSupports = String.Empty
+            newSupports = String.Empty
 
             If ExemplaireNumeriqueSecondaire.IDSupportSemiActif1 <> initialRegle.ExemplaireNumeriqueSecondaire.IDSupportSemiActif1 Then
                 If addHistory Then
                     If ExemplaireNumeriqueSecondaire.IDSupportSemiActif1 > 0 Then
                         Dim actualSupport As Support = Support.GetSupport(objSession, ExemplaireNumeriqueSecondaire.IDSupportSemiActif1)
                         If Not actualSupport Is Nothing Then
-                            initialSupports = initialSupports + actualSupport.Description + vbCrLf
+                            newSupports = newSupports + actualSupport.Description + vbCrLf
                         Else
-                            initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                            newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                         End If
                     Else
-                        initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                        newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                     End If
                 End If
                 updatedCodeClassification = True
             End If
 
-            If initialSupports <> String.Empty Then
+            If newSupports <> String.Empty Then
                 If addHistory Then
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-                    historique.ColumnValue = initialSupports
+                    historique.ColumnValue = newSupports
                     historique.ColumnTitle = My.Resources.RegleConservation.SupportSemiActifSecondaireNumerique
                     m_historiqueModifications.Add(historique)
                 End If
@@ -1587,7 +1587,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
             End If
 
 
-            initialSupports = String.Empty
+            newSupports = String.Empty
 
 
             If ExemplaireNumeriqueSecondaire.IDSupportInactif1 <> initialRegle.ExemplaireNumeriqueSecondaire.IDSupportInactif1 Then
@@ -1595,23 +1595,23 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                     If ExemplaireNumeriqueSecondaire.IDSupportInactif1 > 0 Then
                         Dim actualSupport As Support = Support.GetSupport(objSession, ExemplaireNumeriqueSecondaire.IDSupportInactif1)
                         If Not actualSupport Is Nothing Then
-                            initialSupports = initialSupports + actualSupport.Description + vbCrLf
+                            newSupports = newSupports + actualSupport.Description + vbCrLf
                         Else
-                            initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                            newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                         End If
                     Else
-                        initialSupports = initialSupports + My.Resources.RegleConservation.NA + vbCrLf
+                        newSupports = newSupports + My.Resources.RegleConservation.NA + vbCrLf
                     End If
                 End If
                 updatedCodeClassification = True
             End If
 
 
-            If initialSupports <> String.Empty Then
+            If newSupports <> String.Empty Then
                 If addHistory Then
                     historique = New History
                     historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-                    historique.ColumnValue = initialSupports
+                    historique.ColumnValue = newSupports
                     historique.ColumnTitle = My.Resources.RegleConservation.SupportInactifSecondaireNumerique
                     m_historiqueModifications.Add(historique)
                 End If
