@@ -200,8 +200,8 @@ Public Class DossierPhysique
         End Using
 
         'Supprimer les documents physiques et les dossiers actifs de ce dossier actif
-        Dim doossIter As New List(Of DALException)
-        ' doossIter and objIdList are filled together in DeleteObj, so index i of one belongs to
+        Dim deleteErrors As New List(Of DALException)
+        ' deleteErrors and objIdList are filled together in DeleteObj, so index i of one belongs to
         ' index i of the other. objNotDelList holds the ids of parents that must be kept because a
         ' child failed.
         Dim objIdList As New List(Of Long) 'ids des ObjetSysteme qui ont des erreurs de suppression
@@ -209,21 +209,21 @@ Public Class DossierPhysique
 
         Dim idIter As Integer
         Try
-            Me.DeleteObj(objSession, Me, doossIter, objIdList, objNotDelList)
+            Me.DeleteObj(objSession, Me, deleteErrors, objIdList, objNotDelList)
 
             'si le dossier(en cours de suppression) lui-meme a des erreurs, relancer son erreur de suppression
             For Each eID As Long In objIdList
                 ' idIter tracks the position in objIdList, so it picks the matching exception. A
                 ' failure on the folder itself is rethrown before any child error.
                 If eID = Me.ID Then
-                    Throw doossIter.Item(idIter)
+                    Throw deleteErrors.Item(idIter)
                 End If
                 idIter += 1
             Next
 
             'throw erreurs de suppression d'enfant (document physique)
             Dim ex As DALException
-            For Each ex In doossIter
+            For Each ex In deleteErrors
                 ' A MaxObjSupprException from any object wins over the combined message below and
                 ' is rethrown unchanged.
                 If TypeOf (ex) Is MaxObjSupprException Then
@@ -234,10 +234,10 @@ Public Class DossierPhysique
             ' idIter is reused to pair each exception with its object id, so it must restart at 0
             ' here.
             idIter = 0
-            If doossIter.Count > 0 Then
+            If deleteErrors.Count > 0 Then
                 'throw erreurs critiques
                 Dim objMess As New System.Text.StringBuilder
-                For Each ex In doossIter
+                For Each ex In deleteErrors
                     If objMess.Length > 0 Then
                         objMess.Append(vbNewLine)
                     End If
