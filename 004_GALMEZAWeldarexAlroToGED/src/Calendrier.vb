@@ -703,7 +703,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
                 ' Cases 2 and 4 are those where IsClasValidCodeAvecPlan is False. There the
                 ' kept classification is detached: its ID becomes 0 and it is flagged
                 ' Specifique.
-                If (casCalendrier = 2 OrElse casCalendrier = 4) Then
+                If (casCalendrier = AttributsClassification.GroupeTitre OrElse casCalendrier = AttributsClassification.AucunGroupe) Then
                     ' When the parent has no rule, the paste is refused only if
                     ' IsClasValidDureeAvecCalendrier is on. Within cases 2 and 4, that can
                     ' only be case 2.
@@ -732,7 +732,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
                 'Si Pas de classification dossier phy on prend celle du dossier Administratif et numero de sequence
                 calendrierConservationP = GetDAL(objSession).FetchCalendrier(ObjetParent.ID)
 
-                If (casCalendrier = 2 OrElse casCalendrier = 4) Then
+                If (casCalendrier = AttributsClassification.GroupeTitre OrElse casCalendrier = AttributsClassification.AucunGroupe) Then
                     calendrierConservationP.CalendrierCodeClassification.ID = 0
                     calendrierConservationP.CalendrierCodeClassification.Specifique = True
                 End If
@@ -758,7 +758,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
                     ' Only in case 4 is the pasted entry kept, with its classification
                     ' detached and the rule loaded for the parent. In every other case the
                     ' parent's stored entry is returned.
-                    If (casCalendrier = 4) Then
+                    If (casCalendrier = AttributsClassification.AucunGroupe) Then
                         CalendrierConservation.CalendrierRegleConservation = calendrierConservationP.CalendrierRegleConservation
 
                         calendrierConservationP = CalendrierConservation
@@ -779,7 +779,7 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
                     ' This path needs a parent rule with a non-zero ID. Cases 2 and 4 keep the
                     ' pasted entry with the parent's stored rule. Other cases return the
                     ' parent's stored entry.
-                    If (casCalendrier = 2 OrElse casCalendrier = 4) Then
+                    If (casCalendrier = AttributsClassification.GroupeTitre OrElse casCalendrier = AttributsClassification.AucunGroupe) Then
                         CalendrierConservation.CalendrierRegleConservation = calendrierConservationP.CalendrierRegleConservation
 
                         calendrierConservationP = CalendrierConservation
