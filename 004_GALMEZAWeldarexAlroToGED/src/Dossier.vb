@@ -866,7 +866,7 @@ Public Class Dossier
                 Me.IdUniteAdministrative = UniteAdministrativeContexte.ObtenirUnitAdmPaste(Me.IdUniteAdministrative, objDosDestination, usager, objSession)
                 Me.CalendrierConservation.Etat = calendarEtatForAll
             End If
-            If actionDone = 2 OrElse actionDone = 4 Then
+            If actionDone = AttributsClassification.GroupeTitre OrElse actionDone = AttributsClassification.AucunGroupe Then
                 If Me.CalendrierConservation.CalendrierCodeClassComplet IsNot Nothing Then
                     Me.CalendrierConservation.CalendrierCodeClassification.Code = Me.CalendrierConservation.CalendrierCodeClassComplet
                 End If
@@ -1032,7 +1032,7 @@ Public Class Dossier
                 .CalendrierConservation.DateDisposition = calendarDateDispo
             End If
             If MyBase.Type = GEDObjetTypes.DossierGID Then
-                If actionDone = 2 OrElse actionDone = 4 Then
+                If actionDone = AttributsClassification.GroupeTitre OrElse actionDone = AttributsClassification.AucunGroupe Then
                     If .CalendrierConservation.CalendrierCodeClassComplet IsNot Nothing Then
                         .CalendrierConservation.CalendrierCodeClassification.Code = .CalendrierConservation.CalendrierCodeClassComplet
                     End If

@@ -666,7 +666,7 @@ Public Class Email
             End If
             ' Fin verifier unité administrative produisante
 
-            If (codeClassType = 2) OrElse (codeClassType = 4) Then
+            If (codeClassType = AttributsClassification.GroupeTitre) OrElse (codeClassType = AttributsClassification.AucunGroupe) Then
                 ' copier le code de classification en entier si niveau document ou dossier uniquement
                 If Not newCalendar.CalendrierCodeClassComplet Is Nothing Then
                     ' A Nothing CalendrierCodeClassComplet leaves the code that came from the
@@ -787,7 +787,7 @@ Public Class Email
             Me.CalendrierConservation.Etat = currentState
         End If
 
-        If codeClassType = 2 OrElse codeClassType = 4 Then
+        If codeClassType = AttributsClassification.GroupeTitre OrElse codeClassType = AttributsClassification.AucunGroupe Then
             ' copier le code de classification en entier si niveau document ou dossier uniquement
             If Not Me.CalendrierConservation.CalendrierCodeClassComplet Is Nothing Then
                 Me.CalendrierConservation.CalendrierCodeClassification.Code = Me.CalendrierConservation.CalendrierCodeClassComplet

@@ -1273,7 +1273,7 @@ Public Class Fichier
         ' typeNumeroSequence is only ever set through the ObtenirClassificationPaste calls
         ' above. For types 2 and 4, the complete code, when present, is written into Code.
         ' Then the sequence number and the three subdivision ids are cleared.
-        If typeNumeroSequence = 2 OrElse typeNumeroSequence = 4 Then
+        If typeNumeroSequence = AttributsClassification.GroupeTitre OrElse typeNumeroSequence = AttributsClassification.AucunGroupe Then
             If Me.CalendrierConservation.CalendrierCodeClassComplet IsNot Nothing Then
                 Me.CalendrierConservation.CalendrierCodeClassification.Code = Me.CalendrierConservation.CalendrierCodeClassComplet
             End If
@@ -1477,7 +1477,7 @@ Public Class Fichier
 
         End If
 
-        If typeNumeroSequence = 2 OrElse typeNumeroSequence = 4 Then
+        If typeNumeroSequence = AttributsClassification.GroupeTitre OrElse typeNumeroSequence = AttributsClassification.AucunGroupe Then
             If copieFichier.CalendrierConservation.CalendrierCodeClassComplet IsNot Nothing Then
                 copieFichier.CalendrierConservation.CalendrierCodeClassification.Code = copieFichier.CalendrierConservation.CalendrierCodeClassComplet
             End If

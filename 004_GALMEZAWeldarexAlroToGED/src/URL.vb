@@ -184,7 +184,7 @@ Public Class URL
             .CalendrierConservation = Calendrier.ObtenirClassificationPaste(Me.CalendrierConservation, ConserverClassification, parent, objSession, SupprimerConserverClassification)
             ' When the classification is dropped, the full code replaces the code, and the three
             ' subdivision ids are reset to 0.
-            If SupprimerConserverClassification = 2 OrElse SupprimerConserverClassification = 4 Then ' Classification Supprimee (Selon GestionConventionRegroupement)
+            If SupprimerConserverClassification = AttributsClassification.GroupeTitre OrElse SupprimerConserverClassification = AttributsClassification.AucunGroupe Then ' Classification Supprimee (Selon GestionConventionRegroupement)
                 If .CalendrierConservation.CalendrierCodeClassComplet IsNot Nothing Then
                     .CalendrierConservation.CalendrierCodeClassification.Code = .CalendrierConservation.CalendrierCodeClassComplet
                 End If
@@ -256,7 +256,7 @@ Public Class URL
             Me.CalendrierConservation.Etat = etatTMP
         End If
 
-        If SupprimerConserverClassification = 2 OrElse SupprimerConserverClassification = 4 Then ' Classification Supprimee (Selon GestionConventionRegroupement)
+        If SupprimerConserverClassification = AttributsClassification.GroupeTitre OrElse SupprimerConserverClassification = AttributsClassification.AucunGroupe Then ' Classification Supprimee (Selon GestionConventionRegroupement)
             If Me.CalendrierConservation.CalendrierCodeClassComplet IsNot Nothing Then
                 Me.CalendrierConservation.CalendrierCodeClassification.Code = Me.CalendrierConservation.CalendrierCodeClassComplet
             End If
