@@ -1623,9 +1623,9 @@ Public Class Fichier
 
             If objetLinks.Count > 0 Then
                 For Each ogr As ObjetRef In objetLinks
-                    ' References of TypeRef 3 are not carried over. For the others, the end
+                    ' Task object references are not carried over. For the others, the end
                     ' that was this form becomes the copy.
-                    If ogr.TypeRef <> 3 Then
+                    If ogr.TypeRef <> ObjetRefTypes.TaskObjectReference Then
 
                         If ogr.IdObjet1 = ID Then
                             ogr.IdObjet1 = copieFichier.ID
