@@ -943,14 +943,14 @@ Public Class Dossier
             dMgr.UpdateACL(objSession, acl)
         End If
         'Autoindexation
-        Dim evt = New Command.SendIndexingRequestCommand(Me.ID, objDosDestination.IdConvention, objSession)
-        evt.Executer()
+        Dim indexCmd = New Command.SendIndexingRequestCommand(Me.ID, objDosDestination.IdConvention, objSession)
+        indexCmd.Executer()
 
         ' The old convention's index drops the folder only when the folder actually changed
         ' convention.
         If Me.IdConvention <> objDosDestination.IdConvention Then
-            Dim evt2 = New Command.SendObjectRemovalCommand(Me.ID, Me.IdConvention, objSession)
-            evt2.Executer()
+            Dim removalCmd = New Command.SendObjectRemovalCommand(Me.ID, Me.IdConvention, objSession)
+            removalCmd.Executer()
         End If
 
         Dim objCommand As Commun.Command.AbstractCommand = Nothing
