@@ -257,54 +257,54 @@ Public Class GraphAPIClient
         Return RequestToken(sRequest)
     End Function
     Public Function GetLoginString() As String
-        Dim lstr1 As String = String.Empty
+        Dim queryString As String = String.Empty
         ' Database values take precedence; app settings are the fallback when the constructor
         ' found none.
         If Not (String.IsNullOrEmpty(m_clientID)) Then
 
-            lstr1 &= "&client_id=" & m_clientID
+            queryString &= "&client_id=" & m_clientID
         Else
-            lstr1 &= "&client_id=" & ConfigurationManager.AppSettings("ClientId365")
+            queryString &= "&client_id=" & ConfigurationManager.AppSettings("ClientId365")
         End If
 
         If Not (String.IsNullOrEmpty(m_redirect_uri)) Then
-            lstr1 &= "&redirect_uri=" & m_redirect_uri
+            queryString &= "&redirect_uri=" & m_redirect_uri
         Else
-            lstr1 &= "&redirect_uri=" & ConfigurationManager.AppSettings("RedirectUri365")
+            queryString &= "&redirect_uri=" & ConfigurationManager.AppSettings("RedirectUri365")
         End If
-        lstr1 &= "&response_type=code"
+        queryString &= "&response_type=code"
 
         ' Scope is always read from app settings here, not from m_scope, although both come from
         ' the same key.
-        lstr1 &= "&scope=" & ConfigurationManager.AppSettings("Scope365")
+        queryString &= "&scope=" & ConfigurationManager.AppSettings("Scope365")
 
-        Return "https://login.microsoftonline.com/common/oauth2/v2.0/authorize?" & lstr1
+        Return "https://login.microsoftonline.com/common/oauth2/v2.0/authorize?" & queryString
 
     End Function
     Public Function GetLoginAzureString() As String
-        Dim lstr1 As String = String.Empty
+        Dim queryString As String = String.Empty
         If Not (String.IsNullOrEmpty(m_clientID)) Then
 
-            lstr1 &= "&client_id=" & m_clientID
+            queryString &= "&client_id=" & m_clientID
         Else
-            lstr1 &= "&client_id=" & ConfigurationManager.AppSettings("ClientId365")
+            queryString &= "&client_id=" & ConfigurationManager.AppSettings("ClientId365")
         End If
 
         If Not (String.IsNullOrEmpty(m_redirect_uri)) Then
             ' This rewrites the stored redirect URI, not just the link, so token requests made
             ' later on this instance use the same value.
             m_redirect_uri = m_redirect_uri.Replace("GestionMicrosoft365", "login")
-            lstr1 &= "&redirect_uri=" & m_redirect_uri
+            queryString &= "&redirect_uri=" & m_redirect_uri
         Else
             m_redirect_uri = ConfigurationManager.AppSettings("RedirectUri365")
             m_redirect_uri = m_redirect_uri.Replace("GestionMicrosoft365", "login")
-            lstr1 &= "&redirect_uri=" & m_redirect_uri
+            queryString &= "&redirect_uri=" & m_redirect_uri
         End If
-        lstr1 &= "&response_type=code"
+        queryString &= "&response_type=code"
 
-        lstr1 &= "&scope=" & ConfigurationManager.AppSettings("Scope365")
+        queryString &= "&scope=" & ConfigurationManager.AppSettings("Scope365")
 
-        Return "https://login.microsoftonline.com/common/oauth2/v2.0/authorize?" & lstr1
+        Return "https://login.microsoftonline.com/common/oauth2/v2.0/authorize?" & queryString
 
     End Function
 
