@@ -514,8 +514,8 @@ Public Class Dossier
                 If obj.Type = GEDObjetTypes.Dossier OrElse obj.Type = GEDObjetTypes.DossierGID OrElse obj.Type = GEDObjetTypes.Dossier365 Then
                     Dim dal As DAL.IDossierDAL = CreateDalDossier(objSession)
                     dal.DeleteDossier(obj)
-                    Dim evtNewFolder = New Command.SendObjectRemovalCommand(obj.ID, obj.IdConvention, objSession)
-                    evtNewFolder.Executer()
+                    Dim removalCmd = New Command.SendObjectRemovalCommand(obj.ID, obj.IdConvention, objSession)
+                    removalCmd.Executer()
                     GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, obj.Id, GEDEntiteTypes.Dossier, obj.Titre, objSession)
                 Else
                     GEDObjet.DeleteObject(objSession, obj)
