@@ -235,8 +235,8 @@ Public Class DocumentPhysique
             ' The removal request and the Supprimer event follow the database delete, so a
             ' failed delete sends neither.
             CreateDALDocumentPhysique(objSession).SupprimerDocumentPhysique(Me)
-            Dim SRC As New Command.SendObjectRemovalCommand(ID, IdConvention, objSession)
-            SRC.Executer()
+            Dim SOR As New Command.SendObjectRemovalCommand(ID, IdConvention, objSession)
+            SOR.Executer()
             GestionnaireEvenements.LoguerEvenement(TypeEvenement.Supprimer, ID, GEDEntiteTypes.GEDObjet, Titre,
                                                    objSession)
         Catch objException As DALException
