@@ -1101,10 +1101,10 @@ Public Class Task
                 objDAL.InsertTask(Me)
 
                 '2 - Create the ACL for the Document
-                Dim acldeb As DACLManager = DACLManager.GetInstance()
+                Dim aclManager As DACLManager = DACLManager.GetInstance()
                 ' The new task's ACL is built with the parent object fetched by IDParent as
                 ' the reference object.
-                acldeb.CreerACLStandard(objSession, Me, ObjetSysteme.GetObjetSimple(Me.IDParent, objSession))
+                aclManager.CreerACLStandard(objSession, Me, ObjetSysteme.GetObjetSimple(Me.IDParent, objSession))
             End If
 
             'Insérer les assignations de la tâche s'il y a
