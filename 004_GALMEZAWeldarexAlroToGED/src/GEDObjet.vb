@@ -1368,8 +1368,8 @@ Public MustInherit Class GEDObjet
                 End Select
 
                 ' The indexing request runs after the type-specific restore.
-                Dim scic As New Command.SendIndexingRequestCommand(ID, IdConvention, objSession)
-                scic.Executer()
+                Dim indexCmd As New Command.SendIndexingRequestCommand(ID, IdConvention, objSession)
+                indexCmd.Executer()
 
                 ' The Restaurer event is logged with the object's current title.
                 GestionnaireEvenements.LoguerEvenement(TypeEvenement.Restaurer, Me.ID, Commun.GEDEntiteTypes.GEDObjet, Me.Titre, objSession)
