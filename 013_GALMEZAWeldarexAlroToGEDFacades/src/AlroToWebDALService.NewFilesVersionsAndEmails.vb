@@ -38,14 +38,14 @@ Partial Public Class AlroToWebDALService
         Dim LstUniteAssociated As List(Of UniteAdministrative)
 
         Using over As DALSession = GEDEntite.DALFactory.OpenSession()
-            Dim inooutd As String = Nothing
+            Dim userName As String = Nothing
             Dim InstanceMetadonneeList As InstanceMetadonneeList = Nothing
             Dim Calendrier As Calendrier = Nothing
 
-            GetInfoParentFolder(userID, folderID, over, GEDObjetTypes.Fichier, InstanceMetadonneeList, Calendrier, inooutd, True, True)
+            GetInfoParentFolder(userID, folderID, over, GEDObjetTypes.Fichier, InstanceMetadonneeList, Calendrier, userName, True, True)
 
             Dim objConvention As Convention = Convention.GetConvention(conventionID, over)
-            Dim objAlrotoPrincipal As AlrotoPrincipal = GetAlrotoPrincipal(inooutd, objConvention, over)
+            Dim objAlrotoPrincipal As AlrotoPrincipal = GetAlrotoPrincipal(userName, objConvention, over)
             Thread.CurrentPrincipal = objAlrotoPrincipal
 
             If objAlrotoPrincipal.CurrentConvention.Params.IsGenSecurOnState Then SetStateInSecurityOnState(objAlrotoPrincipal, Calendrier)
@@ -175,13 +175,13 @@ Partial Public Class AlroToWebDALService
                 mstm.Seek(0, SeekOrigin.Begin)
                 If listMetadata Is Nothing Then
                     Dim cmd As New Command.AjouterDocumentCommand(fichier, mstm, file.Length, fileMIMEType, False,
-                                                              fileName, folderID, inooutd, InstanceMetadonneeList,
+                                                              fileName, folderID, userName, InstanceMetadonneeList,
                                                               over, "")
 
                     cmd.Executer()
                 Else
                     Dim cmd As New Command.AjouterDocumentCommand(fichier, mstm, file.Length, fileMIMEType, False,
-                                                              fileName, folderID, inooutd, InstanceMetadonneeList,
+                                                              fileName, folderID, userName, InstanceMetadonneeList,
                                                               listMetadata, over)
 
                     cmd.Executer()
@@ -192,7 +192,7 @@ Partial Public Class AlroToWebDALService
                     If AlroToUtils.GetExtension(fileName).ToLower = "pdf" AndAlso Not aspose.PdfHasText2(fichier.ID, over) Then
                         'traiter ici le cas d'un pdf sans couche ocr
                         Dim directoryIndex = System.Configuration.ConfigurationManager.AppSettings("IndexRootDirectory")
-                        objectFacade.AddOcrVersion(fichier.ID, inooutd, directoryIndex)
+                        objectFacade.AddOcrVersion(fichier.ID, userName, directoryIndex)
                     End If
                 End If
 
@@ -246,18 +246,18 @@ Partial Public Class AlroToWebDALService
 
         Dim iResultat As Integer = 0
 
-        Dim over As DALSession = Nothing
+        Dim objSession As DALSession = Nothing
         Dim objVersionFichier As New VersionFichier
         Dim mstm As MemoryStream = Nothing
-        over = GEDEntite.DALFactory.OpenSession
-        Using over
+        objSession = GEDEntite.DALFactory.OpenSession
+        Using objSession
             Try
-                Dim dao As IDocumentDAL = CType(GEDEntite.DALFactory.GetDAL(over, "document"), IDocumentDAL)
-                Dim unAlrotoUser As String = GetAlrotoUserName(userID, True, over)
+                Dim dao As IDocumentDAL = CType(GEDEntite.DALFactory.GetDAL(objSession, "document"), IDocumentDAL)
+                Dim unAlrotoUser As String = GetAlrotoUserName(userID, True, objSession)
                 'Récupération du fichier 
                 Dim objFichier As Fichier = dao.FetchDocument(CType(idObjet, Long), True, True)
-                Dim objConvention As Convention = Convention.GetConvention(objFichier.IdConvention, over)
-                Dim objAlrotoPrincipal As AlrotoPrincipal = GetAlrotoPrincipal(unAlrotoUser, objConvention, over)
+                Dim objConvention As Convention = Convention.GetConvention(objFichier.IdConvention, objSession)
+                Dim objAlrotoPrincipal As AlrotoPrincipal = GetAlrotoPrincipal(unAlrotoUser, objConvention, objSession)
 
                 If objAlrotoPrincipal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.MODIFICATION, CType(objFichier, GEDObjet), True) = False Then
                     iResultat = -8
@@ -314,49 +314,49 @@ Partial Public Class AlroToWebDALService
 
                         Dim passwordProtectedMessage As String = String.Empty
                         If officePropertiesParamsF.IsOfficeFile(objVersionFichier.NomFichier) AndAlso
-                           officePropertiesParamsF.GetNbrActiveMetadataOfficeParameters(over) > 0 Then
+                           officePropertiesParamsF.GetNbrActiveMetadataOfficeParameters(objSession) > 0 Then
                             mstm.Seek(0, SeekOrigin.Begin)
                             Dim instancesToUpdate As New InstanceMetadonneeList
                             Try
-                                instancesToUpdate = officePropertiesParamsF.GetOfficeMetadataInstances(over, mstm,
+                                instancesToUpdate = officePropertiesParamsF.GetOfficeMetadataInstances(objSession, mstm,
                                                                                                        objVersionFichier.NomFichier)
                             Catch ex As FileLockedByPassword
                                 passwordProtectedMessage = ex.ToString
                             End Try
 
-                            Dim version = Fichier.GetFichier(idObjet, over)
+                            Dim version = Fichier.GetFichier(idObjet, objSession)
                             Dim instancesFromDB = CType(version, GEDObjet).GetMetadataInstanceList
                             instancesFromDB = officePropertiesParamsF.MergeAndUpdateMetadataList(instancesFromDB,
                                                                                                  instancesToUpdate)
 
-                            Dim cmdd As New Command.ModifierDocumentCommand(version, instancesFromDB, over)
+                            Dim cmdd As New Command.ModifierDocumentCommand(version, instancesFromDB, objSession)
                             cmdd.Executer()
                         ElseIf GetExtension(objVersionFichier.NomFichier).ToLower = "pdf" AndAlso
-                               PdfPropertiesParamsF.GetNbrActiveMetadataPdfParameters(over) > 0 Then
+                               PdfPropertiesParamsF.GetNbrActiveMetadataPdfParameters(objSession) > 0 Then
                             Dim aspose As New GALMEZA.ConversionWithAspose.ConversionWithAspose
                             mstm.Seek(0, SeekOrigin.Begin)
                             Dim instancesToUpdate As New InstanceMetadonneeList
                             Try
-                                instancesToUpdate = PdfPropertiesParamsF.GetPdfMetadataInstances(over, mstm,
+                                instancesToUpdate = PdfPropertiesParamsF.GetPdfMetadataInstances(objSession, mstm,
                                                                                                  objVersionFichier.NomFichier)
                             Catch ex As FileLockedByPassword
                                 passwordProtectedMessage = ex.ToString
                             End Try
 
 
-                            Dim version = Fichier.GetFichier(idObjet, over)
+                            Dim version = Fichier.GetFichier(idObjet, objSession)
                             Dim instancesFromDB = CType(version, GEDObjet).GetMetadataInstanceList
                             instancesFromDB = PdfPropertiesParamsF.MergeAndUpdateMetadataList(instancesFromDB,
                                                                                               instancesToUpdate)
 
-                            Dim cmdd As New Command.ModifierDocumentCommand(version, instancesFromDB, over)
+                            Dim cmdd As New Command.ModifierDocumentCommand(version, instancesFromDB, objSession)
                             cmdd.Executer()
                         End If
 
                         mstm.Position = 0
                         cmd = New Command.AjouterVersionDocumentCommand(objVersionFichier, mstm,
                                                                         Integer.Parse(file.Length.ToString),
-                                                                        idObjet, unAlrotoUser, over, "", 0)
+                                                                        idObjet, unAlrotoUser, objSession, "", 0)
 
                         cmd.Executer()
                         If Not String.IsNullOrEmpty(passwordProtectedMessage) Then _
@@ -402,9 +402,9 @@ Partial Public Class AlroToWebDALService
         m_logger.Debug("Début de la fonction GetEmailProperties (AlroToWebDALService)")
         Dim iResultat As Integer = 1
         attachedFilesID = Nothing
-        Using over As DALSession = GEDEntite.DALFactory.OpenSession
+        Using objSession As DALSession = GEDEntite.DALFactory.OpenSession
             Try
-                Dim mail As Email = Email.GetEmail(AlroToEmailID, over)
+                Dim mail As Email = Email.GetEmail(AlroToEmailID, objSession)
                 subject = mail.Subject
                 bodyText = mail.Message
                 deliveredDate = mail.DeliveredDate
@@ -425,7 +425,7 @@ Partial Public Class AlroToWebDALService
 
                 Dim bodyRTFStream As Stream = Nothing
                 If mail.IdBodyRTF <> 0 Then
-                    bodyRTFStream = New DataFichier().Get(over, mail.IdBodyRTF).Data
+                    bodyRTFStream = New DataFichier().Get(objSession, mail.IdBodyRTF).Data
                 ElseIf Not mail.UniqueFileNameBodyRTF Is Nothing Then
                     bodyRTFStream = AlroToUtils.ReadFileFromDisk(mail.UniqueFileNameBodyRTF)
                 End If
@@ -448,13 +448,13 @@ Partial Public Class AlroToWebDALService
         fileByte = Nothing
         filename = Nothing
         Dim iResultat As Integer = 1
-        Using over As DALSession = GEDEntite.DALFactory.OpenSession
+        Using objSession As DALSession = GEDEntite.DALFactory.OpenSession
             Try
-                Dim attFile As AttachedFile = Email.GetAttachedFile(attachedFileID, over)
+                Dim attFile As AttachedFile = Email.GetAttachedFile(attachedFileID, objSession)
                 filename = attFile.FileName
                 Dim attachedFileStream As Stream = Nothing
                 If attFile.RawDataID <> 0 Then
-                    attachedFileStream = New DataFichier().Get(over, attFile.RawDataID).Data
+                    attachedFileStream = New DataFichier().Get(objSession, attFile.RawDataID).Data
                 Else
                     attachedFileStream = AlroToUtils.ReadFileFromDisk(attFile.UniqueFileName)
                 End If
@@ -473,14 +473,14 @@ Partial Public Class AlroToWebDALService
         Dim iResult As Long
 
         m_logger.Debug("Fonction SearchFolderId : Avant OpenSession")
-        Dim over As DALSession = GEDEntite.DALFactory.OpenSession
+        Dim objSession As DALSession = GEDEntite.DALFactory.OpenSession
         Dim objConvention As Convention = Nothing
 
-        Using over
+        Using objSession
             Try
                 Try
                     m_logger.Debug("Fonction SearchFolderId : Avant GetConvention")
-                    objConvention = Convention.GetConvention(conventionID, over)
+                    objConvention = Convention.GetConvention(conventionID, objSession)
                 Catch ex As Exception
                     m_logger.Error("Fonction SearchFolderId, erreur lors de GetConvention : " & ex.ToString)
                 End Try
@@ -491,7 +491,7 @@ Partial Public Class AlroToWebDALService
                 End If
 
                 m_logger.Debug("Fonction SearchFolderId : Avant GetAlrotoUserName username : " & userID)
-                If String.IsNullOrEmpty(GetAlrotoUserName(userID, False, over)) Then
+                If String.IsNullOrEmpty(GetAlrotoUserName(userID, False, objSession)) Then
                     iResult = -6
                     m_logger.Debug("Fonction SearchFolderId : Pas de user trouvé")
                 End If
@@ -499,7 +499,7 @@ Partial Public Class AlroToWebDALService
 
                 If iResult = 0 Then
                     m_logger.Debug("Fonction SearchFolderId : Avant Dossier.GetFolderIdToSearch, ConventionID : " & conventionID.ToString & ", searchType : " & searchType & ", valueToSearch : " & valueToSearch & ", metaName : " & metaName & ", fromFolderId : " & fromFolderId.ToString)
-                    iResult = Dossier.GetFolderIdToSearch(conventionID, searchType, valueToSearch, metaName, fromFolderId, over)
+                    iResult = Dossier.GetFolderIdToSearch(conventionID, searchType, valueToSearch, metaName, fromFolderId, objSession)
                 End If
 
             Catch ex As Exception
