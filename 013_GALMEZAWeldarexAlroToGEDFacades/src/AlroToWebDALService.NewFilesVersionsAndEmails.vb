@@ -122,7 +122,7 @@ Partial Public Class AlroToWebDALService
 
                 End If
 
-                If objAlrotoPrincipal.CurrentConvention.Params.IsGenSecurWithConfidentiality AndAlso objAlrotoPrincipal.ConfidentialityDefault > 0 Then fichier.IdConfidentiality = CInt(Integer.Parse(objAlrotoPrincipal.ConfidentialityDefault.ToString))
+                If objAlrotoPrincipal.CurrentConvention.Params.IsGenSecurWithConfidentiality AndAlso objAlrotoPrincipal.ConfidentialityDefault > 0 Then fichier.IdConfidentiality = Integer.Parse(objAlrotoPrincipal.ConfidentialityDefault.ToString)
 
                 fichier.DateDuDocument = dateDocument
                 mstm = New MemoryStream
@@ -273,7 +273,7 @@ Partial Public Class AlroToWebDALService
                     End If
 
                     If iResultat = 0 Then
-                        Dim objObjetVerrou As ObjetVerrou = GEDObjet.IsObjetVerrouille(CType(objFichier, GEDObjet).ID, CStr(objAlrotoPrincipal.Identity.Name))
+                        Dim objObjetVerrou As ObjetVerrou = GEDObjet.IsObjetVerrouille(CType(objFichier, GEDObjet).ID, objAlrotoPrincipal.Identity.Name)
                         If objObjetVerrou IsNot Nothing Then
                             If objObjetVerrou.VerrouillePar <> objAlrotoPrincipal.Identity.Name Then
                                 iResultat = -3
