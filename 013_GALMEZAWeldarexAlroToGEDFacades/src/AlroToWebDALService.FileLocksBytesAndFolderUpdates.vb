@@ -115,7 +115,7 @@ theEnd:
     'TICKET #1160 20181026 AFIN DE POUVOIR TELECHARGER DES DOCUMENTS UNIQUES DU DOSSIER DEPUIS LE LIEN GED, JE LE FAIS SANS TELECHARGER LE DOSSIER
     Public Function GetFileBytes(ByVal userID As String, ByVal conventionID As Long, ByVal getThumbnails As Boolean, ByVal fileID As Long, ByRef filename As String, ByRef fileByte As Byte(), ByVal OpenEdit As Boolean) As Integer
         Dim fun_return As Integer = 1
-        Dim c As GED.Convention = Nothing
+        Dim convention As GED.Convention = Nothing
 
         Dim fich As GED.Fichier
         Dim fichData As GED.DataFichier
@@ -132,10 +132,10 @@ theEnd:
                 ' AJOUT D'UN CONTROLE POUR CAPTURER UN ERREUR
                 ' DE POINTEUR NULL SUR L'OBJET DE TYPE CONVENTION
                 Try
-                    c = GED.Convention.GetConvention(conventionID, session)
+                    convention = GED.Convention.GetConvention(conventionID, session)
                 Catch ex As Exception
                 End Try
-                If IsNothing(c) Then
+                If IsNothing(convention) Then
                     fun_return = -7
                 End If
 
@@ -151,28 +151,28 @@ theEnd:
 
                 'Vérification que l'utilisateur à le droit de l'accédé
                 If fun_return = 1 Then
-                    Dim sygedp As GED.AlrotoPrincipal
-                    sygedp = GetAlrotoPrincipal(UserNameAlroto, c, session)
+                    Dim principal As GED.AlrotoPrincipal
+                    principal = GetAlrotoPrincipal(UserNameAlroto, convention, session)
                     'effacement de l'ancienne fonction de vérification.
-                    Dim stram As IO.Stream = Nothing
+                    Dim resultStream As IO.Stream = Nothing
                     'fichiter
                     fich = Nothing
                     Try
                         fich = GED.Fichier.GetFichier(fileID, session)
-                        If sygedp.HasPermissions(1L, fich, True) Then
+                        If principal.HasPermissions(1L, fich, True) Then
                             ' On a le droit de télécharger. 
                             ' Par ailleurs : gérons le document Versionné (le Renvoi doit lui-aussi : 
                             ' Logiquement : simple car l'utilisateur peut éditer les historique - je suis 'content de moi .
-                            Dim ett As GED.VersionFichier
-                            ett = fich.VersionCourrante
+                            Dim currentVersion As GED.VersionFichier
+                            currentVersion = fich.VersionCourrante
                             ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
                             'TICKET #526: Indexation de la résolution dans le nom de fichier
                             'On cherche la résolution associée au fichier
                             Dim ResolutionNumber As String = String.Empty
                             Dim sessionFacade As New GED.Facades.Council.CouncilSessionItemFacade
-                            Dim si As GED.Council.CouncilSession_Item = sessionFacade.GetByObjectId(New GED.Council.CouncilSession(), fileID, False, session)
-                            If Not IsNothing(si) Then
-                                ResolutionNumber = si.ResolutionNumber
+                            Dim sessionItem As GED.Council.CouncilSession_Item = sessionFacade.GetByObjectId(New GED.Council.CouncilSession(), fileID, False, session)
+                            If Not IsNothing(sessionItem) Then
+                                ResolutionNumber = sessionItem.ResolutionNumber
                             End If
 
                             filename = fich.Titre
@@ -195,33 +195,33 @@ theEnd:
                             '""""""""""""""""""""""""""""""""""""""""""""""""""""""""""""""
                             fichData = New GED.DataFichier
                             If getThumbnails Then
-                                If ett.IdMiniature > 0 OrElse Not String.IsNullOrEmpty(ett.NomMiniatureUnique) Then
-                                    If ett.IdMiniature <> 0 Then
-                                        fichData = fichData.Get(session, ett.IdMiniature)
+                                If currentVersion.IdMiniature > 0 OrElse Not String.IsNullOrEmpty(currentVersion.NomMiniatureUnique) Then
+                                    If currentVersion.IdMiniature <> 0 Then
+                                        fichData = fichData.Get(session, currentVersion.IdMiniature)
                                         fileByte = fichData.DataToByte
                                     Else
                                         ' traitement s3.
-                                        stram = AlroToUtils.ReadFileFromDisk(ett.NomMiniatureUnique)
-                                        fileByte = AlroToUtils.BuildByteArray(stram)
+                                        resultStream = AlroToUtils.ReadFileFromDisk(currentVersion.NomMiniatureUnique)
+                                        fileByte = AlroToUtils.BuildByteArray(resultStream)
                                     End If
                                 End If
                             End If
 
                             If fileByte Is Nothing Then
                                 Dim asposeConvert As New ConversionWithAspose.ConversionWithAspose()
-                                If ett.IdRawData <> 0 Then
-                                    fichData = fichData.Get(session, ett.IdRawData)
+                                If currentVersion.IdRawData <> 0 Then
+                                    fichData = fichData.Get(session, currentVersion.IdRawData)
                                     If Not OpenEdit Then
                                         fileByte = fichData.DataToByte
                                     Else
                                         ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
                                         'Auto edit
-                                        stram = asposeConvert.InsertDocumentProperty(fichData.Data, filename, fich.ID, String.Empty, Nothing)
-                                        fileByte = AlroToUtils.BuildByteArray(stram)
+                                        resultStream = asposeConvert.InsertDocumentProperty(fichData.Data, filename, fich.ID, String.Empty, Nothing)
+                                        fileByte = AlroToUtils.BuildByteArray(resultStream)
                                         ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
                                     End If
                                 Else
-                                    Dim stramDoc As IO.Stream = Nothing
+                                    Dim documentStream As IO.Stream = Nothing
 
                                     If fich.AzureStorageFile Then
                                         Dim noLienGed As Integer = 0
@@ -230,10 +230,10 @@ theEnd:
                                         Catch
                                         End Try
                                         Dim azureHandler As New AzureStorageHandler(session, noLienGed)
-                                        Dim asyncTask As Task(Of IO.Stream) = System.Threading.Tasks.Task.Run(Function() azureHandler.GetStream(ett.NomFichierUnique))
-                                        stramDoc = asyncTask.Result()
+                                        Dim asyncTask As Task(Of IO.Stream) = System.Threading.Tasks.Task.Run(Function() azureHandler.GetStream(currentVersion.NomFichierUnique))
+                                        documentStream = asyncTask.Result()
                                     Else
-                                        stramDoc = AlroToUtils.ReadFileFromDisk(ett.NomFichierUnique)
+                                        documentStream = AlroToUtils.ReadFileFromDisk(currentVersion.NomFichierUnique)
                                     End If
 
 
@@ -241,15 +241,15 @@ theEnd:
                                     If Not OpenEdit Then
                                         'On convertie un document seulement si cela est permis
                                         'il Est à noter qu'un document ZIP ou CONTAINER ne doit pas être convertie
-                                        fileByte = AlroToUtils.BuildByteArray(stramDoc)
+                                        fileByte = AlroToUtils.BuildByteArray(documentStream)
                                     Else
-                                        stram = asposeConvert.InsertDocumentProperty(stramDoc, filename, fich.ID, String.Empty, Nothing)
-                                        fileByte = AlroToUtils.BuildByteArray(stram)
+                                        resultStream = asposeConvert.InsertDocumentProperty(documentStream, filename, fich.ID, String.Empty, Nothing)
+                                        fileByte = AlroToUtils.BuildByteArray(resultStream)
                                     End If
                                     Finally
-                                        If stramDoc IsNot Nothing Then
-                                            stramDoc.Dispose()
-                                            stramDoc.Close()
+                                        If documentStream IsNot Nothing Then
+                                            documentStream.Dispose()
+                                            documentStream.Close()
                                         End If
                                     End Try
                                 End If
