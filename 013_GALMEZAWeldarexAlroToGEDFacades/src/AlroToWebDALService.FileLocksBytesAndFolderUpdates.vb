@@ -112,7 +112,7 @@ theEnd:
         Return stringName
     End Function
 
-    'TICKET #1160 20181026 AFIN DE POUVOIR TELECHARGER DES DOCUMENTS UNIQUES DU DOSSIER DEPUIS LE LIEN GED, JE LE FAIS SANS TELECHARGER LE DOSSIER
+    'AFIN DE POUVOIR TELECHARGER DES DOCUMENTS UNIQUES DU DOSSIER DEPUIS LE LIEN GED, SANS TELECHARGER LE DOSSIER
     Public Function GetFileBytes(ByVal userID As String, ByVal conventionID As Long, ByVal getThumbnails As Boolean, ByVal fileID As Long, ByRef filename As String, ByRef fileByte As Byte(), ByVal OpenEdit As Boolean) As Integer
         Dim fun_return As Integer = 1
         Dim convention As GED.Convention = Nothing
@@ -166,7 +166,7 @@ theEnd:
                             Dim currentVersion As GED.VersionFichier
                             currentVersion = fich.VersionCourrante
                             ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
-                            'TICKET #526: Indexation de la résolution dans le nom de fichier
+                            'Indexation de la résolution dans le nom de fichier
                             'On cherche la résolution associée au fichier
                             Dim ResolutionNumber As String = String.Empty
                             Dim sessionFacade As New GED.Facades.Council.CouncilSessionItemFacade
@@ -184,7 +184,7 @@ theEnd:
                             Catch
                             End Try
 
-                            'TICKET #407 On ajoute l'extension dans tous les cas.
+                            'On ajoute l'extension dans tous les cas.
                             '------------------------------------------------------
                             Dim extension As String = IO.Path.GetExtension(fich.VersionCourrante.NomFichier)
 

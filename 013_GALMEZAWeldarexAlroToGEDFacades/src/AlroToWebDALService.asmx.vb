@@ -156,7 +156,6 @@ Partial Public Class AlroToWebDALService
     ''' </summary>
     ''' <param name="login">Login</param>
     ''' <returns>OUI si le userName est présent dans la base de données</returns>
-    ''' <remarks>ECM-485 20140129</remarks>
     Public Function ValidateUserName(ByVal login As String) As Boolean
         Dim mu As MembershipUser = Membership.GetUser(login)
         If mu IsNot Nothing Then

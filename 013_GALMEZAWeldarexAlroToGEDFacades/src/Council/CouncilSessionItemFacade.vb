@@ -13,7 +13,6 @@ Public Class CouncilSessionItemFacade
         End Get
     End Property
 
-    'Patch PCHAXI-361 : 21/03/2025
     Public Function SaveInfosVote(ByVal objCouncilSessionItem As CouncilSession_Item, ByVal session As DALSession) As CouncilSession_Item
         ' Called after the vote counts or result texts of an item change, so the DAL receives the
         ' updated values.
@@ -66,9 +65,9 @@ Public Class CouncilSessionItemFacade
                         ' Only CountFor is set; CountAgainst and CountAbstention are left as they
                         ' are.
                         councilSessionItem.CountFor = countFor
-                        councilSessionItem.ResultVote = descriptifVote 'PCHAXI-734
-                        councilSessionItem.ResultVote2 = descriptifVote2  'Patch PCHAXI-361
-                        Me.SaveInfosVote(councilSessionItem, session) 'PR-1470 >> Il faut sauvegarder le résultat le cas échéant !
+                        councilSessionItem.ResultVote = descriptifVote
+                        councilSessionItem.ResultVote2 = descriptifVote2
+                        Me.SaveInfosVote(councilSessionItem, session) 'Il faut sauvegarder le résultat le cas échéant !
                     End If
                 End If
             Next
@@ -77,7 +76,7 @@ Public Class CouncilSessionItemFacade
         End Try
     End Sub
 
-#Region "FIN PR-1625"
+#Region "Councillor votes"
 
     ''' <summary>
     ''' Supprime le vote d'un élu pour la liste des points passés en paramètres
@@ -104,7 +103,6 @@ Public Class CouncilSessionItemFacade
                 If councilSessionItem.LstItemVote IsNot Nothing AndAlso councilSessionItem.LstItemVote.Count > 0 Then
 
                     For Each councilSessionItemVote As CouncilSession_ItemVote In councilSessionItem.LstItemVote
-                        'PR-1397
                         If councilSessionItemVote.CouncillorID = myCouncillor.Id Then
                             ' The councillor's current data is copied first, so the subtraction
                             ' below uses myCouncillor.NumberOfVotes, not the weight stored on the
@@ -114,7 +112,7 @@ Public Class CouncilSessionItemFacade
                             councilSessionItemVote.CouncillorPresident = myCouncillor.President
                             councilSessionItemVote.CouncillorNumberOfVotes = myCouncillor.NumberOfVotes
 
-                            'PR-1484 >> Il faut retier le vote du bon décompte ...
+                            'Il faut retier le vote du bon décompte ...
                             If councilSessionItemVote.ParticipateVote Then
                                 If councilSessionItemVote.IsFor Then
                                     ' With a weight of 2, a For vote lowers CountFor from 7 to 5.
@@ -126,7 +124,7 @@ Public Class CouncilSessionItemFacade
                                 ' Presidents are added without participating and are never
                                 ' counted, so subtracting their abstention would make the count
                                 ' wrong.
-                                If Not councilSessionItemVote.CouncillorPresident Then 'PR-1626 : les abstention disparaissent quand on delete un élu
+                                If Not councilSessionItemVote.CouncillorPresident Then 'les abstention disparaissent quand on delete un élu
                                     councilSessionItem.CountAbstention -= councilSessionItemVote.CouncillorNumberOfVotes
                                 End If
                             End If
@@ -198,7 +196,6 @@ Public Class CouncilSessionItemFacade
                             'patch bug multi update, il faut traiter tout les user si Save ou SaveCountMode en création
                             tmpCouncilSessionItemVoteFacade.SaveAll(councilSessionItem.LstItemVote, councilSessionItem.Id, saveCountMode, session)
 
-                            'PR-1484
                             If Not myCouncillor.President Then
                                 ' CountFor is raised after the vote rows are saved but before
                                 ' SaveInfosVote. For example, a councillor with 2 votes moves
@@ -218,7 +215,6 @@ Public Class CouncilSessionItemFacade
 
 #End Region
 
-    'PR-2741
     Public Function ExistsInACouncilSessionProcess(ByVal idObject As Long, ByVal session As DALSession) As Boolean
         Return CType(CreateDal(session), ICouncilSessionItemDAL).ExistsInACouncilSessionProcess(idObject)
     End Function

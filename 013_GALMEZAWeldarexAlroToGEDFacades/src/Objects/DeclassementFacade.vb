@@ -202,7 +202,7 @@ Public Class DeclassementFacade
             objObjet.CalendrierConservation = objCalendrierConservation
             ' The event is logged first so every history row below can carry its IdEvenement.
             Dim objEvenement As Evenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.Declasser, id, GEDEntiteTypes.GEDObjet, objObjet.Titre, objSession)
-            '#23055 - Sauvegarder plus de details par historique quand configuration est a oui
+            'Sauvegarder plus de details par historique quand configuration est a oui
             If ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = Nothing OrElse ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = "TRUE" Then
                 ' History is collected and saved before UpdateObjet; the rows are tagged with this
                 ' downgrade's event.
@@ -396,7 +396,7 @@ Public Class DeclassementFacade
             objObjet.CalendrierConservation = objCalendrierConservation
 
             Dim objEvenement As Evenement = GestionnaireEvenements.LoguerEvenement(TypeEvenement.Declasser, id, GEDEntiteTypes.GEDObjet, objObjet.Titre, objSession)
-            '#23055 - Sauvegarder plus de details par historique quand configuration est a oui
+            'Sauvegarder plus de details par historique quand configuration est a oui
             If ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = Nothing OrElse ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = "TRUE" Then
                 Dim listHistory As HistoryList = GEDObjet.ValiderModificationsObjet(objObjet)
                 If listHistory.Count > 0 Then
@@ -569,7 +569,7 @@ Public Class DeclassementFacade
             End If
             contNoformat = oldContainer.NoContenantFormat
         End If
-        '#23055 - Sauvegarder plus de details par historique quand configuration est a oui
+        'Sauvegarder plus de details par historique quand configuration est a oui
         If ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = Nothing OrElse ConfigurationManager.AppSettings("ConserverHistoriqueDetaille") = "TRUE" Then
             Dim objContainerHistory As History = New History()
             objContainerHistory.IdColumnName = History.HistoryColumnName.ModificationLocalisationBase
