@@ -614,8 +614,8 @@ Namespace Council
                         item.ItemText2 = sectionTitle
                     End If
 
-                    Dim fornames As String = String.Empty
-                    Dim fornames2 As String = String.Empty
+                    Dim supportedBy As String = String.Empty
+                    Dim supportedBy2 As String = String.Empty
                     Dim proposedBy As String = String.Empty
                     Dim proposedBy2 As String = String.Empty
                     Dim for_par As String = String.Empty
@@ -662,13 +662,13 @@ Namespace Council
                                 objSuportedBy.CouncillorDenomination2 = objSuportedBy.CouncillorDenomination
                             End If
                             If String.IsNullOrEmpty(objSuportedBy.CouncillorDenomination) = False Then
-                                fornames = objSuportedBy.CouncillorDenomination + " "
+                                supportedBy = objSuportedBy.CouncillorDenomination + " "
                             End If
-                            fornames = fornames & objSuportedBy.CouncillorName
+                            supportedBy = supportedBy & objSuportedBy.CouncillorName
                             If String.IsNullOrEmpty(objSuportedBy.CouncillorDenomination2) = False Then
-                                fornames2 = objSuportedBy.CouncillorDenomination2 + " "
+                                supportedBy2 = objSuportedBy.CouncillorDenomination2 + " "
                             End If
-                            fornames2 = fornames2 & objSuportedBy.CouncillorName
+                            supportedBy2 = supportedBy2 & objSuportedBy.CouncillorName
                         End If
 
                         for_par = item.CountFor.ToString
@@ -698,8 +698,8 @@ Namespace Council
                             objDynamicFormFacade.FillValuesFields(objDynamicFormLink.DynamicFormTemplate,
                                                                     objDynamicFormLink.Valuefields, True,
                                                                     proposedBy,
-                                                                    fornames, proposedBy2,
-                                                                    fornames2, forCouncillorsTitleList,
+                                                                    supportedBy, proposedBy2,
+                                                                    supportedBy2, forCouncillorsTitleList,
                                                                     forCouncillorsDenominationList,
                                                                     for_par,
                                                                     against_par,
