@@ -641,9 +641,9 @@ SautCourriel:
                     If councilItem IsNot Nothing Then
                         template = New PGTemplate(Language & subjectEN)
                         Dim councilFacade As CouncilSessionFacade = New CouncilSessionFacade
-                        Dim couc As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession = councilFacade.Get(councilItem.IdCouncil, session)
-                        template.RemplaceAttribut("Council", couc.AssemblyTypeTitle)
-                        template.RemplaceAttribut("Date", CStr(couc.CouncilSessionDate.Value))
+                        Dim councilSession As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession = councilFacade.Get(councilItem.IdCouncil, session)
+                        template.RemplaceAttribut("Council", councilSession.AssemblyTypeTitle)
+                        template.RemplaceAttribut("Date", CStr(councilSession.CouncilSessionDate.Value))
                     Else
                         template = New PGTemplate(Language & subjectFR)
                     End If
@@ -922,14 +922,14 @@ SautCourriel:
                 Dim gedObj As GEDObjet = ObjetSysteme.GetObjetSimple(IdObject, session)
 
                 Try
-                    Dim uf As IUserDataDAL = CType(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(session, "UserData"), IUserDataDAL)
-                    Dim pf As GALMEZA.Weldarex.AlroTo.GED.DAL.IProfileProviderDAL = CType(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(session, "ProfileProvider"),
+                    Dim userDataDAL As IUserDataDAL = CType(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(session, "UserData"), IUserDataDAL)
+                    Dim profileProviderDAL As GALMEZA.Weldarex.AlroTo.GED.DAL.IProfileProviderDAL = CType(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(session, "ProfileProvider"),
                                                                                 GALMEZA.Weldarex.AlroTo.GED.DAL.IProfileProviderDAL)
 
-                    connectedUserData = uf.GetUser(CurrentUser, 0, 0, False, False)
+                    connectedUserData = userDataDAL.GetUser(CurrentUser, 0, 0, False, False)
 
                     Try
-                        connectedProfileData = pf.GetProfile(CurrentUser, True)
+                        connectedProfileData = profileProviderDAL.GetProfile(CurrentUser, True)
                     Catch ex As Global.GALMEZA.Weldarex.AlroTo.Commun.DAL.RecordInexistantException
                         connectedProfileData = New ProfileData()
                     End Try
