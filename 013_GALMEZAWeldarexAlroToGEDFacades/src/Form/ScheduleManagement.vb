@@ -518,22 +518,22 @@ Namespace Form
                             Dim folderName As String = previewModel.TitleItem.Replace("[", "").Replace("]", "")
                             Dim folderName2 As String = previewModel.TitleItem2.Replace("[", "").Replace("]", "")
 
-                            Dim coucn As New GED.Council.CouncilSession_Item()
-                            coucn.ObjectId = objFich.ID
-                            coucn.IDParent = idCodeClassModal
-                            coucn.FromClassificationPlan = False
+                            Dim councilItem As New GED.Council.CouncilSession_Item()
+                            councilItem.ObjectId = objFich.ID
+                            councilItem.IDParent = idCodeClassModal
+                            councilItem.FromClassificationPlan = False
                             folderName = folderName.Replace(vbCrLf, "<br />")
                             folderName2 = folderName2.Replace(vbCrLf, "<br />")
-                            coucn.ItemText = folderName
-                            coucn.ItemText2 = folderName2
-                            coucn.ReplaceSectionTitleByForm = previewModel.DynamicFormTemplate.ReplaceSectionTitleByForm
+                            councilItem.ItemText = folderName
+                            councilItem.ItemText2 = folderName2
+                            councilItem.ReplaceSectionTitleByForm = previewModel.DynamicFormTemplate.ReplaceSectionTitleByForm
 
                             Dim otherAttachments As ObjetRefList = Nothing
                             otherAttachments = ObjetRef.GetObjetRefBiDirection(session, objFich.ID)
                             ' The row is flagged when the form has any linked object in either
                             ' direction.
-                            coucn.HasAttachmentsModeEdit = otherAttachments.Count > 0
-                            councilItems.Add(coucn)
+                            councilItem.HasAttachmentsModeEdit = otherAttachments.Count > 0
+                            councilItems.Add(councilItem)
                         End If
                     End If
                 Next
