@@ -341,8 +341,8 @@ Public Class FormFacade
                 End If
 
                 fileStream.Position = 0
-                Dim avc As New Command.AjouterVersionDocumentCommand(newVersion1, fileStream, Int32.Parse(fileStream.Length.ToString), newFileObject.ID, user, objSession, "", 0)
-                avc.Executer()
+                Dim addVersionCommand As New Command.AjouterVersionDocumentCommand(newVersion1, fileStream, Int32.Parse(fileStream.Length.ToString), newFileObject.ID, user, objSession, "", 0)
+                addVersionCommand.Executer()
 
                 ' Empty titles, values and RTF titles keep what is stored, while the flags and ids
                 ' below are always overwritten.
