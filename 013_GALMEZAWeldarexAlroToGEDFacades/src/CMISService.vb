@@ -475,18 +475,18 @@ Public Class CMISService
                 For Each objet As GEDObjet In objetDoc
                     If principal.IsAdministrator OrElse principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.LECTURE, objet, True) Then
                         Dim parentId As Long = objet.IDParent
-                        Dim pp As String = "/" & Title
+                        Dim objectPath As String = "/" & Title
                         While parentId <> convention.DossierId
                             Dim folderEnfant As GEDObjet = ObjetSysteme.GetObjet(parentId, ds)
                             If folderEnfant IsNot Nothing Then
-                                pp = "/" & folderEnfant.Titre & pp
+                                objectPath = "/" & folderEnfant.Titre & objectPath
                                 parentId = folderEnfant.IDParent
                             Else
                                 Exit While
                             End If
                         End While
 
-                        If pp = path Then
+                        If objectPath = path Then
                             Return objet
                         End If
                     End If
@@ -713,8 +713,8 @@ Public Class CMISService
                     End If
 
                     fileStream.Seek(0, IO.SeekOrigin.Begin)
-                    Dim fc As New Command.AjouterDocumentCommand(fichier, fileStream, fileData.Length, MIMEType, False, filename, folderId, user, metadataInstanceList, ds, "")
-                    fc.Executer()
+                    Dim addDocumentCommand As New Command.AjouterDocumentCommand(fichier, fileStream, fileData.Length, MIMEType, False, filename, folderId, user, metadataInstanceList, ds, "")
+                    addDocumentCommand.Executer()
 
                     If Not String.IsNullOrEmpty(officeMetadataHaveError) Then
                         log.[Error](officeMetadataHaveError + ", Pour le fichier : " + fichier.ID.ToString())
