@@ -308,15 +308,15 @@ theEnd:
                     End Try
                 End If
 
-                Dim codeAlroto As GED.AlrotoPrincipal = Nothing
+                Dim principal As GED.AlrotoPrincipal = Nothing
                 If returnCode = 1 Then
                     convention = GED.Convention.GetConvention(Dos.IdConvention, session)
 
-                    codeAlroto = GetAlrotoPrincipal(UserNameAlroto, convention, session)
+                    principal = GetAlrotoPrincipal(UserNameAlroto, convention, session)
 
                     Try
                         'Vérification que l'utilisateur à le droit de modifier
-                        If Not codeAlroto.HasPermissions(2L, Dos, True) Then
+                        If Not principal.HasPermissions(2L, Dos, True) Then
                             returnCode = -8
                         End If
                     Catch ex1 As Exception
@@ -333,10 +333,10 @@ theEnd:
 
 
                         'set the current thread principal
-                        System.Threading.Thread.CurrentPrincipal = codeAlroto
+                        System.Threading.Thread.CurrentPrincipal = principal
                         If Not String.IsNullOrEmpty(title) Then .Titre = title
                         If Not String.IsNullOrEmpty(description) Then .Description = description
-                        ValidCodesExist(.IdConvention, UACode, rulerCode, confidentialityLevel, uaId, ruleId, confidentialityId, rule, session, codeAlroto)
+                        ValidCodesExist(.IdConvention, UACode, rulerCode, confidentialityLevel, uaId, ruleId, confidentialityId, rule, session, principal)
                         If ruleId > 0 Then
                             If .CalendrierConservation Is Nothing Then
                                 .CalendrierConservation = New GED.Calendrier
@@ -443,15 +443,15 @@ theEnd:
                     End Try
                 End If
 
-                Dim codeAlroto As GED.AlrotoPrincipal = Nothing
+                Dim principal As GED.AlrotoPrincipal = Nothing
                 If returnCode = 1 Then
                     convention = GED.Convention.GetConvention(Dos.IdConvention, session)
 
-                    codeAlroto = GetAlrotoPrincipal(UserNameAlroto, convention, session)
+                    principal = GetAlrotoPrincipal(UserNameAlroto, convention, session)
 
                     Try
                         'Vérification que l'utilisateur à le droit de modifier
-                        If Not codeAlroto.HasPermissions(2L, Dos, True) Then
+                        If Not principal.HasPermissions(2L, Dos, True) Then
                             returnCode = -8
                         End If
                     Catch ex1 As Exception
@@ -468,10 +468,10 @@ theEnd:
 
 
                         'set the current thread principal
-                        System.Threading.Thread.CurrentPrincipal = codeAlroto
+                        System.Threading.Thread.CurrentPrincipal = principal
                         If Not String.IsNullOrEmpty(title) Then .Titre = title
                         If Not String.IsNullOrEmpty(description) Then .Description = description
-                        ValidCodesExist(.IdConvention, UACode, rulerCode, confidentialityLevel, uaId, ruleId, confidentialityId, rule, session, codeAlroto)
+                        ValidCodesExist(.IdConvention, UACode, rulerCode, confidentialityLevel, uaId, ruleId, confidentialityId, rule, session, principal)
                         If ruleId > 0 Then
                             If .CalendrierConservation Is Nothing Then
                                 .CalendrierConservation = New GED.Calendrier
