@@ -74,7 +74,7 @@ Partial Public Class AlroToWebDALService
                         Try
                             m_logger.Debug("Fonction AddNewFolderWithSecurity, avant GetDossier1 pour le folderID : " + folderId.ToString)
                             objFolder = Dossier.GetDossier(folderId, objSession)
-                            If Not principal.HasPermissions(8, objFolder, True) Then
+                            If Not principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.AJOUT, objFolder, True) Then
                                 strNewFolder = -8
                                 m_logger.Debug("Fonction AddNewFolderWithSecurity, pas les autorisations pour le folderID : " + folderId.ToString)
                             End If

@@ -107,7 +107,7 @@ Partial Public Class AlroToWebDALService
                             m_logger.Debug("Fonction " + MethodBase.GetCurrentMethod.Name + ", avant GetDossier1 pour le folderID : " + folderId.ToString)
                             parentFolder = Dossier.GetDossier(folderId, sqlSession)
 
-                            If Not currentAlrotoPrincipal.HasPermissions(8, parentFolder, True) Then
+                            If Not currentAlrotoPrincipal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.AJOUT, parentFolder, True) Then
                                 result = -8
                                 m_logger.Debug("Fonction " + MethodBase.GetCurrentMethod.Name + ", pas les autorisations pour le folderID : " + folderId.ToString)
                             End If

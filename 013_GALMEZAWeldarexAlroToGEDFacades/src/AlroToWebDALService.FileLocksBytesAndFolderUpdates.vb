@@ -159,7 +159,7 @@ theEnd:
                     fich = Nothing
                     Try
                         fich = GED.Fichier.GetFichier(fileID, session)
-                        If principal.HasPermissions(1L, fich, True) Then
+                        If principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.LECTURE, fich, True) Then
                             ' On a le droit de télécharger. 
                             ' Par ailleurs : gérons le document Versionné (le Renvoi doit lui-aussi : 
                             ' Logiquement : simple car l'utilisateur peut éditer les historique - je suis 'content de moi .
@@ -316,7 +316,7 @@ theEnd:
 
                     Try
                         'Vérification que l'utilisateur à le droit de modifier
-                        If Not principal.HasPermissions(2L, Dos, True) Then
+                        If Not principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.MODIFICATION, Dos, True) Then
                             returnCode = -8
                         End If
                     Catch ex1 As Exception
@@ -451,7 +451,7 @@ theEnd:
 
                     Try
                         'Vérification que l'utilisateur à le droit de modifier
-                        If Not principal.HasPermissions(2L, Dos, True) Then
+                        If Not principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.MODIFICATION, Dos, True) Then
                             returnCode = -8
                         End If
                     Catch ex1 As Exception

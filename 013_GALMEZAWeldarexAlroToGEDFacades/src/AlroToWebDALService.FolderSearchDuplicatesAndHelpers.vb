@@ -84,14 +84,14 @@ Partial Public Class AlroToWebDALService
                             Dim folder As Dossier = Dossier.GetDossier(idFolder, objSession)
                             ' Folders that fail the permission check are left out silently, so an
                             ' empty array can mean "no access" as well as "no match".
-                            If (principal.HasPermissions(8, folder, True)) Then
+                            If (principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.AJOUT, folder, True)) Then
                                 folderList.Add(BuildMenuParent(folder.Id))
                             End If
                         Next
                     Else
                         listOfFoldersResult = Dossier.GetListOfFoldersByTitle(conventionID, valueToSearch, fromFolderId, objSession)
                         For Each folder As Dossier In listOfFoldersResult
-                            If (principal.HasPermissions(8, folder, True)) Then
+                            If (principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.AJOUT, folder, True)) Then
                                 folderList.Add(BuildMenuParent(folder.Id))
                             End If
                         Next

@@ -274,7 +274,7 @@ Partial Public Class AlroToWebDALService
                     For Each objectID In objectsID
                         objList = ObjetSysteme.GetObjet(objectID, objSession)
                         Try
-                            If Not objPrincipal.HasPermissions(2, objList, True) Then
+                            If Not objPrincipal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.MODIFICATION, objList, True) Then
                                 returnCode = -8
                             End If
                         Catch ex As Exception

@@ -246,7 +246,7 @@ Partial Public Class AlroToWebDALService
                     alroToPrincipal = Me.GetAlrotoPrincipal(alrotoUserName, fileConvention, session)
 
                     Try
-                        If alroToPrincipal.HasPermissions(2, currentFichier, True) = False Then
+                        If alroToPrincipal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.MODIFICATION, currentFichier, True) = False Then
                             returnValue = -8
                         End If
                     Catch ex As Exception
@@ -445,7 +445,7 @@ Partial Public Class AlroToWebDALService
                     alroToPrincipal = Me.GetAlrotoPrincipal(alrotoUserName, fileConvention, session)
 
                     Try
-                        If alroToPrincipal.HasPermissions(2, currentFichier, True) = False Then
+                        If alroToPrincipal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.MODIFICATION, currentFichier, True) = False Then
                             returnValue = -8
                         End If
                     Catch ex As Exception
@@ -592,7 +592,7 @@ Partial Public Class AlroToWebDALService
 
                 Dim objetDroits As GEDObjet = ObjetSysteme.GetObjetSimple(objectID, session)
                 Dim alroToPrincipal As AlrotoPrincipal = Me.GetAlrotoPrincipal(alrotoUserName, Convention.GetConvention(objetDroits.IdConvention, session), session)
-                If alroToPrincipal.HasPermissions(2, objetDroits, True) = False Then
+                If alroToPrincipal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.MODIFICATION, objetDroits, True) = False Then
                     Return -8
                 End If
 

@@ -307,7 +307,7 @@ Partial Public Class AlroToWebDALService
             Dim cnvListFinal As New ConventionsList
             For Each conv As Convention In cnvList
                 Dim dfConv As Dossier = Dossier.GetDossier(conv.DossierId, dal)
-                If GetAlrotoPrincipal(strLogin, conv, dal).HasPermissions(8L, dfConv, True) Then
+                If GetAlrotoPrincipal(strLogin, conv, dal).HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.AJOUT, dfConv, True) Then
                     cnvListFinal.Add(conv)
                 End If
             Next
@@ -392,7 +392,7 @@ Partial Public Class AlroToWebDALService
                 listeDossiers = dossierDAL.GetDossierEnfantList(folderId)
 
                 For Each fdr In listeDossiers
-                    If principal.HasPermissions(1L, fdr, True) Then
+                    If principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.LECTURE, fdr, True) Then
                         listeID.Add(fdr.ID)
                         listeTitle.Add(fdr.Titre)
                         listeFoldersIcon.Add(fdr.NumeroIcone)
@@ -459,7 +459,7 @@ Partial Public Class AlroToWebDALService
                 Next
 
                 For Each fdr In listeDossiers
-                    If principal.HasPermissions(1L, fdr, True) Then
+                    If principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.LECTURE, fdr, True) Then
                         listeID.Add(fdr.ID)
                         listeTitle.Add(fdr.Titre)
                         listeFoldersIcon.Add(fdr.NumeroIcone)
@@ -571,7 +571,7 @@ Partial Public Class AlroToWebDALService
 
                 For Each fdr In listeDossiers
                     If checkSecurity Then
-                        If principal.HasPermissions(8L, fdr, True) Then
+                        If principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.AJOUT, fdr, True) Then
                             listeID.Add(fdr.ID)
                             listeTitle.Add(fdr.Titre)
                         End If

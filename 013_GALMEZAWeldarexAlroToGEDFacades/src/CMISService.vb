@@ -170,7 +170,7 @@ Public Class CMISService
                     Dim principal As AlrotoPrincipal = GetAlrotoPrincipal(username, convention, ds)
 
                     'Vérifier si l'utilisateur connecté possède le droit de recherche sur le dossier root 
-                    If principal.HasPermissions(8, root, True) Then
+                    If principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.AJOUT, root, True) Then
                         'Ajouter la convention à la liste
                         conventionList.Add(convention)
                     End If
@@ -582,7 +582,7 @@ Public Class CMISService
                     If verifSecurity Then  'verifSecurity permet d'ajouter des doc via CMIS sans permissions
                         Try
                             folder = Dossier.GetDossier(folderId, ds)
-                            If Not principal.HasPermissions(8, folder, True) Then returnVal = -8
+                            If Not principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.AJOUT, folder, True) Then returnVal = -8
                         Catch ex As Exception
                             returnVal = -1
                         End Try
@@ -1050,7 +1050,7 @@ Public Class CMISService
                     If verifSecurity Then  'verifSecurity permet d'ajouter des doc via CMIS sans permissions
                         Try
                             folder = Dossier.GetDossier(folderId, ds)
-                            If Not principal.HasPermissions(8, folder, True) Then returnVal = -8
+                            If Not principal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.AJOUT, folder, True) Then returnVal = -8
                         Catch ex As Exception
                             returnVal = -1
                         End Try
