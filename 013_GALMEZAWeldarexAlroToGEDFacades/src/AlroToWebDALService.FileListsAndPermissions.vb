@@ -17,27 +17,27 @@ Partial Public Class AlroToWebDALService
                                               ByVal grantRead As Boolean, ByVal grantWrite As Boolean, ByVal grantDelete As Boolean) As Integer
         m_logger.Debug("Début de la fonction AddObjectSecurityToObject (AlroToWebDALService)")
         Dim alrotoUserName As String
-        Dim ss As DALSession = GEDEntite.DALFactory.OpenSession
+        Dim objSession As DALSession = GEDEntite.DALFactory.OpenSession
         Dim group As GALMEZA.Weldarex.AlroTo.GED.Groupe = Nothing
-        Using ss
+        Using objSession
 
             Try
-                alrotoUserName = GetAlrotoUserName(userID, False, ss)
+                alrotoUserName = GetAlrotoUserName(userID, False, objSession)
                 If String.IsNullOrEmpty(alrotoUserName) Then
                     ' L'utiliser ne s'est pas authentifié, on retourne une erreur
                     Return -6
                 End If
 
                 ' Si l'objet ne doit pas être authentifié à un objet, on s'assure que l'objet existe bien
-                Dim obj As GEDObjet = ObjetSysteme.GetObjetSimple(objectID, ss)
+                Dim obj As GEDObjet = ObjetSysteme.GetObjetSimple(objectID, objSession)
 
-                Dim objConvention As Ged.Convention = Convention.GetConvention(obj.IdConvention, ss)
-                If Not Me.GetAlrotoPrincipal(alrotoUserName, objConvention, ss).HasPermissions(PermissionType.MODIFICATION, obj, True) Then
+                Dim objConvention As Ged.Convention = Convention.GetConvention(obj.IdConvention, objSession)
+                If Not Me.GetAlrotoPrincipal(alrotoUserName, objConvention, objSession).HasPermissions(PermissionType.MODIFICATION, obj, True) Then
                     Return -8
                 End If
 
                 Dim aclMngr As DACLManager = DACLManager.GetInstance()
-                Dim ace As ACE = aclMngr.GetACE(ss, obj.GetSID(), addSecurityFor)
+                Dim ace As ACE = aclMngr.GetACE(objSession, obj.GetSID(), addSecurityFor)
                 If ace IsNot Nothing Then
                     ' L'utilisateur existe déjà
                     Return 0
@@ -45,7 +45,7 @@ Partial Public Class AlroToWebDALService
 
                 ' Essaye de déterminer si c'est un groupe ou un utilisateur
                 Try
-                    group = GALMEZA.Weldarex.AlroTo.GED.Groupe.GetGroupSimple(addSecurityFor, ss)
+                    group = GALMEZA.Weldarex.AlroTo.GED.Groupe.GetGroupSimple(addSecurityFor, objSession)
                 Catch ex As Exception
                 End Try
 
@@ -89,17 +89,17 @@ Partial Public Class AlroToWebDALService
                 ace.GrantedPermissionMask = grantedPerm
                 ace.DeniedPermissionMask = deniedPerm
 
-                If ss.TransactionState = DALSession.TransactionStates.NoTransaction Then
-                    ss.BeginTransaction()
+                If objSession.TransactionState = DALSession.TransactionStates.NoTransaction Then
+                    objSession.BeginTransaction()
                 End If
-                aclMngr.InsertACE(ss, ace)
-                If ss.TransactionState = DALSession.TransactionStates.InTransaction Then
-                    ss.CommitTransaction()
+                aclMngr.InsertACE(objSession, ace)
+                If objSession.TransactionState = DALSession.TransactionStates.InTransaction Then
+                    objSession.CommitTransaction()
                 End If
 
             Catch ex As Exception
-                If ss.TransactionState = DALSession.TransactionStates.InTransaction Then
-                    ss.RollbackTransaction()
+                If objSession.TransactionState = DALSession.TransactionStates.InTransaction Then
+                    objSession.RollbackTransaction()
                 End If
                 Return -1
             End Try
@@ -119,13 +119,13 @@ Partial Public Class AlroToWebDALService
             Return -1
         End If
 
-        Dim ss As DALSession = GEDEntite.DALFactory.OpenSession
-        Using ss
+        Dim objSession As DALSession = GEDEntite.DALFactory.OpenSession
+        Using objSession
 
             Dim listTitles As New List(Of String)
             Dim listDescriptions As New List(Of String)
 
-            Dim alrotoUserName As String = GetAlrotoUserName(userID, False, ss)
+            Dim alrotoUserName As String = GetAlrotoUserName(userID, False, objSession)
             If String.IsNullOrEmpty(alrotoUserName) Then
                 ' L'utiliser ne s'est pas authentifié (ou le backoffice ne le représente pas), on retourne une erreur
                 Return -6
@@ -135,12 +135,12 @@ Partial Public Class AlroToWebDALService
             Dim principal As AlrotoPrincipal = Nothing
             For Each objId As Long In objectsID
                 Try
-                    obj = ObjetSysteme.GetObjetSimple(objId, ss)
+                    obj = ObjetSysteme.GetObjetSimple(objId, objSession)
                     If obj.Supprime = "O" Then
                         Throw New System.Exception("Object deleted")
                     End If
                     If principal Is Nothing OrElse principal.CurrentConvention.ID <> obj.IdConvention Then
-                        principal = Me.GetAlrotoPrincipal(alrotoUserName, Convention.GetConvention(obj.IdConvention, ss), ss)
+                        principal = Me.GetAlrotoPrincipal(alrotoUserName, Convention.GetConvention(obj.IdConvention, objSession), objSession)
                     End If
                     If Not principal.HasPermissions(PermissionType.LECTURE, obj, True) Then
                         Throw New System.Exception("Object not readable")
@@ -178,14 +178,14 @@ Partial Public Class AlroToWebDALService
         filenames = Nothing
         filesSizeKo = Nothing
 
-        Dim ss As DALSession = GEDEntite.DALFactory.OpenSession
-        Using ss
+        Dim objSession As DALSession = GEDEntite.DALFactory.OpenSession
+        Using objSession
 
             Try
 
                 ' get the convention
                 Try
-                    convention = Convention.GetConvention(conventionID, ss)
+                    convention = Convention.GetConvention(conventionID, objSession)
                 Catch ex As Exception
                     m_logger.Error("Fonction GetListOfFilesFromFolder, erreur lors de GetConvention : " & ex.ToString)
                 End Try
@@ -195,7 +195,7 @@ Partial Public Class AlroToWebDALService
 
                 Dim alrotoUserName As String = String.Empty
                 If retVal = 0 Then
-                    alrotoUserName = GetAlrotoUserName(userID, False, ss)
+                    alrotoUserName = GetAlrotoUserName(userID, False, objSession)
                     If String.IsNullOrEmpty(alrotoUserName) Then
                         ' L'utiliser ne s'est pas authentifié, on retourne une erreur
                         retVal = -6
@@ -204,7 +204,7 @@ Partial Public Class AlroToWebDALService
 
                 ' Get the list of all file in this folder
                 If retVal = 0 Then
-                    Dim filesList As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Fichier) = GALMEZA.Weldarex.AlroTo.GED.Fichier.GetFilesListFromFolder(conventionID, folderId, recursiveInSubFolders, False, ss)
+                    Dim filesList As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Fichier) = GALMEZA.Weldarex.AlroTo.GED.Fichier.GetFilesListFromFolder(conventionID, folderId, recursiveInSubFolders, False, objSession)
                     If filesList.Count > 0 Then
                         Dim listFileIDs As New List(Of Long)
                         Dim listFileNames As New List(Of String)
@@ -225,7 +225,7 @@ Partial Public Class AlroToWebDALService
                             Next
                         End If
 
-                        Dim principal As GED.AlrotoPrincipal = GetAlrotoPrincipal(alrotoUserName, convention, ss)
+                        Dim principal As GED.AlrotoPrincipal = GetAlrotoPrincipal(alrotoUserName, convention, objSession)
 
                         For Each fichier As GALMEZA.Weldarex.AlroTo.GED.Fichier In filesList
                             Dim version As VersionFichier = fichier.VersionCourrante
@@ -283,14 +283,14 @@ Partial Public Class AlroToWebDALService
         filesTitle = Nothing
         filesSizeKo = Nothing
 
-        Dim ss As DALSession = GEDEntite.DALFactory.OpenSession
-        Using ss
+        Dim objSession As DALSession = GEDEntite.DALFactory.OpenSession
+        Using objSession
 
             Try
 
                 ' get the convention
                 Try
-                    convention = Convention.GetConvention(conventionID, ss)
+                    convention = Convention.GetConvention(conventionID, objSession)
                 Catch ex As Exception
                     m_logger.Error("Fonction GetListOfFilesFromFolder2, erreur lors de GetConvention : " & ex.ToString)
                 End Try
@@ -300,7 +300,7 @@ Partial Public Class AlroToWebDALService
 
                 Dim alrotoUserName As String = String.Empty
                 If retVal = 0 Then
-                    alrotoUserName = GetAlrotoUserName(userID, False, ss)
+                    alrotoUserName = GetAlrotoUserName(userID, False, objSession)
                     If String.IsNullOrEmpty(alrotoUserName) Then
                         ' L'utiliser ne s'est pas authentifié, on retourne une erreur
                         retVal = -6
@@ -309,7 +309,7 @@ Partial Public Class AlroToWebDALService
 
                 ' Get the list of all file in this folder
                 If retVal = 0 Then
-                    Dim filesList As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Fichier) = GALMEZA.Weldarex.AlroTo.GED.Fichier.GetFilesListFromFolder(conventionID, folderId, recursiveInSubFolders, False, ss)
+                    Dim filesList As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Fichier) = GALMEZA.Weldarex.AlroTo.GED.Fichier.GetFilesListFromFolder(conventionID, folderId, recursiveInSubFolders, False, objSession)
                     If filesList.Count > 0 Then
                         Dim listFileIDs As New List(Of Long)
                         Dim listFileSizeOctets As New List(Of Integer)
@@ -317,7 +317,7 @@ Partial Public Class AlroToWebDALService
                         Dim listOfFileTitle As New List(Of String)
                         Dim fileSize As Integer
 
-                        Dim principal As GED.AlrotoPrincipal = GetAlrotoPrincipal(alrotoUserName, convention, ss)
+                        Dim principal As GED.AlrotoPrincipal = GetAlrotoPrincipal(alrotoUserName, convention, objSession)
 
                         For Each fichier As GALMEZA.Weldarex.AlroTo.GED.Fichier In filesList
                             Dim version As VersionFichier = fichier.VersionCourrante
@@ -398,14 +398,14 @@ Partial Public Class AlroToWebDALService
         filenames = Nothing
         filesSizeKo = Nothing
         documentDates = Nothing
-        Dim ss As DALSession = GEDEntite.DALFactory.OpenSession
-        Using ss
+        Dim objSession As DALSession = GEDEntite.DALFactory.OpenSession
+        Using objSession
 
             Try
 
                 ' get the convention
                 Try
-                    convention = Convention.GetConvention(conventionID, ss)
+                    convention = Convention.GetConvention(conventionID, objSession)
                 Catch ex As Exception
                     m_logger.Error("Fonction GetListOfFilesFromFolder3, erreur lors de GetConvention : " & ex.ToString)
                 End Try
@@ -415,7 +415,7 @@ Partial Public Class AlroToWebDALService
 
                 Dim alrotoUserName As String = String.Empty
                 If retVal = 0 Then
-                    alrotoUserName = GetAlrotoUserName(userID, False, ss)
+                    alrotoUserName = GetAlrotoUserName(userID, False, objSession)
                     If String.IsNullOrEmpty(alrotoUserName) Then
                         ' L'utiliser ne s'est pas authentifié, on retourne une erreur
                         retVal = -6
@@ -424,7 +424,7 @@ Partial Public Class AlroToWebDALService
 
                 ' Get the list of all file in this folder
                 If retVal = 0 Then
-                    Dim filesList As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Fichier) = GALMEZA.Weldarex.AlroTo.GED.Fichier.GetFilesListFromFolder(conventionID, folderId, recursiveInSubFolders, False, ss)
+                    Dim filesList As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Fichier) = GALMEZA.Weldarex.AlroTo.GED.Fichier.GetFilesListFromFolder(conventionID, folderId, recursiveInSubFolders, False, objSession)
                     If filesList.Count > 0 Then
                         Dim listFileIDs As New List(Of Long)
                         Dim listFileNames As New List(Of String)
@@ -450,7 +450,7 @@ Partial Public Class AlroToWebDALService
                             Next
                         End If
 
-                        Dim principal As GED.AlrotoPrincipal = GetAlrotoPrincipal(alrotoUserName, convention, ss)
+                        Dim principal As GED.AlrotoPrincipal = GetAlrotoPrincipal(alrotoUserName, convention, objSession)
 
                         For Each fichier As GALMEZA.Weldarex.AlroTo.GED.Fichier In filesList
                             Dim version As VersionFichier = fichier.VersionCourrante
@@ -476,7 +476,7 @@ Partial Public Class AlroToWebDALService
                                 listOfDatesCreation.Add(fichier.CreerLe)
                                 listOfUsernames.Add(fichier.CreerPar)
 
-                                user = UserData.GetUser(ss, fichier.CreerPar, 0L, 0L, False)
+                                user = UserData.GetUser(objSession, fichier.CreerPar, 0L, 0L, False)
                                 listOfUsernamePrenomNom.Add(user.Nom)
 
                                 listFileSizeOctets.Add(fileSize)
@@ -519,14 +519,14 @@ Partial Public Class AlroToWebDALService
         filenames = Nothing
         filesSizeKo = Nothing
 
-        Dim ss As DALSession = GEDEntite.DALFactory.OpenSession
-        Using ss
+        Dim objSession As DALSession = GEDEntite.DALFactory.OpenSession
+        Using objSession
 
             Try
 
                 ' get the convention
                 Try
-                    convention = Convention.GetConvention(conventionID, ss)
+                    convention = Convention.GetConvention(conventionID, objSession)
                 Catch ex As Exception
                     m_logger.Error("Fonction GetListOfFilesBy, erreur lors de GetConvention : " & ex.ToString)
                 End Try
@@ -536,7 +536,7 @@ Partial Public Class AlroToWebDALService
 
                 Dim alrotoUserName As String = String.Empty
                 If retVal = 0 Then
-                    alrotoUserName = GetAlrotoUserName(userID, False, ss)
+                    alrotoUserName = GetAlrotoUserName(userID, False, objSession)
                     If String.IsNullOrEmpty(alrotoUserName) Then
                         ' L'utiliser ne s'est pas authentifié, on retourne une erreur
                         retVal = -6
@@ -545,7 +545,7 @@ Partial Public Class AlroToWebDALService
 
                 ' Get the list of all file where "searchType" = "valueToSearch"
                 If retVal = 0 Then
-                    Dim filesList As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Fichier) = GED.Fichier.GetListOfFilesBy(conventionID, searchType, valueToSearch, metaName, fromFolderId, ss)
+                    Dim filesList As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Fichier) = GED.Fichier.GetListOfFilesBy(conventionID, searchType, valueToSearch, metaName, fromFolderId, objSession)
                     If filesList.Count > 0 Then
                         Dim listFileIDs As New List(Of Long)
                         Dim listFileNames As New List(Of String)
@@ -566,7 +566,7 @@ Partial Public Class AlroToWebDALService
                             Next
                         End If
 
-                        Dim principal As GED.AlrotoPrincipal = GetAlrotoPrincipal(alrotoUserName, convention, ss)
+                        Dim principal As GED.AlrotoPrincipal = GetAlrotoPrincipal(alrotoUserName, convention, objSession)
 
                         For Each fichier As GALMEZA.Weldarex.AlroTo.GED.Fichier In filesList
                             Dim version As VersionFichier = fichier.VersionCourrante
@@ -629,14 +629,14 @@ Partial Public Class AlroToWebDALService
         Dim retVal As Integer
         Dim convention As Convention = Nothing
 
-        Dim ss As DALSession = GEDEntite.DALFactory.OpenSession
-        Using ss
+        Dim objSession As DALSession = GEDEntite.DALFactory.OpenSession
+        Using objSession
 
             Try
 
                 ' get the convention
                 Try
-                    convention = Convention.GetConvention(conventionID, ss)
+                    convention = Convention.GetConvention(conventionID, objSession)
                 Catch ex As Exception
                     m_logger.Error("Fonction IsExistsFile, erreur lors de GetConvention : " & ex.ToString)
                 End Try
@@ -646,7 +646,7 @@ Partial Public Class AlroToWebDALService
 
                 Dim alrotoUserName As String = String.Empty
                 If retVal = 0 Then
-                    alrotoUserName = GetAlrotoUserName(userID, False, ss)
+                    alrotoUserName = GetAlrotoUserName(userID, False, objSession)
                     If String.IsNullOrEmpty(alrotoUserName) Then
                         ' L'utiliser ne s'est pas authentifié, on retourne une erreur
                         retVal = -6
@@ -654,7 +654,7 @@ Partial Public Class AlroToWebDALService
                 End If
 
                 If retVal = 0 Then
-                    Dim filesList As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Fichier) = GED.Fichier.GetListOfFilesBy(conventionID, "OBJECTID", idToSearch.ToString(), String.Empty, 0, ss)
+                    Dim filesList As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Fichier) = GED.Fichier.GetListOfFilesBy(conventionID, "OBJECTID", idToSearch.ToString(), String.Empty, 0, objSession)
                     If filesList.Count > 0 AndAlso filesList(0).ID = idToSearch Then
                         retVal = 1
                     End If
@@ -675,13 +675,13 @@ Partial Public Class AlroToWebDALService
         Dim retVal As Integer = 1
         Dim objet As GEDObjet = Nothing
 
-        Dim ss As DALSession = GEDEntite.DALFactory.OpenSession
-        Using ss
+        Dim objSession As DALSession = GEDEntite.DALFactory.OpenSession
+        Using objSession
 
             Try
                 ' Est-ce que le user est identifie
                 Dim alrotoUserName As String = String.Empty
-                alrotoUserName = GetAlrotoUserName(userID, hasExternalAuthentication, ss)
+                alrotoUserName = GetAlrotoUserName(userID, hasExternalAuthentication, objSession)
                 If String.IsNullOrEmpty(alrotoUserName) Then
                     ' L'utiliser ne s'est pas authentifié (ou le backoffice ne le représente pas), on retourne une erreur
                     retVal = -6
@@ -690,7 +690,7 @@ Partial Public Class AlroToWebDALService
                 ' retVal: 1->Object OK And Convention OK	,-1->objet introuvable ou délété
                 If retVal = 1 Then
                     Try
-                        objet = ObjetSysteme.GetObjet(objectID, ss)
+                        objet = ObjetSysteme.GetObjet(objectID, objSession)
                         If objet.Supprime = "O" Then
                             retVal = -1
                         End If
@@ -713,9 +713,9 @@ Partial Public Class AlroToWebDALService
                         Case Else
                     End Select
 
-                    Dim convention As Ged.Convention = Convention.GetConvention(objet.IdConvention, ss)
+                    Dim convention As Ged.Convention = Convention.GetConvention(objet.IdConvention, objSession)
 
-                    If Not Me.GetAlrotoPrincipal(alrotoUserName, convention, ss).HasPermissions(perm, objet, True) Then
+                    If Not Me.GetAlrotoPrincipal(alrotoUserName, convention, objSession).HasPermissions(perm, objet, True) Then
                         retVal = -8
                     End If
                 End If
