@@ -28,9 +28,9 @@ Partial Public Class AlroToWebDALService
         IDObjectPermissionDenied = 0
         Dim ret As Integer = 1
 
-        Dim puGEDObject As GALMEZA.Weldarex.AlroTo.GED.GEDObjet = Nothing
-        Dim puConvention As GALMEZA.Weldarex.AlroTo.GED.Convention = Nothing
-        Dim puAlrotoPrincipal As GALMEZA.Weldarex.AlroTo.GED.AlrotoPrincipal = Nothing
+        Dim gedObject As GALMEZA.Weldarex.AlroTo.GED.GEDObjet = Nothing
+        Dim currentConvention As GALMEZA.Weldarex.AlroTo.GED.Convention = Nothing
+        Dim alrotoPrincipal As GALMEZA.Weldarex.AlroTo.GED.AlrotoPrincipal = Nothing
         Dim objList As New List(Of GEDObjet)
 
         Dim objsession As DALSession = GEDEntite.DALFactory.OpenSession()
@@ -49,17 +49,17 @@ Partial Public Class AlroToWebDALService
 
                 If ret = 1 Then
                     Try
-                        puGEDObject = GALMEZA.Weldarex.AlroTo.GED.ObjetSysteme.GetObjet(IDFolderTarget, objsession)
+                        gedObject = GALMEZA.Weldarex.AlroTo.GED.ObjetSysteme.GetObjet(IDFolderTarget, objsession)
 
                         'Vérification de la validité du dossier destination (pas de corbeille ou dossier arhivé par exemple)
-                        If puGEDObject.Supprime = "O" Then
+                        If gedObject.Supprime = "O" Then
                             ret = -10
                         Else
-                            puConvention = GALMEZA.Weldarex.AlroTo.GED.Convention.GetConvention(puGEDObject.IdConvention, objsession)
-                            puAlrotoPrincipal = GetAlrotoPrincipal(AlrotoUserName, puConvention, objsession)
+                            currentConvention = GALMEZA.Weldarex.AlroTo.GED.Convention.GetConvention(gedObject.IdConvention, objsession)
+                            alrotoPrincipal = GetAlrotoPrincipal(AlrotoUserName, currentConvention, objsession)
 
                             'cas déplacement vers une corbeille de convention
-                            If Not puAlrotoPrincipal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.MODIFICATION, puGEDObject, True) Then ret = -10
+                            If Not alrotoPrincipal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.MODIFICATION, gedObject, True) Then ret = -10
                         End If
                     Catch ex As Exception
                         ret = -10
@@ -69,26 +69,26 @@ Partial Public Class AlroToWebDALService
                 'Vérification des droits d'accès
                 'Si un seul objet demande n'est pas accessible, on génère une erreur
                 If ret = 1 Then
-                    For Each idPuObject In objectIDList
+                    For Each idObject In objectIDList
                         Try
-                            puGEDObject = GALMEZA.Weldarex.AlroTo.GED.ObjetSysteme.GetObjet(idPuObject, objsession)
+                            gedObject = GALMEZA.Weldarex.AlroTo.GED.ObjetSysteme.GetObjet(idObject, objsession)
 
-                            If puGEDObject.Supprime <> "O" Then
+                            If gedObject.Supprime <> "O" Then
 
-                                If puGEDObject.IdConvention <> puConvention.ID Then
-                                    puConvention = GALMEZA.Weldarex.AlroTo.GED.Convention.GetConvention(puGEDObject.IdConvention, objsession)
-                                    puAlrotoPrincipal = GetAlrotoPrincipal(AlrotoUserName, puConvention, objsession)
+                                If gedObject.IdConvention <> currentConvention.ID Then
+                                    currentConvention = GALMEZA.Weldarex.AlroTo.GED.Convention.GetConvention(gedObject.IdConvention, objsession)
+                                    alrotoPrincipal = GetAlrotoPrincipal(AlrotoUserName, currentConvention, objsession)
                                 End If
 
-                                If Not puAlrotoPrincipal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.AJOUT, puGEDObject, True) Then
+                                If Not alrotoPrincipal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.AJOUT, gedObject, True) Then
                                     ret = -8
-                                    IDObjectPermissionDenied = idPuObject
+                                    IDObjectPermissionDenied = idObject
                                     Exit For
                                 End If
 
                                 'On n'ajoute que les objets ayant un caractère déplaçable dans la liste des objets à traiter
-                                If puGEDObject.IDParent <> IDFolderTarget Then
-                                    objList.Add(puGEDObject)
+                                If gedObject.IDParent <> IDFolderTarget Then
+                                    objList.Add(gedObject)
                                 End If
                             End If
                         Catch ex As Exception
@@ -162,20 +162,20 @@ Partial Public Class AlroToWebDALService
 
         Dim ret As Integer = 1
 
-        Dim puGEDObject As GALMEZA.Weldarex.AlroTo.GED.GEDObjet = Nothing
+        Dim gedObject As GALMEZA.Weldarex.AlroTo.GED.GEDObjet = Nothing
         Dim objList As New List(Of GEDObjet)
 
         Dim objsession As DALSession = GEDEntite.DALFactory.OpenSession()
 
         Dim insertedInstanceList As InstanceMetadonneeList = Nothing
-        Dim puCal As Calendrier = Nothing
-        Dim puCodeClassID As Long = 0
-        Dim puRulerCode As String = "Aucune"
+        Dim calendar As Calendrier = Nothing
+        Dim codeClassID As Long = 0
+        Dim rulerCode As String = "Aucune"
         Dim dictStructures As List(Of JsonAuroraAlroToStrutucture) = Nothing
         Dim dictMetadonnees As List(Of JsonAuroraAlroToMetadonnee) = Nothing
         Dim folderToMove As Long = 0
 
-        Dim puConvention As Convention = Nothing
+        Dim currentConvention As Convention = Nothing
 
         Dim isActivationGeneratorActive As Boolean
 
@@ -184,7 +184,7 @@ Partial Public Class AlroToWebDALService
             Try
                 'Validation des infos envoyés par WebDMX
                 Try
-                    ret = ValidateGedLinkInfos(objsession, lienGED, structures, lstMetadonnes, titleMetadataError, puCodeClassID, puRulerCode, dictStructures, dictMetadonnees)
+                    ret = ValidateGedLinkInfos(objsession, lienGED, structures, lstMetadonnes, titleMetadataError, codeClassID, rulerCode, dictStructures, dictMetadonnees)
                 Catch
                     ret = -1
                 End Try
@@ -192,8 +192,8 @@ Partial Public Class AlroToWebDALService
 
                 'Récupérer l'activation generateur No sequence
                 Try
-                    puConvention = GALMEZA.Weldarex.AlroTo.GED.Convention.GetConvention(conventionID, objsession)
-                    isActivationGeneratorActive = puConvention.Params.IsActivationNoSeqFichier
+                    currentConvention = GALMEZA.Weldarex.AlroTo.GED.Convention.GetConvention(conventionID, objsession)
+                    isActivationGeneratorActive = currentConvention.Params.IsActivationNoSeqFichier
                 Catch ex As Exception
                     If ret >= 0 Then ret = -1
                 End Try
@@ -205,21 +205,21 @@ Partial Public Class AlroToWebDALService
                 If ret >= 0 Then
 
                     'Récupérer le dossier cible par rapport à la règle de classification
-                    Dim puCode As CodeClassification = CodeClassification.GetCodeClassification(objsession, puCodeClassID)
-                    folderToMove = GetFolderByTitle(userID, conventionID, 0, puCode.Code & " - " & puCode.Titre)
+                    Dim classCode As CodeClassification = CodeClassification.GetCodeClassification(objsession, codeClassID)
+                    folderToMove = GetFolderByTitle(userID, conventionID, 0, classCode.Code & " - " & classCode.Titre)
 
                     Dim allTitle As New List(Of String)
 
-                    For Each puLienStructure In dictStructures
+                    For Each lienStructure In dictStructures
                         Dim chaine As String = String.Empty
-                        If Not String.IsNullOrEmpty(puLienStructure.TexteFixe) Then
-                            chaine = puLienStructure.TexteFixe
-                            If Not String.IsNullOrEmpty(puLienStructure.ValeurVariable) Then
-                                chaine = chaine & " " & puLienStructure.ValeurVariable
+                        If Not String.IsNullOrEmpty(lienStructure.TexteFixe) Then
+                            chaine = lienStructure.TexteFixe
+                            If Not String.IsNullOrEmpty(lienStructure.ValeurVariable) Then
+                                chaine = chaine & " " & lienStructure.ValeurVariable
                             End If
                         Else
-                            If Not String.IsNullOrEmpty(puLienStructure.ValeurVariable) Then
-                                chaine = puLienStructure.ValeurVariable
+                            If Not String.IsNullOrEmpty(lienStructure.ValeurVariable) Then
+                                chaine = lienStructure.ValeurVariable
                             End If
                         End If
                         allTitle.Add(chaine)
@@ -227,37 +227,37 @@ Partial Public Class AlroToWebDALService
 
                     Dim additionnalFolderID As Long = 0
 
-                    For Each puTitle In allTitle
-                        additionnalFolderID = GetFolderByTitle(userID, conventionID, folderToMove, puTitle)
+                    For Each folderTitle In allTitle
+                        additionnalFolderID = GetFolderByTitle(userID, conventionID, folderToMove, folderTitle)
 
                         If additionnalFolderID = 0 Then
-                            folderToMove = AddNewFolderWithSecurity(userID, conventionID, folderToMove, GEDObjetTypes.Dossier, puTitle, String.Empty, String.Empty, puRulerCode, String.Empty, CStr(Date.Now), String.Empty, String.Empty, "A", "P", False, False)
+                            folderToMove = AddNewFolderWithSecurity(userID, conventionID, folderToMove, GEDObjetTypes.Dossier, folderTitle, String.Empty, String.Empty, rulerCode, String.Empty, CStr(Date.Now), String.Empty, String.Empty, "A", "P", False, False)
                         Else
                             folderToMove = additionnalFolderID
                         End If
                     Next
 
-                    GetInfoParentFolder(userID, folderToMove, objsession, GEDObjetTypes.Fichier, insertedInstanceList, puCal, AlrotoUserName, False, True)
+                    GetInfoParentFolder(userID, folderToMove, objsession, GEDObjetTypes.Fichier, insertedInstanceList, calendar, AlrotoUserName, False, True)
 
                     'Récupération des objets à déplacer
                     If ret >= 0 Then
-                        Dim puAlrotoPrincipal As AlrotoPrincipal = Nothing
-                        For Each idPuObject In objectIDList
+                        Dim alrotoPrincipal As AlrotoPrincipal = Nothing
+                        For Each idObject In objectIDList
                             Try
-                                puGEDObject = GALMEZA.Weldarex.AlroTo.GED.ObjetSysteme.GetObjet(idPuObject, objsession)
+                                gedObject = GALMEZA.Weldarex.AlroTo.GED.ObjetSysteme.GetObjet(idObject, objsession)
 
-                                If puGEDObject.Supprime <> "O" Then
+                                If gedObject.Supprime <> "O" Then
 
-                                    If puAlrotoPrincipal Is Nothing OrElse puAlrotoPrincipal.CurrentConvention.ID <> puGEDObject.IdConvention Then
-                                        puAlrotoPrincipal = GetAlrotoPrincipal(AlrotoUserName, GALMEZA.Weldarex.AlroTo.GED.Convention.GetConvention(puGEDObject.IdConvention, objsession), objsession)
+                                    If alrotoPrincipal Is Nothing OrElse alrotoPrincipal.CurrentConvention.ID <> gedObject.IdConvention Then
+                                        alrotoPrincipal = GetAlrotoPrincipal(AlrotoUserName, GALMEZA.Weldarex.AlroTo.GED.Convention.GetConvention(gedObject.IdConvention, objsession), objsession)
                                     End If
-                                    If Not puAlrotoPrincipal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.MODIFICATION, puGEDObject, True) Then
+                                    If Not alrotoPrincipal.HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.MODIFICATION, gedObject, True) Then
                                         ret = -1
                                         Exit For
                                     End If
 
-                                    If puGEDObject.IDParent <> folderToMove Then
-                                        objList.Add(puGEDObject)
+                                    If gedObject.IDParent <> folderToMove Then
+                                        objList.Add(gedObject)
                                     End If
                                 End If
                             Catch ex As Exception
@@ -286,24 +286,24 @@ Partial Public Class AlroToWebDALService
                                     .IDParent = folderToMove
                                     .ModifiePar = AlrotoUserName
                                     .NoLienGED = lienGED
-                                    .CalendrierConservation = puCal
+                                    .CalendrierConservation = calendar
 
                                     If isActivationGeneratorActive Then
                                         If .CalendrierConservation.CalendrierCodeClassification.ID > 0 Then
                                             Dim dal As GALMEZA.Weldarex.AlroTo.GED.DAL.ICalendrierDAL = CType(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objsession, "Calendrier"), GALMEZA.Weldarex.AlroTo.GED.DAL.ICalendrierDAL)
-                                            .CalendrierConservation.NumeroSequence = dal.GetNextNumeroSequence(.CalendrierConservation.CalendrierCodeClassification.ID, -1, -1, -1, puConvention.Params.MasqueSequence, puConvention.Params.OpNoSequenceGlobal)
+                                            .CalendrierConservation.NumeroSequence = dal.GetNextNumeroSequence(.CalendrierConservation.CalendrierCodeClassification.ID, -1, -1, -1, currentConvention.Params.MasqueSequence, currentConvention.Params.OpNoSequenceGlobal)
                                         End If
                                     End If
 
                                 End With
 
-                                Dim PuCommand As New GALMEZA.Weldarex.AlroTo.GED.Command.ModifierDocumentCommand(unFichier, insertedInstanceList, objsession)
-                                PuCommand.Executer()
+                                Dim updateCommand As New GALMEZA.Weldarex.AlroTo.GED.Command.ModifierDocumentCommand(unFichier, insertedInstanceList, objsession)
+                                updateCommand.Executer()
 
                                 'Suppression des metadonnees
                                 Dim currentObjMetadataList As InstanceMetadonneeList = InstanceMetadonneeList.GetInstanceMetadonneeList(objsession, oGedObject.ID)
-                                For Each puInstanceMeta As InstanceMetadonnee In currentObjMetadataList
-                                    puInstanceMeta.Delete(objsession)
+                                For Each instanceMeta As InstanceMetadonnee In currentObjMetadataList
+                                    instanceMeta.Delete(objsession)
                                 Next
 
                                 'Creation de nouveaux metadonnees
@@ -347,35 +347,35 @@ Partial Public Class AlroToWebDALService
     Private Function ValidateGedLinkInfos(objsession As DALSession, lienGED As String, structures As String, lstMetadonnes As String, ByRef titleMetadataError As String, ByRef codeClassID As Long, ByRef rulerCode As String, ByRef dictStructures As List(Of JsonAuroraAlroToStrutucture), ByRef dictMetadonnees As List(Of JsonAuroraAlroToMetadonnee)) As Integer
 
         Dim ret As Integer = 0
-        Dim puLien As AuroraAlroToLien = Nothing
+        Dim lien As AuroraAlroToLien = Nothing
         Dim lstLienStructure As SortableBindingList(Of AuroraAlroToStructure) = Nothing
         Dim lstLienMetadonnees As SortableBindingList(Of AuroraAlroToMetadonnee) = Nothing
         Dim serializer As JavaScriptSerializer = New JavaScriptSerializer()
 
         Try
-            puLien = AuroraAlroToLien.FetchAuroraAlroToLienByNumber(objsession, lienGED)
+            lien = AuroraAlroToLien.FetchAuroraAlroToLienByNumber(objsession, lienGED)
         Catch ex As Exception
         End Try
 
-        If puLien Is Nothing Then
+        If lien Is Nothing Then
             ret = -2
         End If
 
         If ret = 0 Then
             Try
                 m_logger.Debug("Récupération de la structure du lien " & lienGED & " dans la BD")
-                lstLienStructure = AuroraAlroToStructure.FetchAuroraAlroToStructureListByLien(objsession, puLien.Id)
+                lstLienStructure = AuroraAlroToStructure.FetchAuroraAlroToStructureListByLien(objsession, lien.Id)
                 m_logger.Debug("Récupération des métadonnées lien " & lienGED & " dans la BD")
-                lstLienMetadonnees = AuroraAlroToMetadonnee.FetchAuroraAlroToMetadonneeListByLien(objsession, puLien.Id)
+                lstLienMetadonnees = AuroraAlroToMetadonnee.FetchAuroraAlroToMetadonneeListByLien(objsession, lien.Id)
                 dictStructures = serializer.Deserialize(Of List(Of JsonAuroraAlroToStrutucture))(structures)
                 dictMetadonnees = serializer.Deserialize(Of List(Of JsonAuroraAlroToMetadonnee))(lstMetadonnes)
 
                 'Code de classification
                 m_logger.Debug("Récupération du code de classification lié au lien " & lienGED)
-                codeClassID = puLien.IdCodeClass
+                codeClassID = lien.IdCodeClass
                 Dim lstCodeClass As RegleConservationList = CodeClassification.FetchReglesAssociees(codeClassID, objsession)
                 If lstCodeClass.Count > 0 Then
-                    Dim puRuleID = lstCodeClass(0).ID
+                    Dim ruleID = lstCodeClass(0).ID
                     If Not String.IsNullOrEmpty(lstCodeClass(0).Code) Then
                         rulerCode = lstCodeClass(0).Code
                     End If
@@ -397,18 +397,18 @@ Partial Public Class AlroToWebDALService
         'Verification du lien de structure
         If ret = 0 Then
             Try
-                For Each puLienStructure In dictStructures
-                    For Each puStructure As AuroraAlroToStructure In lstLienStructure
-                        If puLienStructure.Niveau = puStructure.Niveau Then
-                            If puLienStructure.TexteFixe = puStructure.TexteFixe Then
-                                If Not String.IsNullOrEmpty(puLienStructure.Variable) AndAlso Not String.IsNullOrEmpty(puStructure.Variable) Then
-                                    If String.IsNullOrEmpty(puLienStructure.ValeurVariable) Then
+                For Each lienStructure In dictStructures
+                    For Each storedStructure As AuroraAlroToStructure In lstLienStructure
+                        If lienStructure.Niveau = storedStructure.Niveau Then
+                            If lienStructure.TexteFixe = storedStructure.TexteFixe Then
+                                If Not String.IsNullOrEmpty(lienStructure.Variable) AndAlso Not String.IsNullOrEmpty(storedStructure.Variable) Then
+                                    If String.IsNullOrEmpty(lienStructure.ValeurVariable) Then
                                         ret = -3
                                         Exit For
                                     End If
 
-                                ElseIf String.IsNullOrEmpty(puLienStructure.Variable) AndAlso String.IsNullOrEmpty(puStructure.Variable) Then
-                                    If Not String.IsNullOrEmpty(puLienStructure.ValeurVariable) Then
+                                ElseIf String.IsNullOrEmpty(lienStructure.Variable) AndAlso String.IsNullOrEmpty(storedStructure.Variable) Then
+                                    If Not String.IsNullOrEmpty(lienStructure.ValeurVariable) Then
                                         'On ne devrait pas avoir un valeur variable s'il n'y'a pas de variable dans le lien
                                         ret = -3
                                         Exit For
@@ -440,11 +440,11 @@ Partial Public Class AlroToWebDALService
 
             'on verifie si metadonnees existent dans l'appli
             If ret = 0 Then
-                For Each puMetadata In dictMetadonnees
+                For Each metadata In dictMetadonnees
 
-                    Dim modelMeta As ModeleMetadonnee = ModeleMetadonnee.FetchModeleMetadonneeTitle(objsession, puMetadata.TitreMetadonnee)
+                    Dim modelMeta As ModeleMetadonnee = ModeleMetadonnee.FetchModeleMetadonneeTitle(objsession, metadata.TitreMetadonnee)
                     If modelMeta Is Nothing Then
-                        titleMetadataError = puMetadata.TitreMetadonnee
+                        titleMetadataError = metadata.TitreMetadonnee
                         Return -8
                     End If
                 Next
@@ -452,11 +452,11 @@ Partial Public Class AlroToWebDALService
 
             'on verifie les obligatoires ici
             If ret = 0 Then
-                For Each puMetaData As AuroraAlroToMetadonnee In lstLienMetadonnees
-                    If puMetaData.Obligatoire Then
+                For Each metadata As AuroraAlroToMetadonnee In lstLienMetadonnees
+                    If metadata.Obligatoire Then
                         For Each ojMetaData In dictMetadonnees
-                            If puMetaData.TitreMetadonnee = ojMetaData.TitreMetadonnee AndAlso String.IsNullOrEmpty(ojMetaData.ValeurMetadonnee) Then
-                                titleMetadataError = puMetaData.TitreMetadonnee
+                            If metadata.TitreMetadonnee = ojMetaData.TitreMetadonnee AndAlso String.IsNullOrEmpty(ojMetaData.ValeurMetadonnee) Then
+                                titleMetadataError = metadata.TitreMetadonnee
                                 Return -4
                             End If
                         Next
@@ -519,24 +519,24 @@ Partial Public Class AlroToWebDALService
         Dim resIDList As New List(Of Long)
         Dim resTitleList As New List(Of String)
 
-        Dim puConvention As Convention = Nothing
+        Dim currentConvention As Convention = Nothing
         Dim objsession As DALSession = GEDEntite.DALFactory.OpenSession()
 
         Using objsession
             Try
                 Try
-                    puConvention = Convention.GetConvention(conventionID, objsession)
+                    currentConvention = Convention.GetConvention(conventionID, objsession)
                 Catch ex As Exception
                     m_logger.Error("Fonction GetListOfOperatingUnits, erreur lors de GetConvention : " & ex.ToString)
                 End Try
-                If puConvention Is Nothing Then ret = -7
+                If currentConvention Is Nothing Then ret = -7
 
                 If ret = 0 Then
-                    Dim puAlrotoUserName As String = String.Empty
+                    Dim alrotoUserName As String = String.Empty
 
                     'Validation du code utilisateur et renvoie du code utilisateur Alroto
-                    puAlrotoUserName = GetAlrotoUserName(userID, False, objsession)
-                    If String.IsNullOrEmpty(puAlrotoUserName) Then
+                    alrotoUserName = GetAlrotoUserName(userID, False, objsession)
+                    If String.IsNullOrEmpty(alrotoUserName) Then
                         ret = -6
                     End If
                 End If
@@ -544,16 +544,16 @@ Partial Public Class AlroToWebDALService
                 If ret = 0 Then
 
                     'Récupération des unitées administratives pour la convention
-                    Dim resList = UniteAdministrative.GetUnitesAdminByConvention(objsession, puConvention.ID)
+                    Dim resList = UniteAdministrative.GetUnitesAdminByConvention(objsession, currentConvention.ID)
 
 
                     If resList.Count > 0 Then
                         resList.SortList("Code", 0)
 
 
-                        For Each puItem In resList
-                            resIDList.Add(puItem.Id)
-                            resTitleList.Add(puItem.CodeFormat)
+                        For Each item In resList
+                            resIDList.Add(item.Id)
+                            resTitleList.Add(item.CodeFormat)
                         Next
                     End If
 
@@ -602,11 +602,11 @@ Partial Public Class AlroToWebDALService
 
 
             Try
-                Dim puAlrotoUserName As String = String.Empty
+                Dim alrotoUserName As String = String.Empty
 
                 'Validation du code utilisateur et renvoie du code utilisateur Alroto
-                puAlrotoUserName = GetAlrotoUserName(userID, False, objsession)
-                If String.IsNullOrEmpty(puAlrotoUserName) Then
+                alrotoUserName = GetAlrotoUserName(userID, False, objsession)
+                If String.IsNullOrEmpty(alrotoUserName) Then
                     ret = -6
                 End If
 
@@ -618,9 +618,9 @@ Partial Public Class AlroToWebDALService
                     If resList.Count > 0 Then
                         resList.SortList("Level", 0)
 
-                        For Each puItem In resList
-                            resIDList.Add(puItem.IDConfidentiality)
-                            resTitleList.Add(puItem.LevelDescription)
+                        For Each item In resList
+                            resIDList.Add(item.IDConfidentiality)
+                            resTitleList.Add(item.LevelDescription)
                         Next
                     End If
 
@@ -662,12 +662,12 @@ Partial Public Class AlroToWebDALService
                 ret = -6
             Else
 
-                Dim puFichier As Fichier = Fichier.GetFichier(idFichier, objsession)
+                Dim currentFile As Fichier = Fichier.GetFichier(idFichier, objsession)
 
 
-                If IsNothing(puFichier) Then
+                If IsNothing(currentFile) Then
                     ret = -4
-                ElseIf puFichier.EstVerrouille Then
+                ElseIf currentFile.EstVerrouille Then
                     ret = 1
                 Else
                     ret = -1
