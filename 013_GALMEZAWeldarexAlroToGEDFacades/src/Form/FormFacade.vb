@@ -954,11 +954,11 @@ Public Class FormFacade
                         Dim MyUserProxy As Commun.MembershipUserData = dalMembershipProvider.GetUser(MyTrust.Username)
                         If Not String.IsNullOrEmpty(MyUserProxy.SignatureJson) Then
                             Dim strNameProxy As String = serializer.Deserialize(Of Dictionary(Of Object, Object))(MyUserProxy.SignatureJson).Item("SignatureName").ToString
-                            Dim le As String = " au nom de "
+                            Dim onBehalfOf As String = " au nom de "
                             If Language.Contains("En-US") Then
-                                le = " on behalf of "
+                                onBehalfOf = " on behalf of "
                             End If
-                            result = shipInfo.Item("SignatureName").ToString + le + strNameProxy
+                            result = shipInfo.Item("SignatureName").ToString + onBehalfOf + strNameProxy
                         End If
                     Else
                         result = shipInfo.Item("SignatureName").ToString
@@ -1049,11 +1049,11 @@ Public Class FormFacade
                                 Dim MyUserProxy As Commun.MembershipUserData = dalMembershipProvider.GetUser(fileObjectTrust.Username)
                                 If Not String.IsNullOrEmpty(MyUserProxy.SignatureJson) Then
                                     Dim strNameProxy As String = serializer.Deserialize(Of Dictionary(Of Object, Object))(MyUserProxy.SignatureJson).Item("SignatureName").ToString
-                                    Dim le As String = " au nom de "
+                                    Dim onBehalfOf As String = " au nom de "
                                     If lang.Contains("En-US") Then
-                                        le = " on behalf of "
+                                        onBehalfOf = " on behalf of "
                                     End If
-                                    result = result & "<tr><td>" & shipInfo.Item("SignatureName").ToString + le + strNameProxy & "</td></tr>"
+                                    result = result & "<tr><td>" & shipInfo.Item("SignatureName").ToString + onBehalfOf + strNameProxy & "</td></tr>"
                                 End If
                             Else
                                 result = result & "<tr><td>" & shipInfo.Item("SignatureName").ToString & "</td></tr>"
@@ -1160,11 +1160,11 @@ Public Class FormFacade
                             Dim MyUserProxy As Commun.MembershipUserData = dalMembershipProvider.GetUser(lstFileObjectTrustModel(index).Username)
                             If Not String.IsNullOrEmpty(MyUserProxy.SignatureJson) Then
                                 strNameProxy = serializer.Deserialize(Of Dictionary(Of Object, Object))(MyUserProxy.SignatureJson).Item("SignatureName").ToString
-                                Dim le As String = " au nom de "
+                                Dim onBehalfOf As String = " au nom de "
                                 If lang.Contains("En-US") Then
-                                    le = " on behalf of "
+                                    onBehalfOf = " on behalf of "
                                 End If
-                                result = result & "<td style=""vertical-align: top;"">" + shipInfo.Item("SignatureName").ToString + le + strNameProxy & "</td>"
+                                result = result & "<td style=""vertical-align: top;"">" + shipInfo.Item("SignatureName").ToString + onBehalfOf + strNameProxy & "</td>"
                                 columnCount += 1
                             End If
                         Else
