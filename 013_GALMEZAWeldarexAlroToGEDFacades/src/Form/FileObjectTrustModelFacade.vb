@@ -724,7 +724,7 @@ SautCourriel:
                     template.RemplaceAttribut("Repository", coventionCode)
 
 
-                    Dim senderMail As String = CStr(System.Configuration.ConfigurationManager.AppSettings("AdresseEnvoyeur"))
+                    Dim senderMail As String = System.Configuration.ConfigurationManager.AppSettings("AdresseEnvoyeur")
                     Dim courriel As Net.Mail.MailMessage = New Net.Mail.MailMessage(senderMail, userToSendEmail, subject, template.ToString())
                     If allDelegatesAbsent AndAlso objUserData IsNot Nothing Then
                         courriel.CC.Add(objUserData.Email)
@@ -737,7 +737,7 @@ SautCourriel:
                         System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
                     End If
 
-                    Dim smtp As Net.Mail.SmtpClient = New Net.Mail.SmtpClient(CStr(System.Configuration.ConfigurationManager.AppSettings("ServeurSMTP")))
+                    Dim smtp As Net.Mail.SmtpClient = New Net.Mail.SmtpClient(System.Configuration.ConfigurationManager.AppSettings("ServeurSMTP"))
 
                     ' In VB a missing key (Nothing) compares equal to "", so an absent or blank
                     ' PortSMTP keeps the client's default port.
@@ -970,7 +970,7 @@ SautCourriel:
                     System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
                 End If
 
-                Dim smtp As Net.Mail.SmtpClient = New Net.Mail.SmtpClient(CStr(System.Configuration.ConfigurationManager.AppSettings("ServeurSMTP")))
+                Dim smtp As Net.Mail.SmtpClient = New Net.Mail.SmtpClient(System.Configuration.ConfigurationManager.AppSettings("ServeurSMTP"))
 
                 If Not System.Configuration.ConfigurationManager.AppSettings("PortSMTP") = "" Then
                     smtp.Port = CInt(System.Configuration.ConfigurationManager.AppSettings("PortSMTP"))
