@@ -1036,7 +1036,7 @@ Namespace Council
                             Dim objVersion As VersionFichier = objFichier.VersionCourrante.CloneVersion()
                             ' file.Length requires a seekable stream. The new version is a clone
                             ' of the current one.
-                            Dim objAjouterVersionDocumentCommand As New AjouterVersionDocumentCommand(objVersion, DirectCast(file, Stream), file.Length, objFichier.ID, principal.Identity.Name, session, String.Empty, 0)
+                            Dim objAjouterVersionDocumentCommand As New AjouterVersionDocumentCommand(objVersion, file, file.Length, objFichier.ID, principal.Identity.Name, session, String.Empty, 0)
                             objAjouterVersionDocumentCommand.Executer()
 
                             idMinutesDocument = objVersion.IdFichier
@@ -1055,7 +1055,7 @@ Namespace Council
                             End If
                             ' New documents are always named with .docx and given the MSWORD MIME
                             ' type.
-                            Dim command As New AjouterDocumentCommand(objDocument, DirectCast(file, Stream), file.Length, "APPLICATION/MSWORD", False, title & ".docx", objCouncilSession.IdFolder, principal.Identity.Name, instanceMetaList, session, String.Empty)
+                            Dim command As New AjouterDocumentCommand(objDocument, file, file.Length, "APPLICATION/MSWORD", False, title & ".docx", objCouncilSession.IdFolder, principal.Identity.Name, instanceMetaList, session, String.Empty)
                             command.Executer()
 
                             If Not objDocument Is Nothing AndAlso objDocument.ID > 0 Then
