@@ -18,10 +18,10 @@ Partial Public Class ConversionWithAspose
     ''' <remarks></remarks>
     Public Sub MergeDiskFilePDF(ByRef TmpFileList As List(Of String), ByVal fileName As String, ByVal fileStream As Stream, ByRef numberOfPage As Integer, ByRef tmpFileInError As List(Of String), Optional CountPage As Boolean = False)
         ' Writes the stream as a PDF into a new temporary file and records that file's path in
-        ' TmpFileList. Despite its name, tmpFolder holds that file path. It stays empty if the
+        ' TmpFileList. tmpFilePath holds that path. It stays empty if the
         ' failure happens before a path is taken, so the catch blocks then remove nothing and
         ' delete nothing.
-        Dim tmpFolder As String = String.Empty
+        Dim tmpFilePath As String = String.Empty
         Dim myFile As FileStream
         Dim log As Weldarex.AlroTo.Commun.Logger = LoggingManager.GetLogger()
         Try
@@ -31,11 +31,11 @@ Partial Public Class ConversionWithAspose
             Select Case extension
                 Case "pdf"
                     ''Si Le Fichier est en pdf on le place d'abord en sur disque
-                    tmpFolder = GetTemporaryFilesFolder()
+                    tmpFilePath = GetTemporaryFilesFolder()
                     ' The path is added before the file is written so that every error handler
                     ' can take it back out.
-                    TmpFileList.Add(tmpFolder)
-                    myFile = New FileStream(tmpFolder, FileMode.Create)
+                    TmpFileList.Add(tmpFilePath)
+                    myFile = New FileStream(tmpFilePath, FileMode.Create)
                     ''Si Le Fichier est en pdf on le lit directement via PdfFileEditor
                     Dim FilesToMerge(0) As Stream
                     Dim pdfEditor As Aspose.Pdf.Facades.PdfFileEditor = New Aspose.Pdf.Facades.PdfFileEditor()
@@ -165,9 +165,9 @@ Partial Public Class ConversionWithAspose
                         If myFile IsNot Nothing Then
                             myFile.Close()
                         End If
-                        TmpFileList.Remove(tmpFolder)
-                        If File.Exists(tmpFolder) Then
-                            File.Delete(tmpFolder)
+                        TmpFileList.Remove(tmpFilePath)
+                        If File.Exists(tmpFilePath) Then
+                            File.Delete(tmpFilePath)
                         End If
                         ' The match is on the whole message after uppercasing, with no
                         ' trailing period. The Cells check further down expects a period.
@@ -181,8 +181,8 @@ Partial Public Class ConversionWithAspose
                         Throw
                     End Try
                 Case "bmp", "dib"
-                    tmpFolder = GetTemporaryFilesFolder()
-                    TmpFileList.Add(tmpFolder)
+                    tmpFilePath = GetTemporaryFilesFolder()
+                    TmpFileList.Add(tmpFilePath)
                     ''Si Le Fichier est en image
                     Dim PdfDoc As New Aspose.Pdf.Document()
                     Dim PdfPage As Aspose.Pdf.Page = PdfDoc.Pages.Add()
@@ -224,7 +224,7 @@ Partial Public Class ConversionWithAspose
                         imageP.FixWidth = SizeW
                         imageP.FixHeight = SizeH
                     End If
-                    myFile = New FileStream(tmpFolder, FileMode.OpenOrCreate, FileAccess.ReadWrite)
+                    myFile = New FileStream(tmpFilePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
                     PdfDoc.Save(myFile)
                     If CountPage Then
                         numberOfPage = numberOfPage + New Aspose.Pdf.Facades.PdfFileInfo(myFile).NumberOfPages
@@ -233,8 +233,8 @@ Partial Public Class ConversionWithAspose
                     myFile.Dispose()
                     OrigImage.Dispose()
                 Case "jpg", "jpeg"
-                    tmpFolder = GetTemporaryFilesFolder()
-                    TmpFileList.Add(tmpFolder)
+                    tmpFilePath = GetTemporaryFilesFolder()
+                    TmpFileList.Add(tmpFilePath)
                     ''Si Le Fichier est en image
                     Dim PdfDoc As New Aspose.Pdf.Document()
                     Dim PdfPage As Aspose.Pdf.Page = PdfDoc.Pages.Add()
@@ -265,7 +265,7 @@ Partial Public Class ConversionWithAspose
                         imageP.FixWidth = SizeW
                         imageP.FixHeight = SizeH
                     End If
-                    myFile = New FileStream(tmpFolder, FileMode.OpenOrCreate, FileAccess.ReadWrite)
+                    myFile = New FileStream(tmpFilePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
                     PdfDoc.Save(myFile)
                     If CountPage Then
                         numberOfPage = numberOfPage + New Aspose.Pdf.Facades.PdfFileInfo(myFile).NumberOfPages
@@ -274,8 +274,8 @@ Partial Public Class ConversionWithAspose
                     myFile.Dispose()
                     OrigImage.Dispose()
                 Case "gif"
-                    tmpFolder = GetTemporaryFilesFolder()
-                    TmpFileList.Add(tmpFolder)
+                    tmpFilePath = GetTemporaryFilesFolder()
+                    TmpFileList.Add(tmpFilePath)
                     ''Si Le Fichier est en image
                     Dim PdfDoc As New Aspose.Pdf.Document()
                     Dim PdfPage As Aspose.Pdf.Page = PdfDoc.Pages.Add()
@@ -306,7 +306,7 @@ Partial Public Class ConversionWithAspose
                         imageP.FixWidth = SizeW
                         imageP.FixHeight = SizeH
                     End If
-                    myFile = New FileStream(tmpFolder, FileMode.OpenOrCreate, FileAccess.ReadWrite)
+                    myFile = New FileStream(tmpFilePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
                     PdfDoc.Save(myFile)
                     If CountPage Then
                         numberOfPage = numberOfPage + New Aspose.Pdf.Facades.PdfFileInfo(myFile).NumberOfPages
@@ -315,8 +315,8 @@ Partial Public Class ConversionWithAspose
                     myFile.Dispose()
                     OrigImage.Dispose()
                 Case "png"
-                    tmpFolder = GetTemporaryFilesFolder()
-                    TmpFileList.Add(tmpFolder)
+                    tmpFilePath = GetTemporaryFilesFolder()
+                    TmpFileList.Add(tmpFilePath)
                     ''Si Le Fichier est en image
                     Dim PdfDoc As New Aspose.Pdf.Document()
                     Dim PdfPage As Aspose.Pdf.Page = PdfDoc.Pages.Add()
@@ -347,7 +347,7 @@ Partial Public Class ConversionWithAspose
                         imageP.FixWidth = SizeW
                         imageP.FixHeight = SizeH
                     End If
-                    myFile = New FileStream(tmpFolder, FileMode.OpenOrCreate, FileAccess.ReadWrite)
+                    myFile = New FileStream(tmpFilePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
                     PdfDoc.Save(myFile)
                     If CountPage Then
                         numberOfPage = numberOfPage + New Aspose.Pdf.Facades.PdfFileInfo(myFile).NumberOfPages
@@ -356,8 +356,8 @@ Partial Public Class ConversionWithAspose
                     myFile.Dispose()
                     OrigImage.Dispose()
                 Case "tif", "tiff"
-                    tmpFolder = GetTemporaryFilesFolder()
-                    TmpFileList.Add(tmpFolder)
+                    tmpFilePath = GetTemporaryFilesFolder()
+                    TmpFileList.Add(tmpFilePath)
                     ''Si Le Fichier est en image
                     Dim PdfDoc As New Aspose.Pdf.Document()
                     Dim PdfPage As Aspose.Pdf.Page = PdfDoc.Pages.Add()
@@ -388,7 +388,7 @@ Partial Public Class ConversionWithAspose
                         imageP.FixWidth = SizeW
                         imageP.FixHeight = SizeH
                     End If
-                    myFile = New FileStream(tmpFolder, FileMode.OpenOrCreate, FileAccess.ReadWrite)
+                    myFile = New FileStream(tmpFilePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
                     PdfDoc.Save(myFile)
                     If CountPage Then
                         numberOfPage = numberOfPage + New Aspose.Pdf.Facades.PdfFileInfo(myFile).NumberOfPages
@@ -397,8 +397,8 @@ Partial Public Class ConversionWithAspose
                     myFile.Dispose()
                     OrigImage.Dispose()
                 Case "doc", "rtf", "dot", "docx", "html", "htm"
-                    tmpFolder = GetTemporaryFilesFolder()
-                    TmpFileList.Add(tmpFolder)
+                    tmpFilePath = GetTemporaryFilesFolder()
+                    TmpFileList.Add(tmpFilePath)
                     ' An encrypted Word file is rejected before loading. The outer
                     ' FileLockedByPassword handler then cleans up the temp entry and logs the
                     ' error.
@@ -406,7 +406,7 @@ Partial Public Class ConversionWithAspose
                         Throw New DAL.FileLockedByPassword(String.Empty)
                     End If
                     Dim wordDoc As New Aspose.Words.Document(fileStream)
-                    myFile = New FileStream(tmpFolder, FileMode.OpenOrCreate, FileAccess.ReadWrite)
+                    myFile = New FileStream(tmpFilePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
                     wordDoc.Save(myFile, Aspose.Words.SaveFormat.Pdf)
                     If CountPage Then
                         ' The page count comes from the Words layout rather than from the
@@ -418,10 +418,10 @@ Partial Public Class ConversionWithAspose
                     myFile.Close()
                     myFile.Dispose()
                 Case "xls", "xlsx"
-                    tmpFolder = GetTemporaryFilesFolder()
-                    TmpFileList.Add(tmpFolder)
+                    tmpFilePath = GetTemporaryFilesFolder()
+                    TmpFileList.Add(tmpFilePath)
                     Dim workbook As New Aspose.Cells.Workbook(fileStream)
-                    myFile = New FileStream(tmpFolder, FileMode.OpenOrCreate, FileAccess.ReadWrite)
+                    myFile = New FileStream(tmpFilePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
                     workbook.Save(myFile, Aspose.Cells.SaveFormat.Pdf)
                     If CountPage Then
                         numberOfPage = numberOfPage + New Aspose.Pdf.Facades.PdfFileInfo(myFile).NumberOfPages
@@ -429,11 +429,11 @@ Partial Public Class ConversionWithAspose
                     myFile.Close()
                     myFile.Dispose()
                 Case "ppt", "pps"
-                    tmpFolder = GetTemporaryFilesFolder()
-                    TmpFileList.Add(tmpFolder)
+                    tmpFilePath = GetTemporaryFilesFolder()
+                    TmpFileList.Add(tmpFilePath)
                     Dim pres2 As Aspose.Slides.Presentation = New Aspose.Slides.Presentation()
                     Dim pres As Aspose.Slides.Presentation = New Aspose.Slides.Presentation(fileStream)
-                    myFile = New FileStream(tmpFolder, FileMode.OpenOrCreate, FileAccess.ReadWrite)
+                    myFile = New FileStream(tmpFilePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
                     pres.Save(myFile, Aspose.Slides.Export.SaveFormat.Pdf)
                     If CountPage Then
                         numberOfPage = numberOfPage + New Aspose.Pdf.Facades.PdfFileInfo(myFile).NumberOfPages
@@ -441,11 +441,11 @@ Partial Public Class ConversionWithAspose
                     myFile.Close()
                     myFile.Dispose()
                 Case "pptx", "pptm"
-                    tmpFolder = GetTemporaryFilesFolder()
-                    TmpFileList.Add(tmpFolder)
+                    tmpFilePath = GetTemporaryFilesFolder()
+                    TmpFileList.Add(tmpFilePath)
                     Dim pres2 As Aspose.Slides.Presentation = New Aspose.Slides.Presentation()
                     Dim pres As Aspose.Slides.Presentation = New Aspose.Slides.Presentation(fileStream)
-                    myFile = New FileStream(tmpFolder, FileMode.OpenOrCreate, FileAccess.ReadWrite)
+                    myFile = New FileStream(tmpFilePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
                     pres.Save(myFile, Aspose.Slides.Export.SaveFormat.Pdf)
                     If CountPage Then
                         numberOfPage = numberOfPage + New Aspose.Pdf.Facades.PdfFileInfo(myFile).NumberOfPages
@@ -453,11 +453,11 @@ Partial Public Class ConversionWithAspose
                     myFile.Close()
                     myFile.Dispose()
                 Case "msg", "eml"
-                    tmpFolder = GetTemporaryFilesFolder()
+                    tmpFilePath = GetTemporaryFilesFolder()
                     ' The message body's path is added to the list before any attachment
                     ' paths. The body therefore comes first in TmpFileList even though its
                     ' file is written after the attachments.
-                    TmpFileList.Add(tmpFolder)
+                    TmpFileList.Add(tmpFilePath)
                     Dim msg As Aspose.Email.MailMessage
                     If GetExtension(fileName) = "msg" Then
                         msg = Aspose.Email.MailMessage.Load(fileStream, New Aspose.Email.MsgLoadOptions())
@@ -486,7 +486,7 @@ Partial Public Class ConversionWithAspose
                     msgstream.Position = 0
                     ' load the body to a document object and save it to pdf
                     Dim wordDoc As New Aspose.Words.Document(msgstream)
-                    myFile = New FileStream(tmpFolder, FileMode.OpenOrCreate, FileAccess.ReadWrite)
+                    myFile = New FileStream(tmpFilePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
                     wordDoc.Save(myFile, Aspose.Words.SaveFormat.Pdf)
                     If CountPage Then
                         numberOfPage = numberOfPage + wordDoc.PageCount
@@ -496,8 +496,8 @@ Partial Public Class ConversionWithAspose
                     myFile.Close()
                     myFile.Dispose()
                 Case "txt", "csv"
-                    tmpFolder = GetTemporaryFilesFolder()
-                    TmpFileList.Add(tmpFolder)
+                    tmpFilePath = GetTemporaryFilesFolder()
+                    TmpFileList.Add(tmpFilePath)
                     ''Si Le Fichier est en csv on le lit directement 
                     Dim str As String = String.Empty
                     ' On .NET Framework, Encoding.Default is the system ANSI code page, so
@@ -508,7 +508,7 @@ Partial Public Class ConversionWithAspose
                     ' The whole file becomes a single text fragment on one added page.
                     Dim absPara As New Aspose.Pdf.Text.TextFragment(reader.ReadToEnd())
                     pdfPage.Paragraphs.Add(absPara)
-                    myFile = New FileStream(tmpFolder, FileMode.OpenOrCreate, FileAccess.ReadWrite)
+                    myFile = New FileStream(tmpFilePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
                     pdfDoc.Save(myFile)
                     If CountPage Then
                         numberOfPage = numberOfPage + New Aspose.Pdf.Facades.PdfFileInfo(myFile).NumberOfPages
@@ -516,10 +516,10 @@ Partial Public Class ConversionWithAspose
                     myFile.Close()
                     myFile.Dispose()
                 Case "vss", "vsd", "vst", "vdx", "vsx", "vtx"
-                    tmpFolder = GetTemporaryFilesFolder()
-                    TmpFileList.Add(tmpFolder)
+                    tmpFilePath = GetTemporaryFilesFolder()
+                    TmpFileList.Add(tmpFilePath)
                     Dim CsvFile As Aspose.Diagram.Diagram = New Aspose.Diagram.Diagram(fileStream)
-                    myFile = New FileStream(tmpFolder, FileMode.OpenOrCreate, FileAccess.ReadWrite)
+                    myFile = New FileStream(tmpFilePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
                     CsvFile.Save(myFile, Aspose.Diagram.SaveFileFormat.PDF)
                     If CountPage Then
                         numberOfPage = numberOfPage + New Aspose.Pdf.Facades.PdfFileInfo(myFile).NumberOfPages
@@ -536,7 +536,7 @@ Partial Public Class ConversionWithAspose
             ' Every handler follows the same order: drop the path from the list, note the file
             ' name in tmpFileInError if a list was given, delete the partial file, then log
             ' and rethrow as a DAL exception.
-            TmpFileList.Remove(tmpFolder)
+            TmpFileList.Remove(tmpFilePath)
             If tmpFileInError IsNot Nothing Then
                 tmpFileInError.Add(fileName)
             End If
@@ -544,8 +544,8 @@ Partial Public Class ConversionWithAspose
             Try
                 ' A failed delete is ignored so that the original conversion error is still
                 ' the one reported.
-                If File.Exists(tmpFolder) Then
-                    File.Delete(tmpFolder)
+                If File.Exists(tmpFilePath) Then
+                    File.Delete(tmpFilePath)
                 End If
             Catch ex As Exception
 
@@ -561,14 +561,14 @@ Partial Public Class ConversionWithAspose
             End If
         Catch expFileWordLockedByPassword As Aspose.Words.IncorrectPasswordException
             If myFile IsNot Nothing Then myFile.Close()
-            TmpFileList.Remove(tmpFolder)
+            TmpFileList.Remove(tmpFilePath)
             If tmpFileInError IsNot Nothing Then
                 tmpFileInError.Add(fileName)
             End If
             ''Supprimer le fichier temporaire en erreur
             Try
-                If File.Exists(tmpFolder) Then
-                    File.Delete(tmpFolder)
+                If File.Exists(tmpFilePath) Then
+                    File.Delete(tmpFilePath)
                 End If
             Catch ex As Exception
 
@@ -577,14 +577,14 @@ Partial Public Class ConversionWithAspose
             Throw New DAL.FileLockedByPassword(String.Empty)
         Catch expFileSlidesLockedByPassword As Aspose.Slides.InvalidPasswordException
             If myFile IsNot Nothing Then myFile.Close()
-            TmpFileList.Remove(tmpFolder)
+            TmpFileList.Remove(tmpFilePath)
             If tmpFileInError IsNot Nothing Then
                 tmpFileInError.Add(fileName)
             End If
             ''Supprimer le fichier temporaire en erreur
             Try
-                If File.Exists(tmpFolder) Then
-                    File.Delete(tmpFolder)
+                If File.Exists(tmpFilePath) Then
+                    File.Delete(tmpFilePath)
                 End If
             Catch ex As Exception
 
@@ -593,14 +593,14 @@ Partial Public Class ConversionWithAspose
             Throw New DAL.FileLockedByPassword(String.Empty)
         Catch expFileLockedByPassword As DAL.FileLockedByPassword
             If myFile IsNot Nothing Then myFile.Close()
-            TmpFileList.Remove(tmpFolder)
+            TmpFileList.Remove(tmpFilePath)
             If tmpFileInError IsNot Nothing Then
                 tmpFileInError.Add(fileName)
             End If
             ''Supprimer le fichier temporaire en erreur
             Try
-                If File.Exists(tmpFolder) Then
-                    File.Delete(tmpFolder)
+                If File.Exists(tmpFilePath) Then
+                    File.Delete(tmpFilePath)
                 End If
             Catch ex As Exception
 
@@ -609,14 +609,14 @@ Partial Public Class ConversionWithAspose
             Throw New DAL.FileLockedByPassword("Invalid Password")
         Catch ex As DAL.InvalidFileException
             If myFile IsNot Nothing Then myFile.Close()
-            TmpFileList.Remove(tmpFolder)
+            TmpFileList.Remove(tmpFilePath)
             If tmpFileInError IsNot Nothing Then
                 tmpFileInError.Add(fileName)
             End If
             ''Supprimer le fichier temporaire en erreur
             Try
-                If File.Exists(tmpFolder) Then
-                    File.Delete(tmpFolder)
+                If File.Exists(tmpFilePath) Then
+                    File.Delete(tmpFilePath)
                 End If
             Catch ex2 As Exception
 
@@ -625,14 +625,14 @@ Partial Public Class ConversionWithAspose
             Throw New DAL.InvalidFileException(String.Empty)
         Catch ex As Exception
             If myFile IsNot Nothing Then myFile.Close()
-            TmpFileList.Remove(tmpFolder)
+            TmpFileList.Remove(tmpFilePath)
             If tmpFileInError IsNot Nothing Then
                 tmpFileInError.Add(fileName)
             End If
             ''Supprimer le fichier temporaire en erreur
             Try
-                If File.Exists(tmpFolder) Then
-                    File.Delete(tmpFolder)
+                If File.Exists(tmpFilePath) Then
+                    File.Delete(tmpFilePath)
                 End If
             Catch ex2 As Exception
 
