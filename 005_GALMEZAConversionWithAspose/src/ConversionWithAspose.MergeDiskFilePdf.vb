@@ -53,7 +53,7 @@ Partial Public Class ConversionWithAspose
                                 Dim oField As Aspose.Pdf.Forms.SignatureField = TryCast(oDoc.Form.Fields(fld), Aspose.Pdf.Forms.SignatureField)
                                 If oField IsNot Nothing Then
                                     Try
-                                        Dim x1 As Integer = oField.PageIndex
+                                        Dim pageIndex As Integer = oField.PageIndex
                                         ' CInt rounds each coordinate to the nearest whole
                                         ' point, so the stamp and the crop can be off from the
                                         ' field by up to half a point.
@@ -63,7 +63,7 @@ Partial Public Class ConversionWithAspose
                                         Dim ymax_f As Integer = CInt(oField.Rect.URY)
                                         Dim imageSignature As System.IO.Stream = Nothing
                                         Try
-                                            Dim oPdfPage As Aspose.Pdf.Page = oDoc.Pages(x1)
+                                            Dim oPdfPage As Aspose.Pdf.Page = oDoc.Pages(pageIndex)
                                             Dim resolution As Aspose.Pdf.Devices.Resolution = New Aspose.Pdf.Devices.Resolution(300)
                                             Dim PngDevice As Aspose.Pdf.Devices.PngDevice = New Aspose.Pdf.Devices.PngDevice(resolution)
                                             Dim imagePage As System.IO.Stream = New System.IO.MemoryStream()
@@ -122,7 +122,7 @@ Partial Public Class ConversionWithAspose
                                             ' The stamp uses the field's original rectangle in
                                             ' points, so the visual stays where the field was
                                             ' after the signature itself is removed.
-                                            oDoc.Pages(x1).AddStamp(st)
+                                            oDoc.Pages(pageIndex).AddStamp(st)
                                         Else
                                             ' Signature non reconnue : flatten, pas de fields de signature
                                             oField.Flatten()
