@@ -171,7 +171,7 @@ Partial Public Class ConversionWithAspose
                         End If
                         ' The match is on the whole message after uppercasing, with no
                         ' trailing period. The Cells check further down expects a period.
-                        If exPdf.Message.ToString().ToUpper() = "INVALID PASSWORD" Then
+                        If exPdf.Message.ToUpper() = "INVALID PASSWORD" Then
                             log.Error("Error in sub MergeDiskFilePDF: Impossible de créer temporairement le fichier sur disque de ce document puisque celui est verrouillé par un mot passe. Pour le fichier : " & fileName, exPdf)
                             ' This exception is caught again by the outer FileLockedByPassword
                             ' handler. That handler adds the file to tmpFileInError and
@@ -552,7 +552,7 @@ Partial Public Class ConversionWithAspose
             End Try
             ' Only this exact uppercased text, period included, marks a locked workbook. Every
             ' other Cells error is reported as a merge error.
-            If expCellAspose.Message.ToString().ToUpper() = "INVALID PASSWORD." Then
+            If expCellAspose.Message.ToUpper() = "INVALID PASSWORD." Then
                 log.Error("Error in sub MergeDiskFilePDF: Impossible de créer temporairement le fichier sur disque de ce document puisque celui est verrouillé par un mot passe. Pour le fichier : " & fileName, expCellAspose)
                 Throw New DAL.FileLockedByPassword(String.Empty)
             Else
@@ -639,7 +639,7 @@ Partial Public Class ConversionWithAspose
             End Try
             ' A message containing "RC4 CryptoAPI encryption" is treated as a password lock,
             ' whatever the exception type.
-            If ex.Message IsNot Nothing AndAlso ex.Message.ToString().ToUpper().Contains("RC4 CRYPTOAPI ENCRYPTION") Then
+            If ex.Message IsNot Nothing AndAlso ex.Message.ToUpper().Contains("RC4 CRYPTOAPI ENCRYPTION") Then
                 log.Error("Error in sub MergeDiskFilePDF: Impossible de créer temporairement le fichier sur disque de ce document puisque celui est verrouillé par un mot passe. Pour le fichier : " & fileName, ex)
                 Throw New DAL.FileLockedByPassword(String.Empty)
             Else
