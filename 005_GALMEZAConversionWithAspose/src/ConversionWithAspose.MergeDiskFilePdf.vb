@@ -518,9 +518,9 @@ Partial Public Class ConversionWithAspose
                 Case "vss", "vsd", "vst", "vdx", "vsx", "vtx"
                     tmpFilePath = GetTemporaryFilesFolder()
                     TmpFileList.Add(tmpFilePath)
-                    Dim CsvFile As Aspose.Diagram.Diagram = New Aspose.Diagram.Diagram(fileStream)
+                    Dim visioDiagram As Aspose.Diagram.Diagram = New Aspose.Diagram.Diagram(fileStream)
                     myFile = New FileStream(tmpFilePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
-                    CsvFile.Save(myFile, Aspose.Diagram.SaveFileFormat.PDF)
+                    visioDiagram.Save(myFile, Aspose.Diagram.SaveFileFormat.PDF)
                     If CountPage Then
                         numberOfPage = numberOfPage + New Aspose.Pdf.Facades.PdfFileInfo(myFile).NumberOfPages
                     End If
