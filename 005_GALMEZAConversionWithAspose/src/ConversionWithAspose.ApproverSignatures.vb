@@ -119,7 +119,7 @@ Partial Public Class ConversionWithAspose
     Public Function AppendWordDocumentsWithSectionBreak(filepath1 As String, filepath2 As String) As String
         Dim pdfFilePath As String
         Dim doc As Aspose.Words.Document
-        pdfFilePath = GetTemporaryFilesFolder()
+        pdfFilePath = GetTemporaryFilePath()
 
         doc = New Aspose.Words.Document(filepath1)
         Dim doc2 As New Aspose.Words.Document(filepath2)

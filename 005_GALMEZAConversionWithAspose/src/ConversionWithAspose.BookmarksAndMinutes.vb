@@ -552,7 +552,7 @@ Partial Public Class ConversionWithAspose
         Dim newTable As Aspose.Words.Tables.Table = Nothing
         Dim newRow As Aspose.Words.Tables.Row = Nothing
 
-        Dim WordTempFile As String = GetTemporaryFilesFolder()
+        Dim WordTempFile As String = GetTemporaryFilePath()
 
         fileStreamTemp = New IO.FileStream(WordTempFile, FileMode.OpenOrCreate, FileAccess.ReadWrite)
         Try

@@ -46,13 +46,13 @@ Partial Public Class ConversionWithAspose
         Dim arrayStartPage As New List(Of Integer)
         Dim buildContinuous As Aspose.Words.DocumentBuilder = Nothing
         'bypass the error when an document with bookmarks was created 
-        Dim directoryFolderWithIt As String = GetTemporaryFilesFolder()
+        Dim directoryFolderWithIt As String = GetTemporaryFilePath()
 
 
         ' Running PDF of the non-continuous body. Each attachment batch replaces it with a new
         ' temporary path, and the previous path goes into tmpDiskPdfList so Finally still
         ' removes it.
-        Dim mergeOutputFile As String = GetTemporaryFilesFolder()
+        Dim mergeOutputFile As String = GetTemporaryFilePath()
         Dim formBuilder As DynamicFormLink = Nothing
         Dim formdal As IDynamicFormLinkDAL = GEDEntite.DALFactory.GetDAL(objSession, "dynamicFormLink")
 
@@ -65,7 +65,7 @@ Partial Public Class ConversionWithAspose
         Dim mergedPageCount As Integer
         ' This is the final merged PDF path that the method returns. It is deleted only when
         ' the method fails.
-        Dim attachmentFolder As String = GetTemporaryFilesFolder()
+        Dim attachmentFolder As String = GetTemporaryFilePath()
         Dim pageForm As String = String.Empty
         Dim pdfFileEd As New Aspose.Pdf.Facades.PdfFileEditor
         Dim stampResult As Boolean
@@ -96,7 +96,7 @@ Partial Public Class ConversionWithAspose
         Dim tmpFolderTextResult As String = String.Empty
         ' One temporary DOCX path is reused for every item, and each item's document
         ' overwrites the previous one.
-        Dim resoTemplateText As String = GetTemporaryFilesFolder()
+        Dim resoTemplateText As String = GetTemporaryFilePath()
         Dim extractForm As Boolean = currentConv.Params.ExtractContentForm
 
         ' Bookmarks for detailed forms and attachments, collected as they are merged and later
@@ -620,7 +620,7 @@ nextStep:
                                     ' gets start page 0, and its bookmark page is resolved
                                     ' later from the detailed-form bookmarks.
                                     If extractForm Then
-                                        tmpFolderTextResult = GetTemporaryFilesFolder()
+                                        tmpFolderTextResult = GetTemporaryFilePath()
 
                                         Dim bookmarkFound As Boolean = HasBookmark(reportTempStream)
                                         Dim streamTemplateText As Stream = Nothing
@@ -829,7 +829,7 @@ nextStep:
                                     End If
                                 Else
                                     If scheduleExtracted = False Then
-                                        fileResolution = GetTemporaryFilesFolder()
+                                        fileResolution = GetTemporaryFilePath()
                                         convertedDocument.Save(fileResolution, Aspose.Words.SaveFormat.Pdf)
                                         ConcatenateTwoFilesStream(tmpDiskPdfList, mergeOutputFile, fileResolution, pdfFileEd, stampResult)
                                         ' Total pages after appending this item, before its
@@ -844,7 +844,7 @@ nextStep:
                                         ' First page of the detailed form once appended: the
                                         ' pages already merged, plus one.
                                         bookmarkDetaillCount = New Aspose.Pdf.Facades.PdfFileInfo(mergeOutputFile).NumberOfPages + 1
-                                        Dim temporaryDetailledForm As String = GetTemporaryFilesFolder()
+                                        Dim temporaryDetailledForm As String = GetTemporaryFilePath()
                                         Dim detaillDocConversion As Aspose.Words.Document = New Aspose.Words.Document(appendixStream)
                                         detaillDocConversion.Save(temporaryDetailledForm, Aspose.Words.SaveFormat.Pdf)
                                         Dim titleForm As String = Regex.Replace(tmpItemText, "<[^>]*>", String.Empty)
@@ -892,7 +892,7 @@ nextStep:
 
                                                 Dim attachmentStream As Stream = Nothing
                                                 If ObjectS.Type = GEDObjetTypes.Fichier OrElse ObjectS.Type = GEDObjetTypes.Email Then
-                                                    Dim tmpAttachDiaryFolder As String = GetTemporaryFilesFolder()
+                                                    Dim tmpAttachDiaryFolder As String = GetTemporaryFilePath()
 
                                                     Dim tempDocument As Fichier = Nothing
                                                     Dim tempEmail As Email = Nothing
@@ -1031,14 +1031,14 @@ nextStep:
                                         If tmpDiskPdfListAttachment IsNot Nothing AndAlso tmpDiskPdfListAttachment.Count > 0 Then
 
                                             Dim tempDiskFileArray As String() = tmpDiskPdfListAttachment.ToArray
-                                            Dim mergeOAttachOutputFile As String = GetTemporaryFilesFolder()
+                                            Dim mergeOAttachOutputFile As String = GetTemporaryFilePath()
                                             stampResult = pdfFileEd.Concatenate(tempDiskFileArray, mergeOAttachOutputFile)
 
-                                            Dim uniqTmpFolder As String = GetTemporaryFilesFolder()
+                                            Dim uniqTmpFolder As String = GetTemporaryFilePath()
                                             tmpDiskPdfList.Add(mergeOutputFile)
                                             IO.File.Copy(mergeOutputFile, uniqTmpFolder, True)
                                             Using fs1 As New IO.FileStream(uniqTmpFolder, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read), fs2 As New IO.FileStream(mergeOAttachOutputFile, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
-                                                Dim folderwithcreated As String = GetTemporaryFilesFolder()
+                                                Dim folderwithcreated As String = GetTemporaryFilePath()
 
                                                 Using BackofileMerge As New IO.FileStream(folderwithcreated, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None)
                                                     stampResult = pdfFileEd.Concatenate(fs1, fs2, BackofileMerge)
@@ -1153,7 +1153,7 @@ nextStep:
 
                                 Dim attachmentStream As Stream = Nothing
                                 If ObjectS.Type = GEDObjetTypes.Fichier OrElse ObjectS.Type = GEDObjetTypes.Email Then
-                                    Dim tmpAttachDiaryFolder As String = GetTemporaryFilesFolder()
+                                    Dim tmpAttachDiaryFolder As String = GetTemporaryFilePath()
 
                                     Dim tempDocument As Fichier = Nothing
                                     Dim tempEmail As Email = Nothing

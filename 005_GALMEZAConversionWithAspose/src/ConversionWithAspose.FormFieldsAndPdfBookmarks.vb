@@ -548,7 +548,7 @@ Partial Public Class ConversionWithAspose
     ''' Concatenates the temporary PDFs in list order and then deletes them.
     ''' </summary>
     Function concatenateTempPDF(ByVal tmpFileList As List(Of String)) As String
-        Dim newFilePath As String = GetTemporaryFilesFolder()
+        Dim newFilePath As String = GetTemporaryFilePath()
         Dim fileEditor As Aspose.Pdf.Facades.PdfFileEditor = New Aspose.Pdf.Facades.PdfFileEditor()
         fileEditor.Concatenate(tmpFileList.ToArray(), newFilePath)
 

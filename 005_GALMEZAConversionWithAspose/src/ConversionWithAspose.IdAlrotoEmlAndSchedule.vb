@@ -31,7 +31,7 @@ Partial Public Class ConversionWithAspose
     ''' </summary>
     Public Function RemoveIdAlrotoProperty(fileStream As IO.Stream, fileName As String) As IO.Stream
         Dim outputStream As Stream = Nothing
-        Dim tempfilePath As String = GetTemporaryFilesFolder()
+        Dim tempfilePath As String = GetTemporaryFilePath()
         Dim result As Stream = Nothing
         Dim logger As Logger = LoggingManager.GetLogger()
 
@@ -499,7 +499,7 @@ Partial Public Class ConversionWithAspose
 
         'Adapter le format final du tableau
 
-        Dim tempfilePath As String = GetTemporaryFilesFolder()
+        Dim tempfilePath As String = GetTemporaryFilePath()
         Dim outputStream As New FileStream(tempfilePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
         Try
 

@@ -28,7 +28,7 @@ Partial Public Class ConversionWithAspose
     ''' <returns>Un flux mémoire avec les métadonnées intégrées</returns>
     Public Function InsertDocumentProperty(ByVal fstream As Stream, ByVal fileName As String, ByVal idAlroto As Long, ByVal filePathWord As String, Optional ByVal filePath As String = Nothing) As Stream
         If String.IsNullOrEmpty(filePath) Then
-            filePath = GetTemporaryFilesFolder()
+            filePath = GetTemporaryFilePath()
         End If
         Dim fileStreamTemp As FileStream = Nothing
         Dim objLogger As Logger = LoggingManager.GetLogger()

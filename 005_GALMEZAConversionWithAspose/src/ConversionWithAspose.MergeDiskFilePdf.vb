@@ -31,7 +31,7 @@ Partial Public Class ConversionWithAspose
             Select Case extension
                 Case "pdf"
                     ''Si Le Fichier est en pdf on le place d'abord en sur disque
-                    tmpFilePath = GetTemporaryFilesFolder()
+                    tmpFilePath = GetTemporaryFilePath()
                     ' The path is added before the file is written so that every error handler
                     ' can take it back out.
                     TmpFileList.Add(tmpFilePath)
@@ -181,7 +181,7 @@ Partial Public Class ConversionWithAspose
                         Throw
                     End Try
                 Case "bmp", "dib"
-                    tmpFilePath = GetTemporaryFilesFolder()
+                    tmpFilePath = GetTemporaryFilePath()
                     TmpFileList.Add(tmpFilePath)
                     ''Si Le Fichier est en image
                     Dim PdfDoc As New Aspose.Pdf.Document()
@@ -233,7 +233,7 @@ Partial Public Class ConversionWithAspose
                     myFile.Dispose()
                     OrigImage.Dispose()
                 Case "jpg", "jpeg"
-                    tmpFilePath = GetTemporaryFilesFolder()
+                    tmpFilePath = GetTemporaryFilePath()
                     TmpFileList.Add(tmpFilePath)
                     ''Si Le Fichier est en image
                     Dim PdfDoc As New Aspose.Pdf.Document()
@@ -274,7 +274,7 @@ Partial Public Class ConversionWithAspose
                     myFile.Dispose()
                     OrigImage.Dispose()
                 Case "gif"
-                    tmpFilePath = GetTemporaryFilesFolder()
+                    tmpFilePath = GetTemporaryFilePath()
                     TmpFileList.Add(tmpFilePath)
                     ''Si Le Fichier est en image
                     Dim PdfDoc As New Aspose.Pdf.Document()
@@ -315,7 +315,7 @@ Partial Public Class ConversionWithAspose
                     myFile.Dispose()
                     OrigImage.Dispose()
                 Case "png"
-                    tmpFilePath = GetTemporaryFilesFolder()
+                    tmpFilePath = GetTemporaryFilePath()
                     TmpFileList.Add(tmpFilePath)
                     ''Si Le Fichier est en image
                     Dim PdfDoc As New Aspose.Pdf.Document()
@@ -356,7 +356,7 @@ Partial Public Class ConversionWithAspose
                     myFile.Dispose()
                     OrigImage.Dispose()
                 Case "tif", "tiff"
-                    tmpFilePath = GetTemporaryFilesFolder()
+                    tmpFilePath = GetTemporaryFilePath()
                     TmpFileList.Add(tmpFilePath)
                     ''Si Le Fichier est en image
                     Dim PdfDoc As New Aspose.Pdf.Document()
@@ -397,7 +397,7 @@ Partial Public Class ConversionWithAspose
                     myFile.Dispose()
                     OrigImage.Dispose()
                 Case "doc", "rtf", "dot", "docx", "html", "htm"
-                    tmpFilePath = GetTemporaryFilesFolder()
+                    tmpFilePath = GetTemporaryFilePath()
                     TmpFileList.Add(tmpFilePath)
                     ' An encrypted Word file is rejected before loading. The outer
                     ' FileLockedByPassword handler then cleans up the temp entry and logs the
@@ -418,7 +418,7 @@ Partial Public Class ConversionWithAspose
                     myFile.Close()
                     myFile.Dispose()
                 Case "xls", "xlsx"
-                    tmpFilePath = GetTemporaryFilesFolder()
+                    tmpFilePath = GetTemporaryFilePath()
                     TmpFileList.Add(tmpFilePath)
                     Dim workbook As New Aspose.Cells.Workbook(fileStream)
                     myFile = New FileStream(tmpFilePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
@@ -429,7 +429,7 @@ Partial Public Class ConversionWithAspose
                     myFile.Close()
                     myFile.Dispose()
                 Case "ppt", "pps"
-                    tmpFilePath = GetTemporaryFilesFolder()
+                    tmpFilePath = GetTemporaryFilePath()
                     TmpFileList.Add(tmpFilePath)
                     Dim pres2 As Aspose.Slides.Presentation = New Aspose.Slides.Presentation()
                     Dim pres As Aspose.Slides.Presentation = New Aspose.Slides.Presentation(fileStream)
@@ -441,7 +441,7 @@ Partial Public Class ConversionWithAspose
                     myFile.Close()
                     myFile.Dispose()
                 Case "pptx", "pptm"
-                    tmpFilePath = GetTemporaryFilesFolder()
+                    tmpFilePath = GetTemporaryFilePath()
                     TmpFileList.Add(tmpFilePath)
                     Dim pres2 As Aspose.Slides.Presentation = New Aspose.Slides.Presentation()
                     Dim pres As Aspose.Slides.Presentation = New Aspose.Slides.Presentation(fileStream)
@@ -453,7 +453,7 @@ Partial Public Class ConversionWithAspose
                     myFile.Close()
                     myFile.Dispose()
                 Case "msg", "eml"
-                    tmpFilePath = GetTemporaryFilesFolder()
+                    tmpFilePath = GetTemporaryFilePath()
                     ' The message body's path is added to the list before any attachment
                     ' paths. The body therefore comes first in TmpFileList even though its
                     ' file is written after the attachments.
@@ -496,7 +496,7 @@ Partial Public Class ConversionWithAspose
                     myFile.Close()
                     myFile.Dispose()
                 Case "txt", "csv"
-                    tmpFilePath = GetTemporaryFilesFolder()
+                    tmpFilePath = GetTemporaryFilePath()
                     TmpFileList.Add(tmpFilePath)
                     ''Si Le Fichier est en csv on le lit directement 
                     Dim str As String = String.Empty
@@ -516,7 +516,7 @@ Partial Public Class ConversionWithAspose
                     myFile.Close()
                     myFile.Dispose()
                 Case "vss", "vsd", "vst", "vdx", "vsx", "vtx"
-                    tmpFilePath = GetTemporaryFilesFolder()
+                    tmpFilePath = GetTemporaryFilePath()
                     TmpFileList.Add(tmpFilePath)
                     Dim visioDiagram As Aspose.Diagram.Diagram = New Aspose.Diagram.Diagram(fileStream)
                     myFile = New FileStream(tmpFilePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)

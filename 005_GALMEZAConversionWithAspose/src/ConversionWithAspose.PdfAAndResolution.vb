@@ -28,8 +28,8 @@ Partial Public Class ConversionWithAspose
     ''' always deleted, even when the conversion fails, and streamFichier is always closed.
     ''' </summary>
     Public Function ConvertPdfToPdfA(ByVal filePath As String, ByVal conversionType As String, Optional ByVal streamFichier As Stream = Nothing) As String
-        Dim temporaryFileName_Convert As String = GetTemporaryFilesFolder()
-        Dim temporaryFileName_Fusion As String = GetTemporaryFilesFolder()
+        Dim temporaryFileName_Convert As String = GetTemporaryFilePath()
+        Dim temporaryFileName_Fusion As String = GetTemporaryFilePath()
         Dim pdfDocument As New Aspose.Pdf.Document()
 
         Try
@@ -219,7 +219,7 @@ Partial Public Class ConversionWithAspose
         Dim doc As Aspose.Words.Document = New Aspose.Words.Document(inputStream)
         Dim documentBuilder As DocumentBuilder = New DocumentBuilder(doc)
 
-        Dim temporaryFileName As String = GetTemporaryFilesFolder()
+        Dim temporaryFileName As String = GetTemporaryFilePath()
         Dim docstream As FileStream = Nothing
         Dim strList As New List(Of String)
 
@@ -285,7 +285,7 @@ Partial Public Class ConversionWithAspose
         inputStream.Position = 0
         Dim doc As Aspose.Words.Document = New Aspose.Words.Document(inputStream)
 
-        Dim temporaryFileName As String = GetTemporaryFilesFolder()
+        Dim temporaryFileName As String = GetTemporaryFilePath()
         Dim docstream As FileStream = Nothing
 
         Dim strList As New List(Of String)
@@ -314,7 +314,7 @@ Partial Public Class ConversionWithAspose
         inputStream.Position = 0
         Dim doc As Aspose.Words.Document = New Aspose.Words.Document(inputStream)
 
-        filePath = GetTemporaryFilesFolder()
+        filePath = GetTemporaryFilePath()
         Dim docstream As FileStream = Nothing
 
         docstream = New FileStream(filePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
@@ -352,7 +352,7 @@ Partial Public Class ConversionWithAspose
 
         Dim utilitaire As Parametres = currentConv.Params
         Try
-            temporaryFileName = GetTemporaryFilesFolder()
+            temporaryFileName = GetTemporaryFilePath()
 
             docstream = New FileStream(temporaryFileName, FileMode.OpenOrCreate, FileAccess.ReadWrite)
 
@@ -631,7 +631,7 @@ Partial Public Class ConversionWithAspose
 
     Public Function ExtractSectionFromDocumentWord(ByVal streamFichier As Stream, ByVal sectionToRemove As Integer) As String
         Dim doc As New Aspose.Words.Document(streamFichier)
-        Dim temporaryFileName As String = GetTemporaryFilesFolder()
+        Dim temporaryFileName As String = GetTemporaryFilePath()
 
         Dim docStream As FileStream = Nothing
 
@@ -668,7 +668,7 @@ Partial Public Class ConversionWithAspose
     ''' </summary>
     Public Function RemoveHeaderFooter(ByVal streamFichier As Stream) As String
         Dim doc As New Aspose.Words.Document(streamFichier)
-        Dim temporaryFileName As String = GetTemporaryFilesFolder()
+        Dim temporaryFileName As String = GetTemporaryFilePath()
 
         Dim docStream As FileStream = Nothing
 

@@ -296,7 +296,7 @@ Partial Public Class ConversionWithAspose
         Dim response As HttpResponse = context.Response
         Try
 
-            filePath = Me.GetTemporaryFilesFolder
+            filePath = Me.GetTemporaryFilePath
             fileOutput = New FileStream(filePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
 
             Dim doc As New Aspose.Words.Document(streamFichier)
@@ -480,7 +480,7 @@ Partial Public Class ConversionWithAspose
         Dim params As GALMEZA.Weldarex.AlroTo.GED.DAL.Parametres = objConvention.Params
         Try
 
-            filePath = Me.GetTemporaryFilesFolder
+            filePath = Me.GetTemporaryFilePath
             TmpFile = New FileStream(filePath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
 
             Dim doc As New Aspose.Words.Document(streamFichier)
@@ -583,7 +583,7 @@ Partial Public Class ConversionWithAspose
     ''' </summary>
     Public Function DocToPdf(ByVal fileStream As Stream) As Stream
 
-        Dim filePath As String = GetTemporaryFilesFolder
+        Dim filePath As String = GetTemporaryFilePath
         Dim fileOutput As FileStream = Nothing
         Dim streamOutput As MemoryStream = Nothing
         Try

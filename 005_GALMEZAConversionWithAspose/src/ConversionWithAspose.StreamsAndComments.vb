@@ -10,11 +10,11 @@ Imports System.IO
 Partial Public Class ConversionWithAspose
 
     Private Sub ConcatenateTwoFilesStream(ByRef listOfTempFiles As List(Of String), ByRef outputFilePdf As String, ByRef fileToConcat As String, ByRef pdfEditor As Aspose.Pdf.Facades.PdfFileEditor, ByRef retSucces As Boolean)
-        Dim tempConcatenateFileRessult As String = GetTemporaryFilesFolder()
+        Dim tempConcatenateFileRessult As String = GetTemporaryFilePath()
         ' Concatenation reads from a copy of the current output, and that copy is deleted once the
         ' streams are closed.
         File.Copy(outputFilePdf, tempConcatenateFileRessult, True)
-        Dim tempConcatenateFileOutput As String = GetTemporaryFilesFolder()
+        Dim tempConcatenateFileOutput As String = GetTemporaryFilePath()
         Using tmpFileResult = New FileStream(tempConcatenateFileRessult, FileMode.Open, FileAccess.Read)
             Using fileToConcatStream = New FileStream(fileToConcat, FileMode.Open, FileAccess.Read)
                 Using tmpFileOutput = New FileStream(tempConcatenateFileOutput, FileMode.Create, FileAccess.Write)
@@ -82,7 +82,7 @@ Partial Public Class ConversionWithAspose
     ''' <summary>
     ''' Returns a unique file path named by a GUID with no extension, not a folder.
     ''' </summary>
-    Private Function GetTemporaryFilesFolder() As String
+    Private Function GetTemporaryFilePath() As String
         Dim temporaryFilesPath As String
         If (System.Configuration.ConfigurationManager.AppSettings("RepertoireFichiersTemporaires") = Nothing) OrElse (System.Configuration.ConfigurationManager.AppSettings("RepertoireFichiersTemporaires") = "") Then
             ' This fallback uses HttpContext.Current, so it only works inside a web request.
