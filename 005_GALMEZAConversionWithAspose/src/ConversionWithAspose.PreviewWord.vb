@@ -132,15 +132,15 @@ Partial Public Class ConversionWithAspose
                 ' key get no cell at all.
                 For Each jsonCell As KeyValuePair(Of String, String) In jsonRow
                     Dim cellKey As String = jsonCell.Key.ToLower()
-                    Dim caractEspToApos As String = cellKey.Replace("’", "'")
-                    Dim caractAposToEsp As String = cellKey.Replace("'", "’")
+                    Dim keyWithStraightApos As String = cellKey.Replace("’", "'")
+                    Dim keyWithCurlyApos As String = cellKey.Replace("'", "’")
                     ' A key is matched after lowercasing and in both straight and curly apostrophe
                     ' forms. A key matching no header throws, so the JSON cannot carry extra
                     ' columns.
-                    If (headerTbl.Contains(cellKey) Or headerTbl.Contains(caractAposToEsp) Or headerTbl.Contains(caractEspToApos)) Then
+                    If (headerTbl.Contains(cellKey) Or headerTbl.Contains(keyWithCurlyApos) Or headerTbl.Contains(keyWithStraightApos)) Then
 #Region "Build Td"
                         While (i < headerTbl.Count)
-                            If (cellKey = headerTbl(i) OrElse caractAposToEsp = headerTbl(i) OrElse caractEspToApos = headerTbl(i)) Then
+                            If (cellKey = headerTbl(i) OrElse keyWithCurlyApos = headerTbl(i) OrElse keyWithStraightApos = headerTbl(i)) Then
                                 html &= "<td>" & jsonCell.Value & "</td>"
                                 i += 1
                                 Exit While
