@@ -180,18 +180,18 @@ Partial Public Class ConversionWithAspose
                         wordTable.Rows.Remove(wordTable.Rows(rowIndex))
                     Next
 
-                    Dim valuesCount As New List(Of String)
+                    Dim headerNames As New List(Of String)
 
                     For Each headerCell As Aspose.Words.Tables.Cell In wordTable.Rows(0)
                         Dim cellValue As String = headerCell.GetText().Replace(ChrW(7), String.Empty)
-                        valuesCount.Add(cellValue.ToLower())
+                        headerNames.Add(cellValue.ToLower())
                     Next
                     ' valeur is ByRef and is replaced here by the generated HTML.
-                    valeur = BuildHtmlFromJsonString(valeur, valuesCount)
-                    Dim convertedData2 As DataTable = ConvertHTMLTablesToDataSet(valeur)
-                    Dim testFont As Aspose.Words.Font = Nothing
+                    valeur = BuildHtmlFromJsonString(valeur, headerNames)
+                    Dim convertedData As DataTable = ConvertHTMLTablesToDataSet(valeur)
+                    Dim templateFont As Aspose.Words.Font = Nothing
 
-                    For Each currentRow As DataRow In convertedData2.Rows
+                    For Each currentRow As DataRow In convertedData.Rows
                         Dim builder As New StringBuilder()
                         Dim valuesToAdd As New List(Of String)
 
@@ -229,40 +229,40 @@ Partial Public Class ConversionWithAspose
                             ' template row's layout. Cell text is then overwritten in order from
                             ' valuesToAdd.
                             Dim newRow As Row = wordTable.LastRow.Clone(True)
-                            Dim index2 As Integer = 0
+                            Dim cellIndex As Integer = 0
                             For Each tableCell As Aspose.Words.Tables.Cell In newRow.Cells
                                 ' The font is taken once per table from the template row's first
                                 ' cell, preferring the run that holds the field name. It is then
                                 ' reused for every appended row.
-                                If (testFont Is Nothing) Then
+                                If (templateFont Is Nothing) Then
                                     For Each currentRun As Run In tableCell.FirstParagraph.Runs
-                                        testFont = currentRun.Font
+                                        templateFont = currentRun.Font
                                         If (currentRun.Text.ToLower().Contains(fieldToMerge.ToLower())) Then
-                                            testFont.Name = currentRun.Font.Name
-                                            testFont.Size = currentRun.Font.Size
-                                            testFont.Bold = currentRun.Font.Bold
-                                            testFont.Italic = currentRun.Font.Italic
+                                            templateFont.Name = currentRun.Font.Name
+                                            templateFont.Size = currentRun.Font.Size
+                                            templateFont.Bold = currentRun.Font.Bold
+                                            templateFont.Italic = currentRun.Font.Italic
                                             Exit For
                                         End If
                                     Next
                                 End If
                                 For Each para As Paragraph In tableCell.Paragraphs
                                     Dim currentStyle As String = para.ParagraphFormat.Style.Name
-                                    If (Not String.IsNullOrEmpty(currentStyle) AndAlso testFont IsNot Nothing) Then
+                                    If (Not String.IsNullOrEmpty(currentStyle) AndAlso templateFont IsNot Nothing) Then
                                         ' This changes the named style itself, so every paragraph
                                         ' in the document using that style takes this font, not
                                         ' only this cell.
                                         Dim newStyle = doc.Styles(currentStyle)
-                                        newStyle.Font.Name = testFont.Name
-                                        newStyle.Font.Size = testFont.Size
-                                        newStyle.Font.Bold = testFont.Bold
-                                        newStyle.Font.Italic = testFont.Italic
+                                        newStyle.Font.Name = templateFont.Name
+                                        newStyle.Font.Size = templateFont.Size
+                                        newStyle.Font.Bold = templateFont.Bold
+                                        newStyle.Font.Italic = templateFont.Italic
                                     Else
                                         For Each paraRun As Run In para.Runs
-                                            paraRun.Font.Name = testFont.Name
-                                            paraRun.Font.Size = testFont.Size
-                                            paraRun.Font.Bold = testFont.Bold
-                                            paraRun.Font.Italic = testFont.Italic
+                                            paraRun.Font.Name = templateFont.Name
+                                            paraRun.Font.Size = templateFont.Size
+                                            paraRun.Font.Bold = templateFont.Bold
+                                            paraRun.Font.Italic = templateFont.Italic
                                         Next
                                     End If
 
@@ -270,8 +270,8 @@ Partial Public Class ConversionWithAspose
                                 ' Only the first paragraph is rewritten. Its runs are replaced by
                                 ' one run holding the value.
                                 tableCell.FirstParagraph.Runs.Clear()
-                                tableCell.FirstParagraph.AppendChild(New Run(doc, valuesToAdd(index2)))
-                                index2 += 1
+                                tableCell.FirstParagraph.AppendChild(New Run(doc, valuesToAdd(cellIndex)))
+                                cellIndex += 1
                             Next
 
                             wordTable.AppendChild(newRow)
