@@ -195,10 +195,10 @@ Partial Public Class ConversionWithAspose
                         Dim builder As New StringBuilder()
                         Dim valuesToAdd As New List(Of String)
 
-                        ' haveValue becomes False once a cell has non-empty text without "<br />".
+                        ' allCellsEmpty becomes False once a cell has non-empty text without "<br />".
                         ' Only such rows are appended, so rows whose cells are all empty or line
                         ' breaks are skipped.
-                        Dim haveValue As Boolean = True
+                        Dim allCellsEmpty As Boolean = True
 
                         Dim index As Integer = 0
                         While index < currentRow.ItemArray.Count()
@@ -212,7 +212,7 @@ Partial Public Class ConversionWithAspose
                                         valuesToAdd.Add(String.Empty)
                                     Else
                                         valuesToAdd.Add(currentRow.Item(index).ToString())
-                                        haveValue = False
+                                        allCellsEmpty = False
                                     End If
                                 Else
                                     valuesToAdd.Add(currentRow.Item(index).ToString())
@@ -224,7 +224,7 @@ Partial Public Class ConversionWithAspose
                         End While
 
 
-                        If (valuesToAdd.Count > 0 AndAlso Not haveValue) Then
+                        If (valuesToAdd.Count > 0 AndAlso Not allCellsEmpty) Then
                             ' Each new row is cloned from the current last row, so it keeps the
                             ' template row's layout. Cell text is then overwritten in order from
                             ' valuesToAdd.
