@@ -339,25 +339,25 @@ Partial Public Class ConversionWithAspose
                     ' is handled as rich text. The "_rtf", "_img", "_tbl", "SignatureAuto" and
                     ' signature tests are case-sensitive; only the title tests lowercase the name.
                     If (fieldToMerge.Contains("_rtf") OrElse fieldToMerge.Contains("_img")) Then
-                        Dim tmpDoc = New DocumentBuilder(doc)
+                        Dim tmpBuilder = New DocumentBuilder(doc)
                         Dim fieldNames = doc.MailMerge.GetFieldNames()
-                        BuildRtfAndImgHtml(fieldNames, fieldToMerge, valeur, tmpDoc)
+                        BuildRtfAndImgHtml(fieldNames, fieldToMerge, valeur, tmpBuilder)
                     ElseIf (fieldToMerge.Contains("_tbl")) Then
-                        Dim tmpDoc = New DocumentBuilder(doc)
+                        Dim tmpBuilder = New DocumentBuilder(doc)
                         Dim tableNodes As NodeCollection = doc.GetChildNodes(NodeType.Table, True)
                         BuildAndSendTableToWord(tableNodes, fieldToMerge, valeur, doc)
                     ElseIf (fieldToMerge.Contains("PfApproverSignature") OrElse fieldToMerge.Contains("CpSignatureApprobateur") OrElse fieldToMerge.ToLower().Contains("titredansseance") OrElse fieldToMerge.ToLower().Contains("titleincouncilsession") OrElse fieldToMerge.ToLower().Contains("titredansordredujour") OrElse fieldToMerge.ToLower().Contains("titleinschedule")) Then
-                        Dim tmpDoc = New DocumentBuilder(doc)
-                        If (tmpDoc.MoveToMergeField(fieldToMerge)) Then
+                        Dim tmpBuilder = New DocumentBuilder(doc)
+                        If (tmpBuilder.MoveToMergeField(fieldToMerge)) Then
                             ' useBuilderFormatting False keeps the HTML's own formatting.
-                            tmpDoc.InsertHtml(valeur, False)
+                            tmpBuilder.InsertHtml(valeur, False)
                         End If
                     ElseIf fieldToMerge.Contains("SignatureAuto") Then
-                        Dim tmpDoc = New DocumentBuilder(doc)
-                        tmpDoc.MoveToDocumentEnd()
+                        Dim tmpBuilder = New DocumentBuilder(doc)
+                        tmpBuilder.MoveToDocumentEnd()
                         ' The automatic signature is always appended at the document end, not at a
                         ' merge field, using the builder's formatting there.
-                        tmpDoc.InsertHtml(valeur, True)
+                        tmpBuilder.InsertHtml(valeur, True)
                     Else
                         doc.MailMerge.Execute(New String() {fieldToMerge}, New Object() {valeur})
                     End If
@@ -530,22 +530,22 @@ Partial Public Class ConversionWithAspose
                 For Each fieldToMerge As String In fieldsToMergeList
                     Dim valeur As String = valuesToMergeList.Item(fieldsToMergeList.IndexOf(fieldToMerge))
                     If (fieldToMerge.Contains("_rtf") OrElse fieldToMerge.Contains("_img")) Then
-                        Dim tmpDoc = New DocumentBuilder(doc)
+                        Dim tmpBuilder = New DocumentBuilder(doc)
                         Dim fieldNames = doc.MailMerge.GetFieldNames()
-                        BuildRtfAndImgHtml(fieldNames, fieldToMerge, valeur, tmpDoc)
+                        BuildRtfAndImgHtml(fieldNames, fieldToMerge, valeur, tmpBuilder)
                     ElseIf (fieldToMerge.Contains("_tbl")) Then
-                        Dim tmpDoc = New DocumentBuilder(doc)
+                        Dim tmpBuilder = New DocumentBuilder(doc)
                         Dim tableNodes As NodeCollection = doc.GetChildNodes(NodeType.Table, True)
                         BuildAndSendTableToWord(tableNodes, fieldToMerge, valeur, doc)
                     ElseIf (fieldToMerge.Contains("PfApproverSignature") OrElse fieldToMerge.Contains("CpSignatureApprobateur") OrElse fieldToMerge.ToLower().Contains("titredansseance") OrElse fieldToMerge.ToLower().Contains("titleincouncilsession") OrElse fieldToMerge.ToLower().Contains("titredansordredujour") OrElse fieldToMerge.ToLower().Contains("titleinschedule")) Then
-                        Dim tmpDoc = New DocumentBuilder(doc)
-                        If (tmpDoc.MoveToMergeField(fieldToMerge)) Then
-                            tmpDoc.InsertHtml(valeur, False)
+                        Dim tmpBuilder = New DocumentBuilder(doc)
+                        If (tmpBuilder.MoveToMergeField(fieldToMerge)) Then
+                            tmpBuilder.InsertHtml(valeur, False)
                         End If
                     ElseIf fieldToMerge.Contains("SignatureAuto") Then
-                        Dim tmpDoc = New DocumentBuilder(doc)
-                        tmpDoc.MoveToDocumentEnd()
-                        tmpDoc.InsertHtml(valeur, True)
+                        Dim tmpBuilder = New DocumentBuilder(doc)
+                        tmpBuilder.MoveToDocumentEnd()
+                        tmpBuilder.InsertHtml(valeur, True)
                     Else
                         doc.MailMerge.Execute(New String() {fieldToMerge}, New Object() {valeur})
                     End If
