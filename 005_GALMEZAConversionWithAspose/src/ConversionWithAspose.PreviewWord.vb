@@ -637,8 +637,7 @@ Partial Public Class ConversionWithAspose
             extractor.EndPage = 1
             extractor.ExtractText()
             extractor.GetText(textStream)
-            Dim length As Long = textStream.Length
-            bRes = length > 0
+            bRes = textStream.Length > 0
         End Using
 
         Return bRes
@@ -665,8 +664,7 @@ Partial Public Class ConversionWithAspose
             extractor.EndPage = 1
             extractor.ExtractText()
             extractor.GetText(textStream)
-            Dim length As Long = textStream.Length
-            bRes = length > 0
+            bRes = textStream.Length > 0
         End Using
 
         Return bRes
