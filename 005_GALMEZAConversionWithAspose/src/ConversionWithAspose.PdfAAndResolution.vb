@@ -350,7 +350,7 @@ Partial Public Class ConversionWithAspose
         Dim temporaryFileName As String = Nothing
         Dim temporaryFileName2 As String = Nothing
 
-        Dim utilitaire As Parametres = currentConv.Params
+        Dim params As Parametres = currentConv.Params
         Try
             temporaryFileName = GetTemporaryFilePath()
 
@@ -458,9 +458,9 @@ Partial Public Class ConversionWithAspose
             Using dalS
                 For Each fieldName As String In otherFieldNames
                     If IsIncrementalField(fieldName) Then
-                        BindMyIncrementalField(fieldName, item, objCouncilSession, docBuilder, fieldsToMergeList, valuesToMergeList, 0, dalS, allMembersList, listMembersFields, utilitaire.ResolutionWording, utilitaire.ListMembersFormatResolution, ResoFolderIdGD, language, currentConv.Params)
+                        BindMyIncrementalField(fieldName, item, objCouncilSession, docBuilder, fieldsToMergeList, valuesToMergeList, 0, dalS, allMembersList, listMembersFields, params.ResolutionWording, params.ListMembersFormatResolution, ResoFolderIdGD, language, currentConv.Params)
                     Else
-                        BindNotIncrementalField(fieldName, fieldsToMergeList, valuesToMergeList, objCouncilSession, allMembersList, utilitaire.ListMembersFormatResolution, listMembersFields, printDate, language, utilitaire)
+                        BindNotIncrementalField(fieldName, fieldsToMergeList, valuesToMergeList, objCouncilSession, allMembersList, params.ListMembersFormatResolution, listMembersFields, printDate, language, params)
                     End If
                 Next 'otherFieldNames
             End Using
@@ -562,7 +562,7 @@ Partial Public Class ConversionWithAspose
             ' The first-language comments are used only when language equals CSP_Language_1. Any
             ' other value selects the second-language comments.
             Dim commentMergeFieldNameBefore As String = String.Empty
-            If language = utilitaire.CSP_Language_1 Then
+            If language = params.CSP_Language_1 Then
                 commentMergeFieldNameBefore = item.CommentBefore
             Else
                 commentMergeFieldNameBefore = item.CommentBefore2
@@ -577,7 +577,7 @@ Partial Public Class ConversionWithAspose
             End If
 
             Dim commentMergeFieldNameAfter As String = String.Empty
-            If language = utilitaire.CSP_Language_1 Then
+            If language = params.CSP_Language_1 Then
                 commentMergeFieldNameAfter = item.CommentAfter
             Else
                 commentMergeFieldNameAfter = item.CommentAfter2
