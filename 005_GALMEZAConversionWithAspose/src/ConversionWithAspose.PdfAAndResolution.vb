@@ -561,32 +561,32 @@ Partial Public Class ConversionWithAspose
 
             ' The first-language comments are used only when language equals CSP_Language_1. Any
             ' other value selects the second-language comments.
-            Dim commentMergeFieldNameBefore As String = String.Empty
+            Dim commentBefore As String = String.Empty
             If language = params.CSP_Language_1 Then
-                commentMergeFieldNameBefore = item.CommentBefore
+                commentBefore = item.CommentBefore
             Else
-                commentMergeFieldNameBefore = item.CommentBefore2
+                commentBefore = item.CommentBefore2
             End If
 
             ' A comment is inserted only when its text is non-empty. An empty comment leaves the
             ' merge field for the cleanup step.
-            If docBuilder.MoveToMergeField("CommentaireAvantReso0") AndAlso Not String.IsNullOrEmpty(commentMergeFieldNameBefore) Then
-                InsertCommentInTemplate(commentMergeFieldNameBefore, docBuilder)
-            ElseIf docBuilder.MoveToMergeField("CommentBeforeReso0") AndAlso Not String.IsNullOrEmpty(commentMergeFieldNameBefore) Then
-                InsertCommentInTemplate(commentMergeFieldNameBefore, docBuilder)
+            If docBuilder.MoveToMergeField("CommentaireAvantReso0") AndAlso Not String.IsNullOrEmpty(commentBefore) Then
+                InsertCommentInTemplate(commentBefore, docBuilder)
+            ElseIf docBuilder.MoveToMergeField("CommentBeforeReso0") AndAlso Not String.IsNullOrEmpty(commentBefore) Then
+                InsertCommentInTemplate(commentBefore, docBuilder)
             End If
 
-            Dim commentMergeFieldNameAfter As String = String.Empty
+            Dim commentAfter As String = String.Empty
             If language = params.CSP_Language_1 Then
-                commentMergeFieldNameAfter = item.CommentAfter
+                commentAfter = item.CommentAfter
             Else
-                commentMergeFieldNameAfter = item.CommentAfter2
+                commentAfter = item.CommentAfter2
             End If
 
-            If docBuilder.MoveToMergeField("CommentaireApresReso0") AndAlso Not String.IsNullOrEmpty(commentMergeFieldNameAfter) Then
-                InsertCommentInTemplate(commentMergeFieldNameAfter, docBuilder)
-            ElseIf docBuilder.MoveToMergeField("CommentAfterReso0") AndAlso Not String.IsNullOrEmpty(commentMergeFieldNameAfter) Then
-                InsertCommentInTemplate(commentMergeFieldNameAfter, docBuilder)
+            If docBuilder.MoveToMergeField("CommentaireApresReso0") AndAlso Not String.IsNullOrEmpty(commentAfter) Then
+                InsertCommentInTemplate(commentAfter, docBuilder)
+            ElseIf docBuilder.MoveToMergeField("CommentAfterReso0") AndAlso Not String.IsNullOrEmpty(commentAfter) Then
+                InsertCommentInTemplate(commentAfter, docBuilder)
             End If
 
             ' Executing the merge with empty arrays merges nothing, but RemoveUnusedFields then
