@@ -695,7 +695,7 @@ Partial Public Class ConversionWithAspose
         Dim idx As Integer
         Try
             ' workSheetNumber is 1-based, so 1 selects the first worksheet at index 0.
-            idx = CInt(workSheetNumber) - 1
+            idx = workSheetNumber - 1
         Catch ex As Exception
         End Try
 
@@ -722,7 +722,7 @@ Partial Public Class ConversionWithAspose
         'Récupération du worksheet
         Dim idx As Integer
         Try
-            idx = CInt(workSheetNumber) - 1
+            idx = workSheetNumber - 1
         Catch ex As Exception
         End Try
 
