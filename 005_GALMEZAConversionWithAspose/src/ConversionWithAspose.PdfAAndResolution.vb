@@ -701,17 +701,17 @@ Partial Public Class ConversionWithAspose
 
         Dim worksheet As Aspose.Cells.Worksheet = workbook.Worksheets(idx)
 
-        Dim _oDt As New DataTable
+        Dim sheetTable As New DataTable
 
         ' MaxRow is zero-based, so a MaxRow of 9 exports 10 rows. The first row is read as data,
         ' not as column names, and exactly nbrColumns columns are taken.
-        _oDt = worksheet.Cells.ExportDataTable(0, 0, worksheet.Cells.MaxRow + 1, nbrColumns)
+        sheetTable = worksheet.Cells.ExportDataTable(0, 0, worksheet.Cells.MaxRow + 1, nbrColumns)
 
         ' The stream is closed and disposed here, so the caller cannot reuse it.
         fstream.Close()
         fstream.Dispose()
 
-        Return _oDt
+        Return sheetTable
     End Function
 
     Public Function GetDataFromExcelFileForObjectCreation(ByVal fstream As Stream, ByVal workSheetNumber As Integer) As DataTable
@@ -728,15 +728,15 @@ Partial Public Class ConversionWithAspose
 
         Dim worksheet As Aspose.Cells.Worksheet = workbook.Worksheets(idx)
 
-        Dim _oDt As New DataTable
+        Dim sheetTable As New DataTable
 
         ' The first row becomes the column names. A MaxDataColumn of 4 gives 5 columns.
-        _oDt = worksheet.Cells.ExportDataTable(0, 0, worksheet.Cells.MaxRow + 1, worksheet.Cells.MaxDataColumn + 1, True)
+        sheetTable = worksheet.Cells.ExportDataTable(0, 0, worksheet.Cells.MaxRow + 1, worksheet.Cells.MaxDataColumn + 1, True)
 
         fstream.Close()
         fstream.Dispose()
 
-        Return _oDt
+        Return sheetTable
     End Function
 
     ''' <summary>
