@@ -177,7 +177,7 @@ Partial Public Class ConversionWithAspose
             ' Cells reports a locked workbook only through its message text, hence the comparison
             ' on the upper-cased message. Any other CellsException is dropped and the original
             ' stream is returned.
-            If ex.Message.ToString().ToUpper() = "INVALID PASSWORD." Then
+            If ex.Message.ToUpper() = "INVALID PASSWORD." Then
                 logger.Error("Error in sub RemoveIdAlrotoProperty: Impossible d'enlever les propriétés AlroTo du document puisque celui est verrouillé par un mot passe. Pour le fichier : " & fileName, ex)
             End If
 
@@ -259,7 +259,7 @@ Partial Public Class ConversionWithAspose
 
                 Catch ex As Aspose.Cells.CellsException
 
-                    If ex.Message.ToString().ToUpper() = "INVALID PASSWORD." Then
+                    If ex.Message.ToUpper() = "INVALID PASSWORD." Then
                         logger.Error("Error in sub GetIdAlrotoProperty: Impossible d'aller chercher les propriétés du document puisque celui est verrouillé par un mot passe. Pour le fichier : " & fileName, ex)
                     Else
                         ' Unlike the password case, other Cells errors are rethrown to the caller.

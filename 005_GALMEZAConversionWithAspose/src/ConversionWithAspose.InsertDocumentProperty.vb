@@ -176,7 +176,7 @@ Partial Public Class ConversionWithAspose
         Catch exc As Aspose.Slides.InvalidPasswordException
             objLogger.[Error]("Error in sub InsertDocumentProperty: Impossible de mettres les informations AlroTo du document puisque celui est verrouillé par un mot passe. Pour le fichier : " & fileName, exc)
         Catch excAsposeExcel As Aspose.Cells.CellsException
-            If excAsposeExcel.Message.ToString().ToUpper() = "INVALID PASSWORD." Then
+            If excAsposeExcel.Message.ToUpper() = "INVALID PASSWORD." Then
                 objLogger.[Error]("Error in sub InsertDocumentProperty: Impossible de mettres les informations AlroTo du document puisque celui est verrouillé par un mot passe. Pour le fichier : " & fileName, excAsposeExcel)
             Else
                 objLogger.[Error]("Error in sub InsertDocumentProperty: Impossible de mettre les informations AlroTo du document. Pour le fichier : " & fileName, excAsposeExcel)
@@ -317,7 +317,7 @@ Partial Public Class ConversionWithAspose
         Catch exc As Aspose.Slides.InvalidPasswordException
             objLogger.Error("Error in sub RemoveIdAlrotoProperty: Impossible d'enlever les propriétés AlroTo du document puisque celui est verrouillé par un mot passe. Pour le fichier : " & fileName, exc)
         Catch excAsposeExcel As Aspose.Cells.CellsException
-            If excAsposeExcel.Message.ToString().ToUpper() = "INVALID PASSWORD." Then
+            If excAsposeExcel.Message.ToUpper() = "INVALID PASSWORD." Then
                 objLogger.Error("Error in sub RemoveIdAlrotoProperty: Impossible d'enlever les propriétés AlroTo du document puisque celui est verrouillé par un mot passe. Pour le fichier : " & fileName, excAsposeExcel)
             End If
         Catch ex As System.Exception
