@@ -346,10 +346,10 @@ Partial Public Class ConversionWithAspose
         Dim EmailFrom As Aspose.Email.MailAddress = Nothing
 
         'Ajouter destinataire      
-        Dim EmaiTo As Aspose.Email.MailAddress = Nothing
+        Dim EmailTo As Aspose.Email.MailAddress = Nothing
 
         'Ajouter destinataire en copie
-        Dim EmaiCC As Aspose.Email.MailAddress = Nothing
+        Dim EmailCC As Aspose.Email.MailAddress = Nothing
 
         Dim fromTexte As String = String.Empty
         Dim toTexte As String = String.Empty
@@ -368,8 +368,8 @@ Partial Public Class ConversionWithAspose
 
         Try
             If Not String.IsNullOrEmpty(objTo) Then
-                EmaiTo = New Aspose.Email.MailAddress(objTo, True)
-                mailMessage.To = EmaiTo
+                EmailTo = New Aspose.Email.MailAddress(objTo, True)
+                mailMessage.To = EmailTo
             End If
         Catch ex As Exception
             toTexte = "À : " & objTo
@@ -377,8 +377,8 @@ Partial Public Class ConversionWithAspose
 
         Try
             If Not String.IsNullOrEmpty(objCC) Then
-                EmaiCC = New Aspose.Email.MailAddress(objCC, True)
-                mailMessage.CC = EmaiCC
+                EmailCC = New Aspose.Email.MailAddress(objCC, True)
+                mailMessage.CC = EmailCC
             End If
         Catch ex As Exception
             ccTexte = "CC : " & objCC
