@@ -32,7 +32,6 @@ Partial Public Class ConversionWithAspose
     Public Function RemoveIdAlrotoProperty(fileStream As IO.Stream, fileName As String) As IO.Stream
         Dim outputStream As Stream = Nothing
         Dim tempfilePath As String = GetTemporaryFilePath()
-        Dim result As Stream = Nothing
         Dim logger As Logger = LoggingManager.GetLogger()
 
         Try
@@ -162,8 +161,7 @@ Partial Public Class ConversionWithAspose
                 ' Unsupported extensions return the input stream unchanged. The Finally block
                 ' still runs, so the returned stream is rewound to position 0.
                 Case Else
-                    result = fileStream
-                    Return result
+                    Return fileStream
             End Select
 
         Catch ex As Aspose.Words.IncorrectPasswordException
@@ -202,9 +200,7 @@ Partial Public Class ConversionWithAspose
 
         End Try
 
-        result = fileStream
-
-        Return result
+        Return fileStream
 
 
     End Function
