@@ -319,9 +319,9 @@ Partial Public Class ConversionWithAspose
         Dim binReader As BinaryReader = New BinaryReader(File.Open(FilePath, FileMode.Open))
         ' The whole file is read into memory. A file larger than Int32.MaxValue bytes (about 2 GB)
         ' makes Int32.Parse throw an OverflowException.
-        Dim datasource As Byte() = binReader.ReadBytes(Int32.Parse(binReader.BaseStream.Length.ToString()))
+        Dim fileBytes As Byte() = binReader.ReadBytes(Int32.Parse(binReader.BaseStream.Length.ToString()))
         binReader.Close()
-        Return datasource
+        Return fileBytes
 
     End Function
 
