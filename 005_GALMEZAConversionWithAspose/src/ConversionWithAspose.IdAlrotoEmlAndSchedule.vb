@@ -615,7 +615,7 @@ Partial Public Class ConversionWithAspose
 
 
             Dim startNodeRef As Node = startNode
-            Dim endNodeRemf As Node = endNode
+            Dim endNodeRef As Node = endNode
             'Gérer les cas où la node est dans les tableaux
             While startNode.NodeType <> Aspose.Words.NodeType.Paragraph AndAlso startNode.NodeType <> Aspose.Words.NodeType.[Table]
                 startNode = startNode.ParentNode
@@ -651,7 +651,7 @@ Partial Public Class ConversionWithAspose
                     End If
 
                     If isEndingNode Then
-                        ProcessMarker(cloneNode, nodes, endNodeRemf, isInclusive, isStartingNode, isEndingNode)
+                        ProcessMarker(cloneNode, nodes, endNodeRef, isInclusive, isStartingNode, isEndingNode)
                         isExtracting = False
                     End If
                 Else
