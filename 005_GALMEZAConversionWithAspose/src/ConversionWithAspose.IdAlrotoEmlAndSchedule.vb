@@ -570,10 +570,7 @@ Partial Public Class ConversionWithAspose
 
         ' Read back into memory before the temp file is deleted; the new MemoryStream starts at
         ' position 0.
-        Dim retStream As New IO.MemoryStream(System.IO.File.ReadAllBytes(tempfilePath))
-
-
-        Return retStream
+        Return New IO.MemoryStream(System.IO.File.ReadAllBytes(tempfilePath))
         Finally
             outputStream.Close()
             If IO.File.Exists(tempfilePath) Then
