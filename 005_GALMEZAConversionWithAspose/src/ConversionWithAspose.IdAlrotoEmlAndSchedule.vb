@@ -529,26 +529,26 @@ Partial Public Class ConversionWithAspose
         Next
 
         If listAllFieldsIncremental.Count > 0 Then
-            Dim listAllIncrementalFieldsToMerge2 As New List(Of String)
+            Dim incrementalFieldsToMerge As New List(Of String)
             'Générer seulement les champs incrémental qui sont passés dans les critères
             If listAllIncrementalFieldsToMerge.Count = 0 Then
                 ' An empty filter means every incremental field is merged. This assigns the
                 ' caller's list instance, not a copy, so changes to
-                ' listAllIncrementalFieldsToMerge2 also change the caller's list.
-                listAllIncrementalFieldsToMerge2 = listAllFieldsIncremental
+                ' incrementalFieldsToMerge also change the caller's list.
+                incrementalFieldsToMerge = listAllFieldsIncremental
             Else
                 ' Filtering keeps the order of listAllFieldsIncremental. For example, all =
                 ' {Titre0, Vote0, ProposePar} with filter {ProposePar, Titre0} gives {Titre0,
                 ' ProposePar}.
                 For Each field As String In listAllFieldsIncremental
                     If listAllIncrementalFieldsToMerge.IndexOf(field) > -1 Then
-                        listAllIncrementalFieldsToMerge2.Add(field)
+                        incrementalFieldsToMerge.Add(field)
                     End If
                 Next
             End If
 
 
-            BindIncrementalFieldsForSchedule(listFieldsName, listFieldsValue, listAllIncrementalFieldsToMerge2, builder, objSession, objCouncil, params, allMembersList, listMembersFields, language)
+            BindIncrementalFieldsForSchedule(listFieldsName, listFieldsValue, incrementalFieldsToMerge, builder, objSession, objCouncil, params, allMembersList, listMembersFields, language)
 
         End If
 
