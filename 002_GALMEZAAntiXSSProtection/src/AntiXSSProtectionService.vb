@@ -19,9 +19,7 @@ Public NotInheritable Class AntiXSSProtectionService
 
     Public Shared Function SanitizeHtmlSharp(ByVal input As String) As String
         Dim sanitizer As New Ganss.Xss.HtmlSanitizer()
-        Dim sanitizedHtml As String
-        sanitizedHtml = sanitizer.Sanitize(input)
-        Return sanitizedHtml
+        Return sanitizer.Sanitize(input)
 
     End Function
 
