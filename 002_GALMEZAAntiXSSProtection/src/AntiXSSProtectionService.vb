@@ -18,8 +18,8 @@ Public NotInheritable Class AntiXSSProtectionService
     End Function
 
     Public Shared Function SanitizeHtmlSharp(ByVal input As String) As String
-        Dim sanitizer As New Ganss.Xss.HtmlSanitizer()
-        Return sanitizer.Sanitize(input)
+        Dim htmlSanitizer As New Ganss.Xss.HtmlSanitizer()
+        Return htmlSanitizer.Sanitize(input)
 
     End Function
 
