@@ -37,7 +37,7 @@ Namespace Services
 #Region "Methods"
 
         ''' <summary>
-        ''' Show a form widzn it is empty.
+        ''' Show a form when it is empty.
         ''' </summary>
         ''' <remarks></remarks>
         Sub Create(owner As IWin32Window)
