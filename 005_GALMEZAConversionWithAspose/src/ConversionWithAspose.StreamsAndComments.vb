@@ -10,12 +10,12 @@ Imports System.IO
 Partial Public Class ConversionWithAspose
 
     Private Sub ConcatenateTwoFilesStream(ByRef listOfTempFiles As List(Of String), ByRef outputFilePdf As String, ByRef fileToConcat As String, ByRef pdfEditor As Aspose.Pdf.Facades.PdfFileEditor, ByRef retSucces As Boolean)
-        Dim tempConcatenateFileRessult As String = GetTemporaryFilePath()
+        Dim tempConcatenateFileResult As String = GetTemporaryFilePath()
         ' Concatenation reads from a copy of the current output, and that copy is deleted once the
         ' streams are closed.
-        File.Copy(outputFilePdf, tempConcatenateFileRessult, True)
+        File.Copy(outputFilePdf, tempConcatenateFileResult, True)
         Dim tempConcatenateFileOutput As String = GetTemporaryFilePath()
-        Using tmpFileResult = New FileStream(tempConcatenateFileRessult, FileMode.Open, FileAccess.Read)
+        Using tmpFileResult = New FileStream(tempConcatenateFileResult, FileMode.Open, FileAccess.Read)
             Using fileToConcatStream = New FileStream(fileToConcat, FileMode.Open, FileAccess.Read)
                 Using tmpFileOutput = New FileStream(tempConcatenateFileOutput, FileMode.Create, FileAccess.Write)
                     retSucces = pdfEditor.Concatenate(tmpFileResult, fileToConcatStream, tmpFileOutput)
@@ -28,8 +28,8 @@ Partial Public Class ConversionWithAspose
         ' outputFilePdf now names the new file. This happens whatever Concatenate returned.
         listOfTempFiles.Add(outputFilePdf)
         outputFilePdf = tempConcatenateFileOutput
-        If File.Exists(tempConcatenateFileRessult) Then
-            File.Delete(tempConcatenateFileRessult)
+        If File.Exists(tempConcatenateFileResult) Then
+            File.Delete(tempConcatenateFileResult)
         End If
 
     End Sub
