@@ -235,13 +235,13 @@ Partial Public Class ConversionWithAspose
                         valueLang = "_" & valueLang
                         If valueLang <> tempLangString Then Continue For
                     End If
-                    Dim BokkStart As BookmarkStart = bookmark.BookmarkStart
-                    Dim BokkEnd As BookmarkEnd = bookmark.BookmarkEnd
+                    Dim markStart As BookmarkStart = bookmark.BookmarkStart
+                    Dim markEnd As BookmarkEnd = bookmark.BookmarkEnd
                     Dim nodes As New ArrayList
                     ' Bookmarks outside a body, such as those in headers and footers, are not
                     ' extracted.
-                    If BokkStart.GetAncestor(NodeType.Body) IsNot Nothing AndAlso BokkEnd.GetAncestor(NodeType.Body) IsNot Nothing Then
-                        nodes = Me.ExtractContent(BokkStart, CType(BokkEnd, Node), True)
+                    If markStart.GetAncestor(NodeType.Body) IsNot Nothing AndAlso markEnd.GetAncestor(NodeType.Body) IsNot Nothing Then
+                        nodes = Me.ExtractContent(markStart, CType(markEnd, Node), True)
 
                         ' Every matching bookmark is appended to the same document. That
                         ' document is created on the first match.
