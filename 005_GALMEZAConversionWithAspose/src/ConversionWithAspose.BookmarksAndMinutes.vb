@@ -241,7 +241,7 @@ Partial Public Class ConversionWithAspose
                     ' Bookmarks outside a body, such as those in headers and footers, are not
                     ' extracted.
                     If markStart.GetAncestor(NodeType.Body) IsNot Nothing AndAlso markEnd.GetAncestor(NodeType.Body) IsNot Nothing Then
-                        nodes = Me.ExtractContent(markStart, CType(markEnd, Node), True)
+                        nodes = Me.ExtractContent(markStart, markEnd, True)
 
                         ' Every matching bookmark is appended to the same document. That
                         ' document is created on the first match.
