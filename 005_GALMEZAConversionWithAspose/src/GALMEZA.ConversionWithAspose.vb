@@ -45,7 +45,7 @@ Partial Public Class ConversionWithAspose
                         Dim dalDocumentDynamicForm As IDynamicFormLinkDAL = Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(objSession, "DynamicFormLink")
                         ' Any failure here is swallowed and leaves convForm Nothing, so the
                         ' item is handled as having no credit form.
-                        convForm = dalDocumentDynamicForm.Get(CType(membersItem.ObjectId, Long))
+                        convForm = dalDocumentDynamicForm.Get(membersItem.ObjectId)
                     Catch ex As Exception
 
                     End Try
