@@ -15,9 +15,6 @@ Public Class MssqlUserDataDAL
     'Déclaration des variables
     Const ERRORMESSAGE As String = "The following exception has been thrown while attempting to execute the '{0}' command on the Mssql data source: "
 
-    '=> @Patch ICA-201
-    '=> Patch d'ajout de la colonne ProfileId 
-    '=> Patch ajout du champ SYNCHROSECURGRP
     Const SQLFETCHVIEWUSER As String = "select DISTINCT IDPROFIL, CODEUSAGER, NOM_PRENOM, EST_ADMINISTRATEUR, EST_USAGER_SYSTEME, EST_EXPEDITEUR_DESTINATAIRE, IDUSAGER, COURRIEL, COMMENTAIRE, ESTAPPROUVE, DATEDERNIERLOGIN, DATECREATION, DATEBARRE, LANGUE, SYNCHROSECURGRP FROM VUE_INT_LISTE_USAGERS "
     ''' <summary>
     ''' The user query above and this one share ordinals 0 to 14. Code edits both texts with
