@@ -178,7 +178,6 @@ Public Class AlroToUtils
         ' An explicit name replaces any existing file with that name. A generated GUID name is
         ' taken as new and is not checked.
         If Not isRandomFileName Then
-            ' Copie IO vers FTP - Bug SUP-98
             If File.Exists(filePath) Then
                 File.Delete(filePath)
             End If
