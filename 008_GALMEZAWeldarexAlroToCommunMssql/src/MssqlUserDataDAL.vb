@@ -143,7 +143,7 @@ Public Class MssqlUserDataDAL
             End If
 
             If Not .IsDBNull(11) Then
-                DirectCast(objUser, GEDEntite).CreerLe = .GetDateTime(11)
+                objUser.CreerLe = .GetDateTime(11)
             End If
 
             If Not .IsDBNull(12) Then
@@ -696,9 +696,9 @@ Public Class MssqlUserDataDAL
         Dim filters As String = String.Empty
 
         Dim readFunction As Boolean
-        Dim tmpNomPrenomChampNom As String = "PRENOM_NOM"
+        Dim nomPrenomField As String = "PRENOM_NOM"
         If isNomPrenom Then
-            tmpNomPrenomChampNom = "NOM_PRENOM"
+            nomPrenomField = "NOM_PRENOM"
         End If
 
         cmd.CommandType = CommandType.Text
@@ -707,7 +707,7 @@ Public Class MssqlUserDataDAL
 
         If idFunction = 0 Then
             ' When isNomPrenom is True this Replace changes nothing.
-            cmd.CommandText = SQLFETCHVIEWUSER.Replace("NOM_PRENOM", tmpNomPrenomChampNom)
+            cmd.CommandText = SQLFETCHVIEWUSER.Replace("NOM_PRENOM", nomPrenomField)
             'si on va chercher l'unit admin
             If isGetUnitAdm Then
                 ' Appends UNITADM_DEFAULT as ordinal 15. It is read as the unit code only
@@ -717,7 +717,7 @@ Public Class MssqlUserDataDAL
         Else ' ici avec l'ID dela fonction
             ' Puts the chosen name field at ordinal 2 so it lands in Nom, the slot NOM_PRENOM
             ' has in the user query.
-            cmd.CommandText = SQLFETCHVIEWUSERFUNCTIONS.Replace("INFOS_FORMAT_USERFONCTION", tmpNomPrenomChampNom)
+            cmd.CommandText = SQLFETCHVIEWUSERFUNCTIONS.Replace("INFOS_FORMAT_USERFONCTION", nomPrenomField)
 
             If Not String.IsNullOrEmpty(filters) Then
                 filters += " AND "
