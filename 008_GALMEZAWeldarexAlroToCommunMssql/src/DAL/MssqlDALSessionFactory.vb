@@ -99,7 +99,7 @@ Public Class MssqlDALSessionFactory
             cmd.ExecuteNonQuery()
 
             'créé la session et l'assigne à la connexion
-            Dim newSession As New DALSession(CType(cnt, Data.IDbConnection))
+            Dim newSession As New DALSession(cnt)
             Me.ThreadSession = newSession
 
             'retourne la session
