@@ -141,8 +141,8 @@ Namespace ACL
             identities(0) = identity
 
             ' A request for mask 8 is checked as mask 2 and gets exactly the answer 2 would get.
-            If maskPermissionDemande = 8 Then
-                maskPermissionDemande = 2
+            If maskPermissionDemande = PermissionType.AJOUT Then
+                maskPermissionDemande = PermissionType.MODIFICATION
             End If
 
             Return PermissionEstAccorde(maskPermissionDemande, identities, objetSecure.GetSID(), objetSecure.GetTypeObjetSecure(), 0)
