@@ -55,11 +55,11 @@ Public Class XMLHelpProvider
 
 					' build help topic
 					Dim id As String = helpTopicNode.Attributes.GetNamedItem("id").Value
-					' Children are read by position, first the short text and then the
+					' Children are read by position, first the url and then the
 					' description; a comment node placed before them shifts both.
-					Dim shortDescription As String = helpTopicNode.ChildNodes.Item(0).InnerText
+					Dim url As String = helpTopicNode.ChildNodes.Item(0).InnerText
 					Dim desc As String = helpTopicNode.ChildNodes.Item(1).InnerText
-					Dim helpTopic As HelpTopic = New HelpTopic(id, desc, shortDescription)
+					Dim helpTopic As HelpTopic = New HelpTopic(id, desc, url)
 
 					'chained composite id: lang + "_" + id
 					Dim chainedId As String = lang + "_" + id
