@@ -162,9 +162,9 @@ Public Class MssqlPermissionDAL
         MssqlCommun.AddParamToCommand(cmd, "DeniedPermissionMask", SqlDbType.Int, theAce.DeniedPermissionMask)
         MssqlCommun.AddParamToCommand(cmd, "TransmissionMask", SqlDbType.Int, theAce.TransmissionMask)
 
-        Dim idOutputParamIRCP As New SqlParameter("@id", SqlDbType.BigInt)
-        idOutputParamIRCP.Direction = ParameterDirection.Output
-        cmd.Parameters.Add(idOutputParamIRCP)
+        Dim idOutputParam As New SqlParameter("@id", SqlDbType.BigInt)
+        idOutputParam.Direction = ParameterDirection.Output
+        cmd.Parameters.Add(idOutputParam)
 
         cmd.ExecuteNonQuery()
         If cmd IsNot Nothing Then
@@ -172,7 +172,7 @@ Public Class MssqlPermissionDAL
         End If
         ' The output parameter was filled by ExecuteNonQuery. The new identity is returned as
         ' Long.
-        Return CLng(idOutputParamIRCP.Value)
+        Return CLng(idOutputParam.Value)
 
     End Function
 
@@ -198,14 +198,14 @@ Public Class MssqlPermissionDAL
                 reader.Close()
             End If
             ' Level starts at 0 for the ACL's own entries.
-            Dim ACErecursivelist As New ACEList
+            Dim listeACE As New ACEList
             Dim level As Integer
             ' When no row matches, the method returns Nothing and no ACE query runs.
             If theACL IsNot Nothing Then
                 ' With recursivePermission set to False, only this ACL's own entries are
                 ' loaded. Parents are not walked and level stays 0.
-                FetchACElist(theACL.SID, theACL.SIDParent, False, ACErecursivelist, level)
-                For Each ace As ACE In ACErecursivelist
+                FetchACElist(theACL.SID, theACL.SIDParent, False, listeACE, level)
+                For Each ace As ACE In listeACE
                     theACL.AjouterACE(ace)
                 Next
             End If
@@ -232,7 +232,7 @@ Public Class MssqlPermissionDAL
     ''' <remarks></remarks>
     Private Sub UpdateACL(ByVal theACL As ACL.ACL) Implements IPermissionDAL.UpdateACL
         Dim cmd As SqlCommand = Nothing
-        Dim cmd2 As SqlCommand = Nothing
+        Dim cmdAce As SqlCommand = Nothing
 
         Dim isInternalTransaction As Boolean
         If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
@@ -256,10 +256,10 @@ Public Class MssqlPermissionDAL
 
 
             'suppression de toutes les ACE du ACL
-            cmd2 = MssqlCommun.CreateMssqlTextCommand(DELETE_ALL_ACE_SQL, Me.Session.Connection)
-            Me.Session.BindToTransaction(cmd2)
-            MssqlCommun.AddParamToCommand(cmd2, "idAcl", SqlDbType.NVarChar, theACL.SID)
-            cmd2.ExecuteNonQuery()
+            cmdAce = MssqlCommun.CreateMssqlTextCommand(DELETE_ALL_ACE_SQL, Me.Session.Connection)
+            Me.Session.BindToTransaction(cmdAce)
+            MssqlCommun.AddParamToCommand(cmdAce, "idAcl", SqlDbType.NVarChar, theACL.SID)
+            cmdAce.ExecuteNonQuery()
 
             'insertion de la liste des ACE
             Dim aceEnum As IEnumerator(Of ACE) = theACL.ACEEnumeraor
@@ -283,8 +283,8 @@ Public Class MssqlPermissionDAL
             If cmd IsNot Nothing Then
                 cmd.Dispose()
             End If
-            If cmd2 IsNot Nothing Then
-                cmd2.Dispose()
+            If cmdAce IsNot Nothing Then
+                cmdAce.Dispose()
             End If
         End Try
 
