@@ -101,9 +101,7 @@ Public Module MssqlCommun
     ''' </summary>
     Public Function SetBooleanFromChar(ByVal value As String) As Boolean
 
-        Dim ret As Boolean = (value = "1")
-
-        Return ret
+        Return (value = "1")
     End Function
 
 
