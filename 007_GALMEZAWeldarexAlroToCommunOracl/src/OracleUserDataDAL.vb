@@ -123,38 +123,38 @@ Public Class OracleUserDataDAL
         ' textSearch must not be Nothing because it is trimmed before any test. typeSearch is
         ' dereferenced whenever textSearch holds non-blank text. Only "username", "email",
         ' "nom" and "infosformat" add a text condition.
-        Dim m_objUserDatas As New UserDataList
-        Dim m_cmd As New OracleCommand
-        Dim m_reader As OracleDataReader = Nothing
-        Dim m_where As String = String.Empty
+        Dim objUserList As New UserDataList
+        Dim cmd As New OracleCommand
+        Dim reader As OracleDataReader = Nothing
+        Dim filters As String = String.Empty
 
-        m_cmd.CommandType = CommandType.Text
-        m_cmd.Connection = ConnexionOracle
-        Session.BindToTransaction(m_cmd)
+        cmd.CommandType = CommandType.Text
+        cmd.Connection = ConnexionOracle
+        Session.BindToTransaction(cmd)
 
         ' DISTINCT collapses identical rows coming from the view.
-        m_cmd.CommandText = SQLFETCHVIEWUSER
+        cmd.CommandText = SQLFETCHVIEWUSER
 
         'Filtrer selon la recherche quick
         If Not String.IsNullOrEmpty(textSearch.Trim) Then
-            If Not String.IsNullOrEmpty(m_where) Then
-                m_where &= " AND "
+            If Not String.IsNullOrEmpty(filters) Then
+                filters &= " AND "
             End If
 
             If typeSearch.ToLower = "username" Then
                 'Pour la recherche seulement par username on Ajoute "%" a la fin pour faire une recherche de type "Like"
-                m_where &= "lower(CODEUSAGER) like :textSearch"
+                filters &= "lower(CODEUSAGER) like :textSearch"
             ElseIf typeSearch.ToLower = "email" Then
                 'Pour la recherche seulement par email on Ajoute "%" a la fin pour faire une recherche de type "Like"
-                m_where &= "lower(COURRIEL) like :textSearch"
+                filters &= "lower(COURRIEL) like :textSearch"
             ElseIf typeSearch.ToLower = "nom" Then
-                m_where &= "lower(NOM_PRENOM) like :textSearch"
+                filters &= "lower(NOM_PRENOM) like :textSearch"
             ElseIf typeSearch.ToLower = "infosformat" Then
                 ' INFOS_FORMAT takes the place of NOM_PRENOM at column 2, so results carry it
                 ' in Nom. This must run before WHERE is added, since Replace rewrites every
                 ' occurrence.
-                m_cmd.CommandText = m_cmd.CommandText.Replace("NOM_PRENOM", "INFOS_FORMAT")
-                m_where &= "lower(INFOS_FORMAT) like :textSearch"
+                cmd.CommandText = cmd.CommandText.Replace("NOM_PRENOM", "INFOS_FORMAT")
+                filters &= "lower(INFOS_FORMAT) like :textSearch"
             End If
 
             ' The last character is checked on the untrimmed text. "dup" becomes "dup%",
@@ -164,48 +164,48 @@ Public Class OracleUserDataDAL
             End If
 
             ' Lower-cased to match the lower(...) column, so "Dup" searches "dup%".
-            Oracle.OracleCommon.AddParamToCommand(m_cmd, "textSearch", OracleDbType.Varchar2, textSearch.ToLower)
+            Oracle.OracleCommon.AddParamToCommand(cmd, "textSearch", OracleDbType.Varchar2, textSearch.ToLower)
         End If
 
         'Appliquer le paramétre d'affichage des usagers absent s'il y a lieu
         If showAbsentUsers = False Then
-            If Not String.IsNullOrEmpty(m_where) Then
-                m_where &= " AND "
+            If Not String.IsNullOrEmpty(filters) Then
+                filters &= " AND "
             End If
             ' Rows with ESTAPPROUVE of zero, below zero or null are left out, since null fails
             ' the comparison.
-            m_where &= "ESTAPPROUVE > 0"
+            filters &= "ESTAPPROUVE > 0"
         End If
 
         'Condition where si nécessaire
-        If Not String.IsNullOrEmpty(m_where) Then
+        If Not String.IsNullOrEmpty(filters) Then
             ' The base text ends with a space, so "WHERE" is appended without one.
-            m_cmd.CommandText &= "WHERE " & m_where
+            cmd.CommandText &= "WHERE " & filters
         End If
 
         'Exécuter la cmd
         Try
-            m_reader = m_cmd.ExecuteReader()
+            reader = cmd.ExecuteReader()
 
-            While (m_reader.Read())
+            While (reader.Read())
                 ' With both flags False, only columns 0 to 14 are read.
-                m_objUserDatas.Add(CreateUserDataFromDataReader(m_reader, False, False))
+                objUserList.Add(CreateUserDataFromDataReader(reader, False, False))
             End While
         Catch exp As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'FindUsersBy'", exp)
             Throw New DALException(String.Format(ERRORMESSAGE, "FindUsersBy") & exp.Message, exp)
         Finally
-            If Not m_reader Is Nothing Then
-                If Not m_reader.IsClosed Then
-                    m_reader.Close()
-                    m_reader.Dispose()
+            If Not reader Is Nothing Then
+                If Not reader.IsClosed Then
+                    reader.Close()
+                    reader.Dispose()
                 End If
             End If
 
-            If Not m_cmd Is Nothing Then m_cmd.Dispose()
+            If Not cmd Is Nothing Then cmd.Dispose()
         End Try
 
-        Return m_objUserDatas
+        Return objUserList
     End Function
 
     ''' <summary>
@@ -217,20 +217,20 @@ Public Class OracleUserDataDAL
     ''' <returns>Objet UserDataList</returns>
     ''' <remarks></remarks>
     Public Function FindUsersSecurityBy(ByVal idConvention As Long, ByVal typeSearch As String, ByVal textSearch As String) As UserDataList Implements IUserDataDAL.FindUsersSecurityBy
-        Dim m_objUserDatas As New UserDataList
-        Dim m_cmd As New OracleCommand
-        Dim m_reader As OracleDataReader = Nothing
+        Dim objUserList As New UserDataList
+        Dim cmd As New OracleCommand
+        Dim reader As OracleDataReader = Nothing
 
-        m_cmd.CommandType = CommandType.Text
-        m_cmd.Connection = ConnexionOracle
-        Session.BindToTransaction(m_cmd)
+        cmd.CommandType = CommandType.Text
+        cmd.Connection = ConnexionOracle
+        Session.BindToTransaction(cmd)
 
         ' The base text already ends with a WHERE clause, so every filter below starts with
         ' AND. The ORDER BY is appended last.
-        m_cmd.CommandText = SQLFETCHUserSecurity
+        cmd.CommandText = SQLFETCHUserSecurity
         ' :IdConvention appears in the join, before :textSearch, and is added first so the
         ' parameter order matches the placeholders.
-        OracleCommon.AddParamToCommand(m_cmd, "IdConvention", OracleDbType.Int64, idConvention)
+        OracleCommon.AddParamToCommand(cmd, "IdConvention", OracleDbType.Int64, idConvention)
 
         'Filtrer selon la recherche quick
         If Not String.IsNullOrEmpty(textSearch.Trim) Then
@@ -238,49 +238,49 @@ Public Class OracleUserDataDAL
             ' while "jean doe" does not.
             If typeSearch.ToLower = "username" Then
                 'Pour la recherche seulement par username on Ajoute "%" a la fin pour faire une recherche de type "Like"
-                m_cmd.CommandText &= " AND lower(PGDOC_PROFILE.USERNAME) like :textSearch "
+                cmd.CommandText &= " AND lower(PGDOC_PROFILE.USERNAME) like :textSearch "
             ElseIf typeSearch.ToLower = "email" Then
                 'Pour la recherche seulement par email on Ajoute "%" a la fin pour faire une recherche de type "Like"
-                m_cmd.CommandText &= " AND lower(PGDOC_USAGER.EMAIL) like :textSearch "
+                cmd.CommandText &= " AND lower(PGDOC_USAGER.EMAIL) like :textSearch "
             ElseIf typeSearch.ToLower = "nom" Then
                 'Pour la recherche seulement par nom on Ajoute "%" a la fin pour faire une recherche de type "Like"
-                m_cmd.CommandText &= " AND lower( PGDOC_PROFILE.NOM " & "|| ', ' || PGDOC_PROFILE.PRENOM) like :textSearch "
+                cmd.CommandText &= " AND lower( PGDOC_PROFILE.NOM " & "|| ', ' || PGDOC_PROFILE.PRENOM) like :textSearch "
             End If
 
             If textSearch(textSearch.Length() - 1).ToString <> "%" Then
                 textSearch &= "%"
             End If
 
-            Oracle.OracleCommon.AddParamToCommand(m_cmd, "textSearch", OracleDbType.Varchar2, textSearch.ToLower)
+            Oracle.OracleCommon.AddParamToCommand(cmd, "textSearch", OracleDbType.Varchar2, textSearch.ToLower)
         End If
 
         ' Sorting by name and username first keeps all combination rows of one user together.
-        m_cmd.CommandText &= " ORDER BY PGDOC_PROFILE.NOM, " &
+        cmd.CommandText &= " ORDER BY PGDOC_PROFILE.NOM, " &
                              " PGDOC_PROFILE.PRENOM, " &
                              " PGDOC_PROFILE.USERNAME, PGDOC_GROUPE.NOM, PGDOC_PROFILESECURITE.TITRE, CONVENTION.CODE, CONFIDENTIALITY.DESCRIPTION  "
 
         'Exécuter la cmd
         Try
-            m_reader = m_cmd.ExecuteReader()
+            reader = cmd.ExecuteReader()
 
-            While (m_reader.Read())
-                m_objUserDatas.Add(CreateUserSecurityDataFromDataReader(m_reader))
+            While (reader.Read())
+                objUserList.Add(CreateUserSecurityDataFromDataReader(reader))
             End While
         Catch exp As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'FindUsersSecurityBy'", exp)
             Throw New DALException(String.Format(ERRORMESSAGE, "FindUsersSecurityBy") & exp.Message, exp)
         Finally
-            If Not m_reader Is Nothing Then
-                If Not m_reader.IsClosed Then
-                    m_reader.Close()
-                    m_reader.Dispose()
+            If Not reader Is Nothing Then
+                If Not reader.IsClosed Then
+                    reader.Close()
+                    reader.Dispose()
                 End If
             End If
 
-            If Not m_cmd Is Nothing Then m_cmd.Dispose()
+            If Not cmd Is Nothing Then cmd.Dispose()
         End Try
 
-        Return m_objUserDatas
+        Return objUserList
     End Function
 
     ''' <summary>
@@ -298,53 +298,53 @@ Public Class OracleUserDataDAL
                                             ByVal isAddMode As Boolean, ByVal showAbsentUsers As Boolean) As UserDataList Implements IUserDataDAL.FindUsersAndFunctionsBy
         ' textSearch must not be Nothing. Only "infosformat" and "codeusager" add a text
         ' condition here.
-        Dim m_objUserDatas As New UserDataList
-        Dim m_cmd As New OracleCommand
-        Dim m_reader As OracleDataReader = Nothing
-        Dim m_where As String = String.Empty
+        Dim objUserList As New UserDataList
+        Dim cmd As New OracleCommand
+        Dim reader As OracleDataReader = Nothing
+        Dim filters As String = String.Empty
         Dim userIdConvention As Long
         Dim ufConvAssoc As Long
         Dim idUsager As String = String.Empty
         Dim currentUserData As UserData = Nothing
 
-        m_cmd.CommandType = CommandType.Text
-        m_cmd.Connection = ConnexionOracle
-        Session.BindToTransaction(m_cmd)
+        cmd.CommandType = CommandType.Text
+        cmd.Connection = ConnexionOracle
+        Session.BindToTransaction(cmd)
         ' The base text contains " FROM" exactly once. The Replace below puts
         ' UNITADM_USAGFCT_IDCONV and UA_DEFAULT_IDCONV at columns 19 and 20, right after
         ' DATEINACTIVE_USAGERFONCTION.
-        m_cmd.CommandText = SQLFETCHVIEWUSERFUNCTIONS
+        cmd.CommandText = SQLFETCHVIEWUSERFUNCTIONS
 
         'Éviter la duplication des usagers-fonctions
         If idConvention > 0 Then
             'La recherche se fait dans le contexte d'une convention. S'assurer de ne pas sélectionner des usagers-fonctions d'une autre convention
-            m_cmd.CommandText = m_cmd.CommandText.Replace(" FROM", ",UNITADM_USAGFCT_IDCONV,UA_DEFAULT_IDCONV FROM")
+            cmd.CommandText = cmd.CommandText.Replace(" FROM", ",UNITADM_USAGFCT_IDCONV,UA_DEFAULT_IDCONV FROM")
         End If
 
         '*******************************************************
         'Module pour sélectionner les expéditeurs / destinataires
         '*******************************************************
         If isExpDestMode = True Then
-            If Not String.IsNullOrEmpty(m_where) Then
-                m_where &= " AND "
+            If Not String.IsNullOrEmpty(filters) Then
+                filters &= " AND "
             End If
             ' Only rows flagged '1' are kept. Null or any other value is left out.
-            m_where &= "EST_EXPEDITEUR_DESTINATAIRE = '1'"
+            filters &= "EST_EXPEDITEUR_DESTINATAIRE = '1'"
         End If
         '******************************************
         'Filtrer selon la recherche quick
         '******************************************
         If Not String.IsNullOrEmpty(textSearch.Trim) AndAlso (typeSearch.ToLower = "infosformat" OrElse typeSearch.ToLower = "codeusager") Then
-            If Not String.IsNullOrEmpty(m_where) Then
-                m_where &= " AND "
+            If Not String.IsNullOrEmpty(filters) Then
+                filters &= " AND "
             End If
 
             If typeSearch.ToLower = "infosformat" Then
-                m_where &= "lower(infos_format_userfonction) like :textSearch"
+                filters &= "lower(infos_format_userfonction) like :textSearch"
             End If
 
             If typeSearch.ToLower = "codeusager" Then
-                m_where &= "lower(codeusager) like :textSearch"
+                filters &= "lower(codeusager) like :textSearch"
             End If
 
             If textSearch(textSearch.Length() - 1).ToString <> "%" Then
@@ -352,45 +352,45 @@ Public Class OracleUserDataDAL
             End If
 
             ' "Tremb" is bound as "tremb%".
-            Oracle.OracleCommon.AddParamToCommand(m_cmd, "textSearch", OracleDbType.Varchar2, textSearch.ToLower)
+            Oracle.OracleCommon.AddParamToCommand(cmd, "textSearch", OracleDbType.Varchar2, textSearch.ToLower)
         End If
         '******************************************
         'Pour créer une fiche on restreint à l'usager-fonction actif
         '******************************************
         If isAddMode = True Then
-            If Not String.IsNullOrEmpty(m_where) Then
-                m_where &= " AND "
+            If Not String.IsNullOrEmpty(filters) Then
+                filters &= " AND "
             End If
             ' SYSDATE includes the time of day, so an inactive date stored as today at
             ' midnight already counts as inactive once the day has begun.
-            m_where &= " (DATEINACTIVE_USAGERFONCTION IS NULL OR DATEINACTIVE_USAGERFONCTION >= SYSDATE)"
+            filters &= " (DATEINACTIVE_USAGERFONCTION IS NULL OR DATEINACTIVE_USAGERFONCTION >= SYSDATE)"
         End If
 
         '******************************************
         'Appliquer le paramétre d'affichage des usagers absent s'il y a lieu
         '******************************************
         If showAbsentUsers = False Then
-            If Not String.IsNullOrEmpty(m_where) Then
-                m_where &= " AND "
+            If Not String.IsNullOrEmpty(filters) Then
+                filters &= " AND "
             End If
-            m_where &= "ESTAPPROUVE > 0"
+            filters &= "ESTAPPROUVE > 0"
         End If
 
         'Condition where si nécessaire
-        If Not String.IsNullOrEmpty(m_where) Then
-            m_cmd.CommandText &= "WHERE " & m_where
+        If Not String.IsNullOrEmpty(filters) Then
+            cmd.CommandText &= "WHERE " & filters
         End If
 
         ' Must stay after the WHERE clause and keep CODEUSAGER, INFOS_FORMAT_USERFONCTION as
         ' its keys. The duplicate check in the loop compares each row only with the previous
         ' kept one.
-        m_cmd.CommandText &= " ORDER BY CODEUSAGER, INFOS_FORMAT_USERFONCTION"
+        cmd.CommandText &= " ORDER BY CODEUSAGER, INFOS_FORMAT_USERFONCTION"
 
         'Exécuter la cmd
         Try
-            m_reader = m_cmd.ExecuteReader()
+            reader = cmd.ExecuteReader()
 
-            While (m_reader.Read())
+            While (reader.Read())
 
                 If idConvention > 0 Then
                     'La recherche se fait dans le contexte d'une convention
@@ -401,11 +401,11 @@ Public Class OracleUserDataDAL
                     ' Columns 19 and 20 exist only because of that Replace, and only when
                     ' idConvention is positive. Reordering the select list or the inserted
                     ' columns breaks these reads.
-                    If Not m_reader.IsDBNull(19) Then
-                        userIdConvention = m_reader.GetInt64(19)
+                    If Not reader.IsDBNull(19) Then
+                        userIdConvention = reader.GetInt64(19)
                     End If
-                    If Not m_reader.IsDBNull(20) Then
-                        ufConvAssoc = m_reader.GetInt64(20)
+                    If Not reader.IsDBNull(20) Then
+                        ufConvAssoc = reader.GetInt64(20)
                     End If
 
                     'ignorer les usagers-fonctions sans la convention associée ou qui a une convention différente
@@ -420,11 +420,11 @@ Public Class OracleUserDataDAL
                     ' The key is CODEUSAGER plus column 2, encoded the same way
                     ' CreateUserDataFromDataReader fills UserName and Nom. It therefore equals
                     ' the previous kept row's UserName & Nom exactly when the row repeats it.
-                    If Not m_reader.IsDBNull(1) Then
-                        idUsager = BaseDAL.EncodeString(m_reader.GetString(1))
+                    If Not reader.IsDBNull(1) Then
+                        idUsager = BaseDAL.EncodeString(reader.GetString(1))
                     End If
-                    If Not m_reader.IsDBNull(2) Then
-                        idUsager &= BaseDAL.EncodeString(m_reader.GetString(2))
+                    If Not reader.IsDBNull(2) Then
+                        idUsager &= BaseDAL.EncodeString(reader.GetString(2))
                     End If
 
                     ' Either way, a row is dropped only when its key repeats the previous kept
@@ -444,25 +444,25 @@ Public Class OracleUserDataDAL
 
                 ' currentUserData changes only for kept rows, so a skipped row never becomes
                 ' the comparison key. With idConvention of zero or below, no row is skipped.
-                currentUserData = CreateUserDataFromDataReader(m_reader, True, False)
+                currentUserData = CreateUserDataFromDataReader(reader, True, False)
 
-                m_objUserDatas.Add(currentUserData)
+                objUserList.Add(currentUserData)
             End While
         Catch exp As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'FindUsersAndFunctionsBy'", exp)
             Throw New DALException(String.Format(ERRORMESSAGE, "FindUsersAndFunctionsBy") & exp.Message, exp)
         Finally
-            If Not m_reader Is Nothing Then
-                If Not m_reader.IsClosed Then
-                    m_reader.Close()
-                    m_reader.Dispose()
+            If Not reader Is Nothing Then
+                If Not reader.IsClosed Then
+                    reader.Close()
+                    reader.Dispose()
                 End If
             End If
 
-            If Not m_cmd Is Nothing Then m_cmd.Dispose()
+            If Not cmd Is Nothing Then cmd.Dispose()
         End Try
 
-        Return m_objUserDatas
+        Return objUserList
     End Function
 
     ''' <summary>
@@ -476,104 +476,104 @@ Public Class OracleUserDataDAL
     ''' <returns>Un objet UserData</returns>
     ''' <remarks></remarks>
     Public Function GetUser(ByVal username As String, ByVal id As Long, ByVal idFunction As Long, ByVal isNomPrenom As Boolean, ByVal isGetUnitAdm As Boolean) As UserData Implements IUserDataDAL.GetUser
-        Dim m_objUserData As UserData = Nothing
-        Dim m_cmd As New OracleCommand
-        Dim m_reader As OracleDataReader = Nothing
-        Dim m_where As String = String.Empty
-        Dim m_isUserFunctionMode As Boolean = False
+        Dim objUser As UserData = Nothing
+        Dim cmd As New OracleCommand
+        Dim reader As OracleDataReader = Nothing
+        Dim filters As String = String.Empty
+        Dim isUserFunctionMode As Boolean = False
         ' PRENOM_NOM is the default and isNomPrenom selects NOM_PRENOM. The chosen field fills
         ' column 2 in either base text.
-        Dim m_nomPrenomField As String = "PRENOM_NOM"
+        Dim nomPrenomField As String = "PRENOM_NOM"
 
         If isNomPrenom = True Then
-            m_nomPrenomField = "NOM_PRENOM"
+            nomPrenomField = "NOM_PRENOM"
         End If
 
-        m_cmd.CommandType = CommandType.Text
-        m_cmd.Connection = ConnexionOracle
-        Session.BindToTransaction(m_cmd)
+        cmd.CommandType = CommandType.Text
+        cmd.Connection = ConnexionOracle
+        Session.BindToTransaction(cmd)
 
         ' With idFunction of zero, a user row is read. Otherwise the row for that
         ' IDUSAGERFONCTION is read, with the name at column 2 instead of
         ' INFOS_FORMAT_USERFONCTION.
         If idFunction = 0 Then
-            m_cmd.CommandText = SQLFETCHVIEWUSER.Replace("NOM_PRENOM", m_nomPrenomField)
+            cmd.CommandText = SQLFETCHVIEWUSER.Replace("NOM_PRENOM", nomPrenomField)
             If isGetUnitAdm = True Then
                 ' UNITADM_DEFAULT lands at column 15, where it is read when readFunction is
                 ' False.
-                m_cmd.CommandText = m_cmd.CommandText.Replace(" FROM", ", UNITADM_DEFAULT FROM")
+                cmd.CommandText = cmd.CommandText.Replace(" FROM", ", UNITADM_DEFAULT FROM")
             End If
         Else
-            m_cmd.CommandText = SQLFETCHVIEWUSERFUNCTIONS.Replace("INFOS_FORMAT_USERFONCTION", m_nomPrenomField)
+            cmd.CommandText = SQLFETCHVIEWUSERFUNCTIONS.Replace("INFOS_FORMAT_USERFONCTION", nomPrenomField)
 
-            If Not String.IsNullOrEmpty(m_where) Then
-                m_where &= " AND "
+            If Not String.IsNullOrEmpty(filters) Then
+                filters &= " AND "
             End If
-            m_where &= "IDUSAGERFONCTION = :idfunction"
+            filters &= "IDUSAGERFONCTION = :idfunction"
 
             ' Parameters are added in the same order as their placeholders: idfunction,
             ' username, id.
-            Oracle.OracleCommon.AddParamToCommand(m_cmd, "idfunction", OracleDbType.Int64, idFunction)
+            Oracle.OracleCommon.AddParamToCommand(cmd, "idfunction", OracleDbType.Int64, idFunction)
 
             If isGetUnitAdm = True Then
                 ' These land at columns 19 and 20. The function unit overrides the default
                 ' when it is not empty.
-                m_cmd.CommandText = m_cmd.CommandText.Replace(" FROM", ", UNITADM_DEFAULT, UNITADM_USAGERFONCTION FROM")
+                cmd.CommandText = cmd.CommandText.Replace(" FROM", ", UNITADM_DEFAULT, UNITADM_USAGERFONCTION FROM")
             End If
 
-            m_isUserFunctionMode = True
+            isUserFunctionMode = True
         End If
 
         ' Matched exactly, without lower-casing. An empty or Nothing username adds no
         ' condition.
         If Not String.IsNullOrEmpty(username) Then
-            If Not String.IsNullOrEmpty(m_where) Then
-                m_where &= " AND "
+            If Not String.IsNullOrEmpty(filters) Then
+                filters &= " AND "
             End If
-            m_where &= "CODEUSAGER = :username"
+            filters &= "CODEUSAGER = :username"
 
-            Oracle.OracleCommon.AddParamToCommand(m_cmd, "username", OracleDbType.Varchar2, username)
+            Oracle.OracleCommon.AddParamToCommand(cmd, "username", OracleDbType.Varchar2, username)
         End If
 
         ' An id of zero or below adds no condition. With no criterion at all, the query has no
         ' WHERE and the first row read is returned.
         If id > 0 Then
-            If Not String.IsNullOrEmpty(m_where) Then
-                m_where &= " AND "
+            If Not String.IsNullOrEmpty(filters) Then
+                filters &= " AND "
             End If
-            m_where &= "IDUSAGER = :id"
+            filters &= "IDUSAGER = :id"
 
-            Oracle.OracleCommon.AddParamToCommand(m_cmd, "id", OracleDbType.Int64, id)
+            Oracle.OracleCommon.AddParamToCommand(cmd, "id", OracleDbType.Int64, id)
         End If
 
         'Condition where si nécessaire
-        If Not String.IsNullOrEmpty(m_where) Then
-            m_cmd.CommandText &= "WHERE " & m_where
+        If Not String.IsNullOrEmpty(filters) Then
+            cmd.CommandText &= "WHERE " & filters
         End If
 
         'Exécuter la cmd
         Try
-            m_reader = m_cmd.ExecuteReader()
+            reader = cmd.ExecuteReader()
 
             ' Only the first row is read. Nothing is returned when no row matches.
-            If m_reader.Read() Then
-                m_objUserData = CreateUserDataFromDataReader(m_reader, m_isUserFunctionMode, isGetUnitAdm)
+            If reader.Read() Then
+                objUser = CreateUserDataFromDataReader(reader, isUserFunctionMode, isGetUnitAdm)
             End If
         Catch exp As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'GetUser'", exp)
             Throw New DALException(String.Format(ERRORMESSAGE, "GetUser") & exp.Message, exp)
         Finally
-            If Not m_reader Is Nothing Then
-                If Not m_reader.IsClosed Then
-                    m_reader.Close()
-                    m_reader.Dispose()
+            If Not reader Is Nothing Then
+                If Not reader.IsClosed Then
+                    reader.Close()
+                    reader.Dispose()
                 End If
             End If
 
-            If Not m_cmd Is Nothing Then m_cmd.Dispose()
+            If Not cmd Is Nothing Then cmd.Dispose()
         End Try
 
-        Return m_objUserData
+        Return objUser
     End Function
 
     ''' <summary>
@@ -584,52 +584,52 @@ Public Class OracleUserDataDAL
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function GetListUserMeta(ByVal isAddMode As Boolean, ByVal insertBlankItem As Boolean) As UserDataList Implements IUserDataDAL.GetListUserMeta
-        Dim m_objUserDatas As New UserDataList
-        Dim m_cmd As New OracleCommand
-        Dim m_reader As OracleDataReader = Nothing
+        Dim objUserList As New UserDataList
+        Dim cmd As New OracleCommand
+        Dim reader As OracleDataReader = Nothing
 
-        m_cmd.CommandType = CommandType.Text
-        m_cmd.Connection = ConnexionOracle
-        Session.BindToTransaction(m_cmd)
-        m_cmd.CommandText = SQLFETCHViewUserMeta
+        cmd.CommandType = CommandType.Text
+        cmd.Connection = ConnexionOracle
+        Session.BindToTransaction(cmd)
+        cmd.CommandText = SQLFETCHViewUserMeta
 
         'Pour créer une fiche on restreint à l'usager-fonction actif
         If isAddMode = True Then
             ' SYSDATE includes the time of day, so an inactive date stored as today at
             ' midnight already excludes the row.
-            m_cmd.CommandText &= " WHERE (DATEINACTIVE_USAGERFONCTION IS NULL OR DATEINACTIVE_USAGERFONCTION >= SYSDATE)"
+            cmd.CommandText &= " WHERE (DATEINACTIVE_USAGERFONCTION IS NULL OR DATEINACTIVE_USAGERFONCTION >= SYSDATE)"
         End If
 
-        m_cmd.CommandText &= " ORDER BY NOM_PRENOM, TITREFONCTION, UNITADM_USAGERFONCTION "
+        cmd.CommandText &= " ORDER BY NOM_PRENOM, TITREFONCTION, UNITADM_USAGERFONCTION "
 
         'Exécuter la cmd
         Try
             ' Added before the query so the blank item stays at index 0, ahead of the sorted
             ' rows.
             If insertBlankItem Then
-                m_objUserDatas.Add(New UserData)
+                objUserList.Add(New UserData)
             End If
 
-            m_reader = m_cmd.ExecuteReader()
+            reader = cmd.ExecuteReader()
 
-            While (m_reader.Read())
-                m_objUserDatas.Add(CreateUserListMetaFromDataReader(m_reader))
+            While (reader.Read())
+                objUserList.Add(CreateUserListMetaFromDataReader(reader))
             End While
         Catch exp As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'GetListUserMeta'", exp)
             Throw New DALException(String.Format(ERRORMESSAGE, "GetListUserMeta") & exp.Message, exp)
         Finally
-            If Not m_reader Is Nothing Then
-                If Not m_reader.IsClosed Then
-                    m_reader.Close()
-                    m_reader.Dispose()
+            If Not reader Is Nothing Then
+                If Not reader.IsClosed Then
+                    reader.Close()
+                    reader.Dispose()
                 End If
             End If
 
-            If Not m_cmd Is Nothing Then m_cmd.Dispose()
+            If Not cmd Is Nothing Then cmd.Dispose()
         End Try
 
-        Return m_objUserDatas
+        Return objUserList
     End Function
 
 #End Region
@@ -645,27 +645,27 @@ Public Class OracleUserDataDAL
     ''' <returns>Un objet UserData</returns>
     ''' <remarks></remarks>
     Private Function CreateUserDataFromDataReader(ByRef objReader As OracleDataReader, ByVal readFunction As Boolean, ByVal isGetUnitAdm As Boolean) As UserData
-        Dim m_objUserData As New UserData
+        Dim objUser As New UserData
 
         With objReader
             ' Read without a null check, so every query mapped here must return a non-null
             ' IDPROFIL.
-            m_objUserData.IdProfil = .GetInt64(0)
+            objUser.IdProfil = .GetInt64(0)
 
-            If Not .IsDBNull(1) Then m_objUserData.UserName = BaseDAL.EncodeString(.GetString(1))
-            If Not .IsDBNull(2) Then m_objUserData.Nom = BaseDAL.EncodeString(.GetString(2))
-            If Not .IsDBNull(3) Then m_objUserData.IsAdministrator = BaseDAL.EncodeString(.GetString(3))
-            If Not .IsDBNull(4) Then m_objUserData.IsSystemUser = BaseDAL.EncodeString(.GetString(4))
-            If Not .IsDBNull(5) Then m_objUserData.IsExpDest = BaseDAL.EncodeString(.GetString(5))
-            If Not .IsDBNull(6) Then m_objUserData.IdUser = .GetInt64(6)
-            If Not .IsDBNull(7) Then m_objUserData.Email = BaseDAL.EncodeString(.GetString(7))
-            If Not .IsDBNull(8) Then m_objUserData.Comment = BaseDAL.EncodeString(.GetString(8))
-            If Not .IsDBNull(9) Then m_objUserData.IsApproved = BaseDAL.EncodeString(.GetString(9))
-            If Not .IsDBNull(10) Then m_objUserData.DateDernierLogin = .GetDateTime(10)
-            If Not .IsDBNull(11) Then m_objUserData.CreerLe = .GetDateTime(11)
-            If Not .IsDBNull(12) Then m_objUserData.DateBarre = .GetDateTime(12)
-            If Not .IsDBNull(13) Then m_objUserData.Language = BaseDAL.EncodeString(.GetString(13))
-            If Not .IsDBNull(14) Then m_objUserData.IsSynchroSecurGrp = BaseDAL.EncodeString(.GetString(14))
+            If Not .IsDBNull(1) Then objUser.UserName = BaseDAL.EncodeString(.GetString(1))
+            If Not .IsDBNull(2) Then objUser.Nom = BaseDAL.EncodeString(.GetString(2))
+            If Not .IsDBNull(3) Then objUser.IsAdministrator = BaseDAL.EncodeString(.GetString(3))
+            If Not .IsDBNull(4) Then objUser.IsSystemUser = BaseDAL.EncodeString(.GetString(4))
+            If Not .IsDBNull(5) Then objUser.IsExpDest = BaseDAL.EncodeString(.GetString(5))
+            If Not .IsDBNull(6) Then objUser.IdUser = .GetInt64(6)
+            If Not .IsDBNull(7) Then objUser.Email = BaseDAL.EncodeString(.GetString(7))
+            If Not .IsDBNull(8) Then objUser.Comment = BaseDAL.EncodeString(.GetString(8))
+            If Not .IsDBNull(9) Then objUser.IsApproved = BaseDAL.EncodeString(.GetString(9))
+            If Not .IsDBNull(10) Then objUser.DateDernierLogin = .GetDateTime(10)
+            If Not .IsDBNull(11) Then objUser.CreerLe = .GetDateTime(11)
+            If Not .IsDBNull(12) Then objUser.DateBarre = .GetDateTime(12)
+            If Not .IsDBNull(13) Then objUser.Language = BaseDAL.EncodeString(.GetString(13))
+            If Not .IsDBNull(14) Then objUser.IsSynchroSecurGrp = BaseDAL.EncodeString(.GetString(14))
 
             ' In user mode, column 15 is UNITADM_DEFAULT added by GetUser. In function mode,
             ' 15 to 18 are the function columns. Columns 19 and 20 are read only when
@@ -674,39 +674,39 @@ Public Class OracleUserDataDAL
             If readFunction = False Then
                 'Lecture d'un usager seulement
                 If isGetUnitAdm = True Then
-                    If Not .IsDBNull(15) Then m_objUserData.UnitAdminCode = BaseDAL.EncodeString(.GetString(15))
+                    If Not .IsDBNull(15) Then objUser.UnitAdminCode = BaseDAL.EncodeString(.GetString(15))
                 End If
             Else
                 'Lecture d'un usager et une fonction
-                If Not .IsDBNull(15) Then m_objUserData.FunctionId = .GetInt64(15)
-                If Not .IsDBNull(16) Then m_objUserData.FunctionTitle = BaseDAL.EncodeString(.GetString(16))
+                If Not .IsDBNull(15) Then objUser.FunctionId = .GetInt64(15)
+                If Not .IsDBNull(16) Then objUser.FunctionTitle = BaseDAL.EncodeString(.GetString(16))
                 ' The function e-mail replaces the user e-mail only when it is not empty after
                 ' encoding.
                 If Not .IsDBNull(17) Then
                     If Not String.IsNullOrEmpty(BaseDAL.EncodeString(.GetString(17))) Then
-                        m_objUserData.Email = BaseDAL.EncodeString(.GetString(17))
+                        objUser.Email = BaseDAL.EncodeString(.GetString(17))
                     End If
 
                 End If
 
-                If Not .IsDBNull(18) Then m_objUserData.FunctionInactiveDate = .GetDateTime(18)
+                If Not .IsDBNull(18) Then objUser.FunctionInactiveDate = .GetDateTime(18)
 
                 If isGetUnitAdm = True Then
                     If Not .IsDBNull(19) Then
-                        m_objUserData.UnitAdminCode = BaseDAL.EncodeString(.GetString(19))
+                        objUser.UnitAdminCode = BaseDAL.EncodeString(.GetString(19))
                     End If
                     ' The function unit at column 20 overrides the default unit at 19 when not
                     ' empty.
                     If Not .IsDBNull(20) Then
                         If Not String.IsNullOrEmpty(BaseDAL.EncodeString(.GetString(20))) Then
-                            m_objUserData.UnitAdminCode = BaseDAL.EncodeString(.GetString(20))
+                            objUser.UnitAdminCode = BaseDAL.EncodeString(.GetString(20))
                         End If
                     End If
                 End If
             End If
         End With
 
-        Return m_objUserData
+        Return objUser
     End Function
 
     ''' <summary>
@@ -716,42 +716,42 @@ Public Class OracleUserDataDAL
     ''' <returns>Un objet UserData</returns>
     ''' <remarks></remarks>
     Private Function CreateUserSecurityDataFromDataReader(ByRef objReader As OracleDataReader) As UserData
-        Dim m_objUserData As New UserData
+        Dim objUser As New UserData
 
         With objReader
             ' Every column can be null because of the outer joins. Positions follow
             ' SQLFETCHUserSecurity.
-            If Not .IsDBNull(0) Then m_objUserData.IdUser = .GetInt64(0)
-            If Not .IsDBNull(1) Then m_objUserData.Email = BaseDAL.EncodeString(.GetString(1))
-            If Not .IsDBNull(2) Then m_objUserData.IdProfil = .GetInt64(2)
-            If Not .IsDBNull(3) Then m_objUserData.UserName = BaseDAL.EncodeString(.GetString(3))
-            If Not .IsDBNull(4) Then m_objUserData.Prenom = BaseDAL.EncodeString(.GetString(4))
-            If Not .IsDBNull(5) Then m_objUserData.Nom = BaseDAL.EncodeString(.GetString(5))
-            If Not .IsDBNull(6) Then m_objUserData.TasksGrantRead = BaseDAL.EncodeString(.GetString(6))
-            If Not .IsDBNull(7) Then m_objUserData.TasksGrantAdd = BaseDAL.EncodeString(.GetString(7))
-            If Not .IsDBNull(8) Then m_objUserData.TasksGrantModify = BaseDAL.EncodeString(.GetString(8))
-            If Not .IsDBNull(9) Then m_objUserData.TasksGrantDelete = BaseDAL.EncodeString(.GetString(9))
-            If Not .IsDBNull(10) Then m_objUserData.GroupeNom = BaseDAL.EncodeString(.GetString(10))
-            If Not .IsDBNull(11) Then m_objUserData.NoSynchroSecurGrp = BaseDAL.EncodeString(.GetString(11))
-            If Not .IsDBNull(12) Then m_objUserData.ProfileSecuriteTitre = BaseDAL.EncodeString(.GetString(12))
-            If Not .IsDBNull(13) Then m_objUserData.StateActiveGrant = BaseDAL.EncodeString(.GetString(13))
-            If Not .IsDBNull(14) Then m_objUserData.StateSemiActiveGrant = BaseDAL.EncodeString(.GetString(14))
-            If Not .IsDBNull(15) Then m_objUserData.StateInactiveGrant = BaseDAL.EncodeString(.GetString(15))
-            If Not .IsDBNull(16) Then m_objUserData.UnitAdminCode = BaseDAL.EncodeString(.GetString(16))
-            If Not .IsDBNull(17) Then m_objUserData.UnitAdmDescription = BaseDAL.EncodeString(.GetString(17))
-            If Not .IsDBNull(18) Then m_objUserData.UAGrantRead = BaseDAL.EncodeString(.GetString(18))
-            If Not .IsDBNull(19) Then m_objUserData.UAGrantAdd = BaseDAL.EncodeString(.GetString(19))
-            If Not .IsDBNull(20) Then m_objUserData.UAGrantModify = BaseDAL.EncodeString(.GetString(20))
-            If Not .IsDBNull(21) Then m_objUserData.UAGrantDelete = BaseDAL.EncodeString(.GetString(21))
-            If Not .IsDBNull(22) Then m_objUserData.UADefault = BaseDAL.EncodeString(.GetString(22))
-            If Not .IsDBNull(23) Then m_objUserData.ConfidentialityDescription = BaseDAL.EncodeString(.GetString(23))
-            If Not .IsDBNull(24) Then m_objUserData.ConventionCode = BaseDAL.EncodeString(.GetString(24))
-            If Not .IsDBNull(25) Then m_objUserData.ConventionGrant = BaseDAL.EncodeString(.GetString(25))
-            If Not .IsDBNull(26) Then m_objUserData.ConventionGrantAdmin = BaseDAL.EncodeString(.GetString(26))
+            If Not .IsDBNull(0) Then objUser.IdUser = .GetInt64(0)
+            If Not .IsDBNull(1) Then objUser.Email = BaseDAL.EncodeString(.GetString(1))
+            If Not .IsDBNull(2) Then objUser.IdProfil = .GetInt64(2)
+            If Not .IsDBNull(3) Then objUser.UserName = BaseDAL.EncodeString(.GetString(3))
+            If Not .IsDBNull(4) Then objUser.Prenom = BaseDAL.EncodeString(.GetString(4))
+            If Not .IsDBNull(5) Then objUser.Nom = BaseDAL.EncodeString(.GetString(5))
+            If Not .IsDBNull(6) Then objUser.TasksGrantRead = BaseDAL.EncodeString(.GetString(6))
+            If Not .IsDBNull(7) Then objUser.TasksGrantAdd = BaseDAL.EncodeString(.GetString(7))
+            If Not .IsDBNull(8) Then objUser.TasksGrantModify = BaseDAL.EncodeString(.GetString(8))
+            If Not .IsDBNull(9) Then objUser.TasksGrantDelete = BaseDAL.EncodeString(.GetString(9))
+            If Not .IsDBNull(10) Then objUser.GroupeNom = BaseDAL.EncodeString(.GetString(10))
+            If Not .IsDBNull(11) Then objUser.NoSynchroSecurGrp = BaseDAL.EncodeString(.GetString(11))
+            If Not .IsDBNull(12) Then objUser.ProfileSecuriteTitre = BaseDAL.EncodeString(.GetString(12))
+            If Not .IsDBNull(13) Then objUser.StateActiveGrant = BaseDAL.EncodeString(.GetString(13))
+            If Not .IsDBNull(14) Then objUser.StateSemiActiveGrant = BaseDAL.EncodeString(.GetString(14))
+            If Not .IsDBNull(15) Then objUser.StateInactiveGrant = BaseDAL.EncodeString(.GetString(15))
+            If Not .IsDBNull(16) Then objUser.UnitAdminCode = BaseDAL.EncodeString(.GetString(16))
+            If Not .IsDBNull(17) Then objUser.UnitAdmDescription = BaseDAL.EncodeString(.GetString(17))
+            If Not .IsDBNull(18) Then objUser.UAGrantRead = BaseDAL.EncodeString(.GetString(18))
+            If Not .IsDBNull(19) Then objUser.UAGrantAdd = BaseDAL.EncodeString(.GetString(19))
+            If Not .IsDBNull(20) Then objUser.UAGrantModify = BaseDAL.EncodeString(.GetString(20))
+            If Not .IsDBNull(21) Then objUser.UAGrantDelete = BaseDAL.EncodeString(.GetString(21))
+            If Not .IsDBNull(22) Then objUser.UADefault = BaseDAL.EncodeString(.GetString(22))
+            If Not .IsDBNull(23) Then objUser.ConfidentialityDescription = BaseDAL.EncodeString(.GetString(23))
+            If Not .IsDBNull(24) Then objUser.ConventionCode = BaseDAL.EncodeString(.GetString(24))
+            If Not .IsDBNull(25) Then objUser.ConventionGrant = BaseDAL.EncodeString(.GetString(25))
+            If Not .IsDBNull(26) Then objUser.ConventionGrantAdmin = BaseDAL.EncodeString(.GetString(26))
 
         End With
 
-        Return m_objUserData
+        Return objUser
     End Function
 
     ''' <summary>
@@ -761,18 +761,18 @@ Public Class OracleUserDataDAL
     ''' <returns>Un objet UserData</returns>
     ''' <remarks></remarks>
     Private Function CreateUserListMetaFromDataReader(ByRef objReader As OracleDataReader) As UserData
-        Dim m_objUserData As New UserData
+        Dim objUser As New UserData
 
         With objReader
             ' IDPROFIL is read without a null check.
-            m_objUserData.IdProfil = .GetInt64(0)
+            objUser.IdProfil = .GetInt64(0)
 
-            If Not .IsDBNull(1) Then m_objUserData.Nom = BaseDAL.EncodeString(.GetString(1))
-            If Not .IsDBNull(2) Then m_objUserData.FunctionTitle = BaseDAL.EncodeString(.GetString(2))
-            If Not .IsDBNull(3) Then m_objUserData.UnitAdminCode = BaseDAL.EncodeString(.GetString(3))
+            If Not .IsDBNull(1) Then objUser.Nom = BaseDAL.EncodeString(.GetString(1))
+            If Not .IsDBNull(2) Then objUser.FunctionTitle = BaseDAL.EncodeString(.GetString(2))
+            If Not .IsDBNull(3) Then objUser.UnitAdminCode = BaseDAL.EncodeString(.GetString(3))
         End With
 
-        Return m_objUserData
+        Return objUser
     End Function
 
     ''' <summary>
@@ -783,43 +783,43 @@ Public Class OracleUserDataDAL
     ''' <remarks></remarks>
     Public Function GetUniqueUserNameViaMail(ByVal mail As String, ByVal onlyAzureADUsers As Boolean) As String Implements IUserDataDAL.GetUniqueUserNameViaMail
         Dim username As String = String.Empty
-        Dim m_cmd As New OracleCommand
-        Dim m_reader As OracleDataReader = Nothing
+        Dim cmd As New OracleCommand
+        Dim reader As OracleDataReader = Nothing
 
-        m_cmd.CommandType = CommandType.Text
-        m_cmd.Connection = ConnexionOracle
-        Session.BindToTransaction(m_cmd)
-        m_cmd.CommandText = SQLFETCHViewUserMeta
+        cmd.CommandType = CommandType.Text
+        cmd.Connection = ConnexionOracle
+        Session.BindToTransaction(cmd)
+        cmd.CommandText = SQLFETCHViewUserMeta
 
         ' ont peut les idProfil sont unique ont pourrait le faire aussi
-        m_cmd.CommandText = "select USERNAME from PGDOC_USAGER where EMAIL = :email"
+        cmd.CommandText = "select USERNAME from PGDOC_USAGER where EMAIL = :email"
 
         ' With False, every user holding that e-mail qualifies.
         If onlyAzureADUsers Then
-            m_cmd.CommandText &= " and ISAZUREADUSER = 1"
+            cmd.CommandText &= " and ISAZUREADUSER = 1"
         End If
 
         ' The e-mail is matched exactly, without lower-casing.
-        OracleCommon.AddParamToCommand(m_cmd, "email", OracleDbType.Varchar2, mail)
+        OracleCommon.AddParamToCommand(cmd, "email", OracleDbType.Varchar2, mail)
 
         'Exécuter la cmd
         Try
-            m_reader = m_cmd.ExecuteReader()
+            reader = cmd.ExecuteReader()
 
             ' When several users share the e-mail, only the first row read is used. With none,
             ' the empty string is returned.
-            If m_reader.Read Then
-                username = BaseDAL.EncodeString(m_reader.GetString(0))
+            If reader.Read Then
+                username = BaseDAL.EncodeString(reader.GetString(0))
             End If
 
         Catch exp As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'GetUniqueUserNameViaMail'", exp)
             Throw New DALException(String.Format(ERRORMESSAGE, "GetUniqueUserNameViaMail") & exp.Message, exp)
         Finally
-            If Not m_cmd Is Nothing Then m_cmd.Dispose()
+            If Not cmd Is Nothing Then cmd.Dispose()
 
-            If Not m_reader Is Nothing Then
-                If Not m_reader.IsClosed Then m_reader.Close()
+            If Not reader Is Nothing Then
+                If Not reader.IsClosed Then reader.Close()
             End If
         End Try
 
