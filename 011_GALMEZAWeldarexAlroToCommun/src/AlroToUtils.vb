@@ -385,8 +385,7 @@ Public Class AlroToUtils
     Public Shared Function BuildDateString(ByVal date_ As Date) As String
         ' The year is padded to four digits and the month and day to two, so the result is always
         ' eight characters and sorts in date order as text.
-        Dim dateString As String = date_.Year.ToString.PadLeft(4, "0"c) & date_.Month.ToString.PadLeft(2, "0"c) & date_.Day.ToString.PadLeft(2, "0"c)
-        Return dateString
+        Return date_.Year.ToString.PadLeft(4, "0"c) & date_.Month.ToString.PadLeft(2, "0"c) & date_.Day.ToString.PadLeft(2, "0"c)
     End Function
 
     ''' <summary>
@@ -535,8 +534,7 @@ Public Class AlroToUtils
     Public Shared Function IsValidExtension(ByVal nomfichier As String) As Boolean
         ' A name without an extension is looked up as ".".
         Dim ext As String = "." & AlroToUtils.GetExtension(nomfichier).ToLower
-        Dim retour As Boolean = ConstanteGlobales.ALLOWEDFILESEXTENSIONS.Contains(ext)
-        Return retour
+        Return ConstanteGlobales.ALLOWEDFILESEXTENSIONS.Contains(ext)
     End Function
 
     ''' <summary>
