@@ -557,13 +557,11 @@ Public Class UserData
     End Function
 
     Public Shared Function GetPrintUsersList() As SortableBindingList(Of UserData)
-        Dim Uaccums As SortableBindingList(Of UserData) = New SortableBindingList(Of UserData)()
-        Return Uaccums
+        Return New SortableBindingList(Of UserData)()
     End Function
 
     Public Shared Function GetPrintUsersSecurityList() As SortableBindingList(Of UserData)
-        Dim l = New SortableBindingList(Of UserData)()
-        Return l
+        Return New SortableBindingList(Of UserData)()
     End Function
 
     Public Shared Function GetUniqueUserNameViaMail(ByVal objSession As DALSession, ByVal mail As String, ByVal onlyADUsers As Boolean) As String
