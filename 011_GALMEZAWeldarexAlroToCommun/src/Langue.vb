@@ -38,11 +38,9 @@ Public Class Langue
     Public Shared Function GetListe() As LangueList
         Dim newliste As New LangueList()
 
-        Dim NewLangue As New Langue(GetLangage("Fr-CA"), "Fr-CA")
-        newliste.Add(NewLangue)
+        newliste.Add(New Langue(GetLangage("Fr-CA"), "Fr-CA"))
 
-        Dim NewLangue2 As New Langue(GetLangage("En-US"), "En-US")
-        newliste.Add(NewLangue2)
+        newliste.Add(New Langue(GetLangage("En-US"), "En-US"))
 
         Return newliste
     End Function
