@@ -185,12 +185,12 @@ Public Class AlroToUtils
 
         Dim br As BinaryReader = New BinaryReader(inputStream)
         Dim fileLength As Long = inputStream.Length
-        Dim nIndex As Integer = 0
+        Dim bytesRead As Integer = 0
         Dim maxByteArraySize As Integer = 65536
         ' VB array bounds are inclusive, so this buffer holds 65,537 bytes and each chunk is at
         ' most that size.
-        Dim b(maxByteArraySize) As Byte
-        Dim l As Integer = 0
+        Dim buffer(maxByteArraySize) As Byte
+        Dim chunkLength As Integer = 0
 
         Using fs As New FileStream(filePath, FileMode.Create)
 
@@ -198,16 +198,16 @@ Public Class AlroToUtils
         ' must therefore report its length and be positioned at its start.
         While fileLength > 0
 
-            If fileLength < b.Length Then
-                l = CInt(fileLength)
+            If fileLength < buffer.Length Then
+                chunkLength = CInt(fileLength)
             Else
-                l = b.Length
+                chunkLength = buffer.Length
             End If
 
-            nIndex = br.Read(b, 0, l)
-            fs.Write(b, 0, nIndex)
+            bytesRead = br.Read(buffer, 0, chunkLength)
+            fs.Write(buffer, 0, bytesRead)
             fs.Flush()
-            fileLength = fileLength - nIndex
+            fileLength = fileLength - bytesRead
         End While
 
         End Using
