@@ -43,14 +43,14 @@ Public Class SortableBindingList(Of T)
                 ' Descriptors come from the first item, and Find ignores case, so "nom"
                 ' matches a property Nom.
                 Dim props As System.ComponentModel.PropertyDescriptorCollection = System.ComponentModel.TypeDescriptor.GetProperties(itemList(0))
-                Dim propComparer As New List(Of System.ComponentModel.PropertyDescriptor)
-                Dim direct As New List(Of Integer)
+                Dim sortProperties As New List(Of System.ComponentModel.PropertyDescriptor)
+                Dim sortDirections As New List(Of Integer)
                 For Each item As SortCriteria In list
-                    propComparer.Add(props.Find(item.Name, True))
-                    direct.Add(item.Direction)
+                    sortProperties.Add(props.Find(item.Name, True))
+                    sortDirections.Add(item.Direction)
                 Next
-                Dim pc As New Commun.PropertyComparer(Of T)(propComparer, direct)
-                itemList.Sort(pc)
+                Dim comparer As New Commun.PropertyComparer(Of T)(sortProperties, sortDirections)
+                itemList.Sort(comparer)
                 _isSorted = True
             Else
                 _isSorted = False
