@@ -33,9 +33,8 @@ Public Class PGPowerPointExPropertiesExtractor
 
             Dim listPptProperties As New List(Of OfficeProperty)
             Using fs As New FileStream(filepath, FileMode.Open, FileAccess.Read)
-                Dim toReturn As List(Of OfficeProperty) = ExtractAllProperties(fs)
                 ' The stream overload never closes what it is given, so the Using block closes the file.
-                Return toReturn
+                Return ExtractAllProperties(fs)
             End Using
 
         Catch ex As FileLockedByPassword

@@ -32,9 +32,8 @@ Public Class PGPowerPointPropertiesExtractor
 
             Dim listPptProperties As New List(Of OfficeProperty)
             Using fs As New FileStream(filepath, FileMode.Open, FileAccess.Read)
-                Dim toReturn As List(Of OfficeProperty) = ExtractAllProperties(fs)
                 ' The stream overload does not close the stream, so the Using block closes it.
-                Return toReturn
+                Return ExtractAllProperties(fs)
             End Using
 
         Catch ex As FileLockedByPassword

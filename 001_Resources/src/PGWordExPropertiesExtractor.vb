@@ -31,8 +31,7 @@ Public Class PGWordExPropertiesExtractor
 
             Dim listOfficeProperties As New List(Of OfficeProperty)
             Using fs As New FileStream(filepath, FileMode.Open, FileAccess.Read)
-                Dim toReturn As List(Of OfficeProperty) = ExtractAllProperties(fs)
-                Return toReturn
+                Return ExtractAllProperties(fs)
             End Using
 
         Catch ex As FileLockedByPassword
