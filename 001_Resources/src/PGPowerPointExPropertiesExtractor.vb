@@ -31,7 +31,6 @@ Public Class PGPowerPointExPropertiesExtractor
         Try
             If String.IsNullOrEmpty(filepath) = True Then Throw New Exception("Chemin du document non valide.")
 
-            Dim listPptProperties As New List(Of OfficeProperty)
             Using fs As New FileStream(filepath, FileMode.Open, FileAccess.Read)
                 ' The stream overload never closes what it is given, so the Using block closes the file.
                 Return ExtractAllProperties(fs)

@@ -30,7 +30,6 @@ Public Class PGPowerPointPropertiesExtractor
         Try
             If String.IsNullOrEmpty(filepath) = True Then Throw New Exception("Chemin du document non valide.")
 
-            Dim listPptProperties As New List(Of OfficeProperty)
             Using fs As New FileStream(filepath, FileMode.Open, FileAccess.Read)
                 ' The stream overload does not close the stream, so the Using block closes it.
                 Return ExtractAllProperties(fs)

@@ -29,7 +29,6 @@ Public Class PGWordExPropertiesExtractor
         Try
             If String.IsNullOrEmpty(filepath) = True Then Throw New Exception("Chemin du document non valide.")
 
-            Dim listOfficeProperties As New List(Of OfficeProperty)
             Using fs As New FileStream(filepath, FileMode.Open, FileAccess.Read)
                 Return ExtractAllProperties(fs)
             End Using
