@@ -43,19 +43,19 @@ Public Class PGExcelExPropertiesExtractor
     Public Function ExtractAllProperties(ByVal file As IO.Stream) As List(Of OfficeProperty) Implements IPGOfficePropertiesExtractor.ExtractAllProperties
         Try
             Dim workbook As New Aspose.Cells.Workbook(file)
-            Dim result1 As New List(Of OfficeProperty)
-            Dim property2 As OfficeProperty
+            Dim result As New List(Of OfficeProperty)
+            Dim extractedProperty As OfficeProperty
 
             For Each entry As Aspose.Cells.Properties.DocumentProperty In workbook.BuiltInDocumentProperties
-                property2 = New OfficeProperty()
-                property2.Name = entry.Name
+                extractedProperty = New OfficeProperty()
+                extractedProperty.Name = entry.Name
                 ' A property whose Value is Nothing throws here and aborts the whole extraction as
                 ' a generic failure.
-                property2.Value = entry.Value.ToString()
-                result1.Add(property2)
+                extractedProperty.Value = entry.Value.ToString()
+                result.Add(extractedProperty)
             Next
 
-            Return result1
+            Return result
 
         Catch ex1 As Aspose.Cells.CellsException
             ' A password lock is recognised only by the message text, compared in upper case to

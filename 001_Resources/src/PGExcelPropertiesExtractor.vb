@@ -48,12 +48,12 @@ Public Class PGExcelPropertiesExtractor
                 Dim workbook As New Workbook(file)
 
                 For Each entry As Aspose.Cells.Properties.DocumentProperty In workbook.BuiltInDocumentProperties
-                    Dim propert As OfficeProperty = New OfficeProperty()
-                    propert.Name = entry.Name
+                    Dim extractedProperty As OfficeProperty = New OfficeProperty()
+                    extractedProperty.Name = entry.Name
                     ' A property whose Value is Nothing throws here and fails the whole
                     ' extraction.
-                    propert.Value = entry.Value.ToString()
-                    result.Add(propert)
+                    extractedProperty.Value = entry.Value.ToString()
+                    result.Add(extractedProperty)
                 Next
                 Return result
             End If

@@ -58,95 +58,95 @@ Public Class PGPowerPointExPropertiesExtractor
             ' A password error raised while loading is caught below as InvalidPasswordException
             ' and mapped to FileLockedByPassword.
             Using pps As New Aspose.Slides.Presentation(file)
-            Dim propties As Aspose.Slides.DocumentProperties = pps.DocumentProperties
+            Dim docProperties As Aspose.Slides.DocumentProperties = pps.DocumentProperties
             Dim pptProperty As OfficeProperty
 
             pptProperty = New OfficeProperty
             pptProperty.Name = "Author"
-            pptProperty.Value = propties.Author
+            pptProperty.Value = docProperties.Author
             listPptProperties.Add(pptProperty)
 
             pptProperty = New OfficeProperty
             pptProperty.Name = "Category"
-            pptProperty.Value = propties.Category
+            pptProperty.Value = docProperties.Category
             listPptProperties.Add(pptProperty)
 
             pptProperty = New OfficeProperty
             pptProperty.Name = "Comments"
-            pptProperty.Value = propties.Comments
+            pptProperty.Value = docProperties.Comments
             listPptProperties.Add(pptProperty)
 
             pptProperty = New OfficeProperty
             pptProperty.Name = "Company"
-            pptProperty.Value = propties.Company
+            pptProperty.Value = docProperties.Company
             listPptProperties.Add(pptProperty)
 
             pptProperty = New OfficeProperty
             pptProperty.Name = "ContentStatus"
-            pptProperty.Value = propties.ContentStatus
+            pptProperty.Value = docProperties.ContentStatus
             listPptProperties.Add(pptProperty)
 
             pptProperty = New OfficeProperty
             pptProperty.Name = "ContentType"
-            pptProperty.Value = propties.ContentType
+            pptProperty.Value = docProperties.ContentType
             listPptProperties.Add(pptProperty)
 
             pptProperty = New OfficeProperty
             pptProperty.Name = "CreatedTime"
             ' Dates are turned into text with the current culture, so anything reading these
             ' values back must parse them with the same culture.
-            pptProperty.Value = propties.CreatedTime.ToString
+            pptProperty.Value = docProperties.CreatedTime.ToString
             listPptProperties.Add(pptProperty)
 
             pptProperty = New OfficeProperty
             ' The key is "Count", but the value is the number of custom properties, not slides.
             pptProperty.Name = "Count"
-            pptProperty.Value = propties.CountOfCustomProperties.ToString
+            pptProperty.Value = docProperties.CountOfCustomProperties.ToString
             listPptProperties.Add(pptProperty)
 
             pptProperty = New OfficeProperty
             pptProperty.Name = "Keywords"
-            pptProperty.Value = propties.Keywords
+            pptProperty.Value = docProperties.Keywords
             listPptProperties.Add(pptProperty)
 
             pptProperty = New OfficeProperty
             pptProperty.Name = "LastPrinted"
-            pptProperty.Value = propties.LastPrinted.ToString
+            pptProperty.Value = docProperties.LastPrinted.ToString
             listPptProperties.Add(pptProperty)
 
             pptProperty = New OfficeProperty
             pptProperty.Name = "LastSavedBy"
-            pptProperty.Value = propties.LastSavedBy
+            pptProperty.Value = docProperties.LastSavedBy
             listPptProperties.Add(pptProperty)
 
             pptProperty = New OfficeProperty
             pptProperty.Name = "LastSavedTime"
-            pptProperty.Value = propties.LastSavedTime.ToString
+            pptProperty.Value = docProperties.LastSavedTime.ToString
             listPptProperties.Add(pptProperty)
 
             pptProperty = New OfficeProperty
             pptProperty.Name = "Manager"
-            pptProperty.Value = propties.Manager
+            pptProperty.Value = docProperties.Manager
             listPptProperties.Add(pptProperty)
 
             pptProperty = New OfficeProperty
             pptProperty.Name = "NameOfApplication"
-            pptProperty.Value = propties.NameOfApplication
+            pptProperty.Value = docProperties.NameOfApplication
             listPptProperties.Add(pptProperty)
 
             pptProperty = New OfficeProperty
             pptProperty.Name = "PresentationFormat"
-            pptProperty.Value = propties.PresentationFormat
+            pptProperty.Value = docProperties.PresentationFormat
             listPptProperties.Add(pptProperty)
 
             pptProperty = New OfficeProperty
             pptProperty.Name = "RevisionNumber"
-            pptProperty.Value = propties.RevisionNumber.ToString
+            pptProperty.Value = docProperties.RevisionNumber.ToString
             listPptProperties.Add(pptProperty)
 
             pptProperty = New OfficeProperty
             pptProperty.Name = "SharedDoc"
-            pptProperty.Value = propties.SharedDoc.ToString
+            pptProperty.Value = docProperties.SharedDoc.ToString
             listPptProperties.Add(pptProperty)
 
             pptProperty = New OfficeProperty
@@ -169,22 +169,22 @@ Public Class PGPowerPointExPropertiesExtractor
 
             pptProperty = New OfficeProperty
             pptProperty.Name = "Subject"
-            pptProperty.Value = propties.Subject
+            pptProperty.Value = docProperties.Subject
             listPptProperties.Add(pptProperty)
 
             pptProperty = New OfficeProperty
             pptProperty.Name = "Template"
-            pptProperty.Value = propties.ApplicationTemplate
+            pptProperty.Value = docProperties.ApplicationTemplate
             listPptProperties.Add(pptProperty)
 
             pptProperty = New OfficeProperty
             pptProperty.Name = "Title"
-            pptProperty.Value = propties.Title
+            pptProperty.Value = docProperties.Title
             listPptProperties.Add(pptProperty)
 
             pptProperty = New OfficeProperty
             pptProperty.Name = "TotalEditingTime"
-            pptProperty.Value = propties.TotalEditingTime.ToString
+            pptProperty.Value = docProperties.TotalEditingTime.ToString
             listPptProperties.Add(pptProperty)
 
             Return listPptProperties
