@@ -88,14 +88,12 @@ Public Class AvailableOfficeProperty
         Dim ResourceType = My.Resources.AvailableOfficePropertyType.ResourceManager
         Dim ResourceDisplayName = My.Resources.AvailableOfficePropertyDisplayName.ResourceManager
 
-        Dim result As AvailableOfficeProperty = New AvailableOfficeProperty() With {
+        Return New AvailableOfficeProperty() With {
             .Name = name,
             .DisplayName = ResourceDisplayName.GetString(name),
             .Description = ResourceDescription.GetString(name),
             .Type = ResourceType.GetString(name)
         }
-
-        Return result
 
     End Function
 
