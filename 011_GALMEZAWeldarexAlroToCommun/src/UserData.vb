@@ -36,11 +36,11 @@ Public Class UserData
 
     ' Lors d'une recherche d'utilisateur, il y avait possibilite de
     ' recuperer l'information de la fonction de l'utilisateur
-    Private m_functionId As Int64
     ''' <summary>
     ''' A FunctionId above zero marks a user returned with a function; IdAndIdFunction depends on
     ''' that.
     ''' </summary>
+    Private m_functionId As Int64
     Private m_functionTitle As String = String.Empty
     Private m_functionInactiveDate As DateTime = DateTime.MinValue
 
