@@ -789,7 +789,6 @@ Public Class OracleUserDataDAL
         cmd.CommandType = CommandType.Text
         cmd.Connection = ConnexionOracle
         Session.BindToTransaction(cmd)
-        cmd.CommandText = SQLFETCHViewUserMeta
 
         ' ont peut les idProfil sont unique ont pourrait le faire aussi
         cmd.CommandText = "select USERNAME from PGDOC_USAGER where EMAIL = :email"
