@@ -36,7 +36,7 @@ Public Class LoggingManager
                         Dim appenders As log4net.Appender.IAppender() = log4net.LogManager.GetRepository().GetAppenders()
                         For Each app As log4net.Appender.IAppender In appenders
                             If app.Name = "RemoteSyslogAppender" Then
-                                Dim myAppendeur As log4net.Appender.RemoteSyslogAppender = CType(app, log4net.Appender.RemoteSyslogAppender)
+                                Dim syslogAppender As log4net.Appender.RemoteSyslogAppender = CType(app, log4net.Appender.RemoteSyslogAppender)
                                 'Récupération des niveaux dans le fichier de config
                                 Dim log4netDoc As New Xml.XmlDocument()
                                 log4netDoc.Load(configFilePath)
@@ -77,13 +77,13 @@ Public Class LoggingManager
                                         severity = StrConv(severity, VbStrConv.ProperCase)
                                         mapping.Severity = CType([Enum].Parse(GetType(log4net.Appender.RemoteSyslogAppender.SyslogSeverity), severity), log4net.Appender.RemoteSyslogAppender.SyslogSeverity)
                                         mapping.ActivateOptions()
-                                        myAppendeur.AddMapping(mapping)
+                                        syslogAppender.AddMapping(mapping)
                                     Catch ex As Exception
                                     End Try
                                 Next
                                 ' The appender is reactivated only after every mapping has
                                 ' been added.
-                                myAppendeur.ActivateOptions()
+                                syslogAppender.ActivateOptions()
                             End If
                         Next
                         m_initialized = True
