@@ -46,7 +46,7 @@ Public Class OracleConfigDAL
     ''' gives an empty list, not Nothing.
     ''' </summary>
     Private Function ObtenirValeurParGroupeList(ByVal Groupe As String) As System.Collections.Generic.List(Of String) Implements IConfigDAL.ObtenirValeurParGroupeList
-        Dim List As New List(Of String)
+        Dim values As New List(Of String)
         ' This command does not set BindByName, so ODP.NET binds parameters by position, in
         ' the order they are added.
         Dim objCommand As New OracleCommand()
@@ -72,7 +72,7 @@ Public Class OracleConfigDAL
             While objResults.Read()
                 ' Column 3 is VALEUR. GetString throws if VALEUR is NULL, and that error
                 ' surfaces as a DALException.
-                List.Add(objResults.GetString(3))
+                values.Add(objResults.GetString(3))
             End While
 
         Catch ex As Exception
@@ -91,14 +91,14 @@ Public Class OracleConfigDAL
             End If
         End Try
 
-        Return List
+        Return values
     End Function
 
     ''' <summary>
     ''' Each entry is a two-element array {CLE, VALEUR}, taken from columns 2 and 3.
     ''' </summary>
     Private Function ObtenirValeurParGroupeList2(ByVal Groupe As String) As System.Collections.Generic.List(Of String()) Implements IConfigDAL.ObtenirValeurParGroupeList2
-        Dim List As New List(Of String())
+        Dim values As New List(Of String())
         Dim objCommand As New OracleCommand()
         Dim objResults As OracleDataReader = Nothing
 
@@ -122,7 +122,7 @@ Public Class OracleConfigDAL
             While objResults.Read()
                 ' Index 0 holds CLE and index 1 holds VALEUR. Callers read the entries by
                 ' these positions.
-                List.Add(New String() {objResults.GetString(2), objResults.GetString(3)})
+                values.Add(New String() {objResults.GetString(2), objResults.GetString(3)})
             End While
 
         Catch ex As Exception
@@ -139,7 +139,7 @@ Public Class OracleConfigDAL
             End If
         End Try
 
-        Return List
+        Return values
     End Function
 
     ''' <summary>
