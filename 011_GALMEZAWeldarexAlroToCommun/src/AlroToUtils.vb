@@ -43,43 +43,43 @@ Public Class AlroToUtils
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Shared Function GetFileIconNumber(ByVal fileExtension As String) As String
-        Dim numIcon As String = String.Empty
+        Dim iconName As String = String.Empty
 
         ' Définition du tableau de nommage des fichiers 
         If Not String.IsNullOrEmpty(fileExtension) AndAlso fileExtension.Length > 0 Then
             fileExtension = fileExtension.ToUpper
         Else
-            numIcon = "fichier"
-            Return numIcon
+            iconName = "fichier"
+            Return iconName
         End If
 
         Select Case fileExtension
             Case "DOC", "DOCX", "DOT", "DOTM"
-                numIcon = "word"
+                iconName = "word"
             Case "PDF"
-                numIcon = "pdf"
+                iconName = "pdf"
             Case "XLS", "XLSX", "CSV"
-                numIcon = "excel"
+                iconName = "excel"
             Case "PPT", "PPTX", "PPS"
-                numIcon = "powerpoint"
+                iconName = "powerpoint"
             Case "VSS", "VSD", "VST", "VDX", "VSX", "VTX"
-                numIcon = "visio"
+                iconName = "visio"
             Case "BMP", "PCX", "DIB"
-                numIcon = "bmp"
+                iconName = "bmp"
             Case "JPEG", "JPG"
-                numIcon = "jpeg"
+                iconName = "jpeg"
             Case "PNG", "GIF"
-                numIcon = "png"
+                iconName = "png"
             Case "WAV", "CDA", "MID", "MP2", "MP3", "MOD", "WMA", "OGG", "AIF", "AAC", "M4A", "FLAC", "RM"
-                numIcon = "fichieraudio"
+                iconName = "fichieraudio"
             Case "AVI", "DIVX", "MOV", "MPG", "MPEG", "MPA", "ASF", "MP4", "M2P", "VOB", "WMV", "MKV", "H264", "FLV", "3GP", "XVID", "DV"
-                numIcon = "fichiervideo"
+                iconName = "fichiervideo"
             Case "ZIP", "RAR", "7Z", "7ZIP", "TAR", "MSI", "CAB", "ISO", "GZ"
-                numIcon = "fichiercompresse"
+                iconName = "fichiercompresse"
             Case Else
-                numIcon = "fichier"
+                iconName = "fichier"
         End Select
-        Return numIcon
+        Return iconName
     End Function
 
     ''' <summary>
