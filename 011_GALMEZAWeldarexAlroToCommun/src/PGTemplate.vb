@@ -117,15 +117,15 @@ Public Class PropertyComparer(Of T)
     ''' Both initial lists are replaced by the constructor's arguments, which are held by
     ''' reference, not copied.
     ''' </summary>
-    Private _property As New List(Of System.ComponentModel.PropertyDescriptor)
-    Private _direction As New List(Of Integer)
+    Private _properties As New List(Of System.ComponentModel.PropertyDescriptor)
+    Private _directions As New List(Of Integer)
     ''' <summary>
     ''' direction needs one entry per property, in the same order. 0 sorts ascending; any other
     ''' value sorts descending.
     ''' </summary>
     Public Sub New(ByVal prop As List(Of System.ComponentModel.PropertyDescriptor), ByVal direction As List(Of Integer))
-        _property = prop
-        _direction = direction
+        _properties = prop
+        _directions = direction
     End Sub
 
     Public Function Compare(ByVal xWord As T, ByVal yWord As T) As Integer Implements IComparer(Of T).Compare
@@ -134,10 +134,10 @@ Public Class PropertyComparer(Of T)
         ' Properties are compared in list order, and the first non-zero result decides. With
         ' Nom then Date, two items with equal Nom are ordered by Date. An empty list returns
         ' 0.
-        For Each item In _property
+        For Each item In _properties
             Dim xValue As Object = GetPropertyValue(xWord, item.Name)
             Dim yValue As Object = GetPropertyValue(yWord, item.Name)
-            If _direction(i) = 0 Then
+            If _directions(i) = 0 Then
                 ' Sort ascending
                 value = CompareAscending(xValue, yValue)
             Else
