@@ -903,12 +903,12 @@ Public Class frm_massiveExport
 
                                 'quand on arrive au dossier root on s'arrete
                                 If dossierParents(i).Titre <> "root" Then
-                                    Dim index1 As Integer = idCodeClass.IndexOf(dossierParents(i).ID)
+                                    Dim indexAncetre As Integer = idCodeClass.IndexOf(dossierParents(i).ID)
 
-                                    If index1 = -1 Then
+                                    If indexAncetre = -1 Then
 
                                         idCodeClass.Add(dossierParents(i).ID)
-                                        Dim index2 As Integer = idCodeClass.Count - 1 'trouve l'index du nouvelle element
+                                        Dim indexNouvelAncetre As Integer = idCodeClass.Count - 1 'trouve l'index du nouvelle element
                                         dossierParents(i).Titre = HttpUtility.HtmlDecode(dossierParents(i).Titre)
                                         Me.removeInvalidChar(dossierParents(i).Titre)
                                         If Me.chkCodeClassExport.Checked = True Then
@@ -933,7 +933,7 @@ Public Class frm_massiveExport
                                             End If
                                         End If
 
-                                        strPath = pathDest + path(index2)
+                                        strPath = pathDest + path(indexNouvelAncetre)
                                         Pri.LongPath.Directory.CreateDirectory(strPath)
 
                                         m_logger.Debug("Création du dossier : " + strPath)
