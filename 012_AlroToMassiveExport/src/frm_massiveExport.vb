@@ -1020,9 +1020,7 @@ Public Class frm_massiveExport
         Dim listIDFichier As List(Of Long)
         Dim filesStream As List(Of Stream)
         Dim filesName As List(Of String)
-        ' This local holds a file name and hides the form's folder list, which the code below
-        ' reaches as Me.path.
-        Dim path As String = String.Empty
+        Dim diskFileName As String = String.Empty
         Dim fileExt As String
         Dim fileName As String
         Dim objFichier As Fichier
@@ -1077,8 +1075,8 @@ Public Class frm_massiveExport
                         ' The " - ID" suffix keeps the names of different files distinct in one
                         ' folder. The same name is the base of the metadata file, e.g.
                         ' "rapport.final - ID42.pdf.xml".
-                        path = fileName + fileExt
-                        removeInvalidChar(path)
+                        diskFileName = fileName + fileExt
+                        removeInvalidChar(diskFileName)
 
                         'Récupère la liste des versions de fichier
                         If chkVersionFichier.Checked = True Then
@@ -1094,7 +1092,7 @@ Public Class frm_massiveExport
                                     Dim objDataFichier As New DataFichier
                                     objDataFichier = objDataFichier.Get(objSession, verFichier.IdRawData)
                                     Dim fileStream As Stream = Nothing
-                                    fileStream = New GALMEZA.ConversionWithAspose.ConversionWithAspose().InsertDocumentProperty(objDataFichier.Data, path, verFichier.IdFichier, String.Empty, System.IO.Path.GetTempFileName())
+                                    fileStream = New GALMEZA.ConversionWithAspose.ConversionWithAspose().InsertDocumentProperty(objDataFichier.Data, diskFileName, verFichier.IdFichier, String.Empty, System.IO.Path.GetTempFileName())
 
                                     filesStream.Add(fileStream)
                                     filesName.Add(verFichier.NomFichier)
@@ -1115,7 +1113,7 @@ Public Class frm_massiveExport
                                 Dim objDataFichier As New DataFichier
                                 objDataFichier = objDataFichier.Get(objSession, objFichierCourant.VersionCourrante.IdRawData)
                                 Dim fileStream As Stream = Nothing
-                                fileStream = New GALMEZA.ConversionWithAspose.ConversionWithAspose().InsertDocumentProperty(objDataFichier.Data, path, objFichierCourant.VersionCourrante.IdFichier, String.Empty, System.IO.Path.GetTempFileName())
+                                fileStream = New GALMEZA.ConversionWithAspose.ConversionWithAspose().InsertDocumentProperty(objDataFichier.Data, diskFileName, objFichierCourant.VersionCourrante.IdFichier, String.Empty, System.IO.Path.GetTempFileName())
 
                                 filesStream.Add(fileStream)
                                 filesName.Add(objFichierCourant.VersionCourrante.NomFichier)
@@ -1158,7 +1156,7 @@ Public Class frm_massiveExport
                             End If
 
                             If chkMeta.Checked Then
-                                Dim XMLPath As String = pathFolder + path + ".xml"
+                                Dim XMLPath As String = pathFolder + diskFileName + ".xml"
 
                                 ' The metadata file always replaces an existing one, while the
                                 ' document files below get a numbered name instead.
@@ -1184,14 +1182,14 @@ Public Class frm_massiveExport
                                     ' For example "rapport.final - ID42 Version 3.pdf". The
                                     ' extension comes from each version's own name, so versions in
                                     ' different formats keep their own extension.
-                                    path = fileName + " Version " + objVersionList(i).NumeroVersion.ToString + fileExt
+                                    diskFileName = fileName + " Version " + objVersionList(i).NumeroVersion.ToString + fileExt
                                 Else
-                                    path = fileName + fileExt
+                                    diskFileName = fileName + fileExt
                                 End If
 
 
                                 'Vérifie si le fichier physique existe déjà.
-                                If (File.Exists(pathFolder + path) = True) Then
+                                If (File.Exists(pathFolder + diskFileName) = True) Then
 
                                     'Boucle pour avoir un chemin de fichier non utilisé; max(x)
                                     Dim compteur As Integer = 1
@@ -1216,11 +1214,11 @@ Public Class frm_massiveExport
                                             newName = fileName + "(" + compteur.ToString + ")" + fileExt
                                         End If
                                     End While
-                                    path = newName
+                                    diskFileName = newName
                                 End If
 
                                 'Écrit le fichier E/F
-                                WriteFileToDisk(fileStream, pathFolder + path)
+                                WriteFileToDisk(fileStream, pathFolder + diskFileName)
 
                                 fileStream.Close()
                                 i += 1
@@ -1257,7 +1255,7 @@ Public Class frm_massiveExport
         Dim listIDFichier As List(Of Long)
         Dim filesStream As List(Of Stream)
         Dim filesName As List(Of String)
-        Dim path As String = String.Empty
+        Dim diskFileName As String = String.Empty
         Dim fileExt As String
         Dim fileName As String
         Dim objFichier As Fichier
@@ -1298,8 +1296,8 @@ Public Class frm_massiveExport
 
                         fileName = "ID" + listIDFichier(index).ToString()
 
-                        path = fileName + fileExt
-                        removeInvalidChar(path)
+                        diskFileName = fileName + fileExt
+                        removeInvalidChar(diskFileName)
 
                         'Récupère la liste des versions de fichier
                         objVersionList = iDocument.FetchListeVersionsFichier(listIDFichier(index), False)
@@ -1311,7 +1309,7 @@ Public Class frm_massiveExport
                                 Dim objDataFichier As New DataFichier
                                 objDataFichier = objDataFichier.Get(objSession, verFichier.IdRawData)
                                 Dim fileStream As Stream = Nothing
-                                fileStream = New GALMEZA.ConversionWithAspose.ConversionWithAspose().InsertDocumentProperty(objDataFichier.Data, path, verFichier.IdFichier, String.Empty, System.IO.Path.GetTempFileName())
+                                fileStream = New GALMEZA.ConversionWithAspose.ConversionWithAspose().InsertDocumentProperty(objDataFichier.Data, diskFileName, verFichier.IdFichier, String.Empty, System.IO.Path.GetTempFileName())
 
                                 filesStream.Add(fileStream)
                                 filesName.Add(verFichier.NomFichier)
@@ -1341,10 +1339,10 @@ Public Class frm_massiveExport
                                 'Preparation des fichiers si version fichier 
                                 fileExt = "." & AlroToUtils.GetExtension(filesName(j))
 
-                                path = fileName + " Version " + objVersionList(j).NumeroVersion.ToString + fileExt
+                                diskFileName = fileName + " Version " + objVersionList(j).NumeroVersion.ToString + fileExt
 
                                 'Vérifie si le fichier physique existe déjà.
-                                If (File.Exists(pathFolder + path) = True) Then
+                                If (File.Exists(pathFolder + diskFileName) = True) Then
 
                                     'Boucle pour avoir un chemin de fichier non utilisé; max(x)
                                     Dim compteur As Integer = 1
@@ -1360,11 +1358,11 @@ Public Class frm_massiveExport
 
                                         newName = fileName + "(" + compteur.ToString + ")" + " Version " + objVersionList(j).NumeroVersion.ToString + fileExt
                                     End While
-                                    path = newName
+                                    diskFileName = newName
                                 End If
 
                                 'Écrit le fichier E/F
-                                WriteFileToDisk(fileStream, pathFolder + path)
+                                WriteFileToDisk(fileStream, pathFolder + diskFileName)
 
                                 fileStream.Close()
                                 j += 1
@@ -1399,7 +1397,7 @@ Public Class frm_massiveExport
         Dim listIDFichier As New List(Of Long)
         Dim filesStream As List(Of Stream)
         Dim filesName As List(Of String)
-        Dim path As String = String.Empty
+        Dim diskFileName As String = String.Empty
         Dim fileExt As String
         Dim fileName As String
         Dim objFichier As Fichier
@@ -1451,8 +1449,8 @@ Public Class frm_massiveExport
 
                         fileName = objFichierCourant.VersionCourrante.NomFichier.Substring(0, objFichierCourant.VersionCourrante.NomFichier.Length - fileExt.Length) + " - ID" + listIDFichier(index).ToString()
 
-                        path = fileName + fileExt
-                        removeInvalidChar(path)
+                        diskFileName = fileName + fileExt
+                        removeInvalidChar(diskFileName)
 
                         'Récupère la liste des versions de fichier
                         If chkVersionFichier.Checked = True Then
@@ -1465,7 +1463,7 @@ Public Class frm_massiveExport
                                     Dim objDataFichier As New DataFichier
                                     objDataFichier = objDataFichier.Get(objSession, verFichier.IdRawData)
                                     Dim fileStream As Stream = Nothing
-                                    fileStream = New GALMEZA.ConversionWithAspose.ConversionWithAspose().InsertDocumentProperty(objDataFichier.Data, path, verFichier.IdFichier, String.Empty, System.IO.Path.GetTempFileName())
+                                    fileStream = New GALMEZA.ConversionWithAspose.ConversionWithAspose().InsertDocumentProperty(objDataFichier.Data, diskFileName, verFichier.IdFichier, String.Empty, System.IO.Path.GetTempFileName())
 
                                     filesStream.Add(fileStream)
                                     filesName.Add(verFichier.NomFichier)
@@ -1483,7 +1481,7 @@ Public Class frm_massiveExport
                                 Dim objDataFichier As New DataFichier
                                 objDataFichier = objDataFichier.Get(objSession, objFichierCourant.VersionCourrante.IdRawData)
                                 Dim fileStream As Stream = Nothing
-                                fileStream = New GALMEZA.ConversionWithAspose.ConversionWithAspose().InsertDocumentProperty(objDataFichier.Data, path, objFichierCourant.VersionCourrante.IdFichier, String.Empty, System.IO.Path.GetTempFileName())
+                                fileStream = New GALMEZA.ConversionWithAspose.ConversionWithAspose().InsertDocumentProperty(objDataFichier.Data, diskFileName, objFichierCourant.VersionCourrante.IdFichier, String.Empty, System.IO.Path.GetTempFileName())
 
                                 filesStream.Add(fileStream)
                                 filesName.Add(objFichierCourant.VersionCourrante.NomFichier)
@@ -1522,7 +1520,7 @@ Public Class frm_massiveExport
                             End If
 
                             If chkMeta.Checked Then
-                                Dim XMLPath As String = pathFolder + path + ".xml"
+                                Dim XMLPath As String = pathFolder + diskFileName + ".xml"
 
                                 If File.Exists(XMLPath) Then
                                     File.Delete(XMLPath)
@@ -1543,14 +1541,14 @@ Public Class frm_massiveExport
                                 fileExt = "." & AlroToUtils.GetExtension(filesName(i))
 
                                 If Me.chkVersionFichier.Checked Then
-                                    path = fileName + " Version " + objVersionList(i).NumeroVersion.ToString + fileExt
+                                    diskFileName = fileName + " Version " + objVersionList(i).NumeroVersion.ToString + fileExt
                                 Else
-                                    path = fileName + fileExt
+                                    diskFileName = fileName + fileExt
                                 End If
 
 
                                 'Vérifie si le fichier physique existe déjà.
-                                If (File.Exists(pathFolder + path) = True) Then
+                                If (File.Exists(pathFolder + diskFileName) = True) Then
 
                                     'Boucle pour avoir un chemin de fichier non utilisé; max(x)
                                     Dim compteur As Integer = 1
@@ -1575,11 +1573,11 @@ Public Class frm_massiveExport
                                         End If
 
                                     End While
-                                    path = newName
+                                    diskFileName = newName
                                 End If
 
                                 'Écrit le fichier E/F
-                                WriteFileToDisk(fileStream, pathFolder + path)
+                                WriteFileToDisk(fileStream, pathFolder + diskFileName)
 
                                 fileStream.Close()
                                 i += 1
@@ -1650,12 +1648,12 @@ Public Class frm_massiveExport
                         Dim name As String = objetCourriel.Filename.Substring(0, objetCourriel.Filename.Length - extensionName.Length)
 
                         'Création dynamique de l'extension .eml ou .msg
-                        Dim path As String = objetCourriel.Titre + " - ID" + listIDEmail(index).ToString() + ".eml"
+                        Dim diskFileName As String = objetCourriel.Titre + " - ID" + listIDEmail(index).ToString() + ".eml"
                         ' Decoding comes before removeInvalidChar so encoded reserved characters
                         ' are removed too: title "A &amp; B" with id 7 gives "A & B - ID7.eml".
-                        path = HttpUtility.HtmlDecode(path)
+                        diskFileName = HttpUtility.HtmlDecode(diskFileName)
 
-                        removeInvalidChar(path)
+                        removeInvalidChar(diskFileName)
 
                         Try
                             ' As for files, a failed re-read counts as deleted and nothing is
@@ -1684,16 +1682,16 @@ Public Class frm_massiveExport
                             End If
 
                             'Vérifie si le fichier physique existe déjà.
-                            If (File.Exists(pathFolder + path) = True) Then
+                            If (File.Exists(pathFolder + diskFileName) = True) Then
 
                                 'Boucle pour avoir un chemin de fichier non utilisé; max(x)
                                 Dim compteur As Integer = 1
                                 ' For e-mails the counter goes in front of the whole name: "(1)A &
                                 ' B - ID7.eml", then "(2)A & B - ID7.eml", and so on.
-                                While File.Exists(pathFolder + "(" + compteur.ToString + ")" + path)
+                                While File.Exists(pathFolder + "(" + compteur.ToString + ")" + diskFileName)
                                     compteur += 1
                                 End While
-                                path = "(" + compteur.ToString + ")" + path
+                                diskFileName = "(" + compteur.ToString + ")" + diskFileName
 
                             End If
 
@@ -1749,7 +1747,7 @@ Public Class frm_massiveExport
                                 If objetCourriel.Titre.Contains("(Réponse)") OrElse objetCourriel.Titre.Contains("(Response)") Then
 
                                     'Cas spécifique vient de clavarder on va recréer un .eml à partir des données du courriel
-                                    cnvWithAspose.ConvertEmailtoEml(objSession, objetCourriel.DeliveredDate, contentRTF, objetCourriel.Subject, objetCourriel.From, objetCourriel.SentTo, objetCourriel.CopyTo, objetCourriel.AttachedFileLst, pathFolder + path, blnIsRTF)
+                                    cnvWithAspose.ConvertEmailtoEml(objSession, objetCourriel.DeliveredDate, contentRTF, objetCourriel.Subject, objetCourriel.From, objetCourriel.SentTo, objetCourriel.CopyTo, objetCourriel.AttachedFileLst, pathFolder + diskFileName, blnIsRTF)
                                 Else
                                     'Récupération du data du document 
                                     Dim dataEmail As Stream
@@ -1764,10 +1762,10 @@ Public Class frm_massiveExport
                                         If extensionName.ToUpper = ".MSG" Then
                                             ' Stored .MSG data is written under the same name,
                                             ' with ".msg" in place of ".eml".
-                                            path = path.Replace(".eml", extensionName)
+                                            diskFileName = diskFileName.Replace(".eml", extensionName)
                                         End If
 
-                                        WriteFileToDisk(dataEmail, pathFolder + path)
+                                        WriteFileToDisk(dataEmail, pathFolder + diskFileName)
 
                                         dataEmail.Close()
 
@@ -1775,14 +1773,14 @@ Public Class frm_massiveExport
                                 End If
 
                             Else
-                                cnvWithAspose.ConvertEmailtoEml(objSession, objetCourriel.DeliveredDate, contentRTF, objetCourriel.Subject, objetCourriel.From, objetCourriel.SentTo, objetCourriel.CopyTo, objetCourriel.AttachedFileLst, pathFolder + path, blnIsRTF)
+                                cnvWithAspose.ConvertEmailtoEml(objSession, objetCourriel.DeliveredDate, contentRTF, objetCourriel.Subject, objetCourriel.From, objetCourriel.SentTo, objetCourriel.CopyTo, objetCourriel.AttachedFileLst, pathFolder + diskFileName, blnIsRTF)
                             End If
 
                             ' Export des meta donnée du document 
                             If chkMeta.Checked Then
                                 ' Named after the written e-mail, e.g. "A & B - ID7.eml.xml". Any
                                 ' existing file of that name is replaced.
-                                Dim XMLPath As String = pathFolder + path + ".xml"
+                                Dim XMLPath As String = pathFolder + diskFileName + ".xml"
 
                                 If File.Exists(XMLPath) Then
                                     File.Delete(XMLPath)
@@ -1849,10 +1847,10 @@ Public Class frm_massiveExport
                         Dim extensionName As String = objetCourriel.Filename.Substring(objetCourriel.Filename.LastIndexOf("."), objetCourriel.Filename.Length - objetCourriel.Filename.LastIndexOf("."))
 
                         'Création dynamique de l'extension .eml ou .msg
-                        Dim path As String = "ID" + listIDEmail(index).ToString() + ".eml"
-                        path = HttpUtility.HtmlDecode(path)
+                        Dim diskFileName As String = "ID" + listIDEmail(index).ToString() + ".eml"
+                        diskFileName = HttpUtility.HtmlDecode(diskFileName)
 
-                        removeInvalidChar(path)
+                        removeInvalidChar(diskFileName)
 
                         Try
                             objetCourriel = Email.GetEmail(listIDEmail(index), objSession)
@@ -1865,14 +1863,14 @@ Public Class frm_massiveExport
                             pathFolder = pathDest
 
                             'Vérifie si le fichier physique existe déjà.
-                            If (File.Exists(pathFolder + path) = True) Then
+                            If (File.Exists(pathFolder + diskFileName) = True) Then
 
                                 'Boucle pour avoir un chemin de fichier non utilisé; max(x)
                                 Dim compteur As Integer = 1
-                                While File.Exists(pathFolder + "(" + compteur.ToString + ")" + path)
+                                While File.Exists(pathFolder + "(" + compteur.ToString + ")" + diskFileName)
                                     compteur += 1
                                 End While
-                                path = "(" + compteur.ToString + ")" + path
+                                diskFileName = "(" + compteur.ToString + ")" + diskFileName
 
                             End If
 
@@ -1919,7 +1917,7 @@ Public Class frm_massiveExport
                                 If objetCourriel.Titre.Contains("(Réponse)") OrElse objetCourriel.Titre.Contains("(Response)") Then
 
                                     'Cas spécifique vient de clavarder on va recréer un .eml à partir des données du courriel
-                                    cnvWithAspose.ConvertEmailtoEml(objSession, objetCourriel.DeliveredDate, contentRTF, objetCourriel.Subject, objetCourriel.From, objetCourriel.SentTo, objetCourriel.CopyTo, objetCourriel.AttachedFileLst, pathFolder + path, blnIsRTF)
+                                    cnvWithAspose.ConvertEmailtoEml(objSession, objetCourriel.DeliveredDate, contentRTF, objetCourriel.Subject, objetCourriel.From, objetCourriel.SentTo, objetCourriel.CopyTo, objetCourriel.AttachedFileLst, pathFolder + diskFileName, blnIsRTF)
                                 Else
                                     'Récupération du data du document 
                                     Dim dataEmail As Stream
@@ -1932,10 +1930,10 @@ Public Class frm_massiveExport
                                     If dataEmail IsNot Nothing Then
 
                                         If extensionName.ToUpper = ".MSG" Then
-                                            path = path.Replace(".eml", extensionName)
+                                            diskFileName = diskFileName.Replace(".eml", extensionName)
                                         End If
 
-                                        WriteFileToDisk(dataEmail, pathFolder + path)
+                                        WriteFileToDisk(dataEmail, pathFolder + diskFileName)
 
                                         dataEmail.Close()
 
@@ -1943,7 +1941,7 @@ Public Class frm_massiveExport
                                 End If
 
                             Else
-                                cnvWithAspose.ConvertEmailtoEml(objSession, objetCourriel.DeliveredDate, contentRTF, objetCourriel.Subject, objetCourriel.From, objetCourriel.SentTo, objetCourriel.CopyTo, objetCourriel.AttachedFileLst, pathFolder + path, blnIsRTF)
+                                cnvWithAspose.ConvertEmailtoEml(objSession, objetCourriel.DeliveredDate, contentRTF, objetCourriel.Subject, objetCourriel.From, objetCourriel.SentTo, objetCourriel.CopyTo, objetCourriel.AttachedFileLst, pathFolder + diskFileName, blnIsRTF)
                             End If
                         End If
 
@@ -2007,10 +2005,10 @@ Public Class frm_massiveExport
                         Dim name As String = objetCourriel.Filename.Substring(0, objetCourriel.Filename.Length - extensionName.Length)
 
                         'Création dynamique de l'extension .eml ou .msg
-                        Dim path As String = objetCourriel.Titre + " - ID" + listIDEmail(index).ToString() + ".eml"
-                        path = HttpUtility.HtmlDecode(path)
+                        Dim diskFileName As String = objetCourriel.Titre + " - ID" + listIDEmail(index).ToString() + ".eml"
+                        diskFileName = HttpUtility.HtmlDecode(diskFileName)
 
-                        removeInvalidChar(path)
+                        removeInvalidChar(diskFileName)
 
                         Try
                             objetCourriel = Email.GetEmail(listIDEmail(index), objSession)
@@ -2037,14 +2035,14 @@ Public Class frm_massiveExport
                             End If
 
                             'Vérifie si le fichier physique existe déjà.
-                            If (File.Exists(pathFolder + path) = True) Then
+                            If (File.Exists(pathFolder + diskFileName) = True) Then
 
                                 'Boucle pour avoir un chemin de fichier non utilisé; max(x)
                                 Dim compteur As Integer = 1
-                                While File.Exists(pathFolder + "(" + compteur.ToString + ")" + path)
+                                While File.Exists(pathFolder + "(" + compteur.ToString + ")" + diskFileName)
                                     compteur += 1
                                 End While
-                                path = "(" + compteur.ToString + ")" + path
+                                diskFileName = "(" + compteur.ToString + ")" + diskFileName
 
                             End If
 
@@ -2091,7 +2089,7 @@ Public Class frm_massiveExport
                                 If objetCourriel.Titre.Contains("(Réponse)") OrElse objetCourriel.Titre.Contains("(Response)") Then
 
                                     'Cas spécifique vient de clavarder on va recréer un .eml à partir des données du courriel
-                                    cnvWithAspose.ConvertEmailtoEml(objSession, objetCourriel.DeliveredDate, contentRTF, objetCourriel.Subject, objetCourriel.From, objetCourriel.SentTo, objetCourriel.CopyTo, objetCourriel.AttachedFileLst, pathFolder + path, blnIsRTF)
+                                    cnvWithAspose.ConvertEmailtoEml(objSession, objetCourriel.DeliveredDate, contentRTF, objetCourriel.Subject, objetCourriel.From, objetCourriel.SentTo, objetCourriel.CopyTo, objetCourriel.AttachedFileLst, pathFolder + diskFileName, blnIsRTF)
                                 Else
                                     'Récupération du data du document 
                                     Dim dataEmail As Stream
@@ -2104,10 +2102,10 @@ Public Class frm_massiveExport
                                     If dataEmail IsNot Nothing Then
 
                                         If extensionName.ToUpper = ".MSG" Then
-                                            path = path.Replace(".eml", extensionName)
+                                            diskFileName = diskFileName.Replace(".eml", extensionName)
                                         End If
 
-                                        WriteFileToDisk(dataEmail, pathFolder + path)
+                                        WriteFileToDisk(dataEmail, pathFolder + diskFileName)
 
                                         dataEmail.Close()
 
@@ -2115,12 +2113,12 @@ Public Class frm_massiveExport
                                 End If
 
                             Else
-                                cnvWithAspose.ConvertEmailtoEml(objSession, objetCourriel.DeliveredDate, contentRTF, objetCourriel.Subject, objetCourriel.From, objetCourriel.SentTo, objetCourriel.CopyTo, objetCourriel.AttachedFileLst, pathFolder + path, blnIsRTF)
+                                cnvWithAspose.ConvertEmailtoEml(objSession, objetCourriel.DeliveredDate, contentRTF, objetCourriel.Subject, objetCourriel.From, objetCourriel.SentTo, objetCourriel.CopyTo, objetCourriel.AttachedFileLst, pathFolder + diskFileName, blnIsRTF)
                             End If
 
                             ' Export des meta donnée du document 
                             If chkMeta.Checked Then
-                                Dim XMLPath As String = pathFolder + path + ".xml"
+                                Dim XMLPath As String = pathFolder + diskFileName + ".xml"
 
                                 If File.Exists(XMLPath) Then
                                     File.Delete(XMLPath)
