@@ -223,7 +223,6 @@ Public Class frm_massiveExport
         Dim idParent As Long = CLng(parent.Name)
         Dim objSession As DALSession = GEDEntite.DALFactory.OpenSession
         Dim objDossierParent As ObjetSysteme
-        Dim nbr As Long = 0
 
         Using objSession
 
@@ -249,9 +248,6 @@ Public Class frm_massiveExport
 
                     'ajout du child dans le treeview
                     PopulateParentNode(enfant)
-
-                    'add nodes count to the parent
-                    nbr += 1
                 Next
             End If
         End Using
@@ -742,8 +738,6 @@ Public Class frm_massiveExport
         ' and path. A folder is created only when its parent is the convention root or was
         ' recorded earlier in the list. This relies on GetDossierListByConvention listing parents
         ' before their children; any other folder is skipped.
-        Dim idBase As Long
-
         'récupère les dossiers ?
         Dim dossiers As DossierList = Dossier.GetDossierListByConvention(CLng(cbxConvention.SelectedValue), objSession)
         ' Drops the first entry of the list. An empty list throws here.
@@ -810,7 +804,6 @@ Public Class frm_massiveExport
                     strPath = pathDest + path(path.Count - 1)
 
                     Pri.LongPath.Directory.CreateDirectory(strPath)
-                    idBase += 1
                 End If
             End If
 
@@ -824,8 +817,6 @@ Public Class frm_massiveExport
     ''' listing parents before their descendants, as GetCheckedNodes builds it.
     ''' </summary>
     Private Sub WriteDossierToDiskSelection(objSession As DALSession)
-
-        Dim idBase As Long
 
         Dim objDossierDAL As IDossierDAL = CType(GEDEntite.DALFactory.GetDAL(objSession, "dossier"), IDossierDAL)
 
@@ -892,8 +883,6 @@ Public Class frm_massiveExport
                             Pri.LongPath.Directory.CreateDirectory(strPath)
 
                             m_logger.Debug("Création du dossier : " + strPath)
-
-                            idBase += 1
                         Else
                             'Construire le path de changement
                             Dim dossierParents As DossierList = GetDossierParentList(dossier.IDParent, objSession)
@@ -938,8 +927,6 @@ Public Class frm_massiveExport
 
                                         m_logger.Debug("Création du dossier : " + strPath)
 
-                                        idBase += 1
-
                                     End If
                                 End If
                             Next
@@ -972,8 +959,6 @@ Public Class frm_massiveExport
                             Pri.LongPath.Directory.CreateDirectory(strPath)
 
                             m_logger.Debug("Création du dossier : " + strPath)
-
-                            idBase += 1
                         End If
                     End If
                 End If
@@ -1645,7 +1630,6 @@ Public Class frm_massiveExport
 
                         'Récupéré le format du courriel avec le titre
                         Dim extensionName As String = objetCourriel.Filename.Substring(objetCourriel.Filename.LastIndexOf("."), objetCourriel.Filename.Length - objetCourriel.Filename.LastIndexOf("."))
-                        Dim name As String = objetCourriel.Filename.Substring(0, objetCourriel.Filename.Length - extensionName.Length)
 
                         'Création dynamique de l'extension .eml ou .msg
                         Dim diskFileName As String = objetCourriel.Titre + " - ID" + listIDEmail(index).ToString() + ".eml"
@@ -2002,7 +1986,6 @@ Public Class frm_massiveExport
 
                         'Récupéré le format du courriel avec le titre
                         Dim extensionName As String = objetCourriel.Filename.Substring(objetCourriel.Filename.LastIndexOf("."), objetCourriel.Filename.Length - objetCourriel.Filename.LastIndexOf("."))
-                        Dim name As String = objetCourriel.Filename.Substring(0, objetCourriel.Filename.Length - extensionName.Length)
 
                         'Création dynamique de l'extension .eml ou .msg
                         Dim diskFileName As String = objetCourriel.Titre + " - ID" + listIDEmail(index).ToString() + ".eml"
