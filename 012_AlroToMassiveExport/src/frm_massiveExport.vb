@@ -1076,10 +1076,8 @@ Public Class frm_massiveExport
 
                                     Dim objDataFichier As New DataFichier
                                     objDataFichier = objDataFichier.Get(objSession, verFichier.IdRawData)
-                                    Dim fileStream As Stream = Nothing
-                                    fileStream = New GALMEZA.ConversionWithAspose.ConversionWithAspose().InsertDocumentProperty(objDataFichier.Data, diskFileName, verFichier.IdFichier, String.Empty, System.IO.Path.GetTempFileName())
 
-                                    filesStream.Add(fileStream)
+                                    filesStream.Add(New GALMEZA.ConversionWithAspose.ConversionWithAspose().InsertDocumentProperty(objDataFichier.Data, diskFileName, verFichier.IdFichier, String.Empty, System.IO.Path.GetTempFileName()))
                                     filesName.Add(verFichier.NomFichier)
 
                                 Else
@@ -1097,10 +1095,8 @@ Public Class frm_massiveExport
 
                                 Dim objDataFichier As New DataFichier
                                 objDataFichier = objDataFichier.Get(objSession, objFichierCourant.VersionCourrante.IdRawData)
-                                Dim fileStream As Stream = Nothing
-                                fileStream = New GALMEZA.ConversionWithAspose.ConversionWithAspose().InsertDocumentProperty(objDataFichier.Data, diskFileName, objFichierCourant.VersionCourrante.IdFichier, String.Empty, System.IO.Path.GetTempFileName())
 
-                                filesStream.Add(fileStream)
+                                filesStream.Add(New GALMEZA.ConversionWithAspose.ConversionWithAspose().InsertDocumentProperty(objDataFichier.Data, diskFileName, objFichierCourant.VersionCourrante.IdFichier, String.Empty, System.IO.Path.GetTempFileName()))
                                 filesName.Add(objFichierCourant.VersionCourrante.NomFichier)
 
                             Else
@@ -1293,10 +1289,8 @@ Public Class frm_massiveExport
 
                                 Dim objDataFichier As New DataFichier
                                 objDataFichier = objDataFichier.Get(objSession, verFichier.IdRawData)
-                                Dim fileStream As Stream = Nothing
-                                fileStream = New GALMEZA.ConversionWithAspose.ConversionWithAspose().InsertDocumentProperty(objDataFichier.Data, diskFileName, verFichier.IdFichier, String.Empty, System.IO.Path.GetTempFileName())
 
-                                filesStream.Add(fileStream)
+                                filesStream.Add(New GALMEZA.ConversionWithAspose.ConversionWithAspose().InsertDocumentProperty(objDataFichier.Data, diskFileName, verFichier.IdFichier, String.Empty, System.IO.Path.GetTempFileName()))
                                 filesName.Add(verFichier.NomFichier)
 
                             Else
@@ -1447,10 +1441,8 @@ Public Class frm_massiveExport
 
                                     Dim objDataFichier As New DataFichier
                                     objDataFichier = objDataFichier.Get(objSession, verFichier.IdRawData)
-                                    Dim fileStream As Stream = Nothing
-                                    fileStream = New GALMEZA.ConversionWithAspose.ConversionWithAspose().InsertDocumentProperty(objDataFichier.Data, diskFileName, verFichier.IdFichier, String.Empty, System.IO.Path.GetTempFileName())
 
-                                    filesStream.Add(fileStream)
+                                    filesStream.Add(New GALMEZA.ConversionWithAspose.ConversionWithAspose().InsertDocumentProperty(objDataFichier.Data, diskFileName, verFichier.IdFichier, String.Empty, System.IO.Path.GetTempFileName()))
                                     filesName.Add(verFichier.NomFichier)
 
                                 Else
@@ -1465,10 +1457,8 @@ Public Class frm_massiveExport
 
                                 Dim objDataFichier As New DataFichier
                                 objDataFichier = objDataFichier.Get(objSession, objFichierCourant.VersionCourrante.IdRawData)
-                                Dim fileStream As Stream = Nothing
-                                fileStream = New GALMEZA.ConversionWithAspose.ConversionWithAspose().InsertDocumentProperty(objDataFichier.Data, diskFileName, objFichierCourant.VersionCourrante.IdFichier, String.Empty, System.IO.Path.GetTempFileName())
 
-                                filesStream.Add(fileStream)
+                                filesStream.Add(New GALMEZA.ConversionWithAspose.ConversionWithAspose().InsertDocumentProperty(objDataFichier.Data, diskFileName, objFichierCourant.VersionCourrante.IdFichier, String.Empty, System.IO.Path.GetTempFileName()))
                                 filesName.Add(objFichierCourant.VersionCourrante.NomFichier)
 
                             Else
