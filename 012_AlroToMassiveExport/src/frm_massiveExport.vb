@@ -262,7 +262,7 @@ Public Class frm_massiveExport
         For Each node As RadTreeNode In treeNode.Nodes
             node.Checked = nodeChecked
             If node.Nodes.Count > 0 Then
-                ' If the current node has child nodes, call the CheckAllChildsNodes method recursively.
+                ' If the current node has child nodes, call the CheckAllChildNodes method recursively.
 
                 Me.CheckAllChildNodes(node, nodeChecked)
             End If
@@ -320,7 +320,7 @@ Public Class frm_massiveExport
 
         ' If ExtractionConstellio exige un WriterTodisk et un resultat different
         If ConfigurationManager.AppSettings.Item("ExtractionConstellio") = Nothing OrElse ConfigurationManager.AppSettings.Item("ExtractionConstellio") = "FALSE" Then
-            'Check FilesWriteToDisk
+            'Crée les dossiers sur disque
             WriteDossierToDisk(objSession)
 
             'Export des courriels?
