@@ -478,11 +478,11 @@ Public Class frm_massiveExport
         Add_XmlElement(prefix, xmlDoc, xmlEleSource, tagNom, valNom, xmlns)
 
         tagNom = "NODOSSIER"
-        Dim titre As String = String.Empty
+        Dim valeur As String = String.Empty
         If objFichier.CalendrierConservation IsNot Nothing Then
-            titre = objFichier.CalendrierConservation.CalendrierCodeClassComplet
+            valeur = objFichier.CalendrierConservation.CalendrierCodeClassComplet
         End If
-        Add_XmlElement(prefix, xmlDoc, xmlEleSource, tagNom, titre, xmlns)
+        Add_XmlElement(prefix, xmlDoc, xmlEleSource, tagNom, valeur, xmlns)
 
         tagNom = "TITRE"
         Add_XmlElement(prefix, xmlDoc, xmlEleSource, tagNom, objFichier.Titre, xmlns)
@@ -491,41 +491,41 @@ Public Class frm_massiveExport
         Add_XmlElement(prefix, xmlDoc, xmlEleSource, tagNom, objFichier.description, xmlns)
 
         tagNom = "CODEUNITADM"
-        titre = String.Empty
+        valeur = String.Empty
         ' 0 means no administrative unit, so the code is left blank instead of looked up.
         If objFichier.IdUniteAdministrative <> 0 Then
-            titre = UniteAdministrative.GetUniteAdministrative(objSession, objFichier.IdUniteAdministrative).Code
+            valeur = UniteAdministrative.GetUniteAdministrative(objSession, objFichier.IdUniteAdministrative).Code
         End If
-        Add_XmlElement(prefix, xmlDoc, xmlEleSource, tagNom, titre, xmlns)
+        Add_XmlElement(prefix, xmlDoc, xmlEleSource, tagNom, valeur, xmlns)
 
 
 
         tagNom = "NBRMAXVERSIONS"
-        titre = String.Empty
+        valeur = String.Empty
         Dim nbrVersion As Integer
         ' When no versions are counted, the convention's nbVersionMax is written instead;
         ' otherwise the count is written, e.g. a count of 3 writes "3".
         If objFichier.CountVersion = 0 Then
             nbrVersion = Convention.GetConvention(objFichier.IdConvention, objSession).nbVersionMax
-            titre = nbrVersion.ToString
+            valeur = nbrVersion.ToString
         Else
             nbrVersion = objFichier.CountVersion
-            titre = nbrVersion.ToString
+            valeur = nbrVersion.ToString
         End If
 
-        Add_XmlElement(prefix, xmlDoc, xmlEleSource, tagNom, titre, xmlns)
+        Add_XmlElement(prefix, xmlDoc, xmlEleSource, tagNom, valeur, xmlns)
 
         tagNom = "DATEDOCUMENT"
-        titre = String.Empty
+        valeur = String.Empty
         Dim dateDoc As DateTime
         ' DateTime.MinValue marks an unset date, which is written as blank. ToShortDateString and
         ' the ToString calls below use the current culture, so the text depends on the machine
         ' running the export.
         If objFichier.DateDuDocument > DateTime.MinValue Then
             dateDoc = objFichier.DateDuDocument
-            titre = dateDoc.ToShortDateString
+            valeur = dateDoc.ToShortDateString
         End If
-        Add_XmlElement(prefix, xmlDoc, xmlEleSource, tagNom, titre, xmlns)
+        Add_XmlElement(prefix, xmlDoc, xmlEleSource, tagNom, valeur, xmlns)
 
 
         tagNom = "CREELE"
@@ -618,11 +618,11 @@ Public Class frm_massiveExport
         Add_XmlElement(prefix, xmlDoc, xmlEleSource, tagNom, valNom, xmlns)
 
         tagNom = "NODOSSIER"
-        Dim titre As String = String.Empty
+        Dim valeur As String = String.Empty
         If objEmail.CalendrierConservation IsNot Nothing Then
-            titre = objEmail.CalendrierConservation.CalendrierCodeClassComplet
+            valeur = objEmail.CalendrierConservation.CalendrierCodeClassComplet
         End If
-        Add_XmlElement(prefix, xmlDoc, xmlEleSource, tagNom, titre, xmlns)
+        Add_XmlElement(prefix, xmlDoc, xmlEleSource, tagNom, valeur, xmlns)
 
         tagNom = "TITRE"
         Add_XmlElement(prefix, xmlDoc, xmlEleSource, tagNom, objEmail.Titre, xmlns)
@@ -631,20 +631,20 @@ Public Class frm_massiveExport
         Add_XmlElement(prefix, xmlDoc, xmlEleSource, tagNom, objEmail.description, xmlns)
 
         tagNom = "CODEUNITADM"
-        titre = String.Empty
+        valeur = String.Empty
         If objEmail.IdUniteAdministrative <> 0 Then
-            titre = UniteAdministrative.GetUniteAdministrative(objSession, objEmail.IdUniteAdministrative).Code
+            valeur = UniteAdministrative.GetUniteAdministrative(objSession, objEmail.IdUniteAdministrative).Code
         End If
-        Add_XmlElement(prefix, xmlDoc, xmlEleSource, tagNom, titre, xmlns)
+        Add_XmlElement(prefix, xmlDoc, xmlEleSource, tagNom, valeur, xmlns)
 
         tagNom = "DATEDOCUMENT"
-        titre = String.Empty
+        valeur = String.Empty
         Dim dateDoc As DateTime
         If objEmail.DateDuDocument > DateTime.MinValue Then
             dateDoc = objEmail.DateDuDocument
-            titre = dateDoc.ToShortDateString
+            valeur = dateDoc.ToShortDateString
         End If
-        Add_XmlElement(prefix, xmlDoc, xmlEleSource, tagNom, titre, xmlns)
+        Add_XmlElement(prefix, xmlDoc, xmlEleSource, tagNom, valeur, xmlns)
 
 
         tagNom = "CREELE"
