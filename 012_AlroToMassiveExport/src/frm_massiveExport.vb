@@ -1581,11 +1581,11 @@ Public Class frm_massiveExport
     ''' still descended into, so checked nodes below them are found.
     ''' </summary>
     Private Sub GetCheckedNodes(levelNodes As RadTreeNodeCollection)
-        For Each leafNode As RadTreeNode In levelNodes
-            If leafNode.Checked Then
-                m_CheckedNodes.Add(leafNode)
+        For Each node As RadTreeNode In levelNodes
+            If node.Checked Then
+                m_CheckedNodes.Add(node)
             End If
-            GetCheckedNodes(leafNode.Nodes)
+            GetCheckedNodes(node.Nodes)
         Next
     End Sub
 
