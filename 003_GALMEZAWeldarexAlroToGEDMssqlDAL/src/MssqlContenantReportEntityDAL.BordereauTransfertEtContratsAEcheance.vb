@@ -368,13 +368,13 @@ Partial Public Class MssqlContenantReportEntityDAL : Inherits MssqlObjetDAL : Im
                             ' non-empty other rule adds the extra "Autre" line. That line
                             ' takes a place on the page, hence the extra count.
                             If Not addForResp AndAlso Not oReturnValue(oReturnValue.Count - 1).AutreRegle = String.Empty Then
-                                ' 20110425 CR6486 Auparavant s'il y'avait une autre regle, elle n'apparaissait jamais au rapport car  elle ne faisait pas de lignes de détails (comprend une autre regle qui est dans RegleConservation)
+                                ' 20110425 Auparavant s'il y'avait une autre regle, elle n'apparaissait jamais au rapport car  elle ne faisait pas de lignes de détails (comprend une autre regle qui est dans RegleConservation)
                                 'rajouter une 2ème ligne du contenant avec la rgr autre regle dans règle
                                 Dim oGedObjet As New ContenantReportEntity
                                 oGedObjet.NoContenant = oReturnValue(oReturnValue.Count - 1).NoContenant
                                 DirectCast(oGedObjet, GEDObjet).CodeUniteAdministrative = DirectCast(oReturnValue(oReturnValue.Count - 1), GEDObjet).CodeUniteAdministrative
                                 oGedObjet.RegleConservation = "Autre"
-                                ' CR 4934 --- le titre de l'objet n'était pas passé (la copie de la ligne se faisait dans une autre ligne de code)
+                                ' le titre de l'objet n'était pas passé (la copie de la ligne se faisait dans une autre ligne de code)
                                 oGedObjet.TitreObjet = oReturnValue(oReturnValue.Count - 1).TitreObjet
                                 oGedObjet.CodeClassification = oReturnValue(oReturnValue.Count - 1).CodeClassification
                                 oGedObjet.NumeroSequence = oReturnValue(oReturnValue.Count - 1).NumeroSequence
@@ -483,13 +483,13 @@ Partial Public Class MssqlContenantReportEntityDAL : Inherits MssqlObjetDAL : Im
                             totalNbrEnreg = oReturnValue.Count - 1
 
                             If Not addForResp AndAlso Not oReturnValue(oReturnValue.Count - 1).AutreRegle = String.Empty Then
-                                ' 20110425 CR6486 Auparavant s'il y'avait une autre regle, elle n'apparaissait jamais au rapport car  elle ne faisait pas de lignes de détails (comprend une autre regle qui est dans RegleConservation)
+                                ' 20110425 Auparavant s'il y'avait une autre regle, elle n'apparaissait jamais au rapport car  elle ne faisait pas de lignes de détails (comprend une autre regle qui est dans RegleConservation)
                                 'rajouter une 2ème ligne du contenant avec la rgr autre regle dans règle
                                 Dim oGedObjet As New ContenantReportEntity
                                 oGedObjet.NoContenant = oReturnValue(oReturnValue.Count - 1).NoContenant
                                 DirectCast(oGedObjet, GEDObjet).CodeUniteAdministrative = DirectCast(oReturnValue(oReturnValue.Count - 1), GEDObjet).CodeUniteAdministrative
                                 oGedObjet.RegleConservation = "Autre"
-                                ' CR 4934 --- le titre de l'objet n'était pas passé (la copie de la ligne se faisait dans une autre ligne de code)
+                                ' le titre de l'objet n'était pas passé (la copie de la ligne se faisait dans une autre ligne de code)
                                 oGedObjet.TitreObjet = oReturnValue(oReturnValue.Count - 1).TitreObjet
                                 oGedObjet.CodeClassification = oReturnValue(oReturnValue.Count - 1).CodeClassification
                                 oGedObjet.NumeroSequence = oReturnValue(oReturnValue.Count - 1).NumeroSequence
