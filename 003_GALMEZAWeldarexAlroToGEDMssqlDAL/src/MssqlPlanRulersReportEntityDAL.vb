@@ -1437,11 +1437,9 @@ Public Class MssqlPlanRulersReportEntityDAL
                 objReportItem.RegleIsConfidentiel = String.Empty
             End If
 
-            'REQ00056014 - debut
             If Not .IsDBNull(82) Then
                 objReportItem.TitreRecueil = EncodeString(.GetString(82))
             End If
-            'REQ00056014 - fin
 
             'RECUEIL ID
 
