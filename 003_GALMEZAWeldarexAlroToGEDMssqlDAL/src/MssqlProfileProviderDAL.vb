@@ -714,7 +714,7 @@ Public Class MssqlProfileProviderDAL
                 record.IsTasksGrantDelete = MssqlCommun.SetBooleanFromChar(BaseDAL.EncodeString(.GetString(17)))
             End If
 
-            '//43832 Gestion des etat et des tasks
+            'Gestion des etat et des tasks
             If Not .IsDBNull(18) Then
                 record.IsStateActiveGrant = MssqlCommun.SetBooleanFromChar(BaseDAL.EncodeString(.GetString(18)))
             End If
