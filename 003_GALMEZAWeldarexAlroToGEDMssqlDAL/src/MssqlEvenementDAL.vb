@@ -424,7 +424,6 @@ Public Class MssqlEvenementDAL
         End Get
     End Property
 
-    'Itération 7800
     Public Function GetHistoriqueEvenements(ByVal idConvention As Long, ByVal TypesObjet As List(Of Integer), ByVal TypesEven As List(Of Integer), ByVal Usagers As String, ByVal dateModifDe As DateTime, ByVal dateModifA As DateTime, ByVal maxResults As Long, ByVal idList As List(Of Long)) As SortableBindingList(Of Evenement) Implements IEvenementDAL.GetHistoriqueEvenements
         ' Everything before the Try builds the command. A failure there, such as a Nothing
         ' list, propagates as is: it is not logged and not wrapped in DALException.
