@@ -179,13 +179,13 @@ Public Class MssqlObjetVerrouDAL
                 With dbdatareader
                     parResult = New ObjetVerrou()
                     If Not .IsDBNull(0) Then
-                        parResult.ObjetID = CType(.GetInt64(0), Long)
+                        parResult.ObjetID = .GetInt64(0)
                     End If
                     If Not .IsDBNull(1) Then
                         parResult.VerrouillePar = BaseDAL.EncodeString(.GetString(1))
                     End If
                     If Not .IsDBNull(2) Then
-                        parResult.VerrouilleLe = CType(.GetDateTime(2), Date)
+                        parResult.VerrouilleLe = .GetDateTime(2)
                     End If
                 End With
             End If
@@ -293,13 +293,13 @@ Public Class MssqlObjetVerrouDAL
         Dim parResult As New ObjetVerrou()
         With objReader
             If Not .IsDBNull(0) Then
-                parResult.ObjetID = CType(.GetInt64(0), Long)
+                parResult.ObjetID = .GetInt64(0)
             End If
             If Not .IsDBNull(1) Then
                 parResult.VerrouillePar = BaseDAL.EncodeString(.GetString(1))
             End If
             If Not .IsDBNull(2) Then
-                parResult.VerrouilleLe = CType(.GetDateTime(2), Date)
+                parResult.VerrouilleLe = .GetDateTime(2)
             End If
         End With
         Return parResult

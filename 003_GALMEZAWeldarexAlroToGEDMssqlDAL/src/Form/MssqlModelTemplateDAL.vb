@@ -386,9 +386,9 @@ Public Class MssqlModelTemplateDAL
             ' GetDecimal only succeeds if TYPETEMPLATE is stored as a decimal or numeric column.
             ' With an int column, it throws InvalidCastException.
             If Not .IsDBNull(7) Then monModele.TypeTemplate = CType(.GetDecimal(7), TemplateTypeEnum)
-            If Not .IsDBNull(8) Then monModele.InContinuous = CType(.GetBoolean(8), Boolean)
+            If Not .IsDBNull(8) Then monModele.InContinuous = .GetBoolean(8)
             If Not .IsDBNull(9) Then monModele.Language = EncodeString(.GetString(9))
-            If Not .IsDBNull(10) Then monModele.UseRtfTitle = CType(.GetBoolean(10), Boolean)
+            If Not .IsDBNull(10) Then monModele.UseRtfTitle = .GetBoolean(10)
 
             If Not .IsDBNull(11) Then monModele.ObjectTitle = EncodeString(.GetString(11))
 
