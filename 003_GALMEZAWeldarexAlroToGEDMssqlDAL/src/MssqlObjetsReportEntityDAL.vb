@@ -1311,12 +1311,12 @@ Public Class MssqlObjetsReportEntityDAL
                 ' ObjTypeExemplaire unset; only NULL gives "".
                 Select Case typeRapport
                     Case "Bordereau"
-                        Dim expmlaire As Decimal = .GetDecimal(6)
+                        Dim exemplaireCode As Decimal = .GetDecimal(6)
 
 
-                        If expmlaire = 1 Then
+                        If exemplaireCode = 1 Then
                             objObjetEntity.ObjTypeExemplaire = "S"
-                        ElseIf expmlaire = 2 Then
+                        ElseIf exemplaireCode = 2 Then
                             objObjetEntity.ObjTypeExemplaire = "P"
                         End If
 
@@ -1872,11 +1872,11 @@ Public Class MssqlObjetsReportEntityDAL
             End Select
 
             If Not .IsDBNull(30) Then
-                Dim expmlaire As Decimal = .GetDecimal(30)
+                Dim exemplaireCode As Decimal = .GetDecimal(30)
 
-                If expmlaire = 1 Then
+                If exemplaireCode = 1 Then
                     objObjetEntity.ObjTypeExemplaire = "S"
-                ElseIf expmlaire = 2 Then
+                ElseIf exemplaireCode = 2 Then
                     objObjetEntity.ObjTypeExemplaire = "P"
                 End If
             Else
