@@ -627,7 +627,7 @@ Public Class MssqlContenuSommaireDAL
     Private Function FormatUnitAdmSecurityString(ByVal securUnitAdmList As List(Of Long), ByVal confidentialityLevelList As List(Of Integer), ByVal securUnitAdmGrantReadList As List(Of Long)) As String
         Dim securunitCountMax As Integer
         Dim unitSecurity As StringBuilder = New StringBuilder()
-        Dim comfidentialityLevel, index As Integer
+        Dim confidentialityLevel, index As Integer
         securunitCountMax = confidentialityLevelList.Count
         unitSecurity.Append(" AND (objet.IDUNITEADMINISTRATIVE IS NULL")
         For Each unitId As Long In securUnitAdmGrantReadList
@@ -636,15 +636,15 @@ Public Class MssqlContenuSommaireDAL
                 unitSecurity.Append(" OR (objet.IDUNITEADMINISTRATIVE=" & unitId.ToString())
                 ' When confidentialityLevelList is empty, no granted unit gets a level cap.
                 If (securunitCountMax > 0) Then
-                    comfidentialityLevel = -1
+                    confidentialityLevel = -1
                     ' A granted unit missing from securUnitAdmList, or one with a negative
                     ' level, gets no confidentiality cap.
                     index = securUnitAdmList.IndexOf(unitId)
                     If (index > -1) Then
-                        comfidentialityLevel = confidentialityLevelList.Item(index)
+                        confidentialityLevel = confidentialityLevelList.Item(index)
                     End If
-                    If (comfidentialityLevel > -1) Then
-                        unitSecurity.Append(" AND (objet.CONFIDENTIALITYLEVEL IS NULL OR objet.CONFIDENTIALITYLEVEL <=" & comfidentialityLevel.ToString() & ")")
+                    If (confidentialityLevel > -1) Then
+                        unitSecurity.Append(" AND (objet.CONFIDENTIALITYLEVEL IS NULL OR objet.CONFIDENTIALITYLEVEL <=" & confidentialityLevel.ToString() & ")")
                     End If
                 End If
 
@@ -679,7 +679,7 @@ Public Class MssqlContenuSommaireDAL
         Dim icmd As IDbCommand = MyTableConfiguration.Handler(Function() Me.Session.Connection.CreateCommand, "ObtenirListeLocalisationEtenduePar")
         ' Counts non-deleted entries only, using the same objet join as the lists.
         icmd.CommandText = Me.selectCountClause & ", objet WHERE idcontenusommaire = objet.id AND Supprime <> 'O' AND IDCONTENANT = @idcontenant "
-        Dim cout As Long = 0
+        Dim resultCount As Long = 0
         Me.Session.BindToTransaction(icmd)
 
         Dim ptr As IDataParameter
@@ -690,14 +690,14 @@ Public Class MssqlContenuSommaireDAL
         icmd.Parameters.Add(ptr)
         ' COUNT(*) always yields one row. The parse guard keeps the result at 0 if the scalar
         ' cannot be read as a Long.
-        If Not Long.TryParse(icmd.ExecuteScalar().ToString(), cout) Then
-            cout = 0
+        If Not Long.TryParse(icmd.ExecuteScalar().ToString(), resultCount) Then
+            resultCount = 0
         End If
 
         If icmd IsNot Nothing Then
             icmd.Dispose()
         End If
-        Return cout
+        Return resultCount
     End Function
 
     ''' <summary>
