@@ -203,7 +203,7 @@ Public Class MssqlMetadataInstanceDAL
     ''' value is returned once: stored values A, A, B give [A].
     ''' </summary>
     Public Function FetchValeurInstanceMetadonnee(ByVal titre As String, ByVal convention As Long) As System.Collections.Generic.List(Of String) Implements GED.DAL.IMetadataInstanceDAL.FetchValeurInstanceMetadonnee
-        Dim lstValeurDoulons As New List(Of String)
+        Dim lstValeurDoublons As New List(Of String)
         'avec count(*) > 1 c'est possible que comboboxMetadata ==True
         Dim strSelect As String = "select P.valeure from" &
         " (SELECT  valeure,(select count(*) from objet_ref where (id_objet1 = idobjetproprietaire or id_objet2 = idobjetproprietaire) and typeref = 4) as cntRef FROM ged_instanceMetadonnee inner join objet on objet.id = idobjetproprietaire WHERE  objet.idconvention = @convention and ged_instanceMetadonnee.titre = @titre and valeure is not null) P" &
@@ -228,7 +228,7 @@ Public Class MssqlMetadataInstanceDAL
                     strValeur = EncodeString(objReader.GetString(0))
                 End If
                 If strValeur <> "NULL" Then
-                    lstValeurDoulons.Add(strValeur)
+                    lstValeurDoublons.Add(strValeur)
                 End If
             Loop
         Catch oEx As Exception
@@ -246,7 +246,7 @@ Public Class MssqlMetadataInstanceDAL
             End If
 
         End Try
-        Return lstValeurDoulons
+        Return lstValeurDoublons
     End Function
 
     ''' <summary>
