@@ -294,9 +294,9 @@ Public Class MssqlUniteAdministrativeDAL
             reader = aCommand.ExecuteReader()
 
             While reader.Read()
-                Dim nouveleUnite As UniteAdministrative = CreateUniteAdminisFromDataReader(reader)
+                Dim nouvelleUnite As UniteAdministrative = CreateUniteAdminisFromDataReader(reader)
 
-                liste.Add(nouveleUnite)
+                liste.Add(nouvelleUnite)
             End While
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'GetListe'", ex)
