@@ -440,20 +440,20 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
     ''' not listed keeps the empty code, and a non-empty code is returned unchanged.
     ''' </summary>
     Public Function GetDelaiCodeEmpty(ByVal code As String, ByVal type As DelaisType) As String
-        Dim codeNotEmpety As String = code
+        Dim codeNotEmpty As String = code
         ' With VB string comparison, a Nothing code also equals String.Empty, so it gets a
         ' placeholder as well.
         If code = String.Empty Then
             Select Case type
                 Case DelaisType.VERIFICATION
-                    codeNotEmpety = "777"
+                    codeNotEmpty = "777"
                 Case DelaisType.VIGUEUR
-                    codeNotEmpety = "888"
+                    codeNotEmpty = "888"
                 Case DelaisType.MISEAJOUR
-                    codeNotEmpety = "999"
+                    codeNotEmpty = "999"
             End Select
         End If
-        Return codeNotEmpety
+        Return codeNotEmpty
     End Function
 
 #End Region
