@@ -774,8 +774,8 @@ Public Class MssqlCirculationReportEntityDAL
 
 					'Si typereservation<>tous
 					Dim IsFound As Boolean = False
-					Dim strBuiderEtatCirculation As New StringBuilder()
-					strBuiderEtatCirculation.Append(" AND SYGID_CIRCULATION.RESERVATIONEMPRUNT in (")
+					Dim strBuilderEtatCirculation As New StringBuilder()
+					strBuilderEtatCirculation.Append(" AND SYGID_CIRCULATION.RESERVATIONEMPRUNT in (")
 					For Each EtatCirculationstr As String In etatCirculation
 						If EtatCirculationstr <> "" And EtatCirculationstr <> Nothing And EtatCirculationstr <> "Tous" Then
 							Select Case EtatCirculationstr
@@ -783,19 +783,19 @@ Public Class MssqlCirculationReportEntityDAL
 								' GetCirculationReport also knows "Retour" and "Annulation",
 								' and GetStatsEmprunt matches "Annulé" for 'A'.
 								Case "Emprunt"
-									strBuiderEtatCirculation.Append("'E'")
+									strBuilderEtatCirculation.Append("'E'")
 								Case "Réservation"
-									strBuiderEtatCirculation.Append("'R'")
+									strBuilderEtatCirculation.Append("'R'")
 							End Select
-							strBuiderEtatCirculation.Append(",")
+							strBuilderEtatCirculation.Append(",")
 							IsFound = True
 						End If
 					Next
 
 					If IsFound Then
-						strBuiderEtatCirculation.Remove(strBuiderEtatCirculation.Length - 1, 1)
-						strBuiderEtatCirculation.Append(") ")
-						oCommand.CommandText += strBuiderEtatCirculation.ToString()
+						strBuilderEtatCirculation.Remove(strBuilderEtatCirculation.Length - 1, 1)
+						strBuilderEtatCirculation.Append(") ")
+						oCommand.CommandText += strBuilderEtatCirculation.ToString()
 					End If
 
 					'Si chkEtat.checked = true alors :
