@@ -45,8 +45,7 @@ Public Class MssqlDossierVirtuelReportEntityDAL : Inherits MssqlObjetDAL : Imple
     ''' <returns>le dataset </returns>
     Public Function GetDossierVirtuelLabel(ByVal oSession As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession, ByVal idConvention As Long,
     ByVal Choix As String, ByVal deCode As String, ByVal aCode As String, ByVal seqDe As String, ByVal seqA As String, ByVal selectionMult As List(Of String), LabelPosition As Integer) As List(Of DossierVirtuelReportEntity) Implements IDossierVirtuelReportEntityDAL.GetDossierVirtuelLabel
-        Dim objDossierVirtuellList As New List(Of DossierVirtuelReportEntity)
-        Dim objDossierVirtuellEntity As DossierVirtuelReportEntity
+        Dim objDossierVirtuelList As New List(Of DossierVirtuelReportEntity)
         Dim objCommand As New SqlCommand
         Dim reader As SqlDataReader = Nothing
         Dim EmptyLine As Boolean = True
@@ -157,11 +156,11 @@ Public Class MssqlDossierVirtuelReportEntityDAL : Inherits MssqlObjetDAL : Imple
                     For i = 1 To LabelPosition
                         ' A blank entry reads no column from the current row. Only OSession is
                         ' set, and the text fields are left empty.
-                        objDossierVirtuellList.Add(CreateDossierVirtuelFromDataReader(oSession, reader, True))
+                        objDossierVirtuelList.Add(CreateDossierVirtuelFromDataReader(oSession, reader, True))
                     Next
                     EmptyLine = False
                 End If
-                objDossierVirtuellList.Add(CreateDossierVirtuelFromDataReader(oSession, reader, False))
+                objDossierVirtuelList.Add(CreateDossierVirtuelFromDataReader(oSession, reader, False))
             End While
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'GetDossierVirtuelLabel'", ex)
@@ -179,7 +178,7 @@ Public Class MssqlDossierVirtuelReportEntityDAL : Inherits MssqlObjetDAL : Imple
             End If
         End Try
 
-        Return objDossierVirtuellList
+        Return objDossierVirtuelList
     End Function
 
     ''' <summary>
