@@ -193,13 +193,13 @@ Public Class MssqlUniciteMetadonneeDAL
     Sub DeleteGroupeUniciteMetadonnee(ByVal groupID As Long) Implements IUniciteMetadonneeDAL.DeleteGroupeUniciteMetadonnee
         Dim sql As String = "DELETE FROM GED_GRPUNICITEMETADONNEE WHERE id = @groupID"
         Dim cmd As SqlCommand = Nothing
-        Dim mustRestoreRwRwTransactionState As Boolean
+        Dim transactionStartedHere As Boolean
 
         ' A transaction is opened only when none is active. A caller's transaction is left for
         ' the caller to commit or roll back, and this delete then joins it. Because this check
         ' sits outside the Try, a failure in BeginTransaction reaches the caller unwrapped.
         If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-            mustRestoreRwRwTransactionState = True
+            transactionStartedHere = True
             Session.BeginTransaction()
         End If
 
@@ -211,14 +211,14 @@ Public Class MssqlUniciteMetadonneeDAL
             cmd.ExecuteNonQuery()
 
             ' Commit only the transaction this method opened itself.
-            If mustRestoreRwRwTransactionState Then
+            If transactionStartedHere Then
                 Session.CommitTransaction()
             End If
 
         Catch ex As Exception
             ' Roll back only what this method opened; a caller's transaction stays open for
             ' the caller to handle.
-            If mustRestoreRwRwTransactionState Then
+            If transactionStartedHere Then
                 Session.RollbackTransaction()
             End If
 
@@ -234,12 +234,12 @@ Public Class MssqlUniciteMetadonneeDAL
     Sub AddModelToGroup(ByVal groupeMetadonneeID As Long, ByVal modeleMetadonneeID As Long) Implements IUniciteMetadonneeDAL.AddModelToGroup
 
         Dim cmd As SqlCommand = Nothing
-        Dim mustRestoreRwRwTransactionState As Boolean = False
+        Dim transactionStartedHere As Boolean = False
         Try
             ' Unlike the delete, this check sits inside the Try, so a failure to begin the
             ' transaction is also reported as a DALException.
             If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-                mustRestoreRwRwTransactionState = True
+                transactionStartedHere = True
                 Session.BeginTransaction()
             End If
 
@@ -249,14 +249,14 @@ Public Class MssqlUniciteMetadonneeDAL
             MssqlCommun.AddParamToCommand(cmd, "idModele", SqlDbType.BigInt, modeleMetadonneeID)
             cmd.ExecuteNonQuery()
 
-            If mustRestoreRwRwTransactionState Then
+            If transactionStartedHere Then
                 Session.CommitTransaction()
             End If
 
         Catch ex As Exception
             ' The flag is set to True only after the check, so an exception before it never
             ' triggers a rollback.
-            If mustRestoreRwRwTransactionState Then
+            If transactionStartedHere Then
                 Session.RollbackTransaction()
             End If
             m_logger.Error("Erreur à l'exécution de la fonction AddModelToGroup'", ex)
