@@ -43,13 +43,13 @@ Public Class MssqlSourceSharePointDAL : Inherits BaseDAL : Implements ISourceSha
   Private Sub DeleteSourceSharePoint(ByVal id As Long) Implements ISourceSharePointDAL.DeleteSourceSharePoint
     Const SQLDELETE As String = "DELETE FROM SP_SOURCE_IMPORTATION WHERE id = @id"
     Dim cmd As SqlCommand = Nothing
-    Dim myTransactionQui As Boolean
+    Dim transactionStartedHere As Boolean
 
     ' A transaction is opened only when none is active, and only then is it committed or rolled
     ' back here. Inside a caller's transaction, the caller decides the outcome and this method
     ' only rethrows.
     If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
-      myTransactionQui = True
+      transactionStartedHere = True
       Session.BeginTransaction()
     End If
 
@@ -62,12 +62,12 @@ Public Class MssqlSourceSharePointDAL : Inherits BaseDAL : Implements ISourceSha
       MssqlCommun.AddParamToCommand(cmd, "id", SqlDbType.BigInt, id)
       ' Deleting an id that does not exist affects zero rows and raises no error.
       cmd.ExecuteNonQuery()
-      If (myTransactionQui) Then
+      If (transactionStartedHere) Then
         Session.CommitTransaction()
       End If
 
     Catch ex As Exception
-      If (myTransactionQui) Then
+      If (transactionStartedHere) Then
         Session.RollbackTransaction()
       End If
       m_logger.Error("Erreur à l'exécution de la fonction 'DeleteSourceSharePoint'", ex)
