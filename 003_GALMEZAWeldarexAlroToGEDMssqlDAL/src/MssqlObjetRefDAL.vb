@@ -296,7 +296,7 @@ Public Class MssqlObjetRefDAL
                     ' TypeRef is overwritten on the caller's own object before the insert
                     ' runs, so the caller sees the new value even if the insert then fails and
                     ' is rolled back.
-                    .TypeRef = 3
+                    .TypeRef = ObjetRefTypes.TaskObjectReference
                 End If
                 MssqlCommun.AddParamToCommand(cmd, "typeRef", System.Data.SqlDbType.BigInt, .TypeRef)
                 MssqlCommun.AddParamToCommand(cmd, "includeindiary", System.Data.SqlDbType.Char, MssqlCommun.GetCharFromBoolean(.IsIncludeInDiary))

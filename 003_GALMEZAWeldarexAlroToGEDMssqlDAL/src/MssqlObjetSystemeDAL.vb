@@ -1310,7 +1310,7 @@ Public Class MssqlObjetSystemeDAL
                     Dim objRefList As ObjetRefList = ObjetRef.GetObjetRefBiDirection(Me.Session, gedObj.ID)
                     If objRefList.Count > 0 Then
                         For Each oRef As ObjetRef In objRefList
-                            If oRef.TypeRef = Convert.ToInt16(3) Then
+                            If oRef.TypeRef = ObjetRefTypes.TaskObjectReference Then
                                 includeobj = False
                                 Exit For
                             End If
