@@ -358,14 +358,14 @@ Public Class MssqlPermissiveSecurityDAL
                 Dim user As UserData = UserData.GetUser(openedSession, String.Empty, security.IdUser, 0, False)
                 If user IsNot Nothing Then
                     security.Identite = user.UserName
-                    security.TypeIdentite = 0
+                    security.TypeIdentite = PermissiveSecurity.IdentiteType.USAGER
                 End If
                 'Je charge les informations relatives au groupe
             ElseIf security.IdGroup > 0 Then
                 Dim group As Groupe = GALMEZA.Weldarex.AlroTo.GED.Groupe.GetGroupeSimple(security.IdGroup, openedSession)
                 If group IsNot Nothing Then
                     security.Identite = group.Nom
-                    security.TypeIdentite = 1
+                    security.TypeIdentite = PermissiveSecurity.IdentiteType.GROUPE
                 End If
             End If
             Dim objetGed As GEDObjet = ObjetSysteme.GetObjetSimple(security.ObjectId, openedSession)
