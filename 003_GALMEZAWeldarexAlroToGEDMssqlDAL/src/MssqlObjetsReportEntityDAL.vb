@@ -1314,17 +1314,17 @@ Public Class MssqlObjetsReportEntityDAL
                         Dim exemplaireCode As Decimal = .GetDecimal(6)
 
 
-                        If exemplaireCode = 1 Then
+                        If exemplaireCode = ExemplaireTypes.SECONDAIRE Then
                             objObjetEntity.ObjTypeExemplaire = "S"
-                        ElseIf exemplaireCode = 2 Then
+                        ElseIf exemplaireCode = ExemplaireTypes.PRIMAIRE Then
                             objObjetEntity.ObjTypeExemplaire = "P"
                         End If
 
                     Case "Résumé"
                         Dim exemplaire As Decimal = .GetDecimal(6)
-                        If exemplaire = 1 Then
+                        If exemplaire = ExemplaireTypes.SECONDAIRE Then
                             objObjetEntity.ObjTypeExemplaire = "S - Secondaire"
-                        ElseIf exemplaire = 2 Then
+                        ElseIf exemplaire = ExemplaireTypes.PRIMAIRE Then
                             objObjetEntity.ObjTypeExemplaire = "P - Principal"
                         End If
                 End Select
@@ -1637,9 +1637,9 @@ Public Class MssqlObjetsReportEntityDAL
 
             If Not .IsDBNull(6) Then
                 Dim exemplaire As Decimal = .GetDecimal(6)
-                If exemplaire = 1 Then
+                If exemplaire = ExemplaireTypes.SECONDAIRE Then
                     objObjetEntity.ObjTypeExemplaire = "S"
-                ElseIf exemplaire = 2 Then
+                ElseIf exemplaire = ExemplaireTypes.PRIMAIRE Then
                     objObjetEntity.ObjTypeExemplaire = "P"
                 End If
             Else
@@ -1726,9 +1726,9 @@ Public Class MssqlObjetsReportEntityDAL
 
             If Not .IsDBNull(6) Then
                 Dim exemplaire As Decimal = .GetDecimal(6)
-                If exemplaire = 1 Then
+                If exemplaire = ExemplaireTypes.SECONDAIRE Then
                     objObjetEntity.ObjTypeExemplaire = "S"
-                ElseIf exemplaire = 2 Then
+                ElseIf exemplaire = ExemplaireTypes.PRIMAIRE Then
                     objObjetEntity.ObjTypeExemplaire = "P"
                 End If
             Else
@@ -1874,9 +1874,9 @@ Public Class MssqlObjetsReportEntityDAL
             If Not .IsDBNull(30) Then
                 Dim exemplaireCode As Decimal = .GetDecimal(30)
 
-                If exemplaireCode = 1 Then
+                If exemplaireCode = ExemplaireTypes.SECONDAIRE Then
                     objObjetEntity.ObjTypeExemplaire = "S"
-                ElseIf exemplaireCode = 2 Then
+                ElseIf exemplaireCode = ExemplaireTypes.PRIMAIRE Then
                     objObjetEntity.ObjTypeExemplaire = "P"
                 End If
             Else
