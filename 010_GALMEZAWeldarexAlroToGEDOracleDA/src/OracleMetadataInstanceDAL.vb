@@ -645,7 +645,7 @@ Public Class OracleMetadataInstanceDAL
             Session.BeginTransaction()
         End If
         Try
-            'Seulement pour les objet de type task : DOS-1440
+            ' Skips the instances owned by descriptive records (objet type 14, GEDObjetTypes.FicheDescriptive).
             sqlUpdate = "UPDATE " & TABLE_METADATAINSTANCE & " SET titre=:NouveauTitre, TYPE=:newType, IDMODELEMETADONNEE=:newIdModel WHERE titre=:AncienTitre And idobjetproprietaire in (select id from objet where type <> 14)"
             objCommand = OracleCommon.CreateOracleTextCommand(sqlUpdate, DataSourceConnection)
             Session.BindToTransaction(objCommand)
