@@ -110,8 +110,6 @@ Public Class OracleContenuDetailleDAL
     End Sub
 
     Public Function ObtenirListeContenuDetailleParContenant(ByVal idContenant As Long) As System.Collections.Generic.List(Of ContenuDetaille) Implements IContenuDetailleDAL.ObtenirListeContenuDetailleParContenant
-        Dim alist As List(Of ContenuDetaille)
-
         Dim acommand As IDbCommand = MyTableConfiguration.Handler(Of IDbCommand)(New Throwable(Of IDbCommand)(AddressOf Session.Connection.CreateCommand), "ObtenirListeLocalisationEtenduePar")
         Session.BindToTransaction(acommand)
 
@@ -128,9 +126,7 @@ Public Class OracleContenuDetailleDAL
         acommand.Parameters.Add(param)
 
         ' ObtenirItems disposes the command it is given.
-        alist = ObtenirItems(acommand)
-
-        Return alist
+        Return ObtenirItems(acommand)
     End Function
 
     Public Sub Supprimer(ByVal oContenu As ContenuDetaille) Implements IContenuDetailleDAL.Supprimer
