@@ -364,11 +364,11 @@ Public Class OracleDelaisConservationDAL
 
             ' This must run before the four audit parameters below, because they read CreerLe,
             ' CreerPar, ModifieLe and ModifiePar from the entity it has just filled.
-            CType(result, GEDEntite).ModifyDateCreeUserProperties()
-            OracleCommon.AddParamToCommand(cmd, "Creele", OracleDbType.TimeStamp, CType(result, GEDEntite).CreerLe)
-            OracleCommon.AddParamToCommand(cmd, "CreerPar", OracleDbType.Varchar2, CType(result, GEDEntite).CreerPar)
-            OracleCommon.AddParamToCommand(cmd, "Modifiele", OracleDbType.TimeStamp, CType(result, GEDEntite).ModifieLe)
-            OracleCommon.AddParamToCommand(cmd, "ModifierPar", OracleDbType.Varchar2, CType(result, GEDEntite).ModifiePar)
+            result.ModifyDateCreeUserProperties()
+            OracleCommon.AddParamToCommand(cmd, "Creele", OracleDbType.TimeStamp, result.CreerLe)
+            OracleCommon.AddParamToCommand(cmd, "CreerPar", OracleDbType.Varchar2, result.CreerPar)
+            OracleCommon.AddParamToCommand(cmd, "Modifiele", OracleDbType.TimeStamp, result.ModifieLe)
+            OracleCommon.AddParamToCommand(cmd, "ModifierPar", OracleDbType.Varchar2, result.ModifiePar)
 
             ' IDRETURN is added last, after every input parameter, to match the position of
             ' :IDRETURN at the end of the block, since this command binds by position. After
@@ -477,9 +477,9 @@ Public Class OracleDelaisConservationDAL
 
             ' This must run before ModifieLe and ModifiePar are read for the two parameters
             ' below.
-            CType(ObjDelaisConservation, GEDEntite).ModifyDateModifUserProperties()
-            OracleCommon.AddParamToCommand(cmd, "Modifiele", OracleDbType.TimeStamp, CType(ObjDelaisConservation, GEDEntite).ModifieLe)
-            OracleCommon.AddParamToCommand(cmd, "ModifierPar", OracleDbType.Varchar2, CType(ObjDelaisConservation, GEDEntite).ModifiePar)
+            ObjDelaisConservation.ModifyDateModifUserProperties()
+            OracleCommon.AddParamToCommand(cmd, "Modifiele", OracleDbType.TimeStamp, ObjDelaisConservation.ModifieLe)
+            OracleCommon.AddParamToCommand(cmd, "ModifierPar", OracleDbType.Varchar2, ObjDelaisConservation.ModifiePar)
 
             ' An Id with no matching row updates nothing and raises no error.
             cmd.ExecuteNonQuery()
@@ -615,16 +615,16 @@ Public Class OracleDelaisConservationDAL
             End If
 
             If Not .IsDBNull(9) Then
-                CType(result, GEDEntite).CreerLe = .GetDateTime(9)
+                result.CreerLe = .GetDateTime(9)
             End If
             If Not .IsDBNull(10) Then
-                CType(result, GEDEntite).CreerPar = EncodeString(.GetString(10))
+                result.CreerPar = EncodeString(.GetString(10))
             End If
             If Not .IsDBNull(11) Then
-                CType(result, GEDEntite).ModifieLe = .GetDateTime(11)
+                result.ModifieLe = .GetDateTime(11)
             End If
             If Not .IsDBNull(12) Then
-                CType(result, GEDEntite).ModifiePar = EncodeString(.GetString(12))
+                result.ModifiePar = EncodeString(.GetString(12))
             End If
         End With
 

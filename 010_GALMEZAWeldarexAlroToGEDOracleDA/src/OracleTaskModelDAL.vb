@@ -410,12 +410,12 @@ Public Class OracleTaskModelDAL
                 ' parameters below read CreerLe, CreerPar, ModifieLe and ModifiePar. Moving
                 ' this call after the bindings would send the values that were there before
                 ' it.
-                CType(newTaskModel, GEDEntite).ModifyDateCreeUserProperties()
+                newTaskModel.ModifyDateCreeUserProperties()
 
-                OracleCommon.AddParamToCommand(objCommand, "Creele", OracleDbType.TimeStamp, CType(newTaskModel, GEDEntite).CreerLe)
-                OracleCommon.AddParamToCommand(objCommand, "CreePar", OracleDbType.Varchar2, CType(newTaskModel, GEDEntite).CreerPar)
-                OracleCommon.AddParamToCommand(objCommand, "Modifiele", OracleDbType.TimeStamp, CType(newTaskModel, GEDEntite).ModifieLe)
-                OracleCommon.AddParamToCommand(objCommand, "ModifiePar", OracleDbType.Varchar2, CType(newTaskModel, GEDEntite).ModifiePar)
+                OracleCommon.AddParamToCommand(objCommand, "Creele", OracleDbType.TimeStamp, newTaskModel.CreerLe)
+                OracleCommon.AddParamToCommand(objCommand, "CreePar", OracleDbType.Varchar2, newTaskModel.CreerPar)
+                OracleCommon.AddParamToCommand(objCommand, "Modifiele", OracleDbType.TimeStamp, newTaskModel.ModifieLe)
+                OracleCommon.AddParamToCommand(objCommand, "ModifiePar", OracleDbType.Varchar2, newTaskModel.ModifiePar)
                 OracleCommon.AddParamToCommand(objCommand, "CourrielMandataire", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.CourrielMandataire))
 
                 ' Date.MinValue stands for "no inactivity date" and is stored as NULL. On
@@ -512,10 +512,10 @@ Public Class OracleTaskModelDAL
                 ' The modification stamps are refreshed before ModifieLe and ModifiePar are
                 ' bound. CreeLe and CreePar are not in this UPDATE and are never changed by
                 ' it.
-                CType(objTaskModel, GEDEntite).ModifyDateModifUserProperties()
+                objTaskModel.ModifyDateModifUserProperties()
 
-                OracleCommon.AddParamToCommand(objCommand, "Modifiele", OracleDbType.TimeStamp, CType(objTaskModel, GEDEntite).ModifieLe)
-                OracleCommon.AddParamToCommand(objCommand, "ModifiePar", OracleDbType.Varchar2, CType(objTaskModel, GEDEntite).ModifiePar)
+                OracleCommon.AddParamToCommand(objCommand, "Modifiele", OracleDbType.TimeStamp, objTaskModel.ModifieLe)
+                OracleCommon.AddParamToCommand(objCommand, "ModifiePar", OracleDbType.Varchar2, objTaskModel.ModifiePar)
                 OracleCommon.AddParamToCommand(objCommand, "CourrielMandataire", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.CourrielMandataire))
 
                 If .InactiveDate = Date.MinValue Then
@@ -718,19 +718,19 @@ Public Class OracleTaskModelDAL
             End If
 
             If Not .IsDBNull(5) Then
-                CType(objTaskModel, GEDEntite).CreerLe = .GetDateTime(5)
+                objTaskModel.CreerLe = .GetDateTime(5)
             End If
 
             If Not .IsDBNull(6) Then
-                CType(objTaskModel, GEDEntite).CreerPar = EncodeString(.GetString(6))
+                objTaskModel.CreerPar = EncodeString(.GetString(6))
             End If
 
             If Not .IsDBNull(7) Then
-                CType(objTaskModel, GEDEntite).ModifieLe = .GetDateTime(7)
+                objTaskModel.ModifieLe = .GetDateTime(7)
             End If
 
             If Not .IsDBNull(8) Then
-                CType(objTaskModel, GEDEntite).ModifiePar = EncodeString(.GetString(8))
+                objTaskModel.ModifiePar = EncodeString(.GetString(8))
             End If
 
             If Not .IsDBNull(9) Then
@@ -786,19 +786,19 @@ Public Class OracleTaskModelDAL
             End If
 
             If Not .IsDBNull(4) Then
-                CType(objTaskModel, GEDEntite).CreerLe = .GetDateTime(4)
+                objTaskModel.CreerLe = .GetDateTime(4)
             End If
 
             If Not .IsDBNull(5) Then
-                CType(objTaskModel, GEDEntite).CreerPar = EncodeString(.GetString(5))
+                objTaskModel.CreerPar = EncodeString(.GetString(5))
             End If
 
             If Not .IsDBNull(6) Then
-                CType(objTaskModel, GEDEntite).ModifieLe = .GetDateTime(6)
+                objTaskModel.ModifieLe = .GetDateTime(6)
             End If
 
             If Not .IsDBNull(7) Then
-                CType(objTaskModel, GEDEntite).ModifiePar = EncodeString(.GetString(7))
+                objTaskModel.ModifiePar = EncodeString(.GetString(7))
             End If
 
             If Not .IsDBNull(8) Then

@@ -233,12 +233,12 @@ Namespace Form
                         OracleCommon.AddParamToCommand(objCmd, "modelTitle", OracleDbType.Varchar2, .ModelTitle)
                         ' The audit values below are read after this call, so whatever it sets on
                         ' the entity is what gets written.
-                        CType(trustModel, BusinessEntity).ModifyDateCreeUserProperties()
+                        trustModel.ModifyDateCreeUserProperties()
 
-                        OracleCommon.AddParamToCommand(objCmd, "Creele", OracleDbType.Date, CType(trustModel, BusinessEntity).CreerLe)
-                        OracleCommon.AddParamToCommand(objCmd, "CreePar", OracleDbType.Varchar2, CType(trustModel, BusinessEntity).CreerPar)
-                        OracleCommon.AddParamToCommand(objCmd, "Modifiele", OracleDbType.Date, CType(trustModel, BusinessEntity).ModifieLe)
-                        OracleCommon.AddParamToCommand(objCmd, "ModifiePar", OracleDbType.Varchar2, CType(trustModel, BusinessEntity).ModifiePar)
+                        OracleCommon.AddParamToCommand(objCmd, "Creele", OracleDbType.Date, trustModel.CreerLe)
+                        OracleCommon.AddParamToCommand(objCmd, "CreePar", OracleDbType.Varchar2, trustModel.CreerPar)
+                        OracleCommon.AddParamToCommand(objCmd, "Modifiele", OracleDbType.Date, trustModel.ModifieLe)
+                        OracleCommon.AddParamToCommand(objCmd, "ModifiePar", OracleDbType.Varchar2, trustModel.ModifiePar)
                         OracleCommon.AddParamToCommand(objCmd, "IdConvention", OracleDbType.Int64, .IdConvention)
                         OracleCommon.AddParamToCommand(objCmd, "HideModel", OracleDbType.Char, OracleCommon.GetCharFromBoolean(trustModel.HideModel))
 
@@ -261,10 +261,10 @@ Namespace Form
                         Session.BindToTransaction(objCmd)
 
                         OracleCommon.AddParamToCommand(objCmd, "modelTitle", OracleDbType.Varchar2, .ModelTitle)
-                        CType(trustModel, BusinessEntity).ModifyDateModifUserProperties()
+                        trustModel.ModifyDateModifUserProperties()
 
-                        OracleCommon.AddParamToCommand(objCmd, "Modifiele", OracleDbType.Date, CType(trustModel, BusinessEntity).ModifieLe)
-                        OracleCommon.AddParamToCommand(objCmd, "ModifiePar", OracleDbType.Varchar2, CType(trustModel, BusinessEntity).ModifiePar)
+                        OracleCommon.AddParamToCommand(objCmd, "Modifiele", OracleDbType.Date, trustModel.ModifieLe)
+                        OracleCommon.AddParamToCommand(objCmd, "ModifiePar", OracleDbType.Varchar2, trustModel.ModifiePar)
                         OracleCommon.AddParamToCommand(objCmd, "idModel", OracleDbType.Int64, .IdModel)
                         OracleCommon.AddParamToCommand(objCmd, "HideModel", OracleDbType.Char, OracleCommon.GetCharFromBoolean(trustModel.HideModel))
 

@@ -91,10 +91,10 @@ Namespace Global.GALMEZA.Weldarex.AlroTo.GED.Oracle
                 If Not .IsDBNull(31) Then objParametres.MasqueSequence = AntiXSSProtectionService.DecodeHTML(BaseDAL.EncodeString(.GetString(31))) ''' (32: MASQUE_SEQUENCE)
 
                 ' GEDEntite (DB columns: 4)
-                If Not .IsDBNull(32) Then CType(objParametres, GEDEntite).CreerLe = .GetDateTime(32) ''' (33: PMT_CDT_LE)
-                If Not .IsDBNull(33) Then CType(objParametres, GEDEntite).CreerPar = AntiXSSProtectionService.DecodeHTML(BaseDAL.EncodeString(.GetString(33))) ''' (34: PMT_CDT_PAR)
-                If Not .IsDBNull(34) Then CType(objParametres, GEDEntite).ModifieLe = .GetDateTime(34) ''' (35: PMT_MDF_LE)
-                If Not .IsDBNull(35) Then CType(objParametres, GEDEntite).ModifiePar = AntiXSSProtectionService.DecodeHTML(BaseDAL.EncodeString(.GetString(35))) ''' (36: PMT_MDF_PAR)
+                If Not .IsDBNull(32) Then objParametres.CreerLe = .GetDateTime(32) ''' (33: PMT_CDT_LE)
+                If Not .IsDBNull(33) Then objParametres.CreerPar = AntiXSSProtectionService.DecodeHTML(BaseDAL.EncodeString(.GetString(33))) ''' (34: PMT_CDT_PAR)
+                If Not .IsDBNull(34) Then objParametres.ModifieLe = .GetDateTime(34) ''' (35: PMT_MDF_LE)
+                If Not .IsDBNull(35) Then objParametres.ModifiePar = AntiXSSProtectionService.DecodeHTML(BaseDAL.EncodeString(.GetString(35))) ''' (36: PMT_MDF_PAR)
 
                 ' Param emprunt
                 If Not .IsDBNull(36) Then objParametres.DepMasqueNoContenant = AntiXSSProtectionService.DecodeHTML(BaseDAL.EncodeString(.GetString(36))) ''' (37: DEP_MASQUE_NO_CONTENANT)
