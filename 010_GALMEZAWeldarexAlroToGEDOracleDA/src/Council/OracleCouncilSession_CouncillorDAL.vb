@@ -70,7 +70,7 @@ Namespace Council
                 End If
 
                 objCommand = OracleCommon.CreateOracleTextCommand(strSQL, Me.DataSourceConnection)
-                Me.Session.BindToTransaction(CType(objCommand, Data.IDbCommand))
+                Me.Session.BindToTransaction(objCommand)
 
                 OracleCommon.AddParamToCommand(objCommand, "CSP_COUNCILID", OracleDbType.Int64, councilId)
                 objCommand.ExecuteNonQuery()
@@ -103,7 +103,7 @@ Namespace Council
              " where CSP_COUNCILCOUNCILLOR.CSP_COUNCILID = :councilid ", Me.DataSourceConnection)
                 ' Binding to the session transaction lets the read see rows written earlier in the
                 ' same transaction.
-                Me.Session.BindToTransaction(CType(objCommand, Data.IDbCommand))
+                Me.Session.BindToTransaction(objCommand)
                 OracleCommon.AddParamToCommand(objCommand, "councilid", OracleDbType.Int64, councilSessionId)
 
                 objReader = objCommand.ExecuteReader
@@ -143,7 +143,7 @@ Namespace Council
 
             Try
                 objCommand = OracleCommon.CreateOracleTextCommand(SQL_INSERT, Me.DataSourceConnection)
-                Me.Session.BindToTransaction(CType(objCommand, Data.IDbCommand))
+                Me.Session.BindToTransaction(objCommand)
 
                 ' Add parameters in the same order as the placeholders in SQL_INSERT.
                 OracleCommon.AddParamToCommand(objCommand, "CSP_COUNCILID", OracleDbType.Int64, councilSessionId)
