@@ -341,12 +341,12 @@ Public Class OracleDeclassementContenantDAL
             oContenant.CodeDepot = String.Empty
         End If
 
-        FetchObjet(CType(oContenant, GEDObjet))
+        FetchObjet(oContenant)
 
         ' This runs after FetchObjet, so the unit code lookup uses the unit id as it stands
         ' once FetchObjet returns.
-        If CType(oContenant, GEDObjet).IdUniteAdministrative <> Nothing Then
-            CType(oContenant, GEDObjet).CodeUniteAdministrative = UniteAdministrative.GetUniteAdministrative(Session, CType(oContenant, GEDObjet).IdUniteAdministrative).Code
+        If oContenant.IdUniteAdministrative <> Nothing Then
+            oContenant.CodeUniteAdministrative = UniteAdministrative.GetUniteAdministrative(Session, oContenant.IdUniteAdministrative).Code
         End If
 
         Return (oContenant)

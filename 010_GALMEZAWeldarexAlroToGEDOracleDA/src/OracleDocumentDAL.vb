@@ -920,7 +920,7 @@ Public Class OracleDocumentDAL
 
                 ' The :IDFichier placeholder appears twice in the statement, once in the
                 ' column list and once in the subquery, but it gets a single parameter.
-                OracleCommon.AddParamToCommand(cmd, "objetID", OracleDbType.Int64, CType(newVersionFichier, GEDObjet).ID)
+                OracleCommon.AddParamToCommand(cmd, "objetID", OracleDbType.Int64, newVersionFichier.ID)
                 OracleCommon.AddParamToCommand(cmd, "IDFichier", OracleDbType.Int64, .IdFichier)
 
                 ' An ID of 0 means no raw data row, which is stored as NULL.
@@ -1068,7 +1068,7 @@ Public Class OracleDocumentDAL
                     OracleCommon.AddParamToCommand(cmd, "CheckSum", OracleDbType.Varchar2, .CheckSum)
                 End If
 
-                OracleCommon.AddParamToCommand(cmd, "ID", OracleDbType.Int64, CType(objVersionFichier, GEDObjet).ID)
+                OracleCommon.AddParamToCommand(cmd, "ID", OracleDbType.Int64, objVersionFichier.ID)
 
             End With
 

@@ -89,8 +89,8 @@ Public Class OracleUniteAdministrativeDAL : Inherits BaseDAL : Implements IUnite
         dtlParameter.DbType = DbType.Int64
         dtlParameter.ParameterName = "idconvention"
         ' Same rule for the convention: Nothing or an ID of 0 leaves the value unassigned.
-        If (Not unite.Convention Is Nothing) AndAlso (CType(unite.Convention, GEDObjet).ID <> 0) Then
-            dtlParameter.Value = CType(unite.Convention, GEDObjet).ID
+        If (Not unite.Convention Is Nothing) AndAlso (unite.Convention.ID <> 0) Then
+            dtlParameter.Value = unite.Convention.ID
         End If
         command.Parameters.Add(dtlParameter)
 
@@ -204,7 +204,7 @@ Public Class OracleUniteAdministrativeDAL : Inherits BaseDAL : Implements IUnite
         dtlParameter.DbType = DbType.Int64
         dtlParameter.ParameterName = "idconvention"
         If Not unite.Convention Is Nothing Then
-            dtlParameter.Value = CType(unite.Convention, GEDObjet).ID
+            dtlParameter.Value = unite.Convention.ID
         End If
         command.Parameters.Add(dtlParameter)
 
@@ -498,7 +498,7 @@ Public Class OracleUniteAdministrativeDAL : Inherits BaseDAL : Implements IUnite
 
         If Not reader.IsDBNull(1) Then
             uniteAdmin.Convention = New Convention()
-            CType(uniteAdmin.Convention, GEDObjet).ID = reader.GetInt64(1)
+            uniteAdmin.Convention.ID = reader.GetInt64(1)
         End If
 
         If Not reader.IsDBNull(2) Then
@@ -551,7 +551,7 @@ Public Class OracleUniteAdministrativeDAL : Inherits BaseDAL : Implements IUnite
 
         If Not reader.IsDBNull(8) Then
             uniteAdmin.Convention = New Convention()
-            CType(uniteAdmin.Convention, GEDObjet).ID = reader.GetInt64(8)
+            uniteAdmin.Convention.ID = reader.GetInt64(8)
         End If
 
         If Not reader.IsDBNull(9) Then
@@ -578,7 +578,7 @@ Public Class OracleUniteAdministrativeDAL : Inherits BaseDAL : Implements IUnite
         ' requires column 8 to be non-NULL. Convention has therefore already been created
         ' above when this line runs.
         If Not reader.IsDBNull(14) Then
-            CType(uniteAdmin.Convention, GEDObjet).description = BaseDAL.EncodeString(reader.GetString(14))
+            uniteAdmin.Convention.description = BaseDAL.EncodeString(reader.GetString(14))
         End If
         Return uniteAdmin
     End Function
