@@ -486,17 +486,17 @@ Public Class OracleUniteAdmGroupeDAL
 
         Dim list As New UniteAdmGroupeList
 
-        Dim reade As IDataReader = Nothing
+        Dim reader As IDataReader = Nothing
         Try
-            reade = command.ExecuteReader()
-            While reade.Read
-                list.Add(CreateUniteAdmGroupeObjectFromDataReader(CType(reade, OracleDataReader)))
+            reader = command.ExecuteReader()
+            While reader.Read
+                list.Add(CreateUniteAdmGroupeObjectFromDataReader(CType(reader, OracleDataReader)))
             End While
         Catch ex As Exception
             m_logger.Error("Erreur à la lecture du premier UniteAdmGroupe ID")
             Throw New DALException(String.Format(ERRORMESSAGE, "SelectAndRun") & ex.Message, ex)
         Finally
-            If Not reade Is Nothing AndAlso Not reade.IsClosed Then reade.Close() : reade.Dispose()
+            If Not reader Is Nothing AndAlso Not reader.IsClosed Then reader.Close() : reader.Dispose()
             If Not command Is Nothing Then command.Dispose()
         End Try
 
@@ -659,18 +659,18 @@ Public Class OracleUniteAdmGroupeDAL
         command.Parameters.Add(param)
 
         Dim listIdAdmUnit As New List(Of Long)
-        Dim reade As IDataReader = Nothing
+        Dim reader As IDataReader = Nothing
         Try
-            reade = command.ExecuteReader()
-            While reade.Read
+            reader = command.ExecuteReader()
+            While reader.Read
                 ' The id column is read as Int64 without a NULL check.
-                listIdAdmUnit.Add(reade.GetInt64(0))
+                listIdAdmUnit.Add(reader.GetInt64(0))
             End While
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'GetAdmUnitListByIdGroupe'", ex)
             Throw MyTableConfiguration.GetDALException(" GetAdmUnitListByIdGroupe ", ex)
         Finally
-            If Not reade Is Nothing AndAlso Not reade.IsClosed Then reade.Close() : reade.Dispose()
+            If Not reader Is Nothing AndAlso Not reader.IsClosed Then reader.Close() : reader.Dispose()
             If Not command Is Nothing Then command.Dispose()
         End Try
 
@@ -703,17 +703,17 @@ Public Class OracleUniteAdmGroupeDAL
         command.Parameters.Add(param)
 
         Dim listIdAdmUnit As New List(Of Long)
-        Dim reade As IDataReader = Nothing
+        Dim reader As IDataReader = Nothing
         Try
-            reade = command.ExecuteReader()
-            While reade.Read
-                listIdAdmUnit.Add(reade.GetInt64(0))
+            reader = command.ExecuteReader()
+            While reader.Read
+                listIdAdmUnit.Add(reader.GetInt64(0))
             End While
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'GetAdmUnitAvailableByIdGroupe'", ex)
             Throw MyTableConfiguration.GetDALException(" GetAdmUnitAvailableByIdGroupe ", ex)
         Finally
-            If Not reade Is Nothing AndAlso Not reade.IsClosed Then reade.Close() : reade.Dispose()
+            If Not reader Is Nothing AndAlso Not reader.IsClosed Then reader.Close() : reader.Dispose()
             If Not command Is Nothing Then command.Dispose()
         End Try
 
