@@ -308,13 +308,13 @@ Public Class OracleUniciteMetadonneeDAL
         Dim sql As String
 
         Dim objCommand As OracleCommand = Nothing
-        Dim madeTransation As Boolean = False
+        Dim madeTransaction As Boolean = False
 
         Try
             ' Same rule as the delete: open a transaction only when none exists, and commit or
             ' roll back only that one.
             If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-                madeTransation = True
+                madeTransaction = True
                 Session.BeginTransaction()
             End If
 
@@ -329,13 +329,13 @@ Public Class OracleUniciteMetadonneeDAL
 
             objCommand.ExecuteNonQuery()
 
-            If madeTransation Then
+            If madeTransaction Then
                 Session.CommitTransaction()
             End If
 
         Catch ex As Exception
 
-            If madeTransation Then
+            If madeTransaction Then
                 Session.RollbackTransaction()
             End If
 
