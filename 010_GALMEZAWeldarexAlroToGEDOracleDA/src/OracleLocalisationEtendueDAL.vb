@@ -362,11 +362,11 @@ Public Class OracleLocalisationEtendueDAL : Inherits BaseDAL : Implements ILocal
         ' The outer join to SYGID_CONTENANT yields one row per container, and DISTINCT folds
         ' them back: an always-available location holding three containers gives three joined
         ' rows and one result.
-        Dim requette As String = "SELECT DISTINCT L.IDLOCALISATIONETENDUE, L.IDCONVENTION, L.CODE, L.DESCRIPTION, (SELECT COUNT(*) FROM SYGID_CONTENANT C WHERE C.IDLOCALISATIONETENDUE = L.IDLOCALISATIONETENDUE) ETAT, L.IDDEPOT, L.CREELE, L.CREEPAR, L.MODIFIELE, L.MODIFIEPAR, L.TJRSDISPONIBLE, D.CODE FROM SYGID_LOCALISATIONETENDUE L LEFT OUTER JOIN SYGID_CONTENANT C ON L.IDLOCALISATIONETENDUE = C.IDLOCALISATIONETENDUE LEFT OUTER JOIN SYGID_DEPOT D ON L.IDDEPOT = D.IDDEPOT WHERE  (L.IDCONVENTION = :idconvention) AND (C.IDLOCALISATIONETENDUE IS NULL OR L.TJRSDISPONIBLE = '1') "
+        Dim requete As String = "SELECT DISTINCT L.IDLOCALISATIONETENDUE, L.IDCONVENTION, L.CODE, L.DESCRIPTION, (SELECT COUNT(*) FROM SYGID_CONTENANT C WHERE C.IDLOCALISATIONETENDUE = L.IDLOCALISATIONETENDUE) ETAT, L.IDDEPOT, L.CREELE, L.CREEPAR, L.MODIFIELE, L.MODIFIEPAR, L.TJRSDISPONIBLE, D.CODE FROM SYGID_LOCALISATIONETENDUE L LEFT OUTER JOIN SYGID_CONTENANT C ON L.IDLOCALISATIONETENDUE = C.IDLOCALISATIONETENDUE LEFT OUTER JOIN SYGID_DEPOT D ON L.IDDEPOT = D.IDDEPOT WHERE  (L.IDCONVENTION = :idconvention) AND (C.IDLOCALISATIONETENDUE IS NULL OR L.TJRSDISPONIBLE = '1') "
 
         Dim command As IDbCommand = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "ObtenirListeLocalisationEtenduePar")
         Session.BindToTransaction(command)
-        command.CommandText = requette
+        command.CommandText = requete
         Dim param2 As IDataParameter = command.CreateParameter()
         param2.ParameterName = "idconvention"
         param2.Value = idconvention
@@ -385,12 +385,12 @@ Public Class OracleLocalisationEtendueDAL : Inherits BaseDAL : Implements ILocal
         ' The test D.IDDEPOT = :depot in WHERE discards rows whose depot join found nothing,
         ' so locations without a depot are never returned here. The two parameters are added
         ' in placeholder order, idconvention then depot, because they bind by position.
-        Dim requette As String = "SELECT DISTINCT L.IDLOCALISATIONETENDUE, L.IDCONVENTION, L.CODE, L.DESCRIPTION, (SELECT COUNT(*) FROM SYGID_CONTENANT C WHERE C.IDLOCALISATIONETENDUE = L.IDLOCALISATIONETENDUE) ETAT, L.IDDEPOT, L.CREELE, L.CREEPAR, L.MODIFIELE, L.MODIFIEPAR, L.TJRSDISPONIBLE, D.CODE FROM SYGID_LOCALISATIONETENDUE L LEFT OUTER JOIN SYGID_CONTENANT C ON L.IDLOCALISATIONETENDUE = C.IDLOCALISATIONETENDUE LEFT OUTER JOIN SYGID_DEPOT D ON L.IDDEPOT = D.IDDEPOT WHERE (L.IDCONVENTION = :idconvention) AND (C.IDLOCALISATIONETENDUE IS NULL OR L.TJRSDISPONIBLE = '1') AND  D.IDDEPOT = :depot"
+        Dim requete As String = "SELECT DISTINCT L.IDLOCALISATIONETENDUE, L.IDCONVENTION, L.CODE, L.DESCRIPTION, (SELECT COUNT(*) FROM SYGID_CONTENANT C WHERE C.IDLOCALISATIONETENDUE = L.IDLOCALISATIONETENDUE) ETAT, L.IDDEPOT, L.CREELE, L.CREEPAR, L.MODIFIELE, L.MODIFIEPAR, L.TJRSDISPONIBLE, D.CODE FROM SYGID_LOCALISATIONETENDUE L LEFT OUTER JOIN SYGID_CONTENANT C ON L.IDLOCALISATIONETENDUE = C.IDLOCALISATIONETENDUE LEFT OUTER JOIN SYGID_DEPOT D ON L.IDDEPOT = D.IDDEPOT WHERE (L.IDCONVENTION = :idconvention) AND (C.IDLOCALISATIONETENDUE IS NULL OR L.TJRSDISPONIBLE = '1') AND  D.IDDEPOT = :depot"
 
         Dim command As IDbCommand = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "ObtenirListeLocalisationEtenduePar")
         Dim param2 As IDataParameter = command.CreateParameter()
         Dim param As IDataParameter = command.CreateParameter()
-        command.CommandText = requette
+        command.CommandText = requete
         Session.BindToTransaction(command)
         param2.ParameterName = "idconvention"
         param2.Value = idconvention
