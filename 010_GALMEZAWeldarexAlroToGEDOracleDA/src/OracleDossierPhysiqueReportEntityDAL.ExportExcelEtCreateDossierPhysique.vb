@@ -129,9 +129,9 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
         Dim retour As New DossierPhysiqueReportEntity
         With objReader
             retour.OSession = oSession
-            Dim sub1IdSUbdivision As Long
-            Dim sub2IdSUbdivision As Long
-            Dim sub3IdSUbdivision As Long
+            Dim sub1IdSubdivision As Long
+            Dim sub2IdSubdivision As Long
+            Dim sub3IdSubdivision As Long
             Dim conventionId As Long
 
             If EmptyLine = False Then
@@ -232,20 +232,20 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
                 ' A NULL subdivision id leaves the value at 0, and 0 is what gets passed to
                 ' the code and title formatters.
                 If Not .IsDBNull(.GetOrdinal("CALENDRIER_IDSUBDUNIFORME")) Then
-                    sub1IdSUbdivision = .GetInt64(.GetOrdinal("CALENDRIER_IDSUBDUNIFORME"))
+                    sub1IdSubdivision = .GetInt64(.GetOrdinal("CALENDRIER_IDSUBDUNIFORME"))
                 End If
                 If Not .IsDBNull(.GetOrdinal("CALENDRIER_IDSUBDNOMINATIVE")) Then
-                    sub2IdSUbdivision = .GetInt64(.GetOrdinal("CALENDRIER_IDSUBDNOMINATIVE"))
+                    sub2IdSubdivision = .GetInt64(.GetOrdinal("CALENDRIER_IDSUBDNOMINATIVE"))
                 End If
                 If Not .IsDBNull(.GetOrdinal("CALENDRIER_IDSUBDSPECIFIQUE")) Then
-                    sub3IdSUbdivision = .GetInt64(.GetOrdinal("CALENDRIER_IDSUBDSPECIFIQUE"))
+                    sub3IdSubdivision = .GetInt64(.GetOrdinal("CALENDRIER_IDSUBDSPECIFIQUE"))
                 End If
                 If Not .IsDBNull(.GetOrdinal("OBJET_IDCONVENTION")) Then
                     conventionId = .GetInt64(.GetOrdinal("OBJET_IDCONVENTION"))
                 End If
                 ' This needs CodeClass, NumeroSequence and the three subdivision ids, so it
                 ' must stay after they are read.
-                retour.CalendrierCodeClassComplet = Calendrier.FormaterCodeClassComplet(retour.CodeClass, sub1IdSUbdivision, sub2IdSUbdivision, sub3IdSUbdivision, conventionId, retour.NumeroSequence, Me.Session)
+                retour.CalendrierCodeClassComplet = Calendrier.FormaterCodeClassComplet(retour.CodeClass, sub1IdSubdivision, sub2IdSubdivision, sub3IdSubdivision, conventionId, retour.NumeroSequence, Me.Session)
 
                 If Not .IsDBNull(.GetOrdinal("OBJET_IDPARENT")) Then
                     retour.IDParent = .GetInt64(.GetOrdinal("OBJET_IDPARENT"))
@@ -395,7 +395,7 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
                             retour.TitreCodeClass = TitreCodeClass + " ► " + retour.TitreCodeClass
                         End If
                     End If
-                    Dim TitreSubdiv = Calendrier.FormaterCodeClassCompletTitre(sub1IdSUbdivision, sub2IdSUbdivision, sub3IdSUbdivision, Me.Session)
+                    Dim TitreSubdiv = Calendrier.FormaterCodeClassCompletTitre(sub1IdSubdivision, sub2IdSubdivision, sub3IdSubdivision, Me.Session)
                     If Not String.IsNullOrEmpty(TitreSubdiv) Then
                         retour.TitreCodeClass += "/" + TitreSubdiv
                     End If
