@@ -603,7 +603,7 @@ Public Class OracleTrackingDAL
             cmd.Connection = Me.Session.Connection
             Me.Session.BindToTransaction(cmd)
 
-            'laccs echec à la requete si binbyName absent
+            ' la requête échoue si BindByName est absent
             cmd.BindByName = True
             OracleCommon.AddParamToCommand(cmd, "userid", OracleDbType.Varchar2, userID)
             ' The local clock time is bound as an Oracle DATE, which keeps whole seconds but no
@@ -669,7 +669,7 @@ Public Class OracleTrackingDAL
             cmd.Connection = Session.Connection
             Session.BindToTransaction(cmd)
 
-            'laccs echec à la requete si binbyName absent
+            ' la requête échoue si BindByName est absent
             cmd.BindByName = True
 
             OracleCommon.AddParamToCommand(cmd, "userid", OracleDbType.Varchar2, userID)
