@@ -160,15 +160,15 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
                 If Not .IsDBNull(.GetOrdinal("CALENDRIER_ETAT")) Then
                     Dim Etat As Decimal
                     Etat = .GetDecimal(.GetOrdinal("CALENDRIER_ETAT"))
-                    If Etat = 0 Then
+                    If Etat = EtatsCalendrier.ACTIF Then
                         retour.Etat = "Actif"
-                    ElseIf Etat = 1 Then
+                    ElseIf Etat = EtatsCalendrier.SEMI_ACTIF Then
                         retour.Etat = "Semi-Actif"
-                    ElseIf Etat = 2 Then
+                    ElseIf Etat = EtatsCalendrier.INACTIF Then
                         retour.Etat = "Inactif"
-                    ElseIf Etat = 3 Then
+                    ElseIf Etat = EtatsCalendrier.DETRUIT Then
                         retour.Etat = "Détruit"
-                    ElseIf Etat = 4 Then
+                    ElseIf Etat = EtatsCalendrier.VERSE Then
                         retour.Etat = "Versé"
                     End If
                 End If
@@ -177,9 +177,9 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
 
                     ' Only copy types 1 and 2 are mapped, to "S" and "P". Any other value
                     ' leaves TypeExemplaire unset.
-                    If Exemplaire = 1 Then
+                    If Exemplaire = ExemplaireTypes.SECONDAIRE Then
                         retour.TypeExemplaire = "S"
-                    ElseIf Exemplaire = 2 Then
+                    ElseIf Exemplaire = ExemplaireTypes.PRIMAIRE Then
                         retour.TypeExemplaire = "P"
                     End If
                 End If

@@ -411,42 +411,42 @@ Public Class OracleFichierReportEntityDAL
             ' matching filter in GetFichierListeRapport.
             If langue = "fr-CA" Then
                 Dim etatCalendrier As Decimal = .GetDecimal(6)
-                If etatCalendrier = 0 Then
+                If etatCalendrier = EtatsCalendrier.ACTIF Then
                     objFichier.Etat = "Actif"
-                ElseIf etatCalendrier = 1 Then
+                ElseIf etatCalendrier = EtatsCalendrier.SEMI_ACTIF Then
                     objFichier.Etat = "Semi-Actif"
-                ElseIf etatCalendrier = 2 Then
+                ElseIf etatCalendrier = EtatsCalendrier.INACTIF Then
                     objFichier.Etat = "Inactif"
-                ElseIf etatCalendrier = 3 Then
+                ElseIf etatCalendrier = EtatsCalendrier.DETRUIT Then
                     objFichier.Etat = "Détruit"
-                ElseIf etatCalendrier = 4 Then
+                ElseIf etatCalendrier = EtatsCalendrier.VERSE Then
                     objFichier.Etat = "Versé"
                 End If
 
                 Dim exempl As Decimal = .GetDecimal(7)
-                If exempl = 1 Then
+                If exempl = ExemplaireTypes.SECONDAIRE Then
                     objFichier.TypeExemplaire = "S"
-                ElseIf exempl = 2 Then
+                ElseIf exempl = ExemplaireTypes.PRIMAIRE Then
                     objFichier.TypeExemplaire = "P"
                 End If
             Else
                 Dim etatCalendrier As Decimal = .GetDecimal(6)
-                If etatCalendrier = 0 Then
+                If etatCalendrier = EtatsCalendrier.ACTIF Then
                     objFichier.Etat = "Active"
-                ElseIf etatCalendrier = 1 Then
+                ElseIf etatCalendrier = EtatsCalendrier.SEMI_ACTIF Then
                     objFichier.Etat = "S-Active"
-                ElseIf etatCalendrier = 2 Then
+                ElseIf etatCalendrier = EtatsCalendrier.INACTIF Then
                     objFichier.Etat = "Inactive"
-                ElseIf etatCalendrier = 3 Then
+                ElseIf etatCalendrier = EtatsCalendrier.DETRUIT Then
                     objFichier.Etat = "Destroyed"
-                ElseIf etatCalendrier = 4 Then
+                ElseIf etatCalendrier = EtatsCalendrier.VERSE Then
                     objFichier.Etat = "Transferred"
                 End If
 
                 Dim exempl As Decimal = .GetDecimal(7)
-                If exempl = 1 Then
+                If exempl = ExemplaireTypes.SECONDAIRE Then
                     objFichier.TypeExemplaire = "S"
-                ElseIf exempl = 2 Then
+                ElseIf exempl = ExemplaireTypes.PRIMAIRE Then
                     objFichier.TypeExemplaire = "M"
                 End If
             End If
@@ -540,42 +540,42 @@ Public Class OracleFichierReportEntityDAL
 
             If langue = "fr-CA" Then
                 Dim etatCalendrier As Decimal = .GetDecimal(6)
-                If etatCalendrier = 0 Then
+                If etatCalendrier = EtatsCalendrier.ACTIF Then
                     objFichier.Etat = "Actif"
-                ElseIf etatCalendrier = 1 Then
+                ElseIf etatCalendrier = EtatsCalendrier.SEMI_ACTIF Then
                     objFichier.Etat = "Semi-Actif"
-                ElseIf etatCalendrier = 2 Then
+                ElseIf etatCalendrier = EtatsCalendrier.INACTIF Then
                     objFichier.Etat = "Inactif"
-                ElseIf etatCalendrier = 3 Then
+                ElseIf etatCalendrier = EtatsCalendrier.DETRUIT Then
                     objFichier.Etat = "Détruit"
-                ElseIf etatCalendrier = 4 Then
+                ElseIf etatCalendrier = EtatsCalendrier.VERSE Then
                     objFichier.Etat = "Versé"
                 End If
 
                 Dim exempl As Decimal = .GetDecimal(7)
-                If exempl = 1 Then
+                If exempl = ExemplaireTypes.SECONDAIRE Then
                     objFichier.TypeExemplaire = "S"
-                ElseIf exempl = 2 Then
+                ElseIf exempl = ExemplaireTypes.PRIMAIRE Then
                     objFichier.TypeExemplaire = "P"
                 End If
             Else
                 Dim etatCalendrier As Decimal = .GetDecimal(6)
-                If etatCalendrier = 0 Then
+                If etatCalendrier = EtatsCalendrier.ACTIF Then
                     objFichier.Etat = "Active"
-                ElseIf etatCalendrier = 1 Then
+                ElseIf etatCalendrier = EtatsCalendrier.SEMI_ACTIF Then
                     objFichier.Etat = "S-Active"
-                ElseIf etatCalendrier = 2 Then
+                ElseIf etatCalendrier = EtatsCalendrier.INACTIF Then
                     objFichier.Etat = "Inactive"
-                ElseIf etatCalendrier = 3 Then
+                ElseIf etatCalendrier = EtatsCalendrier.DETRUIT Then
                     objFichier.Etat = "Destroyed"
-                ElseIf etatCalendrier = 4 Then
+                ElseIf etatCalendrier = EtatsCalendrier.VERSE Then
                     objFichier.Etat = "Transferred"
                 End If
 
                 Dim exempl As Decimal = .GetDecimal(7)
-                If exempl = 1 Then
+                If exempl = ExemplaireTypes.SECONDAIRE Then
                     objFichier.TypeExemplaire = "S"
-                ElseIf exempl = 2 Then
+                ElseIf exempl = ExemplaireTypes.PRIMAIRE Then
                     objFichier.TypeExemplaire = "M"
                 End If
             End If
