@@ -213,11 +213,11 @@ Public Class OracleObjetRefDAL
 			With newObjetRef
 				OracleCommon.AddParamToCommand(cmd, "id_Objet1", OracleDbType.Int64, .IdObjet1)
 				OracleCommon.AddParamToCommand(cmd, "id_Objet2", OracleDbType.Int64, .IdObjet2)
-				' A task reference always has its TypeRef forced to 3 before binding, whatever
+				' A task reference always has its TypeRef forced to TaskObjectReference before binding, whatever
 				' the caller set. The change is written back onto newObjetRef, so the caller
 				' sees the new value after the call.
 				If ObjetRef.IsTaskObjectReference(Session, newObjetRef) Then
-					.TypeRef = 3
+					.TypeRef = ObjetRefTypes.TaskObjectReference
 				End If
 				OracleCommon.AddParamToCommand(cmd, "typeRef", OracleDbType.Int32, .TypeRef)
 				OracleCommon.AddParamToCommand(cmd, "includeindiary", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.IsIncludeInDiary))
