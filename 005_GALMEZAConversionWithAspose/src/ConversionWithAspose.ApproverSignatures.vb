@@ -369,9 +369,9 @@ Partial Public Class ConversionWithAspose
                             ' The JSON must hold a "SignatureName" key, or the dictionary lookup
                             ' throws KeyNotFoundException.
                             Dim resultDelegantName As String = resultDelegant("SignatureName").ToString()
-                            Dim Au_nom_de As String = " au nom de "
-                            If languageCode.Contains("En-US") Then Au_nom_de = " on behalf of "
-                            name = result("SignatureName").ToString() + Au_nom_de + resultDelegantName
+                            Dim onBehalfOf As String = " au nom de "
+                            If languageCode.Contains("En-US") Then onBehalfOf = " on behalf of "
+                            name = result("SignatureName").ToString() + onBehalfOf + resultDelegantName
                         End If
                     Else
 
@@ -452,9 +452,9 @@ Partial Public Class ConversionWithAspose
                                     Dim resultDelegant As Dictionary(Of Object, Object)
                                     resultDelegant = jss.Deserialize(Of Dictionary(Of Object, Object))(membershipUserDataDelegant.SignatureJson)
                                     Dim resultDelegantName As String = resultDelegant("SignatureName").ToString()
-                                    Dim Au_nom_de As String = " au nom de "
-                                    If languageCode.Contains("En-US") Then Au_nom_de = " on behalf of "
-                                    result &= "<tr><td>" & result2("SignatureName").ToString() & Au_nom_de & resultDelegantName & "</td></tr>"
+                                    Dim onBehalfOf As String = " au nom de "
+                                    If languageCode.Contains("En-US") Then onBehalfOf = " on behalf of "
+                                    result &= "<tr><td>" & result2("SignatureName").ToString() & onBehalfOf & resultDelegantName & "</td></tr>"
                                 End If
                             Else
                                 result &= "<tr><td>" & result2("SignatureName").ToString() & "</td></tr>"
@@ -561,9 +561,9 @@ Partial Public Class ConversionWithAspose
                                 Dim resultDelegant As Dictionary(Of Object, Object)
                                 resultDelegant = jss.Deserialize(Of Dictionary(Of Object, Object))(membershipUserDataDelegant.SignatureJson)
                                 Dim resultDelegantName As String = resultDelegant("SignatureName").ToString()
-                                Dim Au_nom_de As String = " au nom de "
-                                If languageCode.Contains("En-US") Then Au_nom_de = " on behalf of "
-                                result &= "<td style=""vertical-align: top;"">" & result2("SignatureName").ToString() & Au_nom_de & resultDelegantName & "</td>"
+                                Dim onBehalfOf As String = " au nom de "
+                                If languageCode.Contains("En-US") Then onBehalfOf = " on behalf of "
+                                result &= "<td style=""vertical-align: top;"">" & result2("SignatureName").ToString() & onBehalfOf & resultDelegantName & "</td>"
                                 approverCount += 1
                             End If
                         Else
