@@ -345,9 +345,9 @@ Partial Public Class ConversionWithAspose
         If Not fileObjectTrustModel Is Nothing Then
             Dim membershipUserData As MembershipUserData = Nothing
             If fileObjectTrustModel.iDDelegateuserApproving > 0 Then
-                Dim usernameDelegate As UserData = UserData.GetUser(mySession, String.Empty, fileObjectTrustModel.iDDelegateuserApproving, 0, False)
-                languageCode = usernameDelegate.Language
-                Dim name1 As String = usernameDelegate.UserName
+                Dim userDataDelegatant As UserData = UserData.GetUser(mySession, String.Empty, fileObjectTrustModel.iDDelegateuserApproving, 0, False)
+                languageCode = userDataDelegatant.Language
+                Dim name1 As String = userDataDelegatant.UserName
                 membershipUserData = dalMembershipProvider.GetUser(name1)
             Else
                 membershipUserData = dalMembershipProvider.GetUser(fileObjectTrustModel.Username)
