@@ -347,8 +347,7 @@ Partial Public Class ConversionWithAspose
             If fileObjectTrustModel.iDDelegateuserApproving > 0 Then
                 Dim userDataDelegatant As UserData = UserData.GetUser(mySession, String.Empty, fileObjectTrustModel.iDDelegateuserApproving, 0, False)
                 languageCode = userDataDelegatant.Language
-                Dim name1 As String = userDataDelegatant.UserName
-                membershipUserData = dalMembershipProvider.GetUser(name1)
+                membershipUserData = dalMembershipProvider.GetUser(userDataDelegatant.UserName)
             Else
                 membershipUserData = dalMembershipProvider.GetUser(fileObjectTrustModel.Username)
             End If
@@ -427,8 +426,7 @@ Partial Public Class ConversionWithAspose
                     ' languageCode keeps the value from the last delegate seen and is reused by
                     ' later entries.
                     languageCode = userDataDelegatant.Language
-                    Dim name1 As String = userDataDelegatant.UserName
-                    membershipUserData = dalMembershipProvider.GetUser(name1)
+                    membershipUserData = dalMembershipProvider.GetUser(userDataDelegatant.UserName)
                 Else
                     membershipUserData = dalMembershipProvider.GetUser(fileObjectTrustModel.Username)
                 End If
@@ -501,8 +499,7 @@ Partial Public Class ConversionWithAspose
                     If lstFileObjectTrustModel(j).iDDelegateuserApproving > 0 Then
                         Dim userDataDelegatant As UserData = UserData.GetUser(dataSession, String.Empty, lstFileObjectTrustModel(j).iDDelegateuserApproving, 0, False)
                         languageCode = userDataDelegatant.Language
-                        Dim name As String = userDataDelegatant.UserName
-                        membershipUserData = dalMembershipProvider.GetUser(name)
+                        membershipUserData = dalMembershipProvider.GetUser(userDataDelegatant.UserName)
                     Else
                         membershipUserData = dalMembershipProvider.GetUser(lstFileObjectTrustModel(j).Username)
                     End If
