@@ -441,9 +441,9 @@ Partial Public Class ConversionWithAspose
                     result &= "<table style=""width:100%; border:none;""><tr> <td> <img src=" & Chr(34) & SignatureImage + Chr(34) + " style=""height: 75px;width: 220px;"" /></td></tr>"
                     If getNameString Then
                         Dim jss = New JavaScriptSerializer()
-                        Dim result2 As Dictionary(Of Object, Object)
-                        result2 = jss.Deserialize(Of Dictionary(Of Object, Object))(membershipUserData.SignatureJson)
-                        If result2 IsNot Nothing Then
+                        Dim signatureData As Dictionary(Of Object, Object)
+                        signatureData = jss.Deserialize(Of Dictionary(Of Object, Object))(membershipUserData.SignatureJson)
+                        If signatureData IsNot Nothing Then
                             If fileObjectTrustModel.iDDelegateuserApproving > 0 Then
                                 Dim membershipUserDataDelegant As MembershipUserData = dalMembershipProvider.GetUser(fileObjectTrustModel.Username)
                                 If Not String.IsNullOrEmpty(membershipUserDataDelegant.SignatureJson) Then
@@ -452,10 +452,10 @@ Partial Public Class ConversionWithAspose
                                     Dim resultDelegantName As String = resultDelegant("SignatureName").ToString()
                                     Dim onBehalfOf As String = " au nom de "
                                     If languageCode.Contains("En-US") Then onBehalfOf = " on behalf of "
-                                    result &= "<tr><td>" & result2("SignatureName").ToString() & onBehalfOf & resultDelegantName & "</td></tr>"
+                                    result &= "<tr><td>" & signatureData("SignatureName").ToString() & onBehalfOf & resultDelegantName & "</td></tr>"
                                 End If
                             Else
-                                result &= "<tr><td>" & result2("SignatureName").ToString() & "</td></tr>"
+                                result &= "<tr><td>" & signatureData("SignatureName").ToString() & "</td></tr>"
                             End If
 
                         End If
@@ -548,9 +548,9 @@ Partial Public Class ConversionWithAspose
 
 
                     Dim jss = New JavaScriptSerializer()
-                    Dim result2 As Dictionary(Of Object, Object) = Nothing
-                    If Not String.IsNullOrEmpty(membershipUserData.SignatureJson) Then result2 = jss.Deserialize(Of Dictionary(Of Object, Object))(membershipUserData.SignatureJson)
-                    If result2 IsNot Nothing Then
+                    Dim signatureData As Dictionary(Of Object, Object) = Nothing
+                    If Not String.IsNullOrEmpty(membershipUserData.SignatureJson) Then signatureData = jss.Deserialize(Of Dictionary(Of Object, Object))(membershipUserData.SignatureJson)
+                    If signatureData IsNot Nothing Then
 
                         If (lstFileObjectTrustModel(i).iDDelegateuserApproving > 0) Then
                             Dim membershipUserDataDelegant As MembershipUserData = dalMembershipProvider.GetUser(lstFileObjectTrustModel(i).Username)
@@ -560,11 +560,11 @@ Partial Public Class ConversionWithAspose
                                 Dim resultDelegantName As String = resultDelegant("SignatureName").ToString()
                                 Dim onBehalfOf As String = " au nom de "
                                 If languageCode.Contains("En-US") Then onBehalfOf = " on behalf of "
-                                result &= "<td style=""vertical-align: top;"">" & result2("SignatureName").ToString() & onBehalfOf & resultDelegantName & "</td>"
+                                result &= "<td style=""vertical-align: top;"">" & signatureData("SignatureName").ToString() & onBehalfOf & resultDelegantName & "</td>"
                                 approverCount += 1
                             End If
                         Else
-                            result &= "<td style=""vertical-align: top;"">" & result2("SignatureName").ToString() & "</td>"
+                            result &= "<td style=""vertical-align: top;"">" & signatureData("SignatureName").ToString() & "</td>"
                             approverCount += 1
                         End If
 
