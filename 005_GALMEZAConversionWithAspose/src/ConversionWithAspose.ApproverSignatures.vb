@@ -117,9 +117,9 @@ Partial Public Class ConversionWithAspose
     End Function
 
     Public Function AppendWordDocumentsWithSectionBreak(filepath1 As String, filepath2 As String) As String
-        Dim pdfFilePath As String
+        Dim docxFilePath As String
         Dim doc As Aspose.Words.Document
-        pdfFilePath = GetTemporaryFilePath()
+        docxFilePath = GetTemporaryFilePath()
 
         doc = New Aspose.Words.Document(filepath1)
         Dim doc2 As New Aspose.Words.Document(filepath2)
@@ -132,7 +132,7 @@ Partial Public Class ConversionWithAspose
         doc2.FirstSection.PageSetup.SectionStart = Aspose.Words.SectionStart.NewPage
         doc2.FirstSection.PageSetup.RestartPageNumbering = True
         doc.AppendDocument(doc2, Aspose.Words.ImportFormatMode.KeepSourceFormatting)
-        doc.Save(pdfFilePath, Aspose.Words.SaveFormat.Docx)
+        doc.Save(docxFilePath, Aspose.Words.SaveFormat.Docx)
 
         ' The sources are deleted only after a successful save. A failed delete is ignored so that
         ' the merged file's path is still returned.
@@ -150,7 +150,7 @@ Partial Public Class ConversionWithAspose
         Catch ex As Exception
         End Try
 
-        Return pdfFilePath
+        Return docxFilePath
     End Function
 
     Private Function GetPageDetailedForm(ByVal listOfAttachments As List(Of AttachmentInfo), ByVal ListOfbookMarkAttachments As List(Of Bookmark), ByVal pointSchedule As String) As Integer
