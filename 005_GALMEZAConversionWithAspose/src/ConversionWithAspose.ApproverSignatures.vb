@@ -263,7 +263,6 @@ Partial Public Class ConversionWithAspose
                 Dim str As String = tbl.Rows(1).GetText().ToLower()
 
                 If str.Contains("_tbl>") Then
-                    Dim strLength As Integer = str.Length
                     ' Takes the text between the first "<" and the first ">": "<items_tbl>" gives
                     ' "items_tbl".
                     Dim firstPos As Integer = str.IndexOf("<")
