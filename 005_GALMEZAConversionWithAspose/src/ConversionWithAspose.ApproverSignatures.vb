@@ -162,8 +162,7 @@ Partial Public Class ConversionWithAspose
                     ' with the bookmark title: "&lt;b&gt;Form&lt;/b&gt;" becomes "Form". Only
                     ' detailed-form attachments match.
                     If Regex.Replace(HttpUtility.HtmlDecode(attachementInfo.DisplayFilename), "<.*?>", String.Empty) = bookmark.Title AndAlso (attachementInfo.IsDetailedForm = True) Then
-                        pageNumber = bookmark.PageNumber
-                        Return pageNumber
+                        Return bookmark.PageNumber
                     End If
                 Next
             End If
