@@ -375,19 +375,19 @@ Partial Public Class ConversionWithAspose
                 Return
             Case "codeuniteadm" + cnt.ToString(), "admunitcode" + cnt.ToString()
                 If Not item.ObjectForm Is Nothing AndAlso item.ObjectForm.IdUniteAdministrative > 0 Then
-                    Dim objFolder As UniteAdministrative = UniteAdministrative.GetUniteAdministrative(objSession, item.ObjectForm.IdUniteAdministrative)
-                    If Not objFolder Is Nothing Then
+                    Dim adminUnit As UniteAdministrative = UniteAdministrative.GetUniteAdministrative(objSession, item.ObjectForm.IdUniteAdministrative)
+                    If Not adminUnit Is Nothing Then
                         fieldsToMergeList.Add(tmpField)
-                        valuesToMergeList.Add(objFolder.Code)
+                        valuesToMergeList.Add(adminUnit.Code)
                     End If
                 End If
             Case "descuniteadm" + cnt.ToString(), "admunitdesc" + cnt.ToString()
                 If Not item.ObjectForm Is Nothing AndAlso item.ObjectForm.IdUniteAdministrative > 0 Then
-                    Dim objFolder As UniteAdministrative = UniteAdministrative.GetUniteAdministrative(objSession, item.ObjectForm.IdUniteAdministrative)
-                    If Not objFolder Is Nothing Then
-                        Dim desc = objFolder.Description
-                        If language = params.CSP_Language_2 AndAlso Not String.IsNullOrEmpty(objFolder.Description2) Then
-                            desc = objFolder.Description2
+                    Dim adminUnit As UniteAdministrative = UniteAdministrative.GetUniteAdministrative(objSession, item.ObjectForm.IdUniteAdministrative)
+                    If Not adminUnit Is Nothing Then
+                        Dim desc = adminUnit.Description
+                        If language = params.CSP_Language_2 AndAlso Not String.IsNullOrEmpty(adminUnit.Description2) Then
+                            desc = adminUnit.Description2
                         End If
 
                         fieldsToMergeList.Add(tmpField)
