@@ -29,7 +29,7 @@ Partial Public Class ConversionWithAspose
     Private Sub BindIncrementalFields(ByVal lstFieldsIncremental As List(Of String), ByRef params As Parametres, ByVal builder As DocumentBuilder, ByVal objSession As DALSession, ByVal generateCustomReport As Boolean, lstFileCouncilTmp As List(Of String()), ByRef fileInError() As String, ByRef fields As List(Of String), ByRef values As List(Of String), ByRef listItemsToDisplay As List(Of CouncilSession_Item), ByRef objCouncilSession As CouncilSession, allMembersList As SortableBindingList(Of Councillor), listMembersFields As List(Of String), language As String)
         Dim doc As Document = Nothing
         Dim builder2 As DocumentBuilder = Nothing
-        Dim text0 As String = String.Empty
+        Dim firstParagraphText As String = String.Empty
         Dim logger As Logger = LoggingManager.GetLogger()
         Dim index As Integer = 0
         ' index is the item's 1-based position in listItemsToDisplay. It is incremented before
@@ -106,8 +106,8 @@ Partial Public Class ConversionWithAspose
                                 ' The first paragraph is dropped if it is blank, so the
                                 ' inserted resolution does not start with an empty line.
                                 If builder2.CurrentParagraph IsNot Nothing Then
-                                    text0 = builder2.CurrentParagraph.GetText()
-                                    If text0 IsNot Nothing AndAlso text0.Trim() = String.Empty Then
+                                    firstParagraphText = builder2.CurrentParagraph.GetText()
+                                    If firstParagraphText IsNot Nothing AndAlso firstParagraphText.Trim() = String.Empty Then
                                         builder2.CurrentParagraph.Remove()
                                     End If
                                 End If
