@@ -357,9 +357,9 @@ Partial Public Class ConversionWithAspose
                 ' parameter is ByVal, so the lookup repeats on every call.
                 If resoFolderIdGD = -1 AndAlso item.ObjectId > 0 Then
                     resoFolderIdGD = 0
-                    Dim mFrmLinkDal As IDynamicFormLinkDAL = CType(GEDEntite.DALFactory.GetDAL(objSession, GetType(DynamicFormLink).Name), IDynamicFormLinkDAL)
+                    Dim dalFormLink As IDynamicFormLinkDAL = CType(GEDEntite.DALFactory.GetDAL(objSession, GetType(DynamicFormLink).Name), IDynamicFormLinkDAL)
                     Try
-                        resoFolderIdGD = mFrmLinkDal.Get(item.ObjectId, False).ResoFolderIdGD
+                        resoFolderIdGD = dalFormLink.Get(item.ObjectId, False).ResoFolderIdGD
                     Catch ex1 As Exception
                     End Try
                 End If
@@ -411,19 +411,19 @@ Partial Public Class ConversionWithAspose
             ' there tmpField always ends with the item position.
             Case "proposepar" + cnt.ToString(), "proposedby" + cnt.ToString(), "proposepar", "proposedby"
                 If item.ProposedById > 0 Then
-                    Dim somme As String = String.Empty
+                    Dim councillorName As String = String.Empty
                     Dim Conseiller As Councillor = CType(GEDEntite.DALFactory.GetDAL(objSession, GetType(Councillor).Name), ICouncillorDAL).Get(item.ProposedById)
-                    somme = somme + Conseiller.CouncillorName
+                    councillorName = councillorName + Conseiller.CouncillorName
                     fieldsToMergeList.Add(tmpField)
-                    valuesToMergeList.Add(somme)
+                    valuesToMergeList.Add(councillorName)
                 End If
             Case "appuyepar" + cnt.ToString(), "supportedby" + cnt.ToString(), "appuyepar", "supportedby"
                 If item.SupportedById > 0 Then
-                    Dim somme As String = String.Empty
+                    Dim councillorName As String = String.Empty
                     Dim Conseiller As Councillor = CType(GEDEntite.DALFactory.GetDAL(objSession, GetType(Councillor).Name), ICouncillorDAL).Get(item.SupportedById)
-                    somme = somme + Conseiller.CouncillorName
+                    councillorName = councillorName + Conseiller.CouncillorName
                     fieldsToMergeList.Add(tmpField)
-                    valuesToMergeList.Add(somme)
+                    valuesToMergeList.Add(councillorName)
                 End If
             Case "nocertificatcredit" + cnt.ToString(), "nocreditcertificate" + cnt.ToString(), "nocertificatcredit0", "nocreditcertificate0"
                 If Not String.IsNullOrEmpty(item.NoCertificatCredit) Then
