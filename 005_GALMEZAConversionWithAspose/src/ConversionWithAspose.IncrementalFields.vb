@@ -449,11 +449,11 @@ Partial Public Class ConversionWithAspose
         ' found (ID not above 0). Otherwise the stream comes from stored raw data or from
         ' disk, as with the resolutions.
         Dim fileOutput As Stream = Nothing
-        Dim sch As String = "ordrejour.docx"
+        Dim fileName As String = "ordrejour.docx"
         If language = "En-US" Then
-            sch = "schedule.docx"
+            fileName = "schedule.docx"
         End If
-        Dim objFichier As Fichier = Fichier.GetFichierByFileName(sch, idScheduleFolder, idconvention, objsession)
+        Dim objFichier As Fichier = Fichier.GetFichierByFileName(fileName, idScheduleFolder, idconvention, objsession)
         If objFichier.ID > 0 Then
             If objFichier.VersionCourrante.IdRawData > 0 Then
                 fileOutput = New DataFichier().Get(objsession, objFichier.VersionCourrante.IdRawData).Data
