@@ -488,10 +488,10 @@ Partial Public Class ConversionWithAspose
                     If language = "En-US" Then strFormat = "MMMM d, yyyy"
 
                     Dim cultureInfo = New CultureInfo(language)
-                    Dim strSessionDate As String = String.Format(tmpPrintDate.ToString(strFormat, cultureInfo), Weldarex.AlroTo.Commun.AlroToUtils.GetSuffixDate(tmpPrintDate.Day.ToString(), language))
+                    Dim strPrintDate As String = String.Format(tmpPrintDate.ToString(strFormat, cultureInfo), Weldarex.AlroTo.Commun.AlroToUtils.GetSuffixDate(tmpPrintDate.Day.ToString(), language))
 
                     fieldsToMergeList.Add(tmpField)
-                    valuesToMergeList.Add(strSessionDate)
+                    valuesToMergeList.Add(strPrintDate)
                 End If
             ' A French field name yields French text. English is used only for a bilingual council
             ' asked for "En-US"; otherwise the French title is kept whatever the language.
