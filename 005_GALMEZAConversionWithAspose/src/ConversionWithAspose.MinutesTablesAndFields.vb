@@ -297,25 +297,25 @@ Partial Public Class ConversionWithAspose
 
         If table IsNot Nothing Then
             'Clonage du premier tableau
-            Dim tempCloneRow As Words.Tables.Table = CType(CType(table, Words.Node).Clone(True), Words.Tables.Table)
+            Dim tempCloneTable As Words.Tables.Table = CType(CType(table, Words.Node).Clone(True), Words.Tables.Table)
 
             For i As Integer = 1 To (nbrItems - 1)
                 '------------------------------------------------------------------
                 'Clonage et Insertion des nouvelles tableaux après chaque tableau 
                 'pour accueillir les sujets sur le même document.
                 '------------------------------------------------------------------
-                Dim cloneRowNewTable = (CType(CType(tempCloneRow, Words.Node).Clone(True), Words.Tables.Table))
+                Dim cloneTable = (CType(CType(tempCloneTable, Words.Node).Clone(True), Words.Tables.Table))
 
                 ' The empty paragraph is inserted after the table too, so it ends up between the
                 ' table and its copy. Word joins tables that touch, so this paragraph keeps each
                 ' copy a separate table.
-                CType(table, Words.Node).ParentNode.InsertAfter(cloneRowNewTable, table)
+                CType(table, Words.Node).ParentNode.InsertAfter(cloneTable, table)
                 'Inserer nouveau paragraphe
                 CType(table, Words.Node).ParentNode.InsertAfter(New Words.Paragraph(dstDoc), table)
 
                 ' Advancing to the copy makes the next copy go after it, keeping the copies in
                 ' order. When the loop ends, the caller's table is the last copy.
-                table = cloneRowNewTable
+                table = cloneTable
             Next
         End If
 
