@@ -270,8 +270,8 @@ Partial Public Class ConversionWithAspose
             End If
 
             'generate commentaire
-            Dim commentDictionnaryFor As Dictionary(Of String, CouncilSession_ItemNote) = GenerateComment(objCouncilSession, NoteTypeEnum.ByItemBefore)
-            Dim commentDictionnaryAgainst As Dictionary(Of String, CouncilSession_ItemNote) = GenerateComment(objCouncilSession, NoteTypeEnum.ByItemAfter)
+            Dim allNotesBeforeDic As Dictionary(Of String, CouncilSession_ItemNote) = GenerateComment(objCouncilSession, NoteTypeEnum.ByItemBefore)
+            Dim allNotesAfterDic As Dictionary(Of String, CouncilSession_ItemNote) = GenerateComment(objCouncilSession, NoteTypeEnum.ByItemAfter)
             'Liste des conseillers
             Dim listMembersPresent As New SortableBindingList(Of Councillor)
             ' Reference list of councillors active for this convention on the session date,
@@ -379,9 +379,9 @@ Partial Public Class ConversionWithAspose
 
 
                     If language = currentConv.Params.CSP_Language_1 Then
-                        ApplyComment(item, parentNumId, parentTitle, item.CommentBefore, item.CommentAfter, commentDictionnaryFor, commentDictionnaryAgainst, language, currentConv.Params)
+                        ApplyComment(item, parentNumId, parentTitle, item.CommentBefore, item.CommentAfter, allNotesBeforeDic, allNotesAfterDic, language, currentConv.Params)
                     Else
-                        ApplyComment(item, parentNumIdBil, parentTitleBil, item.CommentBefore2, item.CommentAfter2, commentDictionnaryFor, commentDictionnaryAgainst, language, currentConv.Params)
+                        ApplyComment(item, parentNumIdBil, parentTitleBil, item.CommentBefore2, item.CommentAfter2, allNotesBeforeDic, allNotesAfterDic, language, currentConv.Params)
                     End If
 
 
