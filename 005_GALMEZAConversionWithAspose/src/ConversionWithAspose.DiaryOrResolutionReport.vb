@@ -1171,7 +1171,6 @@ nextStep:
                                         attachmentStream = GetStream(tempEmail, objSession)
                                         nomFichier = tempEmail.Filename
                                     End If
-                                    'Upgrade 4.6 - PGCS 10- begin
                                     If ObjectS.Type = GEDObjetTypes.Fichier AndAlso GetExtension(nomFichier) = "pdf" Then
                                         Dim bookEditorAttach As New PdfBookmarkEditor()
                                         bookEditorAttach.BindPdf(attachmentStream)
@@ -1182,7 +1181,6 @@ nextStep:
                                         attachmentStream = New FileStream(tmpAttachDiaryFolder, FileMode.Open, FileAccess.Read, FileShare.Read, 8192)
                                         attachmentStream.Position = 0
                                     End If
-                                    'Upgrade 4.6 - PGCS 10- end
 
                                     If Not firstTimeAmHere Then
                                         ' Same numbering rule as the inline pass: (2) onward
