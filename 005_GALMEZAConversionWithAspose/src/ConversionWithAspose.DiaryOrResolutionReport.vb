@@ -1387,11 +1387,11 @@ nextStep:
                     If attach.ItemNumber = aTitle Then
 
                         For Each itemPdf In pagesDetailedForm
-                            Dim test1 As String = System.Web.HttpUtility.HtmlDecode(attach.DisplayFilename)
-                            Dim test As String = System.Text.RegularExpressions.Regex.Replace(test1, "<.*?>", String.Empty)
+                            Dim decodedDisplayName As String = System.Web.HttpUtility.HtmlDecode(attach.DisplayFilename)
+                            Dim plainDisplayName As String = System.Text.RegularExpressions.Regex.Replace(decodedDisplayName, "<.*?>", String.Empty)
 
-                            Dim test_2 As String = System.Web.HttpUtility.HtmlDecode(itemPdf.Title)
-                            If test = test_2 Then
+                            Dim decodedBookmarkTitle As String = System.Web.HttpUtility.HtmlDecode(itemPdf.Title)
+                            If plainDisplayName = decodedBookmarkTitle Then
                                 If currentConv.Params.GenerateSubSectionBookmark Then
                                     bookmarkDetaillForm.ChildItems.Add(itemPdf)
                                     Exit For
