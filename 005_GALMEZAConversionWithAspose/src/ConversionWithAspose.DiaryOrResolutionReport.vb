@@ -65,7 +65,7 @@ Partial Public Class ConversionWithAspose
         Dim mergedPageCount As Integer
         ' This is the final merged PDF path that the method returns. It is deleted only when
         ' the method fails.
-        Dim attachmentFolder As String = GetTemporaryFilePath()
+        Dim outputPdfPath As String = GetTemporaryFilePath()
         Dim pageForm As String = String.Empty
         Dim pdfFileEd As New Aspose.Pdf.Facades.PdfFileEditor
         Dim stampResult As Boolean
@@ -1316,10 +1316,10 @@ nextStep:
 
             ' Builds the final package: the body (when kept) plus every attachment, written to
             ' the returned path. The table of contents below is edited in place on this file.
-            stampResult = pdfFileEd.Concatenate(tmpDiskPdfList2.ToArray, attachmentFolder)
-            Dim tableOfContentOutputFolder As New IO.FileStream(attachmentFolder, IO.FileMode.Open, IO.FileAccess.ReadWrite)
+            stampResult = pdfFileEd.Concatenate(tmpDiskPdfList2.ToArray, outputPdfPath)
+            Dim tableOfContentStream As New IO.FileStream(outputPdfPath, IO.FileMode.Open, IO.FileAccess.ReadWrite)
             Dim bookmarktableOfContent As New PdfBookmarkEditor()
-            bookmarktableOfContent.BindPdf(tableOfContentOutputFolder)
+            bookmarktableOfContent.BindPdf(tableOfContentStream)
 
             detailledFormLinkCounter = 0
             Dim scheduleFileBook As Aspose.Pdf.Facades.Bookmark = New Aspose.Pdf.Facades.Bookmark()
@@ -1411,10 +1411,10 @@ nextStep:
                 bookmarktableOfContent.CreateBookmarks(scheduleFileBook)
             End If
             ' The edited outline is written back through the same stream before it is closed.
-            bookmarktableOfContent.Save(tableOfContentOutputFolder)
+            bookmarktableOfContent.Save(tableOfContentStream)
 
-            tableOfContentOutputFolder.Dispose()
-            tableOfContentOutputFolder.Close()
+            tableOfContentStream.Dispose()
+            tableOfContentStream.Close()
             ' These are the body PDF and the per-attachment parts that were just concatenated
             ' into the returned file.
             For Each tmpFolder As String In tmpDiskPdfList2
@@ -1429,7 +1429,7 @@ nextStep:
             If generatePageNumber Then
 
                 Dim stampSection As New PdfFileStamp()
-                Dim tableOfContent As New IO.FileStream(attachmentFolder, IO.FileMode.Open, IO.FileAccess.ReadWrite)
+                Dim tableOfContent As New IO.FileStream(outputPdfPath, IO.FileMode.Open, IO.FileAccess.ReadWrite)
                 stampSection.BindPdf(tableOfContent)
 
                 Dim pageCounter As Integer = New PdfFileInfo(tableOfContent).NumberOfPages
@@ -1444,11 +1444,11 @@ nextStep:
 
             End If
 
-            Return attachmentFolder
+            Return outputPdfPath
 
         Catch ex As Exception
-            If IO.File.Exists(attachmentFolder) Then
-                IO.File.Delete(attachmentFolder)
+            If IO.File.Exists(outputPdfPath) Then
+                IO.File.Delete(outputPdfPath)
             End If
             Throw
         Finally
