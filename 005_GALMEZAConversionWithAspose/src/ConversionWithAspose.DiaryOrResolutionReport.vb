@@ -46,7 +46,7 @@ Partial Public Class ConversionWithAspose
         Dim arrayStartPage As New List(Of Integer)
         Dim buildContinuous As Aspose.Words.DocumentBuilder = Nothing
         'bypass the error when an document with bookmarks was created 
-        Dim directoryFolderWithIt As String = GetTemporaryFilePath()
+        Dim mergedDocxPath As String = GetTemporaryFilePath()
 
 
         ' Running PDF of the non-continuous body. Each attachment batch replaces it with a new
@@ -750,8 +750,6 @@ nextStep:
                                     ' flowing body.
                                     If generateInContinuous Then
                                         For Each sect As Aspose.Words.Section In convertedDocument.Sections
-                                            Dim index As Integer = convertedDocument.Sections.IndexOf(sect)
-
                                             ' Remove all the headers and footers in this section.
                                             sect.ClearHeadersFooters()
                                         Next
@@ -823,8 +821,8 @@ nextStep:
                                         End If
                                         ' Saving and reloading refreshes PageCount for the
                                         ' merged document.
-                                        mergedDocSchedule.Save(directoryFolderWithIt, Aspose.Words.SaveFormat.Docx)
-                                        mergedDocSchedule = New Aspose.Words.Document(directoryFolderWithIt)
+                                        mergedDocSchedule.Save(mergedDocxPath, Aspose.Words.SaveFormat.Docx)
+                                        mergedDocSchedule = New Aspose.Words.Document(mergedDocxPath)
                                         mergedPageCount = mergedDocSchedule.PageCount
                                     End If
                                 Else
@@ -1216,8 +1214,8 @@ nextStep:
             ' Saving to DOCX and reloading refreshes the layout before the PDF is written.
             ' Attachment bookmarks start on the page after the body.
             If generateInContinuous Then
-                mergedDocSchedule.Save(directoryFolderWithIt, Aspose.Words.SaveFormat.Docx)
-                mergedDocSchedule = New Aspose.Words.Document(directoryFolderWithIt)
+                mergedDocSchedule.Save(mergedDocxPath, Aspose.Words.SaveFormat.Docx)
+                mergedDocSchedule = New Aspose.Words.Document(mergedDocxPath)
                 mergedDocSchedule.Save(mergeOutputFile, Aspose.Words.SaveFormat.Pdf)
                 bookmarkDetaillCount = mergedDocSchedule.PageCount + 1
             Else
@@ -1458,7 +1456,7 @@ nextStep:
                 If Not streamScheduleFile Is Nothing Then streamScheduleFile.Dispose()
                 If Not saveAsStreamTemplate Is Nothing Then saveAsStreamTemplate.Dispose()
                 If Not streamScheduleFileAtBeginning Is Nothing Then streamScheduleFileAtBeginning.Dispose()
-                If IO.File.Exists(directoryFolderWithIt) Then IO.File.Delete(directoryFolderWithIt)
+                If IO.File.Exists(mergedDocxPath) Then IO.File.Delete(mergedDocxPath)
                 If IO.File.Exists(mergeOutputFile) Then IO.File.Delete(mergeOutputFile)
                 If IO.File.Exists(resoTemplateText) Then IO.File.Delete(resoTemplateText)
 
