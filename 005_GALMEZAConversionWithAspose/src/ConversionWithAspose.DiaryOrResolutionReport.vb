@@ -126,13 +126,13 @@ Partial Public Class ConversionWithAspose
             ' Nothing.
             If Not String.IsNullOrEmpty(TemplateResolutionID) AndAlso TemplateResolutionID <> "0" Then
                 saveAsStreamTemplate = New MemoryStream
-                Dim tampfile As Fichier = Fichier.GetFichier(Long.Parse(TemplateResolutionID), objSession)
+                Dim templateFile As Fichier = Fichier.GetFichier(Long.Parse(TemplateResolutionID), objSession)
                 ' The data is read when the current version has either raw data or a stored
                 ' unique file name. With neither, the stream stays empty.
-                If tampfile.VersionCourrante.IdRawData > 0 Then
-                    GetData(tampfile.VersionCourrante, objSession, saveAsStreamTemplate)
-                ElseIf Not String.IsNullOrEmpty(tampfile.VersionCourrante.NomFichierUnique) Then
-                    GetData(tampfile.VersionCourrante, objSession, saveAsStreamTemplate)
+                If templateFile.VersionCourrante.IdRawData > 0 Then
+                    GetData(templateFile.VersionCourrante, objSession, saveAsStreamTemplate)
+                ElseIf Not String.IsNullOrEmpty(templateFile.VersionCourrante.NomFichierUnique) Then
+                    GetData(templateFile.VersionCourrante, objSession, saveAsStreamTemplate)
                 End If
             End If
 

@@ -217,11 +217,11 @@ Partial Public Class ConversionWithAspose
                 If controlEndIndex < 0 Then
                     Exit Do
                 End If
-                Dim lenghtData As Integer = controlEndIndex - controlStartIndex
+                Dim dataLength As Integer = controlEndIndex - controlStartIndex
                 ' When the next "{" comes after the "}", the length comes out negative, so the
                 ' pair is skipped.
-                If lenghtData > -1 Then
-                    controlToInsert = newContent.Substring(controlStartIndex, lenghtData)
+                If dataLength > -1 Then
+                    controlToInsert = newContent.Substring(controlStartIndex, dataLength)
                     ' The split is on the first "=" only, so "{Note=a=b}" gives the name "Note"
                     ' and the value "a=b". A pair with no "=" makes Substring throw.
                     Dim index As Integer = controlToInsert.IndexOf("=")
@@ -572,11 +572,11 @@ Partial Public Class ConversionWithAspose
     Sub addBookmarkToSearchPDF(ByVal MyFileStream As Stream, ByVal bookMarkInfos As List(Of String()))
         ' Running total of pages already covered by earlier bookmarks.
         Dim pageBoundaryValue As Integer = 0
-        Dim booksmarksEditor As Aspose.Pdf.Facades.PdfBookmarkEditor = New Aspose.Pdf.Facades.PdfBookmarkEditor()
+        Dim bookmarksEditor As Aspose.Pdf.Facades.PdfBookmarkEditor = New Aspose.Pdf.Facades.PdfBookmarkEditor()
 
-        booksmarksEditor.BindPdf(MyFileStream)
+        bookmarksEditor.BindPdf(MyFileStream)
         ' Existing bookmarks are cleared so that only the ones built here remain.
-        booksmarksEditor.DeleteBookmarks()
+        bookmarksEditor.DeleteBookmarks()
 
         ' Each entry is {title, page count}. With counts 3, 2 and 4, the bookmarks point to pages
         ' 1, 4 and 6.
@@ -602,11 +602,11 @@ Partial Public Class ConversionWithAspose
                 pageBoundaryValue = pageBoundaryValue + numberPage
             End If
 
-            booksmarksEditor.CreateBookmarks(bk)
+            bookmarksEditor.CreateBookmarks(bk)
         Next
 
         ' The result is written back into the same stream that was read.
-        booksmarksEditor.Save(MyFileStream)
+        bookmarksEditor.Save(MyFileStream)
     End Sub
 
 End Class
