@@ -341,7 +341,7 @@ Partial Public Class ConversionWithAspose
         Dim index As Integer = 0
         Dim doc As Document = New Document(filePath)
         ' The title is placed under all six codes and the description under both languages' codes.
-        ' These are not added to existingControlIndex, so a metadata entry with the same name
+        ' These are not added to existingControlNames, so a metadata entry with the same name
         ' lands later in the list and loses to them at the IndexOf lookup.
         controlsList.Add("TitreObjet")
         valuesList.Add(title)
@@ -360,15 +360,15 @@ Partial Public Class ConversionWithAspose
         controlsList.Add("DescriptionObject")
         valuesList.Add(description)
 
-        Dim existingControlIndex As List(Of String) = New List(Of String)
+        Dim existingControlNames As List(Of String) = New List(Of String)
 
         For Each meta As InstanceMetadonnee In instanceMetaList
             ' For each name, the first non-empty metadata value wins. Form values come after and
             ' cannot replace it.
-            If Not String.IsNullOrEmpty(meta.Valeur) AndAlso existingControlIndex.IndexOf(meta.Nom) = -1 Then
+            If Not String.IsNullOrEmpty(meta.Valeur) AndAlso existingControlNames.IndexOf(meta.Nom) = -1 Then
                 controlsList.Add(meta.Nom)
                 valuesList.Add(meta.Valeur)
-                existingControlIndex.Add(meta.Nom)
+                existingControlNames.Add(meta.Nom)
             End If
         Next
 
@@ -376,10 +376,10 @@ Partial Public Class ConversionWithAspose
             ' CSPvaluesList must be at least as long as CSPcontrolsList and in the same order,
             ' because values are read by position.
             If Not String.IsNullOrEmpty(CSPvaluesList.Item(index)) AndAlso
-               existingControlIndex.IndexOf(ctrl) = -1 Then
+               existingControlNames.IndexOf(ctrl) = -1 Then
                 controlsList.Add(ctrl)
                 valuesList.Add(CSPvaluesList.Item(index))
-                existingControlIndex.Add(ctrl)
+                existingControlNames.Add(ctrl)
             End If
             index = index + 1
         Next
