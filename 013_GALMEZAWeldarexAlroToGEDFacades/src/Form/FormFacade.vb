@@ -287,10 +287,10 @@ Public Class FormFacade
                 newVersion1.UpdateObjProperties = True
 
                 'update objdynamicformlink
-                Dim DynamicFormLinkFacade1 As New DynamicFormLinkFacade
+                Dim dynamicFormLinkFacadeInstance As New DynamicFormLinkFacade
 
                 Dim objDynamicFormLink As New DynamicFormLink
-                objDynamicFormLink = DynamicFormLinkFacade1.Get(Long.Parse(id), objSession)
+                objDynamicFormLink = dynamicFormLinkFacadeInstance.Get(Long.Parse(id), objSession)
 
                 ' Unlike SaveNewForm, the document is not scanned: the flags saved on the form
                 ' link decide whether the proposer and seconder fields still need binding.
@@ -369,7 +369,7 @@ Public Class FormFacade
                     objDynamicFormLink.TitreRTF2 = ordreJourRtf2
                 End If
 
-                DynamicFormLinkFacade1.Save(objDynamicFormLink, objSession)
+                dynamicFormLinkFacadeInstance.Save(objDynamicFormLink, objSession)
 
                 If Attachments IsNot Nothing Then
                     ' Attachments go to the form's own folder.
