@@ -61,7 +61,7 @@ Public Class PGExcelExPropertiesExtractor
             ' A password lock is recognised only by the message text, compared in upper case to
             ' "INVALID PASSWORD." including the period. Any other CellsException is a generic
             ' failure.
-            If ex1.Message.ToString().ToUpper() = "INVALID PASSWORD." = True Then
+            If ex1.Message.ToUpper() = "INVALID PASSWORD." = True Then
                 Throw New FileLockedByPassword("Impossible de faire l'extraction des métadonnées du document puisque celui est verrouillé par un mot passe.", ex1)
             Else
                 Throw New Exception("Échec de l’extraction des métadonnées du document.", ex1)

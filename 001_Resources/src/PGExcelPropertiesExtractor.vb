@@ -61,7 +61,7 @@ Public Class PGExcelPropertiesExtractor
         Catch ex1 As Aspose.Cells.CellsException
             ' Detection depends on the exact message text, compared in upper case to "INVALID
             ' PASSWORD." with the period. Other CellsExceptions become the generic failure.
-            If ex1.Message.ToString().ToUpper() = "INVALID PASSWORD." = True Then
+            If ex1.Message.ToUpper() = "INVALID PASSWORD." = True Then
                 Throw New FileLockedByPassword("Impossible de faire l'extraction des métadonnées du document puisque celui est verrouillé par un mot passe.", ex1)
             Else
                 Throw New Exception("Échec de l’extraction des métadonnées du document.", ex1)

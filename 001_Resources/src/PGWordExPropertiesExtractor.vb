@@ -81,7 +81,7 @@ Public Class PGWordExPropertiesExtractor
             ' Some encrypted files are recognised only by this message text, upper-cased so the
             ' match ignores case. If the wording changes, they are reported as generic failures.
             If ex.Message IsNot Nothing Then
-                Dim Exstr As String = ex.Message.ToString.ToUpper
+                Dim Exstr As String = ex.Message.ToUpper
                 If Exstr.Contains("RC4 CRYPTOAPI ENCRYPTION") Then Throw New FileLockedByPassword("Impossible de faire l'extraction des métadonnées du document puisque celui est verrouillé par un mot passe.", ex)
             End If
             Throw New Exception("Échec de l’extraction des métadonnées du document.", ex)

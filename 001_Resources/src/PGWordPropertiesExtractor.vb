@@ -87,7 +87,7 @@ Public Class PGWordPropertiesExtractor
             ' Some encrypted files are detected only by this message text, compared in upper case.
             ' If the wording changes, they are reported as generic failures.
             If ex.Message IsNot Nothing Then
-                Dim Exstr As String = ex.Message.ToString.ToUpper
+                Dim Exstr As String = ex.Message.ToUpper
                 If Exstr.Contains("RC4 CRYPTOAPI ENCRYPTION") Then Throw New FileLockedByPassword("Impossible de faire l'extraction des métadonnées du document puisque celui est verrouillé par un mot passe.", ex)
             End If
             Throw New Exception("Échec de l’extraction des métadonnées du document.", ex)

@@ -80,7 +80,7 @@ Partial Public Class AlroToWebDALService
                             End If
                         Catch ex As Exception
                             strNewFolder = -1
-                            m_logger.Error("Erreur dans la fonction AddNewFolderWithSecurity dans le GetDossier1 pour la raison suivante : " + ex.Message.ToString)
+                            m_logger.Error("Erreur dans la fonction AddNewFolderWithSecurity dans le GetDossier1 pour la raison suivante : " + ex.Message)
                         End Try
                     End If
                 End If
@@ -257,7 +257,7 @@ Partial Public Class AlroToWebDALService
                 End If
                 strNewFolder = -2
             Catch ex As Exception
-                m_logger.Error("Fonction AddNewFolderWithSecurity, l'erreur suivante est survenu : " + ex.Message.ToString)
+                m_logger.Error("Fonction AddNewFolderWithSecurity, l'erreur suivante est survenu : " + ex.Message)
                 If objSession.TransactionState = DALSession.TransactionStates.InTransaction Then
                     objSession.RollbackTransaction()
                 End If

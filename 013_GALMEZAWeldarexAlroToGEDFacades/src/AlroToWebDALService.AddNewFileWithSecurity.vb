@@ -113,7 +113,7 @@ Partial Public Class AlroToWebDALService
                             End If
                         Catch ex As Exception
                             result = -1
-                            m_logger.Error("Erreur dans la fonction " + MethodBase.GetCurrentMethod.Name + " dans le GetDossier1 pour la raison suivante : " + ex.Message.ToString)
+                            m_logger.Error("Erreur dans la fonction " + MethodBase.GetCurrentMethod.Name + " dans le GetDossier1 pour la raison suivante : " + ex.Message)
                         End Try
                     End If
                 End If
@@ -356,7 +356,7 @@ Partial Public Class AlroToWebDALService
                 result = -2
 
             Catch ex As Exception
-                m_logger.Error("Fonction " + MethodBase.GetCurrentMethod.Name + ", l'erreur suivante est survenu : " + ex.Message.ToString())
+                m_logger.Error("Fonction " + MethodBase.GetCurrentMethod.Name + ", l'erreur suivante est survenu : " + ex.Message)
                 If sqlSession.TransactionState = DalSession.TransactionStates.InTransaction Then
                     sqlSession.RollbackTransaction()
                 End If

@@ -293,7 +293,7 @@ Partial Public Class AlroToWebDALService
                     End If
                 End If
             Catch ex As Exception
-                m_logger.Error("Fonction AddNewFileWithLienGED, l'erreur suivante est survenu : " + ex.Message.ToString())
+                m_logger.Error("Fonction AddNewFileWithLienGED, l'erreur suivante est survenu : " + ex.Message)
 
                 If sess.TransactionState = DALSession.TransactionStates.InTransaction Then
                     'Si le commit a échoué, on annule tout
@@ -473,7 +473,7 @@ Partial Public Class AlroToWebDALService
                 End If
 
             Catch ex As Exception
-                m_logger.Error("Fonction GetListOfFilesFromLienGED (AlroToWebDALService), l'erreur suivante est survenu : " + ex.Message.ToString())
+                m_logger.Error("Fonction GetListOfFilesFromLienGED (AlroToWebDALService), l'erreur suivante est survenu : " + ex.Message)
 
                 result = -1
             End Try
@@ -522,7 +522,7 @@ Partial Public Class AlroToWebDALService
             End If
             'Erreur inconnue (ex)
         Catch ex As Exception
-            m_logger.Error("Fonction DeleteFilesFromLienGED (lien: " & noLien & "), l'erreur suivante est survenu : " + ex.Message.ToString())
+            m_logger.Error("Fonction DeleteFilesFromLienGED (lien: " & noLien & "), l'erreur suivante est survenu : " + ex.Message)
             res = -1
         End Try
         Return res

@@ -99,7 +99,7 @@ Partial Public Class AlroToWebDALService
                     folders = folderList.ToArray()
                 End If
             Catch ex As Exception
-                m_logger.Error("Fonction SearchFoldersByTitle, l'erreur suivante est survenu : " & ex.Message.ToString())
+                m_logger.Error("Fonction SearchFoldersByTitle, l'erreur suivante est survenu : " & ex.Message)
                 databaseResult = -1
             End Try
         End Using
@@ -596,7 +596,7 @@ Partial Public Class AlroToWebDALService
 
         Catch ex As Exception
             objSession.RollbackTransaction()
-            m_logger.Error("Fonction CreateNewUser, l'erreur suivante est survenu : " & ex.Message.ToString())
+            m_logger.Error("Fonction CreateNewUser, l'erreur suivante est survenu : " & ex.Message)
             databaseResult = -1
 
         Finally
@@ -654,7 +654,7 @@ Partial Public Class AlroToWebDALService
             End If
 
         Catch ex As Exception
-            m_logger.Error("Fonction DeactivateUser, l'erreur suivante est survenu : " & ex.Message.ToString())
+            m_logger.Error("Fonction DeactivateUser, l'erreur suivante est survenu : " & ex.Message)
             databaseResult = -1
         Finally
             If objSession IsNot Nothing Then

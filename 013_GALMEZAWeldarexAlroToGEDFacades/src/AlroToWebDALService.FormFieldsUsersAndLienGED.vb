@@ -79,7 +79,7 @@ Partial Public Class AlroToWebDALService
             End If
 
         Catch ex As Exception
-            m_logger.[Error]("Fonction GetListOfFormMergeFields, l'erreur suivante est survenu : " & ex.Message.ToString)
+            m_logger.[Error]("Fonction GetListOfFormMergeFields, l'erreur suivante est survenu : " & ex.Message)
             ret = -1
         End Try
         Return ret
@@ -101,7 +101,7 @@ Partial Public Class AlroToWebDALService
             End If
 
         Catch ex As Exception
-            m_logger.Error("Fonction IsInRole, l'erreur suivante est survenu : " & ex.Message.ToString)
+            m_logger.Error("Fonction IsInRole, l'erreur suivante est survenu : " & ex.Message)
             result = -1
         End Try
 
@@ -122,7 +122,7 @@ Partial Public Class AlroToWebDALService
             result = 1
 
         Catch ex As Exception
-            m_logger.Error("Fonction AddHistoryToFile, l'erreur suivante est survenu : " & ex.Message.ToString)
+            m_logger.Error("Fonction AddHistoryToFile, l'erreur suivante est survenu : " & ex.Message)
             result = -1
         End Try
 
@@ -139,7 +139,7 @@ Partial Public Class AlroToWebDALService
                 result = 1
             End If
         Catch ex As Exception
-            m_logger.Error("Fonction UserHasMicrosoft365Token, l'erreur suivante est survenu : " & ex.Message.ToString)
+            m_logger.Error("Fonction UserHasMicrosoft365Token, l'erreur suivante est survenu : " & ex.Message)
             result = -1
         End Try
 
@@ -153,7 +153,7 @@ Partial Public Class AlroToWebDALService
                 result = 1
             End If
         Catch ex As Exception
-            m_logger.Error("Fonction EnvironementUsingAzureAD, l'erreur suivante est survenu : " & ex.Message.ToString)
+            m_logger.Error("Fonction EnvironementUsingAzureAD, l'erreur suivante est survenu : " & ex.Message)
             result = -1
         End Try
 
@@ -172,7 +172,7 @@ Partial Public Class AlroToWebDALService
             userName = Commun.UserData.GetUniqueUserNameViaMail(objSession, mail, False)
             result = 1
         Catch ex As Exception
-            m_logger.Error("Fonction EnvironementUsingAzureAD, l'erreur suivante est survenu : " & ex.Message.ToString)
+            m_logger.Error("Fonction EnvironementUsingAzureAD, l'erreur suivante est survenu : " & ex.Message)
             result = -1
         End Try
         Return result
@@ -192,7 +192,7 @@ Partial Public Class AlroToWebDALService
             End If
 
         Catch ex As Exception
-            m_logger.Error("Fonction GetAlroToUserMail, l'erreur suivante est survenu : " & ex.Message.ToString)
+            m_logger.Error("Fonction GetAlroToUserMail, l'erreur suivante est survenu : " & ex.Message)
         End Try
         Return result
     End Function
@@ -366,7 +366,7 @@ Partial Public Class AlroToWebDALService
 
             lstInfos = jss.Serialize(lstLiens)
         Catch ex As Exception
-            m_logger.Error("Fonction GetListOfLienGED, l'erreur suivante est survenu : " & ex.Message.ToString)
+            m_logger.Error("Fonction GetListOfLienGED, l'erreur suivante est survenu : " & ex.Message)
             ret = -1
 
         End Try
@@ -424,7 +424,7 @@ Partial Public Class AlroToWebDALService
             End If
 
         Catch ex As Exception
-            m_logger.Error("Fonction GetLienGEDInfos, l'erreur suivante est survenu : " & ex.Message.ToString)
+            m_logger.Error("Fonction GetLienGEDInfos, l'erreur suivante est survenu : " & ex.Message)
             ret = -1
         End Try
 

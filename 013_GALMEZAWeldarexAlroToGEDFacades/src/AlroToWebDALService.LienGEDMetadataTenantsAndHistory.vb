@@ -201,7 +201,7 @@ Partial Public Class AlroToWebDALService
             End If
 
         Catch globalException As System.Exception
-            m_logger.Error("Fonction UpdateFilesMetadatasFromLienGED (lien: " & noLien & "), l'erreur suivante est survenu : " & globalException.Message.ToString)
+            m_logger.Error("Fonction UpdateFilesMetadatasFromLienGED (lien: " & noLien & "), l'erreur suivante est survenu : " & globalException.Message)
             intReturnValue = -1
         Finally
             If Not objSession Is Nothing Then objSession.Dispose()
@@ -229,7 +229,7 @@ Partial Public Class AlroToWebDALService
 
             objTacheSynchroAuroraDAL.AddTacheSynchroAurora(tache)
         Catch globalException As System.Exception
-            m_logger.Error("Fonction AddTacheSynchroAurora, l'erreur suivante est survenu : " & globalException.Message.ToString)
+            m_logger.Error("Fonction AddTacheSynchroAurora, l'erreur suivante est survenu : " & globalException.Message)
             intReturnValue = -1
         Finally
             If Not objSession Is Nothing Then objSession.Dispose()
@@ -258,7 +258,7 @@ Partial Public Class AlroToWebDALService
             End If
 
         Catch ex As Exception
-            m_logger.Error("Fonction GetNoLienGedFromFileID , l'erreur suivante est survenu : " & ex.Message.ToString)
+            m_logger.Error("Fonction GetNoLienGedFromFileID , l'erreur suivante est survenu : " & ex.Message)
             intReturnValue = -1
         Finally
             If Not objSession Is Nothing Then objSession.Dispose()
@@ -315,7 +315,7 @@ Partial Public Class AlroToWebDALService
                 m_logger.Debug("Validation de la confifuration du tenant OK")
             End If
         Catch ex As Exception
-            m_logger.Error("Erreur lords de la fonction ValidateTenantAndGetConnectionString: " & ex.Message.ToString)
+            m_logger.Error("Erreur lords de la fonction ValidateTenantAndGetConnectionString: " & ex.Message)
             functionReturnValue = False
         End Try
 
@@ -346,7 +346,7 @@ Partial Public Class AlroToWebDALService
 
         Catch ex As System.Exception
 
-            m_logger.Error("Fonction GetEventHistory , l'erreur suivante est survenu : " & ex.Message.ToString)
+            m_logger.Error("Fonction GetEventHistory , l'erreur suivante est survenu : " & ex.Message)
             intReturnValue = -1
 
         Finally

@@ -503,7 +503,7 @@ Partial Public Class AlroToWebDALService
                 End If
 
             Catch ex As Exception
-                m_logger.Error("Fonction SearchFolderId, l'erreur suivante est survenu : " & ex.Message.ToString)
+                m_logger.Error("Fonction SearchFolderId, l'erreur suivante est survenu : " & ex.Message)
                 iResult = -1
             End Try
         End Using
