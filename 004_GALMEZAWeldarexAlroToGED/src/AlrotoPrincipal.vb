@@ -440,8 +440,7 @@ Public Class AlrotoPrincipal
     ''' <remarks></remarks>
     ''' <historique>
     '''     25/08/2006  Created
-    '''     2012-04-23  PPMM-TI-4867
-    '''     2012-07-19  TI-5281 - Semblable à IsValidTaskSecurity du ContentTree, retrait de l'utilisation de la task.ID au lieu du groupID à travers toute le procédure.
+    '''     2012-07-19  Semblable à IsValidTaskSecurity du ContentTree, retrait de l'utilisation de la task.ID au lieu du groupID à travers toute le procédure.
     ''' </historique>
     Private Function IsValidTaskSecurityWorkflow(ByVal idTask As Long) As Boolean
         ' Visibility is decided on the group task. The group's reference object is tried first
@@ -512,7 +511,6 @@ Public Class AlrotoPrincipal
     ''' <remarks>Pour appeler cette fonction, l'utilisateur connecté doit toujours avoir des mandats actifs
     ''' et être le mandaté. NE fonctionne pas pour verifier d'autres personnes que l'utilisateur connecté ou ses mandataires</remarks>
     ''' <historique>
-    '''     2012-03-20  PPMM-TI-5681
     '''     2013-04-29  Ajout les mandats actifs pour l'utilisateur connect dans les donnes valides pour la scurit workflow
     ''' </historique>
     Private Function IsValidUserAndFunction(ByVal idUser As Long, ByVal idFunction As Long) As Boolean
@@ -618,8 +616,8 @@ Public Class AlrotoPrincipal
     ''' 	08/01/2009 read is no longer checked blockable
     ''' 	2009-08-20    ajout de parenthèse pour corrections des opération and et or
     '''     17/05/2011  Les permissions ont des valeurs uniques, pas des bits
-    '''     2011-08-24  Contrle de la permission total sur le traitement d'autorisation sans mettre la ressource ou le parent  jour (ObjetSystme >> DocumentPhysique) PPMM-TI-4161
-    '''     2015-04-24  Correction Bug GLPI-10093 / Evite les erreurs Stackoverflow en bloque le Virbzle Liens des "raccourci" vers eux mme boucle sans fin.
+    '''     2011-08-24  Contrle de la permission total sur le traitement d'autorisation sans mettre la ressource ou le parent  jour (ObjetSystme >> DocumentPhysique)
+    '''     2015-04-24  Evite les erreurs Stackoverflow en bloque le Virbzle Liens des "raccourci" vers eux mme boucle sans fin.
     ''' </history>
     ''' <metadonnees><metadonnee nom="Created" datetype="System.DateTime">22/03/2007</metadonnee><metadonnee nom="Modified" datetype="System.DateTime">22/03/2007</metadonnee></metadonnees>
     Public Function HasPermissions(ByVal permissionMask As Long, ByVal ressource As GED.GEDObjet) As Boolean
@@ -638,7 +636,7 @@ Public Class AlrotoPrincipal
     ''' <remarks></remarks>
     ''' <history>
     ''' 	22/03/2007	Created
-    '''     10/04/2008  nouvelle methode about_field C10366
+    '''     10/04/2008  nouvelle methode about_field
     ''' </history>
     ''' <metadonnees>
     ''' <metadonnee nom="Created" datetype="System.DateTime">22/03/2007</metadonnee>
