@@ -1033,7 +1033,7 @@ Public Class Fichier
 
         Dim objetDal As IObjetDAL = CType(DALFactory.GetDAL(objSession, "Objet"), IObjetDAL)
 
-        ''6889 Si Deplacer le document dans un autre convention, on doit changer le convention des versions du document aussi.
+        ''Si Deplacer le document dans un autre convention, on doit changer le convention des versions du document aussi.
         '' Récupérer le dossier de destination
         Dim objParentDest As ObjetSysteme = ObjetSysteme.GetParent(dosDestinationID, objSession)
 
@@ -1303,13 +1303,13 @@ Public Class Fichier
 
         GestionnaireEvenements.LoguerEvenement(TypeEvenement.Deplacer, Me.Id, GEDEntiteTypes.Document, Me.Titre, objSession)
 
-        '7881: info dans document
+        'info dans document
         Dim oInstanceMetadonneeListO As InstanceMetadonneeList
         oInstanceMetadonneeListO = InstanceMetadonneeList.GetInstanceMetadonneeList(objSession, Me.Id)
 
         Dim oInstanceMetadonneeList As InstanceMetadonneeList
         oInstanceMetadonneeList = InstanceMetadonneeList.GetInstanceMetadonneeListFromParent(objSession, dosDestinationID, GEDObjetTypes.Fichier)
-        '7881:UID Corrigé pour la création automatique des métadonnées
+        'UID Corrigé pour la création automatique des métadonnées
         ' Ajoute les metadotnnées obligatoire si elles n'existent pas 
         ModeleMetadonneeList.GetModelCreationAutoList(objSession, GEDObjetTypes.Fichier, oInstanceMetadonneeList)
 
@@ -1329,7 +1329,6 @@ Public Class Fichier
                 End If
             Next
         End If
-        '7881:Fin
         oInstanceMetadonneeListO.SaveListAsMetadataSet(objSession, Me.Id)
 
         ' Déplacement des droits principaux d'abord par duplication le RG le RWD 
@@ -1498,7 +1497,7 @@ Public Class Fichier
         ' because all of them need copieFichier.ID.
         copieFichier.Save(objSession)
 
-        '7881: ajouter les metadata 
+        'ajouter les metadata 
         Dim oInstanceMetadonneeListO As InstanceMetadonneeList
         oInstanceMetadonneeListO = InstanceMetadonneeList.GetInstanceMetadonneeList(objSession, Me.Id)
         Dim oInstanceMetadonneeList As InstanceMetadonneeList
