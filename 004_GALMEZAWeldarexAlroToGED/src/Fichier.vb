@@ -63,19 +63,15 @@ Public Class Fichier
     End Sub
 
     Public Shared Function GetFichier(ByVal id As Long, ByVal objSession As DALSession) As Fichier
-        Dim f As Fichier
         Dim documentDAL As IDocumentDAL
         documentDAL = DirectCast(DALFactory.GetDAL(objSession, "document"), IDocumentDAL)
-        f = documentDAL.FetchDocument(id, True, True)
-        Return f
+        Return documentDAL.FetchDocument(id, True, True)
     End Function
 
     Public Shared Function GetFichierSimple(ByVal id As Long, ByVal objSession As DALSession) As Fichier
-        Dim f As Fichier
         Dim documentDAL As IDocumentDAL
         documentDAL = DirectCast(DALFactory.GetDAL(objSession, "document"), IDocumentDAL)
-        f = documentDAL.FetchDocument(id, False, True)
-        Return f
+        Return documentDAL.FetchDocument(id, False, True)
     End Function
 
     Public Shared Function GetVersionFichier(ByVal versionId As Long, ByVal objSession As DALSession) As VersionFichier
@@ -85,11 +81,9 @@ Public Class Fichier
     End Function
 
     Public Shared Function GetFichier365(ByVal microsoft365ID As String, ByVal objSession As DALSession) As Fichier
-        Dim f As Fichier
         Dim documentDAL As IDocumentDAL
         documentDAL = DirectCast(DALFactory.GetDAL(objSession, "document"), IDocumentDAL)
-        f = documentDAL.Fetch365Document(microsoft365ID, True, True)
-        Return f
+        Return documentDAL.Fetch365Document(microsoft365ID, True, True)
     End Function
 
     Public Shared Function isChecksumInvalide(fichier As Fichier) As Boolean
@@ -121,11 +115,9 @@ Public Class Fichier
     End Property
 
     Public Overloads Shared Function GetAllDynamicForms(ByVal idFolder As Long, ByVal includeQueryForDynamicForm As Boolean, ByVal hasAssociatedWithDynamicForm As Boolean, ByVal objSession As DALSession) As SortableBindingList(Of Fichier)
-        Dim formListBindingList As SortableBindingList(Of Fichier)
         Dim documentDAL As IDocumentDAL
         documentDAL = DirectCast(DALFactory.GetDAL(objSession, "document"), IDocumentDAL)
-        formListBindingList = documentDAL.GetAllDynamicForms(idFolder, includeQueryForDynamicForm, hasAssociatedWithDynamicForm)
-        Return formListBindingList
+        Return documentDAL.GetAllDynamicForms(idFolder, includeQueryForDynamicForm, hasAssociatedWithDynamicForm)
     End Function
 
     'Reponse - Pour savoir si le formulaire est utilisé dans la gestion 
@@ -229,20 +221,16 @@ Public Class Fichier
 
     Public Shared Function GetFilesListFromFolder(ByVal idConvention As Long, ByVal idFolder As Long, ByVal recursiveInSubFolders As Boolean, ByVal excludeDynamicForms As Boolean, ByVal objSession As DALSession) As SortableBindingList(Of Fichier)
 
-        Dim filesListBindingList As SortableBindingList(Of Fichier)
         Dim documentDAL As IDocumentDAL
         documentDAL = DirectCast(DALFactory.GetDAL(objSession, "document"), IDocumentDAL)
-        filesListBindingList = documentDAL.GetFilesListFromFolder(idConvention, idFolder, recursiveInSubFolders, excludeDynamicForms)
-        Return filesListBindingList
+        Return documentDAL.GetFilesListFromFolder(idConvention, idFolder, recursiveInSubFolders, excludeDynamicForms)
     End Function
 
 
     Public Shared Function GetFilesListFromFolderExportMassif(ByVal idConvention As Long, ByVal idFolder As Long, ByVal recursiveInSubFolders As Boolean, ByVal excludeDynamicForms As Boolean, ByVal objSession As DALSession, ByVal unitAdm As Long, ByVal etat As String) As SortableBindingList(Of Fichier)
-        Dim filesListBindingList As SortableBindingList(Of Fichier)
         Dim documentDAL As IDocumentDAL
         documentDAL = DirectCast(DALFactory.GetDAL(objSession, "document"), IDocumentDAL)
-        filesListBindingList = documentDAL.GetFilesListFromFolderExportMassif(idConvention, idFolder, recursiveInSubFolders, excludeDynamicForms, unitAdm, etat)
-        Return filesListBindingList
+        Return documentDAL.GetFilesListFromFolderExportMassif(idConvention, idFolder, recursiveInSubFolders, excludeDynamicForms, unitAdm, etat)
     End Function
 
     Public Shared Function GetListOfFilesBy(ByVal idConvention As Long, ByVal searchType As String, ByVal valueToSearch As String, ByVal metaName As String,
