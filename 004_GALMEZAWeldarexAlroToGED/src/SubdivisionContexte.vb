@@ -90,9 +90,7 @@ Public Class SubdivisionContexte
   ''' ids given. The DAL is resolved here with the key "Subdivision".
   ''' </summary>
   Public Shared Function GetIntervalSubdivisions(ByVal objSession As Commun.DAL.DALSession, ByVal fromSubd As String, ByVal toSubd As String, ByVal typeSubd As String, ByVal idConvList As List(Of Long)) As Generic.List(Of String)
-    Dim result As Generic.List(Of String)
-    result = (CType(Commun.GEDEntite.DALFactory.GetDAL(objSession, "Subdivision"), Weldarex.AlroTo.GED.DAL.ISubdivisionDAL)).GetIntervalSubdivisions(fromSubd, toSubd, typeSubd, idConvList)
-    Return result
+    Return (CType(Commun.GEDEntite.DALFactory.GetDAL(objSession, "Subdivision"), Weldarex.AlroTo.GED.DAL.ISubdivisionDAL)).GetIntervalSubdivisions(fromSubd, toSubd, typeSubd, idConvList)
   End Function
 
   Public Shared Function GetRegleConservationList(ByVal IdSubdivision As Long, ByVal session As Commun.DAL.DALSession) As RegleConservationList
