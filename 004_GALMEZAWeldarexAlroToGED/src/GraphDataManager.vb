@@ -17,13 +17,13 @@ Public Class GraphDataManager
     Public Function GetUserGraphClient(userName As String) As GraphAPIClient
 
 
-        Dim _UserToekn As Object = GetUserToken(userName)
+        Dim _UserToken As Object = GetUserToken(userName)
         Dim _GraphClient As GraphAPIClient = Nothing
 
         ' When the user name is unknown or has no stored token, this returns Nothing instead of
         ' throwing.
-        If _UserToekn Is Nothing = False Then
-            Dim AccessTokenStr = CryptoUtils.DecryptTripleDES(_UserToekn.Token)
+        If _UserToken Is Nothing = False Then
+            Dim AccessTokenStr = CryptoUtils.DecryptTripleDES(_UserToken.Token)
 
 
             _GraphClient = New GraphAPIClient(AccessTokenStr)
@@ -38,7 +38,7 @@ Public Class GraphDataManager
                     ' as it was.
                     Throw New Exception("Code :" & _RefreshResult)
                 Else
-                    SaveUserToken(CryptoUtils.EncryptTripleDES(_GraphClient.TokenString), _UserToekn.Id, userName)
+                    SaveUserToken(CryptoUtils.EncryptTripleDES(_GraphClient.TokenString), _UserToken.Id, userName)
                 End If
 
 
