@@ -67,12 +67,12 @@ Public Class ModeleMetadonneeValeurList
 
     Public Shared Function SaveAllModeleMetadonneeValeur(ByVal Session As Commun.DAL.DALSession, ByVal idModele As Long, ByVal valeursList As ModeleMetadonneeValeurList) As Boolean
 
-        For Each aVAl As ModeleMetadonneeValeur In valeursList.Items
+        For Each valeur As ModeleMetadonneeValeur In valeursList.Items
             ' The caller's items are changed in place: each gets Id 0 and this idModele before
             ' saving.
-            aVAl.Id = 0
-            aVAl.IdModele = idModele
-            aVAl.Save(Session)
+            valeur.Id = 0
+            valeur.IdModele = idModele
+            valeur.Save(Session)
         Next
     End Function
 
