@@ -104,8 +104,8 @@ Public Class AzureADHandler
                 ' state. If the lookup fails, the Azure value is kept.
                 Try
                     Using dalSession As DALSession = GEDEntite.DALFactory.OpenSession
-                        Dim membrshpDAL As IMembershipProviderDAL = DirectCast(GEDEntite.DALFactory.GetDAL(dalSession, "MembershipProvider"), IMembershipProviderDAL)
-                        Dim userAlroto = membrshpDAL.GetUser(uName)
+                        Dim membershipDAL As IMembershipProviderDAL = DirectCast(GEDEntite.DALFactory.GetDAL(dalSession, "MembershipProvider"), IMembershipProviderDAL)
+                        Dim userAlroto = membershipDAL.GetUser(uName)
                         user.IsAccountDisable = Not userAlroto.EstApprouve
 
                     End Using
