@@ -549,18 +549,18 @@ Public Class ProfileUserHistoUtils
             listId.Add(objUsagerFonctions.Id)
         Next
 
-        For Each oldUsagerFoncions As UsagerFonctions In oldUsagerFonctionsList
+        For Each oldUsagerFonctions As UsagerFonctions In oldUsagerFonctionsList
 
-            Dim index As Integer = listId.IndexOf(oldUsagerFoncions.Id)
+            Dim index As Integer = listId.IndexOf(oldUsagerFonctions.Id)
             ' Declared inside the loop, so each function starts with an empty change text and
             ' gets its own entry.
             Dim changeValue As String = String.Empty
             If index = -1 Then
-                SuppressionFonctionUsager(objSession, oldUsagerFoncions)
+                SuppressionFonctionUsager(objSession, oldUsagerFonctions)
             Else
                 ' Only the fact that the title changed is recorded here. The new title becomes
                 ' ColumnTitle below.
-                If oldUsagerFoncions.TitreFonction <> newUsagerFonctionList(index).TitreFonction Then
+                If oldUsagerFonctions.TitreFonction <> newUsagerFonctionList(index).TitreFonction Then
                     If String.IsNullOrEmpty(changeValue) Then
                         changeValue = My.Resources.ProfileUserHistoUtils.TitreFonctionModif
                     Else
@@ -568,7 +568,7 @@ Public Class ProfileUserHistoUtils
                     End If
                 End If
 
-                If oldUsagerFoncions.Email <> newUsagerFonctionList(index).Email Then
+                If oldUsagerFonctions.Email <> newUsagerFonctionList(index).Email Then
                     If String.IsNullOrEmpty(changeValue) Then
                         changeValue = My.Resources.ProfileUserHistoUtils.CourrielFonction & newUsagerFonctionList(index).Email
                     Else
@@ -578,7 +578,7 @@ Public Class ProfileUserHistoUtils
 
                 ' Clearing the date to DateTime.MinValue counts as a change but adds no text.
                 ' If that is the only change, no entry is written for the function.
-                If oldUsagerFoncions.InactiveDate <> newUsagerFonctionList(index).InactiveDate Then
+                If oldUsagerFonctions.InactiveDate <> newUsagerFonctionList(index).InactiveDate Then
                     If String.IsNullOrEmpty(changeValue) Then
                         If newUsagerFonctionList(index).InactiveDate > DateTime.MinValue Then
                             changeValue = My.Resources.ProfileUserHistoUtils.InactiveDate & newUsagerFonctionList(index).InactiveDate.ToString()
@@ -592,7 +592,7 @@ Public Class ProfileUserHistoUtils
 
                 ' A new unit is recorded by its Code. If the lookup returns Nothing, no text
                 ' is added for that change.
-                If oldUsagerFoncions.IDUniteAdministrative <> newUsagerFonctionList(index).IDUniteAdministrative Then
+                If oldUsagerFonctions.IDUniteAdministrative <> newUsagerFonctionList(index).IDUniteAdministrative Then
                     If String.IsNullOrEmpty(changeValue) Then
                         Dim objUniteAdm As UniteAdministrative = UniteAdministrative.GetUniteAdministrative(objSession, newUsagerFonctionList(index).IDUniteAdministrative)
                         If Not objUniteAdm Is Nothing Then
@@ -627,9 +627,9 @@ Public Class ProfileUserHistoUtils
             listIdOldFonctionUsager.Add(objUsagerFonctions.Id)
         Next
 
-        For Each newUsagerFonciton As UsagerFonctions In newUsagerFonctionList
-            If listIdOldFonctionUsager.IndexOf(newUsagerFonciton.Id) = -1 Then
-                CreationFonctionUsager(objSession, newUsagerFonciton)
+        For Each newUsagerFonction As UsagerFonctions In newUsagerFonctionList
+            If listIdOldFonctionUsager.IndexOf(newUsagerFonction.Id) = -1 Then
+                CreationFonctionUsager(objSession, newUsagerFonction)
             End If
         Next
 
