@@ -256,7 +256,7 @@ Public Class DocumentPhysique
     ''' <param name="docDestinationID">ID du nCodeJustificatif destination</param>
     Public Sub Deplacer(ByVal docDestinationID As Long, ByVal objSession As DALSession)
         ' The original parent is kept so its content dates can be refreshed after the move.
-        Dim origicalIdParent As Long = IDParent
+        Dim originalIdParent As Long = IDParent
         Dim objCodeJusDest As ObjetSysteme
         IDParent = docDestinationID
         objCodeJusDest = ObjetSysteme.GetParent(docDestinationID, objSession)
@@ -292,9 +292,9 @@ Public Class DocumentPhysique
         End Try
 
         'Mettre à jour les dates de modifications du parent original
-        If origicalIdParent <> 0 Then
+        If originalIdParent <> 0 Then
             ' Skipped when the document had no parent (0).
-            objDALObjet.UpdateContentDatesOfParent(origicalIdParent, Date.MinValue, String.Empty, Date.Now,
+            objDALObjet.UpdateContentDatesOfParent(originalIdParent, Date.MinValue, String.Empty, Date.Now,
                                                    Thread.CurrentPrincipal.Identity.Name)
         End If
 
