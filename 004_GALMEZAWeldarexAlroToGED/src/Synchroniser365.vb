@@ -1251,7 +1251,7 @@ Public Class Synchroniser365
                                         '1)	Création du fichier
                                         'temp file handling code
                                         Dim templist As New List(Of String)
-                                        Dim temFileStream0 As IO.Stream = Nothing
+                                        Dim tempFileStream0 As IO.Stream = Nothing
                                         Dim tempFileStream1 As IO.Stream = Nothing
                                         Dim tempFileName As String = Nothing
                                         Dim commande As GALMEZA.Weldarex.AlroTo.GED.Command.AjouterDocumentCommand = New GALMEZA.Weldarex.AlroTo.GED.Command.AjouterDocumentCommand(sydFile, driveItem.Name, parentID, createdByUsername, objSession, GALMEZA.Weldarex.AlroTo.Commun.MimeTypesUtil.GetContentType(driveItem.Name, False))
@@ -1277,8 +1277,8 @@ Public Class Synchroniser365
 
 
                                             'on fait une copie de l'instance de metadonnee
-                                            For Each __instanceMetadonnee As InstanceMetadonnee In instanceMetadonnees
-                                                instanceMetadonnCreerauto.Add(__instanceMetadonnee)
+                                            For Each instanceMetadonnee As InstanceMetadonnee In instanceMetadonnees
+                                                instanceMetadonnCreerauto.Add(instanceMetadonnee)
                                             Next
 
                                             ' Rewound after extraction; the temporary copy is not
@@ -1289,20 +1289,20 @@ Public Class Synchroniser365
                                             'Récupération des exif metadatas
                                         ElseIf GALMEZA.Weldarex.AlroTo.Commun.AlroToUtils.IsImageFile(driveItem.Name) AndAlso GetNbrActiveMetadataExifParameters(objSession) > 0 Then
 
-                                            temFileStream0 = CreateTempFile(tempFileName)
+                                            tempFileStream0 = CreateTempFile(tempFileName)
                                             templist.Add(tempFileName)
-                                            AlroToUtils.CopyStream(streamTask.Result, temFileStream0)
+                                            AlroToUtils.CopyStream(streamTask.Result, tempFileStream0)
                                             streamTask.Result.Seek(0, IO.SeekOrigin.Begin)
 
-                                            temFileStream0.Seek(0, IO.SeekOrigin.Begin)
+                                            tempFileStream0.Seek(0, IO.SeekOrigin.Begin)
                                             'Utilisation de ExtractEXifTags en lui passant le stream du gedobject
-                                            Dim exifMetadataInstances As List(Of InstanceMetadonnee) = GetExifMetadataInstances(objSession, temFileStream0)
+                                            Dim exifMetadataInstances As List(Of InstanceMetadonnee) = GetExifMetadataInstances(objSession, tempFileStream0)
                                             For Each exifMetadataInstance As InstanceMetadonnee In exifMetadataInstances
                                                 instanceMetadonnCreerauto.Add(exifMetadataInstance)
                                             Next
 
-                                            temFileStream0.Seek(0, IO.SeekOrigin.Begin)
-                                            Dim fl As Integer = CType(temFileStream0.Length, Integer)
+                                            tempFileStream0.Seek(0, IO.SeekOrigin.Begin)
+                                            Dim fl As Integer = CType(tempFileStream0.Length, Integer)
 
                                             'Récupération des pdf metadatas
                                         ElseIf GALMEZA.Weldarex.AlroTo.Commun.AlroToUtils.GetExtension(driveItem.Name).ToLower = "pdf" AndAlso GetNbrActiveMetadataPdfParameters(objSession) > 0 Then
@@ -1336,7 +1336,7 @@ Public Class Synchroniser365
                                         ' Runs whether or not the steps above succeed, so the
                                         ' temporary file is not left in FichiersTemp.
                                         If Not tempFileStream1 Is Nothing Then tempFileStream1.Dispose()
-                                        If Not temFileStream0 Is Nothing Then temFileStream0.Dispose()
+                                        If Not tempFileStream0 Is Nothing Then tempFileStream0.Dispose()
 
                                         If IO.File.Exists(tempFileName) Then
                                             IO.File.Delete(tempFileName)
