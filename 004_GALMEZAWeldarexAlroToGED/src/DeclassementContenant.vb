@@ -64,9 +64,9 @@ Public Class DeclassementContenant
             m_iDeclassementContenant.MAJEtatContenant(idContenant, 0, True)
 
             'Mise à jour de la date de modification sur le contenant
-            Dim objObJet As GEDObjet = ObjetSysteme.GetObjetSimple(idContenant, m_ObjSession)
+            Dim objObjet As GEDObjet = ObjetSysteme.GetObjetSimple(idContenant, m_ObjSession)
             Dim iObjet As IObjetDAL = DirectCast(Commun.GEDEntite.DALFactory.GetDAL(m_ObjSession, "Objet"), IObjetDAL)
-            iObjet.UpdateObjet(objObJet, True)
+            iObjet.UpdateObjet(objObjet, True)
 
 
             'Le declassement du contenant doit être journalisé
@@ -90,14 +90,14 @@ Public Class DeclassementContenant
         iCalendrier.MAJEtatDossierPhysiqueDansTableCalendrier(idDossierPhysique, etat)
 
         'Mise à jour de la date de modification sur le d.p.
-        Dim objObJet As GEDObjet = ObjetSysteme.GetObjetSimple(idDossierPhysique, m_ObjSession)
+        Dim objObjet As GEDObjet = ObjetSysteme.GetObjetSimple(idDossierPhysique, m_ObjSession)
         Dim iObjet As IObjetDAL = DirectCast(Commun.GEDEntite.DALFactory.GetDAL(m_ObjSession, "Objet"), IObjetDAL)
-        iObjet.UpdateObjet(objObJet, True)
+        iObjet.UpdateObjet(objObjet, True)
 
         'Le declassement du dossier physique doit être journalisé
-        GestionnaireEvenements.LoguerEvenement(TypeEvenement.Declasser, objObJet.ID(), GEDEntiteTypes.GEDObjet, objObJet.Titre, m_ObjSession)
+        GestionnaireEvenements.LoguerEvenement(TypeEvenement.Declasser, objObjet.ID(), GEDEntiteTypes.GEDObjet, objObjet.Titre, m_ObjSession)
         'Mise a jour de l'index de recherche
-        Dim req As SendIndexingRequestCommand = New SendIndexingRequestCommand(ObjObJet.ID, ObjObJet.IdConvention, m_ObjSession)
+        Dim req As SendIndexingRequestCommand = New SendIndexingRequestCommand(objObjet.ID, objObjet.IdConvention, m_ObjSession)
         req.Executer()
     End Sub
 
@@ -113,9 +113,9 @@ Public Class DeclassementContenant
             m_iDeclassementContenant.MAJEtatContenant(idContenant, 3, True)
 
             'Mise à jour de la date de modification sur le contenant
-            Dim objObJet As GEDObjet = ObjetSysteme.GetObjetSimple(idContenant, m_ObjSession)
+            Dim objObjet As GEDObjet = ObjetSysteme.GetObjetSimple(idContenant, m_ObjSession)
             Dim iObjet As IObjetDAL = DirectCast(Commun.GEDEntite.DALFactory.GetDAL(m_ObjSession, "Objet"), IObjetDAL)
-            iObjet.UpdateObjet(objObJet, True)
+            iObjet.UpdateObjet(objObjet, True)
 
 
             'Le declassement du contenant doit être journalisé
@@ -169,9 +169,9 @@ Public Class DeclassementContenant
         m_iDeclassementContenant.MAJEtatContenant(idContenant, Etat, DateReelleModif)
 
         'Mise à jour de la date de modification sur le contenant
-        Dim objObJet As GEDObjet = ObjetSysteme.GetObjetSimple(idContenant, m_ObjSession)
+        Dim objObjet As GEDObjet = ObjetSysteme.GetObjetSimple(idContenant, m_ObjSession)
         Dim iObjet As IObjetDAL = DirectCast(Commun.GEDEntite.DALFactory.GetDAL(m_ObjSession, "Objet"), IObjetDAL)
-        iObjet.UpdateObjet(objObJet, True)
+        iObjet.UpdateObjet(objObjet, True)
 
         'Le declassement du contenant doit être journalisé
         GestionnaireEvenements.LoguerEvenement(TypeEvenement.DateReelleModif, idContenant, GEDEntiteTypes.GEDObjet, ConModif.Titre, m_ObjSession)
