@@ -677,11 +677,11 @@ Public Class Contenant
         ' Children deleted before a failure stay deleted; only the container row is kept.
         If subdestroyError.Count > 0 Then
             Try
-                For Each myExeption In subdestroyError
+                For Each myException In subdestroyError
                     ' A MaxObjSupprException takes priority and is rethrown as is, ahead of the
                     ' combined message.
-                    If (TypeOf myExeption Is MaxObjSupprException) Then
-                        Throw myExeption
+                    If (TypeOf myException Is MaxObjSupprException) Then
+                        Throw myException
                     End If
                 Next
                 Dim sBuilder As StringBuilder
