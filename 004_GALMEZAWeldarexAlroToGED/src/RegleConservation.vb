@@ -2257,46 +2257,46 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
         historique.ColumnTitle = My.Resources.RegleConservation.DelaiInactifSecondaire
         listeHistoy.Add(historique)
 
-        Dim supportsInactifSeondaire As String = String.Empty
+        Dim supportsInactifSecondaire As String = String.Empty
 
         If ExemplaireSecondaire.IDSupportInactif1 > 0 Then
             Dim supportTrouve As Support = Support.GetSupport(objSession, ExemplaireSecondaire.IDSupportInactif1)
             If Not supportTrouve Is Nothing Then
-                supportsInactifSeondaire = supportsInactifSeondaire + supportTrouve.Description + vbCrLf
+                supportsInactifSecondaire = supportsInactifSecondaire + supportTrouve.Description + vbCrLf
             Else
-                supportsInactifSeondaire = supportsInactifSeondaire + My.Resources.RegleConservation.NA + vbCrLf
+                supportsInactifSecondaire = supportsInactifSecondaire + My.Resources.RegleConservation.NA + vbCrLf
             End If
         Else
-            supportsInactifSeondaire = supportsInactifSeondaire + My.Resources.RegleConservation.NA + vbCrLf
+            supportsInactifSecondaire = supportsInactifSecondaire + My.Resources.RegleConservation.NA + vbCrLf
         End If
 
         If ExemplaireSecondaire.IDSupportInactif2 > 0 Then
             Dim supportTrouve As Support = Support.GetSupport(objSession, ExemplaireSecondaire.IDSupportInactif2)
             If Not supportTrouve Is Nothing Then
-                supportsInactifSeondaire = supportsInactifSeondaire + supportTrouve.Description + vbCrLf
+                supportsInactifSecondaire = supportsInactifSecondaire + supportTrouve.Description + vbCrLf
             Else
-                supportsInactifSeondaire = supportsInactifSeondaire + My.Resources.RegleConservation.NA + vbCrLf
+                supportsInactifSecondaire = supportsInactifSecondaire + My.Resources.RegleConservation.NA + vbCrLf
             End If
         Else
-            supportsInactifSeondaire = supportsInactifSeondaire + My.Resources.RegleConservation.NA + vbCrLf
+            supportsInactifSecondaire = supportsInactifSecondaire + My.Resources.RegleConservation.NA + vbCrLf
         End If
 
         If ExemplaireSecondaire.IDSupportInactif3 > 0 Then
             Dim supportTrouve As Support = Support.GetSupport(objSession, ExemplaireSecondaire.IDSupportInactif3)
             If Not supportTrouve Is Nothing Then
-                supportsInactifSeondaire = supportsInactifSeondaire + supportTrouve.Description + vbCrLf
+                supportsInactifSecondaire = supportsInactifSecondaire + supportTrouve.Description + vbCrLf
             Else
-                supportsInactifSeondaire = supportsInactifSeondaire + My.Resources.RegleConservation.NA + vbCrLf
+                supportsInactifSecondaire = supportsInactifSecondaire + My.Resources.RegleConservation.NA + vbCrLf
             End If
         Else
-            supportsInactifSeondaire = supportsInactifSeondaire + My.Resources.RegleConservation.NA + vbCrLf
+            supportsInactifSecondaire = supportsInactifSecondaire + My.Resources.RegleConservation.NA + vbCrLf
         End If
 
-        If supportsInactifSeondaire <> String.Empty Then
+        If supportsInactifSecondaire <> String.Empty Then
 
             historique = New History
             historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-            historique.ColumnValue = supportsInactifSeondaire
+            historique.ColumnValue = supportsInactifSecondaire
             historique.ColumnTitle = My.Resources.RegleConservation.SupportInactifSecondaire
             listeHistoy.Add(historique)
         End If
@@ -2632,46 +2632,46 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
         historique.ColumnTitle = My.Resources.RegleConservation.DelaiInactifSecondaireNumerique
         listeHistoy.Add(historique)
 
-        Dim supportsInactifSeondaireNumerique As String = String.Empty
+        Dim supportsInactifSecondaireNumerique As String = String.Empty
 
         If ExemplaireNumeriqueSecondaire.IDSupportInactif1 > 0 Then
             Dim supportTrouve As Support = Support.GetSupport(objSession, ExemplaireNumeriqueSecondaire.IDSupportInactif1)
             If Not supportTrouve Is Nothing Then
-                supportsInactifSeondaireNumerique = supportsInactifSeondaireNumerique + supportTrouve.Description + vbCrLf
+                supportsInactifSecondaireNumerique = supportsInactifSecondaireNumerique + supportTrouve.Description + vbCrLf
             Else
-                supportsInactifSeondaireNumerique = supportsInactifSeondaireNumerique + My.Resources.RegleConservation.NA + vbCrLf
+                supportsInactifSecondaireNumerique = supportsInactifSecondaireNumerique + My.Resources.RegleConservation.NA + vbCrLf
             End If
         Else
-            supportsInactifSeondaireNumerique = supportsInactifSeondaireNumerique + My.Resources.RegleConservation.NA + vbCrLf
+            supportsInactifSecondaireNumerique = supportsInactifSecondaireNumerique + My.Resources.RegleConservation.NA + vbCrLf
         End If
 
         If ExemplaireNumeriqueSecondaire.IDSupportInactif2 > 0 Then
             Dim supportTrouve As Support = Support.GetSupport(objSession, ExemplaireNumeriqueSecondaire.IDSupportInactif2)
             If Not supportTrouve Is Nothing Then
-                supportsInactifSeondaireNumerique = supportsInactifSeondaireNumerique + supportTrouve.Description + vbCrLf
+                supportsInactifSecondaireNumerique = supportsInactifSecondaireNumerique + supportTrouve.Description + vbCrLf
             Else
-                supportsInactifSeondaireNumerique = supportsInactifSeondaireNumerique + My.Resources.RegleConservation.NA + vbCrLf
+                supportsInactifSecondaireNumerique = supportsInactifSecondaireNumerique + My.Resources.RegleConservation.NA + vbCrLf
             End If
         Else
-            supportsInactifSeondaireNumerique = supportsInactifSeondaireNumerique + My.Resources.RegleConservation.NA + vbCrLf
+            supportsInactifSecondaireNumerique = supportsInactifSecondaireNumerique + My.Resources.RegleConservation.NA + vbCrLf
         End If
 
         If ExemplaireNumeriqueSecondaire.IDSupportInactif3 > 0 Then
             Dim supportTrouve As Support = Support.GetSupport(objSession, ExemplaireNumeriqueSecondaire.IDSupportInactif3)
             If Not supportTrouve Is Nothing Then
-                supportsInactifSeondaireNumerique = supportsInactifSeondaireNumerique + supportTrouve.Description + vbCrLf
+                supportsInactifSecondaireNumerique = supportsInactifSecondaireNumerique + supportTrouve.Description + vbCrLf
             Else
-                supportsInactifSeondaireNumerique = supportsInactifSeondaireNumerique + My.Resources.RegleConservation.NA + vbCrLf
+                supportsInactifSecondaireNumerique = supportsInactifSecondaireNumerique + My.Resources.RegleConservation.NA + vbCrLf
             End If
         Else
-            supportsInactifSeondaireNumerique = supportsInactifSeondaireNumerique + My.Resources.RegleConservation.NA + vbCrLf
+            supportsInactifSecondaireNumerique = supportsInactifSecondaireNumerique + My.Resources.RegleConservation.NA + vbCrLf
         End If
 
-        If supportsInactifSeondaire <> String.Empty Then
+        If supportsInactifSecondaire <> String.Empty Then
 
             historique = New History
             historique.IdColumnName = History.HistoryColumnName.ModificationObjet
-            historique.ColumnValue = supportsInactifSeondaireNumerique
+            historique.ColumnValue = supportsInactifSecondaireNumerique
             historique.ColumnTitle = My.Resources.RegleConservation.SupportInactifSecondaireNumerique
             listeHistoy.Add(historique)
         End If
