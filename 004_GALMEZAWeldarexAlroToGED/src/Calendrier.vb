@@ -520,20 +520,20 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
     Public Shared Function GetCalendrier(ByVal id As Long, ByVal objSession As Commun.DAL.DALSession) As Calendrier
         ' Never returns Nothing. Any failure to fetch, not only a missing record, yields a new
         ' empty entry.
-        Dim _calendier As Calendrier = Nothing
+        Dim objCalendrier As Calendrier = Nothing
         Try
-            _calendier = GetDAL(objSession).FetchCalendrier(id)
+            objCalendrier = GetDAL(objSession).FetchCalendrier(id)
         Catch ex As RecordInexistantException
-            _calendier = New Calendrier
+            objCalendrier = New Calendrier
         Catch ex As Exception
-            _calendier = New Calendrier
+            objCalendrier = New Calendrier
         End Try
 
         ' The result is always marked not new, so a later Save on it updates rather than
         ' inserts.
-        _calendier.m_isNew = False
+        objCalendrier.m_isNew = False
 
-        Return _calendier
+        Return objCalendrier
     End Function
 
     Public Shared Function CanDeleteRuler(ByVal objSession As Commun.DAL.DALSession, ByVal IDRegle As Long, ByRef objTitle As String) As Boolean
