@@ -36,7 +36,7 @@ Public Class AjouterConventionCommand
     Private mCSP_Language_1 As String = "Fr-CA"
     Private mCSP_Language_2 As String = String.Empty
     Private mLogoConvention As String = String.Empty
-    Private mmanageDuplicate As String = "0"
+    Private mManageDuplicate As String = "0"
     Private mAllowNoruleFolderAddin As String = "0"
     ''' <summary>
     ''' Permet de récupéré l'Id de la convention nouvellement créée
@@ -70,7 +70,7 @@ Public Class AjouterConventionCommand
         mTypeDelaiSuppr = typeDelaiSuppr
         mMunicipalCouncil = lsMunicipalCouncil
         mLogoConvention = logoConvention
-        mmanageDuplicate = manageDuplicate
+        mManageDuplicate = manageDuplicate
         mAllowNoruleFolderAddin = allownorulefolderaddin
     End Sub
     ''' <summary>
@@ -102,7 +102,7 @@ Public Class AjouterConventionCommand
         mMunicipalCouncil = lsMunicipalCouncil
         mCSP_Language_1 = CSP_Language_1
         mCSP_Language_2 = CSP_Language_2
-        mmanageDuplicate = manageDuplicate
+        mManageDuplicate = manageDuplicate
         mAllowNoruleFolderAddin = allownorulefolderaddin
     End Sub
 
@@ -138,7 +138,7 @@ Public Class AjouterConventionCommand
                 .DelaiSuppr = mDelaiSuppr
                 .TypeDelaiSuppr = mTypeDelaiSuppr
                 .LogoConvention = mLogoConvention
-                .ManageDuplicate = mmanageDuplicate
+                .ManageDuplicate = mManageDuplicate
                 .AllowNoRuleFolderAddin = mAllowNoruleFolderAddin
                 .Save(mObjSession)
                 mConventionId = .ID

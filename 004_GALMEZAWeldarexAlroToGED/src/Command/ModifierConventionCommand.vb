@@ -24,7 +24,7 @@ Public Class ModifierConventionCommand
     Private mDelaiSuppr As Integer
     Private mTypeDelaiSuppr As Integer
     Private mLogoConvention As String = String.Empty
-    Private mmanageDuplicate As String
+    Private mManageDuplicate As String
     Private mAllowNoruleFolderAddin As String
 
 
@@ -50,7 +50,7 @@ Public Class ModifierConventionCommand
         mDelaiSuppr = DelaiSuppr
         mTypeDelaiSuppr = TypeDelaiSuppr
         mLogoConvention = logoConvention
-        mmanageDuplicate = manageDuplicate
+        mManageDuplicate = manageDuplicate
         mAllowNoruleFolderAddin = allownorulefolderaddin
     End Sub
 
@@ -71,7 +71,7 @@ Public Class ModifierConventionCommand
             objConvention.DelaiSuppr = mDelaiSuppr
             objConvention.TypeDelaiSuppr = mTypeDelaiSuppr
             objConvention.LogoConvention = mLogoConvention
-            objConvention.ManageDuplicate = mmanageDuplicate
+            objConvention.ManageDuplicate = mManageDuplicate
             objConvention.AllowNoRuleFolderAddin = mAllowNoruleFolderAddin
 
             objConvention.Save(mObjSession)
