@@ -373,9 +373,9 @@ Public Class DiffusionUtils
                 Finally
                 If bUseNetwork Then
                     ' Disconnect from the shared network drive.
-                    Dim resultd As UInteger = WNetCancelConnection2(diffusionDest.ValueDiffusion, NO_ERROR, True)
-                    If resultd <> NO_ERROR Then
-                        Throw New Exception(My.Resources.Diffusion.ErreurWNetCancelConnection2 & resultd.ToString)
+                    Dim disconnectResult As UInteger = WNetCancelConnection2(diffusionDest.ValueDiffusion, NO_ERROR, True)
+                    If disconnectResult <> NO_ERROR Then
+                        Throw New Exception(My.Resources.Diffusion.ErreurWNetCancelConnection2 & disconnectResult.ToString)
                     End If
                 End If
                 End Try
