@@ -1609,21 +1609,21 @@ Public Class Fichier
             objetLinks = ObjetRef.GetObjetRefBiDirection(objSession, ID)
 
             If objetLinks.Count > 0 Then
-                For Each ogr As ObjetRef In objetLinks
+                For Each objetLink As ObjetRef In objetLinks
                     ' Task object references are not carried over. For the others, the end
                     ' that was this form becomes the copy.
-                    If ogr.TypeRef <> ObjetRefTypes.TaskObjectReference Then
+                    If objetLink.TypeRef <> ObjetRefTypes.TaskObjectReference Then
 
-                        If ogr.IdObjet1 = ID Then
-                            ogr.IdObjet1 = copieFichier.ID
+                        If objetLink.IdObjet1 = ID Then
+                            objetLink.IdObjet1 = copieFichier.ID
                         Else
-                            ogr.IdObjet2 = copieFichier.ID
+                            objetLink.IdObjet2 = copieFichier.ID
                         End If
 
                         ' Resetting IdObjetRef makes InsertObjetRef add a new reference row
                         ' for the copy.
-                        ogr.IdObjetRef = 0
-                        ObjetRef.InsertObjetRef(objSession, ogr)
+                        objetLink.IdObjetRef = 0
+                        ObjetRef.InsertObjetRef(objSession, objetLink)
                     End If
                 Next
             End If

@@ -812,15 +812,15 @@ Public MustInherit Class GEDObjet
         Dim idRef As Long
         Dim refTaskList As Commun.SortableBindingList(Of Task) = Nothing
 
-        For Each _objetRef As ObjetRef In ObjetRef.GetObjetRefBiDirection(objSession, idSource)
-            If idSource = _objetRef.IdObjet1 Then
-                idRef = _objetRef.IdObjet2
+        For Each objetLink As ObjetRef In ObjetRef.GetObjetRefBiDirection(objSession, idSource)
+            If idSource = objetLink.IdObjet1 Then
+                idRef = objetLink.IdObjet2
             Else
-                idRef = _objetRef.IdObjet1
+                idRef = objetLink.IdObjet1
             End If
 
             'Tasks liées
-            If _objetRef.TypeRef = ObjetRefTypes.TaskObjectReference Then
+            If objetLink.TypeRef = ObjetRefTypes.TaskObjectReference Then
                 ' The task reference list is loaded once, on the first task link, and
                 ' reused for the following links.
                 If refTaskList Is Nothing Then
