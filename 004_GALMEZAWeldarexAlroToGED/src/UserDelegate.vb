@@ -137,12 +137,12 @@ Public Class UserAbsence
     ''' empty list returns False.
     ''' </summary>
     Public Shared Function IsUserAbsent(idUser As Long, objSession As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession) As Boolean
-        Dim olista As SortableBindingList(Of UserAbsence)
-        olista = GetAllUserAbsence(idUser, objSession)
+        Dim absences As SortableBindingList(Of UserAbsence)
+        absences = GetAllUserAbsence(idUser, objSession)
         Dim result As Boolean = False
 
-        If olista.Count > 0 Then
-            For Each curUserAbsence As UserAbsence In olista
+        If absences.Count > 0 Then
+            For Each curUserAbsence As UserAbsence In absences
                 ' .Date drops the time, so a DateFin at midnight still counts for that day.
                 ' The first matching period ends the search.
                 If DateTime.Now.Date >= curUserAbsence.DateDebut.Date AndAlso DateTime.Now.Date <= curUserAbsence.DateFin.Date Then
