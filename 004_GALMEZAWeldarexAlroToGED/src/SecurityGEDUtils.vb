@@ -94,7 +94,7 @@ Public Class SecurityGEDUtils
 
                 groupeList.Add(objGroupe)
                 ' A TypeOfUser of 0 is ignored, and each type is kept once.
-                If objGroupe.TypeOfUser <> 0 Then
+                If objGroupe.TypeOfUser <> UserType.None Then
                     If Not newUserListTypeOfUser.IndexOf(objGroupe.TypeOfUser) > -1 Then
                         newUserListTypeOfUser.Add(objGroupe.TypeOfUser)
                     End If
