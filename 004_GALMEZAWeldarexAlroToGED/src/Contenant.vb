@@ -634,8 +634,8 @@ Public Class Contenant
             listesort = contenuS.ObtenirListeSommaireParContenant(Me.IdContenant)
             nbrObj = listesort.Count
         Else
-            Dim contenueD As New ContenuDetailleContexte
-            listeCont = contenueD.ObtenirListeContenuDetailleParContenant(Me.IdContenant, False)
+            Dim contenuD As New ContenuDetailleContexte
+            listeCont = contenuD.ObtenirListeContenuDetailleParContenant(Me.IdContenant, False)
             nbrObj = listeCont.Count
         End If
         ' Checked before any deletion, so a refusal leaves everything untouched.
