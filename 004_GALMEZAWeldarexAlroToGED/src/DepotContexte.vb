@@ -59,9 +59,9 @@ Public Class DepotContexte
     ''' nothing.
     ''' </summary>
     Public Shared Function ObtenirUnDepot(ByVal oSession As GALMEZA.Weldarex.AlroTo.Commun.DAL.DALSession, ByVal id As Long) As Depot
-        Dim conxtext As DepotContexte = New DepotContexte(oSession)
+        Dim contexte As DepotContexte = New DepotContexte(oSession)
 
-        Return conxtext.ObtenirUnDepot(id)
+        Return contexte.ObtenirUnDepot(id)
     End Function
 
     Public Sub DeleteDepotId(ByVal unDepot As Depot)
