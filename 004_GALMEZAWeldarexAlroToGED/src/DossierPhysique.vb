@@ -1024,13 +1024,13 @@ Public Class DossierPhysique
 
         ' Clone returns the source's metadata through instMetaList, and that list is saved for the
         ' clone later.
-        Dim doosPhysDupl As DossierPhysique = Me.Clone(objSession, instMetaList)
+        Dim dossPhysDupl As DossierPhysique = Me.Clone(objSession, instMetaList)
 
         Dim cmd As GALMEZA.Weldarex.AlroTo.Commun.Command.AbstractCommand
         cmd = Nothing
 
         'Modification des métadonnées du clone
-        With doosPhysDupl
+        With dossPhysDupl
             ' The clone is placed under the destination. The unit is kept within the same
             ' convention and mapped across conventions.
             .IDParent = dosPhysDestinationID
@@ -1202,7 +1202,7 @@ Public Class DossierPhysique
         ListOfChildID = GetDossierPhysiqueChild(Me.ID, objSession)
         For Each idChildVar As Long In ListOfChildID
             Dim idChild As Long = idChildVar
-            cmd = New DocumentPhysiqueCommand.DupliquerDocumentPhysiqueCommand(idChild, doosPhysDupl.ID, usager, ConserverClassification, objSession, False, Nothing)
+            cmd = New DocumentPhysiqueCommand.DupliquerDocumentPhysiqueCommand(idChild, dossPhysDupl.ID, usager, ConserverClassification, objSession, False, Nothing)
             If Not cmd Is Nothing Then
                 cmd.Executer()
             End If
