@@ -47,7 +47,7 @@ Public Class SecurityGEDUtils
             Dim uniteAdministrativeSecurityList As UniteAdministrativeSecurityList = New UniteAdministrativeSecurityList
             Dim listUnitAdmSec As New List(Of Long)
             Dim userConventionSecurityList As New SortableBindingList(Of ConventionSecurity)
-            Dim listProfileSecirite As New List(Of Long)
+            Dim listProfileSecurite As New List(Of Long)
             Dim newDefaultConfidentiality As Long = 0
 
             ' In add mode no existing unit rows are loaded, so the list starts empty. Only
@@ -277,8 +277,8 @@ Public Class SecurityGEDUtils
                 If profileSecuriteList.Count > 0 Then
                     For Each objProfSec As ProfileSecurite In profileSecuriteList
                         ' Menu profiles are the union over all groups, each id kept once.
-                        If listProfileSecirite.IndexOf(objProfSec.ID) = -1 Then
-                            listProfileSecirite.Add(objProfSec.ID)
+                        If listProfileSecurite.IndexOf(objProfSec.ID) = -1 Then
+                            listProfileSecurite.Add(objProfSec.ID)
                         End If
                     Next
                 End If
@@ -506,7 +506,7 @@ Public Class SecurityGEDUtils
             ' added back.
             ProfileSecurite.DeleteAllProfileSecurityFromUser(objMembershipUserData.Id, objSession)
 
-            For Each profileSecuri As Long In listProfileSecirite
+            For Each profileSecuri As Long In listProfileSecurite
                 ProfileSecurite.AddProfileSecuriteToUser(objMembershipUserData.Id, profileSecuri, objSession)
                 If blnConserveHistoriqueDetaille = True Then
                     If validationHisto Then
