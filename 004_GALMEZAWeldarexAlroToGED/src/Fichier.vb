@@ -1706,7 +1706,7 @@ Public Class Fichier
 #End Region
 
     Public Function LoadAttachments(ByVal id As Long, ByVal objSession As DALSession) As SortableBindingList(Of Council_Attachment)
-        Dim lstAttchemt As New SortableBindingList(Of Council_Attachment)
+        Dim lstAttachment As New SortableBindingList(Of Council_Attachment)
         Dim oRefList As ObjetRefList = Nothing
         oRefList = ObjetRef.GetObjetRefBiDirection(objSession, Convert.ToInt64(id))
 
@@ -1731,12 +1731,12 @@ Public Class Fichier
                     objAttachment.IdTemp = Guid.NewGuid
                     objAttachment.Id = objFormulaire.ID
                     objAttachment.IncludeInDiary = Ref_.IsIncludeInDiary
-                    lstAttchemt.Add(objAttachment)
+                    lstAttachment.Add(objAttachment)
                 End If
             Next
         End If
 
-        Return lstAttchemt
+        Return lstAttachment
     End Function
 
 End Class
