@@ -1778,51 +1778,51 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
     ''' </summary>
     Private Function GarderHistoriqueCreation(ByVal objSession As DALSession) As HistoryList
 
-        Dim listeHistoy As New HistoryList
+        Dim listeHistory As New HistoryList
         Dim historique As History = Nothing
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = Code
         historique.ColumnTitle = My.Resources.RegleConservation.Code
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = Titre
         historique.ColumnTitle = My.Resources.RegleConservation.Titre
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = Remarque
         historique.ColumnTitle = My.Resources.RegleConservation.Remarque
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = Descripteur
         historique.ColumnTitle = My.Resources.RegleConservation.Descripteur
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = NumeroCalendrier
         historique.ColumnTitle = My.Resources.RegleConservation.NumeroCalendrier
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = Recueil
         historique.ColumnTitle = My.Resources.RegleConservation.CollectionCode
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = RegleRecueil
         historique.ColumnTitle = My.Resources.RegleConservation.NumRuleCollection
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
@@ -1832,13 +1832,13 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
             historique.ColumnValue = My.Resources.RegleConservation.Oui
         End If
         historique.ColumnTitle = My.Resources.RegleConservation.RecueilManuel
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = TitreRecueil
         historique.ColumnTitle = My.Resources.RegleConservation.TitreRecueil
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
@@ -1848,7 +1848,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
             historique.ColumnValue = DateApprobation.ToString("yyyy-MM-dd")
         End If
         historique.ColumnTitle = My.Resources.RegleConservation.DateApprobation
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
@@ -1858,7 +1858,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
             historique.ColumnValue = My.Resources.RegleConservation.Non
         End If
         historique.ColumnTitle = My.Resources.RegleConservation.Essential
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
@@ -1868,7 +1868,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
             historique.ColumnValue = My.Resources.RegleConservation.Non
         End If
         historique.ColumnTitle = My.Resources.RegleConservation.Confidential
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
@@ -1878,37 +1878,37 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
             historique.ColumnValue = InactiveDate.ToString("yyyy-MM-dd")
         End If
         historique.ColumnTitle = My.Resources.RegleConservation.InactiveDate
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = TypeDocument
         historique.ColumnTitle = My.Resources.RegleConservation.TypeDocument
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = FLR
         historique.ColumnTitle = My.Resources.RegleConservation.FLR
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = RemarqueGenerale
         historique.ColumnTitle = My.Resources.RegleConservation.RemarqueGenerale
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = NoAnnexe
         historique.ColumnTitle = My.Resources.RegleConservation.NoAnnexe
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = SystemeInfo
         historique.ColumnTitle = My.Resources.RegleConservation.SystemeInfo
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         ' This context is created without the session, whereas the comparison path passes
         ' objSession to it.
@@ -1925,7 +1925,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
         End If
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnTitle = My.Resources.RegleConservation.DetenteurPrincipal
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         ' A fresh DelaisConservation supplies the Description when no delay is set. Whatever its
         ' default Description is becomes the recorded value.
@@ -1938,7 +1938,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = delais.Description
         historique.ColumnTitle = My.Resources.RegleConservation.DelaiActifPrimaire
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
 
         ' Unlike the update path, every slot adds a line here. The text therefore always has three
@@ -1985,7 +1985,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
             historique.IdColumnName = History.HistoryColumnName.ModificationObjet
             historique.ColumnValue = supports
             historique.ColumnTitle = My.Resources.RegleConservation.SupportActifPrimaire
-            listeHistoy.Add(historique)
+            listeHistory.Add(historique)
         End If
 
         ' Remarks are recorded even when empty, so the creation history always has the same number
@@ -1994,7 +1994,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = ExemplairePrimaire.RemarqueActif
         historique.ColumnTitle = My.Resources.RegleConservation.RemarqueActifPrimaire
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         Dim delaisSemiActif As New DelaisConservation()
 
@@ -2005,7 +2005,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = delaisSemiActif.Description
         historique.ColumnTitle = My.Resources.RegleConservation.DelaiSemiActifPrimaire
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
 
         Dim supportsSemiActif As String = String.Empty
@@ -2048,14 +2048,14 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
             historique.IdColumnName = History.HistoryColumnName.ModificationObjet
             historique.ColumnValue = supportsSemiActif
             historique.ColumnTitle = My.Resources.RegleConservation.SupportSemiActifPrimaire
-            listeHistoy.Add(historique)
+            listeHistory.Add(historique)
         End If
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = ExemplairePrimaire.RemarqueSemiActif
         historique.ColumnTitle = My.Resources.RegleConservation.RemarqueSemiActifPrimaire
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         Dim delaisInactif As New DelaisConservation()
 
@@ -2066,7 +2066,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = delaisInactif.Description
         historique.ColumnTitle = My.Resources.RegleConservation.DelaiInactifPrimaire
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
 
         Dim supportsInactif As String = String.Empty
@@ -2109,14 +2109,14 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
             historique.IdColumnName = History.HistoryColumnName.ModificationObjet
             historique.ColumnValue = supportsInactif
             historique.ColumnTitle = My.Resources.RegleConservation.SupportInactifPrimaire
-            listeHistoy.Add(historique)
+            listeHistory.Add(historique)
         End If
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = ExemplairePrimaire.RemarqueInactif
         historique.ColumnTitle = My.Resources.RegleConservation.RemarqueInactifPrimaire
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
 
         ' The secondary copy repeats the primary pattern: delay, three merged support slots and
@@ -2130,7 +2130,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = delaisSecondaire.Description
         historique.ColumnTitle = My.Resources.RegleConservation.DelaiActifSecondaire
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
 
         Dim supportsSecondaire As String = String.Empty
@@ -2174,14 +2174,14 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
             historique.IdColumnName = History.HistoryColumnName.ModificationObjet
             historique.ColumnValue = supportsSecondaire
             historique.ColumnTitle = My.Resources.RegleConservation.SupportActifSecondaire
-            listeHistoy.Add(historique)
+            listeHistory.Add(historique)
         End If
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = ExemplaireSecondaire.RemarqueActif
         historique.ColumnTitle = My.Resources.RegleConservation.RemarqueActifSecondaire
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
 
         Dim delaisSemiActifSecondaire As New DelaisConservation()
@@ -2193,7 +2193,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = delaisSemiActifSecondaire.Description
         historique.ColumnTitle = My.Resources.RegleConservation.DelaiSemiActifSecondaire
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
 
         Dim supportsSemiSecondaire As String = String.Empty
@@ -2236,14 +2236,14 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
             historique.IdColumnName = History.HistoryColumnName.ModificationObjet
             historique.ColumnValue = supportsSemiSecondaire
             historique.ColumnTitle = My.Resources.RegleConservation.SupportSemiActifSecondaire
-            listeHistoy.Add(historique)
+            listeHistory.Add(historique)
         End If
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = ExemplaireSecondaire.RemarqueSemiActif
         historique.ColumnTitle = My.Resources.RegleConservation.RemarqueSemiActifSecondaire
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
 
         Dim delaisInactifSecondaire As New DelaisConservation()
@@ -2255,7 +2255,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = delaisInactifSecondaire.Description
         historique.ColumnTitle = My.Resources.RegleConservation.DelaiInactifSecondaire
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         Dim supportsInactifSecondaire As String = String.Empty
 
@@ -2298,14 +2298,14 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
             historique.IdColumnName = History.HistoryColumnName.ModificationObjet
             historique.ColumnValue = supportsInactifSecondaire
             historique.ColumnTitle = My.Resources.RegleConservation.SupportInactifSecondaire
-            listeHistoy.Add(historique)
+            listeHistory.Add(historique)
         End If
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = ExemplaireSecondaire.RemarqueInactif
         historique.ColumnTitle = My.Resources.RegleConservation.RemarqueInactifSecondaire
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         ' numerical copy 
         Dim delaisNumeriquePrimaire As New DelaisConservation()
@@ -2320,7 +2320,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = delaisNumeriquePrimaire.Description
         historique.ColumnTitle = My.Resources.RegleConservation.DelaiActifPrimaireNumerique
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         ' As for the other copies, every slot contributes a line, so this text always holds three
         ' lines.
@@ -2364,14 +2364,14 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
             historique.IdColumnName = History.HistoryColumnName.ModificationObjet
             historique.ColumnValue = supportsNumerique
             historique.ColumnTitle = My.Resources.RegleConservation.SupportActifPrimaireNumerique
-            listeHistoy.Add(historique)
+            listeHistory.Add(historique)
         End If
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = ExemplaireNumeriquePrimaire.RemarqueActif
         historique.ColumnTitle = My.Resources.RegleConservation.RemarqueActifPrimaireNumerique
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
 
         Dim delaisSemiActifNumerique As New DelaisConservation()
@@ -2383,7 +2383,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = delaisSemiActifNumerique.Description
         historique.ColumnTitle = My.Resources.RegleConservation.DelaiSemiActifPrimaireNumerique
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
 
         Dim supportsSemiActifNumerique As String = String.Empty
@@ -2426,14 +2426,14 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
             historique.IdColumnName = History.HistoryColumnName.ModificationObjet
             historique.ColumnValue = supportsSemiActifNumerique
             historique.ColumnTitle = My.Resources.RegleConservation.SupportSemiActifPrimaireNumerique
-            listeHistoy.Add(historique)
+            listeHistory.Add(historique)
         End If
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = ExemplaireNumeriquePrimaire.RemarqueSemiActif
         historique.ColumnTitle = My.Resources.RegleConservation.RemarqueSemiActifPrimaireNumerique
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         Dim delaisInactifNumerique As New DelaisConservation()
 
@@ -2444,7 +2444,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = delaisInactifNumerique.Description
         historique.ColumnTitle = My.Resources.RegleConservation.DelaiInactifPrimaireNumerique
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
 
         Dim supportsInactifNumerique As String = String.Empty
@@ -2487,14 +2487,14 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
             historique.IdColumnName = History.HistoryColumnName.ModificationObjet
             historique.ColumnValue = supportsInactifNumerique
             historique.ColumnTitle = My.Resources.RegleConservation.SupportInactifPrimaireNumerique
-            listeHistoy.Add(historique)
+            listeHistory.Add(historique)
         End If
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = ExemplaireNumeriquePrimaire.RemarqueInactif
         historique.ColumnTitle = My.Resources.RegleConservation.RemarqueInactifPrimaireNumerique
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
 
         Dim delaisSecondaireNumerique As New DelaisConservation()
@@ -2506,7 +2506,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = delaisSecondaireNumerique.Description
         historique.ColumnTitle = My.Resources.RegleConservation.DelaiActifSecondaireNumerique
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
 
         Dim supportsSecondaireNumerique As String = String.Empty
@@ -2549,14 +2549,14 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
             historique.IdColumnName = History.HistoryColumnName.ModificationObjet
             historique.ColumnValue = supportsSecondaireNumerique
             historique.ColumnTitle = My.Resources.RegleConservation.SupportActifSecondaireNumerique
-            listeHistoy.Add(historique)
+            listeHistory.Add(historique)
         End If
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = ExemplaireNumeriqueSecondaire.RemarqueActif
         historique.ColumnTitle = My.Resources.RegleConservation.RemarqueActifSecondaireNumerique
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
 
         Dim delaisSemiActifSecondaireNumerique As New DelaisConservation()
@@ -2568,7 +2568,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = delaisSemiActifSecondaireNumerique.Description
         historique.ColumnTitle = My.Resources.RegleConservation.DelaiSemiActifSecondaireNumerique
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
 
         Dim supportsSemiSecondaireNumerique As String = String.Empty
@@ -2611,14 +2611,14 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
             historique.IdColumnName = History.HistoryColumnName.ModificationObjet
             historique.ColumnValue = supportsSemiSecondaireNumerique
             historique.ColumnTitle = My.Resources.RegleConservation.SupportSemiActifSecondaireNumerique
-            listeHistoy.Add(historique)
+            listeHistory.Add(historique)
         End If
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = ExemplaireNumeriqueSecondaire.RemarqueSemiActif
         historique.ColumnTitle = My.Resources.RegleConservation.RemarqueSemiActifSecondaireNumerique
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
 
         Dim delaisInactifSecondaireNumerique As New DelaisConservation()
@@ -2630,7 +2630,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = delaisInactifSecondaireNumerique.Description
         historique.ColumnTitle = My.Resources.RegleConservation.DelaiInactifSecondaireNumerique
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         Dim supportsInactifSecondaireNumerique As String = String.Empty
 
@@ -2673,14 +2673,14 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
             historique.IdColumnName = History.HistoryColumnName.ModificationObjet
             historique.ColumnValue = supportsInactifSecondaireNumerique
             historique.ColumnTitle = My.Resources.RegleConservation.SupportInactifSecondaireNumerique
-            listeHistoy.Add(historique)
+            listeHistory.Add(historique)
         End If
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = ExemplaireNumeriqueSecondaire.RemarqueInactif
         historique.ColumnTitle = My.Resources.RegleConservation.RemarqueInactifSecondaireNumerique
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
 
 
@@ -2695,7 +2695,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
             historique.ColumnValue = My.Resources.RegleConservation.Non
         End If
         historique.ColumnTitle = My.Resources.RegleConservation.ApplyParamRulerCalculateDates
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
@@ -2712,7 +2712,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                 historique.ColumnValue = My.Resources.Parametres.DateFermeture
         End Select
         historique.ColumnTitle = My.Resources.Parametres.CalCalDatPhyASA
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
@@ -2727,7 +2727,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                 historique.ColumnValue = My.Resources.Parametres.DateFermeture
         End Select
         historique.ColumnTitle = My.Resources.Parametres.CalCalDatPhySAI
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
@@ -2742,7 +2742,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                 historique.ColumnValue = My.Resources.Parametres.DateDuDocument
         End Select
         historique.ColumnTitle = My.Resources.Parametres.CalCalDatElectASA
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
@@ -2757,23 +2757,23 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
                 historique.ColumnValue = My.Resources.Parametres.DateDuDocument
         End Select
         historique.ColumnTitle = My.Resources.Parametres.CalCalDatElectSAI
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         ' Recorded as number text. The default of 0 appears as "0".
         historique.ColumnValue = GenDureeConservation.ToString
         historique.ColumnTitle = My.Resources.Parametres.DureeConservationNbanneeTampon
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
         historique = New History
         historique.IdColumnName = History.HistoryColumnName.ModificationObjet
         historique.ColumnValue = BanqueDonnee
         historique.ColumnTitle = My.Resources.RegleConservation.BanqueDonnee
-        listeHistoy.Add(historique)
+        listeHistory.Add(historique)
 
 
-        Return listeHistoy
+        Return listeHistory
 
     End Function
 
