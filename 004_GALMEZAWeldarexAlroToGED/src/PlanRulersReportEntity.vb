@@ -1681,10 +1681,10 @@ Public Class PlanRulersReportEntity
                 If (RegleNumCalender = vbNullChar) Then
                     result.Append(Me.RegleNumCalender)
                 Else
-                    Dim calender As String = My.Resources.PlanRulersReportEntity.ResourceManager.GetString("Calendrier")
+                    Dim calendrierLabel As String = My.Resources.PlanRulersReportEntity.ResourceManager.GetString("Calendrier")
                     ' Here a space is added between label and number, unlike
                     ' RegleRemarqueAndDescripteur.
-                    result.Append(calender & " " & Me.RegleNumCalender)
+                    result.Append(calendrierLabel & " " & Me.RegleNumCalender)
                 End If
             End If
 
