@@ -1064,13 +1064,13 @@ Public Class Contenant
 
         For Each dossier As GED.ContenuDetaille In listeDossierSub
             '        retrouver les localisations de base
-            Dim localisationb As LocalisationDeBase = DirectCast(Me.DALFactory.GetDAL(objSession, "LocalisationDeBase"), ILocalisationDeBaseDAL).ObtenirUneLocalisationDeBaseSelonDosPhys(dossier.IdDossPhysique)
+            Dim locBase As LocalisationDeBase = DirectCast(Me.DALFactory.GetDAL(objSession, "LocalisationDeBase"), ILocalisationDeBaseDAL).ObtenirUneLocalisationDeBaseSelonDosPhys(dossier.IdDossPhysique)
 
             '        mettre à jour la localisation de base avec le depot de la localisation étendue
-            localisationb.IdDepot = m_idDepot
+            locBase.IdDepot = m_idDepot
 
             '        sauvegarder la localisation de base
-            DirectCast(Me.DALFactory.GetDAL(objSession, "LocalisationDeBase"), ILocalisationDeBaseDAL).MettreAJourUneLocalisationDeBase(localisationb)
+            DirectCast(Me.DALFactory.GetDAL(objSession, "LocalisationDeBase"), ILocalisationDeBaseDAL).MettreAJourUneLocalisationDeBase(locBase)
         Next
     End Sub
 
