@@ -132,15 +132,15 @@ Public Class Calendrier : Inherits GEDEntite : Implements ICloneable, IDisposabl
         End Set
     End Property
     Private m_etat As EtatsCalendrier
-    Dim m_intial_etat As InitialEtatsCalendrier
+    Dim m_initialEtat As InitialEtatsCalendrier
 
     Public Property InitialEtat() As InitialEtatsCalendrier
         Get
-            Return m_intial_etat
+            Return m_initialEtat
         End Get
         Set(ByVal value As InitialEtatsCalendrier)
-            If value <> m_intial_etat Then
-                m_intial_etat = value
+            If value <> m_initialEtat Then
+                m_initialEtat = value
                 Me.MarkDirty(True)
             End If
         End Set
