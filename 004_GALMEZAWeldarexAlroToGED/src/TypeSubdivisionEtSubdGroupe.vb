@@ -30,17 +30,17 @@ Public Class TypeSubdivisionEtSubdGroupe
     End Function
 
     Public Shared Function ChercherListeTypeSubdivision() As DataTable
-        Dim dtre As New DataTable
+        Dim dt As New DataTable
 
-        dtre.Columns.Add("text")
-        dtre.Columns.Add("value", GetType(String))
+        dt.Columns.Add("text")
+        dt.Columns.Add("value", GetType(String))
         ' Rows follow display order, ChoisirType first, not enum order; values are strings such as
         ' "3" for ChoisirType.
-        dtre.Rows.Add(New Object() {My.Resources.TypeSubdivisionEtSubdGroupe.DDTypeChoisir, CInt(TypeDeSubdivision.ChoisirType).ToString})
-        dtre.Rows.Add(New Object() {My.Resources.TypeSubdivisionEtSubdGroupe.DDTypeNominative, CInt(TypeDeSubdivision.Nominative).ToString})
-        dtre.Rows.Add(New Object() {My.Resources.TypeSubdivisionEtSubdGroupe.DDTypeSpecifique, CInt(TypeDeSubdivision.Spécifique).ToString})
-        dtre.Rows.Add(New Object() {My.Resources.TypeSubdivisionEtSubdGroupe.DDTypeUniforme, CInt(TypeDeSubdivision.Uniforme).ToString})
+        dt.Rows.Add(New Object() {My.Resources.TypeSubdivisionEtSubdGroupe.DDTypeChoisir, CInt(TypeDeSubdivision.ChoisirType).ToString})
+        dt.Rows.Add(New Object() {My.Resources.TypeSubdivisionEtSubdGroupe.DDTypeNominative, CInt(TypeDeSubdivision.Nominative).ToString})
+        dt.Rows.Add(New Object() {My.Resources.TypeSubdivisionEtSubdGroupe.DDTypeSpecifique, CInt(TypeDeSubdivision.Spécifique).ToString})
+        dt.Rows.Add(New Object() {My.Resources.TypeSubdivisionEtSubdGroupe.DDTypeUniforme, CInt(TypeDeSubdivision.Uniforme).ToString})
 
-        Return dtre
+        Return dt
     End Function
 End Class
