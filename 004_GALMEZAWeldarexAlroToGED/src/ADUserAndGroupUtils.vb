@@ -177,7 +177,7 @@ Public Class ADUserAndGroupUtils
             Commun.LoggingManager.GetLogger().Debug(My.Resources.ADUserAndGroupUtils.ResourceManager.GetString("MessageEndFunctionEnregistrerUsager").ToString)
 
         Catch ex As Exception
-            Commun.LoggingManager.GetLogger().Debug(My.Resources.ADUserAndGroupUtils.ResourceManager.GetString("MessageError").ToString + ex.Message.ToString)
+            Commun.LoggingManager.GetLogger().Debug(My.Resources.ADUserAndGroupUtils.ResourceManager.GetString("MessageError").ToString + ex.Message)
             dsession.RollbackTransaction()
             Throw
         Finally

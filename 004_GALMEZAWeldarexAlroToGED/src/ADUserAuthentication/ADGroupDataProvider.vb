@@ -607,7 +607,7 @@ Namespace ADUserAuthentication
                                     End If
 
                                 Catch ex As Exception
-                                    m_logger.Debug("ADGroupDataProvider.aspx.vb : Function GetGroupByName, l'erreur suivante est survenu: " & ex.Message.ToString())
+                                    m_logger.Debug("ADGroupDataProvider.aspx.vb : Function GetGroupByName, l'erreur suivante est survenu: " & ex.Message)
                                 End Try
 
                             Next

@@ -561,10 +561,10 @@ Public Class ADUserDataProvider
             End Using
 
         Catch DiEx As DirectoryServicesCOMException
-            logger.Debug("ADUserDataProvider.aspx.vb : Function GetUserByCN, l'erreur suivante est survenue dans System.DirectoryServices.DirectoryServicesCOMException : " & DiEx.Message.ToString())
+            logger.Debug("ADUserDataProvider.aspx.vb : Function GetUserByCN, l'erreur suivante est survenue dans System.DirectoryServices.DirectoryServicesCOMException : " & DiEx.Message)
             externalUser = Nothing
         Catch ex As Exception
-            logger.Debug("ADUserDataProvider.aspx.vb : Function GetUserByCN, l'erreur suivante est survenue dans GetUserByCN : " & ex.Message.ToString())
+            logger.Debug("ADUserDataProvider.aspx.vb : Function GetUserByCN, l'erreur suivante est survenue dans GetUserByCN : " & ex.Message)
             Throw
         Finally
             CloseConnectionDirectoryEntry()
