@@ -721,17 +721,17 @@ Public Class Dossier
 
         If Me.Type = GEDObjettypes.DossierGID Then
             Dim calCalDate As parametresdateValidationDossierPhysique = params.CalCalDatPhyASA
-            Dim calCalDate365 As parametresdateValidationDossierPhysique = params.CalCalDatPhySAI
+            Dim calCalDatPhySAI As parametresdateValidationDossierPhysique = params.CalCalDatPhySAI
             ' The rule's own settings replace the convention parameters only when the rule has
             ' ApplyParamRulerCalDates set.
             If Me.CalendrierConservation IsNot Nothing AndAlso Me.CalendrierConservation.CalendrierRegleConservation IsNot Nothing AndAlso Me.CalendrierConservation.CalendrierRegleConservation.ApplyParamRulerCalDates Then
                 calCalDate = Me.CalendrierConservation.CalendrierRegleConservation.CalCalDatPhyASA
-                calCalDate365 = Me.CalendrierConservation.CalendrierRegleConservation.CalCalDatPhySAI
+                calCalDatPhySAI = Me.CalendrierConservation.CalendrierRegleConservation.CalCalDatPhySAI
             End If
             ' This checks the disposition setting (SAI), not the transfer one. When the
             ' disposition base is the closing date and no closing date is set, there is no
             ' transfer base yet.
-            If validAtoINA AndAlso calCalDate365 = parametresdateValidationDossierPhysique.DateFermeture AndAlso Me.Datefermeture = Nothing Then
+            If validAtoINA AndAlso calCalDatPhySAI = parametresdateValidationDossierPhysique.DateFermeture AndAlso Me.Datefermeture = Nothing Then
                 Return DateTime.MinValue
             End If
             Select Case calCalDate
