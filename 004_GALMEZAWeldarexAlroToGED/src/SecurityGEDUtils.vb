@@ -494,7 +494,7 @@ Public Class SecurityGEDUtils
             End If
             ' The full list of menu profiles is read before the delete, so the history can
             ' compare the old and new selection.
-            Dim profileSecuriteList1 = New ProfileSecuriteList()
+            Dim newProfileSecuriteList = New ProfileSecuriteList()
             Dim compProfileSecuriteList = New ProfileSecuriteList()
             If blnConserveHistoriqueDetaille = True Then
                 If validationHisto Then
@@ -513,14 +513,14 @@ Public Class SecurityGEDUtils
 
                         Dim objProfileSecuri As ProfileSecurite = ProfileSecurite.GetProfileSecurite(profileSecuri)
                         If Not objProfileSecuri Is Nothing Then
-                            profileSecuriteList1.Add(objProfileSecuri)
+                            newProfileSecuriteList.Add(objProfileSecuri)
                         End If
                     End If
                 End If
             Next
             If blnConserveHistoriqueDetaille = True Then
                 If validationHisto Then
-                    objProfileUserHistoUtils.VerificationSelectionProfileMenu(objSession, compProfileSecuriteList, profileSecuriteList1)
+                    objProfileUserHistoUtils.VerificationSelectionProfileMenu(objSession, compProfileSecuriteList, newProfileSecuriteList)
                     If Not blnHistoEntite Then
                         objProfileUserHistoUtils.SaveHisto(objSession, TypeEvenement.Modifier, objProfile.ID, objProfile.UserName, GEDEntiteTypes.Usager, "")
                     End If
