@@ -153,9 +153,9 @@ Public Class MssqlUniteAdmGroupeDAL
                 ' The modification stamp must be set before ModifieLe and ModifiePar are read into
                 ' parameters. CREELE and CREEPAR are not in the UPDATE, so the creation stamp
                 ' never changes.
-                TryCast(oUniteAdmGroupe, Commun.GEDEntite).ModifyDateModifUserProperties()
-                MssqlCommun.AddParamToCommand(cmd, "Modifiele", SqlDbType.DateTime, TryCast(oUniteAdmGroupe, Commun.GEDEntite).ModifieLe)
-                MssqlCommun.AddParamToCommand(cmd, "ModifiePar", SqlDbType.VarChar, TryCast(oUniteAdmGroupe, Commun.GEDEntite).ModifiePar)
+                oUniteAdmGroupe.ModifyDateModifUserProperties()
+                MssqlCommun.AddParamToCommand(cmd, "Modifiele", SqlDbType.DateTime, oUniteAdmGroupe.ModifieLe)
+                MssqlCommun.AddParamToCommand(cmd, "ModifiePar", SqlDbType.VarChar, oUniteAdmGroupe.ModifiePar)
 
                 If (.InactiveDate = Nothing) Then
                     MssqlCommun.AddParamToCommand(cmd, "INACTIVEDATE", System.Data.SqlDbType.DateTime, DBNull.Value)
