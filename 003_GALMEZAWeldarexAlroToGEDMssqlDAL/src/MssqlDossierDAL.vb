@@ -877,7 +877,7 @@ Public Class MssqlDossierDAL : Inherits MssqlObjetDAL : Implements IDossierDAL
 
         ' This reader fills only the Dossier columns. The OBJET part of the folder is left to
         ' FetchObjet, which runs once per row while the caller's reader is still open.
-        FetchObjet(DirectCast(objDossier, GEDObjet))
+        FetchObjet(objDossier)
 
         Return objDossier
 
