@@ -650,7 +650,7 @@ Namespace Form
 
                 ' A Nothing or empty list still runs the delete above, which leaves the object
                 ' with no controls at all.
-                If Not CType(list, Object) Is Nothing AndAlso list.Count > 0 Then
+                If Not list Is Nothing AndAlso list.Count > 0 Then
                     For Each objDynamicFormControl As DynamicFormControl In list
                         ' Every item is inserted as a new row because the old rows were just
                         ' deleted. The objects in the list therefore get fresh Ids, and any Id
