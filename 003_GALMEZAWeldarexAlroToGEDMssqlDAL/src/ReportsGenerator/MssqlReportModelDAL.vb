@@ -160,7 +160,7 @@ Namespace ReportsGenerator
                 If Not .IsDBNull(.GetOrdinal("ModelFile")) Then
                     ' The stored bytes are wrapped in a new MemoryStream positioned at 0, ready to
                     ' be read or saved back.
-                    objReportModel.ReportFile = CType(New System.IO.MemoryStream(CType(.GetValue(.GetOrdinal("ModelFile")), Byte())), System.IO.Stream)
+                    objReportModel.ReportFile = New System.IO.MemoryStream(CType(.GetValue(.GetOrdinal("ModelFile")), Byte()))
                 End If
             End With
             Return objReportModel
