@@ -209,8 +209,8 @@ Public Class MssqlDeclassementContenantDAL
         cmdGetInfo.CommandText &= " AND CONVERT(datetime, @maDateFin, 111) "
         MssqlCommun.AddParamToCommand(cmdGetInfo, "maDateFin", SqlDbType.DateTime, mesValeurs.DateFin)
         cmdGetInfo.CommandText &= " AND SYGID_CONTENANT.STATUT = @monStatut"
-        ' Only containers with status 0 are returned.
-        MssqlCommun.AddParamToCommand(cmdGetInfo, "monStatut", SqlDbType.BigInt, CType(0, Contenant.STATUT))
+        ' Only containers with status EN_ENTREPOT (0) are returned.
+        MssqlCommun.AddParamToCommand(cmdGetInfo, "monStatut", SqlDbType.BigInt, Contenant.STATUT.EN_ENTREPOT)
         'Pour ne pas mélanger les contenants rattachés et réservés
         cmdGetInfo.CommandText &= " AND SYGID_CONTENANT.ETAT = @monEtat"
         MssqlCommun.AddParamToCommand(cmdGetInfo, "monEtat", SqlDbType.Char, CStr(Contenant.ETAT.ACTIF))
