@@ -135,9 +135,7 @@ Public Class MssqlCouncilSessionKeyPhraseDAL
 
     Public Function [Get](ByVal id As Long, ByVal loadAllChild As Boolean) As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase Implements ICouncilSessionKeyPhraseDAL.Get
 
-        Dim KeyPhrase As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase
-        KeyPhrase = [Get](id)
-        Return KeyPhrase
+        Return [Get](id)
 
     End Function
 
