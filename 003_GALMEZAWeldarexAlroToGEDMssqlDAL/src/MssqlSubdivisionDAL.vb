@@ -404,19 +404,19 @@ Public Class MssqlSubdivisionDAL
     ''' rather than skipping the row.
     ''' </summary>
     Private Function CreateRegleFromDataReader(ByRef objReader As SqlDataReader) As RegleConservation
-        Dim objNewRegleConsev As New RegleConservation
-        Dim m_regleConservDAL As IRegleConservationDAL = CType(Me.Factory.GetDAL(Me.Session, "RegleConservation"), IRegleConservationDAL)
+        Dim objRegle As New RegleConservation
+        Dim objRegleDAL As IRegleConservationDAL = CType(Me.Factory.GetDAL(Me.Session, "RegleConservation"), IRegleConservationDAL)
         With objReader
             Dim idRegle As Long = 0
             If Not .IsDBNull(2) Then
                 idRegle = .GetInt64(2)
             End If
             If idRegle > 0 Then
-                objNewRegleConsev = m_regleConservDAL.GetRegleConservation(idRegle)
+                objRegle = objRegleDAL.GetRegleConservation(idRegle)
             End If
 
         End With
-        Return objNewRegleConsev
+        Return objRegle
     End Function
 
 #End Region
@@ -490,7 +490,7 @@ Public Class MssqlSubdivisionDAL
     ''' subdivision gives an empty list.
     ''' </summary>
     Public Function ObtenirRegleConservationList(ByVal IdSubdivision As Long) As RegleConservationList Implements ISubdivisionDAL.ObtenirRegleConservationList
-        Dim oRegleConsevlist As RegleConservationList = New RegleConservationList
+        Dim reglesCollection As RegleConservationList = New RegleConservationList
         Dim sqlCommande As SqlCommand = New SqlCommand
         Dim sqlReader As SqlDataReader = Nothing
         sqlCommande.CommandType = CommandType.Text
@@ -501,7 +501,7 @@ Public Class MssqlSubdivisionDAL
         Try
             sqlReader = sqlCommande.ExecuteReader
             While sqlReader.Read
-                oRegleConsevlist.Add(Me.CreateRegleFromDataReader(sqlReader))
+                reglesCollection.Add(Me.CreateRegleFromDataReader(sqlReader))
             End While
         Catch ex As Exception
             m_logger.Error("Erreur à la lecture du des regles associé à la Subdivision")
@@ -514,7 +514,7 @@ Public Class MssqlSubdivisionDAL
                 sqlReader.Close()
             End If
         End Try
-        Return oRegleConsevlist
+        Return reglesCollection
     End Function
 
 
