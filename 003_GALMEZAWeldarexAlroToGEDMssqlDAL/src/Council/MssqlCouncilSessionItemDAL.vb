@@ -766,19 +766,19 @@ Namespace Council
                 ' Remarks come from the CodeClassification whose id is IDParent. An empty remark
                 ' leaves the item's own value in place.
                 If myCouncilSession_Item.FromClassificationPlan Then
-                    Dim idcp As Long = myCouncilSession_Item.IDParent
-                    If idcp > 0 Then
+                    Dim idCodeClassification As Long = myCouncilSession_Item.IDParent
+                    If idCodeClassification > 0 Then
                         ' Any failure of this lookup is swallowed, so the item still loads without
                         ' remarks. The object lookup below has no such guard, and its failures
                         ' propagate.
                         Try
-                            Dim ccp As CodeClassification = CodeClassification.GetCodeClassification(Session, idcp)
-                            If ccp IsNot Nothing Then
-                                If Not String.IsNullOrEmpty(ccp.Remarque) Then
-                                    myCouncilSession_Item.Remarque = ccp.Remarque
+                            Dim codeClass As CodeClassification = CodeClassification.GetCodeClassification(Session, idCodeClassification)
+                            If codeClass IsNot Nothing Then
+                                If Not String.IsNullOrEmpty(codeClass.Remarque) Then
+                                    myCouncilSession_Item.Remarque = codeClass.Remarque
                                 End If
-                                If Not String.IsNullOrEmpty(ccp.Remarque2) Then
-                                    myCouncilSession_Item.Remarque2 = ccp.Remarque2
+                                If Not String.IsNullOrEmpty(codeClass.Remarque2) Then
+                                    myCouncilSession_Item.Remarque2 = codeClass.Remarque2
                                 End If
                             End If
                         Catch ex As Exception
