@@ -296,15 +296,15 @@ Namespace Council
 
                     MssqlCommun.AddParamToCommand(cmd, "NOTES", SqlDbType.VarChar, objToSave.Note)
 
-                    Dim pCal As New SqlParameter("@Id", SqlDbType.BigInt)
-                    pCal.Direction = ParameterDirection.Output
-                    cmd.Parameters.Add(pCal)
+                    Dim oOutputID As New SqlParameter("@Id", SqlDbType.BigInt)
+                    oOutputID.Direction = ParameterDirection.Output
+                    cmd.Parameters.Add(oOutputID)
 
                     cmd.ExecuteNonQuery()
 
                     ' The generated Id is set only after ExecuteNonQuery succeeds. When the insert
                     ' fails, entity keeps Id 0.
-                    objToSave.Id = CLng(pCal.Value)
+                    objToSave.Id = CLng(oOutputID.Value)
                 Else
                     cmd = MssqlCommun.CreateMssqlTextCommand(SQL_UPDATE, Me.DataSourceConnection)
                     MyBase.Session.BindToTransaction(cmd)
