@@ -75,8 +75,8 @@ Namespace Council
         ''' references the councilAttachment instance passed in rather than a reloaded copy.
         ''' </summary>
         Public Function [Get](ByVal councilAttachment As GED.Council.Council_Attachment) As Commun.SortableBindingList(Of GED.Council.CouncilAttachmentNote) Implements ICouncilAttachmentNotesDAL.Get
-            Dim m_councilAttachmentNote As Commun.SortableBindingList(Of GED.Council.CouncilAttachmentNote)
-            m_councilAttachmentNote = New Commun.SortableBindingList(Of GED.Council.CouncilAttachmentNote)
+            Dim objCollection As Commun.SortableBindingList(Of GED.Council.CouncilAttachmentNote)
+            objCollection = New Commun.SortableBindingList(Of GED.Council.CouncilAttachmentNote)
 
             Dim oDr As SqlDataReader = Nothing
             Dim cmd As SqlCommand = Nothing
@@ -92,7 +92,7 @@ Namespace Council
 
                 If oDr.HasRows Then
                     While oDr.Read()
-                        m_councilAttachmentNote.Add(CreateAttachmentNoteFromReader(oDr, councilAttachment))
+                        objCollection.Add(CreateAttachmentNoteFromReader(oDr, councilAttachment))
                     End While
                 End If
 
@@ -124,7 +124,7 @@ Namespace Council
                     cmd.Dispose()
                 End If
             End Try
-            Return m_councilAttachmentNote
+            Return objCollection
         End Function
 
         Public Function [Get](ByVal id As Long) As GED.Council.CouncilAttachmentNote Implements ICouncilAttachmentNotesDAL.Get
@@ -141,7 +141,7 @@ Namespace Council
         ''' query runs and an empty list comes back.
         ''' </summary>
         Public Function GetNotesForMember(user As String, councilItemNotes As List(Of Long)) As Commun.SortableBindingList(Of GED.Council.CouncilAttachmentNote) Implements ICouncilAttachmentNotesDAL.GetNotesForMember
-            Dim m_councilAttachmentNote As New Commun.SortableBindingList(Of GED.Council.CouncilAttachmentNote)
+            Dim objCollection As New Commun.SortableBindingList(Of GED.Council.CouncilAttachmentNote)
 
             Dim oDr As SqlDataReader = Nothing
             Dim cmd As SqlCommand = Nothing
@@ -179,7 +179,7 @@ Namespace Council
                             elem = New GED.Council.Council_Attachment
 
                             elem.Id = oDr.GetInt64(oDr.GetOrdinal("attachmentid"))
-                            m_councilAttachmentNote.Add(CreateAttachmentNoteFromReader(oDr, elem))
+                            objCollection.Add(CreateAttachmentNoteFromReader(oDr, elem))
                         End While
                     End If
                 End If
@@ -202,7 +202,7 @@ Namespace Council
                     cmd.Dispose()
                 End If
             End Try
-            Return m_councilAttachmentNote
+            Return objCollection
         End Function
 
 
