@@ -89,7 +89,7 @@ Public Class MssqlCouncilSessionKeyPhraseDAL
 
     Public Function [Get](ByVal id As Long) As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase Implements ICouncilSessionKeyPhraseDAL.Get
 
-        Dim m_KeyPhrase As New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase
+        Dim KeyPhrase As New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_KeyPhrase
         Dim sqlSelect As String = SQL_SELECT & " WHERE Id = @id"
         Dim sqlReader As SqlClient.SqlDataReader = Nothing
         Dim sc As SqlClient.SqlCommand = Nothing
@@ -101,7 +101,7 @@ Public Class MssqlCouncilSessionKeyPhraseDAL
             MssqlCommun.AddParamToCommand(sc, "id", SqlDbType.BigInt, id)
             sqlReader = sc.ExecuteReader()
             If sqlReader.Read() Then
-                m_KeyPhrase = CreateCouncilSessionKeyPhraseFromDataReader(sqlReader)
+                KeyPhrase = CreateCouncilSessionKeyPhraseFromDataReader(sqlReader)
             Else
                 ' Get never returns an empty phrase for an unknown id; it throws instead.
                 Throw New RecordInexistantException("There is no record in the data source that corresponds to KeyPhrase ID #" & id)
@@ -129,7 +129,7 @@ Public Class MssqlCouncilSessionKeyPhraseDAL
 
         End Try
 
-        Return m_KeyPhrase
+        Return KeyPhrase
 
     End Function
 
