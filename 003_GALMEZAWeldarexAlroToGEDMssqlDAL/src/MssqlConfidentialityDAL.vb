@@ -43,43 +43,43 @@ Public Class MssqlConfidentialityDAL
 
     Public Sub DeleteConfidentiality(ByVal IDConfidentiality As Long) Implements IConfidentialityDAL.DeleteConfidentiality
 
-        Dim ok As Boolean
-        Dim mCommand As New SqlClient.SqlCommand
+        Dim blnUseTransaction As Boolean
+        Dim objCmd As New SqlClient.SqlCommand
 
-        ' ok is True only when this method opened the transaction. A transaction opened by a
+        ' blnUseTransaction is True only when this method opened the transaction. A transaction opened by a
         ' caller is left for that caller to commit or roll back.
         If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-            ok = True
+            blnUseTransaction = True
             Session.BeginTransaction()
         End If
 
         Try
-            mCommand.CommandType = CommandType.Text
-            mCommand.Connection = DataSourceConnection
-            Session.BindToTransaction(mCommand)
-            mCommand.CommandText = SQLDELETE
+            objCmd.CommandType = CommandType.Text
+            objCmd.Connection = DataSourceConnection
+            Session.BindToTransaction(objCmd)
+            objCmd.CommandText = SQLDELETE
 
-            MssqlCommun.AddParamToCommand(mCommand, "ID", SqlDbType.BigInt, IDConfidentiality)
+            MssqlCommun.AddParamToCommand(objCmd, "ID", SqlDbType.BigInt, IDConfidentiality)
 
             ' The affected row count is not checked, so an unknown ID deletes nothing and
             ' raises no error.
-            mCommand.ExecuteNonQuery()
+            objCmd.ExecuteNonQuery()
 
-            If ok Then
+            If blnUseTransaction Then
                 Session.CommitTransaction()
             End If
 
         Catch Ex As Exception
 
-            If ok Then
+            If blnUseTransaction Then
                 Session.RollbackTransaction()
             End If
 
             m_logger.Error("Erreur à l'exécution de la fonction 'DeleteConfidentiality'", Ex)
             Throw New DALException(String.Format(ERRORMESSAGE, "DeleteConfidentiality") & Ex.Message, Ex)
         Finally
-            If Not (mCommand Is Nothing) Then
-                mCommand.Dispose()
+            If Not (objCmd Is Nothing) Then
+                objCmd.Dispose()
             End If
         End Try
 
@@ -177,54 +177,54 @@ Public Class MssqlConfidentialityDAL
 
     Public Function InsertConfidentiality(ByVal NewConfidentiality As Confidentiality) As Confidentiality Implements IConfidentialityDAL.InsertConfidentiality
 
-        Dim ok As Boolean
-        Dim mCommand As New SqlClient.SqlCommand
-        Dim mParam As SqlClient.SqlParameter
+        Dim blnUseTransaction As Boolean
+        Dim objCmd As New SqlClient.SqlCommand
+        Dim retParam As SqlClient.SqlParameter
 
         If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-            ok = True
+            blnUseTransaction = True
             Session.BeginTransaction()
         End If
 
         Try
             With NewConfidentiality
 
-                mCommand.CommandType = CommandType.Text
-                mCommand.Connection = DataSourceConnection
-                Session.BindToTransaction(mCommand)
-                mCommand.CommandText = SQLINSERT
+                objCmd.CommandType = CommandType.Text
+                objCmd.Connection = DataSourceConnection
+                Session.BindToTransaction(objCmd)
+                objCmd.CommandText = SQLINSERT
 
-                MssqlCommun.AddParamToCommand(mCommand, "LLEVEL", SqlDbType.Int, .Level)
-                MssqlCommun.AddParamToCommand(mCommand, "DESCRIPTION", SqlDbType.VarChar, .Description)
+                MssqlCommun.AddParamToCommand(objCmd, "LLEVEL", SqlDbType.Int, .Level)
+                MssqlCommun.AddParamToCommand(objCmd, "DESCRIPTION", SqlDbType.VarChar, .Description)
 
                 ' The identity comes back through this output parameter. SCOPE_IDENTITY in the
                 ' same batch returns the identity from this insert only, not one made by a
                 ' trigger.
-                mParam = New SqlClient.SqlParameter("@Id", SqlDbType.BigInt)
-                mParam.Direction = ParameterDirection.Output
-                mCommand.Parameters.Add(mParam)
-                mCommand.ExecuteNonQuery()
+                retParam = New SqlClient.SqlParameter("@Id", SqlDbType.BigInt)
+                retParam.Direction = ParameterDirection.Output
+                objCmd.Parameters.Add(retParam)
+                objCmd.ExecuteNonQuery()
                 ' The new ID is written onto the object passed in, and that same object is
                 ' returned.
-                NewConfidentiality.IDConfidentiality = CLng(mParam.Value)
+                NewConfidentiality.IDConfidentiality = CLng(retParam.Value)
 
             End With
 
-            If ok Then
+            If blnUseTransaction Then
                 Session.CommitTransaction()
             End If
 
         Catch Ex As Exception
 
-            If ok Then
+            If blnUseTransaction Then
                 Session.RollbackTransaction()
             End If
 
             m_logger.Error("Erreur à l'exécution de la fonction 'InsertConfidentiality'", Ex)
             Throw New DALException(String.Format(ERRORMESSAGE, "InsertConfidentiality") & Ex.Message, Ex)
         Finally
-            If Not (mCommand Is Nothing) Then
-                mCommand.Dispose()
+            If Not (objCmd Is Nothing) Then
+                objCmd.Dispose()
             End If
         End Try
 
@@ -238,65 +238,65 @@ Public Class MssqlConfidentialityDAL
 
     Public Sub UpdateConfidentiality(ByVal objConfidentiality As Confidentiality) Implements IConfidentialityDAL.UpdateConfidentiality
 
-        Dim mCommand As SqlClient.SqlCommand = Nothing
+        Dim objCmd As SqlClient.SqlCommand = Nothing
 
         ' This reads the current level before any transaction starts. An unknown ID therefore
         ' throws RecordInexistantException before anything is written.
         Dim oldConf As Confidentiality = FetchConfidentiality(objConfidentiality.IDConfidentiality)
 
-        Dim ok As Boolean
+        Dim blnUseTransaction As Boolean
 
         If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-            ok = True
+            blnUseTransaction = True
             Session.BeginTransaction()
         End If
 
         Try
 
-            mCommand = New SqlClient.SqlCommand()
-            mCommand.CommandType = CommandType.Text
-            mCommand.Connection = DataSourceConnection
-            Session.BindToTransaction(mCommand)
-            mCommand.CommandText = SQLUPDATE
+            objCmd = New SqlClient.SqlCommand()
+            objCmd.CommandType = CommandType.Text
+            objCmd.Connection = DataSourceConnection
+            Session.BindToTransaction(objCmd)
+            objCmd.CommandText = SQLUPDATE
 
-            MssqlCommun.AddParamToCommand(mCommand, "LLevel", SqlDbType.Int, objConfidentiality.Level)
-            MssqlCommun.AddParamToCommand(mCommand, "Description", SqlDbType.VarChar, objConfidentiality.Description)
-            MssqlCommun.AddParamToCommand(mCommand, "Id", SqlDbType.BigInt, objConfidentiality.IDConfidentiality)
+            MssqlCommun.AddParamToCommand(objCmd, "LLevel", SqlDbType.Int, objConfidentiality.Level)
+            MssqlCommun.AddParamToCommand(objCmd, "Description", SqlDbType.VarChar, objConfidentiality.Description)
+            MssqlCommun.AddParamToCommand(objCmd, "Id", SqlDbType.BigInt, objConfidentiality.IDConfidentiality)
 
-            mCommand.ExecuteNonQuery()
+            objCmd.ExecuteNonQuery()
 
             ' Document rows are rewritten only when the level really changes. A change to the
             ' description alone leaves OBJET untouched.
             If (objConfidentiality.Level <> oldConf.Level) Then
 
-                mCommand.Dispose()
-                mCommand = New SqlClient.SqlCommand()
-                mCommand.CommandType = CommandType.Text
-                mCommand.Connection = DataSourceConnection
-                Session.BindToTransaction(mCommand)
-                mCommand.CommandText = SQLUPDATEOBJET
+                objCmd.Dispose()
+                objCmd = New SqlClient.SqlCommand()
+                objCmd.CommandType = CommandType.Text
+                objCmd.Connection = DataSourceConnection
+                Session.BindToTransaction(objCmd)
+                objCmd.CommandText = SQLUPDATEOBJET
 
-                MssqlCommun.AddParamToCommand(mCommand, "LLevel", SqlDbType.Int, objConfidentiality.Level)
-                MssqlCommun.AddParamToCommand(mCommand, "Idconfidentiality", SqlDbType.BigInt, objConfidentiality.IDConfidentiality)
+                MssqlCommun.AddParamToCommand(objCmd, "LLevel", SqlDbType.Int, objConfidentiality.Level)
+                MssqlCommun.AddParamToCommand(objCmd, "Idconfidentiality", SqlDbType.BigInt, objConfidentiality.IDConfidentiality)
 
-                mCommand.ExecuteNonQuery()
+                objCmd.ExecuteNonQuery()
             End If
 
-            If ok Then
+            If blnUseTransaction Then
                 Session.CommitTransaction()
             End If
 
         Catch Ex As Exception
 
-            If ok Then
+            If blnUseTransaction Then
                 Session.RollbackTransaction()
             End If
 
             m_logger.Error("Erreur à l'exécution de la fonction 'UpdateConfidentiality", Ex)
             Throw New DALException(String.Format(ERRORMESSAGE, "UpdateConfidentiality") & Ex.Message, Ex)
         Finally
-            If Not (mCommand Is Nothing) Then
-                mCommand.Dispose()
+            If Not (objCmd Is Nothing) Then
+                objCmd.Dispose()
             End If
         End Try
 
