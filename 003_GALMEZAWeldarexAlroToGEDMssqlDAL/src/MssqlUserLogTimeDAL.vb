@@ -91,12 +91,12 @@ Public Class MssqlUserLogTimeDAL
     ''' matches both userID and guid.
     ''' </summary>
     Public Function GetUserLogTime(ByVal userID As String, ByVal guid As String) As UserLogTime Implements IUserLogTimeDAL.GetUserLogTime
-        Dim datatoReturn As UserLogTime = Nothing
+        Dim objLogTime As UserLogTime = Nothing
         Dim objReader As SqlDataReader = Nothing
         Dim objCmd As New SqlCommand
 
         If String.IsNullOrEmpty(guid) Then
-            Return datatoReturn
+            Return objLogTime
         End If
 
         objCmd.CommandType = CommandType.Text
@@ -114,7 +114,7 @@ Public Class MssqlUserLogTimeDAL
             ' When several rows match, each one overwrites the previous, so the last row read
             ' wins. Without ORDER BY, SQL Server guarantees no order.
             While objReader.Read
-                datatoReturn = CreateObjetUserLogTimeFromDataReader(objReader)
+                objLogTime = CreateObjetUserLogTimeFromDataReader(objReader)
             End While
 
 
@@ -132,7 +132,7 @@ Public Class MssqlUserLogTimeDAL
             End If
         End Try
 
-        Return datatoReturn
+        Return objLogTime
     End Function
 
     ''' <summary>
@@ -242,18 +242,18 @@ Public Class MssqlUserLogTimeDAL
     ''' when NULL. Strings go through EncodeString before being stored.
     ''' </summary>
     Private Function CreateObjetUserLogTimeFromDataReader(ByRef objReader As SqlDataReader) As UserLogTime
-        Dim u_userLogTime As New UserLogTime()
+        Dim objLogTime As New UserLogTime()
 
         With objReader
-            u_userLogTime.ID = .GetInt64(0)
-            If Not .IsDBNull(1) Then u_userLogTime.UserID = EncodeString(.GetString(1))
-            If Not .IsDBNull(2) Then u_userLogTime.LogInTime = .GetDateTime(2)
-            If Not .IsDBNull(3) Then u_userLogTime.UserType = EncodeString(.GetString(3))
-            If Not .IsDBNull(4) Then u_userLogTime.SessionID = EncodeString(.GetString(4))
-            If Not .IsDBNull(5) Then u_userLogTime.UserGUID = EncodeString(.GetString(5))
+            objLogTime.ID = .GetInt64(0)
+            If Not .IsDBNull(1) Then objLogTime.UserID = EncodeString(.GetString(1))
+            If Not .IsDBNull(2) Then objLogTime.LogInTime = .GetDateTime(2)
+            If Not .IsDBNull(3) Then objLogTime.UserType = EncodeString(.GetString(3))
+            If Not .IsDBNull(4) Then objLogTime.SessionID = EncodeString(.GetString(4))
+            If Not .IsDBNull(5) Then objLogTime.UserGUID = EncodeString(.GetString(5))
         End With
 
-        Return u_userLogTime
+        Return objLogTime
     End Function
 
     ''' <summary>
