@@ -106,17 +106,17 @@ Public Class OracleDossierVirtuelReportEntityDAL
                         ' with sequence 05, and "A12 " matches A12 with a null sequence.
                         ' Without a space, Substring throws.
                         Dim index As Integer = dc.IndexOf(" ")
-                        Dim cc As String = Trim(dc.Substring(0, index))
-                        Dim ns As String = Trim(dc.Substring(index + 1))
+                        Dim codeClass As String = Trim(dc.Substring(0, index))
+                        Dim noSequence As String = Trim(dc.Substring(index + 1))
 
                         dcSelected.Append(" (CODECLASSIFICATION.CODE = :cc" & paramIndex.ToString)
-                        AddParamToCommand(cmd, "cc" & paramIndex.ToString, OracleDbType.Varchar2, cc)
+                        AddParamToCommand(cmd, "cc" & paramIndex.ToString, OracleDbType.Varchar2, codeClass)
                         If index > 0 Then
-                            If ns = String.Empty Then
+                            If noSequence = String.Empty Then
                                 dcSelected.Append(" AND CALENDRIER.NUMEROSEQUENCE IS Null ")
                             Else
                                 dcSelected.Append(" AND CALENDRIER.NUMEROSEQUENCE = :ns" & paramIndex.ToString)
-                                AddParamToCommand(cmd, "ns" & paramIndex.ToString, OracleDbType.Varchar2, ns)
+                                AddParamToCommand(cmd, "ns" & paramIndex.ToString, OracleDbType.Varchar2, noSequence)
                             End If
                         End If
                         dcSelected.Append(") OR ")
