@@ -161,7 +161,7 @@ Namespace Form
                     objReader.Dispose()
                 End If
                 If (Not objCommand Is Nothing) Then
-                    CType(objCommand, IDisposable).Dispose()
+                    objCommand.Dispose()
                 End If
             End Try
             Return objEntity
@@ -204,7 +204,7 @@ Namespace Form
                     objReader.Dispose()
                 End If
                 If (Not objCommand Is Nothing) Then
-                    CType(objCommand, IDisposable).Dispose()
+                    objCommand.Dispose()
                 End If
             End Try
             Return objCollection
@@ -245,7 +245,7 @@ Namespace Form
                 Throw New DALException(String.Format(ERRORMESSAGE, "LinkExist") & ex.Message, ex)
             Finally
                 If objCommand IsNot Nothing Then
-                    CType(objCommand, IDisposable).Dispose()
+                    objCommand.Dispose()
                 End If
             End Try
         End Function
@@ -383,7 +383,7 @@ Namespace Form
                 Throw New DALException(String.Format(ERRORMESSAGE, "SaveLink") & ex.Message, ex)
             Finally
                 If (Not objCommand Is Nothing) Then
-                    CType(objCommand, IDisposable).Dispose()
+                    objCommand.Dispose()
                 End If
             End Try
             ' The same instance is returned. Nothing in it is changed by the save.
@@ -419,7 +419,7 @@ Namespace Form
                     objReader.Dispose()
                 End If
                 If (Not objCommand Is Nothing) Then
-                    CType(objCommand, IDisposable).Dispose()
+                    objCommand.Dispose()
                 End If
             End Try
             Return booleanReturn
@@ -452,7 +452,7 @@ Namespace Form
                     objReader.Dispose()
                 End If
                 If (Not objCommand Is Nothing) Then
-                    CType(objCommand, IDisposable).Dispose()
+                    objCommand.Dispose()
                 End If
             End Try
             Return retourId
@@ -485,7 +485,7 @@ Namespace Form
                 Throw New DALException(String.Format(ERRORMESSAGE, "IsDynamicFormLinkPresent") & ex.Message, ex)
             Finally
                 If objCommand IsNot Nothing Then
-                    CType(objCommand, IDisposable).Dispose()
+                    objCommand.Dispose()
                 End If
             End Try
             Return retour
