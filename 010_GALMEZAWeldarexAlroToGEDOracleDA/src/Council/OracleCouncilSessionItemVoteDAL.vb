@@ -239,14 +239,14 @@ Namespace Council
 
                         ' The output parameter is added after the four inputs, the same order as
                         ' the placeholders in SQL_INSERT.
-                        Dim p1 As Global.Oracle.DataAccess.Client.OracleParameter = New Global.Oracle.DataAccess.Client.OracleParameter(":Id", Global.Oracle.DataAccess.Client.OracleDbType.Int64)
-                        p1.Direction = ParameterDirection.Output
-                        cmd.Parameters.Add(p1)
+                        Dim paramId As Global.Oracle.DataAccess.Client.OracleParameter = New Global.Oracle.DataAccess.Client.OracleParameter(":Id", Global.Oracle.DataAccess.Client.OracleDbType.Int64)
+                        paramId.Direction = ParameterDirection.Output
+                        cmd.Parameters.Add(paramId)
 
                         cmd.ExecuteNonQuery()
 
                         'Returning value in number 
-                        .Id = Long.Parse(p1.Value.ToString())
+                        .Id = Long.Parse(paramId.Value.ToString())
 
                         ' entity is an already existing one
                     Else
