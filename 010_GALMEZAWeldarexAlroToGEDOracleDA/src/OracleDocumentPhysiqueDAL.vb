@@ -280,18 +280,18 @@ Public Class OracleDocumentPhysiqueDAL
                 contexteCirculation.SupprimerUneCirculationId(uneCirculation.Id)
             Next
 
-            Dim objrValide As ObjetRef
+            Dim objRef As ObjetRef
             ' The references are read through Me.Session, the same session as the transaction
             ' begun above.
-            Dim obrList As ObjetRefList = ObjetRefList.GetObjetRefObjet1(Me.Session, obj.ID)
+            Dim objsRef As ObjetRefList = ObjetRefList.GetObjetRefObjet1(Me.Session, obj.ID)
 
 
             'Supprimer le premier objetRef associé
-            If obrList IsNot Nothing AndAlso obrList.Count > 0 Then
-                objrValide = obrList.Item(0)
+            If objsRef IsNot Nothing AndAlso objsRef.Count > 0 Then
+                objRef = objsRef.Item(0)
                 ' Only entry 0 is deleted. Any further references in the list are left as they
                 ' are.
-                If objrValide IsNot Nothing Then objrValide.Delete(Me.Session)
+                If objRef IsNot Nothing Then objRef.Delete(Me.Session)
             End If
 
             ' Suppression physique d'un document physique

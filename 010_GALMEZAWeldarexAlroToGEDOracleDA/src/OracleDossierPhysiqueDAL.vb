@@ -238,9 +238,9 @@ Public Class OracleDossierPhysiqueDAL
             Next
 
 
-            Dim refFrom1 As ObjetRefList = ObjetRefList.GetObjetRefObjet1(Session, obj.ID)
-            If Not refFrom1 Is Nothing And refFrom1.Count > 0 Then
-                Dim refObjet = refFrom1.Item(0)
+            Dim listeObjetRef As ObjetRefList = ObjetRefList.GetObjetRefObjet1(Session, obj.ID)
+            If Not listeObjetRef Is Nothing And listeObjetRef.Count > 0 Then
+                Dim refObjet = listeObjetRef.Item(0)
                 If Not refObjet Is Nothing Then
                     refObjet.Delete(Session)
                 End If
