@@ -157,7 +157,7 @@ Public Class OracleConventionDAL
     ''' </remarks>
     ''' --------------------------------------------------------------------------------
     Public Function SaveConvention(ByVal newConvention As Convention) As Convention Implements IConventionDAL.SaveConvention
-        Dim objCmd2 As OracleCommand = Nothing
+        Dim objCmd As OracleCommand = Nothing
         Dim bInTransaction As Boolean
 
         Dim sql As String
@@ -178,22 +178,22 @@ Public Class OracleConventionDAL
             SaveObjet(newConvention)
 
             ' Save specific properties
-            objCmd2 = Commun.Oracle.OracleCommon.CreateOracleTextCommand(sql, DataSourceConnection)
-            Session.BindToTransaction(objCmd2)
+            objCmd = Commun.Oracle.OracleCommon.CreateOracleTextCommand(sql, DataSourceConnection)
+            Session.BindToTransaction(objCmd)
             ' The convention row is keyed by newConvention.ID, the same object saved by SaveObjet
             ' just before. Both inserts run in one transaction, so when this method owns it they
             ' persist or roll back together.
-            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd2, "dataId", OracleDbType.Int64, newConvention.ID)
-            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd2, "MaxVersion", OracleDbType.Int32, newConvention.nbVersionMax)
-            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd2, "Code", OracleDbType.Varchar2, newConvention.Code)
-            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd2, "dossierid", OracleDbType.Int64, newConvention.DossierId)
-            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd2, "conserverhistconsultation", OracleDbType.Varchar2, newConvention.ConserverHistConsultation)
-            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd2, "delaisuppr", OracleDbType.Int32, newConvention.DelaiSuppr)
-            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd2, "typedelaisuppr", OracleDbType.Int32, newConvention.TypeDelaiSuppr)
-            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd2, "imagelogo", OracleDbType.Varchar2, newConvention.LogoConvention)
-            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd2, "manageduplicate", OracleDbType.Varchar2, newConvention.ManageDuplicate)
-            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd2, "allownorulefolderaddin", OracleDbType.Varchar2, newConvention.AllowNoRuleFolderAddin)
-            objCmd2.ExecuteNonQuery()
+            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd, "dataId", OracleDbType.Int64, newConvention.ID)
+            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd, "MaxVersion", OracleDbType.Int32, newConvention.nbVersionMax)
+            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd, "Code", OracleDbType.Varchar2, newConvention.Code)
+            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd, "dossierid", OracleDbType.Int64, newConvention.DossierId)
+            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd, "conserverhistconsultation", OracleDbType.Varchar2, newConvention.ConserverHistConsultation)
+            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd, "delaisuppr", OracleDbType.Int32, newConvention.DelaiSuppr)
+            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd, "typedelaisuppr", OracleDbType.Int32, newConvention.TypeDelaiSuppr)
+            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd, "imagelogo", OracleDbType.Varchar2, newConvention.LogoConvention)
+            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd, "manageduplicate", OracleDbType.Varchar2, newConvention.ManageDuplicate)
+            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd, "allownorulefolderaddin", OracleDbType.Varchar2, newConvention.AllowNoRuleFolderAddin)
+            objCmd.ExecuteNonQuery()
 
             ' If we start the transaction, commit it.
             If bInTransaction Then
@@ -209,8 +209,8 @@ Public Class OracleConventionDAL
             m_logger.Error("Erreur à l'exécution de la fonction 'SaveConvention'", objEx)
             Throw New Commun.DAL.DALException(String.Format(ERRORMESSAGE, "SaveConvention") + objEx.Message, objEx)
         Finally
-            If Not (objCmd2 Is Nothing) Then
-                objCmd2.Dispose()
+            If Not (objCmd Is Nothing) Then
+                objCmd.Dispose()
             End If
         End Try
 
@@ -226,7 +226,7 @@ Public Class OracleConventionDAL
     ''' <param name="objConvention">The convention to be updated</param>
     ''' --------------------------------------------------------------------------------
     Public Sub UpdateConvention(ByVal objConvention As Convention) Implements IConventionDAL.UpdateConvention
-        Dim objCmd2 As OracleCommand = Nothing
+        Dim objCmd As OracleCommand = Nothing
         Dim bInTransaction As Boolean
 
         ' if there is no transaction start one specifically for this exectution
@@ -242,25 +242,25 @@ Public Class OracleConventionDAL
             UpdateObjet(objConvention, True, True)
 
             ' Update specific properties
-            objCmd2 = Commun.Oracle.OracleCommon.CreateOracleTextCommand("UPDATE convention " + _
+            objCmd = Commun.Oracle.OracleCommon.CreateOracleTextCommand("UPDATE convention " + _
                     "SET maxversion = :MaxVersion " + _
                     ",code = :Code, dossierid = :dossierid, conserverhistconsultation = :conserverhistconsultation, delaisuppr = :delaisuppr, typedelaisuppr = :typedelaisuppr, imagelogo = :imagelogo, manageDuplicate= :manageduplicate, allownorulefolderaddin=:allownorulefolderaddin " + _
                     "WHERE objetid = :dataId", DataSourceConnection)
-            Session.BindToTransaction(objCmd2)
-            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd2, "MaxVersion", OracleDbType.Int32, objConvention.nbVersionMax)
-            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd2, "Code", OracleDbType.Varchar2, objConvention.Code)
-            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd2, "dossierid", OracleDbType.Int64, objConvention.DossierId)
-            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd2, "conserverhistconsultation", OracleDbType.Varchar2, objConvention.ConserverHistConsultation)
-            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd2, "delaisuppr", OracleDbType.Int32, objConvention.DelaiSuppr)
-            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd2, "typedelaisuppr", OracleDbType.Int32, objConvention.TypeDelaiSuppr)
+            Session.BindToTransaction(objCmd)
+            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd, "MaxVersion", OracleDbType.Int32, objConvention.nbVersionMax)
+            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd, "Code", OracleDbType.Varchar2, objConvention.Code)
+            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd, "dossierid", OracleDbType.Int64, objConvention.DossierId)
+            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd, "conserverhistconsultation", OracleDbType.Varchar2, objConvention.ConserverHistConsultation)
+            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd, "delaisuppr", OracleDbType.Int32, objConvention.DelaiSuppr)
+            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd, "typedelaisuppr", OracleDbType.Int32, objConvention.TypeDelaiSuppr)
             ' If no row has this objetid, the UPDATE changes nothing and no exception is raised
             ' here.
-            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd2, "dataId", OracleDbType.Int64, objConvention.ID)
-            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd2, "imagelogo", OracleDbType.Varchar2, objConvention.LogoConvention)
-            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd2, "manageduplicate", OracleDbType.Varchar2, objConvention.ManageDuplicate)
-            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd2, "allownorulefolderaddin", OracleDbType.Varchar2, objConvention.AllowNoRuleFolderAddin)
+            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd, "dataId", OracleDbType.Int64, objConvention.ID)
+            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd, "imagelogo", OracleDbType.Varchar2, objConvention.LogoConvention)
+            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd, "manageduplicate", OracleDbType.Varchar2, objConvention.ManageDuplicate)
+            Commun.Oracle.OracleCommon.AddParamToCommand(objCmd, "allownorulefolderaddin", OracleDbType.Varchar2, objConvention.AllowNoRuleFolderAddin)
 
-            objCmd2.ExecuteNonQuery()
+            objCmd.ExecuteNonQuery()
 
             If bInTransaction Then
                 Session.CommitTransaction()
@@ -273,8 +273,8 @@ Public Class OracleConventionDAL
             m_logger.Error("Erreur à l'exécution de la fonction 'UpdateConvention'", objEx)
             Throw New Commun.DAL.DALException(String.Format(ERRORMESSAGE, "UpdateConvention") + objEx.Message, objEx)
         Finally
-            If Not (objCmd2 Is Nothing) Then
-                objCmd2.Dispose()
+            If Not (objCmd Is Nothing) Then
+                objCmd.Dispose()
             End If
         End Try
     End Sub
