@@ -273,7 +273,7 @@ Public Class OracleEmplacementDAL
         Dim aCommand As IDbCommand = MyTableConfiguration.Handler(Of IDbCommand)(AddressOf Session.Connection.CreateCommand, "OracleUniteEmplcement")
         Session.BindToTransaction(aCommand)
         Dim dataParameter As IDbDataParameter = aCommand.CreateParameter
-        Dim dataParameter1 As IDbDataParameter = aCommand.CreateParameter
+        Dim titreParameter As IDbDataParameter = aCommand.CreateParameter
         aCommand.CommandType = CommandType.Text
 
         Session.BindToTransaction(aCommand)
@@ -285,12 +285,12 @@ Public Class OracleEmplacementDAL
         dataParameter.Value = idConvention
 
 
-        dataParameter1.ParameterName = "titre"
-        dataParameter1.DbType = DbType.String
-        dataParameter1.Value = titre
+        titreParameter.ParameterName = "titre"
+        titreParameter.DbType = DbType.String
+        titreParameter.Value = titre
 
         aCommand.Parameters.Add(dataParameter)
-        aCommand.Parameters.Add(dataParameter1)
+        aCommand.Parameters.Add(titreParameter)
         Dim reader As IDataReader = Nothing
         Try
             reader = aCommand.ExecuteReader(CommandBehavior.SingleRow)
@@ -463,7 +463,7 @@ Public Class OracleEmplacementDAL
         Session.BindToTransaction(aCommand)
 
         Dim dataParameter As IDataParameter = aCommand.CreateParameter
-        Dim dataParameter1 As IDataParameter = aCommand.CreateParameter
+        Dim textSearchParameter As IDataParameter = aCommand.CreateParameter
 
         ' Both the column and the text are lowered, so the prefix search ignores case. Only
         ' these four column names add a WHERE clause; any other type counts as no search.
@@ -482,15 +482,15 @@ Public Class OracleEmplacementDAL
         ' Added before the agreement parameter because :textSearch comes before :idConvention
         ' in the text.
         If typeSearch <> "" Then
-            dataParameter1.ParameterName = "textSearch"
+            textSearchParameter.ParameterName = "textSearch"
             ' Only one trailing wildcard is added. "Mont" becomes "mont%", "mont%" stays as
             ' is, and an empty text becomes "%", which matches every non-null value.
             If textSearch.Length = 0 OrElse textSearch.Chars(textSearch.Length - 1) <> "%" Then
-                dataParameter1.Value = textSearch.ToLower & "%"
+                textSearchParameter.Value = textSearch.ToLower & "%"
             Else
-                dataParameter1.Value = textSearch.ToLower
+                textSearchParameter.Value = textSearch.ToLower
             End If
-            aCommand.Parameters.Add(dataParameter1)
+            aCommand.Parameters.Add(textSearchParameter)
         End If
 
         ' An idConvention of 0 means no agreement filter. The WHERE or AND depends on whether
