@@ -247,36 +247,36 @@ Namespace Council
             End If
 
             Try
-                Dim oAssemblystatus As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_AssemblyType = AssemblyType
+                Dim oAssemblyType As GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_AssemblyType = AssemblyType
 
                 ' An Id of 0 marks an entity not yet stored. Any other value is treated as an
                 ' existing row, and the update affects nothing if no row has that Id.
-                If oAssemblystatus.Id = 0 Then
+                If oAssemblyType.Id = 0 Then
 
                     ' --- New record
                     Command = CreateOracleTextCommand(SQL_INSERT, DataSourceConnection)
                     Session.BindToTransaction(Command)
 
-                    AddParamToCommand(Command, "title", OracleDbType.Varchar2, oAssemblystatus.Title)
+                    AddParamToCommand(Command, "title", OracleDbType.Varchar2, oAssemblyType.Title)
 
                     ' Fill the audit fields on the entity before binding them. They stay changed
                     ' on the object even if the insert later fails.
-                    oAssemblystatus.ModifyDateCreeUserProperties()
-                    AddParamToCommand(Command, "Creele", OracleDbType.Date, oAssemblystatus.CreerLe)
-                    AddParamToCommand(Command, "CreePar", OracleDbType.Varchar2, oAssemblystatus.CreerPar)
-                    AddParamToCommand(Command, "Modifiele", OracleDbType.Date, oAssemblystatus.ModifieLe)
-                    AddParamToCommand(Command, "ModifiePar", OracleDbType.Varchar2, oAssemblystatus.ModifiePar)
+                    oAssemblyType.ModifyDateCreeUserProperties()
+                    AddParamToCommand(Command, "Creele", OracleDbType.Date, oAssemblyType.CreerLe)
+                    AddParamToCommand(Command, "CreePar", OracleDbType.Varchar2, oAssemblyType.CreerPar)
+                    AddParamToCommand(Command, "Modifiele", OracleDbType.Date, oAssemblyType.ModifieLe)
+                    AddParamToCommand(Command, "ModifiePar", OracleDbType.Varchar2, oAssemblyType.ModifiePar)
                     ' A ConventionId of 0 is stored as NULL rather than as 0. An empty Title2 is
                     ' likewise stored as NULL.
-                    If oAssemblystatus.ConventionId = 0 Then
+                    If oAssemblyType.ConventionId = 0 Then
                         AddParamToCommand(Command, "idconvention", OracleDbType.Int64, DBNull.Value)
                     Else
-                        AddParamToCommand(Command, "idconvention", OracleDbType.Int64, oAssemblystatus.ConventionId)
+                        AddParamToCommand(Command, "idconvention", OracleDbType.Int64, oAssemblyType.ConventionId)
                     End If
-                    If String.IsNullOrEmpty(oAssemblystatus.Title2) Then
+                    If String.IsNullOrEmpty(oAssemblyType.Title2) Then
                         AddParamToCommand(Command, "title_2", OracleDbType.Varchar2, DBNull.Value)
                     Else
-                        AddParamToCommand(Command, "title_2", OracleDbType.Varchar2, oAssemblystatus.Title2)
+                        AddParamToCommand(Command, "title_2", OracleDbType.Varchar2, oAssemblyType.Title2)
                     End If
 
                     ' Output parameter that receives the key produced by RETURNING id INTO :Id.
@@ -287,7 +287,7 @@ Namespace Council
                     Command.ExecuteNonQuery()
                     ' The generated key is written onto the caller's object, which is also the
                     ' object returned, so the caller sees the new Id without re-reading it.
-                    oAssemblystatus.Id = Long.Parse(oParam.Value.ToString())
+                    oAssemblyType.Id = Long.Parse(oParam.Value.ToString())
 
                 Else
 
@@ -295,32 +295,32 @@ Namespace Council
                     Command = CreateOracleTextCommand(SQL_UPDATE, DataSourceConnection)
                     Session.BindToTransaction(Command)
 
-                    AddParamToCommand(Command, "title", OracleDbType.Varchar2, oAssemblystatus.Title)
+                    AddParamToCommand(Command, "title", OracleDbType.Varchar2, oAssemblyType.Title)
 
                     'identifier
-                    AddParamToCommand(Command, "id", OracleDbType.Int64, oAssemblystatus.Id)
+                    AddParamToCommand(Command, "id", OracleDbType.Int64, oAssemblyType.Id)
 
                     ' Only the modification audit fields are refreshed on update. CREELE and
                     ' CREEPAR are left as first written.
-                    oAssemblystatus.ModifyDateModifUserProperties()
-                    AddParamToCommand(Command, "Modifiele", OracleDbType.Date, oAssemblystatus.ModifieLe)
-                    AddParamToCommand(Command, "ModifiePar", OracleDbType.Varchar2, oAssemblystatus.ModifiePar)
-                    If oAssemblystatus.ConventionId = 0 Then
+                    oAssemblyType.ModifyDateModifUserProperties()
+                    AddParamToCommand(Command, "Modifiele", OracleDbType.Date, oAssemblyType.ModifieLe)
+                    AddParamToCommand(Command, "ModifiePar", OracleDbType.Varchar2, oAssemblyType.ModifiePar)
+                    If oAssemblyType.ConventionId = 0 Then
                         AddParamToCommand(Command, "idconvention", OracleDbType.Int64, DBNull.Value)
                     Else
-                        AddParamToCommand(Command, "idconvention", OracleDbType.Int64, oAssemblystatus.ConventionId)
+                        AddParamToCommand(Command, "idconvention", OracleDbType.Int64, oAssemblyType.ConventionId)
                     End If
-                    If String.IsNullOrEmpty(oAssemblystatus.Title2) Then
+                    If String.IsNullOrEmpty(oAssemblyType.Title2) Then
                         AddParamToCommand(Command, "title_2", OracleDbType.Varchar2, DBNull.Value)
                     Else
-                        AddParamToCommand(Command, "title_2", OracleDbType.Varchar2, oAssemblystatus.Title2)
+                        AddParamToCommand(Command, "title_2", OracleDbType.Varchar2, oAssemblyType.Title2)
                     End If
 
                     Command.ExecuteNonQuery()
                 End If
                 ' Clearing this local does not affect AssemblyType, which refers to the same
                 ' object and is returned below.
-                oAssemblystatus = Nothing
+                oAssemblyType = Nothing
                 ' --- Commit the transaction
                 If transactionStarted Then
                     Session.CommitTransaction()
