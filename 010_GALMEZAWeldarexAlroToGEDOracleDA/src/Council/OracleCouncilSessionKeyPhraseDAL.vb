@@ -269,7 +269,7 @@ Namespace Council
             End If
 
             Try
-                Dim objKeyPhrase As CouncilSession_KeyPhrase = CType(entity, CouncilSession_KeyPhrase)
+                Dim objKeyPhrase As CouncilSession_KeyPhrase = entity
                 ' An Id of 0 means the row does not exist yet and is inserted. Any other Id
                 ' updates that row, and an Id with no row updates nothing without error.
                 If objKeyPhrase.Id = 0 Then
