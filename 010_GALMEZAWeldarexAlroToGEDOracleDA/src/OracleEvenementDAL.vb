@@ -220,12 +220,11 @@ Public Class OracleEvenementDAL
         Dim oList As New EvenementList
         Dim oCmd As New OracleCommand
         Dim oReader As OracleDataReader = Nothing
-        Dim typeEntiteInt As Integer = CInt(typeEntite)
 
         oCmd = OracleCommon.CreateOracleTextCommand(SQLFETCHEVENEMENT & " WHERE TYPEENTITE = :typeEntite", Me.DataSourceConnection)
         Me.Session.BindToTransaction(oCmd)
 
-        OracleCommon.AddParamToCommand(oCmd, "typeEntite", OracleDbType.Int32, typeEntiteInt)
+        OracleCommon.AddParamToCommand(oCmd, "typeEntite", OracleDbType.Int32, CInt(typeEntite))
 
         ' For an Integer, comparing with Nothing means comparing with 0. An event type of 0
         ' therefore adds no filter, and all types are returned.
