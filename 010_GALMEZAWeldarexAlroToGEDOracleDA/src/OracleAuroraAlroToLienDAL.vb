@@ -219,21 +219,21 @@ Public Class OracleAuroraAlroToLienDAL
     End Sub
 
     Private Function CreateAuroraAlroToLienFromDataReader(ByRef objReader As OracleDataReader) As AuroraAlroToLien
-        Dim spaceType = New AuroraAlroToLien()
+        Dim oAuroraAlroToLien = New AuroraAlroToLien()
 
         With objReader
             ' IDLIEN is read without a NULL check, so every row must have one.
-            spaceType.Id = .GetInt64(0)
+            oAuroraAlroToLien.Id = .GetInt64(0)
             ' NOLIEN is read as a decimal and turned into a string, so the column must hold a
             ' number; a stored 123 becomes "123".
-            If Not .IsDBNull(1) Then spaceType.NoLien = CStr(.GetDecimal(1))
+            If Not .IsDBNull(1) Then oAuroraAlroToLien.NoLien = CStr(.GetDecimal(1))
             ' The description goes through EncodeString before it is stored on the object, while
             ' the other columns are kept as read.
-            If Not .IsDBNull(2) Then spaceType.DescriptionLien = EncodeString(.GetString(2))
-            If Not .IsDBNull(3) Then spaceType.IdCodeClass = .GetInt64(3)
-            If Not .IsDBNull(4) Then spaceType.IdModeleDeclassement = .GetInt64(4)
+            If Not .IsDBNull(2) Then oAuroraAlroToLien.DescriptionLien = EncodeString(.GetString(2))
+            If Not .IsDBNull(3) Then oAuroraAlroToLien.IdCodeClass = .GetInt64(3)
+            If Not .IsDBNull(4) Then oAuroraAlroToLien.IdModeleDeclassement = .GetInt64(4)
 
-            Return spaceType
+            Return oAuroraAlroToLien
         End With
     End Function
 
