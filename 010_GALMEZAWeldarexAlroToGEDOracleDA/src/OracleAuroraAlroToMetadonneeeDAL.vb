@@ -297,18 +297,18 @@ Public Class OracleAuroraAlroToMetadonneeeDAL
     ''' </summary>
     Private Function CreateAuroraSyGEDMEtadonneeFromDataReader(ByRef objReader As Global.Oracle.DataAccess.Client.OracleDataReader) As AuroraAlroToMetadonnee
 
-        Dim JLien As New AuroraAlroToMetadonnee
+        Dim objAuroraAlroToMetadonnee As New AuroraAlroToMetadonnee
 
         With objReader
-            JLien.Id = .GetInt64(0)
-            If (Not .IsDBNull(1)) Then JLien.NoLien = .GetDecimal(1)
-            If (Not .IsDBNull(2)) Then JLien.IdModeleMetadonnee = .GetInt64(2)
-            If (Not .IsDBNull(3)) Then JLien.Obligatoire = OracleCommon.SetBooleanFromChar(BaseDAL.EncodeString(.GetString(3)))
-            If (Not .IsDBNull(4)) Then JLien.IdLien = .GetInt64(4)
+            objAuroraAlroToMetadonnee.Id = .GetInt64(0)
+            If (Not .IsDBNull(1)) Then objAuroraAlroToMetadonnee.NoLien = .GetDecimal(1)
+            If (Not .IsDBNull(2)) Then objAuroraAlroToMetadonnee.IdModeleMetadonnee = .GetInt64(2)
+            If (Not .IsDBNull(3)) Then objAuroraAlroToMetadonnee.Obligatoire = OracleCommon.SetBooleanFromChar(BaseDAL.EncodeString(.GetString(3)))
+            If (Not .IsDBNull(4)) Then objAuroraAlroToMetadonnee.IdLien = .GetInt64(4)
 
         End With
 
-        Return JLien
+        Return objAuroraAlroToMetadonnee
 
     End Function
 
