@@ -234,27 +234,27 @@ Namespace Council
             End If
 
             Try
-                Dim objBD As GED.Council.CouncilAttachmentNote = entity
+                Dim objToSave As GED.Council.CouncilAttachmentNote = entity
 
                 ' An Id of 0 marks a note not yet stored, so it is inserted; any other Id updates
                 ' the existing row, and the same entity instance is returned with its Id filled
                 ' in.
-                If (objBD.Id = 0) Then
+                If (objToSave.Id = 0) Then
                     ' Insert the record
                     objCommand = OracleCommon.CreateOracleTextCommand(SQL_INSERT, DataSourceConnection)
                     Session.BindToTransaction(objCommand)
 
                     ' Must run before the binds below, since it sets the creation and modification
                     ' stamps that are read into Creele, CreePar, Modifiele and ModifiePar.
-                    objBD.ModifyDateCreeUserProperties()
+                    objToSave.ModifyDateCreeUserProperties()
 
                     ' Add each parameter that was passed to this method
-                    OracleCommon.AddParamToCommand(objCommand, "Creele", OracleDbType.Date, objBD.CreerLe)
-                    OracleCommon.AddParamToCommand(objCommand, "CreePar", OracleDbType.Varchar2, objBD.CreerPar)
-                    OracleCommon.AddParamToCommand(objCommand, "Modifiele", OracleDbType.Date, objBD.ModifieLe)
-                    OracleCommon.AddParamToCommand(objCommand, "ModifiePar", OracleDbType.Varchar2, objBD.ModifiePar)
-                    OracleCommon.AddParamToCommand(objCommand, "attachmentid", OracleDbType.Int64, objBD.CouncilAttachment.Id)
-                    OracleCommon.AddParamToCommand(objCommand, "NOTES", OracleDbType.Varchar2, objBD.Note)
+                    OracleCommon.AddParamToCommand(objCommand, "Creele", OracleDbType.Date, objToSave.CreerLe)
+                    OracleCommon.AddParamToCommand(objCommand, "CreePar", OracleDbType.Varchar2, objToSave.CreerPar)
+                    OracleCommon.AddParamToCommand(objCommand, "Modifiele", OracleDbType.Date, objToSave.ModifieLe)
+                    OracleCommon.AddParamToCommand(objCommand, "ModifiePar", OracleDbType.Varchar2, objToSave.ModifiePar)
+                    OracleCommon.AddParamToCommand(objCommand, "attachmentid", OracleDbType.Int64, objToSave.CouncilAttachment.Id)
+                    OracleCommon.AddParamToCommand(objCommand, "NOTES", OracleDbType.Varchar2, objToSave.Note)
 
                     ' Add the output parameter.
                     Dim oOutputID As New OracleParameter(":Id", OracleDbType.Int64)
@@ -264,29 +264,29 @@ Namespace Council
                     objCommand.ExecuteNonQuery()
 
                     ' Save the changes to the object (assign the Id)
-                    objBD.Id = Long.Parse(oOutputID.Value.ToString())
+                    objToSave.Id = Long.Parse(oOutputID.Value.ToString())
                 Else
                     ' Update the record
                     objCommand = OracleCommon.CreateOracleTextCommand(SQL_UPDATE, DataSourceConnection)
                     Session.BindToTransaction(objCommand)
 
                     ' Add each parameter that was passed to this method
-                    OracleCommon.AddParamToCommand(objCommand, "attachmentid", OracleDbType.Int64, objBD.CouncilAttachment.Id)
-                    OracleCommon.AddParamToCommand(objCommand, "NOTES", OracleDbType.Varchar2, objBD.Note)
-                    OracleCommon.AddParamToCommand(objCommand, "id", OracleDbType.Int64, objBD.Id)
+                    OracleCommon.AddParamToCommand(objCommand, "attachmentid", OracleDbType.Int64, objToSave.CouncilAttachment.Id)
+                    OracleCommon.AddParamToCommand(objCommand, "NOTES", OracleDbType.Varchar2, objToSave.Note)
+                    OracleCommon.AddParamToCommand(objCommand, "id", OracleDbType.Int64, objToSave.Id)
 
                     ' Must run before Modifiele and ModifiePar are bound, or the previous
                     ' modification stamp would be written back; creation columns are not part of
                     ' the update.
-                    objBD.ModifyDateModifUserProperties()
+                    objToSave.ModifyDateModifUserProperties()
 
-                    OracleCommon.AddParamToCommand(objCommand, "Modifiele", OracleDbType.Date, objBD.ModifieLe)
-                    OracleCommon.AddParamToCommand(objCommand, "ModifiePar", OracleDbType.Varchar2, objBD.ModifiePar)
+                    OracleCommon.AddParamToCommand(objCommand, "Modifiele", OracleDbType.Date, objToSave.ModifieLe)
+                    OracleCommon.AddParamToCommand(objCommand, "ModifiePar", OracleDbType.Varchar2, objToSave.ModifiePar)
                     ' The affected row count is not checked, so an Id with no matching row
                     ' completes without error.
                     objCommand.ExecuteNonQuery()
                 End If
-                objBD = Nothing
+                objToSave = Nothing
 
                 ' If we are in the middle of our own transaction, commit it
                 If bStartTransaction Then
