@@ -166,18 +166,18 @@ Namespace Form
             Dim list As New SortableBindingList(Of TrustModelUser)
             Dim objReader As OracleDataReader = Nothing
             Dim objCmd As OracleCommand = Nothing
-            Dim sp As New Text.StringBuilder
+            Dim whereClause As New Text.StringBuilder
 
             Try
 
                 objCmd = OracleCommon.CreateOracleTextCommand(SQL_SELECT, DataSourceConnection)
                 Session.BindToTransaction(objCmd)
 
-                sp.Append(" where idModel = :idModel ")
+                whereClause.Append(" where idModel = :idModel ")
                 OracleCommon.AddParamToCommand(objCmd, "idModel", OracleDbType.Int64, idModel)
 
-                If sp.Length > 0 Then
-                    objCmd.CommandText &= sp.ToString()
+                If whereClause.Length > 0 Then
+                    objCmd.CommandText &= whereClause.ToString()
                 End If
 
 
