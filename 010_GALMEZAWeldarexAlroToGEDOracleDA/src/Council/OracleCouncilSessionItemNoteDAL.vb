@@ -309,10 +309,10 @@ Namespace Council
         ''' <remarks></remarks>
         Public Function Save(ByVal councilSessionItemNote As CouncilSession_ItemNote) As CouncilSession_ItemNote Implements ICouncilSessionItemNoteDAL.Save
             Dim oracleCmd As OracleCommand = Nothing
-            Dim bmustCommit As Boolean
+            Dim bMustCommit As Boolean
 
             If (MyBase.Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
-                bmustCommit = True
+                bMustCommit = True
                 MyBase.Session.BeginTransaction()
             End If
 
@@ -397,14 +397,14 @@ Namespace Council
                     End If
                 End With
 
-                If bmustCommit Then
+                If bMustCommit Then
                     MyBase.Session.CommitTransaction()
                 End If
                 ' Returns the same instance that was passed in, now holding its Id, its Note and
                 ' its stamps.
                 Return councilSessionItemNote
             Catch ex As Exception
-                If bmustCommit Then
+                If bMustCommit Then
                     MyBase.Session.RollbackTransaction()
                 End If
                 m_logger.Error("Erreur à l'exécution de la fonction Save'", ex)
