@@ -147,8 +147,7 @@ Public Class OracleEmailDAL
                 ' producing an empty last token, which CLng would reject. For example, "12 34
                 ' " becomes "12 34" and splits into "12" and "34".
                 sbRawData.Remove(sbRawData.Length - 1, 1)
-                Dim listRawDataToDeleteString As String = sbRawData.ToString
-                Dim listRawDataToDelete As String() = listRawDataToDeleteString.Split(" "c)
+                Dim listRawDataToDelete As String() = sbRawData.ToString.Split(" "c)
                 For Each rawDataTodelete As String In listRawDataToDelete
 
                     If raiseTransaction Then
