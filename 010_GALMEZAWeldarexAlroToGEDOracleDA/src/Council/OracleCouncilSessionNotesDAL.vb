@@ -148,13 +148,13 @@ Namespace Council
         ''' A missing Id is not an error, because the DELETE simply affects zero rows.
         ''' </summary>
         Public Function Delete(id As Long) As Boolean Implements ICouncilSessionNotesDAL.Delete
-            Dim _transactionActive As Boolean = False
+            Dim needCommit As Boolean = False
             Dim cmd As OracleCommand = Nothing
 
             ' A transaction is begun only when none is active, and only that one is committed or
             ' rolled back here; an outer transaction stays with its caller.
             If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-                _transactionActive = True
+                needCommit = True
                 Session.BeginTransaction()
             End If
 
@@ -165,13 +165,13 @@ Namespace Council
 
                 cmd.ExecuteNonQuery()
 
-                If _transactionActive Then
+                If needCommit Then
                     Session.CommitTransaction()
                 End If
                 Return True
 
             Catch ex As Exception
-                If _transactionActive Then
+                If needCommit Then
                     Session.RollbackTransaction()
                 End If
                 m_logger.Error("Erreur à l'exécution de la fonction 'Delete'", ex)
@@ -186,11 +186,11 @@ Namespace Council
 #End Region
 
         Public Function Save(councilSessionItemNote As CouncilSessionNotes) As CouncilSessionNotes Implements IBaseDal(Of CouncilSessionNotes).Save
-            Dim _transactionActive As Boolean = False
+            Dim needCommit As Boolean = False
             Dim cmd As OracleCommand = Nothing
 
             If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-                _transactionActive = True
+                needCommit = True
                 Session.BeginTransaction()
             End If
 
@@ -255,12 +255,12 @@ Namespace Council
 
                 currentNote = Nothing
 
-                If _transactionActive Then
+                If needCommit Then
                     Session.CommitTransaction()
                 End If
 
             Catch ex As Exception
-                If _transactionActive Then
+                If needCommit Then
                     Session.RollbackTransaction()
                 End If
                 m_logger.Error("Erreur à l'exécution de la fonction Save'", ex)
