@@ -139,12 +139,12 @@ Public Class OracleOffice365KeysDAL
     ''' unset.
     ''' </summary>
     Private Function CreateInstanceFromDataReader(ByRef objReader As OracleDataReader) As Office365Keys
-        Dim grpU As New Office365Keys()
+        Dim instance As New Office365Keys()
         With objReader
-            grpU.ID = .GetInt64(0)
-            If Not .IsDBNull(1) Then grpU.JsonValue = .GetString(1)
+            instance.ID = .GetInt64(0)
+            If Not .IsDBNull(1) Then instance.JsonValue = .GetString(1)
         End With
-        Return grpU
+        Return instance
     End Function
 
 End Class
