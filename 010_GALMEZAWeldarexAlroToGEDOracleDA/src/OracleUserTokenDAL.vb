@@ -20,7 +20,7 @@ Public Class OracleUserTokenDAL
     ''' <summary>
     ''' Columns are read by position in CreateUserTokenFromDataReader, so keep this order.
     ''' </summary>
-    Private Const SQLFETCHUSERABSENCE As String = "SELECT ID, IDUSAGER, TOKEN FROM USER_TOKEN"
+    Private Const SQLFETCHUSERTOKEN As String = "SELECT ID, IDUSAGER, TOKEN FROM USER_TOKEN"
     Private Shared m_logger As Logger = LoggingManager.GetLogger()
 
 #End Region
@@ -85,7 +85,7 @@ Public Class OracleUserTokenDAL
 
         Try
 
-            cmd = OracleCommon.CreateOracleTextCommand(SQLFETCHUSERABSENCE, DataSourceConnection)
+            cmd = OracleCommon.CreateOracleTextCommand(SQLFETCHUSERTOKEN, DataSourceConnection)
             Session.BindToTransaction(cmd)
 
             whereClause = " IDUSAGER = :IDUSAGER"
