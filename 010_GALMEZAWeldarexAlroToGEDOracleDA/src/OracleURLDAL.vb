@@ -70,9 +70,9 @@ Public Class OracleURLDAL
         ' A transaction is opened only if the caller has none. Commit and rollback then happen
         ' only when this method opened it, so work inside a caller's transaction is left for
         ' the caller to finish.
-        Dim restartTransaction As Boolean
+        Dim transactionStartedHere As Boolean
         If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-            restartTransaction = True
+            transactionStartedHere = True
             Session.BeginTransaction()
         End If
         Try
@@ -89,11 +89,11 @@ Public Class OracleURLDAL
 
             DeleteObjetPermanently(obj)
 
-            If restartTransaction Then
+            If transactionStartedHere Then
                 Session.CommitTransaction()
             End If
         Catch ex As Exception
-            If restartTransaction Then
+            If transactionStartedHere Then
                 Session.RollbackTransaction()
             End If
             m_logger.Error("Erreur à l'exécution de la fonction 'DeleteURLPermanently'", ex)
@@ -160,11 +160,11 @@ Public Class OracleURLDAL
     ''' takes the ID the object holds once saved. Returns the same instance it was given.
     ''' </summary>
     Public Function InsertURL(ByVal newURL As URL) As URL Implements IURLDAL.InsertURL
-        Dim restartTransaction As Boolean
+        Dim transactionStartedHere As Boolean
         Dim cmd As OracleCommand = Nothing
 
         If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-            restartTransaction = True
+            transactionStartedHere = True
             Session.BeginTransaction()
         End If
 
@@ -184,12 +184,12 @@ Public Class OracleURLDAL
             ' method opened the transaction.
             cmd.ExecuteNonQuery()
 
-            If restartTransaction Then
+            If transactionStartedHere Then
                 Session.CommitTransaction()
             End If
 
         Catch ex As Exception
-            If restartTransaction Then
+            If transactionStartedHere Then
                 Session.RollbackTransaction()
             End If
 
@@ -204,10 +204,10 @@ Public Class OracleURLDAL
 
     Public Sub UpdateURL(ByVal objURL As URL) Implements IURLDAL.UpdateURL
         Dim cmd As OracleCommand = Nothing
-        Dim restartTransaction As Boolean
+        Dim transactionStartedHere As Boolean
 
         If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-            restartTransaction = True
+            transactionStartedHere = True
             Session.BeginTransaction()
         End If
 
@@ -227,9 +227,9 @@ Public Class OracleURLDAL
 
             cmd.ExecuteNonQuery()
 
-            If restartTransaction Then Session.CommitTransaction()
+            If transactionStartedHere Then Session.CommitTransaction()
         Catch ex As Exception
-            If restartTransaction Then Session.RollbackTransaction()
+            If transactionStartedHere Then Session.RollbackTransaction()
             m_logger.Error("Erreur à l'exécution de la fonction 'UpdateURL'", ex)
             Throw New DALException(String.Format(ERRORMESSAGE, "UpdateURL") & ex.Message, ex)
         Finally

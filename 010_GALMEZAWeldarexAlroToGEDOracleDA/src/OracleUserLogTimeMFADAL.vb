@@ -47,11 +47,11 @@ Public Class OracleUserLogTimeMFADAL
     ''' </summary>
     Public Sub SaveUserLogTimeMFA(ByVal userId As Long, ByVal userGUID As String, ByVal dateLogIn As Date) Implements IUserLogTimeMFADAL.SaveUserLogTimeMFA
         Dim cmd As New OracleCommand
-        Dim restartTransaction As Boolean
+        Dim transactionStartedHere As Boolean
         ' A transaction is opened only if the caller has none. It is committed or rolled back
         ' only when this method opened it.
         If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-            restartTransaction = True
+            transactionStartedHere = True
             Session.BeginTransaction()
         End If
 
@@ -66,11 +66,11 @@ Public Class OracleUserLogTimeMFADAL
             AddParamToCommand(cmd, "LOGINTIMEMFA", OracleDbType.Date, dateLogIn)
             AddParamToCommand(cmd, "USERGUID", OracleDbType.Varchar2, userGUID)
             cmd.ExecuteNonQuery()
-            If restartTransaction Then
+            If transactionStartedHere Then
                 Session.CommitTransaction()
             End If
         Catch ex As Exception
-            If restartTransaction Then
+            If transactionStartedHere Then
                 Session.RollbackTransaction()
             End If
             m_logger.Error("Erreur à l'exécution de la fonction 'SaveUserLogTimeMFA'", ex)
@@ -85,9 +85,9 @@ Public Class OracleUserLogTimeMFADAL
     ''' </summary>
     Public Sub DeleteUserLogTimeMFA(ByVal userId As Long, userGUID As String) Implements IUserLogTimeMFADAL.DeleteUserLogTimeMFA
         Dim cmd As New OracleCommand
-        Dim restartTransaction As Boolean
+        Dim transactionStartedHere As Boolean
         If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-            restartTransaction = True
+            transactionStartedHere = True
             Session.BeginTransaction()
         End If
 
@@ -99,11 +99,11 @@ Public Class OracleUserLogTimeMFADAL
             AddParamToCommand(cmd, "IDUSAGER", OracleDbType.Int64, userId)
             AddParamToCommand(cmd, "USERGUID", OracleDbType.Varchar2, userGUID)
             cmd.ExecuteNonQuery()
-            If restartTransaction Then
+            If transactionStartedHere Then
                 Session.CommitTransaction()
             End If
         Catch ex As Exception
-            If restartTransaction Then
+            If transactionStartedHere Then
                 Session.RollbackTransaction()
             End If
             m_logger.Error("Erreur à l'exécution de la fonction 'DeleteUserLogTimeMFA'", ex)
