@@ -46,7 +46,7 @@ Public Class OracleMandataryDAL
     ''' (U.IDCONVENTION IS NULL OR U.IDCONVENTION=:IDCONVENTION)".
     ''' </summary>
     Public Function GetAllMandatary(ByVal userId As Long, ByVal mandataryOf As Long, ByVal idConvention As Long) As Commun.SortableBindingList(Of Mandatary) Implements IMandataryDAL.GetAllMandatary
-        Dim objPager As OracleDataReader = Nothing
+        Dim objReader As OracleDataReader = Nothing
         Dim objCmd As OracleCommand = Nothing
 
         Dim lListMandatary As New Commun.SortableBindingList(Of Mandatary)
@@ -88,19 +88,19 @@ Public Class OracleMandataryDAL
                 objCmd.CommandText &= " WHERE " & strWhere
             End If
 
-            objPager = objCmd.ExecuteReader
-            While objPager.Read()
-                lListMandatary.Add(CreateMandataryFromDataReader(objPager))
+            objReader = objCmd.ExecuteReader
+            While objReader.Read()
+                lListMandatary.Add(CreateMandataryFromDataReader(objReader))
             End While
 
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'GetAllMandatary'", ex)
             Throw New Commun.DAL.DALException(String.Format(ERRORMESSAGE, "GetAllMandatary") & ex.Message, ex)
         Finally
-            If objPager IsNot Nothing Then
-                If Not objPager.IsClosed Then
-                    objPager.Close()
-                    objPager.Dispose()
+            If objReader IsNot Nothing Then
+                If Not objReader.IsClosed Then
+                    objReader.Close()
+                    objReader.Dispose()
                 End If
             End If
 
