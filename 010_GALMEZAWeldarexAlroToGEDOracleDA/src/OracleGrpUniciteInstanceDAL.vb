@@ -138,13 +138,13 @@ Public Class OracleGrpUniciteInstanceDAL
     ''' <remarks></remarks>
     Public Sub DeleteInstanceGrpUnicite(Id As Long) Implements IGrpUniciteInstanceDAL.DeleteInstanceGrpUnicite
         Dim cmd As OracleDataAccessCommand = Nothing
-        Dim deleteRelatedData As Boolean
+        Dim transactionStartedHere As Boolean
 
         ' If no transaction is open, this method opens its own and commits or rolls it back.
         ' If the caller already holds one, the delete joins it and the caller decides the
         ' outcome.
         If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-            deleteRelatedData = True
+            transactionStartedHere = True
             Session.BeginTransaction()
         End If
 
@@ -156,11 +156,11 @@ Public Class OracleGrpUniciteInstanceDAL
 
             cmd.ExecuteNonQuery()
 
-            If deleteRelatedData Then Session.CommitTransaction()
+            If transactionStartedHere Then Session.CommitTransaction()
         Catch ex As Exception
             ' The rollback applies only to a transaction this method opened. A caller's
             ' transaction is left for the caller to handle.
-            If deleteRelatedData Then Session.RollbackTransaction()
+            If transactionStartedHere Then Session.RollbackTransaction()
             m_logger.Error("Erreur à l'exécution de la fonction 'DeleteInstanceGrpUnicite'", ex)
             Throw New DALException(String.Format(ERRORMESSAGE, "DeleteInstanceGrpUnicite") + ex.Message, ex)
         Finally

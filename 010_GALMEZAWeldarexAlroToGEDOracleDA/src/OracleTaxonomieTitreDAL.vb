@@ -209,13 +209,13 @@ Public Class OracleTaxonomieTitreDAL
     Public Sub DeleteTaxonomieTitre(taxId As Long) Implements ITaxonomieTitreDAL.DeleteTaxonomieTitre
         Dim request As String = "DELETE FROM GED_TAXONOMIETITRE WHERE id = :taxId"
         Dim command As OracleDataAccessCommand = Nothing
-        Dim deleteRelatedData As Boolean
+        Dim transactionStartedHere As Boolean
 
         ' If no transaction is open, this method opens its own and commits or rolls it back.
         ' If the caller already holds one, the delete joins it and the caller decides the
         ' outcome.
         If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-            deleteRelatedData = True
+            transactionStartedHere = True
             Session.BeginTransaction()
         End If
 
@@ -228,9 +228,9 @@ Public Class OracleTaxonomieTitreDAL
 
             ' The commit applies only to a transaction opened above. An outer transaction is
             ' left for the caller to commit.
-            If deleteRelatedData Then Session.CommitTransaction()
+            If transactionStartedHere Then Session.CommitTransaction()
         Catch ex As Exception
-            If deleteRelatedData Then Session.RollbackTransaction()
+            If transactionStartedHere Then Session.RollbackTransaction()
             m_logger.Error("Erreur à l'exécution de la fonction 'DeleteTaxonomieTitre'", ex)
             Throw New DALException(String.Format(ERRORMESSAGE, "DeleteTaxonomieTitre") + ex.Message, ex)
         Finally
