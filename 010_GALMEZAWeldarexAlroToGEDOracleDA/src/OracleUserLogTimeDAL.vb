@@ -110,7 +110,7 @@ Public Class OracleUserLogTimeDAL
     ''' Nothing, because ExecuteScalar yields Nothing then.
     ''' </summary>
     Public Function GetUserLogged(userGUID As String) As String Implements IUserLogTimeDAL.GetUserLogged
-        Dim dblSessionID = String.Empty
+        Dim userID = String.Empty
         Dim cmd As OracleCommand = Nothing
         Dim sql = "select UserID  from USER_LOGTIME where userguid = :userGUID"
 
@@ -120,7 +120,7 @@ Public Class OracleUserLogTimeDAL
             OracleCommon.AddParamToCommand(cmd, "userGUID", OracleDbType.Varchar2, userGUID)
 
             ' Réccupération de la valeur
-            dblSessionID = cmd.ExecuteScalar()
+            userID = cmd.ExecuteScalar()
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'GetUserLogged'", ex)
             Throw New Commun.DAL.DALException(String.Format(ERRORMESSAGE, "GetUserLogged") & ex.Message, ex)
@@ -130,7 +130,7 @@ Public Class OracleUserLogTimeDAL
             End If
         End Try
 
-        Return dblSessionID
+        Return userID
     End Function
 
     Public Function GetNbrUsersByType(ByVal typeOfUser As String) As Integer Implements IUserLogTimeDAL.GetNbrUsersByType
