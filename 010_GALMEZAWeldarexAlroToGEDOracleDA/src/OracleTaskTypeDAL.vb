@@ -51,7 +51,7 @@ Public Class OracleTaskTypeDAL
     ''' <remarks>Pour supprimer un type de tâche, il vous faut spécifier un identifiant (IdTaskType) valide</remarks>
     Public Sub DeleteTaskType(ByVal IdTaskType As Long) Implements ITaskTypeDAL.DeleteTaskType
 
-        Dim transExt As Boolean
+        Dim transactionStartedHere As Boolean
         Dim objCmd As Global.Oracle.DataAccess.Client.OracleCommand = Nothing
         Dim objReader As Global.Oracle.DataAccess.Client.OracleDataReader = Nothing
         'Cette var servira lors du contrôle de suppression du dernier record d'un Level
@@ -107,10 +107,10 @@ Public Class OracleTaskTypeDAL
 
         ' Let's open a transaction if there's none running right now
         If Session.TransactionState() = DALSession.TransactionStates.NoTransaction Then
-            ' transExt is True only when this method began the transaction. Commit and
+            ' transactionStartedHere is True only when this method began the transaction. Commit and
             ' rollback happen only then; otherwise the caller's transaction is left for the
             ' caller to end.
-            transExt = True
+            transactionStartedHere = True
             Session.BeginTransaction()
         End If
 
@@ -124,11 +124,11 @@ Public Class OracleTaskTypeDAL
             objCmd.ExecuteNonQuery()
 
             ' Let's commit our transaction if it has been opened by us
-            If transExt = True Then Session.CommitTransaction()
+            If transactionStartedHere = True Then Session.CommitTransaction()
 
         Catch ex As Exception
             ' If we've opened a transaction and we are here, it is time to rollback
-            If transExt = True Then Session.RollbackTransaction()
+            If transactionStartedHere = True Then Session.RollbackTransaction()
             m_logger.Error("Erreur à l'exécution de la fonction 'DeleteTaskType'", ex)
             Throw New DALException(String.Format(ERRORMESSAGE, "DeleteTaskType") + ex.Message, ex)
 
@@ -245,7 +245,7 @@ Public Class OracleTaskTypeDAL
     ''' <param name="NewTaskType">représente le nouveau type de tâche à insérer</param>
     Public Function InsertTaskType(ByVal NewTaskType As TaskType) As TaskType Implements ITaskTypeDAL.InsertTaskType
 
-        Dim transExt As Boolean
+        Dim transactionStartedHere As Boolean
         Dim objCmd As Global.Oracle.DataAccess.Client.OracleCommand = Nothing
         ' An anonymous PL/SQL block is used so that RETURNING INTO can hand the new IDTASKTYPE
         ' back through the output parameter :rID.
@@ -257,7 +257,7 @@ Public Class OracleTaskTypeDAL
 
         ' Let's open a transaction if there's none running right now
         If Session.TransactionState() = DALSession.TransactionStates.NoTransaction Then
-            transExt = True
+            transactionStartedHere = True
             Session.BeginTransaction()
         End If
 
@@ -300,10 +300,10 @@ Public Class OracleTaskTypeDAL
             NewTaskType.Id = Int64.Parse(objOraParam.Value.ToString())
 
             ' Let's commit our transaction if it has been opened by us
-            If transExt = True Then Session.CommitTransaction()
+            If transactionStartedHere = True Then Session.CommitTransaction()
         Catch ex As Exception
             ' If we've opened a transaction and we are here, it is time to rollback
-            If transExt = True Then Session.RollbackTransaction()
+            If transactionStartedHere = True Then Session.RollbackTransaction()
             m_logger.Error("Erreur à l'exécution de la fonction 'InsertTaskType'", ex)
             Throw New DALException(String.Format(ERRORMESSAGE, "InsertTaskType") + ex.Message, ex)
 
@@ -322,11 +322,11 @@ Public Class OracleTaskTypeDAL
     ''' <param name="ObjTaskType">objet TaskType à modifié</param>
     Public Sub UpdateTaskType(ByVal ObjTaskType As TaskType) Implements ITaskTypeDAL.UpdateTaskType
         Dim objCmd As Global.Oracle.DataAccess.Client.OracleCommand = Nothing
-        Dim transExt As Boolean
+        Dim transactionStartedHere As Boolean
 
         ' Let's open a transaction if there's none running right now
         If Session.TransactionState() = DALSession.TransactionStates.NoTransaction Then
-            transExt = True
+            transactionStartedHere = True
             Session.BeginTransaction()
         End If
 
@@ -359,10 +359,10 @@ Public Class OracleTaskTypeDAL
             End With
 
             ' Let's commit our transaction if it has been opened by us
-            If transExt = True Then Session.CommitTransaction()
+            If transactionStartedHere = True Then Session.CommitTransaction()
         Catch ex As Exception
             ' If we've opened a transaction and we are here, it is time to rollback
-            If transExt = True Then Session.RollbackTransaction()
+            If transactionStartedHere = True Then Session.RollbackTransaction()
             m_logger.Error("Erreur à l'exécution de la fonction 'UpdateTaskType'", ex)
             Throw New DALException(String.Format(ERRORMESSAGE, "UpdateTaskType") + ex.Message, ex)
 
