@@ -77,14 +77,14 @@ Public Class OracleModelDocumentDAL : Inherits BaseDAL : Implements IModelDocume
     ''' <param name="id">l'identifiant </param>
     ''' -----------------------------------------------------------------------------
     Public Function Delete(ByVal id As Long) As Boolean Implements IModelDocumentDAL.Delete
-        Dim inTransaction As Boolean
+        Dim transactionStartedHere As Boolean
         Dim dataSourceCmd As OracleCommand = Nothing
 
-        ' A transaction is opened only when none is active, and inTransaction then marks that
+        ' A transaction is opened only when none is active, and transactionStartedHere then marks that
         ' this call owns it. Commit and rollback below therefore never end a caller's
         ' transaction.
         If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-            inTransaction = True
+            transactionStartedHere = True
             Session.BeginTransaction()
         End If
 
@@ -97,10 +97,10 @@ Public Class OracleModelDocumentDAL : Inherits BaseDAL : Implements IModelDocume
             ' An Id with no row affects zero rows and raises no error.
             dataSourceCmd.ExecuteNonQuery()
 
-            If inTransaction Then Session.CommitTransaction()
+            If transactionStartedHere Then Session.CommitTransaction()
             Delete = True
         Catch ex As Exception
-            If inTransaction Then Session.RollbackTransaction()
+            If transactionStartedHere Then Session.RollbackTransaction()
 
             m_logger.Error("Erreur à l'exécution de la fonction 'Delete'", ex)
             Throw New DALException(String.Format(ERRORMESSAGE, "Delete") & ex.Message, ex)
@@ -116,11 +116,11 @@ Public Class OracleModelDocumentDAL : Inherits BaseDAL : Implements IModelDocume
     ''' <returns>Sauvegarder l'objet</returns>
     ''' -----------------------------------------------------------------------------
     Public Function Save(ByVal model As ModelDocument) As ModelDocument Implements IModelDocumentDAL.Save
-        Dim inTransaction As Boolean
+        Dim transactionStartedHere As Boolean
         Dim dataSourceCmd As OracleCommand = Nothing
 
         If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-            inTransaction = True
+            transactionStartedHere = True
             Session.BeginTransaction()
         End If
 
@@ -174,9 +174,9 @@ Public Class OracleModelDocumentDAL : Inherits BaseDAL : Implements IModelDocume
                 End If
             End With
 
-            If inTransaction Then Session.CommitTransaction()
+            If transactionStartedHere Then Session.CommitTransaction()
         Catch ex As Exception
-            If inTransaction Then Session.RollbackTransaction()
+            If transactionStartedHere Then Session.RollbackTransaction()
 
             m_logger.Error("Erreur à l'exécution de la fonction Save'", ex)
             Throw New DALException(String.Format(ERRORMESSAGE, "Save") & ex.Message, ex)
