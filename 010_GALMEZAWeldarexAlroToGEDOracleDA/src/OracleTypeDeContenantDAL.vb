@@ -268,9 +268,7 @@ Public Class OracleTypeDeContenantDAL
         idconventionParam.Value = idConvention
         oCmd.Parameters.Add(idconventionParam)
 
-        Dim lstTypeDeContenant As List(Of TypeDeContenant) = RunSelectCommand(oCmd)
-
-        Return lstTypeDeContenant
+        Return RunSelectCommand(oCmd)
     End Function
 
 End Class
