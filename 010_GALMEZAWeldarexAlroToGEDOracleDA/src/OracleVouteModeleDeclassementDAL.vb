@@ -148,7 +148,7 @@ Public Class OracleVouteModeleDeclassementDAL
         Dim boolInternalTransaction As Boolean
 
 
-        ' READY means no transaction is open: the method then opens its own, commits it on
+        ' NoTransaction means no transaction is open: the method then opens its own, commits it on
         ' success and rolls it back on failure. Otherwise it joins the caller's transaction
         ' and leaves the outcome to the caller.
         If (Session.TransactionState = DALSession.TransactionStates.NoTransaction) Then
