@@ -446,7 +446,7 @@ Public Class OracleObjetDAL
     Protected Sub DeleteObjet(obj As GEDObjet) Implements IObjetDAL.DeleteObjet
         ' Transaction gestion variables
         Dim transactionStarted As Boolean
-        Dim objecteTacheMere As Task
+        Dim tacheReferente As Task
         ' ADO.NET commands used to interact with the data source
         Dim objDataCommand As OracleCommand = Nothing
 
@@ -509,11 +509,11 @@ Public Class OracleObjetDAL
                     ' are deleted, or the first one aborts the whole deletion before any task is
                     ' removed, naming its ID in the message. Documents and tasks themselves skip
                     ' this lookup.
-                    For Each objecteTacheMere In listeTaches
+                    For Each tacheReferente In listeTaches
                         If param.IsValidMainDocTask Then
-                            objecteTacheMere.Delete(Session)
+                            tacheReferente.Delete(Session)
                         Else
-                            Throw New TaskInProgressFoundException(DALException.GetErrorMessage("TaskInProgressFoundException") & " (" & objecteTacheMere.ID.ToString & ")")
+                            Throw New TaskInProgressFoundException(DALException.GetErrorMessage("TaskInProgressFoundException") & " (" & tacheReferente.ID.ToString & ")")
                         End If
                     Next
                 End If
