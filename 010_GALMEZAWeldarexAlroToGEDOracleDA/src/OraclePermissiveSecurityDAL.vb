@@ -50,42 +50,42 @@ Public Class OraclePermissiveSecurityDAL
         Const SQLINSERTNEWSECURITY As String = " DECLARE id NUMBER(16); BEGIN  INSERT INTO PERMISSIVESECURITY (OBJECTID, IDUSER, IDGROUP, GRANTREAD, GRANTWRITE, GRANTDELETE) " &
             "VALUES (:objectId, :idUser, :idGroup, :grantRead, :grantWrite, :grantdelete) returning ID into :rID; END; "
 
-        Dim objdbmd As OracleCommand = Nothing
+        Dim cmd As OracleCommand = Nothing
 
         Dim newId As Long = 0
 
         Try
             With newObject
 
-                objdbmd = OracleCommon.CreateOracleTextCommand(SQLINSERTNEWSECURITY, DataSourceConnection)
-                Session.BindToTransaction(objdbmd)
+                cmd = OracleCommon.CreateOracleTextCommand(SQLINSERTNEWSECURITY, DataSourceConnection)
+                Session.BindToTransaction(cmd)
 
-                OracleCommon.AddParamToCommand(objdbmd, "objectid", OracleDbType.Int64, .ObjectId)
+                OracleCommon.AddParamToCommand(cmd, "objectid", OracleDbType.Int64, .ObjectId)
                 ' An ID of 0 means no user and is stored as NULL; the reader turns NULL back
                 ' into 0, so the value round-trips.
                 If .IdUser = 0 Then
-                    OracleCommon.AddParamToCommand(objdbmd, "iduser", OracleDbType.Int64, DBNull.Value)
+                    OracleCommon.AddParamToCommand(cmd, "iduser", OracleDbType.Int64, DBNull.Value)
                 Else
-                    OracleCommon.AddParamToCommand(objdbmd, "iduser", OracleDbType.Int64, .IdUser)
+                    OracleCommon.AddParamToCommand(cmd, "iduser", OracleDbType.Int64, .IdUser)
                 End If
                 If .IdGroup = 0 Then
-                    OracleCommon.AddParamToCommand(objdbmd, "idgroup", OracleDbType.Int64, DBNull.Value)
+                    OracleCommon.AddParamToCommand(cmd, "idgroup", OracleDbType.Int64, DBNull.Value)
                 Else
-                    OracleCommon.AddParamToCommand(objdbmd, "idgroup", OracleDbType.Int64, .IdGroup)
+                    OracleCommon.AddParamToCommand(cmd, "idgroup", OracleDbType.Int64, .IdGroup)
                 End If
                 ' The flags are stored as characters; the permission check compares these
                 ' columns with '1', so this encoding and that check must stay in step.
-                OracleCommon.AddParamToCommand(objdbmd, "grantread", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.IsGrantRead))
-                OracleCommon.AddParamToCommand(objdbmd, "grantwrite", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.IsGrantWrite))
-                OracleCommon.AddParamToCommand(objdbmd, "grantdelete", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.IsGrantDelete))
+                OracleCommon.AddParamToCommand(cmd, "grantread", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.IsGrantRead))
+                OracleCommon.AddParamToCommand(cmd, "grantwrite", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.IsGrantWrite))
+                OracleCommon.AddParamToCommand(cmd, "grantdelete", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.IsGrantDelete))
 
                 Dim outparam As New OracleParameter
                 outparam.OracleDbType = OracleDbType.Int64
                 outparam.ParameterName = "rID"
                 outparam.Direction = ParameterDirection.Output
-                objdbmd.Parameters.Add(outparam)
+                cmd.Parameters.Add(outparam)
 
-                objdbmd.ExecuteNonQuery()
+                cmd.ExecuteNonQuery()
 
                 ' The output value comes back as an ODP.NET provider type, so it is read
                 ' through its text form rather than cast.
@@ -97,8 +97,8 @@ Public Class OraclePermissiveSecurityDAL
             m_logger.Error("Erreur à l'exécution de la fonction 'SavePermissiveSecurity'", ex)
             Throw New DALException(String.Format(ERRORMESSAGE, "SavePermissiveSecurity") + ex.Message, ex)
         Finally
-            If objdbmd IsNot Nothing Then
-                objdbmd.Dispose()
+            If cmd IsNot Nothing Then
+                cmd.Dispose()
             End If
         End Try
         Return newObject
@@ -119,7 +119,7 @@ Public Class OraclePermissiveSecurityDAL
             "IDGROUP=:idgroup " &
             "WHERE ID=:id"
 
-        Dim objdbmd As OracleCommand = Nothing
+        Dim cmd As OracleCommand = Nothing
 
         If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             Dim deleteLocalTransaction As Boolean = True
@@ -127,26 +127,26 @@ Public Class OraclePermissiveSecurityDAL
 
             Try
                 With newObject
-                    objdbmd = OracleCommon.CreateOracleTextCommand(SQLINSERTNEWSECURITY, DataSourceConnection)
-                    Session.BindToTransaction(objdbmd)
+                    cmd = OracleCommon.CreateOracleTextCommand(SQLINSERTNEWSECURITY, DataSourceConnection)
+                    Session.BindToTransaction(cmd)
 
-                    OracleCommon.AddParamToCommand(objdbmd, "grantread", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.IsGrantRead))
-                    OracleCommon.AddParamToCommand(objdbmd, "grantwrite", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.IsGrantWrite))
-                    OracleCommon.AddParamToCommand(objdbmd, "grantdelete", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.IsGrantDelete))
-                    OracleCommon.AddParamToCommand(objdbmd, "objectid", OracleDbType.Int64, .ObjectId)
+                    OracleCommon.AddParamToCommand(cmd, "grantread", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.IsGrantRead))
+                    OracleCommon.AddParamToCommand(cmd, "grantwrite", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.IsGrantWrite))
+                    OracleCommon.AddParamToCommand(cmd, "grantdelete", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.IsGrantDelete))
+                    OracleCommon.AddParamToCommand(cmd, "objectid", OracleDbType.Int64, .ObjectId)
                     If .IdUser = 0 Then
-                        OracleCommon.AddParamToCommand(objdbmd, "iduser", OracleDbType.Int64, DBNull.Value)
+                        OracleCommon.AddParamToCommand(cmd, "iduser", OracleDbType.Int64, DBNull.Value)
                     Else
-                        OracleCommon.AddParamToCommand(objdbmd, "iduser", OracleDbType.Int64, .IdUser)
+                        OracleCommon.AddParamToCommand(cmd, "iduser", OracleDbType.Int64, .IdUser)
                     End If
                     If .IdGroup = 0 Then
-                        OracleCommon.AddParamToCommand(objdbmd, "idgroup", OracleDbType.Int64, DBNull.Value)
+                        OracleCommon.AddParamToCommand(cmd, "idgroup", OracleDbType.Int64, DBNull.Value)
                     Else
-                        OracleCommon.AddParamToCommand(objdbmd, "idgroup", OracleDbType.Int64, .IdGroup)
+                        OracleCommon.AddParamToCommand(cmd, "idgroup", OracleDbType.Int64, .IdGroup)
                     End If
-                    OracleCommon.AddParamToCommand(objdbmd, "id", OracleDbType.Int64, .ID)
+                    OracleCommon.AddParamToCommand(cmd, "id", OracleDbType.Int64, .ID)
 
-                    objdbmd.ExecuteNonQuery()
+                    cmd.ExecuteNonQuery()
 
                     If deleteLocalTransaction = True Then
                         Session.CommitTransaction()
@@ -162,8 +162,8 @@ Public Class OraclePermissiveSecurityDAL
                 m_logger.Error("Erreur à l'exécution de la fonction 'UpdatePermissiveSecurity'", ex)
                 Throw New DALException(String.Format(ERRORMESSAGE, "UpdatePermissiveSecurity") + ex.Message, ex)
             Finally
-                If objdbmd IsNot Nothing Then
-                    objdbmd.Dispose()
+                If cmd IsNot Nothing Then
+                    cmd.Dispose()
                 End If
             End Try
         End If
@@ -175,21 +175,21 @@ Public Class OraclePermissiveSecurityDAL
     ''' </summary>
     Private Sub DeletePermissiveSecurity(ByVal id As Long) Implements IPermissiveSecurityDAL.DeletePermissiveSecurity
         Const SQLDELETESECURITY As String = "DELETE FROM PERMISSIVESECURITY WHERE ID = :id"
-        Dim objdbda As OracleCommand = Nothing
+        Dim cmd As OracleCommand = Nothing
 
         Try
-            objdbda = OracleCommon.CreateOracleTextCommand(SQLDELETESECURITY, DataSourceConnection)
-            Session.BindToTransaction(objdbda)
+            cmd = OracleCommon.CreateOracleTextCommand(SQLDELETESECURITY, DataSourceConnection)
+            Session.BindToTransaction(cmd)
 
-            OracleCommon.AddParamToCommand(objdbda, "id", OracleDbType.Int64, id)
+            OracleCommon.AddParamToCommand(cmd, "id", OracleDbType.Int64, id)
 
-            objdbda.ExecuteNonQuery()
+            cmd.ExecuteNonQuery()
         Catch ex As Exception
             m_logger.Error("Erreur à l'exécution de la fonction 'DeletePermissiveSecurity'", ex)
             Throw New DALException(String.Format(ERRORMESSAGE, "DeletePermissiveSecurity") + ex.Message, ex)
         Finally
-            If objdbda IsNot Nothing Then
-                objdbda.Dispose()
+            If cmd IsNot Nothing Then
+                cmd.Dispose()
             End If
         End Try
     End Sub
