@@ -793,11 +793,11 @@ Public Class OracleTaskDAL
                     objTask = CreateLateTaskObjectFromDataReader(reader, currentUser, isAdmin, idModelMetadata, unitAdmList, hasCompletedStatus, referenceDate, taskNumberActivate)
                     If objTask IsNot Nothing Then
                         If objTask.TaskLLevel = 1 Then
-                            Dim xChildTasks As SortableBindingList(Of Task) = Task.GetChildTaskList(objTask.ID, Session, isAdmin, currentUser, taskNumberActivate)
+                            Dim listTacheChilds As SortableBindingList(Of Task) = Task.GetChildTaskList(objTask.ID, Session, isAdmin, currentUser, taskNumberActivate)
                             ' Without children, the level 1 task is still listed, but with its
                             ' title, description, recipients, author and type blanked; only
                             ' the dates and group fields remain.
-                            If xChildTasks.Count = 0 Then
+                            If listTacheChilds.Count = 0 Then
                                 objTask.Titre = String.Empty
                                 objTask.description = String.Empty
                                 objTask.AssignedToList = New SortableBindingList(Of TaskAssignedTo)
@@ -811,33 +811,33 @@ Public Class OracleTaskDAL
                                 ' group fields, and the title, description, recipients, author
                                 ' and type of one child. Several rows therefore share the same
                                 ' ID.
-                                For Each tsk In xChildTasks
-                                    Dim objTask1 As New Task
-                                    objTask1.ID = objTask.ID
+                                For Each tsk In listTacheChilds
+                                    Dim tacheTemp As New Task
+                                    tacheTemp.ID = objTask.ID
 
-                                    objTask1.GroupTask = objTask.GroupTask
-                                    objTask1.GroupTaskTitleType = objTask.GroupTaskTitleType
-                                    objTask1.GroupTaskTitre = objTask.GroupTaskTitre
-                                    objTask1.GroupTaskDescription = objTask.GroupTaskDescription
-                                    objTask1.GroupTaskAssignedToList = objTask.GroupTaskAssignedToList
-                                    objTask1.GroupTaskAuthorName = objTask.GroupTaskAuthorName
-                                    objTask1.GroupTaskCreatedDate = objTask.GroupTaskCreatedDate
+                                    tacheTemp.GroupTask = objTask.GroupTask
+                                    tacheTemp.GroupTaskTitleType = objTask.GroupTaskTitleType
+                                    tacheTemp.GroupTaskTitre = objTask.GroupTaskTitre
+                                    tacheTemp.GroupTaskDescription = objTask.GroupTaskDescription
+                                    tacheTemp.GroupTaskAssignedToList = objTask.GroupTaskAssignedToList
+                                    tacheTemp.GroupTaskAuthorName = objTask.GroupTaskAuthorName
+                                    tacheTemp.GroupTaskCreatedDate = objTask.GroupTaskCreatedDate
 
-                                    objTask1.TransmittedDate = objTask.TransmittedDate
-                                    objTask1.DueDate = objTask.DueDate
-                                    objTask1.PostPonementReason = objTask.PostPonementReason
-                                    objTask1.ReceptionDate = objTask.ReceptionDate
-                                    objTask1.CompletedDate = objTask.CompletedDate
+                                    tacheTemp.TransmittedDate = objTask.TransmittedDate
+                                    tacheTemp.DueDate = objTask.DueDate
+                                    tacheTemp.PostPonementReason = objTask.PostPonementReason
+                                    tacheTemp.ReceptionDate = objTask.ReceptionDate
+                                    tacheTemp.CompletedDate = objTask.CompletedDate
 
-                                    objTask1.Titre = tsk.Titre
-                                    objTask1.description = tsk.description
-                                    objTask1.AssignedToList = tsk.AssignedToList
+                                    tacheTemp.Titre = tsk.Titre
+                                    tacheTemp.description = tsk.description
+                                    tacheTemp.AssignedToList = tsk.AssignedToList
 
-                                    objTask1.AuthorName = tsk.AuthorName
-                                    objTask1.TitleTaskType = tsk.TitleTaskType
-                                    objTask1.TaskNumberActivate = tsk.TaskNumberActivate
-                                    objTask1.GroupTaskNumber = tsk.GroupTaskNumber
-                                    taskList.Add(objTask1)
+                                    tacheTemp.AuthorName = tsk.AuthorName
+                                    tacheTemp.TitleTaskType = tsk.TitleTaskType
+                                    tacheTemp.TaskNumberActivate = tsk.TaskNumberActivate
+                                    tacheTemp.GroupTaskNumber = tsk.GroupTaskNumber
+                                    taskList.Add(tacheTemp)
                                     listtaskid.Add(lastObjID)
                                 Next
                             End If
@@ -919,14 +919,14 @@ Public Class OracleTaskDAL
                     If objTask IsNot Nothing Then
                         ' The title comes from the principal reference of the group task, not
                         ' of this task, at the cost of one extra lookup per row.
-                        Dim tskprincFull = GED.ObjetSysteme.GetObjetSimple(Task.GetTask(objTask.GroupTask, Session).IdRefPrincipal, Session)
-                        If tskprincFull IsNot Nothing Then
-                            objTask.TitleRefPrincipal = tskprincFull.Titre
+                        Dim oObjetPrinc = GED.ObjetSysteme.GetObjetSimple(Task.GetTask(objTask.GroupTask, Session).IdRefPrincipal, Session)
+                        If oObjetPrinc IsNot Nothing Then
+                            objTask.TitleRefPrincipal = oObjetPrinc.Titre
                         End If
 
                         If objTask.TaskLLevel = 1 Then
-                            Dim xChildTasks As SortableBindingList(Of Task) = Task.GetChildTaskList(objTask.ID, Session, isAdmin, currentUser, taskNumberActivate)
-                            If xChildTasks.Count = 0 Then
+                            Dim listTacheChilds As SortableBindingList(Of Task) = Task.GetChildTaskList(objTask.ID, Session, isAdmin, currentUser, taskNumberActivate)
+                            If listTacheChilds.Count = 0 Then
                                 objTask.Titre = String.Empty
                                 objTask.description = String.Empty
                                 objTask.AssignedToList = New SortableBindingList(Of TaskAssignedTo)
@@ -936,35 +936,35 @@ Public Class OracleTaskDAL
                                 taskList.Add(objTask)
                                 listtaskid.Add(lastObjID)
                             Else
-                                For Each tsk In xChildTasks
-                                    Dim objTask1 As New Task
-                                    objTask1.ID = objTask.ID
-                                    objTask1.GroupTask = objTask.GroupTask
-                                    objTask1.GroupTaskTitleType = objTask.GroupTaskTitleType
-                                    objTask1.GroupTaskTitre = objTask.GroupTaskTitre
-                                    objTask1.GroupTaskDescription = objTask.GroupTaskDescription
-                                    objTask1.GroupTaskAssignedToList = objTask.GroupTaskAssignedToList
-                                    objTask1.GroupTaskAuthorName = objTask.GroupTaskAuthorName
-                                    objTask1.GroupTaskCreatedDate = objTask.GroupTaskCreatedDate
+                                For Each tsk In listTacheChilds
+                                    Dim tacheTemp As New Task
+                                    tacheTemp.ID = objTask.ID
+                                    tacheTemp.GroupTask = objTask.GroupTask
+                                    tacheTemp.GroupTaskTitleType = objTask.GroupTaskTitleType
+                                    tacheTemp.GroupTaskTitre = objTask.GroupTaskTitre
+                                    tacheTemp.GroupTaskDescription = objTask.GroupTaskDescription
+                                    tacheTemp.GroupTaskAssignedToList = objTask.GroupTaskAssignedToList
+                                    tacheTemp.GroupTaskAuthorName = objTask.GroupTaskAuthorName
+                                    tacheTemp.GroupTaskCreatedDate = objTask.GroupTaskCreatedDate
 
-                                    objTask1.TransmittedDate = objTask.TransmittedDate
-                                    objTask1.DueDate = objTask.DueDate
-                                    objTask1.PostPonementReason = objTask.PostPonementReason
-                                    objTask1.ReceptionDate = objTask.ReceptionDate
-                                    objTask1.CompletedDate = objTask.CompletedDate
+                                    tacheTemp.TransmittedDate = objTask.TransmittedDate
+                                    tacheTemp.DueDate = objTask.DueDate
+                                    tacheTemp.PostPonementReason = objTask.PostPonementReason
+                                    tacheTemp.ReceptionDate = objTask.ReceptionDate
+                                    tacheTemp.CompletedDate = objTask.CompletedDate
 
 
-                                    objTask1.Titre = tsk.Titre
-                                    objTask1.description = tsk.description
-                                    objTask1.AssignedToList = tsk.AssignedToList
+                                    tacheTemp.Titre = tsk.Titre
+                                    tacheTemp.description = tsk.description
+                                    tacheTemp.AssignedToList = tsk.AssignedToList
 
-                                    objTask1.AuthorName = tsk.AuthorName
-                                    objTask1.TitleTaskType = tsk.TitleTaskType
-                                    objTask1.TaskNumberActivate = tsk.TaskNumberActivate
-                                    objTask1.GroupTaskNumber = tsk.GroupTaskNumber
+                                    tacheTemp.AuthorName = tsk.AuthorName
+                                    tacheTemp.TitleTaskType = tsk.TitleTaskType
+                                    tacheTemp.TaskNumberActivate = tsk.TaskNumberActivate
+                                    tacheTemp.GroupTaskNumber = tsk.GroupTaskNumber
                                     ' Expanded rows take NoCommande from the child's rank.
-                                    objTask1.NoCommande = tsk.Rank
-                                    taskList.Add(objTask1)
+                                    tacheTemp.NoCommande = tsk.Rank
+                                    taskList.Add(tacheTemp)
                                     listtaskid.Add(lastObjID)
                                 Next
                             End If
@@ -1390,11 +1390,11 @@ Public Class OracleTaskDAL
             ' written into the text. The column is lowered too, so the comparison ignores
             ' case.
             Dim Words() As String = unitAdmList.Split(CChar(","))
-            Dim All As New System.Text.StringBuilder
+            Dim sb As New System.Text.StringBuilder
             For Each ua As String In Words
-                All.Append(",'" & ua.Trim.ToLower.Replace("'", "''") & "'")
+                sb.Append(",'" & ua.Trim.ToLower.Replace("'", "''") & "'")
             Next
-            All.Remove(0, 1)
+            sb.Remove(0, 1)
 
             If Not String.IsNullOrEmpty(filterFlex) Then
                 filterFlex &= " AND "
@@ -1404,7 +1404,7 @@ Public Class OracleTaskDAL
             ' parent when the reference has type 7, is in the list. A task with no live
             ' principal reference has neither unit and is excluded whenever this filter is
             ' set.
-            filterFlex &= "(lower(UA1.CODE) in (" & All.ToString & ") OR lower(UA2.CODE) in (" & All.ToString & "))"
+            filterFlex &= "(lower(UA1.CODE) in (" & sb.ToString & ") OR lower(UA2.CODE) in (" & sb.ToString & "))"
 
         End If
 
@@ -1745,17 +1745,17 @@ Public Class OracleTaskDAL
         'filtre sur l'unité administrative
         If Not String.IsNullOrEmpty(unitAdmList.Trim) Then
             Dim Words() As String = unitAdmList.Split(CChar(","))
-            Dim All As New System.Text.StringBuilder
+            Dim sb As New System.Text.StringBuilder
             For Each ua As String In Words
-                All.Append(",'" & ua.Trim.ToLower.Replace("'", "''") & "'")
+                sb.Append(",'" & ua.Trim.ToLower.Replace("'", "''") & "'")
             Next
-            All.Remove(0, 1)
+            sb.Remove(0, 1)
 
             If Not String.IsNullOrEmpty(filterFlex) Then
                 filterFlex &= " AND "
             End If
 
-            filterFlex &= "(lower(UA1.CODE) in (" & All.ToString & ") OR lower(UA2.CODE) in (" & All.ToString & "))"
+            filterFlex &= "(lower(UA1.CODE) in (" & sb.ToString & ") OR lower(UA2.CODE) in (" & sb.ToString & "))"
 
         End If
 
@@ -1983,15 +1983,15 @@ Public Class OracleTaskDAL
         End If
 
         Try
-            Dim taskList1 As New SortableBindingList(Of Task)
+            Dim resultListTemp As New SortableBindingList(Of Task)
             reader = command.ExecuteReader
             Do While reader.Read
-                taskList1.Add(CreateTasksWithNoChildDataReader(reader, taskNumberActivate))
+                resultListTemp.Add(CreateTasksWithNoChildDataReader(reader, taskNumberActivate))
             Loop
             ' The reader must be closed before the same command is reused for the counts.
             If reader IsNot Nothing AndAlso Not reader.IsClosed Then reader.Close()
 
-            For Each tsk In taskList1
+            For Each tsk In resultListTemp
                 ' Any OBJET row with this parent counts as a child, whatever its type and even
                 ' when deleted.
                 command.CommandText = "SELECT COUNT(*) AS compte FROM OBJET WHERE IDPARENT=" & tsk.ID.ToString
@@ -2932,15 +2932,15 @@ Public Class OracleTaskDAL
             End If
         End Try
 
-        Dim tskprincFull = GED.ObjetSysteme.GetObjet(objTask.IdRefPrincipal, objTask.OSession)
-        If Not IsNothing(tskprincFull) Then
-            objTask.TitleRefPrincipal = tskprincFull.Titre
+        Dim oObjetPrinc = GED.ObjetSysteme.GetObjet(objTask.IdRefPrincipal, objTask.OSession)
+        If Not IsNothing(oObjetPrinc) Then
+            objTask.TitleRefPrincipal = oObjetPrinc.Titre
         Else
             ' When the task's own principal reference is not found, the group task's principal
             ' reference is used instead.
-            tskprincFull = GED.ObjetSysteme.GetObjet(Task.GetTask(objTask.GroupTask, objTask.OSession).IdRefPrincipal, objTask.OSession)
-            If Not IsNothing(tskprincFull) Then
-                objTask.TitleRefPrincipal = tskprincFull.Titre
+            oObjetPrinc = GED.ObjetSysteme.GetObjet(Task.GetTask(objTask.GroupTask, objTask.OSession).IdRefPrincipal, objTask.OSession)
+            If Not IsNothing(oObjetPrinc) Then
+                objTask.TitleRefPrincipal = oObjetPrinc.Titre
             End If
         End If
 
