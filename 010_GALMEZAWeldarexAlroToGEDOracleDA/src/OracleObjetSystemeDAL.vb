@@ -188,44 +188,44 @@ Public Class OracleObjetSystemeDAL : Inherits OracleObjetDAL : Implements IObjet
         If Not String.IsNullOrEmpty(filterByObjectType) Then
             types = ValidateIdList(filterByObjectType)
         End If
-        Dim query1 As String = " WHERE objet.idParent = :IdParent AND objet.type IN (" & types & ") AND objet.SUPPRIME <> 'O' "
+        Dim strCmdWhere As String = " WHERE objet.idParent = :IdParent AND objet.type IN (" & types & ") AND objet.SUPPRIME <> 'O' "
 
         ' Si filtre d'états pour les détails
         If Not String.IsNullOrEmpty(filterByObjectState) Then
             ' Calendrier is outer-joined, so once a state filter is set, objects without a
             ' calendar row drop out.
-            query1 &= " AND Calendrier.Etat IN (" & ValidateIdList(filterByObjectState) & ")"
+            strCmdWhere &= " AND Calendrier.Etat IN (" & ValidateIdList(filterByObjectState) & ")"
         End If
 
         ' Filtre sur les unités administratives
         If Not String.IsNullOrEmpty(filterByUnitAdm) Then
             ' Type-3 objects with no unit still pass the unit filter.
-            query1 &= " AND (objet.IDUniteAdministrative IN (" & ValidateIdList(filterByUnitAdm) & ") OR (objet.type = 3 AND objet.IDUniteAdministrative is NULL))"
+            strCmdWhere &= " AND (objet.IDUniteAdministrative IN (" & ValidateIdList(filterByUnitAdm) & ") OR (objet.type = 3 AND objet.IDUniteAdministrative is NULL))"
         End If
 
         'filtre sur titre
         If Not String.IsNullOrEmpty(TitleFilter) Then
             ' Title and filter are both uppercased and converted to US7ASCII to drop accents,
             ' as a contains match. The filter is bound, not inlined.
-            query1 &= " AND CONVERT(upper(objet.titre), 'US7ASCII') LIKE '%' || CONVERT(:titleFilter, 'US7ASCII') || '%'"
+            strCmdWhere &= " AND CONVERT(upper(objet.titre), 'US7ASCII') LIKE '%' || CONVERT(:titleFilter, 'US7ASCII') || '%'"
         End If
 
         ' Ajout des droits d'accès si nécessaire
         If Not params.IsManagePermissiveSecurity AndAlso securUnitAdmGrantReadList.Count > 0 Then
-            query1 &= FormatUnitAdmSecurityString(securUnitAdmList, confidentialityLevelList, securUnitAdmGrantReadList)
+            strCmdWhere &= FormatUnitAdmSecurityString(securUnitAdmList, confidentialityLevelList, securUnitAdmGrantReadList)
         End If
 
         'filtre uniquement sur les formulaires dynamiques dans les detailslist de la bascul. d'administration documentaire
         If formsOnlyFilter Then
             ' Fichier joins only for type 2, so this also limits the list to type-2 objects.
-            query1 &= " AND fichier.DYNAMICFORM = '1'"
+            strCmdWhere &= " AND fichier.DYNAMICFORM = '1'"
         End If
 
         ' HIDEFORM comes from CSP_DYNAMICFORM; the NVL lets objects without a form row
         ' through.
-        query1 &= " AND NVL (HIDEFORM, '0') <> '1' "
+        strCmdWhere &= " AND NVL (HIDEFORM, '0') <> '1' "
 
-        Dim query As String = SQLFETCHOBJET & query1
+        Dim query As String = SQLFETCHOBJET & strCmdWhere
 
         ' Tri
         If Not String.IsNullOrEmpty(sortColumn) Then
@@ -295,7 +295,7 @@ Public Class OracleObjetSystemeDAL : Inherits OracleObjetDAL : Implements IObjet
             ' :IdParent and :titleFilter bound. The paging parameters are added afterwards
             ' because this text has no placeholders for them.
             Dim index As Integer = SQLFETCHOBJET.IndexOf("FROM")
-            objCommand.CommandText = "SELECT COUNT(*) AS compte " & SQLFETCHOBJET.Substring(index) & query1
+            objCommand.CommandText = "SELECT COUNT(*) AS compte " & SQLFETCHOBJET.Substring(index) & strCmdWhere
 
             objDetailParentList.TotalMatches = CType(objCommand.ExecuteScalar(), Long)
 
@@ -1312,30 +1312,30 @@ Public Class OracleObjetSystemeDAL : Inherits OracleObjetDAL : Implements IObjet
         If Not String.IsNullOrEmpty(filterByObjectType) Then
             types = ValidateIdList(filterByObjectType)
         End If
-        Dim query1 As String = " WHERE objet.idParent = :IdParent AND objet.type IN (" & types & ") AND objet.SUPPRIME <> 'O' "
+        Dim strCmdWhere As String = " WHERE objet.idParent = :IdParent AND objet.type IN (" & types & ") AND objet.SUPPRIME <> 'O' "
 
         ' Si filtre d'états pour les détails
         If Not String.IsNullOrEmpty(filterByObjectState) Then
-            query1 &= " AND Calendrier.Etat IN (" & ValidateIdList(filterByObjectState) & ")"
+            strCmdWhere &= " AND Calendrier.Etat IN (" & ValidateIdList(filterByObjectState) & ")"
         End If
 
         'filtre sur titre
         If Not String.IsNullOrEmpty(TitleFilter) Then
-            query1 &= " AND CONVERT(upper(objet.titre), 'US7ASCII') LIKE '%' || CONVERT(:titleFilter, 'US7ASCII') || '%'"
+            strCmdWhere &= " AND CONVERT(upper(objet.titre), 'US7ASCII') LIKE '%' || CONVERT(:titleFilter, 'US7ASCII') || '%'"
         End If
 
         ' Ajout des droits d'accès si nécessaire
         If Not params.IsManagePermissiveSecurity AndAlso securUnitAdmGrantReadList.Count > 0 Then
-            query1 &= FormatUnitAdmSecurityString(securUnitAdmList, confidentialityLevelList, securUnitAdmGrantReadList)
+            strCmdWhere &= FormatUnitAdmSecurityString(securUnitAdmList, confidentialityLevelList, securUnitAdmGrantReadList)
         End If
 
 
         'filtre uniquement sur les formulaires dynamiques dans les detailslist de la bascul. d'administration documentaire
         If formsOnlyFilter Then
-            query1 &= " AND fichier.DYNAMICFORM = '1'"
+            strCmdWhere &= " AND fichier.DYNAMICFORM = '1'"
         End If
 
-        Dim query As String = SQLFETCHOBJET & query1
+        Dim query As String = SQLFETCHOBJET & strCmdWhere
         query &= " ORDER BY objet.id ASC"
 
         objCommand = OracleCommon.CreateOracleTextCommand(query, DataSourceConnection)
@@ -1346,7 +1346,7 @@ Public Class OracleObjetSystemeDAL : Inherits OracleObjetDAL : Implements IObjet
         End If
         Try
             Dim index As Integer = SQLFETCHOBJET.IndexOf("FROM")
-            objCommand.CommandText = "SELECT COUNT(*) AS compte " & SQLFETCHOBJET.Substring(index) & query1
+            objCommand.CommandText = "SELECT COUNT(*) AS compte " & SQLFETCHOBJET.Substring(index) & strCmdWhere
 
             objDetailParentList.TotalMatches = CType(objCommand.ExecuteScalar(), Long)
 
