@@ -55,7 +55,7 @@ Public Class OracleProfileProviderDAL : Inherits BaseDAL : Implements IProfilePr
         Dim command As OracleCommand = Nothing
         Try
 
-            With CType(objProfile, ProfileData)
+            With objProfile
                 command = New OracleCommand()
 
                 command.CommandType = CommandType.Text
