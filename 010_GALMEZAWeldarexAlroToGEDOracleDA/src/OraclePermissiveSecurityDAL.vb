@@ -404,14 +404,14 @@ Public Class OraclePermissiveSecurityDAL
                 Dim user As UserData = UserData.GetUser(tempSession, String.Empty, security.IdUser, 0, False)
                 If user IsNot Nothing Then
                     security.Identite = user.UserName
-                    security.TypeIdentite = 0
+                    security.TypeIdentite = PermissiveSecurity.IdentiteType.USAGER
                 End If
             ElseIf security.IdGroup > 0 Then
                 Dim group As Groupe = Groupe.GetGroupeSimple(security.IdGroup, tempSession)
 
                 If group IsNot Nothing Then
                     security.Identite = group.Nom
-                    security.TypeIdentite = 1
+                    security.TypeIdentite = PermissiveSecurity.IdentiteType.GROUPE
                 End If
             End If
 
