@@ -164,16 +164,6 @@ Public Class DelaisReglesReportEntity
 		' in another may name different remarks. The numbers only mean something within the
 		' rows of one entry.
 		For Each _CollectionRule As PlanCollectionRulersReportEntity In lstCollection
-			Dim Remarques As String = String.Empty
-			Dim RemarquesCodes As String = String.Empty
-			Dim Remarques1 As String = String.Empty
-			Dim RemarquesCodes1 As String = String.Empty
-			Dim RemarquesCodes2 As String = String.Empty
-			Dim RemarquesCodes3 As String = String.Empty
-			Dim RemarquesCodes4 As String = String.Empty
-			Dim RemarquesCodes5 As String = String.Empty
-			Dim RemarquesCodes6 As String = String.Empty
-
 			'-- On récupère la liste des remarques
 			Dim lstRemarquesCodes = GetRemarquesExemplaires(_CollectionRule.LstRèglesConservations, objSession)
 			'-- Pour toutes les règles de la collection
