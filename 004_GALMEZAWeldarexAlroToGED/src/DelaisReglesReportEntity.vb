@@ -467,25 +467,25 @@ Public Class DelaisReglesReportEntity
 	''' 12 with codes "PAP", "MIC" and "NUM" give "PAP, MIC, NUM". If only the first ID is set,
 	''' the result is just its code, and if none is set it is String.Empty.
 	''' </summary>
-	Private Shared Function ConcatSupportsCodes(ByVal objSession As DALSession, code1 As Long, code2 As Long, code3 As Long) As String
+	Private Shared Function ConcatSupportsCodes(ByVal objSession As DALSession, idSupport1 As Long, idSupport2 As Long, idSupport3 As Long) As String
 		Dim sbString As New System.Text.StringBuilder
 
 		Dim supportTmp As Support = Nothing
 		' IDs of zero or less mean no media in that slot and trigger no lookup.
-		If code1 > 0 Then
-			supportTmp = GED.Support.GetSupport(objSession, code1)
+		If idSupport1 > 0 Then
+			supportTmp = GED.Support.GetSupport(objSession, idSupport1)
 			sbString.Append(supportTmp.Code)
 		End If
 		supportTmp = Nothing
-		If code2 > 0 Then
-			supportTmp = GED.Support.GetSupport(objSession, code2)
+		If idSupport2 > 0 Then
+			supportTmp = GED.Support.GetSupport(objSession, idSupport2)
 			' The separator goes before the second and third codes, so the output depends on
 			' the first slot being filled whenever a later one is.
 			sbString.Append(", " & supportTmp.Code)
 		End If
 		supportTmp = Nothing
-		If code3 > 0 Then
-			supportTmp = GED.Support.GetSupport(objSession, code3)
+		If idSupport3 > 0 Then
+			supportTmp = GED.Support.GetSupport(objSession, idSupport3)
 			sbString.Append(", " & supportTmp.Code)
 		End If
 		Return sbString.ToString
