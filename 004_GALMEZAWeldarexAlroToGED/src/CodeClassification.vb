@@ -480,10 +480,10 @@ Public Class CodeClassification
         ' Sorting by Code ascending makes the returned IDs follow code order. When nothing
         ' matches, an empty list is returned.
         If codeClassList.Count > 0 Then codeClassList.SortList("Code", System.ComponentModel.ListSortDirection.Ascending)
-        Dim LongList As IList(Of Long) = New List(Of Long)
+        Dim idCodeClassList As IList(Of Long) = New List(Of Long)
         For Each objCodeClass As CodeClassification In codeClassList
-            LongList.Add(objCodeClass.ID)
+            idCodeClassList.Add(objCodeClass.ID)
         Next
-        Return LongList
+        Return idCodeClassList
     End Function
 End Class
