@@ -242,9 +242,9 @@ Public Class CodeClassification
                 Return bRet
             End If
 
-            Dim _d = DALFactory
-            Dim objSession As DALSession = _d.OpenSession
-            Dim dal As ICodeClassificationDAL = _d.GetDAL(objSession, "CodeClassification")
+            Dim dalFact = DALFactory
+            Dim objSession As DALSession = dalFact.OpenSession
+            Dim dal As ICodeClassificationDAL = dalFact.GetDAL(objSession, "CodeClassification")
 
             Try
                 bRet = dal.CodeAvecDesEnfants(Me.ID)
@@ -403,9 +403,9 @@ Public Class CodeClassification
             ' The uniqueness lookup runs in a new session that is disposed at once, not in the
             ' session later given to Save.
             If Me.ValidationCodeUnique = True Then
-                Dim _d = DALFactory
-                Dim Session As DALSession = _d.OpenSession()
-                Dim dal As ICodeClassificationDAL = _d.GetDAL(Session, "CodeClassification")
+                Dim dalFact = DALFactory
+                Dim objSession As DALSession = dalFact.OpenSession()
+                Dim dal As ICodeClassificationDAL = dalFact.GetDAL(objSession, "CodeClassification")
                 Try
                     If dal.FetchNomCodeExistant(Me.Code, Me.ID, Me.IdConvention) = True Then
                         MyBase.AjouterErreurValidation(My.Resources.RegleConservation.ResourceManager.GetString("CodeExistant"))
@@ -414,8 +414,8 @@ Public Class CodeClassification
                     m_logger.Error("Erreur de lecture du FetchNomCodeExistant", ex)
                     Throw
                 Finally
-                    If Session IsNot Nothing Then
-                        Session.Dispose()
+                    If objSession IsNot Nothing Then
+                        objSession.Dispose()
                     End If
                 End Try
 
