@@ -88,13 +88,13 @@ Public Class TypeDeContenantContexte
         ' direction 1, descending; "Code" or "Code ASC" uses 0, ascending. Only an exact,
         ' upper-case "DESC" gives descending; tokens after the second are ignored.
         If SortExpression <> "" Then
-            Dim stokenized As String() = SortExpression.Split(" "c)
-            Dim n As Integer = 0
-            If stokenized.Length > 1 Then
-                n = CInt(IIf(stokenized(1) = "DESC", 1, 0))
+            Dim parties As String() = SortExpression.Split(" "c)
+            Dim sortDirection As Integer = 0
+            If parties.Length > 1 Then
+                sortDirection = CInt(IIf(parties(1) = "DESC", 1, 0))
             End If
 
-            listeResultat.SortList(stokenized(0), n)
+            listeResultat.SortList(parties(0), sortDirection)
         End If
 
         Return listeResultat
