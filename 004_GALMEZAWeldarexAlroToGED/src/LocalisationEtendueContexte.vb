@@ -81,15 +81,15 @@ Public Class LocalisationEtendueContexte : Implements IDisposable
         If SortExpression <> "" Then
             ' The split is on one space, so "Code  DESC" yields {"Code", "", "DESC"}, and the
             ' direction stays 0.
-            Dim getSort() As String = SortExpression.Split(CType(" ", Char))
+            Dim parties() As String = SortExpression.Split(CType(" ", Char))
             Dim oDirection As Integer = 0
 
 
-            If (getSort.Length > 1) Then
-                oDirection = CInt(IIf(getSort(1) = "DESC", 1, 0))
+            If (parties.Length > 1) Then
+                oDirection = CInt(IIf(parties(1) = "DESC", 1, 0))
             End If
 
-            ListObjet.SortList(getSort(0), oDirection)
+            ListObjet.SortList(parties(0), oDirection)
 
         Else
             ListObjet.SortList("Code", 0)
@@ -113,15 +113,15 @@ Public Class LocalisationEtendueContexte : Implements IDisposable
         Next
 
         If SortExpression <> "" Then
-            Dim getSort() As String = SortExpression.Split(CType(" ", Char))
+            Dim parties() As String = SortExpression.Split(CType(" ", Char))
             Dim oDirection As Integer = 0
 
 
-            If (getSort.Length > 1) Then
-                oDirection = CInt(IIf(getSort(1) = "DESC", 1, 0))
+            If (parties.Length > 1) Then
+                oDirection = CInt(IIf(parties(1) = "DESC", 1, 0))
             End If
 
-            objListLocalisationEtendue.SortList(getSort(0), oDirection)
+            objListLocalisationEtendue.SortList(parties(0), oDirection)
 
         End If
 
@@ -139,15 +139,15 @@ Public Class LocalisationEtendueContexte : Implements IDisposable
         Next
 
         If SortExpression <> "" Then
-            Dim getSort() As String = SortExpression.Split(CType(" ", Char))
+            Dim parties() As String = SortExpression.Split(CType(" ", Char))
             Dim oDirection As Integer = 0
 
 
-            If (getSort.Length > 1) Then
-                oDirection = CInt(IIf(getSort(1) = "DESC", 1, 0))
+            If (parties.Length > 1) Then
+                oDirection = CInt(IIf(parties(1) = "DESC", 1, 0))
             End If
 
-            objListLocalisationEtendue.SortList(getSort(0), oDirection)
+            objListLocalisationEtendue.SortList(parties(0), oDirection)
 
         End If
 
@@ -165,15 +165,15 @@ Public Class LocalisationEtendueContexte : Implements IDisposable
         Next
 
         If SortExpression <> "" Then
-            Dim getSort() As String = SortExpression.Split(CType(" ", Char))
+            Dim parties() As String = SortExpression.Split(CType(" ", Char))
             Dim oDirection As Integer = 0
 
 
-            If (getSort.Length > 1) Then
-                oDirection = CInt(IIf(getSort(1) = "DESC", 1, 0))
+            If (parties.Length > 1) Then
+                oDirection = CInt(IIf(parties(1) = "DESC", 1, 0))
             End If
 
-            objListLocalisationEtendue.SortList(getSort(0), oDirection)
+            objListLocalisationEtendue.SortList(parties(0), oDirection)
 
         End If
 
@@ -192,15 +192,15 @@ Public Class LocalisationEtendueContexte : Implements IDisposable
         Next
 
         If SortExpression <> "" Then
-            Dim getSort() As String = SortExpression.Split(CType(" ", Char))
+            Dim parties() As String = SortExpression.Split(CType(" ", Char))
             Dim oDirection As Integer = 0
 
 
-            If (getSort.Length > 1) Then
-                oDirection = CInt(IIf(getSort(1) = "DESC", 1, 0))
+            If (parties.Length > 1) Then
+                oDirection = CInt(IIf(parties(1) = "DESC", 1, 0))
             End If
 
-            objListLocalisationEtendue.SortList(getSort(0), oDirection)
+            objListLocalisationEtendue.SortList(parties(0), oDirection)
 
         End If
 
