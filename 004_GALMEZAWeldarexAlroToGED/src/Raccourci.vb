@@ -295,26 +295,26 @@ Public Class Raccourci
         ' usager and ConserverClassification are passed to ChkArguments but do not change the
         ' copy.
         ChkArguments(dosDestinationID, usager, objSession)
-        Dim os As ObjetSysteme = ObjetSysteme.GetParent(dosDestinationID, objSession)
+        Dim objParentDest As ObjetSysteme = ObjetSysteme.GetParent(dosDestinationID, objSession)
         ' The copy has no ID, so its Save inserts it, giving it a standard ACL and a creation
         ' event.
-        Dim nv As New Raccourci
+        Dim nouveauRaccourci As New Raccourci
 
         ' The copy takes the destination's convention, not the source's.
-        nv.IdConvention = os.IdConvention
-        nv.NumeroIcone = Me.NumeroIcone
-        nv.IDParent = dosDestinationID
-        nv.Titre = Me.Titre
-        nv.description = Me.description
-        nv.CibleId = CibleId
-        nv.CibleType = CibleType
+        nouveauRaccourci.IdConvention = objParentDest.IdConvention
+        nouveauRaccourci.NumeroIcone = Me.NumeroIcone
+        nouveauRaccourci.IDParent = dosDestinationID
+        nouveauRaccourci.Titre = Me.Titre
+        nouveauRaccourci.description = Me.description
+        nouveauRaccourci.CibleId = CibleId
+        nouveauRaccourci.CibleType = CibleType
 
         If Not (CalendrierConservation Is Nothing) Then
-            nv.CalendrierConservation = CalendrierConservation.Clone
+            nouveauRaccourci.CalendrierConservation = CalendrierConservation.Clone
         End If
 
-        nv.Save(objSession)
-        nv = Nothing
+        nouveauRaccourci.Save(objSession)
+        nouveauRaccourci = Nothing
     End Sub
 
     ''' <summary>
