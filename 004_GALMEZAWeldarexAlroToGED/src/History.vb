@@ -199,7 +199,7 @@ Public Class History
 
 #Region "Spécifie la fonction de récupération d'historique"
     Shared Function GetHistory(ByVal id As Long, ByVal objSession As DALSession) As History
-        Return CType(CType(DALFactory.GetDAL(objSession, "history"), IHistoryDAL).GetHistory(id), History)
+        Return CType(DALFactory.GetDAL(objSession, "history"), IHistoryDAL).GetHistory(id)
     End Function
 
     Shared Function GetHistoryListByEvenement(ByVal id As Long, ByVal objSession As DALSession) As HistoryList
@@ -207,7 +207,7 @@ Public Class History
         ' The Using block disposes the caller's session when it ends, so callers must not
         ' reuse it afterwards.
         Using objSession
-            vResult = CType(CType(DALFactory.GetDAL(objSession, "history"), IHistoryDAL).GetListHistoryByEvenement(id), HistoryList)
+            vResult = CType(DALFactory.GetDAL(objSession, "history"), IHistoryDAL).GetListHistoryByEvenement(id)
         End Using
         Return vResult
     End Function
@@ -216,7 +216,7 @@ Public Class History
         Dim vResult As New HistoryList
         ' The session passed in is disposed here as well.
         Using objSession
-            vResult = CType(CType(DALFactory.GetDAL(objSession, "history"), IHistoryDAL).GetHistoryModifByEvenement(idEvenement, type), HistoryList)
+            vResult = CType(DALFactory.GetDAL(objSession, "history"), IHistoryDAL).GetHistoryModifByEvenement(idEvenement, type)
         End Using
         Return vResult
     End Function
