@@ -590,7 +590,7 @@ Public Class ObjetSysteme
                         End If
                     End If
                 ElseIf CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE Then
-                    'Delai Actif Primaire
+                    'Delai Actif Primaire Numerique
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisActif <> 0 Then
                         d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisActif)
                         If Not d Is Nothing Then
@@ -599,7 +599,7 @@ Public Class ObjetSysteme
                         End If
                     End If
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisSemiActif <> 0 Then
-                        'Delai SemiActif Primaire
+                        'Delai SemiActif Primaire Numerique
                         d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisSemiActif)
                         If Not d Is Nothing Then
                             If strResult <> String.Empty Then
@@ -610,7 +610,7 @@ Public Class ObjetSysteme
                         End If
                     End If
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisInactif <> 0 Then
-                        'Delai Inactif Primaire
+                        'Delai Inactif Primaire Numerique
                         d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisInactif)
                         If Not d Is Nothing Then
                             If strResult <> String.Empty Then
@@ -621,7 +621,7 @@ Public Class ObjetSysteme
                         End If
                     End If
                 ElseIf CalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE_NUMERIQUE Then
-                    'Delai Actif Secondaire
+                    'Delai Actif Secondaire Numerique
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisActif <> 0 Then
                         d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisActif)
                         If Not d Is Nothing Then
@@ -630,7 +630,7 @@ Public Class ObjetSysteme
                         End If
                     End If
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisSemiActif <> 0 Then
-                        'Delai SemiActif Secondaire
+                        'Delai SemiActif Secondaire Numerique
                         d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisSemiActif)
                         If Not d Is Nothing Then
                             If strResult <> String.Empty Then
@@ -641,7 +641,7 @@ Public Class ObjetSysteme
                         End If
                     End If
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisInactif <> 0 Then
-                        'Delai Inactif Secondaire
+                        'Delai Inactif Secondaire Numerique
                         d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisInactif)
                         If Not d Is Nothing Then
                             If strResult <> String.Empty Then
@@ -710,12 +710,12 @@ Public Class ObjetSysteme
                         d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisSemiActif)
                     End If
                 ElseIf CalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE_NUMERIQUE Then
-                    'Delai SemiActif Secondaire
+                    'Delai SemiActif Secondaire Numerique
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisSemiActif <> 0 Then
                         d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisSemiActif)
                     End If
                 ElseIf CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE Then
-                    'Delai SemiActif Primaire
+                    'Delai SemiActif Primaire Numerique
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisSemiActif <> 0 Then
                         d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisSemiActif)
                     End If
