@@ -516,7 +516,7 @@ Public Class ObjetSysteme
 
             If Not CalendrierConservation Is Nothing AndAlso Me.Type <> GEDObjetTypes.Contenant _
             AndAlso Me.Type <> GEDObjetTypes.Dossier Then
-                Dim d As DelaisConservation
+                Dim delais As DelaisConservation
 
                 ' The four copy types map to the four rule copies: Papier_Original to
                 ' ExemplairePrimaire, Papier_Implantation to ExemplaireSecondaire,
@@ -526,129 +526,129 @@ Public Class ObjetSysteme
                 If CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
                     'Delai Actif Primaire
                     If CalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisActif <> 0 Then
-                        d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisActif)
-                        If Not d Is Nothing Then
+                        delais = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisActif)
+                        If Not delais Is Nothing Then
                             ' The substituted code is written back onto the fetched
                             ' DelaisConservation before being appended, so an empty code
                             ' appears as its type's fixed code.
-                            d.Code = GetDelaiCodeEmpty(d.Code, d.TypeDelais)
-                            strResult = d.Code.ToString
+                            delais.Code = GetDelaiCodeEmpty(delais.Code, delais.TypeDelais)
+                            strResult = delais.Code.ToString
                         End If
                     End If
                     If CalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisSemiActif <> 0 Then
                         'Delai SemiActif Primaire
-                        d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisSemiActif)
-                        If Not d Is Nothing Then
+                        delais = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisSemiActif)
+                        If Not delais Is Nothing Then
                             If strResult <> String.Empty Then
                                 strResult += "-"
                             End If
-                            d.Code = GetDelaiCodeEmpty(d.Code, d.TypeDelais)
-                            strResult += d.Code.ToString
+                            delais.Code = GetDelaiCodeEmpty(delais.Code, delais.TypeDelais)
+                            strResult += delais.Code.ToString
                         End If
                     End If
                     If CalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisInactif <> 0 Then
                         'Delai Inactif Primaire
-                        d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisInactif)
+                        delais = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisInactif)
 
-                        If Not d Is Nothing Then
+                        If Not delais Is Nothing Then
                             If strResult <> String.Empty Then
                                 strResult += "-"
                             End If
-                            d.Code = GetDelaiCodeEmpty(d.Code, d.TypeDelais)
-                            strResult += d.Code.ToString
+                            delais.Code = GetDelaiCodeEmpty(delais.Code, delais.TypeDelais)
+                            strResult += delais.Code.ToString
                         End If
                     End If
                 ElseIf CalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE Then
                     'Delai Actif Secondaire
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisActif <> 0 Then
-                        d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisActif)
-                        If Not d Is Nothing Then
-                            d.Code = GetDelaiCodeEmpty(d.Code, d.TypeDelais)
-                            strResult = d.Code.ToString
+                        delais = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisActif)
+                        If Not delais Is Nothing Then
+                            delais.Code = GetDelaiCodeEmpty(delais.Code, delais.TypeDelais)
+                            strResult = delais.Code.ToString
                         End If
                     End If
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisSemiActif <> 0 Then
                         'Delai SemiActif Secondaire
-                        d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisSemiActif)
-                        If Not d Is Nothing Then
+                        delais = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisSemiActif)
+                        If Not delais Is Nothing Then
                             If strResult <> String.Empty Then
                                 strResult += "-"
                             End If
-                            d.Code = GetDelaiCodeEmpty(d.Code, d.TypeDelais)
-                            strResult += d.Code.ToString
+                            delais.Code = GetDelaiCodeEmpty(delais.Code, delais.TypeDelais)
+                            strResult += delais.Code.ToString
                         End If
                     End If
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisInactif <> 0 Then
                         'Delai Inactif Secondaire
-                        d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisInactif)
-                        If Not d Is Nothing Then
+                        delais = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisInactif)
+                        If Not delais Is Nothing Then
                             If strResult <> String.Empty Then
                                 strResult += "-"
                             End If
-                            d.Code = GetDelaiCodeEmpty(d.Code, d.TypeDelais)
-                            strResult += d.Code.ToString
+                            delais.Code = GetDelaiCodeEmpty(delais.Code, delais.TypeDelais)
+                            strResult += delais.Code.ToString
                         End If
                     End If
                 ElseIf CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE Then
                     'Delai Actif Primaire Numerique
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisActif <> 0 Then
-                        d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisActif)
-                        If Not d Is Nothing Then
-                            d.Code = GetDelaiCodeEmpty(d.Code, d.TypeDelais)
-                            strResult = d.Code.ToString
+                        delais = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisActif)
+                        If Not delais Is Nothing Then
+                            delais.Code = GetDelaiCodeEmpty(delais.Code, delais.TypeDelais)
+                            strResult = delais.Code.ToString
                         End If
                     End If
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisSemiActif <> 0 Then
                         'Delai SemiActif Primaire Numerique
-                        d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisSemiActif)
-                        If Not d Is Nothing Then
+                        delais = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisSemiActif)
+                        If Not delais Is Nothing Then
                             If strResult <> String.Empty Then
                                 strResult += "-"
                             End If
-                            d.Code = GetDelaiCodeEmpty(d.Code, d.TypeDelais)
-                            strResult += d.Code.ToString
+                            delais.Code = GetDelaiCodeEmpty(delais.Code, delais.TypeDelais)
+                            strResult += delais.Code.ToString
                         End If
                     End If
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisInactif <> 0 Then
                         'Delai Inactif Primaire Numerique
-                        d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisInactif)
-                        If Not d Is Nothing Then
+                        delais = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisInactif)
+                        If Not delais Is Nothing Then
                             If strResult <> String.Empty Then
                                 strResult += "-"
                             End If
-                            d.Code = GetDelaiCodeEmpty(d.Code, d.TypeDelais)
-                            strResult += d.Code.ToString
+                            delais.Code = GetDelaiCodeEmpty(delais.Code, delais.TypeDelais)
+                            strResult += delais.Code.ToString
                         End If
                     End If
                 ElseIf CalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE_NUMERIQUE Then
                     'Delai Actif Secondaire Numerique
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisActif <> 0 Then
-                        d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisActif)
-                        If Not d Is Nothing Then
-                            d.Code = GetDelaiCodeEmpty(d.Code, d.TypeDelais)
-                            strResult = d.Code.ToString
+                        delais = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisActif)
+                        If Not delais Is Nothing Then
+                            delais.Code = GetDelaiCodeEmpty(delais.Code, delais.TypeDelais)
+                            strResult = delais.Code.ToString
                         End If
                     End If
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisSemiActif <> 0 Then
                         'Delai SemiActif Secondaire Numerique
-                        d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisSemiActif)
-                        If Not d Is Nothing Then
+                        delais = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisSemiActif)
+                        If Not delais Is Nothing Then
                             If strResult <> String.Empty Then
                                 strResult += "-"
                             End If
-                            d.Code = GetDelaiCodeEmpty(d.Code, d.TypeDelais)
-                            strResult += d.Code.ToString
+                            delais.Code = GetDelaiCodeEmpty(delais.Code, delais.TypeDelais)
+                            strResult += delais.Code.ToString
                         End If
                     End If
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisInactif <> 0 Then
                         'Delai Inactif Secondaire Numerique
-                        d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisInactif)
-                        If Not d Is Nothing Then
+                        delais = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisInactif)
+                        If Not delais Is Nothing Then
                             If strResult <> String.Empty Then
                                 strResult += "-"
                             End If
-                            d.Code = GetDelaiCodeEmpty(d.Code, d.TypeDelais)
-                            strResult += d.Code.ToString
+                            delais.Code = GetDelaiCodeEmpty(delais.Code, delais.TypeDelais)
+                            strResult += delais.Code.ToString
                         End If
                     End If
                 End If
@@ -697,33 +697,33 @@ Public Class ObjetSysteme
             If Not CalendrierConservation Is Nothing _
             AndAlso Me.Type <> GEDObjetTypes.Contenant _
             AndAlso Me.Type <> GEDObjetTypes.Dossier Then
-                Dim d As DelaisConservation = Nothing
+                Dim delais As DelaisConservation = Nothing
 
                 If CalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE Then
                     'Delai SemiActif Secondaire
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisSemiActif <> 0 Then
-                        d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisSemiActif)
+                        delais = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireSecondaire.IDDelaisSemiActif)
                     End If
                 ElseIf CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE Then
                     'Delai SemiActif Primaire
                     If CalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisSemiActif <> 0 Then
-                        d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisSemiActif)
+                        delais = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplairePrimaire.IDDelaisSemiActif)
                     End If
                 ElseIf CalendrierConservation.TypeExemplaire = ExemplaireTypes.SECONDAIRE_NUMERIQUE Then
                     'Delai SemiActif Secondaire Numerique
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisSemiActif <> 0 Then
-                        d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisSemiActif)
+                        delais = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriqueSecondaire.IDDelaisSemiActif)
                     End If
                 ElseIf CalendrierConservation.TypeExemplaire = ExemplaireTypes.PRIMAIRE_NUMERIQUE Then
                     'Delai SemiActif Primaire Numerique
                     If CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisSemiActif <> 0 Then
-                        d = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisSemiActif)
+                        delais = DelaisConservation.GetDelaisConservation(OSession, CalendrierConservation.CalendrierRegleConservation.ExemplaireNumeriquePrimaire.IDDelaisSemiActif)
                     End If
                 End If
 
                 ' IsNumeric guards CInt, so a non-numeric code returns False instead of
                 ' throwing.
-                If Not d Is Nothing AndAlso IsNumeric(d.Code) AndAlso CInt(d.Code) = 0 Then
+                If Not delais Is Nothing AndAlso IsNumeric(delais.Code) AndAlso CInt(delais.Code) = 0 Then
                     Return True
                 End If
 
