@@ -27,7 +27,7 @@ Public Class AlroToEmailServiceMessage
   Private mVille As String
   Private mCodePostal As String
   Private mLieuResidence As String
-  Private mTypeMesssage As MessageType
+  Private mTypeMessage As MessageType
   Private mLangue As String
   Private mSujet As String
   Private mMessage As String
@@ -140,10 +140,10 @@ Public Class AlroToEmailServiceMessage
 
   Public Property TypeMesssage() As MessageType
     Get
-      Return mTypeMesssage
+      Return mTypeMessage
     End Get
     Set(ByVal value As MessageType)
-      mTypeMesssage = value
+      mTypeMessage = value
     End Set
   End Property
 
