@@ -14,7 +14,7 @@ Public Class AuroraAlroToLien : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEntit
    Private m_ModeleDeclassement As String = String.Empty
    Private m_idstructure As Long = 0
    Private m_metadonnees As String = String.Empty
-   Private m_listeStrtuctures As Commun.SortableBindingList(Of AuroraAlroToStructure) = Nothing
+   Private m_listeStructures As Commun.SortableBindingList(Of AuroraAlroToStructure) = Nothing
    Private m_listeMetadonnees As Commun.SortableBindingList(Of AuroraAlroToMetadonnee) = Nothing
 #End Region
 
@@ -120,8 +120,8 @@ Public Class AuroraAlroToLien : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEntit
    Public ReadOnly Property ListeStructures As Commun.SortableBindingList(Of AuroraAlroToStructure)
       Get
          ' 1. On initialise le conteneur
-         If m_listeStrtuctures Is Nothing Then
-            m_listeStrtuctures = New Commun.SortableBindingList(Of AuroraAlroToStructure)()
+         If m_listeStructures Is Nothing Then
+            m_listeStructures = New Commun.SortableBindingList(Of AuroraAlroToStructure)()
 
             ' 2. Déclaration
             Dim lstStructures As Commun.SortableBindingList(Of AuroraAlroToStructure) = Nothing
@@ -135,15 +135,15 @@ Public Class AuroraAlroToLien : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEntit
                For Each [structure] In lstStructures
                   ' Null entries are skipped. IndexOf uses the element type's Equals, so what
                   ' counts as a duplicate depends on that type.
-                  If ([structure] IsNot Nothing) AndAlso (m_listeStrtuctures.IndexOf([structure]) = -1) Then
-                     m_listeStrtuctures.Add([structure])
+                  If ([structure] IsNot Nothing) AndAlso (m_listeStructures.IndexOf([structure]) = -1) Then
+                     m_listeStructures.Add([structure])
                   End If
                Next
             End Using
 
          End If
 
-         Return m_listeStrtuctures
+         Return m_listeStructures
       End Get
    End Property
 
