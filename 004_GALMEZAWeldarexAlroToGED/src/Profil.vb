@@ -385,7 +385,7 @@ End Class
 Public Class OptionRechercheData
 
     Private m_id As Long
-    Private m_OptionRchercheDataName As String
+    Private m_OptionRechercheDataName As String
 
 
     Public Sub New()
@@ -404,10 +404,10 @@ Public Class OptionRechercheData
 
     Public Property OptionRchercheDataName() As String
         Get
-            Return m_OptionRchercheDataName
+            Return m_OptionRechercheDataName
         End Get
         Set(ByVal value As String)
-            m_OptionRchercheDataName = value
+            m_OptionRechercheDataName = value
         End Set
     End Property
 
