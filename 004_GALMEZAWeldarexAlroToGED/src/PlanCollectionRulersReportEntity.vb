@@ -653,13 +653,13 @@ Public Class PlanCollectionRulersReportEntity
                 If bTrouver = False Then
                     ' Pas trouvé alors créer
                     ' la règle de conservation est associé à un recueil 
-                    Dim r As RecueilConservation = AlroTo.GED.RecueilConservation.FetchRecueilConservation(objSession, ruler.IdRecueil)
+                    Dim unRecueil As RecueilConservation = AlroTo.GED.RecueilConservation.FetchRecueilConservation(objSession, ruler.IdRecueil)
                     Dim unRecueilRegles As RecueilConservationRegles = AlroTo.GED.RecueilConservationRegles.FetchRecueilConservationRegles(objSession, ruler.IdRegleRecueil)
 
                     Dim obj As New PlanCollectionRulersReportEntity
-                    obj.RecueilID = r.Id
+                    obj.RecueilID = unRecueil.Id
                     obj.RegleTitre = unRecueilRegles.Titre
-                    obj.RegleRecueil = r.NoRecueil
+                    obj.RegleRecueil = unRecueil.NoRecueil
                     obj.RegleID = unRecueilRegles.Id
                     obj.RegleNoRegleRecueil = unRecueilRegles.NoRegle
                     ' The entry takes the collection rule number as its code, so the final sort
