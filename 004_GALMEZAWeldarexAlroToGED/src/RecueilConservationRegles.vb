@@ -147,14 +147,14 @@ Public Class RecueilConservationRegles
     ''' </summary>
     Public Function ValiderModifications(ByVal objSession As DALSession) As Boolean
         Dim codeChange As Boolean
-        Dim r As RecueilConservationRegles = RecueilConservationRegles.FetchRecueilConservationRegles(objSession, Me.Id)
-        If r IsNot Nothing Then
+        Dim initialRegle As RecueilConservationRegles = RecueilConservationRegles.FetchRecueilConservationRegles(objSession, Me.Id)
+        If initialRegle IsNot Nothing Then
             ' VB string comparison treats Nothing and an empty string as equal, so changing one
             ' into the other does not count as a change.
-            If Me.Titre <> r.Titre Then
+            If Me.Titre <> initialRegle.Titre Then
                 codeChange = True
             End If
-            If Me.NoRegle <> r.NoRegle Then
+            If Me.NoRegle <> initialRegle.NoRegle Then
                 codeChange = True
             End If
         End If
