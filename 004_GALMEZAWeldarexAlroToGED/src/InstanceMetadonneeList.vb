@@ -51,16 +51,16 @@ Public Class InstanceMetadonneeList
     ''' later Save inserts it.
     ''' </summary>
     Public Shared Sub UpdateMetaDataValue(ByVal session As DALSession, ByVal metaTitle As String, ByVal metaValue As String, ByRef objInstanceList As InstanceMetadonneeList)
-        Dim notfound As Boolean
+        Dim found As Boolean
         For Each objInstMetadonnee In objInstanceList
             If objInstMetadonnee.Nom.ToLower = metaTitle.ToLower Then
                 If objInstMetadonnee.Valeur <> metaValue Then
                     objInstMetadonnee.Valeur = metaValue
                 End If
-                notfound = True
+                found = True
             End If
         Next
-        If Not notfound Then
+        If Not found Then
             Dim objModeleMetadonnee = ModeleMetadonnee.FetchModeleMetadonneeTitle(session, metaTitle)
             If objModeleMetadonnee IsNot Nothing Then
                 Dim objInstMetadonnee = New InstanceMetadonnee()
