@@ -36,10 +36,10 @@ Namespace Command
 
             Public Overrides Sub Executer()
                 Try
-                    Dim obj As IDossierPhysiqueDAL = _
+                    Dim dossierPhysiqueDAL As IDossierPhysiqueDAL = _
                         DALFactory.GetDAL(Session, "dossierPhysique")
 
-                    Dim dossierPhys As DossierPhysique = obj.GetDossierPhysique(Me.ObjectID, True)
+                    Dim dossierPhys As DossierPhysique = dossierPhysiqueDAL.GetDossierPhysique(Me.ObjectID, True)
                     ' The fetched folder performs the copy itself and receives the command's
                     ' session, so the fetch and the copy go through the same DALSession.
                     dossierPhys.Dupliquer(DossierDestinationID, Usager, ConserverClassification, Session)
@@ -98,11 +98,11 @@ Namespace Command
 
             Public Overrides Sub Executer()
                 Try
-                    Dim obj As IDossierPhysiqueDAL =
+                    Dim dossierPhysiqueDAL As IDossierPhysiqueDAL =
                         DALFactory.GetDAL(Session, "dossierPhysique")
 
                     Dim dossierPhys As DossierPhysique =
-                        obj.GetDossierPhysique(Me.ObjectID, True)
+                        dossierPhysiqueDAL.GetDossierPhysique(Me.ObjectID, True)
                     dossierPhys.Deplacer(DossierDestinationID, Usager, ConserverClassification, Session)
 
                 Catch ex As DossierGIDUnitAdmException

@@ -30,10 +30,10 @@ Namespace Command
 
         Public Overrides Sub Executer()
             Try
-                Dim obj As IEmailDAL = _
+                Dim emailDAL As IEmailDAL = _
                 DALFactory.GetDAL(Session, "Email")
 
-                Dim Email As Email = obj.FetchEmail(Me.ObjectID, True)
+                Dim Email As Email = emailDAL.FetchEmail(Me.ObjectID, True)
                 ' The email receives the command's session, so the fetch and the move use the same
                 ' DALSession.
                 Email.Deplacer(DossierDestinationID, Usager, ConserverClassification, Session)
@@ -86,10 +86,10 @@ Namespace Command
 
         Public Overrides Sub Executer()
             Try
-                Dim obj As IEmailDAL = _
+                Dim emailDAL As IEmailDAL = _
                     DALFactory.GetDAL(Session, "Email")
 
-                Dim Email As Email = obj.FetchEmail(Me.ObjectID, True)
+                Dim Email As Email = emailDAL.FetchEmail(Me.ObjectID, True)
                 ' The copy goes through the same DALSession as the fetch above.
                 Email.Dupliquer(DossierDestinationID, Usager, ConserverClassification, Session)
 

@@ -30,10 +30,10 @@ Namespace Command
 
         Public Overrides Sub Executer()
             Try
-                Dim obj As IRaccourciDAL =
+                Dim raccourciDAL As IRaccourciDAL =
                    DALFactory.GetDAL(Session, "raccourci")
 
-                Dim raccourci As Raccourci = obj.FetchRaccourci(Me.ObjectID, True)
+                Dim raccourci As Raccourci = raccourciDAL.FetchRaccourci(Me.ObjectID, True)
                 ' The shortcut receives the command's session, so the fetch and the move share one
                 ' DALSession.
                 raccourci.Deplacer(Me.DossierDestinationID, Me.Usager, Me.ConserverClassification, Me.Session)
@@ -81,10 +81,10 @@ Namespace Command
         Public Overrides Sub Executer()
 
             Try
-                Dim obj As IRaccourciDAL =
+                Dim raccourciDAL As IRaccourciDAL =
                     DALFactory.GetDAL(Session, "raccourci")
 
-                Dim raccourci As Raccourci = obj.FetchRaccourci(Me.ObjectID, True)
+                Dim raccourci As Raccourci = raccourciDAL.FetchRaccourci(Me.ObjectID, True)
                 ' The copy uses the same DALSession as the fetch above.
                 raccourci.Dupliquer(Me.DossierDestinationID, Me.Usager, Me.ConserverClassification, Me.Session)
 

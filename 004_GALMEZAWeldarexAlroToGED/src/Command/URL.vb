@@ -29,10 +29,10 @@ Namespace Command
 
         Public Overrides Sub Executer()
             Try
-                Dim obj As IURLDAL = _
+                Dim urlDAL As IURLDAL = _
                     DALFactory.GetDAL(Session, "url")
 
-                Dim url As [URL] = obj.FetchURL(Me.ObjectID, True)
+                Dim url As [URL] = urlDAL.FetchURL(Me.ObjectID, True)
                 ' The link receives the command's session, so the fetch and the move share one
                 ' DALSession.
                 url.Deplacer(DossierDestinationID, Usager, ConserverClassification, Session)
