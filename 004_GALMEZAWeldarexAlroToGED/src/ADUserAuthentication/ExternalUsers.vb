@@ -301,7 +301,6 @@ Namespace ADUserAuthentication
     ''' </summary>
     Private Function CheckUserAlroTo() As Boolean
       Dim member As Commun.MembershipUserData = Nothing
-      Dim isUserInAlroTo As Boolean = False
       Try
         Using session As Commun.DAL.DALSession = Commun.GEDEntite.DALFactory.OpenSession()
           Dim dalMem As DAL.IMembershipProviderDAL = DirectCast(Commun.GEDEntite.DALFactory.GetDAL(session, "MembershipProvider"), DAL.IMembershipProviderDAL)
