@@ -159,7 +159,7 @@ Namespace Council
                 Dim councillorIndex As Integer = 0
                 For Each councillor In listCouncillors
                     councillorIndex += 1
-                    Dim value As String = councillor.CouncillorName
+                    Dim memberName As String = councillor.CouncillorName
                     Dim denomination As String = councillor.CouncillorDenomination
                     ' The second-language value is used only when language equals CSP_Language_2
                     ' and that value is not empty. Otherwise the first value is kept.
@@ -190,16 +190,16 @@ Namespace Council
 
                             If String.IsNullOrEmpty(result) Then
                                 If generateByDiary OrElse String.IsNullOrEmpty(denomination) Then
-                                    result = value
+                                    result = memberName
 
                                 Else
-                                    result = denomination & " " & value
+                                    result = denomination & " " & memberName
                                 End If
                             Else
                                 If generateByDiary OrElse String.IsNullOrEmpty(denomination) Then
-                                    result &= ", " & value
+                                    result &= ", " & memberName
                                 Else
-                                    result &= ", " & denomination & " " & value
+                                    result &= ", " & denomination & " " & memberName
                                 End If
 
                             End If
@@ -225,7 +225,7 @@ Namespace Council
                                     Dim lowerField = field.ToLower
                                     Select Case lowerField
                                         Case "{nom}", "{name}"
-                                            fCouncillorFormat = fCouncillorFormat.Replace(field, value)
+                                            fCouncillorFormat = fCouncillorFormat.Replace(field, memberName)
 
                                         Case "{appellation}", "{designation}"
                                             If Not String.IsNullOrEmpty(denomination) Then
