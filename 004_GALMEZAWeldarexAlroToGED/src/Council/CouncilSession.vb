@@ -222,8 +222,7 @@ Namespace Council
                                 ' written in the same case as in listFields. Fields the Select
                                 ' does not know are left in the text as they are.
                                 If fCouncillorFormat.ToLower.Contains(field.ToLower) Then
-                                    Dim lowerField = field.ToLower
-                                    Select Case lowerField
+                                    Select Case field.ToLower
                                         Case "{nom}", "{name}"
                                             fCouncillorFormat = fCouncillorFormat.Replace(field, memberName)
 
