@@ -103,9 +103,7 @@ Namespace Global.Thesaurus
                 writer = New IO.StreamWriter(buffer)
                 Dim settings As XmlSerializerNamespaces
 
-                Dim datas As ThesaurusData = Me
-
-                ValidateThesaurus(datas)
+                ValidateThesaurus(Me)
 
                 Dim Serialiser As New XmlSerializer(GetType(ThesaurusData))
                 settings = New XmlSerializerNamespaces()
