@@ -148,14 +148,14 @@ Namespace GALMEZA.ExifExtractor
                     If String.IsNullOrEmpty(value) OrElse value.Trim().Length = 0 Then Continue For
 
                     Dim key As String = Nothing
-                    Dim tag As New ExifTag With {.Id = t.Type, .Value = value}
+                    Dim pictureTag As New ExifTag With {.Id = t.Type, .Value = value}
                     If TagKeys.TryGetValue(t.Type, key) Then
-                        tag.Name = My.Resources.PropertyName.ResourceManager.GetString(key)
-                        tag.Description = My.Resources.PropertyDescription.ResourceManager.GetString(key)
+                        pictureTag.Name = My.Resources.PropertyName.ResourceManager.GetString(key)
+                        pictureTag.Description = My.Resources.PropertyDescription.ResourceManager.GetString(key)
                     Else
-                        tag.Name = t.Name
+                        pictureTag.Name = t.Name
                     End If
-                    result.Add(tag)
+                    result.Add(pictureTag)
                 Next
             Next
             Return result
