@@ -99,8 +99,7 @@ Namespace Form
         ''' </summary>
         Public Shared Function CanUserApproveForm(ByVal idForm As Long, ByVal idUser As Long, ByVal objSession As DALSession) As Boolean
             Dim result As Boolean = False
-            Dim lst As New Commun.SortableBindingList(Of DynamicFormApprovalUser)
-            lst = GetAll(idForm, objSession)
+            Dim lst As Commun.SortableBindingList(Of DynamicFormApprovalUser) = GetAll(idForm, objSession)
 
             ' lst must not be Nothing here. An empty list skips the loop and the result stays
             ' False.
