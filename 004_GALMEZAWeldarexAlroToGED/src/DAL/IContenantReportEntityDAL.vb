@@ -54,7 +54,7 @@ Public Interface IContenantReportEntityDAL
     Function GetContenuSommaireLabelReport(ByVal osession As DALSession, ByVal idconvention As Long, ByVal deNoContenant As String, ByVal aNoContenant As String, ByVal ucDateCreationDe As Date, ByVal ucDateCreationA As Date, ByVal LabelPosition As Integer, ByVal unitAdmList As List(Of Long)) As List(Of ContenantReportEntity)
 
 
-    '<SGQ> – 6 juillet 2016 -  Ajustement bordereau transfert 
+    ' 6 juillet 2016 - Ajustement bordereau transfert
     ''' <remarks>
     '''     Le paramètre params (page, nbrItemByPage, nbrItemTotalCount) sert à la pagination.
     ''' </remarks>
@@ -64,7 +64,6 @@ Public Interface IContenantReportEntityDAL
                                    ByVal ucDateTraitementReelleDe As Date, ByVal ucDateTraitementReelleA As Date, ByVal etat() As String,
                                    ByVal statut() As String, ByVal disposition() As String, ByVal unitAdmList As List(Of Long),
                                    ByVal nbrItemsByPage As Int16, ByRef params As Parametres) As List(Of ContenantReportEntity)
-    '</SGQ>
     Function GetContratsAEcheance(ByVal osession As DALSession, ByVal idconvention As Long, ByVal deNoContenant As String, ByVal aNoContenant As String, ByVal deAdr As String, ByVal aAdr As String, ByVal statut() As String) As List(Of ContenantReportEntity)
     ''' <summary>
     ''' Uses the same filters as GetContratsAEcheance: box-number and address ranges plus an array
