@@ -68,20 +68,20 @@ Namespace Command
                 ' Traitement pour supprimer le document dans Office365
                 If (objFichier.Microsoft365File) Then
 
-                    Dim GraphDataManager As GraphDataManager
+                    Dim dataManager As GraphDataManager
                     Dim GraphClient As GraphAPIClient
                     Dim ContainerDossier As Dossier
 
                     ' The Microsoft 365 item is deleted with the Graph client of the containing
                     ' folder's creator, not of the current user.
                     ContainerDossier = Dossier.GetDossier(objFichier.IDParent, mObjSession)
-                    GraphDataManager = New GraphDataManager()
-                    GraphClient = GraphDataManager.GetUserGraphClient(ContainerDossier.CreerPar)
+                    dataManager = New GraphDataManager()
+                    GraphClient = dataManager.GetUserGraphClient(ContainerDossier.CreerPar)
 
                     ' This task is not awaited. The database delete and commit go ahead without
                     ' it, and a failure in it does not roll the transaction back.
                     System.Threading.Tasks.Task.Run(Async Function()
-                                 Return Await GraphDataManager.DeleteDriveItem(GraphClient, ContainerDossier.IdDrive, objFichier.Microsoft365ID, ContainerDossier.IsOneDriveFolder).ConfigureAwait(False)
+                                 Return Await dataManager.DeleteDriveItem(GraphClient, ContainerDossier.IdDrive, objFichier.Microsoft365ID, ContainerDossier.IsOneDriveFolder).ConfigureAwait(False)
                              End Function)
                 End If
 
