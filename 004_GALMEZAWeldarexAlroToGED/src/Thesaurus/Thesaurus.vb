@@ -101,15 +101,15 @@ Namespace Global.Thesaurus
             Try
                 Dim buffer As New IO.MemoryStream()
                 writer = New IO.StreamWriter(buffer)
-                Dim settings As XmlSerializerNamespaces
+                Dim namespaces As XmlSerializerNamespaces
 
                 ValidateThesaurus(Me)
 
                 Dim Serialiser As New XmlSerializer(GetType(ThesaurusData))
-                settings = New XmlSerializerNamespaces()
+                namespaces = New XmlSerializerNamespaces()
                 ' An empty prefix and namespace keep the xsi and xsd declarations off the root.
-                settings.Add(String.Empty, String.Empty)
-                Serialiser.Serialize(writer, Me, settings)
+                namespaces.Add(String.Empty, String.Empty)
+                Serialiser.Serialize(writer, Me, namespaces)
                 writer.Flush()
                 IO.File.WriteAllBytes(path, buffer.ToArray())
 
