@@ -18,11 +18,11 @@ Partial Public Class AlroToWebDALService
         Dim dossierObj As Dossier = Nothing
 
         Dim session As DALSession = GEDEntite.DALFactory.OpenSession()
-        Dim _dal As IDossierDAL = CType(GEDEntite.DALFactory.GetDAL(session, "dossier"), IDossierDAL)
+        Dim dossierDAL As IDossierDAL = CType(GEDEntite.DALFactory.GetDAL(session, "dossier"), IDossierDAL)
 
         Using session
             Try
-                dossierObj = _dal.GetDossier(dossierId)
+                dossierObj = dossierDAL.GetDossier(dossierId)
             Catch ex As Exception
                 Return -1
             End Try
@@ -219,19 +219,19 @@ Partial Public Class AlroToWebDALService
 
     Public Function GetMetadataIsRequiered(ByVal folderID As Integer, ByVal type As Integer) As List(Of String())
         m_logger.Debug("Début de la fonction GetMetadataIsRequiered (AlroToWebDALService)")
-        Dim _session As DALSession = GEDEntite.DALFactory.OpenSession()
+        Dim session As DALSession = GEDEntite.DALFactory.OpenSession()
 
-        Using _session
+        Using session
 
-        Dim me_type As GEDObjetTypes
+        Dim objType As GEDObjetTypes
         If type = 2 Then
-            me_type = GEDObjetTypes.Dossier
+            objType = GEDObjetTypes.Dossier
         Else
-            me_type = GEDObjetTypes.Fichier
+            objType = GEDObjetTypes.Fichier
         End If
 
-        Dim instanceMetadonneeList As InstanceMetadonneeList = InstanceMetadonneeList.GetInstanceMetadonneeListFromParent(_session, folderID, me_type)
-        ModeleMetadonneeList.GetModelCreationAutoList(_session, me_type, instanceMetadonneeList)
+        Dim instanceMetadonneeList As InstanceMetadonneeList = InstanceMetadonneeList.GetInstanceMetadonneeListFromParent(session, folderID, objType)
+        ModeleMetadonneeList.GetModelCreationAutoList(session, objType, instanceMetadonneeList)
         Dim listInstanceMetadonnee As New List(Of String())
 
         For Each instanceMetas In instanceMetadonneeList
