@@ -18,8 +18,7 @@ Namespace Form
         ''' unwrapped.
         ''' </summary>
         Public Function GetIDTemplate(ByVal idObject As Int64, objSession As DALSession) As Int64
-            Dim Dal = CreateDal(objSession)
-            Return CType(Dal, IDynamicFormLinkDAL).GetIDTemplate(idObject)
+            Return CType(CreateDal(objSession), IDynamicFormLinkDAL).GetIDTemplate(idObject)
         End Function
     End Class
 End Namespace

@@ -32,10 +32,9 @@ Namespace Form
         ''' Recuperation des modeles par type et Convention
         ''' </summary>
         Public Function GetAllByTypeTemplate(listTypeTemplate As List(Of TemplateTypeEnum), idConvention As Int64, objSession As DALSession) As SortableBindingList(Of ModelTemplate)
-            Dim Dal = CreateDal(objSession)
             ' CreateDal gives the base DAL type, so the cast is needed to reach the
             ' type-and-agreement query; DAL exceptions propagate unwrapped.
-            Return CType(Dal, IModelTemplateDAL).GetAllByTypeTemplate(listTypeTemplate, idConvention)
+            Return CType(CreateDal(objSession), IModelTemplateDAL).GetAllByTypeTemplate(listTypeTemplate, idConvention)
         End Function
 
 
@@ -44,8 +43,7 @@ Namespace Form
         ''' done here.
         ''' </summary>
         Public Function ModelExists(ByVal idObject As Int64, objSession As DALSession) As Boolean
-            Dim Dal = CreateDal(objSession)
-            Return CType(Dal, IModelTemplateDAL).ModelExists(idObject)
+            Return CType(CreateDal(objSession), IModelTemplateDAL).ModelExists(idObject)
         End Function
     End Class
 End Namespace
