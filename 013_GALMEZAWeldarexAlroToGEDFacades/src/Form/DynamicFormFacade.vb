@@ -47,8 +47,8 @@ Namespace Form
                 End If
                 'Add New File Object
                 If entity.Id = 0 Then
-                    Dim idOject As Long = AddNewFileObject(entity, convention, user, session, streamFichier, String.Empty)
-                    entity.Id = idOject
+                    Dim idObjet As Long = AddNewFileObject(entity, convention, user, session, streamFichier, String.Empty)
+                    entity.Id = idObjet
                 Else
                     UpdateNewFileObject(entity, convention, user, session, streamFichier, String.Empty)
                 End If
@@ -79,8 +79,8 @@ Namespace Form
                 End If
                 'Add New File Object
                 If entity.Id = 0 Then
-                    Dim idOject As Long = AddNewFileObject(entity, convention, user, session, streamFichier, nomFichier)
-                    entity.Id = idOject
+                    Dim idObjet As Long = AddNewFileObject(entity, convention, user, session, streamFichier, nomFichier)
+                    entity.Id = idObjet
                 Else
                     UpdateNewFileObject(entity, convention, user, session, streamFichier, nomFichier)
                 End If
