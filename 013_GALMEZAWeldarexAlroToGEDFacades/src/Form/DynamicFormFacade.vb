@@ -241,8 +241,8 @@ Namespace Form
                             ' IsFichiersDifferents left streamFichier at position 0, so the whole
                             ' new file is read here. CInt throws OverflowException for streams
                             ' longer than Int32.MaxValue bytes.
-                            Dim commandversion = New GED.Command.AjouterVersionDocumentCommand(version, streamFichier, CInt(streamFichier.Length), file.ID, user.Identity.Name, session, "", 0)
-                            commandversion.Executer()
+                            Dim addVersionCommand = New GED.Command.AjouterVersionDocumentCommand(version, streamFichier, CInt(streamFichier.Length), file.ID, user.Identity.Name, session, "", 0)
+                            addVersionCommand.Executer()
                         End If
                         oldFileVersion.Close()
                         streamFichier.Close()
@@ -312,9 +312,9 @@ Namespace Form
         Public Function GetEntitieByTitleModelForm(idConvention As Long, titleModelForm As String, session As DALSession) As SortableBindingList(Of DynamicForm)
             Dim list = New SortableBindingList(Of DynamicForm)
             Dim listForm = Me.GetAll(idConvention, session)
-            For Each e1 In listForm
-                If String.Equals(e1.TitleModelForm, titleModelForm) Then
-                    list.Add(e1)
+            For Each conventionForm In listForm
+                If String.Equals(conventionForm.TitleModelForm, titleModelForm) Then
+                    list.Add(conventionForm)
                 End If
             Next
             Return list
