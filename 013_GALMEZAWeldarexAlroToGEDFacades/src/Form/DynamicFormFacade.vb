@@ -56,11 +56,10 @@ Namespace Form
                 CType(Me.CreateDal(session), IDynamicFormDAL).Save(entity)
                 streamFichier.Close()
             Catch ex As Exception
-                Dim Msg As String = ex.Message
                 m_logger.Error("Erreur à l'exécution de la fonction 'Save'", ex)
                 ' Every failure, including the argument checks above, reaches the caller as
                 ' DALException with the original exception kept as inner exception.
-                Throw New Commun.DAL.DALException(String.Format(ERRORMESSAGE, "Save") + Msg, ex)
+                Throw New Commun.DAL.DALException(String.Format(ERRORMESSAGE, "Save") + ex.Message, ex)
             End Try
         End Sub
         ''' <summary>
@@ -88,9 +87,8 @@ Namespace Form
                 CType(Me.CreateDal(session), IDynamicFormDAL).Save(entity)
                 streamFichier.Close()
             Catch ex As Exception
-                Dim Msg As String = ex.Message
                 m_logger.Error("Erreur à l'exécution de la fonction 'Save'", ex)
-                Throw New Commun.DAL.DALException(String.Format(ERRORMESSAGE, "Save") + Msg, ex)
+                Throw New Commun.DAL.DALException(String.Format(ERRORMESSAGE, "Save") + ex.Message, ex)
             End Try
         End Sub
 
@@ -178,7 +176,6 @@ Namespace Form
                     End Try
                 End Using
             Catch ex As Exception
-                Dim Msg As String = ex.Message
                 m_logger.Error("Erreur à l'exécution de la fonction 'AddNewFileObject'", ex)
                 Throw ex
             End Try
@@ -254,9 +251,8 @@ Namespace Form
                     End Try
                 End Using
             Catch ex As Exception
-                Dim Msg As String = ex.Message
                 m_logger.Error("Erreur à l'exécution de la fonction 'UpdateNewFileObject'", ex)
-                Throw New Commun.DAL.DALException(String.Format(ERRORMESSAGE, "UpdateNewFileObject") + Msg, ex)
+                Throw New Commun.DAL.DALException(String.Format(ERRORMESSAGE, "UpdateNewFileObject") + ex.Message, ex)
             End Try
         End Sub
 
@@ -409,7 +405,6 @@ Namespace Form
         ''' directly rather than through catchException.
         ''' </summary>
         Private Function CreateInfoXML(path As String, entity As DynamicForm, ByRef catchException As System.Exception) As Boolean
-            Dim infos = String.Empty
             Dim xmlDoc = New XmlDocument()
             ' The declaration is written as version 1.0, utf-8, standalone "no".
             Dim xmlDeclaration = xmlDoc.CreateXmlDeclaration("1.0", "utf-8", "no")
