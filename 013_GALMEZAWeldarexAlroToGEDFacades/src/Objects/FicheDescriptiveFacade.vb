@@ -39,12 +39,9 @@ Namespace Objects
 
 #Region "methodes GetByObjetProprietaire"
         Public Function GetByObjetProprietaire(ByVal session As DALSession, ByVal ObjetIDProprietaire As Long) As GED.FicheDescriptive
-            Dim obj As GED.FicheDescriptive = Nothing
-
             ' Looks a record up through IDObjetProperietaire, the ID of the file or email it was
             ' built from.
-            obj = CType(Me.CreateDal(session), IFicheDescriptiveDAL).GetByObjetProprietaire(ObjetIDProprietaire)
-            Return obj
+            Return CType(Me.CreateDal(session), IFicheDescriptiveDAL).GetByObjetProprietaire(ObjetIDProprietaire)
         End Function
 
         Public Sub DeleteFicheDescriptive(ByVal session As DALSession, ByVal obj As GEDObjet)
@@ -78,8 +75,6 @@ Namespace Objects
         ''' since the creation of such objects involve an initial schema and metadataset.</remarks>
         Public Function Save(ByVal obj As FicheDescriptive, ByVal objInstanceMetadonneeList As InstanceMetadonneeList, ByVal objSession As DALSession) As FicheDescriptive
 
-            Dim historiqueModifications As New HistoryList()
-            Dim historiqueCreation As New HistoryList()
             Dim TransactionDemander As Boolean
             Dim idObjet As Long
             Dim typeEven As TypeEvenement = TypeEvenement.Ajouter
