@@ -155,8 +155,8 @@ Namespace Objects
             ' The OCR language folder sits beside the last path segment. For example,
             ' "C:\ocr\bin\engine" gives "C:\ocr\bin\OCR_LANG". A path with no backslash makes
             ' Substring throw ArgumentOutOfRangeException.
-            Dim legarelativepath = pathOcrFiles.Substring(0, pathOcrFiles.LastIndexOf("\"))
-            legarelativepath &= "\OCR_LANG"
+            Dim ocrLanguageFolder = pathOcrFiles.Substring(0, pathOcrFiles.LastIndexOf("\"))
+            ocrLanguageFolder &= "\OCR_LANG"
             Try
                 Dim objSession = GEDEntite.DALFactory.OpenSession()
                 Dim fichierOCR As FileStream = Nothing
@@ -177,10 +177,10 @@ Namespace Objects
                 '------------
 
                 Dim pdfGD As New GdPicturePDF
-                Dim mGrayStatus As GdPictureStatus = pdfGD.LoadFromStream(fichierOrigine.Data, False)
+                Dim loadStatus As GdPictureStatus = pdfGD.LoadFromStream(fichierOrigine.Data, False)
                 ' Zero is GdPictureStatus.OK. If the PDF cannot be loaded, no version is added and
                 ' no error is raised.
-                If mGrayStatus = 0 Then
+                If loadStatus = 0 Then
                     ' GdPicture pages are 1-based. A page that cannot be selected is skipped
                     ' without OCR.
                     For mPage = 1 To pdfGD.GetPageCount
@@ -188,7 +188,7 @@ Namespace Objects
                         If mSelectedStatus = 0 Then
                             ' French OCR at 200 DPI, with the language data read from the folder
                             ' built above.
-                            Dim OcrStatus = pdfGD.OcrPage("fra", legarelativepath, "", 200)
+                            Dim OcrStatus = pdfGD.OcrPage("fra", ocrLanguageFolder, "", 200)
                             ' One failed page ends the whole operation, and no OCR version is
                             ' added. The Finally block still removes the temporary file.
                             If OcrStatus <> GdPictureStatus.OK Then
