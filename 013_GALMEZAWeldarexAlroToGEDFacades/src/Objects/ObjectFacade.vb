@@ -178,14 +178,13 @@ Namespace Objects
 
                 Dim pdfGD As New GdPicturePDF
                 Dim loadStatus As GdPictureStatus = pdfGD.LoadFromStream(fichierOrigine.Data, False)
-                ' Zero is GdPictureStatus.OK. If the PDF cannot be loaded, no version is added and
-                ' no error is raised.
-                If loadStatus = 0 Then
+                ' If the PDF cannot be loaded, no version is added and no error is raised.
+                If loadStatus = GdPictureStatus.OK Then
                     ' GdPicture pages are 1-based. A page that cannot be selected is skipped
                     ' without OCR.
                     For mPage = 1 To pdfGD.GetPageCount
                         Dim mSelectedStatus As GdPictureStatus = pdfGD.SelectPage(mPage)
-                        If mSelectedStatus = 0 Then
+                        If mSelectedStatus = GdPictureStatus.OK Then
                             ' French OCR at 200 DPI, with the language data read from the folder
                             ' built above.
                             Dim OcrStatus = pdfGD.OcrPage("fra", ocrLanguageFolder, "", 200)
