@@ -40,7 +40,7 @@ Namespace Objects
             If (DosPhysCopie.CalendrierConservation.IDSubdivisionUniforme > 0) Then
                 idSubDivUni = DosPhysCopie.CalendrierConservation.IDSubdivisionUniforme
             End If
-            Dim calDal = DirectCast(GEDEntite.DALFactory.GetDAL(Of ICalendrierDAL)(objSession, "Calendrier"), ICalendrierDAL)
+            Dim calDal = GEDEntite.DALFactory.GetDAL(Of ICalendrierDAL)(objSession, "Calendrier")
             If params.IsActivationNoSeqDossierPhysique Then
                 Dim RepCourantCopie As GEDObjet = ObjetSysteme.GetObjet(DosPhysCopie.IDParent, objSession)
                 ' A copy placed in a physical folder (volume) reuses the volume's sequence number when the volume
