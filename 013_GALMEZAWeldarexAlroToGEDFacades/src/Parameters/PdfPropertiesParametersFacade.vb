@@ -46,9 +46,9 @@ Namespace Parameters
                 ' Get all Pdf properties
                 Dim converter As ConversionWithAspose.ConversionWithAspose = New ConversionWithAspose.ConversionWithAspose()
                 ' Unlike the Office facade, properties with empty values are not skipped.
-                Dim officeProperties As List(Of GED.PdfProperty) = converter.GetPdfMetadaInstances(file)
+                Dim pdfProperties As List(Of GED.PdfProperty) = converter.GetPdfMetadaInstances(file)
 
-                For Each currentPdfProperty In officeProperties
+                For Each currentPdfProperty In pdfProperties
                     ' For each pdf property, look for active metadata property and associate it with modal metadata
                     For Each activeParameter In activeParameters
                         If activeParameter.Name.Equals(currentPdfProperty.Name, StringComparison.InvariantCultureIgnoreCase) Then
