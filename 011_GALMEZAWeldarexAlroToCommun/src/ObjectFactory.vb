@@ -30,9 +30,9 @@ Public NotInheritable Class ObjectFactory
         Dim internalConstructor As ConstructorInfo = Nothing
         ' The cache is keyed by the exact string passed in, so "A.B, C" and "A.B,C" are
         ' resolved and cached separately. A missing key yields Nothing.
-        Dim result As Object = m_internalCache(typeName)
+        Dim cachedConstructor As Object = m_internalCache(typeName)
 
-        If result Is Nothing Then
+        If cachedConstructor Is Nothing Then
             'the constructor info is not yet in our hashtable -> resolves the type
             Dim internalType As Type = ResolveType(typeName)
             If internalType Is Nothing Then
@@ -51,7 +51,7 @@ Public NotInheritable Class ObjectFactory
             'Adds it to our hashtable
             m_internalCache(typeName) = internalConstructor
         Else
-            internalConstructor = CType(result, ConstructorInfo)
+            internalConstructor = CType(cachedConstructor, ConstructorInfo)
         End If
 
         'We pass a null array as parameters
