@@ -227,12 +227,12 @@ Namespace NewClass
             ' The object counts as intercepted only if it has a public instance field named
             ' "__interceptor" whose value exposes a public PersistentClass property. Otherwise its
             ' runtime type is used.
-            Dim Objectinfo As System.Reflection.FieldInfo = objectToEvaluate.GetType.GetField("__interceptor", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.Public)
-            If Not Objectinfo Is Nothing Then
-                Dim objectIntercept As Object = Objectinfo.GetValue(objectToEvaluate)
-                Dim propretyInfo As System.Reflection.PropertyInfo = objectIntercept.GetType.GetProperty("PersistentClass", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.Public)
-                If Not propretyInfo Is Nothing Then
-                    Return CType(propretyInfo.GetValue(objectIntercept, Nothing), Type)
+            Dim interceptorField As System.Reflection.FieldInfo = objectToEvaluate.GetType.GetField("__interceptor", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.Public)
+            If Not interceptorField Is Nothing Then
+                Dim objectIntercept As Object = interceptorField.GetValue(objectToEvaluate)
+                Dim persistentClassProperty As System.Reflection.PropertyInfo = objectIntercept.GetType.GetProperty("PersistentClass", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.Public)
+                If Not persistentClassProperty Is Nothing Then
+                    Return CType(persistentClassProperty.GetValue(objectIntercept, Nothing), Type)
                 Else
                     Return objectToEvaluate.GetType
                 End If
