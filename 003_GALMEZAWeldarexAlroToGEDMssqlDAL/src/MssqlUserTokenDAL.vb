@@ -14,7 +14,7 @@ Public Class MssqlUserTokenDAL
     Implements IUserTokenDAL
 
     Private Const ERRORMESSAGE As String = "The following exception has been thrown while attempting to execute the '{0}' command on the Mssql data source: "
-    Private Const SQLFETCHUSERABSENCE As String = "SELECT ID, IDUSAGER, TOKEN FROM USER_TOKEN"
+    Private Const SQLFETCHUSERTOKEN As String = "SELECT ID, IDUSAGER, TOKEN FROM USER_TOKEN"
 
     Private Shared m_logger As Logger = LoggingManager.GetLogger()
 
@@ -64,7 +64,7 @@ Public Class MssqlUserTokenDAL
         Dim clauseHere As String = String.Empty
 
         Try
-            command = CreateMssqlTextCommand(SQLFETCHUSERABSENCE, Me.DataSourceConnection)
+            command = CreateMssqlTextCommand(SQLFETCHUSERTOKEN, Me.DataSourceConnection)
             Session.BindToTransaction(command)
 
             clauseHere = " IDUSAGER = @IDUSAGER"
