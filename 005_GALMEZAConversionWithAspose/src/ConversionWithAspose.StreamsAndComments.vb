@@ -83,15 +83,7 @@ Partial Public Class ConversionWithAspose
     ''' Returns a unique file path named by a GUID with no extension, not a folder.
     ''' </summary>
     Private Function GetTemporaryFilePath() As String
-        Dim temporaryFilesPath As String
-        If (System.Configuration.ConfigurationManager.AppSettings("RepertoireFichiersTemporaires") = Nothing) OrElse (System.Configuration.ConfigurationManager.AppSettings("RepertoireFichiersTemporaires") = "") Then
-            ' This fallback uses HttpContext.Current, so it only works inside a web request.
-            temporaryFilesPath = System.Web.HttpContext.Current.Server.MapPath("~/FichiersTemp/") & System.Guid.NewGuid.ToString
-        Else
-            temporaryFilesPath = System.Configuration.ConfigurationManager.AppSettings("RepertoireFichiersTemporaires") & "\" & System.Guid.NewGuid.ToString
-        End If
-        Return temporaryFilesPath
-
+        Return AlroToUtils.GetTemporaryFilesFolder()
     End Function
     ''' <summary>
     ''' Returns the notes that other items spread onto each item, keyed by IdTemp as a string. Only
