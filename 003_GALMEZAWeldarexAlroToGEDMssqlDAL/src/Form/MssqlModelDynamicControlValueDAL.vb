@@ -177,7 +177,9 @@ Namespace Form
         ''' </summary>
         Public Function Save(modelValue As ModelDynamicControlValue) As ModelDynamicControlValue Implements IModelDynamicControlValueDAL.Save
             Dim objSqlCommand As SqlCommand = Nothing
+            Dim hasBeginTransaction As Boolean
             If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
+                hasBeginTransaction = True
                 Me.Session.BeginTransaction()
             End If
             'Gestion de la transaction
@@ -207,7 +209,9 @@ Namespace Form
                 ' returned.
                 mdcv.Id = CLng(objIdSqlParameter.Value)
                 mdcv = Nothing
+                If hasBeginTransaction Then Me.Session.CommitTransaction()
             Catch ex As Exception
+                If hasBeginTransaction Then Me.Session.RollbackTransaction()
                 m_logger.Error("Erreur à l'exécution de la fonction 'SaveMetadataModeleValeur'", ex)
                 Throw New DALException(String.Format(ERRORMESSAGE, "SaveMetadataModeleValeur") & ex.Message, ex)
             Finally
