@@ -32,6 +32,12 @@ Public Class MssqlMetadataInstanceDAL
     'Logger
     Private Shared m_logger As Commun.Logger = Commun.LoggingManager.GetLogger
 
+    ''' <summary>
+    ''' True while SaveInstanceMetadonneeTaskModel propagates, so that the instance to propagate is
+    ''' re-read from wofl_taskmodel_instancemeta.
+    ''' </summary>
+    Private m_propagateTaskModel As Boolean = False
+
 #End Region
 
 #Region " Constructors "
@@ -490,7 +496,7 @@ Public Class MssqlMetadataInstanceDAL
     ''' <summary>
     ''' Same steps as SaveInstanceMetadonnee, except that the insert goes into
     ''' wofl_taskmodel_instancemeta. The owner check still reads objet, and propagation re-reads
-    ''' the new ID from ged_instanceMetadonnee, not from the task model table.
+    ''' the new ID from the task model table.
     ''' </summary>
     Public Function SaveInstanceMetadonneeTaskModel(ByVal newInstanceMetadonnee As InstanceMetadonnee) As InstanceMetadonnee Implements GED.DAL.IMetadataInstanceDAL.SaveInstanceMetadonneeTaskModel
 
@@ -565,6 +571,7 @@ Public Class MssqlMetadataInstanceDAL
                 ' Check If Propagate property is enabled. if enabled the meta will be propagated
                 If bIsList Then
 
+                    m_propagateTaskModel = True
                     Dim originalPropagationMode As InstanceMetadonnee.TypesPropagation = .Propagation
                     .Propagation = InstanceMetadonnee.TypesPropagation.AucunePropagation
 
@@ -602,6 +609,7 @@ Public Class MssqlMetadataInstanceDAL
             Throw New Commun.DAL.DALException(String.Format(ERRORMESSAGE, "SaveInstanceMetadonneeTaskModel") & oEx.Message, oEx)
 
         Finally
+            m_propagateTaskModel = False
             If objCommand IsNot Nothing Then
                 objCommand.Dispose()
             End If
@@ -854,7 +862,11 @@ Public Class MssqlMetadataInstanceDAL
         End Try
 
         'Vérifier que l'instance de métadonnée à propager existe
-        objWeldarexInstanceMetadonnee = Me.FetchInstanceMetadonnee(objInstanceMetadonnée.ID)
+        If m_propagateTaskModel Then
+            objWeldarexInstanceMetadonnee = Me.FetchInstanceMetadonneeListTaskModel(objInstanceMetadonnée.IdObjetProprietaire).FirstOrDefault(Function(i) i.ID = objInstanceMetadonnée.ID)
+        Else
+            objWeldarexInstanceMetadonnee = Me.FetchInstanceMetadonnee(objInstanceMetadonnée.ID)
+        End If
         ' FetchInstanceMetadonnee reads through an INNER JOIN on the model. An instance saved
         ' with a NULL model id therefore raises RecordInexistantException, outside the try
         ' below and before any transaction is opened.
