@@ -1264,6 +1264,25 @@ Public Class GedWorkDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub TaskModelMetadata_PropagatedToTheSubfoldersOfItsOwner()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Modeles")
+            Dim subfolder As Dossier = NewFolder(session, folder.IdConvention, folder.ID, "Etapes")
+            Dim model As New ModeleMetadonnee(NewCode("Etape_"), MetadataTypes.Texte) With {.Taille = 20, .ApplyToFolder = True, .Obligatoire = "0"}
+            model.Save(session)
+            Dim instance As InstanceMetadonnee = model.CreerMetadataInstance()
+            instance.Valeur = "E-1"
+            instance.Propagation = InstanceMetadonnee.TypesPropagation.DossiersSeulement
+            instance.InstAlrotoPrincipal = New AlrotoPrincipal(Threading.Thread.CurrentPrincipal, Convention.GetConvention(folder.IdConvention, session))
+
+            Call New InstanceMetadonneeList From {instance}.SaveListAsMetadataSetTaskModel(session, folder.ID)
+            Dim copied As InstanceMetadonnee = InstanceMetadonneeList.GetInstanceMetadonneeList(session, subfolder.ID).Cast(Of InstanceMetadonnee)().Single()
+            Assert.Equal(model.Nom, copied.Nom)
+            Assert.Equal("E-1", copied.Valeur)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Reports, external links and diffusion.</summary>

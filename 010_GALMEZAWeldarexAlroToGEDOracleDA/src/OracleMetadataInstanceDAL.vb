@@ -38,6 +38,12 @@ Public Class OracleMetadataInstanceDAL
 
     Private Shared m_logger As Logger = LoggingManager.GetLogger
 
+    ''' <summary>
+    ''' True while SaveInstanceMetadonneeTaskModel propagates, so that the instance to propagate is
+    ''' re-read from the task-model table.
+    ''' </summary>
+    Private m_propagateTaskModel As Boolean = False
+
 #End Region
 
 #Region "Properties"
@@ -540,6 +546,7 @@ Public Class OracleMetadataInstanceDAL
 
                 ' Propager la metadonnee a ses parents
                 If propageRequise Then
+                    m_propagateTaskModel = True
                     Dim OriginalPropagationValue As GALMEZA.Weldarex.AlroTo.GED.InstanceMetadonnee.TypesPropagation = .Propagation
                     .Propagation = InstanceMetadonnee.TypesPropagation.AucunePropagation
                     If OriginalPropagationValue = InstanceMetadonnee.TypesPropagation.DossiersSeulement Then
@@ -568,6 +575,7 @@ Public Class OracleMetadataInstanceDAL
             m_logger.Error("Erreur à l'exécution de la fonction 'SaveInstanceMetadonneeTaskModel'", ex)
             Throw New GALMEZA.Weldarex.AlroTo.Commun.DAL.DALException(String.Format(ERRORMESSAGE, "SaveInstanceMetadonneeTaskModel") & ex.Message, ex)
         Finally
+            m_propagateTaskModel = False
             If Not objCommand Is Nothing Then
                 objCommand.Dispose()
             End If
@@ -801,7 +809,11 @@ Public Class OracleMetadataInstanceDAL
         ' The instance is re-read by ID, so it must already be stored. That fresh copy is what
         ' gets written to the targets. The value, model id, principal and PropagationSupp still
         ' come from the object passed in.
-        propagatedInstance = FetchInstanceMetadonnee(objInstanceMetadonnée.ID)
+        If m_propagateTaskModel Then
+            propagatedInstance = FetchInstanceMetadonneeListTaskModel(objInstanceMetadonnée.IdObjetProprietaire).FirstOrDefault(Function(i) i.ID = objInstanceMetadonnée.ID)
+        Else
+            propagatedInstance = FetchInstanceMetadonnee(objInstanceMetadonnée.ID)
+        End If
 
         If propagatedInstance Is Nothing Then
             ' L'objet instance metadonnee original doit exister
