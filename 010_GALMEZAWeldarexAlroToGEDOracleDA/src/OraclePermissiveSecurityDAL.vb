@@ -303,6 +303,8 @@ Public Class OraclePermissiveSecurityDAL
         Try
             OracleCommand = New OracleCommand()
             OracleCommand.CommandType = CommandType.Text
+            ' :idUser appears once in each half of the union, so the parameters are bound by name.
+            OracleCommand.BindByName = True
             OracleCommand.Connection = DataSourceConnection
             Session.BindToTransaction(OracleCommand)
 
