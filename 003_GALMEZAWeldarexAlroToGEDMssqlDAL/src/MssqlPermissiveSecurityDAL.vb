@@ -102,14 +102,15 @@ Public Class MssqlPermissiveSecurityDAL
         Const sqlUpdateSecurity As String = "UPDATE PERMISSIVESECURITY SET GRANTREAD = @grantread, GRANTWRITE = @grantwrite, GRANTDELETE = @grantdelete, OBJECTID=@objectid, IDUSER= @iduser, IDGROUP=@idgroup WHERE ID = @id"
 
         Dim cmd As SqlClient.SqlCommand = Nothing
-        ' The update runs only when the session has no transaction open. Otherwise the method
-        ' returns without writing anything.
-        If Session.TransactionState <> DALSession.TransactionStates.NoTransaction Then Exit Sub
         'Je teste la présence d'une transaction réelle
-        Dim transactionStarted As Boolean = True
-        ' The update opens its own transaction. It commits after the UPDATE succeeds, and on
-        ' any failure it rolls back before rethrowing.
-        Session.BeginTransaction()
+        Dim transactionStarted As Boolean = False
+        ' The update opens its own transaction only when the session has none. It then commits
+        ' after the UPDATE succeeds, and on any failure it rolls back before rethrowing. Inside a
+        ' caller's transaction, commit and rollback are left to the caller.
+        If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
+            transactionStarted = True
+            Session.BeginTransaction()
+        End If
         Try
             With newObject
                 cmd = CreateMssqlTextCommand(sqlUpdateSecurity, DataSourceConnection)
