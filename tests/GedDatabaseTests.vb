@@ -1109,6 +1109,21 @@ Public Class GedSecurityDbTests
         Assert.Equal(3, total)
     End Sub
 
+    <Fact>
+    Public Sub PermissiveSecurity_ChangedInsideATransactionIsStored()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Partage")
+            Dim grant As New PermissiveSecurity With {.ObjectId = folder.ID, .IdUser = 1, .Identite = "tester", .IsGrantRead = True}
+            grant.Save(session)
+
+            session.BeginTransaction()
+            grant.IsGrantWrite = True
+            grant.Save(session)
+            session.CommitTransaction()
+            Assert.True(PermissiveSecurity.GetPermissiveSecurity(session, grant.ID, False).IsGrantWrite)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Work: tasks and their models, council sessions, dynamic forms.</summary>

@@ -105,9 +105,9 @@ Public Class OraclePermissiveSecurityDAL
     End Function
 
     ''' <summary>
-    ''' Rewrites every column of the row with the given ID. It only runs when the session is
-    ''' SessionReady: it then opens its own transaction, commits on success and rolls back on
-    ''' failure. In any other transaction state it returns without touching the database.
+    ''' Rewrites every column of the row with the given ID. When the session has no transaction
+    ''' it opens its own, commits on success and rolls back on failure; inside a caller's
+    ''' transaction, commit and rollback are left to the caller.
     ''' </summary>
     Private Sub UpdatePermissiveSecurity(ByVal newObject As PermissiveSecurity) Implements IPermissiveSecurityDAL.UpdatePermissiveSecurity
         Const SQLINSERTNEWSECURITY As String = "UPDATE PERMISSIVESECURITY SET " &
@@ -121,52 +121,53 @@ Public Class OraclePermissiveSecurityDAL
 
         Dim cmd As OracleCommand = Nothing
 
+        Dim deleteLocalTransaction As Boolean = False
         If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
-            Dim deleteLocalTransaction As Boolean = True
+            deleteLocalTransaction = True
             Session.BeginTransaction()
+        End If
 
-            Try
-                With newObject
-                    cmd = OracleCommon.CreateOracleTextCommand(SQLINSERTNEWSECURITY, DataSourceConnection)
-                    Session.BindToTransaction(cmd)
+        Try
+            With newObject
+                cmd = OracleCommon.CreateOracleTextCommand(SQLINSERTNEWSECURITY, DataSourceConnection)
+                Session.BindToTransaction(cmd)
 
-                    OracleCommon.AddParamToCommand(cmd, "grantread", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.IsGrantRead))
-                    OracleCommon.AddParamToCommand(cmd, "grantwrite", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.IsGrantWrite))
-                    OracleCommon.AddParamToCommand(cmd, "grantdelete", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.IsGrantDelete))
-                    OracleCommon.AddParamToCommand(cmd, "objectid", OracleDbType.Int64, .ObjectId)
-                    If .IdUser = 0 Then
-                        OracleCommon.AddParamToCommand(cmd, "iduser", OracleDbType.Int64, DBNull.Value)
-                    Else
-                        OracleCommon.AddParamToCommand(cmd, "iduser", OracleDbType.Int64, .IdUser)
-                    End If
-                    If .IdGroup = 0 Then
-                        OracleCommon.AddParamToCommand(cmd, "idgroup", OracleDbType.Int64, DBNull.Value)
-                    Else
-                        OracleCommon.AddParamToCommand(cmd, "idgroup", OracleDbType.Int64, .IdGroup)
-                    End If
-                    OracleCommon.AddParamToCommand(cmd, "id", OracleDbType.Int64, .ID)
+                OracleCommon.AddParamToCommand(cmd, "grantread", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.IsGrantRead))
+                OracleCommon.AddParamToCommand(cmd, "grantwrite", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.IsGrantWrite))
+                OracleCommon.AddParamToCommand(cmd, "grantdelete", OracleDbType.Varchar2, OracleCommon.GetCharFromBoolean(.IsGrantDelete))
+                OracleCommon.AddParamToCommand(cmd, "objectid", OracleDbType.Int64, .ObjectId)
+                If .IdUser = 0 Then
+                    OracleCommon.AddParamToCommand(cmd, "iduser", OracleDbType.Int64, DBNull.Value)
+                Else
+                    OracleCommon.AddParamToCommand(cmd, "iduser", OracleDbType.Int64, .IdUser)
+                End If
+                If .IdGroup = 0 Then
+                    OracleCommon.AddParamToCommand(cmd, "idgroup", OracleDbType.Int64, DBNull.Value)
+                Else
+                    OracleCommon.AddParamToCommand(cmd, "idgroup", OracleDbType.Int64, .IdGroup)
+                End If
+                OracleCommon.AddParamToCommand(cmd, "id", OracleDbType.Int64, .ID)
 
-                    cmd.ExecuteNonQuery()
-
-                    If deleteLocalTransaction = True Then
-                        Session.CommitTransaction()
-                    End If
-                End With
-
-            Catch ex As Exception
+                cmd.ExecuteNonQuery()
 
                 If deleteLocalTransaction = True Then
-                    Session.RollbackTransaction()
+                    Session.CommitTransaction()
                 End If
+            End With
 
-                m_logger.Error("Erreur à l'exécution de la fonction 'UpdatePermissiveSecurity'", ex)
-                Throw New DALException(String.Format(ERRORMESSAGE, "UpdatePermissiveSecurity") + ex.Message, ex)
-            Finally
-                If cmd IsNot Nothing Then
-                    cmd.Dispose()
-                End If
-            End Try
-        End If
+        Catch ex As Exception
+
+            If deleteLocalTransaction = True Then
+                Session.RollbackTransaction()
+            End If
+
+            m_logger.Error("Erreur à l'exécution de la fonction 'UpdatePermissiveSecurity'", ex)
+            Throw New DALException(String.Format(ERRORMESSAGE, "UpdatePermissiveSecurity") + ex.Message, ex)
+        Finally
+            If cmd IsNot Nothing Then
+                cmd.Dispose()
+            End If
+        End Try
     End Sub
 
     ''' <summary>
