@@ -81,7 +81,7 @@ Public Class MssqlSerieDeContenantsDAL
         aParam.ParameterName = "idconvention"
         ' An IdConvention of 0 is treated as no convention, and any other value is passed as it
         ' is.
-        aParam.Value = IIf(objet.IdConvention <> 0, objet.IdConvention, Nothing)
+        aParam.Value = IIf(objet.IdConvention <> 0, objet.IdConvention, DBNull.Value)
         aCommand.Parameters.Add(aParam)
 
         ' The audit properties are read only after this call, so whatever it assigns on objet is
