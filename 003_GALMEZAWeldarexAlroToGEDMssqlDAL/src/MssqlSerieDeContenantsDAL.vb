@@ -156,7 +156,7 @@ Public Class MssqlSerieDeContenantsDAL
         aParam = aCommand.CreateParameter
         aParam.ParameterName = "idconvention"
         ' The same rule as on insert applies: 0 means no convention.
-        aParam.Value = IIf(objet.IdConvention <> 0, objet.IdConvention, Nothing)
+        aParam.Value = IIf(objet.IdConvention <> 0, objet.IdConvention, DBNull.Value)
         aCommand.Parameters.Add(aParam)
 
         ' Only the modification audit values are refreshed here, which matches the update
