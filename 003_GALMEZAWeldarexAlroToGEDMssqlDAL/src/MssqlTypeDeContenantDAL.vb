@@ -51,8 +51,8 @@ Public Class MssqlTypeDeContenantDAL
 
         param = cmd.CreateParameter
         param.ParameterName = "idconvention"
-        ' An IdConvention of 0 is bound as Nothing instead of the value 0.
-        param.Value = IIf(aTypeDeContenant.IdConvention <> 0, aTypeDeContenant.IdConvention, Nothing)
+        ' An IdConvention of 0 is bound as a database null instead of the value 0.
+        param.Value = IIf(aTypeDeContenant.IdConvention <> 0, aTypeDeContenant.IdConvention, DBNull.Value)
         cmd.Parameters.Add(param)
 
         ' This runs before CreerLe, CreerPar, ModifieLe and ModifiePar are read into
