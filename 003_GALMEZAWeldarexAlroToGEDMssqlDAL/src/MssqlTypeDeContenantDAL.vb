@@ -117,7 +117,7 @@ Public Class MssqlTypeDeContenantDAL
 
         param = cmd.CreateParameter
         param.ParameterName = "idconvention"
-        param.Value = IIf(aTypeDeContenant.IdConvention <> 0, aTypeDeContenant.IdConvention, Nothing)
+        param.Value = IIf(aTypeDeContenant.IdConvention <> 0, aTypeDeContenant.IdConvention, DBNull.Value)
         cmd.Parameters.Add(param)
 
         ' This is called before ModifieLe and ModifiePar are bound. CREELE and CREEPAR are not
