@@ -453,7 +453,7 @@ Public Class MssqlTaskDAL
         ' this row, so late-task lists can show the group without loading it again.
         If objTask.GroupTask > 0 Then
 
-            Dim oGroupTask As Task = FetchTask(objTask.GroupTask, isAdmin, currentUser, True, taskNumberActivate, False)
+            Dim oGroupTask As Task = FetchTask(objTask.GroupTask, True, currentUser, isAdmin, taskNumberActivate, False)
 
             If oGroupTask IsNot Nothing Then
                 ' A task below level 1 whose group task is Completed is left out, unless the
