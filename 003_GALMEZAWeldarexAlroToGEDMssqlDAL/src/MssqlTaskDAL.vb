@@ -613,7 +613,7 @@ Public Class MssqlTaskDAL
 
         If objTask.GroupTask > 0 Then
 
-            Dim oGroupTask As Task = FetchTask(objTask.GroupTask, isAdmin, currentUser, True, taskNumberActivate, False)
+            Dim oGroupTask As Task = FetchTask(objTask.GroupTask, True, currentUser, isAdmin, taskNumberActivate, False)
 
             If oGroupTask IsNot Nothing Then
                 If objTask.TaskLLevel <> 1 AndAlso oGroupTask.Status = Task.StatusType.Completed AndAlso Not hasCompletedStatus Then
