@@ -1298,6 +1298,29 @@ Public Class GedWorkDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub LateTask_ListedForANonAdminWithItsGroupTitle()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Taches")
+            Dim types As New List(Of Long)
+            For Each level As Integer In {1, 2}
+                Dim taskType As New TaskType With {.Titre = NewCode("Niveau "), .Description = "Etape", .LLevel = level}
+                taskType.Save(session)
+                types.Add(TaskType.GetTaskTypeList(session).Single(Function(t) t.Titre = taskType.Titre).Id)
+            Next
+            Dim group As New Task(folder.IdConvention, "Budget annuel", "Preparer le budget", 0, 1, types(0), 0, Task.StatusType.InProgress,
+                                  Date.Today.AddDays(-10), Date.Today.AddDays(30), Date.MinValue, "", Date.MinValue, 0)
+            group.Save(session)
+            Dim late As New Task(folder.IdConvention, "Chiffrer", "Chiffrer les depenses", group.ID, 1, types(1), 0, Task.StatusType.InProgress,
+                                 Date.Today.AddDays(-10), Date.Today.AddDays(-1), Date.MinValue, "", Date.MinValue, 0) With {.GroupTask = group.ID}
+            late.Save(session)
+
+            Dim found As SortableBindingList(Of Task) = Task.GetLateTasksListBy(session, folder.IdConvention, -1, New List(Of Integer), Date.MinValue, Date.MinValue, Date.MinValue, Date.MinValue, Date.MinValue, Date.MinValue, New List(Of Long),
+                                                                                "", "", "", "", "", "", False, "tester", "", 1, 0, Date.Today, False, False)
+            Assert.Equal("Budget annuel", found.Single(Function(t) t.ID = late.ID).GroupTaskTitre)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Reports, external links and diffusion.</summary>

@@ -2325,7 +2325,7 @@ Public Class OracleTaskDAL
         objTask.TaskLLevel = objTaskType.LLevel
         If objTask.GroupTask > 0 Then
             ' FetchTask either returns the group task or throws when its row is missing.
-            Dim tskgroup As Task = Me.FetchTask(objTask.GroupTask, isAdmin, currentUser, True, taskNumberActivate, False)
+            Dim tskgroup As Task = Me.FetchTask(objTask.GroupTask, True, currentUser, isAdmin, taskNumberActivate, False)
             If tskgroup IsNot Nothing Then
                 ' Tasks below level 1 whose group is Accomplie are hidden unless completed
                 ' statuses were requested.
