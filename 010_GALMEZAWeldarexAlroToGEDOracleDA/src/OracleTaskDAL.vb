@@ -2482,7 +2482,7 @@ Public Class OracleTaskDAL
         objTask.TitleTaskType = objTaskType.Titre
         objTask.TaskLLevel = objTaskType.LLevel
         If objTask.GroupTask > 0 Then
-            Dim tskgroup As Task = Me.FetchTask(objTask.GroupTask, isAdmin, currentUser, True, taskNumberActivate, False)
+            Dim tskgroup As Task = Me.FetchTask(objTask.GroupTask, True, currentUser, isAdmin, taskNumberActivate, False)
             If tskgroup IsNot Nothing Then
                 If objTask.TaskLLevel <> 1 Then
                     If tskgroup.Status = Task.StatusType.Completed AndAlso Not hasCompletedStatus Then
