@@ -349,7 +349,7 @@ Namespace Form
                 cmdToExecute = OracleCommon.CreateOracleTextCommand(sqlQuery, DataSourceConnection)
                 Session.BindToTransaction(cmdToExecute)
 
-                OracleCommon.AddParamToCommand(cmdToExecute, "IDCONVENTION", OracleDbType.Int64, IdConvention)
+                If IdConvention > 0 Then OracleCommon.AddParamToCommand(cmdToExecute, "IDCONVENTION", OracleDbType.Int64, IdConvention)
                 OracleCommon.AddParamToCommand(cmdToExecute, "IDUSER", OracleDbType.Int64, IdUser)
                 oraReader = cmdToExecute.ExecuteReader
                 If oraReader.HasRows Then
