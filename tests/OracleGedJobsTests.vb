@@ -183,4 +183,15 @@ Public Class OracleGedJobsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub DocumentModel_ListedOnlyForItsOwnRepository()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Gabarits")
+            Dim dal = CType(Factory.GetDAL(session, "ModelDocument"), GALMEZA.Weldarex.AlroTo.GED.DAL.IModelDocumentDAL)
+            Dim model As ModelDocument = dal.Save(New ModelDocument With {.Title = "Lettre type", .IDObject = folder.ID})
+            Assert.Contains(dal.GetAll(folder.IdConvention), Function(m) m.Id = model.Id)
+            Assert.DoesNotContain(dal.GetAll(NewConvention(session)), Function(m) m.Id = model.Id)
+        End Using
+    End Sub
+
 End Class

@@ -280,9 +280,11 @@ Public Class OracleModelDocumentDAL : Inherits BaseDAL : Implements IModelDocume
         Dim dataSourceCmd As OracleCommand = Nothing
 
         Try
-            dataSourceCmd = OracleCommon.CreateOracleTextCommand(SQL_SELECT, Me.DataSourceConnection)
+            dataSourceCmd = OracleCommon.CreateOracleTextCommand(SQL_SELECT & " WHERE OBJET.IDCONVENTION = :idConvention", Me.DataSourceConnection)
 
             Session.BindToTransaction(dataSourceCmd)
+
+            OracleCommon.AddParamToCommand(dataSourceCmd, "idConvention", OracleDbType.Int64, idConvention)
 
             dataReader = dataSourceCmd.ExecuteReader()
 
