@@ -211,11 +211,13 @@ Public Class MssqlModelDocumentDAL
 
         Try
 
-            ' No WHERE clause is added: every model linked to an OBJET row with SUPPRIME = 'N'
-            ' is returned.
-            objCommand = MssqlCommun.CreateMssqlTextCommand(SQL_SELECT, DataSourceConnection)
+            ' Every model of the convention linked to an OBJET row with SUPPRIME = 'N' is
+            ' returned.
+            objCommand = MssqlCommun.CreateMssqlTextCommand(SQL_SELECT & " WHERE OBJET.IDCONVENTION = @idConvention", DataSourceConnection)
 
             Session.BindToTransaction(objCommand)
+
+            MssqlCommun.AddParamToCommand(objCommand, "idConvention", SqlDbType.BigInt, idConvention)
 
             objReader = objCommand.ExecuteReader()
 
