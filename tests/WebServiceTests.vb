@@ -601,4 +601,28 @@ Public Class WebServiceInProcessTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub GetObjectPropertiesAndMetadatas_refuses_a_user_who_may_not_read_the_object()
+        Dim other As String = ServiceSeed.NewKey("h013.autre")
+        Assert.Equal(0L, m_service.CreateNewUser("Autre", "H013", other, other & "@example.org", ServiceSeed.Password))
+        Dim folder As Long
+        Dim principal As Security.Principal.IPrincipal = Threading.Thread.CurrentPrincipal
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            ' A repository whose objects are secured by their ACL; its root folder belongs to the test user.
+            Threading.Thread.CurrentPrincipal = New Security.Principal.GenericPrincipal(New Security.Principal.GenericIdentity(ServiceSeed.UserName), New String() {})
+            Dim command As New GALMEZA.Weldarex.AlroTo.GED.Command.AjouterConventionCommand(ServiceSeed.NewKey("H013A"), "ACL", ServiceSeed.NewKey("H013A"), 5, ServiceSeed.UserName, session, "0", 30, 1, "0")
+            command.Executer()
+            Dim params As GALMEZA.Weldarex.AlroTo.GED.DAL.Parametres = GALMEZA.Weldarex.AlroTo.GED.DAL.Parametres.GetParameters(session, command.IdConvention)
+            params.IsGenSecurOnObject = True
+            Call New GALMEZA.Weldarex.AlroTo.GED.DAL.ParametresContexte(session).MettreAJourUnParametre(params)
+            folder = Convention.GetConvention(command.IdConvention, session).DossierId
+        End Using
+        Threading.Thread.CurrentPrincipal = principal
+        Dim description As String = Nothing
+
+        Assert.Equal(1, m_service.GetObjectPropertiesAndMetadatas(folder, ServiceSeed.UserName, description, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, False, Nothing, Nothing, Nothing, Nothing, False))
+        Assert.Equal(-8, m_service.GetObjectPropertiesAndMetadatas(folder, other, description, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, False, Nothing, Nothing, Nothing, Nothing, False))
+        Assert.Equal(String.Empty, description)
+    End Sub
+
 End Class

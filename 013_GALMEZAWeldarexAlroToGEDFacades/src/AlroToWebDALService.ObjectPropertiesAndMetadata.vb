@@ -80,6 +80,9 @@ Partial Public Class AlroToWebDALService
                 If returnValue = 1 Then
 
                     newGEDObjet = ObjetSysteme.GetObjet(objectID, session)
+                    If Not Me.GetAlrotoPrincipal(alrotoUserName, Convention.GetConvention(newGEDObjet.IdConvention, session), session).HasPermissions(GALMEZA.Weldarex.AlroTo.Commun.ACL.PermissionType.LECTURE, newGEDObjet, True) Then
+                        Return -8
+                    End If
                     With newGEDObjet
 
                         description = .description
