@@ -230,4 +230,17 @@ Public Class OracleBackendTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Permissions_RecursiveEntriesOfAChildWhoseParentAclWasDestroyed_AreTheChildsOwn()
+        Dim manager As DACLManager = DACLManager.GetInstance()
+        Using session As DALSession = m_factory.OpenSession()
+            Dim parent As SecuredObject = NewSecuredObject(session, "alice")
+            Dim child As SecuredObject = NewSecuredObject(session, "carl", parent)
+            manager.DeleteACL(session, parent.Sid)
+
+            Dim entries As ACEList = manager.GetACElist(session, child.Sid, parent.Sid, True)
+            Assert.Equal({"carl"}, entries.Select(Function(a) a.Identite).ToArray())
+        End Using
+    End Sub
+
 End Class

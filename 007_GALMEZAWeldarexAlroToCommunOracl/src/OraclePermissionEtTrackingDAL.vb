@@ -370,15 +370,17 @@ Partial Public Class OraclePermissionDAL
             End While
 
             ' Ancestors are walked only when recursivePermission is True, and an empty or Nothing
-            ' sidParent ends the walk. The parent row must exist, because its SID and SIDParent
-            ' are read from what FetchACL returns.
+            ' sidParent ends the walk, as does a parent row that no longer exists (FetchACL
+            ' returns Nothing), since its SID and SIDParent are read from what FetchACL returns.
             If recursivePermission AndAlso Not String.IsNullOrEmpty(sidParent) Then
                 Dim aclParent As ACL.ACL = FetchACL(sidParent)
                 ' level is shared ByRef across the recursion. The ACL's own entries get 0, its
                 ' parent's get 1 and its grandparent's get 2, so after walking two ancestors the
                 ' caller's level holds 2.
-                level += 1
-                FetchACElist(aclParent.SID, aclParent.SIDParent, recursivePermission, listeACE, level)
+                If aclParent IsNot Nothing Then
+                    level += 1
+                    FetchACElist(aclParent.SID, aclParent.SIDParent, recursivePermission, listeACE, level)
+                End If
             End If
 
 
