@@ -313,14 +313,17 @@ Public Class MssqlPermissionDAL
                 ACElist.Add(GetACEFromDataReader(reader, level))
             End While
 
-            ' The walk ends when sidParent is Nothing or an empty string.
+            ' The walk ends when sidParent is Nothing or an empty string, or when the parent
+            ' ACL row no longer exists (FetchACL returns Nothing).
             If recursivePermission AndAlso Not String.IsNullOrEmpty(sidParent) Then
                 ' FetchACL is called here with recursion off, so it loads only the parent's
                 ' own entries into the parent object. Of that result, only SID and SIDParent
                 ' are used to go on walking.
                 Dim ParentACL As ACL.ACL = Me.FetchACL(sidParent)
-                level = level + 1
-                Me.FetchACElist(ParentACL.SID, ParentACL.SIDParent, recursivePermission, ACElist, level)
+                If ParentACL IsNot Nothing Then
+                    level = level + 1
+                    Me.FetchACElist(ParentACL.SID, ParentACL.SIDParent, recursivePermission, ACElist, level)
+                End If
             End If
         Catch ex As Exception
             m_logger.Error("erreur lors de la lecture d'un ACEList: ", ex)
