@@ -216,4 +216,19 @@ Public Class OfficePropertiesTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub GetAvailableOfficeProperty_LeavesTheThreadCulturesAsTheyWere()
+        Dim ui = Thread.CurrentThread.CurrentUICulture, culture = Thread.CurrentThread.CurrentCulture
+        Try
+            Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo("en-US")
+            Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+            Assert.Equal("Auteur", AvailableOfficeProperty.GetAvailableOfficeProperty("Author").DisplayName)
+            Assert.Equal("en-US", Thread.CurrentThread.CurrentUICulture.Name)
+            Assert.Equal("en-US", Thread.CurrentThread.CurrentCulture.Name)
+        Finally
+            Thread.CurrentThread.CurrentUICulture = ui
+            Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
 End Class

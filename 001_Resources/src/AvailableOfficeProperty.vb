@@ -79,10 +79,8 @@ Public Class AvailableOfficeProperty
     Public Shared Function GetAvailableOfficeProperty(name As String) As AvailableOfficeProperty
         Dim Culture As String = "Fr"
 
-        ' Both cultures of the calling thread are switched to French and never restored, so later
-        ' formatting and resource lookups on that thread stay French.
-        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(Culture)
-        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(Culture)
+        ' The resources are read in French; the calling thread's cultures are left as they are.
+        Dim resourceCulture As New System.Globalization.CultureInfo(Culture)
 
         Dim ResourceDescription = My.Resources.AvailableOfficePropertyDescription.ResourceManager
         Dim ResourceType = My.Resources.AvailableOfficePropertyType.ResourceManager
@@ -90,9 +88,9 @@ Public Class AvailableOfficeProperty
 
         Return New AvailableOfficeProperty() With {
             .Name = name,
-            .DisplayName = ResourceDisplayName.GetString(name),
-            .Description = ResourceDescription.GetString(name),
-            .Type = ResourceType.GetString(name)
+            .DisplayName = ResourceDisplayName.GetString(name, resourceCulture),
+            .Description = ResourceDescription.GetString(name, resourceCulture),
+            .Type = ResourceType.GetString(name, resourceCulture)
         }
 
     End Function
