@@ -13,14 +13,11 @@ Public Class AvailablePdfProperty
     Public Property Description() As String
 
     ''' <summary>
-    ''' Sets the calling thread's UI culture and culture to French and leaves them set after return.
-    ''' Later formatting and resource lookups on this thread therefore use French.
+    ''' Reads the display name in French; the calling thread's cultures are left as they are.
     ''' </summary>
     Public Shared Function GetAvailableOfficeProperty(name As String) As String
         Dim Lang = "Fr"
-        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(Lang)
-        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(Lang)
-        Return My.Resources.PdfPropertiesParameter.ResourceManager.GetString(name)
+        Return My.Resources.PdfPropertiesParameter.ResourceManager.GetString(name, New System.Globalization.CultureInfo(Lang))
 
     End Function
 End Class
