@@ -1124,6 +1124,19 @@ Public Class GedSecurityDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Group_RenamedIsSavedAndItsNewNameLogged()
+        Using session As DALSession = Factory.OpenSession()
+            Dim group As New Groupe With {.Nom = NewCode("Archivistes "), .Description = "Archivistes"}
+            group.Save(session, New ProfileUserHistoUtils(), True, True)
+            group.Nom = NewCode("Archives ")
+            Dim histo As New ProfileUserHistoUtils()
+            group.Save(session, histo, True, True)
+            Assert.Equal(group.Nom, Groupe.GetGroupeSimple(group.Id, session).Nom)
+            Assert.Contains(histo.historiqueList, Function(h) h.ColumnValue = group.Nom)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Work: tasks and their models, council sessions, dynamic forms.</summary>

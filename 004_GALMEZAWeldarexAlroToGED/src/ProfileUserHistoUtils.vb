@@ -1489,7 +1489,7 @@ Public Class ProfileUserHistoUtils
     End Sub
 
     ''' <summary>
-    ''' The stored group is fetched by newGroupe.Nom. If it is not found, the first comparison
+    ''' The stored group is fetched by newGroupe.Id. If it is not found, the first comparison
     ''' throws. Name, description, type and shared folder are logged only when they differ. The
     ''' flags are logged on every call.
     ''' </summary>
@@ -1499,7 +1499,7 @@ Public Class ProfileUserHistoUtils
             historiqueList = New HistoryList()
         End If
 
-        Dim oldGroupe As Groupe = Groupe.GetGroup(newGroupe.Nom, objSession)
+        Dim oldGroupe As Groupe = Groupe.GetGroupeSimple(newGroupe.Id, objSession)
 
         Dim objHisto As New History()
 
