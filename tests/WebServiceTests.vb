@@ -538,6 +538,32 @@ Public Class WebServiceInProcessTests
     End Sub
 
     <Fact>
+    Public Sub AddNewFileWithSecurity_stores_a_primary_copy_as_digital_when_its_rule_has_a_digital_active_delay()
+        Dim rule As New RegleConservation With {.Code = ServiceSeed.NewKey("RN"), .Titre = "Numerique", .IdConvention = ServiceSeed.ConventionId}
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            ServiceSeed.Execute(session, "INSERT INTO DELAISCONSERVATION (CODE, DESCRIPTION, IDCONVENTION, TYPEDELAIS, CREELE, CREEPAR) VALUES ('2', '2', :conv, :t, SYSDATE, :usr)",
+                                "conv", ServiceSeed.ConventionId, "t", CInt(DelaisType.ANNEES), "usr", ServiceSeed.UserName)
+            rule.ExemplaireNumeriquePrimaire.IDDelaisActif = ServiceSeed.Scalar(session, "SELECT MAX(ID) FROM DELAISCONSERVATION")
+            rule.Save(session)
+            ServiceSeed.Execute(session, "UPDATE PGDOC_PARAMETRES SET MANAGE_NUMERIC_COPY = '1' WHERE IDCONVENTION = :conv", "conv", ServiceSeed.ConventionId)
+        End Using
+        Dim id As Long
+        Try
+            id = m_service.AddNewFileWithSecurity(ServiceSeed.UserName, ServiceSeed.ConventionId, ServiceSeed.NewFolder(m_service), "note.txt", "numerique", "text/plain",
+                                                  Text.Encoding.UTF8.GetBytes("contenu"), String.Empty, rule.Code, String.Empty, String.Empty, "A", "P", False, "note")
+        Finally
+            Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+                ServiceSeed.Execute(session, "UPDATE PGDOC_PARAMETRES SET MANAGE_NUMERIC_COPY = '0' WHERE IDCONVENTION = :conv", "conv", ServiceSeed.ConventionId)
+            End Using
+        End Try
+
+        Assert.True(id > 0)
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Assert.Equal(ExemplaireTypes.PRIMAIRE_NUMERIQUE, Fichier.GetFichier(id, session).CalendrierConservation.TypeExemplaire)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub UpdateFilePropertiesAndMetadataFileTitle2_updates_metadata_sent_in_another_order()
         Dim file As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
         Dim names As New List(Of String)

@@ -176,8 +176,9 @@ Partial Public Class AlroToWebDALService
                                     Else
                                         .TypeExemplaire = ExemplaireTypes.PRIMAIRE
                                     End If
+                                Else
+                                    .TypeExemplaire = ExemplaireTypes.PRIMAIRE
                                 End If
-                                .TypeExemplaire = ExemplaireTypes.PRIMAIRE
 
                             ElseIf copy.ToUpper = "S" Then ' Sommaire
                                 If currentConvention.Params.ManageNumericCopy Then
