@@ -538,6 +538,11 @@ Public Class WebServiceInProcessTests
     End Sub
 
     <Fact>
+    Public Sub UpdateObjectsRule_accepts_the_no_rule_code()
+        Assert.Equal(1, m_service.UpdateObjectsRule({ServiceSeed.NewFolder(m_service)}, ServiceSeed.UserName, "Aucune", CInt(ServiceSeed.ConventionId)))
+    End Sub
+
+    <Fact>
     Public Sub AddNewFileWithSecurity_stores_a_primary_copy_as_digital_when_its_rule_has_a_digital_active_delay()
         Dim rule As New RegleConservation With {.Code = ServiceSeed.NewKey("RN"), .Titre = "Numerique", .IdConvention = ServiceSeed.ConventionId}
         Using session As DALSession = GEDEntite.DALFactory.OpenSession()

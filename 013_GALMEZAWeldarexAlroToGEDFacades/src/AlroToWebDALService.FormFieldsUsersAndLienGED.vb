@@ -282,7 +282,7 @@ Partial Public Class AlroToWebDALService
                         End Try
 
                         If returnCode = 1 Then
-                            If ValidateIfCodeClassForRule(objSession, objRegleConservation.ID, objList.CalendrierConservation.CalendrierCodeClassification.ListeRegleConservation) Then
+                            If regleID = 0 OrElse ValidateIfCodeClassForRule(objSession, objRegleConservation.ID, objList.CalendrierConservation.CalendrierCodeClassification.ListeRegleConservation) Then
                                 objsList.Add(objList)
                             Else
                                 returnCode = -4
