@@ -279,6 +279,18 @@ Public Class FacadesTests
     End Sub
 
     <Fact>
+    Public Sub DynamicFormFacade_Save_reports_a_form_whose_file_cannot_be_updated()
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim convention As Convention = Convention.GetConvention(ServiceSeed.ConventionId, session)
+            Dim user As New AlrotoPrincipal(New Security.Principal.GenericPrincipal(New Security.Principal.GenericIdentity(ServiceSeed.UserName), New String() {}), convention)
+            ' No file stands under the form's id, so its file cannot be updated.
+            Dim form As New GALMEZA.Weldarex.AlroTo.GED.Form.DynamicForm With {.Id = 987654321, .TitleModelForm = "Formulaire", .TitleItem = "Formulaire"}
+
+            Assert.Throws(Of DALException)(Sub() Call New DynamicFormFacade().Save(form, convention, user, session, New IO.MemoryStream(Text.Encoding.UTF8.GetBytes("modele"))))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ModelTemplateFacade_ModelExists_finds_a_stored_template()
         Using session As DALSession = GEDEntite.DALFactory.OpenSession()
             ServiceSeed.Execute(session, "INSERT INTO CSP_MODEL_TEMPLATE (MODELTITLE, TYPETEMPLATE, CREELE, CREEPAR) VALUES (:t, 1, SYSDATE, :usr)", "t", ServiceSeed.NewKey("Modele"), "usr", ServiceSeed.UserName)

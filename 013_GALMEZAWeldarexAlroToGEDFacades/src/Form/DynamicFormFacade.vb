@@ -246,8 +246,10 @@ Namespace Form
                         session.CommitTransaction()
                     Catch ex1 As DossierGIDUnitAdmException
                         If session.TransactionState = DALSession.TransactionStates.InTransaction Then session.RollbackTransaction()
+                        Throw ex1
                     Catch ex2 As Exception
                         If session.TransactionState = DALSession.TransactionStates.InTransaction Then session.RollbackTransaction()
+                        Throw ex2
                     End Try
                 End Using
             Catch ex As Exception
