@@ -484,6 +484,19 @@ Public Class FacadesTests
     End Sub
 
     <Fact>
+    Public Sub ScheduleManagement_SaveScheduleObject_reports_an_agenda_it_could_not_store()
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            Dim convention As Convention = Convention.GetConvention(ServiceSeed.ConventionId, session)
+            Dim user As New AlrotoPrincipal(New Security.Principal.GenericPrincipal(New Security.Principal.GenericIdentity(ServiceSeed.UserName), New String() {}), convention)
+            ' A content stream that can no longer be read: the document cannot be created.
+            Dim content As New IO.MemoryStream(Text.Encoding.UTF8.GetBytes("ordre du jour"))
+            content.Close()
+
+            Assert.Throws(Of DALException)(Sub() Call New ScheduleManagement().SaveScheduleObject(CInt(ServiceSeed.NewFolder(m_service)), "Ordre du jour", "Seance", session, convention, content, user, "Fr-CA"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ReportCustomfacade_GetAll_returns_the_custom_reports_of_one_generator_type()
         Dim title As String = ServiceSeed.NewKey("Perso")
         Using session As DALSession = GEDEntite.DALFactory.OpenSession()
