@@ -278,10 +278,12 @@ Namespace Form
                         If session.TransactionState = Commun.DAL.DALSession.TransactionStates.InTransaction Then
                             session.RollbackTransaction()
                         End If
+                        Throw
                     Catch ex As Exception
                         If session.TransactionState = Commun.DAL.DALSession.TransactionStates.InTransaction Then
                             session.RollbackTransaction()
                         End If
+                        Throw
                     End Try
 
                 End Using
