@@ -737,6 +737,9 @@ Namespace Council
 
                         objCouncilSession.MembersListPresent = New SortableBindingList(Of Councillor)
                         objCouncilSession.MembersListAbsent = New SortableBindingList(Of Councillor)
+                        item.MembersListFor = New SortableBindingList(Of Councillor)
+                        item.MembersListAgainst = New SortableBindingList(Of Councillor)
+                        item.MembersListAbstention = New SortableBindingList(Of Councillor)
                         ' Attendance for an item comes from its votes when any exist. Otherwise
                         ' the session-wide present and absent lists are used.
                         item.LstItemVote = objItemVoteDal.GetAllByCouncilItem(item.Id)
@@ -845,6 +848,9 @@ Namespace Council
 
                                 objCouncilSession.MembersListPresent = New SortableBindingList(Of Councillor)
                                 objCouncilSession.MembersListAbsent = New SortableBindingList(Of Councillor)
+                                item.MembersListFor = New SortableBindingList(Of Councillor)
+                                item.MembersListAgainst = New SortableBindingList(Of Councillor)
+                                item.MembersListAbstention = New SortableBindingList(Of Councillor)
 
                                 item.LstItemVote = objItemVoteDal.GetAllByCouncilItem(item.Id)
 
