@@ -385,6 +385,15 @@ Partial Public Class MssqlDossierPhysiqueReportEntityDAL
 
         End If
 
+        'Ajout du test sur le critère date délibération
+        If deDateDeliberation <> "TOUS" And aDateDeliberation <> "TOUS" Then
+
+            l_oSqlCmd.CommandText &= " AND GED_INSTANCEMETADONNEE5.VALEURE BETWEEN @deDateDeliberation AND @aDateDeliberation "
+            mssqlCommun.AddParamToCommand(l_oSqlCmd, "deDateDeliberation", SqlDbType.VarChar, deDateDeliberation)
+            mssqlCommun.AddParamToCommand(l_oSqlCmd, "aDateDeliberation", SqlDbType.VarChar, aDateDeliberation)
+
+        End If
+
         'Ajout du test sur le critère identificateur
         If deIdentificateur <> "TOUS" And aIdentificateur <> "TOUS" Then
 
