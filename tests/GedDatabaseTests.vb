@@ -732,6 +732,30 @@ Public Class GedPhysicalArchivesDbTests
     End Sub
 
     <Fact>
+    Public Sub DeliberationReport_OnlyFoldersInTheDateRange()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim convention As Convention = Convention.GetConvention(idConvention, session)
+            Dim unit As New UniteAdministrative With {.Code = NewCode("UA"), .Description = "Greffe", .Convention = convention}
+            unit.Save(session)
+            For Each day As String In {"2023-01-10", "2023-06-10"}
+                Dim folder As New DossierPhysique With {.Titre = day, .IdConvention = idConvention, .IDParent = convention.DossierId,
+                    .CalendrierConservation = NewCalendar(session, idConvention), .IdUniteAdministrative = unit.Id}
+                folder.Save(session)
+                Using command As IDbCommand = session.Connection.CreateCommand()
+                    session.BindToTransaction(command)
+                    command.CommandText = "INSERT INTO GED_INSTANCEMETADONNEE (IDOBJETPROPRIETAIRE, TITRE, VALEURE) SELECT " & folder.ID & ", 'T', 'DEL' FROM DUAL UNION ALL SELECT " & folder.ID & ", 'Cote', 'C-1' FROM DUAL UNION ALL SELECT " & folder.ID & ", 'Avis', 'Favorable' FROM DUAL UNION ALL SELECT " &
+                        folder.ID & ", 'Descripteur', 'Budget' FROM DUAL UNION ALL SELECT " & folder.ID & ", 'Identificateur', 'D-1' FROM DUAL UNION ALL SELECT " & folder.ID & ", 'DateDélibération', '" & day & "' FROM DUAL"
+                    command.ExecuteNonQuery()
+                End Using
+            Next
+            Dim rows As List(Of DossierPhysiqueReportEntity) = DossierPhysiqueReportEntity.GetDossiersDeliberationProcesVerbaux(session, idConvention, "TOUS", "TOUS", "TOUS", "TOUS", "TOUS", "TOUS", "TOUS", "TOUS",
+                "2023-01-01", "2023-03-31", "TOUS", "TOUS", 1)
+            Assert.Equal(New Date(2023, 1, 10), rows.Single().DateDeliberation.Value)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TransferSlip_EachBoxIsPaddedToWholePages()
         Using session As DALSession = Factory.OpenSession()
             Dim idConvention As Long = NewConvention(session)

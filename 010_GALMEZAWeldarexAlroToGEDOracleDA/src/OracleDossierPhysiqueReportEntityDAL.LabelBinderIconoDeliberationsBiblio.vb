@@ -352,6 +352,12 @@ Partial Public Class OracleDossierPhysiqueReportEntityDAL
             OracleCommon.AddParamToCommand(tmpcomm, "aDescripteur", OracleDbType.Varchar2, aDescripteur)
         End If
 
+        If (deDateDeliberation <> "TOUS") And (aDateDeliberation <> "TOUS") Then
+            tmpcomm.CommandText &= " AND GED_INSTANCEMETADONNEE5.VALEURE BETWEEN :deDateDeliberation AND :aDateDeliberation "
+            OracleCommon.AddParamToCommand(tmpcomm, "deDateDeliberation", OracleDbType.Varchar2, deDateDeliberation)
+            OracleCommon.AddParamToCommand(tmpcomm, "aDateDeliberation", OracleDbType.Varchar2, aDateDeliberation)
+        End If
+
         If (deIdentificateur <> "TOUS") And (aIdentificateur <> "TOUS") Then
             tmpcomm.CommandText &= " AND UPPER(GED_INSTANCEMETADONNEE4.VALEURE) BETWEEN UPPER(:deIdentificateur) AND UPPER(:aIdentificateur) "
             OracleCommon.AddParamToCommand(tmpcomm, "deIdentificateur", OracleDbType.Varchar2, deIdentificateur)
