@@ -1692,6 +1692,16 @@ Public Class GedObjectModelDbTests
     End Sub
 
     <Fact>
+    Public Sub SubdivisionGroupContext_ReleasesTheSessionItOpenedOnDispose()
+        Factory.CloseSession()
+        Dim session As DALSession = Factory.OpenSession()
+        Dim connection As IDbConnection = session.Connection
+        Call New SubdGroupContexte().Dispose()
+        session.Dispose()
+        Assert.Equal(ConnectionState.Closed, connection.State)
+    End Sub
+
+    <Fact>
     Public Sub Subdivision_ListedByASearchTypeWithAnEmptyText()
         Using session As DALSession = Factory.OpenSession()
             Dim idConvention As Long = NewConvention(session)

@@ -1,8 +1,8 @@
 Imports GALMEZA.Weldarex.AlroTo.Commun.DAL
 
 ''' <summary>
-''' Context over the subdivision group DAL. Dispose does not dispose the session, so whoever
-''' opened the session remains responsible for it.
+''' Context over the subdivision group DAL. Dispose releases only the session the parameterless
+''' constructor opened; a session passed in remains the caller's responsibility.
 ''' </summary>
 Public Class SubdGroupContexte
   Implements IDisposable
@@ -11,19 +11,21 @@ Public Class SubdGroupContexte
 
   Private m_oSession As Commun.DAL.DALSession
   Private m_iSubdGroup As Weldarex.AlroTo.GED.DAL.ISubdGroupeDAL
+  Private m_autoDetruit As Boolean = False
 
 #End Region
 
 #Region "Construteur"
 
   ''' <summary>
-  ''' This constructor opens its own session, and that session is not released by Dispose.
+  ''' This constructor opens its own session, and Dispose releases it.
   ''' </summary>
   Public Sub New()
     Dim dalFactory As Commun.DAL.DALFactory = Commun.DAL.DALFactory.GetInstance
     Dim oDalSession As Commun.DAL.DALSession = dalFactory.OpenSession()
     Dim iSubdGroup As DAL.ISubdGroupeDAL = CType((dalFactory.GetDAL(oDalSession, "subdGroupe")), DAL.ISubdGroupeDAL)
     Me.Init(oDalSession, iSubdGroup)
+    m_autoDetruit = True
   End Sub
 
   Public Sub New(ByVal oDalSession As Commun.DAL.DALSession)
@@ -110,9 +112,14 @@ Public Class SubdGroupContexte
 #End Region
 
   ''' <summary>
-  ''' The session is left open here.
+  ''' Releases the session opened by the parameterless constructor, once; a session passed in is
+  ''' left open.
   ''' </summary>
   Public Sub Dispose() Implements IDisposable.Dispose
+    If m_autoDetruit Then
+      m_autoDetruit = False
+      m_oSession.Dispose()
+    End If
     GC.SuppressFinalize(Me)
   End Sub
 
