@@ -553,6 +553,17 @@ Public Class GedRetentionDbTests
     End Sub
 
     <Fact>
+    Public Sub RetentionRule_CreationLeavesNoHolderOnTheSession()
+        Factory.CloseSession()
+        Dim session As DALSession = Factory.OpenSession()
+        Dim connection As IDbConnection = session.Connection
+        Dim rule As New RegleConservation With {.Code = NewCode("R"), .Titre = "Contrats", .IdConvention = NewConvention(session)}
+        rule.Save(session)
+        session.Dispose()
+        Assert.Equal(ConnectionState.Closed, connection.State)
+    End Sub
+
+    <Fact>
     Public Sub RetentionRule_ModifiedAndSavedTwiceRecordsEachChangeOnce()
         Using session As DALSession = Factory.OpenSession()
             Dim rule As RegleConservation = RegleConservation.GetRegleConservation(NewCalendar(session, NewConvention(session)).CalendrierRegleConservation.ID, session)

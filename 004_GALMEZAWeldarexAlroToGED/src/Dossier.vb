@@ -876,7 +876,7 @@ Public Class Dossier
                 Me.CalendrierConservation.IDSubdivisionUniforme = 0
                 Me.CalendrierConservation.IDSubdivisionSpecifique = 0
             End If
-            Dim UniteAdmGroupeCtxt = New UniteAdmGroupeContexte
+            Dim UniteAdmGroupeCtxt = New UniteAdmGroupeContexte(objSession)
             ' The copy type from before the paste is kept unless the folder's unit belongs to the
             ' first unit group returned for the rule. Any further groups are not checked.
             Dim unitAdmGroupList As UniteAdmGroupeList = UniteAdmGroupeCtxt.ObtenirListeAdmGroupeSelon(Me.CalendrierConservation.CalendrierRegleConservation.ID)
@@ -1045,7 +1045,7 @@ Public Class Dossier
                 If Not ConserverClassification Then
                     .CalendrierConservation.NumeroSequence = String.Empty
                 End If
-                Dim UniteAdmGroupeCtxt = New UniteAdmGroupeContexte
+                Dim UniteAdmGroupeCtxt = New UniteAdmGroupeContexte(objSession)
                 Dim unitAdmGroupList As UniteAdmGroupeList = UniteAdmGroupeCtxt.ObtenirListeAdmGroupeSelon(.CalendrierConservation.CalendrierRegleConservation.ID)
                 If unitAdmGroupList.Count = 0 Then
                     .CalendrierConservation.TypeExemplaire = calendarExTypes

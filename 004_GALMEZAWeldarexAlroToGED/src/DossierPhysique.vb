@@ -808,7 +808,7 @@ Public Class DossierPhysique
         End If
 
         '  Gestion type exemplaire différent dans 2 unité admin
-        Dim unitAdmGrContext As New UniteAdmGroupeContexte
+        Dim unitAdmGrContext As New UniteAdmGroupeContexte(objSession)
         ' If the rule has no unit groups, the source exemplaire type is kept. Otherwise it is kept
         ' only when the new unit is not in the first group; inside that group, the pasted type
         ' stays.
@@ -1076,7 +1076,7 @@ Public Class DossierPhysique
             End If
 
             ' Gestion type exemplaire différent dans 2 unité admin
-            Dim unitAdmGrContext As New UniteAdmGroupeContexte
+            Dim unitAdmGrContext As New UniteAdmGroupeContexte(objSession)
             ' The same exemplaire-type rule applies as in Deplacer, tested against the clone's
             ' administrative unit.
             Dim unitAdmGrListe As UniteAdmGroupeList = unitAdmGrContext.ObtenirListeAdmGroupeSelon(.CalendrierConservation.CalendrierRegleConservation.ID)

@@ -634,7 +634,7 @@ Public Class Email
             End If
 
             ' Vérifier si le document dispose d'un type d'exemplaire original ET que son unité administrative appartient à l'unité administrative produisante c'est à dire au calendrier de conservation
-            Dim uaContext As New UniteAdmGroupeContexte()
+            Dim uaContext As New UniteAdmGroupeContexte(objSession)
             Dim uaGroupes As UniteAdmGroupeList
             uaGroupes = uaContext.ObtenirListeAdmGroupeSelon(newCalendar.CalendrierRegleConservation.ID)
 
@@ -800,7 +800,7 @@ Public Class Email
         End If
 
         ' Vérifier si le document dispose d'un type d'exemplaire original ET que son unité administrative appartient à l'unité administrative produisante c'est à dire au calendrier de conservation
-        Dim uaContext As New UniteAdmGroupeContexte()
+        Dim uaContext As New UniteAdmGroupeContexte(objSession)
         Dim uaGroupes As UniteAdmGroupeList
         uaGroupes = uaContext.ObtenirListeAdmGroupeSelon(Me.CalendrierConservation.CalendrierRegleConservation.ID)
 

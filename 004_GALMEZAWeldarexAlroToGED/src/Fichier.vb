@@ -1232,7 +1232,7 @@ Public Class Fichier
 
             End If
         End If
-        Dim oUniteAdmGroupeContexte As New UniteAdmGroupeContexte
+        Dim oUniteAdmGroupeContexte As New UniteAdmGroupeContexte(objSession)
         ' Only the first unit group that uses the new retention rule is consulted. The
         ' original copy type is restored when no group uses the rule, or when the document's
         ' unit is not in that group. Otherwise the type set by the paste is kept.
@@ -1443,7 +1443,7 @@ Public Class Fichier
             copieFichier.CalendrierConservation.DateDisposition = dateDisp
         End If
 
-        Dim oUniteAdmGroupeContexte As New UniteAdmGroupeContexte
+        Dim oUniteAdmGroupeContexte As New UniteAdmGroupeContexte(objSession)
         Dim oUniteAdmGroupeList As UniteAdmGroupeList = oUniteAdmGroupeContexte.ObtenirListeAdmGroupeSelon(copieFichier.CalendrierConservation.CalendrierRegleConservation.ID)
 
         If oUniteAdmGroupeList.Count = 0 Then

@@ -1910,9 +1910,7 @@ Public Class RegleConservation : Inherits GALMEZA.Weldarex.AlroTo.Commun.GEDEnti
         historique.ColumnTitle = My.Resources.RegleConservation.SystemeInfo
         listeHistory.Add(historique)
 
-        ' This context is created without the session, whereas the comparison path passes
-        ' objSession to it.
-        Dim uniteAdmGroupeContext As New UniteAdmGroupeContexte()
+        Dim uniteAdmGroupeContext As New UniteAdmGroupeContexte(objSession)
 
         historique = New History()
         ' A GroupeUniteAdmId of zero or below means no holder and is recorded as NA. Otherwise the
