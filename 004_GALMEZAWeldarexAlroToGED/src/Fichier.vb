@@ -1164,7 +1164,7 @@ Public Class Fichier
                             Dim conventionDAO As Convention = Convention.GetConvention(idConventionCopie, objSession)
                             If conventionDAO.Params.ConvIdCSP > 0 AndAlso objParentDest.IDConvention = conventionDAO.Params.ConvIdCSP Then
                                 'vérifier si le code de classification provient du formulaire ou du dossier destination
-                                If DirectCast(DALFactory.GetDAL(objSession, "DynamicFormLink"), IDynamicFormLinkDAL).IsDynamicFormLinkPresent(String.Empty, Me.ID) Then
+                                If DirectCast(DALFactory.GetDAL(objSession, "DynamicFormLink"), IDynamicFormLinkDAL).IsDynamicFormLinkPresent(String.Empty, objFormulaire.ID) Then
                                     Dim formLink As DynamicFormLink = DirectCast(DALFactory.GetDAL(objSession, "DynamicFormLink"), IDynamicFormLinkDAL).Get(objFormulaire.ID)
 
                                     If formLink.CodeClassIdCSP > 0 Then
