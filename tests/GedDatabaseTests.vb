@@ -1594,6 +1594,22 @@ Public Class GedReportsAndLinksDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub RulesDelaysReport_SecondaryCopyRowCarriesTheRuleCode()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim active As New DelaisConservation With {.ConventionId = idConvention, .Code = "2", .Description = "Deux ans", .IsActif = True, .TypeDelais = DelaisType.ANNEES}
+            active.Save(session)
+            Dim rule As New RegleConservation With {.Code = NewCode("R"), .Titre = "Contrats", .IdConvention = idConvention}
+            rule.ExemplaireSecondaire.IDDelaisActif = active.Id
+            rule.Save(session)
+
+            Dim entry As New PlanCollectionRulersReportEntity With {.LstRèglesConservations = New SortableBindingList(Of PlanRulersReportEntity) From {New PlanRulersReportEntity With {.RegleId = rule.ID}}}
+            Dim row As DelaisReglesReportEntity = DelaisReglesReportEntity.GetAllRulesFromCollection(session, New SortableBindingList(Of PlanCollectionRulersReportEntity) From {entry}).Single()
+            Assert.Equal(rule.Code, row.RegleCode)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>The generic object model, locks, subdivisions, media and locations, extraction settings, MFA logins.</summary>

@@ -226,6 +226,7 @@ Public Class DelaisReglesReportEntity
 					'-- On créer son DelaisRegle
 					Dim objNewDelaisRegle As New DelaisReglesReportEntity
 					objNewDelaisRegle.RegleGenericID = _CollectionRule.RegleID
+					objNewDelaisRegle.RegleCode = _RegleNew.Code
 					objNewDelaisRegle.RegleExemplaire = "S"
 					objNewDelaisRegle.RegleSupportsActif = ConcatSupportsCodes(objSession, _RegleNew.ExemplaireSecondaire.IDSupportActif1, _RegleNew.ExemplaireSecondaire.IDSupportActif2, _RegleNew.ExemplaireSecondaire.IDSupportActif3)
 					If (_RegleNew.ExemplaireSecondaire.IDDelaisActif > 0) Then
@@ -263,6 +264,7 @@ Public Class DelaisReglesReportEntity
 					'-- On créer son DelaisRegle
 					Dim objNewDelaisRegle As New DelaisReglesReportEntity
 					objNewDelaisRegle.RegleGenericID = _CollectionRule.RegleID
+					objNewDelaisRegle.RegleCode = _RegleNew.Code
 					objNewDelaisRegle.RegleExemplaire = "PN"
 					objNewDelaisRegle.RegleSupportsActif = ConcatSupportsCodes(objSession, _RegleNew.ExemplaireNumeriquePrimaire.IDSupportActif1, _RegleNew.ExemplaireNumeriquePrimaire.IDSupportActif2, _RegleNew.ExemplaireNumeriquePrimaire.IDSupportActif3)
 					If (_RegleNew.ExemplaireNumeriquePrimaire.IDDelaisActif > 0) Then
@@ -298,6 +300,7 @@ Public Class DelaisReglesReportEntity
 					'-- On créer son DelaisRegle
 					Dim objNewDelaisRegle As New DelaisReglesReportEntity
 					objNewDelaisRegle.RegleGenericID = _CollectionRule.RegleID
+					objNewDelaisRegle.RegleCode = _RegleNew.Code
 					objNewDelaisRegle.RegleExemplaire = "SN"
 					objNewDelaisRegle.RegleSupportsActif = ConcatSupportsCodes(objSession, _RegleNew.ExemplaireNumeriqueSecondaire.IDSupportActif1, _RegleNew.ExemplaireNumeriqueSecondaire.IDSupportActif2, _RegleNew.ExemplaireNumeriqueSecondaire.IDSupportActif3)
 					If (_RegleNew.ExemplaireNumeriqueSecondaire.IDDelaisActif > 0) Then
