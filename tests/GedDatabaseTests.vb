@@ -658,6 +658,16 @@ Public Class GedPhysicalArchivesDbTests
     End Sub
 
     <Fact>
+    Public Sub Container_CreationHistoryRecordsTheCapacityUnderItsOwnTitle()
+        Using session As DALSession = Factory.OpenSession()
+            Dim container As Contenant = NewContainer(session, Convention.GetConvention(NewConvention(session), session), Contenant.ETAT.ACTIF)
+            Dim titles As List(Of String) = History.GetHistoryListByEvenement(container.IdCreatedEvent, session).Cast(Of History)().Select(Function(h) h.ColumnTitle).ToList()
+            Assert.Single(titles, Function(t) t = "Espace disponible")
+            Assert.Contains("Capacité", titles)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Downgrading_ASemiActiveContainerIsDowngraded()
         Using session As DALSession = Factory.OpenSession()
             Dim convention As Convention = Convention.GetConvention(NewConvention(session), session)

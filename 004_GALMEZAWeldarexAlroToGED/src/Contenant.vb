@@ -832,7 +832,7 @@ Public Class Contenant
 
         history = New History
         history.IdColumnName = History.HistoryColumnName.ModificationObjet
-        history.ColumnTitle = My.Resources.Contenant.EspaceDispo
+        history.ColumnTitle = My.Resources.Contenant.Capacite
         history.ColumnValue = Me.Capacite
         m_historiqueCreation.Add(history)
 

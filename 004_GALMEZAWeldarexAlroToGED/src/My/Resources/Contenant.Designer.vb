@@ -56,6 +56,12 @@ Namespace My.Resources
             End Get
         End Property
         
+        Public Shared ReadOnly Property Capacite() As String
+            Get
+                Return ResourceManager.GetString("Capacite", resourceCulture)
+            End Get
+        End Property
+        
         Public Shared ReadOnly Property Confidentiel() As String
             Get
                 Return ResourceManager.GetString("Confidentiel", resourceCulture)
