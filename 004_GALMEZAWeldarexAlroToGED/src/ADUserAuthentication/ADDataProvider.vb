@@ -255,10 +255,10 @@ Public Class ADDataProvider
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function GetCN(ByVal connectionstring As String, ByVal ADChaineARemplacerPourCN As String, ByVal ADChaineTemporaireDeRemplacementPourCN As String, ByVal ADChaineDeReplacementPourCN As String) As String
-        ' Skips "cn=" plus one more character. For example, "...cn= Admins,dc=ex" yields
-        ' "Admins,dc=ex". The match is case-sensitive: without "cn=", IndexOf gives -1 and the cut
-        ' starts at index 3.
-        Dim cn As String = connectionstring.Substring(connectionstring.IndexOf("cn=") + 4)
+        ' Skips "cn=", matched in any case, and the spaces after it. For example, "CN=Admins,dc=ex"
+        ' and "...cn= Admins,dc=ex" both yield "Admins,dc=ex". Without "cn=", IndexOf gives -1 and
+        ' the cut starts at index 2.
+        Dim cn As String = connectionstring.Substring(connectionstring.IndexOf("cn=", StringComparison.OrdinalIgnoreCase) + 3).TrimStart()
 
 
         ' The substitution is applied only when all three strings are given.
