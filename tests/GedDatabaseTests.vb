@@ -763,12 +763,8 @@ Public Class GedPhysicalArchivesDbTests
                 Dim folder As New DossierPhysique With {.Titre = day, .IdConvention = idConvention, .IDParent = convention.DossierId,
                     .CalendrierConservation = NewCalendar(session, idConvention), .IdUniteAdministrative = unit.Id}
                 folder.Save(session)
-                Using command As IDbCommand = session.Connection.CreateCommand()
-                    session.BindToTransaction(command)
-                    command.CommandText = "INSERT INTO GED_INSTANCEMETADONNEE (IDOBJETPROPRIETAIRE, TITRE, VALEURE) SELECT " & folder.ID & ", 'T', 'DEL' FROM DUAL UNION ALL SELECT " & folder.ID & ", 'Cote', 'C-1' FROM DUAL UNION ALL SELECT " & folder.ID & ", 'Avis', 'Favorable' FROM DUAL UNION ALL SELECT " &
-                        folder.ID & ", 'Descripteur', 'Budget' FROM DUAL UNION ALL SELECT " & folder.ID & ", 'Identificateur', 'D-1' FROM DUAL UNION ALL SELECT " & folder.ID & ", 'DateDélibération', '" & day & "' FROM DUAL"
-                    command.ExecuteNonQuery()
-                End Using
+                ServiceSeed.Execute(session, "INSERT INTO GED_INSTANCEMETADONNEE (IDOBJETPROPRIETAIRE, TITRE, VALEURE) SELECT :id, 'T', 'DEL' FROM DUAL UNION ALL SELECT :id, 'Cote', 'C-1' FROM DUAL UNION ALL SELECT :id, 'Avis', 'Favorable' FROM DUAL UNION ALL " &
+                    "SELECT :id, 'Descripteur', 'Budget' FROM DUAL UNION ALL SELECT :id, 'Identificateur', 'D-1' FROM DUAL UNION ALL SELECT :id, 'DateDélibération', :day FROM DUAL", "id", folder.ID, "day", day)
             Next
             Dim rows As List(Of DossierPhysiqueReportEntity) = DossierPhysiqueReportEntity.GetDossiersDeliberationProcesVerbaux(session, idConvention, "TOUS", "TOUS", "TOUS", "TOUS", "TOUS", "TOUS", "TOUS", "TOUS",
                 "2023-01-01", "2023-03-31", "TOUS", "TOUS", 1)
