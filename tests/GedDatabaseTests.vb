@@ -526,6 +526,23 @@ Public Class GedRetentionDbTests
     End Sub
 
     <Fact>
+    Public Sub ClassificationCode_RefusedDeleteKeepsItsChildren()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Plan")
+            Dim plan As Calendrier = NewCalendar(session, folder.IdConvention)
+            Dim parent As CodeClassification = plan.CalendrierCodeClassification
+            Dim child As New CodeClassification With {.Code = NewCode("100-1-"), .Titre = "Dossiers", .IdConvention = folder.IdConvention, .IdCodeClassificationParent = parent.ID}
+            child.Save(session)
+            ' An object classified under the parent: the parent may not be deleted.
+            plan.IdObjet = NewUrl(session, folder, "Classe", "https://example.org/p").ID
+            plan.Save(session)
+            Assert.Throws(Of CodeClassificationValidationException)(Sub() parent.Delete(session))
+            Assert.Equal(child.Code, CodeClassification.GetCodeClassification(session, child.ID).Code)
+            Assert.Equal(DALSession.TransactionStates.NoTransaction, session.TransactionState)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ClassificationCode_ListedByASearchTypeWithAnEmptyText()
         Using session As DALSession = Factory.OpenSession()
             Dim idConvention As Long = NewConvention(session)

@@ -364,38 +364,11 @@ Public Class MssqlCodeClassificationDAL
         Dim message As String = String.Empty
         Dim NomEntiteAssociee As String = String.Empty
         Dim CodeClass As New CodeClassification
-        If (CodeAvecDesEnfants(CodeClassificationId)) Then
-            CodeClass = FetchCodeClassification(CodeClassificationId)
-            Dim listCodeEnfant As CodeClassificationList = FetchEnfantCodeClassificationList(CodeClass.IdConvention, CodeClassificationId)
-            For Each codeE As CodeClassification In listCodeEnfant
-                ' Each recursive call runs its own dependency checks, and when no transaction
-                ' is open it commits its own delete. If a child fails its checks, the throw
-                ' comes out here, and siblings deleted before it stay deleted unless the
-                ' caller opened a transaction first.
-                DeleteCodeClassification(codeE.ID)
-            Next
-
-        End If
-
-        ' Both checks must pass before this row is touched. Each failure throws its own
-        ' exception type, whose message is the associated entity name and the returned message
-        ' joined by a comma.
-        If Not Calendrier.CanDeleteClassificationCode(Session, CodeClassificationId, message, NomEntiteAssociee) Then
-
-            m_logger.Error("Delete non permis car le code à des items qui lui sont liés")
-            Throw New CodeClassificationValidationException(NomEntiteAssociee & "," & message)
-        End If
-
-        If Not ContenuSommaire.CanDeleteClassificationCode(Session, CodeClassificationId, message, NomEntiteAssociee) Then
-
-            m_logger.Error("Delete non permis car le code à des contenus sommaires qui lui sont liés")
-
-            Throw New CodeClassificationContenuException(NomEntiteAssociee & "," & message)
-        End If
 
         ' Only the call that starts the transaction commits or rolls it back. Inside a
         ' caller's transaction, this method runs its statements and leaves the outcome to the
-        ' caller.
+        ' caller. It is begun before the children are deleted, so they are rolled back with
+        ' this code when a check here or below refuses the delete.
         Dim commencedTransaction As Boolean
         If Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
             commencedTransaction = True
@@ -404,6 +377,33 @@ Public Class MssqlCodeClassificationDAL
 
         Dim cmd As SqlCommand = Nothing
         Try
+            If (CodeAvecDesEnfants(CodeClassificationId)) Then
+                CodeClass = FetchCodeClassification(CodeClassificationId)
+                Dim listCodeEnfant As CodeClassificationList = FetchEnfantCodeClassificationList(CodeClass.IdConvention, CodeClassificationId)
+                For Each codeE As CodeClassification In listCodeEnfant
+                    ' Each recursive call runs its own dependency checks inside this
+                    ' transaction. If a child fails its checks, the throw comes out here, and
+                    ' the siblings deleted before it are rolled back with the rest.
+                    DeleteCodeClassification(codeE.ID)
+                Next
+
+            End If
+
+            ' Both checks must pass before this row is touched. Each failure throws its own
+            ' exception type, whose message is the associated entity name and the returned
+            ' message joined by a comma.
+            If Not Calendrier.CanDeleteClassificationCode(Session, CodeClassificationId, message, NomEntiteAssociee) Then
+
+                m_logger.Error("Delete non permis car le code à des items qui lui sont liés")
+                Throw New CodeClassificationValidationException(NomEntiteAssociee & "," & message)
+            End If
+
+            If Not ContenuSommaire.CanDeleteClassificationCode(Session, CodeClassificationId, message, NomEntiteAssociee) Then
+
+                m_logger.Error("Delete non permis car le code à des contenus sommaires qui lui sont liés")
+
+                Throw New CodeClassificationContenuException(NomEntiteAssociee & "," & message)
+            End If
 
             cmd = New SqlCommand()
             cmd.Connection = Me.DataSourceConnection
@@ -417,6 +417,12 @@ Public Class MssqlCodeClassificationDAL
                 Session.CommitTransaction()
             End If
 
+        Catch ex As CodeClassificationValidationException
+            If commencedTransaction Then Session.RollbackTransaction()
+            Throw
+        Catch ex As CodeClassificationContenuException
+            If commencedTransaction Then Session.RollbackTransaction()
+            Throw
         Catch ex As Exception
             m_logger.Error("Erreur lors de la destruction d'un code de classification", ex)
 

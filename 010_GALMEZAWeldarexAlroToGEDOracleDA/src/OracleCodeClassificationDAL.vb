@@ -325,38 +325,11 @@ Public Class OracleCodeClassificationDAL
     Public Sub DeleteCodeClassification(ByVal CodeClassificationId As Long) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.ICodeClassificationDAL.DeleteCodeClassification
         ' Children are deleted before the parent, depth first, each through its own recursive
         ' call. Only non-specific children are fetched for deletion. The gate above them
-        ' counts only children with no inactive date. When no transaction is active, each
-        ' recursive call begins and commits its own, so the children are removed and committed
-        ' before the parent's own checks run.
+        ' counts only children with no inactive date. When no transaction is active, one is
+        ' begun before the children are removed; the recursive calls run inside it, so a
+        ' refused or failed delete anywhere below rolls the children back with the parent.
         Dim sqlCmdText As String = String.Empty
         Dim messageerrors As String = String.Empty
-        'Si le code a des enfants on bloque
-        If Me.CodeAvecDesEnfants(CodeClassificationId) Then
-            'Import cote dossier physique, le code peut ne pas avoir d'enfant mais avoir un ou des parents
-            'donc lorsque l'on delete un code avec des enfants il faut que l'on delete l'ensemble des enfants afin d'eviter les orphelins.
-            Dim codeLeParent As CodeClassification = Me.FetchCodeClassification(CodeClassificationId)
-            'On recherche de les enfants du code
-            Dim listeEnfant As CodeClassificationList = Me.FetchEnfantCodeClassificationList(codeLeParent.IdConvention, CodeClassificationId)
-            'On va faire le delete de chacun des enfants
-            For Each codeEnfant As CodeClassification In listeEnfant
-                ' Recursion also covers grandchildren. Each child removes its own children,
-                ' passes the calendar and summary checks, and only then is its row deleted.
-                Me.DeleteCodeClassification(codeEnfant.ID)
-            Next
-        End If
-
-        ' Both checks run after the children are gone. The two strings passed in are joined
-        ' with a comma into the exception message. A blocked delete throws a validation or
-        ' content exception rather than a DALException, so callers can tell it from a database
-        ' error.
-        If Not Calendrier.CanDeleteClassificationCode(Me.Session, CodeClassificationId, sqlCmdText, messageerrors) Then
-            m_logger.Error("Delete non permis car le code à des fichiers qui lui sont liés")
-            Throw New CodeClassificationValidationException(messageerrors & "," & sqlCmdText)
-        End If
-        If Not ContenuSommaire.CanDeleteClassificationCode(Me.Session, CodeClassificationId, sqlCmdText, messageerrors) Then
-            m_logger.Error("Delete non permis car le code à des contenus sommaires qui lui sont liés")
-            Throw New CodeClassificationContenuException(messageerrors & "," & sqlCmdText)
-        End If
         Dim startTran As Boolean
 
         ' A transaction is begun, committed and rolled back here only when the session has
@@ -369,6 +342,34 @@ Public Class OracleCodeClassificationDAL
         Dim cmd As OracleCommand = Nothing
 
         Try
+            'Si le code a des enfants on bloque
+            If Me.CodeAvecDesEnfants(CodeClassificationId) Then
+                'Import cote dossier physique, le code peut ne pas avoir d'enfant mais avoir un ou des parents
+                'donc lorsque l'on delete un code avec des enfants il faut que l'on delete l'ensemble des enfants afin d'eviter les orphelins.
+                Dim codeLeParent As CodeClassification = Me.FetchCodeClassification(CodeClassificationId)
+                'On recherche de les enfants du code
+                Dim listeEnfant As CodeClassificationList = Me.FetchEnfantCodeClassificationList(codeLeParent.IdConvention, CodeClassificationId)
+                'On va faire le delete de chacun des enfants
+                For Each codeEnfant As CodeClassification In listeEnfant
+                    ' Recursion also covers grandchildren. Each child removes its own children,
+                    ' passes the calendar and summary checks, and only then is its row deleted.
+                    Me.DeleteCodeClassification(codeEnfant.ID)
+                Next
+            End If
+
+            ' Both checks run after the children are gone. The two strings passed in are joined
+            ' with a comma into the exception message. A blocked delete throws a validation or
+            ' content exception rather than a DALException, so callers can tell it from a database
+            ' error.
+            If Not Calendrier.CanDeleteClassificationCode(Me.Session, CodeClassificationId, sqlCmdText, messageerrors) Then
+                m_logger.Error("Delete non permis car le code à des fichiers qui lui sont liés")
+                Throw New CodeClassificationValidationException(messageerrors & "," & sqlCmdText)
+            End If
+            If Not ContenuSommaire.CanDeleteClassificationCode(Me.Session, CodeClassificationId, sqlCmdText, messageerrors) Then
+                m_logger.Error("Delete non permis car le code à des contenus sommaires qui lui sont liés")
+                Throw New CodeClassificationContenuException(messageerrors & "," & sqlCmdText)
+            End If
+
             cmd = New OracleCommand
             cmd.Connection = Me.DataSourceConnection
             Session.BindToTransaction(cmd)
@@ -376,6 +377,12 @@ Public Class OracleCodeClassificationDAL
             OracleCommon.AddParamToCommand(cmd, "IDCodeClassification", OracleDbType.Int64, CodeClassificationId)
             cmd.ExecuteNonQuery()
             If startTran Then Me.Session.CommitTransaction()
+        Catch validationException As CodeClassificationValidationException
+            If startTran Then Me.Session.RollbackTransaction()
+            Throw
+        Catch contenuException As CodeClassificationContenuException
+            If startTran Then Me.Session.RollbackTransaction()
+            Throw
         Catch ex As Exception
             m_logger.Error("Erreur lors de la destruction d'un code de classification", ex)
             If startTran Then Me.Session.RollbackTransaction()
