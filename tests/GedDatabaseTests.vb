@@ -543,6 +543,19 @@ Public Class GedRetentionDbTests
     End Sub
 
     <Fact>
+    Public Sub ClassificationCode_DeletedWithItsInactiveChild()
+        Using session As DALSession = Factory.OpenSession()
+            Dim idConvention As Long = NewConvention(session)
+            Dim parent As New CodeClassification With {.Code = NewCode("300-"), .Titre = "Classe", .IdConvention = idConvention}
+            parent.Save(session)
+            Dim child As New CodeClassification With {.Code = NewCode("300-1-"), .Titre = "Sous-classe retiree", .IdConvention = idConvention, .IdCodeClassificationParent = parent.ID, .InactiveDate = New Date(2020, 1, 1)}
+            child.Save(session)
+            parent.Delete(session)
+            Assert.Throws(Of RecordInexistantException)(Function() CodeClassification.GetCodeClassification(session, child.ID))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ClassificationCode_ListedByASearchTypeWithAnEmptyText()
         Using session As DALSession = Factory.OpenSession()
             Dim idConvention As Long = NewConvention(session)

@@ -356,9 +356,8 @@ Public Class MssqlCodeClassificationDAL
 
     ''' <summary>
     ''' Deletes the non-specific child codes first, recursing depth-first so leaves go before
-    ''' their parents, and then deletes this code. Children are removed only when at least one
-    ''' child has no inactive date, because that is all CodeAvecDesEnfants counts. Once that
-    ''' happens, every non-specific child goes, inactive ones included.
+    ''' their parents, and then deletes this code. Every non-specific child goes, inactive ones
+    ''' included.
     ''' </summary>
     Public Sub DeleteCodeClassification(ByVal CodeClassificationId As Long) Implements ICodeClassificationDAL.DeleteCodeClassification
         Dim message As String = String.Empty
@@ -377,7 +376,14 @@ Public Class MssqlCodeClassificationDAL
 
         Dim cmd As SqlCommand = Nothing
         Try
-            If (CodeAvecDesEnfants(CodeClassificationId)) Then
+            ' Every child is counted, inactive ones too (CodeAvecDesEnfants counts only those
+            ' with no inactive date), so that inactive children go with their parent too.
+            cmd = MssqlCommun.CreateMssqlTextCommand("SELECT COUNT(*) FROM CODECLASSIFICATION WHERE IDPARENT = @ID", DataSourceConnection)
+            Session.BindToTransaction(cmd)
+            MssqlCommun.AddParamToCommand(cmd, "ID", SqlDbType.BigInt, CodeClassificationId)
+            Dim avecDesEnfants As Boolean = CLng(cmd.ExecuteScalar()) > 0
+            cmd.Dispose()
+            If (avecDesEnfants) Then
                 CodeClass = FetchCodeClassification(CodeClassificationId)
                 Dim listCodeEnfant As CodeClassificationList = FetchEnfantCodeClassificationList(CodeClass.IdConvention, CodeClassificationId)
                 For Each codeE As CodeClassification In listCodeEnfant

@@ -324,10 +324,10 @@ Public Class OracleCodeClassificationDAL
     ''' <remarks></remarks>
     Public Sub DeleteCodeClassification(ByVal CodeClassificationId As Long) Implements GALMEZA.Weldarex.AlroTo.GED.DAL.ICodeClassificationDAL.DeleteCodeClassification
         ' Children are deleted before the parent, depth first, each through its own recursive
-        ' call. Only non-specific children are fetched for deletion. The gate above them
-        ' counts only children with no inactive date. When no transaction is active, one is
-        ' begun before the children are removed; the recursive calls run inside it, so a
-        ' refused or failed delete anywhere below rolls the children back with the parent.
+        ' call. Only non-specific children are fetched for deletion, inactive ones included.
+        ' When no transaction is active, one is begun before the children are removed; the
+        ' recursive calls run inside it, so a refused or failed delete anywhere below rolls the
+        ' children back with the parent.
         Dim sqlCmdText As String = String.Empty
         Dim messageerrors As String = String.Empty
         Dim startTran As Boolean
@@ -343,7 +343,14 @@ Public Class OracleCodeClassificationDAL
 
         Try
             'Si le code a des enfants on bloque
-            If Me.CodeAvecDesEnfants(CodeClassificationId) Then
+            ' Every child is counted, inactive ones too (CodeAvecDesEnfants counts only those
+            ' with no inactive date), so that inactive children go with their parent too.
+            cmd = OracleCommon.CreateOracleTextCommand("SELECT COUNT(*) FROM CODECLASSIFICATION WHERE IDPARENT = :ID", Me.DataSourceConnection)
+            Session.BindToTransaction(cmd)
+            OracleCommon.AddParamToCommand(cmd, "ID", OracleDbType.Int64, CodeClassificationId)
+            Dim avecDesEnfants As Boolean = CLng(cmd.ExecuteScalar) > 0
+            cmd.Dispose()
+            If avecDesEnfants Then
                 'Import cote dossier physique, le code peut ne pas avoir d'enfant mais avoir un ou des parents
                 'donc lorsque l'on delete un code avec des enfants il faut que l'on delete l'ensemble des enfants afin d'eviter les orphelins.
                 Dim codeLeParent As CodeClassification = Me.FetchCodeClassification(CodeClassificationId)
