@@ -785,14 +785,21 @@ Public Class MssqlContenantDAL
 		Dim beginTransaction As Boolean
 
 		' Opens a transaction only when none is active, so UpdateObjet and this UPDATE commit
-		' together. It commits only a transaction it opened itself; an outer caller's transaction
-		' is left for that caller.
+		' together. It commits, or on a failure rolls back, only a transaction it opened itself;
+		' an outer caller's transaction is left for that caller.
 		If Me.Session.TransactionState = DALSession.TransactionStates.NoTransaction Then
 			beginTransaction = True
 			Me.Session.BeginTransaction()
 		End If
 
-		UpdateObjet(unite, unite.UpdateModifieLe, True)
+		Try
+			UpdateObjet(unite, unite.UpdateModifieLe, True)
+		Catch
+			If beginTransaction Then
+				Me.Session.RollbackTransaction()
+			End If
+			Throw
+		End Try
 
 		command = New SqlCommand()
 		command.CommandType = CommandType.Text
@@ -891,6 +898,11 @@ Public Class MssqlContenantDAL
 			If beginTransaction Then
 				Me.Session.CommitTransaction()
 			End If
+		Catch
+			If beginTransaction Then
+				Me.Session.RollbackTransaction()
+			End If
+			Throw
 		Finally
 			If Not command Is Nothing Then
 				command.Dispose()
