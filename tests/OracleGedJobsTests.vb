@@ -70,6 +70,21 @@ Public Class OracleGedJobsTests
     End Sub
 
     <Fact>
+    Public Sub Document_FormOfTheFormsFolderRefusedForDeletionLeavesNoTransaction()
+        Using session As DALSession = Factory.OpenSession()
+            Dim forms As Dossier = NewFolderInNewConvention(session, "Formulaires")
+            ServiceSeed.Execute(session, "UPDATE PGDOC_PARAMETRES SET CSP_FORMSID = :forms WHERE IDCONVENTION = :conv", "forms", forms.ID, "conv", forms.IdConvention)
+            Dim form As Fichier = NewDocument(session, forms.IdConvention, forms.ID, "formulaire.txt", "modele")
+            ServiceSeed.Execute(session, "INSERT INTO CSP_DYNAMICFORMLINK (OBJECTID_TEMPLATE) VALUES (:form)", "form", form.ID)
+
+            Assert.Throws(Of DeleteFromFormFolderException)(Sub() Call New SupprimerDocumentCommand(form.ID, session).Executer())
+            Dim state As DALSession.TransactionStates = session.TransactionState
+            session.RollbackTransaction()
+            Assert.Equal(DALSession.TransactionStates.NoTransaction, state)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub FileReport_DuplicateDocumentsListedByTheirChecksum()
         Using session As DALSession = Factory.OpenSession()
             ' Documents of a repository are classified in its plan: each one carries a calendar.

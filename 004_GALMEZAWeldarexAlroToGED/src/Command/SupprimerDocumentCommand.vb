@@ -93,6 +93,11 @@ Namespace Command
                     mObjSession.CommitTransaction()
                 End If
             Catch ex As DeleteFromFormFolderException
+                ' Finaliser les transactions locales
+                If lTransactionLocale And mObjSession.TransactionState = DALSession.TransactionStates.InTransaction Then
+                    mObjSession.RollbackTransaction()
+                End If
+
                 ' This is replaced by a new exception carrying the message stored under
                 ' FormInUseInScheduleExceptionDelete. The original exception is not attached.
                 Throw New DeleteFromFormFolderException(DALException.GetErrorMessage("FormInUseInScheduleExceptionDelete"))
