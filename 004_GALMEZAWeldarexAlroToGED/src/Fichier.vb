@@ -439,18 +439,19 @@ Public Class Fichier
     'Verrouille le objet passé
     Public Sub Verrouiller(ByVal userName As String) Implements IVerrouillable.Verrouiller
         Dim daf As DALFactory = DALFactory
-        Dim objSession As DALSession = daf.OpenSession()
-        Dim docDal As IDocumentDAL = DirectCast(daf.GetDAL(objSession, "document"), IDocumentDAL)
-        ' The database lock is taken before the in-memory fields change. If LockDocument
-        ' throws, the object still shows the document as unlocked.
-        docDal.LockDocument(Me.id, userName)
+        Using objSession As DALSession = daf.OpenSession()
+            Dim docDal As IDocumentDAL = DirectCast(daf.GetDAL(objSession, "document"), IDocumentDAL)
+            ' The database lock is taken before the in-memory fields change. If LockDocument
+            ' throws, the object still shows the document as unlocked.
+            docDal.LockDocument(Me.id, userName)
 
-        Me.m_verrouille = True
-        Me.m_verrouillePar = userName
-        ' The lock time uses the local clock of this process.
-        Me.m_verrouilleLe = Now
+            Me.m_verrouille = True
+            Me.m_verrouillePar = userName
+            ' The lock time uses the local clock of this process.
+            Me.m_verrouilleLe = Now
 
-        GestionnaireEvenements.LoguerEvenement(TypeEvenement.Verrouiller, Me.id, GEDEntiteTypes.Document, Me.Titre, objSession)
+            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Verrouiller, Me.id, GEDEntiteTypes.Document, Me.Titre, objSession)
+        End Using
     End Sub
 
     Public Sub Deverrouiller(ByVal userName As String, ByVal isAdmin As Boolean) Implements IVerrouillable.Deverrouiller
