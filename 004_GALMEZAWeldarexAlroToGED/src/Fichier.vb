@@ -459,14 +459,15 @@ Public Class Fichier
         ' True when it is not locked.
         If (Me.PeutDeverrouiller(userName, isAdmin)) Then
             Dim daf As DALFactory = DALFactory
-            Dim objSession As DALSession = daf.OpenSession()
-            Dim docDal As IDocumentDAL = DirectCast(daf.GetDAL(objSession, "document"), IDocumentDAL)
-            docDal.UnlockDocument(Me.id)
+            Using objSession As DALSession = daf.OpenSession()
+                Dim docDal As IDocumentDAL = DirectCast(daf.GetDAL(objSession, "document"), IDocumentDAL)
+                docDal.UnlockDocument(Me.id)
 
-            Me.m_verrouille = False
-            ' The lock date is not reset on unlock; only the flag and the owner are cleared.
-            Me.m_verrouillePar = String.Empty
-            GestionnaireEvenements.LoguerEvenement(TypeEvenement.Deverrouiller, Me.id, GEDEntiteTypes.Document, Me.Titre, objSession)
+                Me.m_verrouille = False
+                ' The lock date is not reset on unlock; only the flag and the owner are cleared.
+                Me.m_verrouillePar = String.Empty
+                GestionnaireEvenements.LoguerEvenement(TypeEvenement.Deverrouiller, Me.id, GEDEntiteTypes.Document, Me.Titre, objSession)
+            End Using
         Else
             Throw New GALMEZA.Weldarex.AlroTo.GED.DAL.LockException("L'usager n'a pas les droits requis pour déverrouiller le document #" & ID & ".")
         End If
