@@ -70,6 +70,20 @@ Public Class OracleGedJobsTests
     End Sub
 
     <Fact>
+    Public Sub Document_LockCheckAndUnlockLeaveNoHolderOnTheSession()
+        Factory.CloseSession()
+        Dim session As DALSession = Factory.OpenSession()
+        Dim connection As IDbConnection = session.Connection
+        Dim folder As Dossier = NewFolderInNewConvention(session, "Verrous")
+        Dim document As Fichier = NewDocument(session, folder.IdConvention, folder.ID, "verrou.txt", "contenu")
+        document.Verrouiller("tester")
+        Assert.False(document.PeutDeverrouiller("autre", False))
+        document.Deverrouiller("tester", False)
+        session.Dispose()
+        Assert.Equal(ConnectionState.Closed, connection.State)
+    End Sub
+
+    <Fact>
     Public Sub Document_FormOfTheFormsFolderRefusedForDeletionLeavesNoTransaction()
         Using session As DALSession = Factory.OpenSession()
             Dim forms As Dossier = NewFolderInNewConvention(session, "Formulaires")

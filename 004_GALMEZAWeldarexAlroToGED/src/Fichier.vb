@@ -533,22 +533,23 @@ Public Class Fichier
 
         ' This lookup is only reached for a locked document when the user is neither an admin
         ' nor the locker.
-        Dim objSession As DALSession = DALFactory.OpenSession()
-        Dim AlowUnlockForStandardUser As String = Config.ObtenirValeurParGroupeCle("Configuration", "AlowUnlockForStandardUser", objSession)
+        Using objSession As DALSession = DALFactory.OpenSession()
+            Dim AlowUnlockForStandardUser As String = Config.ObtenirValeurParGroupeCle("Configuration", "AlowUnlockForStandardUser", objSession)
 
-        ' The setting must be exactly "TRUE", in upper case. Only then can a user holding the
-        ' role checked below unlock a document locked by someone else.
-        If AlowUnlockForStandardUser = "TRUE" Then
+            ' The setting must be exactly "TRUE", in upper case. Only then can a user holding the
+            ' role checked below unlock a document locked by someone else.
+            If AlowUnlockForStandardUser = "TRUE" Then
 
-            Dim objConvention As Convention = Convention.GetConvention(Me.idConvention, objSession)
+                Dim objConvention As Convention = Convention.GetConvention(Me.idConvention, objSession)
 
-            Dim objPrincipal As AlrotoPrincipal = Me.GetAlrotoPrincipal(userName, objConvention, objSession)
+                Dim objPrincipal As AlrotoPrincipal = Me.GetAlrotoPrincipal(userName, objConvention, objSession)
 
 
-            If objPrincipal.IsInRole("SY00158") Then
-                Return True
+                If objPrincipal.IsInRole("SY00158") Then
+                    Return True
+                End If
             End If
-        End If
+        End Using
 
         Return False
     End Function
