@@ -1405,6 +1405,31 @@ Public Class GedWorkDbTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub TasksOfAUser_LeaveOutATaskOfACompletedGroup()
+        Using session As DALSession = Factory.OpenSession()
+            Dim folder As Dossier = NewFolderInNewConvention(session, "Taches")
+            Dim types As New List(Of Long)
+            For Each level As Integer In {1, 2}
+                Dim taskType As New TaskType With {.Titre = NewCode("Niveau "), .Description = "Etape", .LLevel = level}
+                taskType.Save(session)
+                types.Add(TaskType.GetTaskTypeList(session).Single(Function(t) t.Titre = taskType.Titre).Id)
+            Next
+            Dim group As New Task(folder.IdConvention, "Budget annuel", "Preparer le budget", 0, 1, types(0), 0, Task.StatusType.Completed,
+                                  Date.Today.AddDays(-10), Date.Today.AddDays(30), Date.MinValue, "", Date.MinValue, 0)
+            group.Save(session)
+            Dim step1 As New Task(folder.IdConvention, "Chiffrer", "Chiffrer les depenses", group.ID, 1, types(1), 0, Task.StatusType.InProgress,
+                                  Date.Today.AddDays(-10), Date.Today.AddDays(5), Date.MinValue, "", Date.MinValue, 0) With {.GroupTask = group.ID}
+            step1.Save(session)
+            Dim userName As String = NewCode("usager")
+            ServiceSeed.Execute(session, "INSERT INTO PGDOC_USAGER (USERNAME, EMAIL, ESTAPPROUVE) VALUES (:u, :email, '1')", "u", userName, "email", userName & "@example.org")
+            Dim idUser As Long = ServiceSeed.Scalar(session, "SELECT ID FROM PGDOC_USAGER WHERE USERNAME = :u", "u", userName)
+            ServiceSeed.Execute(session, "INSERT INTO WOFL_TASKASSIGNEDTO (IDTASK, IDUSER, GROUPTASK) VALUES (:task, :usager, :grp)", "task", step1.ID, "usager", idUser, "grp", group.ID)
+
+            Assert.Empty(Task.GetTaskListOfUser(session, idUser, userName, False, New List(Of Long), False, True, Date.MinValue, Date.MinValue))
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Reports, external links and diffusion.</summary>

@@ -2780,8 +2780,10 @@ Public Class OracleTaskDAL
             reader = command.ExecuteReader
             Do While reader.Read
                 ' Built with loadAllInfosUser False, so the group and parent status checks of
-                ' CreateTaskObjectFromDataReader apply to these rows.
-                taskList.Add(CreateTaskObjectFromDataReader(reader, True, currentUser, isAdmin, False, taskNumberActivate, False))
+                ' CreateTaskObjectFromDataReader apply to these rows; a row they drop comes back
+                ' as Nothing and is left out of the list.
+                Dim objTask As Task = CreateTaskObjectFromDataReader(reader, True, currentUser, isAdmin, False, taskNumberActivate, False)
+                If objTask IsNot Nothing Then taskList.Add(objTask)
             Loop
 
         Catch ex As Exception
