@@ -3115,8 +3115,9 @@ Public Class MssqlTaskDAL
             While objDataReader.Read()
                 ' loadAllInfosUser False matches SQLFETCHTASKOFUSER, where ordinal 17 is IDPARENT.
                 ' It also enables the group-status checks, so rows for closed groups come back as
-                ' Nothing.
-                resultList.Add(Me.CreateTaskObjectFromDataReader(objDataReader, True, currentUser, isAdmin, False, taskNumberActivate, False))
+                ' Nothing and are left out of the list.
+                Dim objTask As Task = Me.CreateTaskObjectFromDataReader(objDataReader, True, currentUser, isAdmin, False, taskNumberActivate, False)
+                If objTask IsNot Nothing Then resultList.Add(objTask)
 
             End While
 
