@@ -291,6 +291,21 @@ Public Class FacadesTests
     End Sub
 
     <Fact>
+    Public Sub DynamicFormFacade_ExportToFile_writes_the_resolution_settings_to_the_package_info()
+        Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath(), ServiceSeed.NewKey("Export"))
+        IO.Directory.CreateDirectory(folder)
+        Dim form As New GALMEZA.Weldarex.AlroTo.GED.Form.DynamicForm With {.TitleModelForm = "Formulaire", .GenerateNoResolution = False, .ResoFolderIdGD = 42,
+                                                                          .Controls = New SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Form.DynamicFormControl)}
+        Dim createInfo As Reflection.MethodInfo = GetType(DynamicFormFacade).GetMethod("CreateInfoXML", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+
+        Assert.True(CBool(createInfo.Invoke(New DynamicFormFacade(), New Object() {folder, form, Nothing})))
+        Dim info As New Xml.XmlDocument()
+        info.Load(folder & "\" & "INFOS.XML")
+        Assert.Equal("False", info.SelectSingleNode("/DynamicForm/GenerateNoResolution")?.InnerText)
+        Assert.Equal("42", info.SelectSingleNode("/DynamicForm/ResoFolderIdGD")?.InnerText)
+    End Sub
+
+    <Fact>
     Public Sub ModelTemplateFacade_ModelExists_finds_a_stored_template()
         Using session As DALSession = GEDEntite.DALFactory.OpenSession()
             ServiceSeed.Execute(session, "INSERT INTO CSP_MODEL_TEMPLATE (MODELTITLE, TYPETEMPLATE, CREELE, CREEPAR) VALUES (:t, 1, SYSDATE, :usr)", "t", ServiceSeed.NewKey("Modele"), "usr", ServiceSeed.UserName)

@@ -420,9 +420,11 @@ Namespace Form
 
             element = xmlDoc.CreateElement("GenerateNoResolution")
             element.InnerText = entity.GenerateNoResolution.ToString()
+            nodeRoot.AppendChild(element)
 
             element = xmlDoc.CreateElement("ResoFolderIdGD")
             element.InnerText = entity.ResoFolderIdGD.ToString()
+            nodeRoot.AppendChild(element)
 
             element = xmlDoc.CreateElement("CodeClassIdCSP")
             element.InnerText = entity.CodeClassIdCSP.ToString()
