@@ -370,6 +370,18 @@ Public Class FacadesTests
     End Sub
 
     <Fact>
+    Public Sub CouncilSessionFacade_SaveMinutes_reports_minutes_it_could_not_store()
+        Dim council As New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession With {.IdFolder = ServiceSeed.NewFolder(m_service)}
+        Dim session As DALSession = GEDEntite.DALFactory.OpenSession()
+        Dim user As New AlrotoPrincipal(New Security.Principal.GenericPrincipal(New Security.Principal.GenericIdentity(ServiceSeed.UserName), New String() {}), Convention.GetConvention(ServiceSeed.ConventionId, session))
+        ' A content stream that can no longer be read: the minutes document cannot be created.
+        Dim content As IO.Stream = New IO.MemoryStream(Text.Encoding.UTF8.GetBytes("proces-verbal"))
+        content.Close()
+
+        Assert.Throws(Of DALException)(Function() New CouncilSessionFacade().SaveMinutes(council, session, "PV", "Seance", content, user, False))
+    End Sub
+
+    <Fact>
     Public Sub TrustModelFacade_GetAll_lists_the_approval_models_of_the_repository()
         Dim title As String = ServiceSeed.NewKey("Approbation")
         Using session As DALSession = GEDEntite.DALFactory.OpenSession()

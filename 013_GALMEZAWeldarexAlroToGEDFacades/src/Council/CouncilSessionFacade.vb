@@ -1089,11 +1089,12 @@ Namespace Council
                         If session.TransactionState = DALSession.TransactionStates.InTransaction Then
                             session.RollbackTransaction()
                         End If
-
+                        Throw
                     Catch ex As Exception
                         If session.TransactionState = DALSession.TransactionStates.InTransaction Then
                             session.RollbackTransaction()
                         End If
+                        Throw
                     End Try
 
 
