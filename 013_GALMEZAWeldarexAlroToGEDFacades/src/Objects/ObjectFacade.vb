@@ -206,8 +206,8 @@ Namespace Objects
                     If (Not fichierOCR Is Nothing) Then
                         ' The OCR version is added as an unlocked PDF with its own description.
                         AddPdfOcrFileVersion(fich.ID, userName, "PDF", "pdf", "Création d'une version OCR", False, fichierOCR)
+                        fichierOCR.Dispose()
                     End If
-                    fichierOCR.Dispose()
                 End If
 
             Catch ex As Exception
