@@ -45,6 +45,7 @@ Partial Public Class ConversionWithAspose
 
         Dim session As DALSession = GEDEntite.DALFactory.OpenSession()
         Dim dalFileObjectTrustModel As IFileObjectTrustModelDAL = CType(GALMEZA.Weldarex.AlroTo.Commun.GEDEntite.DALFactory.GetDAL(session, "fileobjecttrustmodel"), IFileObjectTrustModelDAL)
+        Try
 
         If Not dynamicFormTemplate Is Nothing Then
             If fillEmptyFields Then
@@ -329,6 +330,9 @@ Partial Public Class ConversionWithAspose
                 controlsList = newControlList
             End If
         End If
+        Finally
+            session.Dispose()
+        End Try
     End Sub
 
     ''' <summary>
