@@ -901,8 +901,8 @@ Public Class frm_massiveExport
                                         dossierParents(i).Titre = HttpUtility.HtmlDecode(dossierParents(i).Titre)
                                         Me.removeInvalidChar(dossierParents(i).Titre)
                                         If Me.chkCodeClassExport.Checked = True Then
-                                            If dossier.Type = GEDObjetTypes.DossierGID Then
-                                                dossier.Titre = dossier.CalendrierConservation.CalendrierCodeClassComplet
+                                            If dossierParents(i).Type = GEDObjetTypes.DossierGID Then
+                                                dossierParents(i).Titre = dossierParents(i).CalendrierConservation.CalendrierCodeClassComplet
                                             End If
                                         End If
                                         ' An ancestor goes under its own parent's path, or at the top when
@@ -981,7 +981,7 @@ Public Class frm_massiveExport
 
         Do While idParent <> 0
 
-            Dim dossier As Dossier = Dossier.GetDossierSimple(idParent, objSession)
+            Dim dossier As Dossier = Dossier.GetDossier(idParent, objSession)
             dossiers.Add(dossier)
 
             If dossier IsNot Nothing Then
