@@ -909,14 +909,14 @@ Public Class frm_massiveExport
                                         ' its parent is the convention root.
                                         Dim indexParentAncetre As Integer = idCodeClass.IndexOf(dossierParents(i).IDParent)
                                         If indexParentAncetre = -1 Then
-                                            If dossier.Titre.Length > 240 Then
+                                            If dossierParents(i).Titre.Length > 240 Then
                                                 path.Add(dossierParents(i).Titre.Substring(0, 240) & "\")
                                             Else
                                                 path.Add(dossierParents(i).Titre & "\")
                                             End If
                                         Else
-                                            If dossier.Titre.Length > 240 Then
-                                                path.Add(path(indexParentAncetre) & dossierParents(i).Titre.Substring(0) & "\")
+                                            If dossierParents(i).Titre.Length > 240 Then
+                                                path.Add(path(indexParentAncetre) & dossierParents(i).Titre.Substring(0, 240) & "\")
                                             Else
                                                 path.Add(path(indexParentAncetre) & dossierParents(i).Titre & "\")
                                             End If
