@@ -524,6 +524,20 @@ Public Class FacadesTests
     End Sub
 
     <Fact>
+    Public Sub ScheduleManagement_BuildNewScheduleItem_builds_an_item_for_a_form_without_retention_calendar()
+        Dim file As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            ServiceSeed.Execute(session, "DELETE FROM CALENDRIER WHERE IDOBJET = :id", "id", file)
+            Dim section As Long = ServiceSeed.Scalar(session, "SELECT MAX(ID) FROM CODECLASSIFICATION WHERE CODE = :code", "code", ServiceSeed.ClassCode)
+
+            Dim item = New ScheduleManagement().BuildNewScheduleItem(file, section, GALMEZA.Weldarex.AlroTo.GED.DAL.Parametres.GetParameters(session, ServiceSeed.ConventionId), session)
+
+            Assert.Equal(file, item.ObjectId)
+            Assert.Equal(section, item.IDParent)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ReportCustomfacade_GetAll_returns_the_custom_reports_of_one_generator_type()
         Dim title As String = ServiceSeed.NewKey("Perso")
         Using session As DALSession = GEDEntite.DALFactory.OpenSession()

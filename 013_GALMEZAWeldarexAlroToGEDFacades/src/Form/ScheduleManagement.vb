@@ -333,8 +333,9 @@ Namespace Form
 
                 Dim obj As GEDObjet = ObjetSysteme.GetObjet(newItem.ObjectId, session)
                 ' When idParent is positive and differs from the object's classification, both the
-                ' in-memory calendar and the stored calendar are moved to idParent.
-                If idParent > 0 AndAlso obj.CalendrierConservation.CalendrierCodeClassification.ID <> idParent Then
+                ' in-memory calendar and the stored calendar are moved to idParent. An object
+                ' without a calendar keeps none.
+                If idParent > 0 AndAlso obj.CalendrierConservation IsNot Nothing AndAlso obj.CalendrierConservation.CalendrierCodeClassification.ID <> idParent Then
                     obj.CalendrierConservation.CalendrierCodeClassification.ID = idParent
                     GED.Calendrier.UpdateIDClassificationCalendrier(idParent, newItem.ObjectId, session)
                 End If
