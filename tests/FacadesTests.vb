@@ -524,6 +524,39 @@ Public Class FacadesTests
     End Sub
 
     <Fact>
+    Public Sub ScheduleManagement_GenerateSchedule_reports_a_form_classified_under_a_code_with_child_codes()
+        Dim docx As String = OfficeFiles.MakeDocx("Marie Tremblay", "Formulaire", "Demande")
+        Dim template As Long = m_service.CreateNewFileWithMetadataValue(ServiceSeed.UserName, CInt(ServiceSeed.ConventionId), CInt(ServiceSeed.NewFolder(m_service)), "gabarit.docx",
+                                                                        "application/vnd.openxmlformats-officedocument.wordprocessingml.document", IO.File.ReadAllBytes(docx), New List(Of String()), Date.Today)
+        Dim target As Long = ServiceSeed.NewFolder(m_service)
+        Dim repository As Convention
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            ServiceSeed.Execute(session, "INSERT INTO CSP_DYNAMICFORM (OBJECTID, TITLEITEM, CREELE, CREEPAR) VALUES (:id, 'Formulaire', SYSDATE, :usr)", "id", template, "usr", ServiceSeed.UserName)
+            repository = Convention.GetConvention(ServiceSeed.ConventionId, session)
+        End Using
+        Dim form As Long = New FormFacade().SaveNewForm("0", CStr(template), target, repository,
+                                                        ServiceSeed.UserName, IO.File.OpenRead(docx), Nothing, String.Empty, "[Demande]", String.Empty, "{}",
+                                                        False, False, 0, 0, False, 0, String.Empty, String.Empty, String.Empty)
+        Using session As DALSession = GEDEntite.DALFactory.OpenSession()
+            ' The form, recorded as a dynamic form, is classified under a section that has a child section.
+            Dim section As String = ServiceSeed.NewKey("120")
+            ServiceSeed.Execute(session, "INSERT INTO CODECLASSIFICATION (CODE, TITRE, IDCONVENTION, IDPARENT, SPECIFIQUE, CREELE, CREEPAR) VALUES (:code, 'Section', :conv, (SELECT MAX(ID) FROM CODECLASSIFICATION WHERE CODE = :top), '0', SYSDATE, :usr)",
+                                "code", section, "conv", ServiceSeed.ConventionId, "top", ServiceSeed.ClassCode, "usr", ServiceSeed.UserName)
+            Dim parent As Long = ServiceSeed.Scalar(session, "SELECT MAX(ID) FROM CODECLASSIFICATION WHERE CODE = :code", "code", section)
+            ServiceSeed.Execute(session, "INSERT INTO CODECLASSIFICATION (CODE, TITRE, IDCONVENTION, IDPARENT, SPECIFIQUE, CREELE, CREEPAR) VALUES (:code, 'Sous-section', :conv, :p, '0', SYSDATE, :usr)",
+                                "code", ServiceSeed.NewKey("121"), "conv", ServiceSeed.ConventionId, "p", parent, "usr", ServiceSeed.UserName)
+            ServiceSeed.Execute(session, "UPDATE CALENDRIER SET IDCODE = :p WHERE IDOBJET = :id", "p", parent, "id", form)
+            ServiceSeed.Execute(session, "UPDATE FICHIER SET DYNAMICFORM = '1' WHERE OBJETID = :id", "id", form)
+            Dim newItems As SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_Item) = Nothing
+            Dim hasFormsInSectionWithChilds As Boolean = False
+
+            Call New ScheduleManagement().GenerateSchedule(target, Nothing, newItems, hasFormsInSectionWithChilds, session, False, GALMEZA.Weldarex.AlroTo.GED.DAL.Parametres.GetParameters(session, ServiceSeed.ConventionId))
+
+            Assert.True(hasFormsInSectionWithChilds)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ScheduleManagement_BuildNewScheduleItem_builds_an_item_for_a_form_without_retention_calendar()
         Dim file As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
         Using session As DALSession = GEDEntite.DALFactory.OpenSession()

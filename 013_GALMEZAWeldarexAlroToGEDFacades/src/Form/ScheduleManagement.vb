@@ -755,7 +755,7 @@ Namespace Form
                     Else
                         If Not hasFormsInSectionWithChilds Then
                             For Each detForm As GED.Council.CouncilSession_Item In itemsFromForms
-                                If detForm.IDParent = cc.ID AndAlso Not cc.CodeAvecDesEnfants Then
+                                If detForm.IDParent = cc.ID AndAlso cc.CodeAvecDesEnfants Then
                                     hasFormsInSectionWithChilds = True
                                     Exit For
                                 End If
