@@ -571,6 +571,20 @@ Public Class FacadesTests
     End Sub
 
     <Fact>
+    Public Sub ScheduleManagement_GenerateHtmlTagForStyle_leaves_no_holder_on_the_session()
+        GEDEntite.DALFactory.CloseSession()
+        Dim session As DALSession = GEDEntite.DALFactory.OpenSession()
+        Dim connection As Data.IDbConnection = session.Connection
+        Dim items As New SortableBindingList(Of GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_Item)()
+        items.Add(New GALMEZA.Weldarex.AlroTo.GED.Council.CouncilSession_Item() With {.ItemText = "Point", .IsMasterSection = True})
+
+        Call New ScheduleManagement().GenerateHtmlTagForStyle(items, GALMEZA.Weldarex.AlroTo.GED.DAL.Parametres.GetParameters(session, ServiceSeed.ConventionId))
+        session.Dispose()
+
+        Assert.Equal(Data.ConnectionState.Closed, connection.State)
+    End Sub
+
+    <Fact>
     Public Sub ReportCustomfacade_GetAll_returns_the_custom_reports_of_one_generator_type()
         Dim title As String = ServiceSeed.NewKey("Perso")
         Using session As DALSession = GEDEntite.DALFactory.OpenSession()

@@ -919,8 +919,9 @@ Namespace Form
                 Dim objDynamicFormLink As GED.Form.DynamicFormLink = Nothing
 
                 Try
-                    Dim sessionDB As Commun.DAL.DALSession = Commun.DAL.DALFactory.GetInstance().OpenSession
-                    objDynamicFormLink = CType(GEDEntite.DALFactory.GetDAL(sessionDB, "DynamicFormLink"), GED.DAL.Form.IDynamicFormLinkDAL).Get(detail.ObjectId)
+                    Using sessionDB As Commun.DAL.DALSession = Commun.DAL.DALFactory.GetInstance().OpenSession
+                        objDynamicFormLink = CType(GEDEntite.DALFactory.GetDAL(sessionDB, "DynamicFormLink"), GED.DAL.Form.IDynamicFormLinkDAL).Get(detail.ObjectId)
+                    End Using
                 Catch ex As Exception
                 End Try
 
