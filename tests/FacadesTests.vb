@@ -867,6 +867,17 @@ Public Class FacadesTests
     End Sub
 
     <Fact>
+    Public Sub FormFacade_FillValuesFields_leaves_no_holder_on_the_session()
+        GEDEntite.DALFactory.CloseSession()
+        Dim session As DALSession = GEDEntite.DALFactory.OpenSession()
+        Dim connection As System.Data.IDbConnection = session.Connection
+        Dim controls As List(Of String) = Nothing, values As List(Of String) = Nothing, credit As String = Nothing
+        Call New FormFacade().FillValuesFields(Nothing, "{Titre=Budget}", False, "", "", "", "", controls, values, "", "", "", "", "", False, "", credit, 0, New GALMEZA.Weldarex.AlroTo.GED.DAL.Parametres())
+        session.Dispose()
+        Assert.Equal(System.Data.ConnectionState.Closed, connection.State)
+    End Sub
+
+    <Fact>
     Public Sub DeclassementFacade_DeclasserActive_keeps_the_Microsoft_365_link_of_a_file_it_could_not_copy()
         Dim file As Long = ServiceSeed.NewFile(m_service, ServiceSeed.NewFolder(m_service))
         Using session As DALSession = GEDEntite.DALFactory.OpenSession()

@@ -867,6 +867,7 @@ Public Class FormFacade
                 controlsList = newControlList
             End If
         End If
+        objSession.Dispose()
     End Sub
 
     Private Function GetApproverSignature(ByVal ID As Long, ByVal rank As Integer) As String
